@@ -1,0 +1,17 @@
+namespace MMS
+{
+    public partial class CoreInStationInfo
+    {
+        protected global::System.Web.UI.HtmlControls.HtmlHead Head1;
+        protected global::System.Web.UI.HtmlControls.HtmlForm form1;
+        protected global::System.Web.UI.WebControls.TextBox txtMachine1;
+        protected global::System.Web.UI.WebControls.DropDownList DropDownList1;
+        protected global::System.Web.UI.WebControls.TextBox txtMachine2;
+        protected global::System.Web.UI.WebControls.DropDownList ddlMRouteName;
+        protected global::System.Web.UI.WebControls.TextBox txtMachine3;
+        protected global::System.Web.UI.WebControls.TextBox txtMachine4;
+        protected global::System.Web.UI.WebControls.DropDownList DropDownList2;
+        protected global::System.Web.UI.WebControls.Button Button3;
+        protected global::System.Web.UI.WebControls.Button Button4;
+    }
+}

@@ -1,0 +1,5 @@
+Namespace MMS
+Public Class MPS_BTLC
+
+End Class
+End Namespace

@@ -1,0 +1,6 @@
+Imports SAPbouiCOM
+Namespace MMS
+Public Class MPS_SNLC
+
+End Class
+End Namespace

@@ -1,0 +1,60 @@
+Imports System.IO
+Imports System.Reflection
+Imports PublicClass
+Namespace MMS
+''' <summary>
+''' Return document handler. It opens the component return picker and keeps it modal.
+''' </summary>
+Public Class SYS_ISRE
+    Inherits BaseForm
+    Public sUpdateStr As String
+
+    Public Overrides Sub ItemEvent(ByVal FormUID As String, ByRef pVal As SAPbouiCOM.ItemEvent, ByRef BubbleEvent As Boolean)
+
+        Dim oForm As SAPbouiCOM.Form
+        oForm = GlobalObject.SboApplication.Forms.Item(FormUID)
+
+        ' While a picker is open for this form, every event is cancelled and focus moves to the
+        ' picker. This keeps a second picker from being opened.
+        If Form_ModuleHas.ContainsKey(pVal.FormUID) Then
+            BubbleEvent = False
+            GlobalObject.SboApplication.Forms.Item(Form_ModuleHas(pVal.FormUID).ToString).Select()
+        End If
+
+        Try
+            Select Case pVal.EventType
+                Case SAPbouiCOM.BoEventTypes.et_FORM_LOAD
+                Case SAPbouiCOM.BoEventTypes.et_CLICK
+                    If pVal.ItemUID = "Select" And pVal.BeforeAction = False Then
+                        ' Only allowed in add mode, because the picker overwrites the document
+                        ' lines.
+                        If oForm.Mode <> SAPbouiCOM.BoFormMode.fm_ADD_MODE Then
+                            GlobalObject.SboApplication.SetStatusBarMessage("请在添加模式下操作!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
+                            Exit Sub
+                        End If
+                        Dim oForm_return As SAPbouiCOM.Form
+                        ' The name must match the embedded XML resource, including the namespace
+                        ' prefix.
+                        Dim oStream As Stream = Assembly.GetExecutingAssembly().GetManifestResourceStream("MMS.生产组件退料_选择.xml")
+                        oForm_return = PublicFun.FormCreate(GlobalObject.SboApplication, oStream, FormCount, MMS_INIT.sTitleKeyName)
+                        oForm = oForm_return
+                        ' These two maps form a pair. The picker's close handler removes both
+                        ' entries.
+                        Form_ModuleHas.Add(pVal.FormUID, oForm.UniqueID)
+                        Module_FormModuleHas.Add(oForm.UniqueID, pVal.FormUID)
+                    End If
+                Case SAPbouiCOM.BoEventTypes.et_ITEM_PRESSED
+                    If pVal.ItemUID = "1" And pVal.BeforeAction = False And pVal.ActionSuccess = True And oForm.Mode = SAPbouiCOM.BoFormMode.fm_ADD_MODE And sUpdateStr <> "" Then
+                    End If
+
+            End Select
+        Catch ex As Exception
+            GlobalObject.SboApplication.SetStatusBarMessage(ex.ToString(), SAPbouiCOM.BoMessageTime.bmt_Medium, True)
+        End Try
+    End Sub
+
+    Public Overrides Sub MenuEvent(ByRef pVal As SAPbouiCOM.MenuEvent, ByRef BubbleEvent As Boolean)
+
+    End Sub
+End Class
+End Namespace
