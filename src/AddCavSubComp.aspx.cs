@@ -11,8 +11,6 @@ using MMS.GSEO;
 using Pat.MMSBLL;
 using Pat.MMSModel;
 using System.Collections.ObjectModel;
-using SelteRia.TableLockers;
-using SelteRia.TableLocker;
 using SelteRia.UserControl;
 
 namespace MMS

@@ -529,7 +529,7 @@ Public Class CALRAVEX_PDDW
                                                         oSTOCK.Lines.WarehouseCode = Trim(oDbDs_ap.GetValue("U_GWhsCode", i))
                                                         ' Batch number and quantity are set only for items
                                                         ' that Item_IsManBtchNum reports as batch-managed.
-                                                        If SubPublicClass.Item_IsManBtchNum(Trim(IIf(IsDBNull(oDbDs_ap.GetValue("U_ItemCode", i)), 0, oDbDs_ap.GetValue("U_ItemCode", i)))) = True Then
+                                                        If PublicClass.PublicFun.Item_IsManBtchNum(Trim(IIf(IsDBNull(oDbDs_ap.GetValue("U_ItemCode", i)), 0, oDbDs_ap.GetValue("U_ItemCode", i)))) = True Then
                                                             oSTOCK.Lines.BatchNumbers.BatchNumber = Trim(oDbDs_ap.GetValue("U_BatchNo", i))
                                                             oSTOCK.Lines.BatchNumbers.Quantity = oDbDs_ap.GetValue("U_TgdQty", i)
                                                         End If
@@ -543,7 +543,7 @@ Public Class CALRAVEX_PDDW
                                                         oSTOCK.Lines.Quantity = oDbDs_ap.GetValue("U_OutQty", i)
                                                         oSTOCK.Lines.FromWarehouseCode = Trim(oDbDs_ap.GetValue("U_MWhsCode", i))
                                                         oSTOCK.Lines.WarehouseCode = Trim(oDbDs_ap.GetValue("U_SWhsCode", i))
-                                                        If SubPublicClass.Item_IsManBtchNum(Trim(IIf(IsDBNull(oDbDs_ap.GetValue("U_ItemCode", i)), 0, oDbDs_ap.GetValue("U_ItemCode", i)))) = True Then
+                                                        If PublicClass.PublicFun.Item_IsManBtchNum(Trim(IIf(IsDBNull(oDbDs_ap.GetValue("U_ItemCode", i)), 0, oDbDs_ap.GetValue("U_ItemCode", i)))) = True Then
                                                             oSTOCK.Lines.BatchNumbers.BatchNumber = Trim(oDbDs_ap.GetValue("U_BatchNo", i))
                                                             oSTOCK.Lines.BatchNumbers.Quantity = oDbDs_ap.GetValue("U_OutQty", i)
                                                         End If
@@ -568,7 +568,7 @@ Public Class CALRAVEX_PDDW
                                                     oPRT.Lines.BaseLine = Trim(oDbDs_ap.GetValue("U_PurLine", i))
                                                     oPRT.Lines.BaseType = 20
 
-                                                    If SubPublicClass.Item_IsManBtchNum(Trim(IIf(IsDBNull(oDbDs_ap.GetValue("U_ItemCode", i)), 0, oDbDs_ap.GetValue("U_ItemCode", i)))) = True Then
+                                                    If PublicClass.PublicFun.Item_IsManBtchNum(Trim(IIf(IsDBNull(oDbDs_ap.GetValue("U_ItemCode", i)), 0, oDbDs_ap.GetValue("U_ItemCode", i)))) = True Then
                                                         oPRT.Lines.BatchNumbers.BatchNumber = Trim(oDbDs_ap.GetValue("U_BatchNo", i))
                                                         oPRT.Lines.BatchNumbers.Quantity = oDbDs_ap.GetValue("U_OutQty", i)
                                                     End If

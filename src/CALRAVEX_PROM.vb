@@ -978,7 +978,7 @@ Public Class CALRAVEX_PROM
                                    update  [@SJ_PROM] set U_Ref2 = '关闭'  
                                     where   DocEntry = '" & SqlText(Trim(oform.Items.Item("DocEntry").Specific.String)) & "'"
 
-                            Call RecordSet(sql, Connection, "")
+                            Call PublicClass.PublicFun.RecordSet(sql, Connection, "")
 
                             SboApplication.ActivateMenuItem(1304)
                             SboApplication.SetStatusBarMessage("成功关闭！", BoMessageTime.bmt_Short, False)
@@ -1005,7 +1005,7 @@ Public Class CALRAVEX_PROM
                     ' Approval is a direct table update. Changes not yet saved on the form are not
                     ' part of what gets approved.
                     sql = "update [@SJ_PROM] Set U_WddStatus = 'Y' WHERE docentry = '" & SqlText(Trim(oform.Items.Item("DocEntry").Specific.String)) & "'"
-                    RecordSet(sql, Connection, "")
+                    PublicClass.PublicFun.RecordSet(sql, Connection, "")
                     SboApplication.ActivateMenuItem(1304)
                     SboApplication.SetStatusBarMessage("确认成功！", BoMessageTime.bmt_Short, False)
 
@@ -1238,7 +1238,7 @@ Public Class CALRAVEX_PROM
     ''' </summary>
     Public Sub Set_ComboxValue_2(ByRef sStr As String, ByVal oForm As SAPbouiCOM.Form, ByVal sItemUID As String, ByVal Connection As OleDb.OleDbConnection, Optional ByVal defaultValue As String = "")
         Dim Chk_Docnum As DataRow()
-        Chk_Docnum = RecordSet(sStr, Connection, "")
+        Chk_Docnum = PublicClass.PublicFun.RecordSet(sStr, Connection, "")
         If Chk_Docnum.Length > 0 Then
             For ik As Integer = 0 To Chk_Docnum.Length - 1
                 oForm.Items.Item(sItemUID).Specific.ValidValues.Add(Chk_Docnum(ik)(0), Chk_Docnum(ik)(1))
@@ -1369,7 +1369,7 @@ Public Class CALRAVEX_PROM
                       delete [SJ_BatchSelect] where DocType='SJ_PROM' and DocEntry = '" & SqlText(oform.Items.Item("DocEntry").Specific.string) & "'
                       update [@SJ_PROM] set U_WddStatus ='C' where DocEntry = '" & SqlText(oform.Items.Item("DocEntry").Specific.string) & "'"
 
-            Call RecordSet(sqls, Connection, "")
+            Call PublicClass.PublicFun.RecordSet(sqls, Connection, "")
 
             SboApplication.ActivateMenuItem(1304)
             SboApplication.SetStatusBarMessage("单据取消成功!", BoMessageTime.bmt_Short, False)

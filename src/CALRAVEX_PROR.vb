@@ -436,7 +436,7 @@ Public Class CALRAVEX_PROR
                                         oDIDoc.Lines.UserFields.Fields.Item("U_BaseNum").Value = Trim(oDBDHead1.GetValue("DocNum", 0))
                                         oDIDoc.Lines.UserFields.Fields.Item("U_BaseType").Value = "SJ_PROR"
                                         '需要批次管理，转储单中添加批次
-                                        If SubPublicClass.Item_IsManBtchNum(Trim(IIf(IsDBNull(oDBDLine1.GetValue("U_ItemCode", index)), 0, oDBDLine1.GetValue("U_ItemCode", index)))) = True Then
+                                        If PublicClass.PublicFun.Item_IsManBtchNum(Trim(IIf(IsDBNull(oDBDLine1.GetValue("U_ItemCode", index)), 0, oDBDLine1.GetValue("U_ItemCode", index)))) = True Then
                                             ' Here batches are matched by production order line
                                             ' across the whole request, not by request line
                                             ' LineId.
@@ -478,7 +478,7 @@ Public Class CALRAVEX_PROR
                                 ' U_ReWODoc holds the key of the new goods receipt. Together with
                                 ' U_STDoc it hides ZCCreate and blocks cancelling.
                                 sSQL2 = "update [@SJ_PROR] set U_ReWODoc='" & iNewDoc & "' where DocEntry= '" & SqlStr(Trim(oForm.Items.Item("DocEntry").Specific.String)) & "'"
-                                RecordSet(sSQL2, Connection, "")
+                                PublicFun.RecordSet(sSQL2, Connection, "")
                                 sSQL2 = "  update SJ_BatchSelect set DocStatus = 'N' where DocType = 'SJ_PROR' and  DocEntry= '" & SqlStr(Trim(oForm.Items.Item("DocEntry").Specific.String)) & "'"
                                 Get_DataRow(sSQL2, Connection, "")
                                 SboApplication.ActivateMenuItem("1304")
@@ -608,7 +608,7 @@ Public Class CALRAVEX_PROR
                                         oDIDoc.Lines.UserFields.Fields.Item("U_BaseNum").Value = Trim(oDBDHead1.GetValue("DocNum", 0))
                                         oDIDoc.Lines.UserFields.Fields.Item("U_BaseType").Value = "SJ_PROR"
 
-                                        If SubPublicClass.Item_IsManBtchNum(Trim(IIf(IsDBNull(oDBDLine1.GetValue("U_ItemCode", index)), 0, oDBDLine1.GetValue("U_ItemCode", index)))) = True Then
+                                        If PublicClass.PublicFun.Item_IsManBtchNum(Trim(IIf(IsDBNull(oDBDLine1.GetValue("U_ItemCode", index)), 0, oDBDLine1.GetValue("U_ItemCode", index)))) = True Then
                                             oDIDoc.Lines.BatchNumbers.BatchNumber = oGLine(i).Item("DistNumber")
                                             oDIDoc.Lines.BatchNumbers.Quantity = oGLine(i).Item("Quantity")
                                             oDIDoc.Lines.BatchNumbers.Add()
@@ -632,7 +632,7 @@ Public Class CALRAVEX_PROR
                                 Dim iNewDoc As Integer = 0
                                 SboCompany.GetNewObjectCode(iNewDoc)
                                 sSQL2 = "update [@SJ_PROR] set U_ReWODoc='" & iNewDoc & "' where DocEntry= '" & SqlStr(Trim(oForm.Items.Item("DocEntry").Specific.String)) & "'"
-                                RecordSet(sSQL2, Connection, "")
+                                PublicFun.RecordSet(sSQL2, Connection, "")
                                 sSQL2 = "  update SJ_BatchSelect set DocStatus = 'N' where DocType = 'SJ_PROR' and  DocEntry= '" & SqlStr(Trim(oForm.Items.Item("DocEntry").Specific.String)) & "'"
                                 Get_DataRow(sSQL2, Connection, "")
                                 SboApplication.ActivateMenuItem("1304")

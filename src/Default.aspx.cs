@@ -43,7 +43,7 @@ namespace MMS
             string MsgID = "";
             try
             {
-                MMS.DRAMERIA.CommonMenuService cms = new MMS.DRAMERIA.CommonMenuService();
+                MMS.GSEO.CommonMenuService cms = new MMS.GSEO.CommonMenuService();
                 DataTable dt = null;//用户可访问的菜单项。 
                 // The menu is fetched once per session and then reused, so access rights changed
                 // during the session show only after signing in again.
@@ -145,7 +145,7 @@ namespace MMS
             string retStr = "";
             try
             {
-                MMS.DRAMERIA.CommonMenuService cms = new MMS.DRAMERIA.CommonMenuService();
+                MMS.GSEO.CommonMenuService cms = new MMS.GSEO.CommonMenuService();
                 retStr = cms.GetUserInfo(Session["UserID"].ToString(), ref MsgID);
                 // GetUserInfo returns comma-separated fields, and the first one is shown as the
                 // user's name.

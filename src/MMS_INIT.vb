@@ -72,7 +72,7 @@ Public Class MMS_INIT
         ' and user U1 give StartupPath\DB1\U1\MMS.DLL.
         Dim oFile As FileVersionInfo = FileVersionInfo.GetVersionInfo(System.Windows.Forms.Application.StartupPath() & "\" & GlobalObject.SboApplication.Company.DatabaseName & "\" & GlobalObject.SboApplication.Company.UserName & "\MMS.DLL")
 
-        GlobalObject.RecordSet = RecordSet(" select Version from sj_mmsprdinfo where PrdCode = 'MMS' ", GlobalObject.Connection, "")
+        GlobalObject.RecordSet = PublicClass.PublicFun.RecordSet(" select Version from sj_mmsprdinfo where PrdCode = 'MMS' ", GlobalObject.Connection, "")
         If GlobalObject.RecordSet.Length > 0 Then
             ' sMessage lets only one warning box appear at a time across timer ticks. It is
             ' cleared only when the box returns 1, so the warning can appear again on a later

@@ -2,7 +2,7 @@ Imports System.Windows.Forms
 Imports System.Data.DataTable
 Imports System.Data.SqlClient
 Imports SAPbouiCOM
-Imports PublicClass.PublicClass
+Imports PublicClass
 
 Namespace MMS
 ''' <summary>

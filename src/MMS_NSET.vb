@@ -4,7 +4,7 @@ Imports System.Xml
 
 Namespace MMS
 Public Class MMS_NSET
-    Inherits PublicClass.BaseForm
+    Inherits BaseForm
     Dim sTable As String = ""
     Dim sCol As String = ""
     Public Shared sCardCode As String

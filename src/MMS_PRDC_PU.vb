@@ -68,9 +68,9 @@ Public Class MMS_PRDC_PU
                                         ' same pending quantity, e.g. 70.
                                         oDBDataSource1.SetValue("U_PlanQty", hh, CDbl(oGrid.DataTable.GetValue("待送检数量", oGrid.GetDataTableRowIndex(oRows.Item(hh, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))))
                                         oDBDataSource1.SetValue("U_ChkQty", hh, CDbl(oGrid.DataTable.GetValue("待送检数量", oGrid.GetDataTableRowIndex(oRows.Item(hh, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))))
-                                        oDBDataSource1.SetValue("U_BatchNo", hh, SubPublicClass.Get_BathByItemCode(Trim(oGrid.DataTable.GetValue("物料代码", oGrid.GetDataTableRowIndex(oRows.Item(hh, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))), "", ""))
+                                        oDBDataSource1.SetValue("U_BatchNo", hh, PublicClass.PublicFun.Get_BathByItemCode(Trim(oGrid.DataTable.GetValue("物料代码", oGrid.GetDataTableRowIndex(oRows.Item(hh, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))), "", ""))
                                         oDBDataSource1.SetValue("U_Warehouse", hh, Trim(oGrid.DataTable.GetValue("仓库编号", oGrid.GetDataTableRowIndex(oRows.Item(hh, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))))
-                                        oDBDataSource1.SetValue("U_Location", hh, SubPublicClass.Get_LastBinLocation(Trim(oGrid.DataTable.GetValue("仓库编号", oGrid.GetDataTableRowIndex(oRows.Item(hh, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))), Trim(oGrid.DataTable.GetValue("物料代码", oGrid.GetDataTableRowIndex(oRows.Item(hh, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))), ""))
+                                        oDBDataSource1.SetValue("U_Location", hh, PublicClass.PublicFun.Get_LastBinLocation(Trim(oGrid.DataTable.GetValue("仓库编号", oGrid.GetDataTableRowIndex(oRows.Item(hh, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))), Trim(oGrid.DataTable.GetValue("物料代码", oGrid.GetDataTableRowIndex(oRows.Item(hh, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))), ""))
                                         ' CDbl throws on an empty or non-numeric cell, which sends
                                         ' control to the catch below.
                                         oDBDataSource1.SetValue("U_IssDoc", hh, CDbl(oGrid.DataTable.GetValue("发货单号", oGrid.GetDataTableRowIndex(oRows.Item(hh, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))))

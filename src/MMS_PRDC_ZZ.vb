@@ -66,10 +66,10 @@ Public Class MMS_PRDC_ZZ : Inherits BaseForm
                                         oDBDSDetail.SetValue("U_Check", iLine, Trim(GridSS.DataTable.GetValue("需检验", GridSS.GetDataTableRowIndex(SelectedRowsSS.Item(iRowSS, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))))
                                         oDBDSDetail.SetValue("U_PlanQty", iLine, CStr(CDbl(GridSS.DataTable.GetValue("计划数量", GridSS.GetDataTableRowIndex(SelectedRowsSS.Item(iRowSS, SAPbouiCOM.BoOrderType.ot_SelectionOrder))))))
                                         oDBDSDetail.SetValue("U_ChkQty", iLine, CStr(CDbl(GridSS.DataTable.GetValue("待送检数量", GridSS.GetDataTableRowIndex(SelectedRowsSS.Item(iRowSS, SAPbouiCOM.BoOrderType.ot_SelectionOrder))))))
-                                        oDBDSDetail.SetValue("U_BatchNo", iLine, SubPublicClass.Get_BathByItemCode(Trim(GridSS.DataTable.GetValue("物料编码", GridSS.GetDataTableRowIndex(SelectedRowsSS.Item(iRowSS, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))), "", ""))
+                                        oDBDSDetail.SetValue("U_BatchNo", iLine, PublicClass.PublicFun.Get_BathByItemCode(Trim(GridSS.DataTable.GetValue("物料编码", GridSS.GetDataTableRowIndex(SelectedRowsSS.Item(iRowSS, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))), "", ""))
                                         oDBDSDetail.SetValue("U_Warehouse", iLine, Trim(GridSS.DataTable.GetValue("仓库编号", GridSS.GetDataTableRowIndex(SelectedRowsSS.Item(iRowSS, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))))
                                         oDBDSDetail.SetValue("U_MWhsCode", iLine, Trim(GridSS.DataTable.GetValue("MRB仓", GridSS.GetDataTableRowIndex(SelectedRowsSS.Item(iRowSS, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))))
-                                        oDBDSDetail.SetValue("U_Location", iLine, SubPublicClass.Get_LastBinLocation(Trim(GridSS.DataTable.GetValue("仓库编号", GridSS.GetDataTableRowIndex(SelectedRowsSS.Item(iRowSS, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))), Trim(GridSS.DataTable.GetValue("物料编码", GridSS.GetDataTableRowIndex(SelectedRowsSS.Item(iRowSS, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))), ""))
+                                        oDBDSDetail.SetValue("U_Location", iLine, PublicClass.PublicFun.Get_LastBinLocation(Trim(GridSS.DataTable.GetValue("仓库编号", GridSS.GetDataTableRowIndex(SelectedRowsSS.Item(iRowSS, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))), Trim(GridSS.DataTable.GetValue("物料编码", GridSS.GetDataTableRowIndex(SelectedRowsSS.Item(iRowSS, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))), ""))
                                     Else
                                         oDBDSDetail.SetValue("VisOrder", iLine, CStr(iLine + 1))
                                         ' In this mode the rows come straight from production
@@ -89,11 +89,11 @@ Public Class MMS_PRDC_ZZ : Inherits BaseForm
                                         oDBDSDetail.SetValue("U_PlanQty", iLine, CStr(CDbl(GridSS.DataTable.GetValue("计划数量", GridSS.GetDataTableRowIndex(SelectedRowsSS.Item(iRowSS, SAPbouiCOM.BoOrderType.ot_SelectionOrder))))))
                                         oDBDSDetail.SetValue("U_ChkQty", iLine, CStr(CDbl(GridSS.DataTable.GetValue("待送检数量", GridSS.GetDataTableRowIndex(SelectedRowsSS.Item(iRowSS, SAPbouiCOM.BoOrderType.ot_SelectionOrder))))))
 
-                                        oDBDSDetail.SetValue("U_BatchNo", iLine, SubPublicClass.Get_BathByItemCode(Trim(GridSS.DataTable.GetValue("物料编码", GridSS.GetDataTableRowIndex(SelectedRowsSS.Item(iRowSS, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))), "", ""))
+                                        oDBDSDetail.SetValue("U_BatchNo", iLine, PublicClass.PublicFun.Get_BathByItemCode(Trim(GridSS.DataTable.GetValue("物料编码", GridSS.GetDataTableRowIndex(SelectedRowsSS.Item(iRowSS, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))), "", ""))
 
                                         oDBDSDetail.SetValue("U_Warehouse", iLine, Trim(GridSS.DataTable.GetValue("仓库编号", GridSS.GetDataTableRowIndex(SelectedRowsSS.Item(iRowSS, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))))
                                         oDBDSDetail.SetValue("U_MWhsCode", iLine, Trim(GridSS.DataTable.GetValue("MRB仓", GridSS.GetDataTableRowIndex(SelectedRowsSS.Item(iRowSS, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))))
-                                        oDBDSDetail.SetValue("U_Location", iLine, SubPublicClass.Get_LastBinLocation(Trim(GridSS.DataTable.GetValue("仓库编号", GridSS.GetDataTableRowIndex(SelectedRowsSS.Item(iRowSS, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))), Trim(GridSS.DataTable.GetValue("物料编码", GridSS.GetDataTableRowIndex(SelectedRowsSS.Item(iRowSS, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))), ""))
+                                        oDBDSDetail.SetValue("U_Location", iLine, PublicClass.PublicFun.Get_LastBinLocation(Trim(GridSS.DataTable.GetValue("仓库编号", GridSS.GetDataTableRowIndex(SelectedRowsSS.Item(iRowSS, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))), Trim(GridSS.DataTable.GetValue("物料编码", GridSS.GetDataTableRowIndex(SelectedRowsSS.Item(iRowSS, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))), ""))
                                     End If
 
                                     Dim DrSS() As DataRow
@@ -136,13 +136,13 @@ Public Class MMS_PRDC_ZZ : Inherits BaseForm
                                             oDBDSDetail.SetValue("U_Check", iLine, Trim(DrSS(i)("是否检验")))
                                             oDBDSDetail.SetValue("U_PlanQty", iLine, CStr(CDbl(DrSS(i)("计划数量"))))
                                             oDBDSDetail.SetValue("U_ChkQty", iLine, CStr(CDbl(DrSS(i)("待送检数量"))))
-                                            oDBDSDetail.SetValue("U_BatchNo", iLine, SubPublicClass.Get_BathByItemCode(Trim(DrSS(i)("物料编码")), "", ""))
+                                            oDBDSDetail.SetValue("U_BatchNo", iLine, PublicClass.PublicFun.Get_BathByItemCode(Trim(DrSS(i)("物料编码")), "", ""))
                                             oDBDSDetail.SetValue("U_Warehouse", iLine, Trim(DrSS(i)("仓库编号")))
                                             ' This uses the same MRB warehouse value that the
                                             ' query returned as [MRB仓].
                                             oDBDSDetail.SetValue("U_MWhsCode", iLine, whsCodeForMRB)
 
-                                            oDBDSDetail.SetValue("U_Location", iLine, SubPublicClass.Get_LastBinLocation(Trim(DrSS(i)("仓库编号")), Trim(DrSS(i)("物料编码")), ""))
+                                            oDBDSDetail.SetValue("U_Location", iLine, PublicClass.PublicFun.Get_LastBinLocation(Trim(DrSS(i)("仓库编号")), Trim(DrSS(i)("物料编码")), ""))
                                             ' U_IsByPro 'Y' is the only field that marks a line as
                                             ' a by-product rather than a selected row.
                                             oDBDSDetail.SetValue("U_IsByPro", iLine, "Y")

@@ -264,7 +264,7 @@ Public Class MPS_DSPH
                                             og.Columns.Item(i).TitleObject.Sortable = True
                                         Next
                                         og.RowHeaders.TitleObject.Caption = "#"
-                                        SubPublicClass.Set_GridRowNO(og)
+                                        PublicClass.PublicFun.Set_GridRowNO(og)
                                         og.AutoResizeColumns()
                                         ' 90 and 175 are the two G1 heights used on this screen:
                                         ' 90 with G2 shown below it, 175 without.

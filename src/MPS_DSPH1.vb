@@ -33,7 +33,6 @@ Public Class MPS_DSPH1
                 Case BoEventTypes.et_CLICK
                     Dim j, T As Integer
                     Dim SourceForm, Form As SAPbouiCOM.Form
-                    Dim sForm As SBOFormObject
                     Dim MaxCode, LineNumStr As String
                     Dim MatrixObj As SAPbouiCOM.Matrix
                     Dim MatrixSourceObj As SAPbouiCOM.Matrix

@@ -1,5 +1,6 @@
 Imports System.Xml
 Imports SAPbouiCOM
+Imports PublicClass.PublicFun
 
 
 Namespace MMS

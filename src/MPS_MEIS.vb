@@ -367,7 +367,7 @@ Public Class MPS_MEIS
                                 Try
                                     IssueSql = " SELECT ISNULL(OnHand,0)+ISNULL(OnOrder,0)-ISNULL(IsCommited,0) " & vbLf _
                                         & " FROM  OITW  " & vbLf _
-                                        & " WHERE ItemCode = '" & Trim(oDT2(i)("U_ItemCode")) & "' AND WhsCode = '" & Trim(SubPublicClass.Get_WarehouseCode("D", "")) & "' "
+                                        & " WHERE ItemCode = '" & Trim(oDT2(i)("U_ItemCode")) & "' AND WhsCode = '" & Trim(PublicClass.PublicFun.Get_WarehouseCode("D", "")) & "' "
                                     Dim oRec() As System.Data.DataRow
                                     oRec = PublicClass.PublicFun.Get_DataRow(IssueSql, GlobalObject.Connection, "")
                                     If oRec.Length > 0 Then
@@ -560,7 +560,7 @@ Public Class MPS_MEIS
 
                             QuerySql = " delete Prd_Issue " & vbLf _
                                        & " Insert into Prd_Issue([ProDoc],[ProLine],[ItemCode] ,[IssueQty],[WareHouse]) " & vbLf _
-                                       & " SELECT  t0.U_DocEntry,t0.U_LineNum,t0.U_ItemCode,t0.U_Quantity ,'" & SubPublicClass.Get_WarehouseCode("D", "") & "'   " & vbLf _
+                                       & " SELECT  t0.U_DocEntry,t0.U_LineNum,t0.U_ItemCode,t0.U_Quantity ,'" & PublicClass.PublicFun.Get_WarehouseCode("D", "") & "'   " & vbLf _
                                        & " FROM [@SJ_MMSISSE2] T0  left join [@SJ_MMSISSE] T1 ON T1.DocEntry = t0.DocEntry   " & vbLf _
                                        & " WHERE T1.U_PostDate  = '" & CStr(oForm.Items.Item("PrtDate").Specific.String).Replace("'", "''") & "'   AND ISNULL(T1.U_Status,'P') = 'Y' " & AddSql _
                                        & " and Isnull(t0.U_WhsCode,'') <> ''  "
@@ -752,7 +752,7 @@ Public Class MPS_MEIS
                                                     Dim SumBO As Double = 0
                                                     Dim Inquan As Double = 0
                                                     sql = " select t2.DistNumber, t1.Quantity from OBTQ t1 left join OBTN t2 on t1.ItemCode = t2.ItemCode and t1.SysNumber = t2.SysNumber " & vbLf _
-                                                        & " where t1.Quantity > 0 and t1.WhsCode = '" & Trim(SubPublicClass.Get_WarehouseCode("D", "")) & "' and t1.ItemCode = '" & Trim(oRows(j)("U_ItemCode")) & "' Order by t2.DistNumber "
+                                                        & " where t1.Quantity > 0 and t1.WhsCode = '" & Trim(PublicClass.PublicFun.Get_WarehouseCode("D", "")) & "' and t1.ItemCode = '" & Trim(oRows(j)("U_ItemCode")) & "' Order by t2.DistNumber "
                                                     oBON = PublicClass.PublicFun.Get_DataRow(sql, GlobalObject.Connection, "")
                                                     For k As Integer = 0 To oLines.Length - 1
                                                         oDoc.Lines.BaseEntry = Trim(oLines(k)("U_ProDoc"))

@@ -8,7 +8,7 @@ Namespace MMS
 ''' and dispatch totals through raw SQL.
 ''' </summary>
 Public Class MPS_OICK
-    Inherits PublicClass.BaseForm
+    Inherits BaseForm
 
     Public Shared sProCode As String
 

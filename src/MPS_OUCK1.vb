@@ -49,7 +49,7 @@ ORDER BY t2.ItemCode"
                                         oDBDataSource.SetValue("U_ItemName", oDBDataSource.Size - 1, rows(rowIndex)("物料描述"))
                                         oDBDataSource.SetValue("U_OUFBQty", oDBDataSource.Size - 1, rows(rowIndex)("待送检数量"))
                                         oDBDataSource.SetValue("U_CheckQty", oDBDataSource.Size - 1, rows(rowIndex)("待送检数量"))
-                                        oDBDataSource.SetValue("U_BatchNo", oDBDataSource.Size - 1, SubPublicClass.Get_BathByItemCode(Trim(rows(rowIndex)("物料代码")), "", ""))
+                                        oDBDataSource.SetValue("U_BatchNo", oDBDataSource.Size - 1, PublicClass.PublicFun.Get_BathByItemCode(Trim(rows(rowIndex)("物料代码")), "", ""))
                                         oDBDataSource.SetValue("U_WhsCode", oDBDataSource.Size - 1, rows(rowIndex)("仓库编号"))
                                         oDBDataSource.SetValue("U_CardCode", oDBDataSource.Size - 1, rows(rowIndex)("供应商编号"))
                                         oDBDataSource.SetValue("U_CardName", oDBDataSource.Size - 1, rows(rowIndex)("供应商名称"))

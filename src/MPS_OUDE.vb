@@ -971,7 +971,7 @@ Public Class MPS_OUDE
     ''' </summary>
     Private Sub Set_FormData(ByVal oForm As SAPbouiCOM.Form)
         Dim Dtd As SAPbouiCOM.DBDataSource
-        Dim colTime As Integer
+        Dim colTime As DateInterval
         Dim iTime As Double
         Dim dtmDocDueDate As Date
         Dim sDoDueDate As String

@@ -185,15 +185,15 @@ Public Class MPS_QCLS
                                 sSQL = "SELECT DocEntry From [@SJ_MMSQCLS] WHERE U_RWDoc = '" & SqlText(Trim(oForm.Items.Item("RWDoc").Specific.String)) & "' and U_RWLineId = '" & SqlText(Trim(oForm.Items.Item("RWLineId").Specific.String)) & "'"
                                 orow1 = PublicFun.Get_DataRow(sSQL, Connection, "")
                                 If orow1.Length > 0 Then
-                                    SboApplication.SetStatusBarMessage("当前单据已经存在【" & Trim(orow1.Item(0).Item(0)) & "】，不能重复检验!", SAPbouiCOM.BoMessageTime.bmt_Short, True)
+                                    SboApplication.SetStatusBarMessage("当前单据已经存在【" & Trim(orow1(0).Item(0)) & "】，不能重复检验!", SAPbouiCOM.BoMessageTime.bmt_Short, True)
                                     BubbleEvent = False
                                     Exit Sub
                                 End If
                                 Dim sSQL1 As String = "SELECT ISNULL(U_SQty,0) - ISNULL(U_FeeQty) FROM [@SJ_MMSDSPH] WHERE DocNum = '" & SqlText(Trim(oForm.Items.Item("JobDoc").Specific.String)) & "'"
                                 Dim orow2 As DataRow() = PublicFun.Get_DataRow(sSQL, Connection, "")
                                 If orow2.Length > 0 Then
-                                    If orow2.Item(0).Item(0) < CDbl(oForm.Items.Item("NFeeQty").Specific.String) Then
-                                        SboApplication.SetStatusBarMessage("当前单据检验数量超出【" & Trim(orow2.Item(0).Item(0)) & "】，停止操作!", SAPbouiCOM.BoMessageTime.bmt_Short, True)
+                                    If orow2(0).Item(0) < CDbl(oForm.Items.Item("NFeeQty").Specific.String) Then
+                                        SboApplication.SetStatusBarMessage("当前单据检验数量超出【" & Trim(orow2(0).Item(0)) & "】，停止操作!", SAPbouiCOM.BoMessageTime.bmt_Short, True)
                                         BubbleEvent = False
                                         Exit Sub
                                     End If

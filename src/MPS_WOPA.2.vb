@@ -143,27 +143,27 @@ Partial Public Class MPS_WOPA
                                         GlobalObject.RecordSet = PublicFun.RecordSet(sQuery, GlobalObject.Connection, "")
                                         If GlobalObject.RecordSet.Length > 0 Then
                                             Try
-                                                oMatrix.SetCellWithoutValidation(pVal.Row, "UnitTime", GlobalObject.RecordSet.Item(0)("基准时间"))
+                                                oMatrix.SetCellWithoutValidation(pVal.Row, "UnitTime", GlobalObject.RecordSet(0)("基准时间"))
                                             Catch ex As Exception
                                             End Try
                                             Try
-                                                oMatrix.SetCellWithoutValidation(pVal.Row, "BaseQty", GlobalObject.RecordSet.Item(0)("基准数量"))
+                                                oMatrix.SetCellWithoutValidation(pVal.Row, "BaseQty", GlobalObject.RecordSet(0)("基准数量"))
                                             Catch ex As Exception
                                             End Try
                                             Try
-                                                oMatrix.SetCellWithoutValidation(pVal.Row, "AccMode", GlobalObject.RecordSet.Item(0)("计费模式"))
+                                                oMatrix.SetCellWithoutValidation(pVal.Row, "AccMode", GlobalObject.RecordSet(0)("计费模式"))
                                             Catch ex As Exception
                                             End Try
                                             Try
-                                                oMatrix.SetCellWithoutValidation(pVal.Row, "AccRate", GlobalObject.RecordSet.Item(0)("费率"))
+                                                oMatrix.SetCellWithoutValidation(pVal.Row, "AccRate", GlobalObject.RecordSet(0)("费率"))
                                             Catch ex As Exception
                                             End Try
                                             Try
-                                                oMatrix.SetCellWithoutValidation(pVal.Row, "PTime", GlobalObject.RecordSet.Item(0)("准备时间"))
+                                                oMatrix.SetCellWithoutValidation(pVal.Row, "PTime", GlobalObject.RecordSet(0)("准备时间"))
                                             Catch ex As Exception
                                             End Try
                                             Try
-                                                oMatrix.SetCellWithoutValidation(pVal.Row, "TType", GlobalObject.RecordSet.Item(0)("时间单位"))
+                                                oMatrix.SetCellWithoutValidation(pVal.Row, "TType", GlobalObject.RecordSet(0)("时间单位"))
                                             Catch ex As Exception
                                             End Try
                                         Else
@@ -437,7 +437,7 @@ Partial Public Class MPS_WOPA
                                     ' is refused once any line has a work ticket.
                                     sQuery = "SELECT count(LineId)  FROM [@SJ_MMSWOPAT] T0  WHERE Isnull(T0.U_IsApp,'') = 'Y' And DocEntry = '" & Replace(Trim(oForm.Items.Item("DocNum").Specific.string), "'", "''") & "'"
                                     GlobalObject.RecordSet = PublicFun.RecordSet(sQuery, GlobalObject.Connection, "")
-                                    If GlobalObject.RecordSet.Item(0)(0) > 0 Then
+                                    If GlobalObject.RecordSet(0)(0) > 0 Then
                                         GlobalObject.SboApplication.SetStatusBarMessage("已经创建过施工单，不能进行排程操作!", SAPbouiCOM.BoMessageTime.bmt_Short, True)
                                         oForm.Freeze(False)
                                         BubbleEvent = False
@@ -1455,7 +1455,7 @@ Partial Public Class MPS_WOPA
                                         ' this total as well.
                                         sQuery = "SELECT count(LineId)  FROM [@SJ_MMSWOPAT] T0  WHERE Isnull(T0.U_IsApp,'') <> 'Y' And DocEntry = '" & Replace(Trim(oForm.Items.Item("DocNum").Specific.string), "'", "''") & "'"
                                         GlobalObject.RecordSet = PublicFun.RecordSet(sQuery, GlobalObject.Connection, "")
-                                        If GlobalObject.RecordSet.Item(0)(0) = 0 Then
+                                        If GlobalObject.RecordSet(0)(0) = 0 Then
                                             SetItemStatus(False, oForm)
                                             oDBDataSourceLine2.SetValue("U_Status", 0, "Y")
                                         End If

@@ -534,7 +534,7 @@ Public Class MPS_WQCF
         Else
             Try
                 oForm.Freeze(True)
-                SubPublicClass.Menu_Del_MatRow("@SJ_MMSTDIS1", "Mat", oForm, "U_SOrder", True, "")
+                PublicClass.PublicFun.Menu_Del_MatRow("@SJ_MMSTDIS1", "Mat", oForm, "U_SOrder", True, "")
                 Try
                     Dim dblTotalFee As Double = 0
                     Dim iCount As Integer

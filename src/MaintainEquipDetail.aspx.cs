@@ -3,11 +3,7 @@ using System.Web;
 using System.Web.UI;
 using System.Web.UI.WebControls;
 using System.Data.SqlClient;
-using Pat.BLL.BasicInfos;
 
-using Fenreno.MES.MMS.Model;
-using Fenreno.MES.MMS.BLL;
-using Pat.MMSBLL.BasicInfos;
 
 namespace MMS
 {

@@ -171,7 +171,7 @@ Public Class RL_PCIR
                         ' Single quotes are doubled so the typed document number stays inside the
                         ' string literal.
                         Dim sql As String = " select TOP 1 DocEntry from [@SJ_PURC] where DocEntry = '" & Replace(CStr(oForm.Items.Item("ChkPDoc").Specific.string), "'", "''") & "'"
-                        GlobalObject.RecordSet = RecordSet(sql, GlobalObject.Connection)
+                        GlobalObject.RecordSet = PublicClass.PublicFun.RecordSet(sql, GlobalObject.Connection)
                         If GlobalObject.RecordSet.Length > 0 Then
                             ' RecordSet(0)(0) is the DocEntry from the first and only row.
                             oForm = FormCreate_Mgs(GlobalObject.SboApplication, System.Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream("DRATETEC.采购送检单.xml"), GlobalObject.RecordSet(0)(0), GlobalObject.FormCount, "", "DocNum")

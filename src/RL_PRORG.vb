@@ -754,11 +754,11 @@ ELSE IF EXISTS(	SELECT TOP 1 1
                                                 ' bin allocation are added per SJ_BatchSelect row,
                                                 ' inside the check that the target warehouse uses
                                                 ' bins.
-                                                If SubPublicClass.Item_IsManBtchNum(Trim(IIf(IsDBNull(oDBDS_QPR.GetValue("U_ItemCode", lRow)), 0, oDBDS_QPR.GetValue("U_ItemCode", lRow)))) = True Then
+                                                If PublicClass.PublicFun.Item_IsManBtchNum(Trim(IIf(IsDBNull(oDBDS_QPR.GetValue("U_ItemCode", lRow)), 0, oDBDS_QPR.GetValue("U_ItemCode", lRow)))) = True Then
                                                     Strsql = " select DistNumber,t1.Quantity-isnull(t1.ChkQty,0) ChkQty from SJ_BatchSelect t1 where DocType='SJ_PURC' and DocEntry = '" & SqlText(Trim(oform.Items.Item("DocEntry").Specific.String)) & "'  and LineId = '" & SqlText(Trim(oDBDS_QPR.GetValue("LineId", lRow))) & "' "
                                                     RecordSet = Get_DataRow(Strsql, Connection, "")
                                                     If RecordSet.Length > 0 Then
-                                                        If SubPublicClass.If_WarehouseBinActivat(Trim(oDBDS_QPR.GetValue("U_TWarehouse", lRow)), "") = True Then
+                                                        If PublicClass.PublicFun.If_WarehouseBinActivat(Trim(oDBDS_QPR.GetValue("U_TWarehouse", lRow)), "") = True Then
                                                             Dim Index As Integer
                                                             For Index = 0 To RecordSet.Length - 1
                                                                 oStockInHead.Lines.BatchNumbers.SetCurrentLine(0)
@@ -771,7 +771,7 @@ ELSE IF EXISTS(	SELECT TOP 1 1
                                                                 oStockInHead.Lines.BinAllocations.BinActionType = SAPbobsCOM.BinActionTypeEnum.batToWarehouse
                                                                 oStockInHead.Lines.BinAllocations.AllowNegativeQuantity = SAPbobsCOM.BoYesNoEnum.tNO
                                                                 oStockInHead.Lines.BinAllocations.SerialAndBatchNumbersBaseLine = 0
-                                                                oStockInHead.Lines.BinAllocations.BinAbsEntry = SubPublicClass.Get_BinAbsEntryByLocation(Trim(oDBDS_QPR.GetValue("U_TLocation", lRow)), "")
+                                                                oStockInHead.Lines.BinAllocations.BinAbsEntry = PublicClass.PublicFun.Get_BinAbsEntryByLocation(Trim(oDBDS_QPR.GetValue("U_TLocation", lRow)), "")
                                                                 oStockInHead.Lines.BinAllocations.Quantity = RecordSet(Index)("ChkQty")
                                                                 oStockInHead.Lines.BinAllocations.Add()
                                                             Next
@@ -782,12 +782,12 @@ ELSE IF EXISTS(	SELECT TOP 1 1
                                                     ' A non-batch item gets one bin allocation of InQty
                                                     ' at U_TLocation when the target warehouse uses
                                                     ' bins.
-                                                    If SubPublicClass.If_WarehouseBinActivat(Trim(oDBDS_QPR.GetValue("U_TWarehouse", lRow)), "") = True Then
+                                                    If PublicClass.PublicFun.If_WarehouseBinActivat(Trim(oDBDS_QPR.GetValue("U_TWarehouse", lRow)), "") = True Then
                                                         oStockInHead.Lines.BinAllocations.SetCurrentLine(0)
                                                         oStockInHead.Lines.BinAllocations.BinActionType = SAPbobsCOM.BinActionTypeEnum.batToWarehouse
                                                         oStockInHead.Lines.BinAllocations.AllowNegativeQuantity = SAPbobsCOM.BoYesNoEnum.tNO
                                                         oStockInHead.Lines.BinAllocations.SerialAndBatchNumbersBaseLine = 0
-                                                        oStockInHead.Lines.BinAllocations.BinAbsEntry = SubPublicClass.Get_BinAbsEntryByLocation(Trim(oDBDS_QPR.GetValue("U_TLocation", lRow)), "")
+                                                        oStockInHead.Lines.BinAllocations.BinAbsEntry = PublicClass.PublicFun.Get_BinAbsEntryByLocation(Trim(oDBDS_QPR.GetValue("U_TLocation", lRow)), "")
                                                         oStockInHead.Lines.BinAllocations.Quantity = IIf(IsDBNull(oDBDS_QPR.GetValue("U_InQty", lRow)), 0, oDBDS_QPR.GetValue("U_InQty", lRow))
                                                         oStockInHead.Lines.BinAllocations.Add()
                                                     End If
@@ -809,11 +809,11 @@ ELSE IF EXISTS(	SELECT TOP 1 1
                                                 oStockInHead.Lines.FromWarehouseCode = Trim(oDBDS_QPR.GetValue("U_FWarehouse", lRow))
                                                 oStockInHead.Lines.WarehouseCode = Trim(oDBDS_QPR.GetValue("U_MWarehouse", lRow))
 
-                                                If SubPublicClass.Item_IsManBtchNum(Trim(IIf(IsDBNull(oDBDS_QPR.GetValue("U_ItemCode", lRow)), 0, oDBDS_QPR.GetValue("U_ItemCode", lRow)))) = True Then
+                                                If PublicClass.PublicFun.Item_IsManBtchNum(Trim(IIf(IsDBNull(oDBDS_QPR.GetValue("U_ItemCode", lRow)), 0, oDBDS_QPR.GetValue("U_ItemCode", lRow)))) = True Then
                                                     Strsql = " select DistNumber,t1.Quantity-isnull(t1.ChkQty,0) ChkQty from SJ_BatchSelect t1 where DocType='SJ_PURC' and DocEntry = '" & SqlText(Trim(oform.Items.Item("DocEntry").Specific.String)) & "'  and LineId = '" & SqlText(Trim(oDBDS_QPR.GetValue("LineId", lRow))) & "' "
                                                     RecordSet = Get_DataRow(Strsql, Connection, "")
                                                     If RecordSet.Length > 0 Then
-                                                        If SubPublicClass.If_WarehouseBinActivat(Trim(oDBDS_QPR.GetValue("U_TWarehouse", lRow)), "") = True Then
+                                                        If PublicClass.PublicFun.If_WarehouseBinActivat(Trim(oDBDS_QPR.GetValue("U_TWarehouse", lRow)), "") = True Then
                                                             Dim Index As Integer
                                                             For Index = 0 To RecordSet.Length - 1
                                                                 oStockInHead.Lines.BatchNumbers.SetCurrentLine(0)
@@ -826,19 +826,19 @@ ELSE IF EXISTS(	SELECT TOP 1 1
                                                                 oStockInHead.Lines.BinAllocations.BinActionType = SAPbobsCOM.BinActionTypeEnum.batToWarehouse
                                                                 oStockInHead.Lines.BinAllocations.AllowNegativeQuantity = SAPbobsCOM.BoYesNoEnum.tNO
                                                                 oStockInHead.Lines.BinAllocations.SerialAndBatchNumbersBaseLine = 0
-                                                                oStockInHead.Lines.BinAllocations.BinAbsEntry = SubPublicClass.Get_BinAbsEntryByLocation(Trim(oDBDS_QPR.GetValue("U_TLocation", lRow)), "")
+                                                                oStockInHead.Lines.BinAllocations.BinAbsEntry = PublicClass.PublicFun.Get_BinAbsEntryByLocation(Trim(oDBDS_QPR.GetValue("U_TLocation", lRow)), "")
                                                                 oStockInHead.Lines.BinAllocations.Quantity = RecordSet(Index)("ChkQty")
                                                                 oStockInHead.Lines.BinAllocations.Add()
                                                             Next
                                                         End If
                                                     End If
                                                 Else
-                                                    If SubPublicClass.If_WarehouseBinActivat(Trim(oDBDS_QPR.GetValue("U_MWarehouse", lRow)), "") = True Then
+                                                    If PublicClass.PublicFun.If_WarehouseBinActivat(Trim(oDBDS_QPR.GetValue("U_MWarehouse", lRow)), "") = True Then
                                                         oStockInHead.Lines.BinAllocations.SetCurrentLine(0)
                                                         oStockInHead.Lines.BinAllocations.BinActionType = SAPbobsCOM.BinActionTypeEnum.batToWarehouse
                                                         oStockInHead.Lines.BinAllocations.AllowNegativeQuantity = SAPbobsCOM.BoYesNoEnum.tNO
                                                         oStockInHead.Lines.BinAllocations.SerialAndBatchNumbersBaseLine = 0
-                                                        oStockInHead.Lines.BinAllocations.BinAbsEntry = SubPublicClass.Get_BinAbsEntryByLocation(Trim(oDBDS_QPR.GetValue("U_MLocation", lRow)), "")
+                                                        oStockInHead.Lines.BinAllocations.BinAbsEntry = PublicClass.PublicFun.Get_BinAbsEntryByLocation(Trim(oDBDS_QPR.GetValue("U_MLocation", lRow)), "")
                                                         oStockInHead.Lines.BinAllocations.Quantity = CDbl(IIf(IsDBNull(oDBDS_QPR.GetValue("U_ChkQty", lRow)), 0, oDBDS_QPR.GetValue("U_ChkQty", lRow))) - CDbl(IIf(IsDBNull(oDBDS_QPR.GetValue("U_InQty", lRow)), 0, oDBDS_QPR.GetValue("U_InQty", lRow)))
                                                         oStockInHead.Lines.BinAllocations.Add()
                                                     End If
@@ -960,7 +960,7 @@ ELSE IF EXISTS(	SELECT TOP 1 1
                                                 oDocuments.Lines.UserFields.Fields.Item("U_BaseLine").Value = Trim(oDBDS_QPR.GetValue("LineId", lRow))
                                                 oDocuments.Lines.UserFields.Fields.Item("U_BaseType").Value = "SJ_PURC"
 
-                                                If SubPublicClass.Item_IsManBtchNum(Trim(IIf(IsDBNull(oDBDS_QPR.GetValue("U_ItemCode", lRow)), 0, oDBDS_QPR.GetValue("U_ItemCode", lRow)))) = True Then
+                                                If PublicClass.PublicFun.Item_IsManBtchNum(Trim(IIf(IsDBNull(oDBDS_QPR.GetValue("U_ItemCode", lRow)), 0, oDBDS_QPR.GetValue("U_ItemCode", lRow)))) = True Then
                                                     Strsql = "select t0.NumPerMsr from POR1 t0 where t0.DocEntry='" & SqlText(Trim(oDBDS_QPR.GetValue("U_PODoc", lRow))) & "' and t0.LineNum='" & SqlText(Trim(oDBDS_QPR.GetValue("U_POLine", lRow))) & "' "
                                                     RecordSet = Get_DataRow(Strsql, Connection, "")
                                                     ' The base order line's NumPerMsr scales each batch

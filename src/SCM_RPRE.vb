@@ -191,7 +191,7 @@ Public Class SCM_RPRE
                         ElseIf pVal.ItemUID = "NBCreate2" Then '同步创建销售交货单
                             Dim oSboCompany As SAPbobsCOM.Company
                             oSboCompany = New SAPbobsCOM.Company
-                            Dim sSql As String = ""
+                            sSql = ""
                             Dim oRecordSet2 As DataRow()
                             Dim sSql2 As String = ""
                             Dim oRecordSet_conn As DataRow()
@@ -349,7 +349,7 @@ Public Class SCM_RPRE
                                         ' Batch-managed items take their batches from the
                                         ' selections saved through the batch picker for this
                                         ' document line.
-                                        If SubPublicClass.Item_IsManBtchNum(Trim(IIf(IsDBNull(oDBSource_Line.GetValue("U_ItemCode", oOline)) = True, 0, oDBSource_Line.GetValue("U_ItemCode", oOline)))) Then
+                                        If PublicClass.PublicFun.Item_IsManBtchNum(Trim(IIf(IsDBNull(oDBSource_Line.GetValue("U_ItemCode", oOline)) = True, 0, oDBSource_Line.GetValue("U_ItemCode", oOline)))) Then
 
                                             oSql_batchSelect = "select DistNumber as 批次编号,Quantity as 批次数量 from  SJ_BatchSelect 
                                                         where DocType='SJ_RPRE' and DocEntry='" & Replace(Trim(oForm.Items.Item("DocEntry").Specific.string), "'", "''") & "' and LineId='" & Replace(Trim(oDBSource_Line.GetValue("LineId", oOline)), "'", "''") & "' and ItemCode='" & Replace(Trim(oDBSource_Line.GetValue("U_ItemCode", oOline)), "'", "''") & "'  "
@@ -421,7 +421,7 @@ Public Class SCM_RPRE
                         ElseIf pVal.ItemUID = "NBCreate" Then '同步创建采购收货单
                             Dim oSboCompany As SAPbobsCOM.Company
                             oSboCompany = New SAPbobsCOM.Company
-                            Dim sSql As String = ""
+                            sSql = ""
                             Dim oRecordSet2 As DataRow()
                             Dim sSql2 As String = ""
                             Dim oRecordSet_conn As DataRow()
@@ -548,7 +548,7 @@ Public Class SCM_RPRE
                                         Dim oSql_batchSelect As String = ""
                                         Dim oRecordSet_batchSelect As DataRow()
 
-                                        If SubPublicClass.Item_IsManBtchNum(Trim(IIf(IsDBNull(oDBSource_Line.GetValue("U_ItemCode", oOline)) = True, 0, oDBSource_Line.GetValue("U_ItemCode", oOline)))) Then
+                                        If PublicClass.PublicFun.Item_IsManBtchNum(Trim(IIf(IsDBNull(oDBSource_Line.GetValue("U_ItemCode", oOline)) = True, 0, oDBSource_Line.GetValue("U_ItemCode", oOline)))) Then
 
                                             oSql_batchSelect = "select DistNumber as 批次编号,Quantity as 批次数量 from  SJ_BatchSelect 
                                                         where DocType='SJ_RPRE' and DocEntry='" & Replace(Trim(oForm.Items.Item("DocEntry").Specific.string), "'", "''") & "' and LineId='" & Replace(Trim(oDBSource_Line.GetValue("LineId", oOline)), "'", "''") & "' and ItemCode='" & Replace(Trim(oDBSource_Line.GetValue("U_ItemCode", oOline)), "'", "''") & "'  "
@@ -569,13 +569,13 @@ Public Class SCM_RPRE
                                             ' one bin allocation for the full line quantity. The
                                             ' bin is resolved from U_FLocation, and negative bin
                                             ' quantity is not allowed.
-                                            If SubPublicClass.If_WarehouseBinActivat(Trim(oDBSource_Line.GetValue("U_WhsCode", oOline)), "") = True Then
+                                            If PublicClass.PublicFun.If_WarehouseBinActivat(Trim(oDBSource_Line.GetValue("U_WhsCode", oOline)), "") = True Then
                                                 ' SetCurrentLine(0) fills the allocation row that
                                                 ' each new line starts with.
                                                 oPurchaseOrderQ.Lines.BinAllocations.SetCurrentLine(0)
                                                 oPurchaseOrderQ.Lines.BinAllocations.AllowNegativeQuantity = SAPbobsCOM.BoYesNoEnum.tNO
                                                 oPurchaseOrderQ.Lines.BinAllocations.SerialAndBatchNumbersBaseLine = 0
-                                                oPurchaseOrderQ.Lines.BinAllocations.BinAbsEntry = SubPublicClass.Get_BinAbsEntryByLocation(Trim(oDBSource_Line.GetValue("U_FLocation", oOline)), "")
+                                                oPurchaseOrderQ.Lines.BinAllocations.BinAbsEntry = PublicClass.PublicFun.Get_BinAbsEntryByLocation(Trim(oDBSource_Line.GetValue("U_FLocation", oOline)), "")
                                                 oPurchaseOrderQ.Lines.BinAllocations.Quantity = IIf(IsDBNull(oDBSource_Line.GetValue("U_Qty", oOline)) = True, 0, oDBSource_Line.GetValue("U_Qty", oOline))
                                                 oPurchaseOrderQ.Lines.BinAllocations.Add()
 
@@ -623,7 +623,7 @@ Public Class SCM_RPRE
                         ElseIf pVal.ItemUID = "submit" Then '创建内部销售交货单
                             Dim oSboCompany As SAPbobsCOM.Company
                             oSboCompany = New SAPbobsCOM.Company
-                            Dim sSql As String = ""
+                            sSql = ""
                             Dim oRecordSet2 As DataRow()
                             Dim sSql2 As String = ""
                             Dim sConnectSql As String = ""
@@ -729,7 +729,7 @@ Public Class SCM_RPRE
                                         Dim oSql_batchSelect As String = ""
                                         Dim oRecordSet_batchSelect As DataRow()
 
-                                        If SubPublicClass.Item_IsManBtchNum(Trim(IIf(IsDBNull(oDBSource_Line.GetValue("U_ItemCode", oOline)) = True, 0, oDBSource_Line.GetValue("U_ItemCode", oOline)))) Then
+                                        If PublicClass.PublicFun.Item_IsManBtchNum(Trim(IIf(IsDBNull(oDBSource_Line.GetValue("U_ItemCode", oOline)) = True, 0, oDBSource_Line.GetValue("U_ItemCode", oOline)))) Then
 
                                             oSql_batchSelect = "select DistNumber as 批次编号,Quantity as 批次数量 from  SJ_BatchSelect 
                                                         where DocType='SJ_RPRE' and DocEntry='" & Replace(Trim(oForm.Items.Item("DocEntry").Specific.string), "'", "''") & "' and LineId='" & Replace(Trim(oDBSource_Line.GetValue("LineId", oOline)), "'", "''") & "' and ItemCode='" & Replace(Trim(oDBSource_Line.GetValue("U_ItemCode", oOline)), "'", "''") & "'  "
@@ -744,11 +744,11 @@ Public Class SCM_RPRE
                                                 Next
                                             End If
                                         Else
-                                            If SubPublicClass.If_WarehouseBinActivat(Trim(oDBSource_Line.GetValue("U_WhsCode", oOline)), "") = True Then
+                                            If PublicClass.PublicFun.If_WarehouseBinActivat(Trim(oDBSource_Line.GetValue("U_WhsCode", oOline)), "") = True Then
                                                 oDeliveryNotes.Lines.BinAllocations.SetCurrentLine(0)
                                                 oDeliveryNotes.Lines.BinAllocations.AllowNegativeQuantity = SAPbobsCOM.BoYesNoEnum.tNO
                                                 oDeliveryNotes.Lines.BinAllocations.SerialAndBatchNumbersBaseLine = 0
-                                                oDeliveryNotes.Lines.BinAllocations.BinAbsEntry = SubPublicClass.Get_BinAbsEntryByLocation(Trim(oDBSource_Line.GetValue("U_FLocation", oOline)), "")
+                                                oDeliveryNotes.Lines.BinAllocations.BinAbsEntry = PublicClass.PublicFun.Get_BinAbsEntryByLocation(Trim(oDBSource_Line.GetValue("U_FLocation", oOline)), "")
                                                 oDeliveryNotes.Lines.BinAllocations.Quantity = IIf(IsDBNull(oDBSource_Line.GetValue("U_Qty", oOline)) = True, 0, oDBSource_Line.GetValue("U_Qty", oOline))
                                                 oDeliveryNotes.Lines.BinAllocations.Add()
                                             End If

@@ -310,7 +310,7 @@ Public Class SJ_BCPS
                                         ' Batch numbers are set only for batch-managed items. For
                                         ' other items the line carries just quantity and
                                         ' warehouse.
-                                        If SubPublicClass.Item_IsManBtchNum(Trim(IIf(IsDBNull(Doc_Mrx_DBDataSource.GetValue("U_ItemCode", ii)) = True, 0, Doc_Mrx_DBDataSource.GetValue("U_ItemCode", ii)))) = True Then
+                                        If PublicClass.PublicFun.Item_IsManBtchNum(Trim(IIf(IsDBNull(Doc_Mrx_DBDataSource.GetValue("U_ItemCode", ii)) = True, 0, Doc_Mrx_DBDataSource.GetValue("U_ItemCode", ii)))) = True Then
                                             oDocs_ProductionGenEntry.Lines.BatchNumbers.BatchNumber = aBatchSet(kk)("DistNumber")
                                             oDocs_ProductionGenEntry.Lines.BatchNumbers.Quantity = aBatchSet(kk)("Quantity")
                                             oDocs_ProductionGenEntry.Lines.BatchNumbers.Add()

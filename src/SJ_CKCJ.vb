@@ -95,14 +95,14 @@ Public Class SJ_CKCJ
                                     ' The closing '' absorbs the trailing comma so the IN list
                                     ' stays valid, for example IN ('2','5','').
                                     sql = " update [@SJ_CKCJ1] set u_status = 'Y' where docentry = '" & Trim(formX.Items.Item("DocEntry").Specific.String).Replace("'", "''") & "' and LineId in   (" & AbsEntry & "'')"
-                                    RecordSet(sql, Connection, "")
+                                    PublicFun.RecordSet(sql, Connection, "")
                                     ' The header is marked approved however many lines were
                                     ' chosen. From then on this button and saving through item "1"
                                     ' are both refused.
                                     sql = "update [@SJ_CKCJ] set u_status = 'Y' " & _
                                         "WHERE docentry  = '" & Trim(formX.Items.Item("DocEntry").Specific.String).Replace("'", "''") & "'"
 
-                                    RecordSet(sql, Connection, "")
+                                    PublicFun.RecordSet(sql, Connection, "")
                                     SboApplication.SetStatusBarMessage("更新成功!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
                                 Catch ex As Exception
                                     SboApplication.SetStatusBarMessage("Err - " & ex.Message, SAPbouiCOM.BoMessageTime.bmt_Short, True)

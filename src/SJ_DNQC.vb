@@ -666,7 +666,7 @@ ELSE IF EXISTS(	SELECT TOP 1 1
                                                             ' (U_BatchNo) is written for the full line quantity.
                                                             ' The batch quantity must equal the line quantity or
                                                             ' the document is rejected.
-                                                            If SubPublicClass.Item_IsManBtchNum(Trim(IIf(IsDBNull(oDataSource.GetValue("U_ItemCode", i)) = True, 0, oDataSource.GetValue("U_ItemCode", i)))) = True Then
+                                                            If PublicClass.PublicFun.Item_IsManBtchNum(Trim(IIf(IsDBNull(oDataSource.GetValue("U_ItemCode", i)) = True, 0, oDataSource.GetValue("U_ItemCode", i)))) = True Then
                                                                 '批次
                                                                 '第一个
                                                                 oTransfer.Lines.BatchNumbers.SetCurrentLine(0)
@@ -677,22 +677,22 @@ ELSE IF EXISTS(	SELECT TOP 1 1
                                                                 ' A bin allocation is added only when the target
                                                                 ' warehouse has bins active. The bin is looked up
                                                                 ' from the row's U_TLocation.
-                                                                If SubPublicClass.If_WarehouseBinActivat(Trim(oDataSource.GetValue("U_TWarehouse", i)), "") Then
+                                                                If PublicClass.PublicFun.If_WarehouseBinActivat(Trim(oDataSource.GetValue("U_TWarehouse", i)), "") Then
                                                                     oTransfer.Lines.BinAllocations.SetCurrentLine(0)    '第一个                  
                                                                     oTransfer.Lines.BinAllocations.BinActionType = SAPbobsCOM.BinActionTypeEnum.batToWarehouse
                                                                     oTransfer.Lines.BinAllocations.AllowNegativeQuantity = SAPbobsCOM.BoYesNoEnum.tNO
                                                                     oTransfer.Lines.BinAllocations.SerialAndBatchNumbersBaseLine = 0    '第一个
-                                                                    oTransfer.Lines.BinAllocations.BinAbsEntry = SubPublicClass.Get_BinAbsEntryByLocation(Trim(oDataSource.GetValue("U_TLocation", i)), "")  '同入库
+                                                                    oTransfer.Lines.BinAllocations.BinAbsEntry = PublicClass.PublicFun.Get_BinAbsEntryByLocation(Trim(oDataSource.GetValue("U_TLocation", i)), "")  '同入库
                                                                     oTransfer.Lines.BinAllocations.Quantity = IIf(IsDBNull(oDataSource.GetValue("U_InQty", i)) = True, 0, oDataSource.GetValue("U_InQty", i))
                                                                     oTransfer.Lines.BinAllocations.Add()
                                                                 End If
                                                             Else
-                                                                If SubPublicClass.If_WarehouseBinActivat(Trim(oDataSource.GetValue("U_TWarehouse", i)), "") Then
+                                                                If PublicClass.PublicFun.If_WarehouseBinActivat(Trim(oDataSource.GetValue("U_TWarehouse", i)), "") Then
                                                                     oTransfer.Lines.BinAllocations.SetCurrentLine(0)    '第一个                  
                                                                     oTransfer.Lines.BinAllocations.BinActionType = SAPbobsCOM.BinActionTypeEnum.batToWarehouse
                                                                     oTransfer.Lines.BinAllocations.AllowNegativeQuantity = SAPbobsCOM.BoYesNoEnum.tNO
                                                                     oTransfer.Lines.BinAllocations.SerialAndBatchNumbersBaseLine = 0    '第一个
-                                                                    oTransfer.Lines.BinAllocations.BinAbsEntry = SubPublicClass.Get_BinAbsEntryByLocation(Trim(oDataSource.GetValue("U_TLocation", i)), "")  '同入库
+                                                                    oTransfer.Lines.BinAllocations.BinAbsEntry = PublicClass.PublicFun.Get_BinAbsEntryByLocation(Trim(oDataSource.GetValue("U_TLocation", i)), "")  '同入库
                                                                     oTransfer.Lines.BinAllocations.Quantity = IIf(IsDBNull(oDataSource.GetValue("U_InQty", i)) = True, 0, oDataSource.GetValue("U_InQty", i))
                                                                     oTransfer.Lines.BinAllocations.Add()
                                                                 End If
@@ -714,7 +714,7 @@ ELSE IF EXISTS(	SELECT TOP 1 1
                                                             oTransfer.Lines.Quantity = CDbl(IIf(IsDBNull(oDataSource.GetValue("U_ChkQty", i)) = True, 0, oDataSource.GetValue("U_ChkQty", i))) - CDbl(IIf(IsDBNull(oDataSource.GetValue("U_InQty", i)) = True, 0, oDataSource.GetValue("U_InQty", i)))
                                                             oTransfer.Lines.FromWarehouseCode = Trim(oDataSource.GetValue("U_FWarehouse", i))
                                                             oTransfer.Lines.WarehouseCode = Trim(oDataSource.GetValue("U_MWarehouse", i))
-                                                            If SubPublicClass.Item_IsManBtchNum(Trim(IIf(IsDBNull(oDataSource.GetValue("U_ItemCode", i)) = True, 0, oDataSource.GetValue("U_ItemCode", i)))) = True Then
+                                                            If PublicClass.PublicFun.Item_IsManBtchNum(Trim(IIf(IsDBNull(oDataSource.GetValue("U_ItemCode", i)) = True, 0, oDataSource.GetValue("U_ItemCode", i)))) = True Then
                                                                 '批次
                                                                 '第一个
                                                                 oTransfer.Lines.BatchNumbers.SetCurrentLine(0)
@@ -722,22 +722,22 @@ ELSE IF EXISTS(	SELECT TOP 1 1
                                                                 oTransfer.Lines.BatchNumbers.Quantity = CDbl(IIf(IsDBNull(oDataSource.GetValue("U_ChkQty", i)) = True, 0, oDataSource.GetValue("U_ChkQty", i))) - CDbl(IIf(IsDBNull(oDataSource.GetValue("U_InQty", i)) = True, 0, oDataSource.GetValue("U_InQty", i)))
                                                                 oTransfer.Lines.BatchNumbers.Add()
 
-                                                                If SubPublicClass.If_WarehouseBinActivat(Trim(oDataSource.GetValue("U_MWarehouse", i)), "") Then
+                                                                If PublicClass.PublicFun.If_WarehouseBinActivat(Trim(oDataSource.GetValue("U_MWarehouse", i)), "") Then
                                                                     oTransfer.Lines.BinAllocations.SetCurrentLine(0)    '第一个                  
                                                                     oTransfer.Lines.BinAllocations.BinActionType = SAPbobsCOM.BinActionTypeEnum.batToWarehouse
                                                                     oTransfer.Lines.BinAllocations.AllowNegativeQuantity = SAPbobsCOM.BoYesNoEnum.tNO
                                                                     oTransfer.Lines.BinAllocations.SerialAndBatchNumbersBaseLine = 0    '第一个
-                                                                    oTransfer.Lines.BinAllocations.BinAbsEntry = SubPublicClass.Get_BinAbsEntryByLocation(Trim(oDataSource.GetValue("U_MLocation", i)), "")  '第二仓库的货位编号
+                                                                    oTransfer.Lines.BinAllocations.BinAbsEntry = PublicClass.PublicFun.Get_BinAbsEntryByLocation(Trim(oDataSource.GetValue("U_MLocation", i)), "")  '第二仓库的货位编号
                                                                     oTransfer.Lines.BinAllocations.Quantity = CDbl(IIf(IsDBNull(oDataSource.GetValue("U_ChkQty", i)) = True, 0, oDataSource.GetValue("U_ChkQty", i))) - CDbl(IIf(IsDBNull(oDataSource.GetValue("U_InQty", i)) = True, 0, oDataSource.GetValue("U_InQty", i)))
                                                                     oTransfer.Lines.BinAllocations.Add()
                                                                 End If
                                                             Else
-                                                                If SubPublicClass.If_WarehouseBinActivat(Trim(oDataSource.GetValue("U_MWarehouse", i)), "") Then
+                                                                If PublicClass.PublicFun.If_WarehouseBinActivat(Trim(oDataSource.GetValue("U_MWarehouse", i)), "") Then
                                                                     oTransfer.Lines.BinAllocations.SetCurrentLine(0)    '第一个                  
                                                                     oTransfer.Lines.BinAllocations.BinActionType = SAPbobsCOM.BinActionTypeEnum.batToWarehouse
                                                                     oTransfer.Lines.BinAllocations.AllowNegativeQuantity = SAPbobsCOM.BoYesNoEnum.tNO
                                                                     oTransfer.Lines.BinAllocations.SerialAndBatchNumbersBaseLine = 0    '第一个
-                                                                    oTransfer.Lines.BinAllocations.BinAbsEntry = SubPublicClass.Get_BinAbsEntryByLocation(Trim(oDataSource.GetValue("U_MLocation", i)), "")  '第二仓库的货位编号
+                                                                    oTransfer.Lines.BinAllocations.BinAbsEntry = PublicClass.PublicFun.Get_BinAbsEntryByLocation(Trim(oDataSource.GetValue("U_MLocation", i)), "")  '第二仓库的货位编号
                                                                     oTransfer.Lines.BinAllocations.Quantity = CDbl(IIf(IsDBNull(oDataSource.GetValue("U_ChkQty", i)) = True, 0, oDataSource.GetValue("U_ChkQty", i))) - CDbl(IIf(IsDBNull(oDataSource.GetValue("U_InQty", i)) = True, 0, oDataSource.GetValue("U_InQty", i)))
                                                                     oTransfer.Lines.BinAllocations.Add()
                                                                 End If
@@ -882,7 +882,7 @@ ELSE IF EXISTS(	SELECT TOP 1 1
                                                             oDelivery.Lines.UserFields.Fields.Item("U_BaseLine").Value = Trim(oDataSource.GetValue("LineId", i))
                                                             oDelivery.Lines.UserFields.Fields.Item("U_BaseType").Value = "SJ_DNQC"
                                                             '判断是否批次物料
-                                                            If SubPublicClass.Item_IsManBtchNum(Trim(IIf(IsDBNull(oDataSource.GetValue("U_ItemCode", i)) = True, 0, oDataSource.GetValue("U_ItemCode", i)))) = True Then
+                                                            If PublicClass.PublicFun.Item_IsManBtchNum(Trim(IIf(IsDBNull(oDataSource.GetValue("U_ItemCode", i)) = True, 0, oDataSource.GetValue("U_ItemCode", i)))) = True Then
                                                                 Dim sQry As String = ""
                                                                 ' Batches for a delivery line come from the
                                                                 ' SJ_BatchSelect allocations for this document, line

@@ -1,8 +1,7 @@
 Imports System.Reflection
 Imports System.Xml
 Imports System.Data
-Imports MMS.PublicClass.PublicFun
-Imports MMS.SubPublicClass
+Imports PublicClass.PublicFun
 Namespace MMS
 ''' <summary>
 ''' This form reviews nonconforming received goods. It validates review lines, confirms reviews, and
@@ -274,7 +273,7 @@ Public Class SJ_QCPS
                         ' 1304 then reloads the record so the form shows the new status. From then
                         ' on, Create refuses this document because it stops on status 'Y'.
                         strUpdate = "UPDATE [@SJ_QCPS] SET U_Status = 'Y' WHERE DocEntry = '" & Sql_Text(Trim(oForm.Items.Item("DocEntry").Specific.string)) & "' "
-                        RecordSet(strUpdate, Connection)
+                        PublicClass.PublicFun.RecordSet(strUpdate, Connection)
                         SboApplication.SetStatusBarMessage("评审确认成功！", SAPbouiCOM.BoMessageTime.bmt_Short, False)
                         SboApplication.ActivateMenuItem("1304")
                     ElseIf Not pVal.BeforeAction AndAlso pVal.ItemUID = "Create" AndAlso oForm.Items.Item("Create").Enabled Then

@@ -1,6 +1,6 @@
 Imports SAPbouiCOM
 Imports PublicClass.PublicFun
-Imports MMS_INIT
+Imports MMS.MMS_INIT
 
 Namespace MMS
 ''' <summary>

@@ -1,3 +1,4 @@
+Imports PublicClass.PublicFun
 Namespace MMS
 ''' <summary>
 ''' Adds a button to this form that fills in a batch number, quantity and dates for every line of

@@ -3,11 +3,9 @@ using System.Web;
 using System.Web.UI;
 using System.Web.UI.HtmlControls;
 using System.Web.UI.WebControls;
-using MMS.Components;
 
 using System.Data.SqlClient;
 using MMS;
-using Pat.BLL;
 
 
 

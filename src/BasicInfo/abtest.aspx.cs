@@ -4,13 +4,8 @@ using System.Web.UI;
 using System.Web.UI.WebControls;
 using System.Data;
 using System.Data.SqlClient;
-using Pat.BLL.BasicInfos;
 using Pat.MMSBLL;
-using Pat.MMSBLL.BasicInfos;
 
-using Fenreno.MES.MMS.BLL;
-using Fenreno.MES.MMS.Model;
-using Model.Locale;
 
 namespace MMS.BasicInfo
 {

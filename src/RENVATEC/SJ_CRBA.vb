@@ -75,10 +75,10 @@ Public Class SJ_CRBA
                                 from [@SJ_CRBA] t0 left join [@SJ_CRBA] t1 on t0.DocEntry=t1.DocEntry 
                                 where left(U_Batch,8) =  convert(nvarchar(10),getdate() ,112)
                                 and U_ChkPDoc <> '" & SqlText(oForm.Items.Item("ChkPDoc").Specific.string) & "'"
-                                        RecordSet = Get_DataRow(sSQL, Connection, "")
+                                        GlobalObject.RecordSet = Get_DataRow(sSQL, Connection, "")
                                         oMat = oForm.Items.Item("Mat1").Specific
-                                        If RecordSet.Length > 0 Then
-                                            Dim iCount As Integer = RecordSet(0).Item("Num")
+                                        If GlobalObject.RecordSet.Length > 0 Then
+                                            Dim iCount As Integer = GlobalObject.RecordSet(0).Item("Num")
                                             ' Every visible row is renumbered, including the
                                             ' trailing blank row, and any existing Batch values
                                             ' are overwritten.
@@ -87,15 +87,15 @@ Public Class SJ_CRBA
                                                 ' gets Num+1, e.g. 1006. Right keeps "006" after the
                                                 ' date.
                                                 iCount = iCount + 1
-                                                oMat.Columns.Item("Batch").Cells.Item(i).Specific.String = RecordSet(0).Item("Batch") + Right(iCount, 3)
+                                                oMat.Columns.Item("Batch").Cells.Item(i).Specific.String = GlobalObject.RecordSet(0).Item("Batch") + Right(iCount, 3)
                                             Next
-                                        ElseIf RecordSet.Length = 0 Then
+                                        ElseIf GlobalObject.RecordSet.Length = 0 Then
                                             Dim j As Integer = 1000
                                             For i As Integer = 1 To oMat.VisualRowCount
                                                 j = j + 1
                                                 sSQL = "select  convert(nvarchar(10),getdate() ,112) BATCH"
-                                                RecordSet = Get_DataRow(sSQL, Connection, "")
-                                                oMat.Columns.Item("Batch").Cells.Item(i).Specific.String = RecordSet(0).Item("Batch") + Right(j, 3)
+                                                GlobalObject.RecordSet = Get_DataRow(sSQL, Connection, "")
+                                                oMat.Columns.Item("Batch").Cells.Item(i).Specific.String = GlobalObject.RecordSet(0).Item("Batch") + Right(j, 3)
                                             Next
                                         End If
                                         ' In update mode the new numbers are saved at once. In add

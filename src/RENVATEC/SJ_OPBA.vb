@@ -74,10 +74,10 @@ Public Class SJ_OPBA
                                 from [@SJ_OPBA1] t0 left join [@SJ_OPBA] t1 on t0.DocEntry=t1.DocEntry 
                                 where left(U_Batch,8) =  convert(nvarchar(10),getdate() ,112)
                                 and U_ChkPDoc <> '" & Replace(CStr(mForm.Items.Item("ChkPDoc").Specific.string), "'", "''") & "'"
-                                    RecordSet = PublicFun.Get_DataRow(strSQL, Connection, "")
+                                    GlobalObject.RecordSet = PublicFun.Get_DataRow(strSQL, Connection, "")
                                     oMat1 = mForm.Items.Item("Mat1").Specific
-                                    If RecordSet.Length > 0 Then
-                                        mBatchNum = RecordSet(0).Item("Num")
+                                    If GlobalObject.RecordSet.Length > 0 Then
+                                        mBatchNum = GlobalObject.RecordSet(0).Item("Num")
                                         ' Rows are numbered in visual order, starting one past the
                                         ' found value. With Num 1005 the rows get suffixes 006,
                                         ' 007 and so on.
@@ -87,16 +87,16 @@ Public Class SJ_OPBA
                                             ' more than 999 numbers starts the suffix again at
                                             ' 000. The 8-character date prefix must match the
                                             ' left(U_Batch,8) filter in the query.
-                                            oMat1.Columns.Item("Batch").Cells.Item(i).Specific.String = RecordSet(0).Item("Batch") + Right(mBatchNum, 3)
+                                            oMat1.Columns.Item("Batch").Cells.Item(i).Specific.String = GlobalObject.RecordSet(0).Item("Batch") + Right(mBatchNum, 3)
                                         Next
                                     Else
-                                        If RecordSet.Length = 0 Then
+                                        If GlobalObject.RecordSet.Length = 0 Then
                                             mBatchNum = 1000
                                             For i As Integer = 1 To oMat1.VisualRowCount
                                                 mBatchNum = mBatchNum + 1
                                                 strSQL = "select  convert(nvarchar(10),getdate() ,112) BATCH"
-                                                RecordSet = PublicFun.Get_DataRow(strSQL, Connection, "")
-                                                oMat1.Columns.Item("Batch").Cells.Item(i).Specific.String = RecordSet(0).Item("Batch") + Right(mBatchNum, 3)
+                                                GlobalObject.RecordSet = PublicFun.Get_DataRow(strSQL, Connection, "")
+                                                oMat1.Columns.Item("Batch").Cells.Item(i).Specific.String = GlobalObject.RecordSet(0).Item("Batch") + Right(mBatchNum, 3)
                                             Next
                                         End If
                                     End If

@@ -3,7 +3,7 @@ Imports SAPbouiCOM
 Imports SAPbobsCOM
 Imports System.Xml
 Imports System.Reflection
-Imports RENVATEC.PublicClass.PublicFun
+Imports PublicClass.PublicFun
 Namespace RENVATEC
 ''' <summary>
 ''' Screen for the SJ_SFXD document: a header with item, warehouse and dates, plus the two grids
@@ -67,7 +67,7 @@ Public Class SJ_SFXD
                             ' Confirming sets u_status to 'N'. FormDataEvent treats any status
                             ' other than 'Y' as confirmed and locks the header. Quotes in DocNum
                             ' are doubled so the SQL literal stays intact.
-                            RecordSet("update [@SJ_SFXD] Set u_status = 'N' WHERE DocNum = '" & Replace(Trim(oForm.Items.Item("DocNum").Specific.String), "'", "''") & "'", Connection, "")
+                            PublicClass.PublicFun.RecordSet("update [@SJ_SFXD] Set u_status = 'N' WHERE DocNum = '" & Replace(Trim(oForm.Items.Item("DocNum").Specific.String), "'", "''") & "'", Connection, "")
                             SboApplication.ActivateMenuItem(1304)
                             SboApplication.SetStatusBarMessage("确认成功！", SAPbouiCOM.BoMessageTime.bmt_Short, False)
                         Catch ex As Exception

@@ -1,4 +1,4 @@
-Imports RENVATEC.PublicClass
+Imports PublicClass
 Imports SAPbouiCOM
 Imports SAPbobsCOM
 

@@ -1,5 +1,4 @@
 using System;
-using GSMFCBLL;
 
 namespace SelteRia.UserControl
 {
