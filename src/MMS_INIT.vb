@@ -133,6 +133,9 @@ Public Class MMS_INIT
             GlobalObject.RecordSet = PublicClass.PublicFun.RecordSet(query, GlobalObject.Connection, "")
             If GlobalObject.RecordSet.Length > 0 Then
                 sSysFields = Trim(GlobalObject.RecordSet(0)("单据关键字标题"))
+                sMgsTime = Trim(GlobalObject.RecordSet(0)("系统通知间隔时间"))
+                '版本检查定时器按系统通知间隔（分钟）运行
+                If Val(sMgsTime) > 0 Then oTimePicker.Interval = Val(sMgsTime) * 60000 : oTimePicker.Start()
                 sSysFields_Detail = Trim(GlobalObject.RecordSet(0)("单据关键字(明细)"))
                 IsPrjCode = Trim(GlobalObject.RecordSet(0)("单据行关键字是否为项目字段"))
                 IsLockIssue = Trim(GlobalObject.RecordSet(0)("被锁定库存不允许发货"))

@@ -128,10 +128,13 @@ Public Module Start
                 Catch ex As TargetInvocationException
                     SboApplication.SetStatusBarMessage(ex.InnerException.Message, SAPbouiCOM.BoMessageTime.bmt_Short, True)
                 End Try
-                Exit For
+                'BubbleEvent 是按引用传递的 Boolean 参数
+                For i As Integer = args.Length - 1 To 0 Step -1
+                    If oMethod.GetParameters()(i).ParameterType Is GetType(Boolean).MakeByRefType() Then Return args(i)
+                Next
             End If
         Next
-        Return args(args.Length - 1)
+        Return True
     End Function
 
     Private Sub OnItemEvent(ByVal FormUID As String, ByRef pVal As SAPbouiCOM.ItemEvent, ByRef BubbleEvent As Boolean)
@@ -150,6 +153,7 @@ Public Module Start
             For i As Integer = 0 To SboApplication.Forms.Count - 1
                 oBefore.Add(SboApplication.Forms.Item(i).UniqueID)
             Next
+            DocFormTypeID = pVal.MenuUID : CurrentSBOFormID = pVal.MenuUID   '正在打开的窗体的权限ID
             BubbleEvent = CallEvent(oClass, "MenuEvent_FormCreate", New Object() {pVal, BubbleEvent, ScreenMenus(pVal.MenuUID), False})
             For i As Integer = 0 To SboApplication.Forms.Count - 1
                 Dim oForm As SAPbouiCOM.Form = SboApplication.Forms.Item(i)
