@@ -5,6 +5,7 @@ cd "$(dirname "$0")/.."
 export MONO_IOMAP=all
 XUNIT=~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe
 dotnet build tests/App.Tests/App.Tests.vbproj -nologo -v q -clp:ErrorsOnly
+dotnet build example/Example.vbproj -nologo -v q -clp:ErrorsOnly
 dotnet build tests/Web.Tests/Web.Tests.csproj -nologo -v q -clp:ErrorsOnly
 xvfb-run -a mono "$XUNIT" tests/App.Tests/bin/Debug/App.Tests.dll
 PORT=${MMS_PORT:-8090}
