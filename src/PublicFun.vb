@@ -563,12 +563,20 @@ Public Module PublicFun
     ''' 网格 sGridUID 显示单据的审批日志。UI 的 DataTable.ExecuteQuery 不带参数, 所以单号须为数字、对象类型须为字母数字
     ''' </summary>
     Public Sub App_View(ByVal sObjType As String, ByVal sDocNum As String, ByVal sGridUID As String, ByVal oForm As SAPbouiCOM.Form, ByVal conn As OleDbConnection)
-        If Not Text.RegularExpressions.Regex.IsMatch(sObjType, "^\w+$") Then Throw New ArgumentException("对象类型无效: " & sObjType)
-        Dim lDocNum As Long = Long.Parse(Trim(sDocNum))
+        Dim oRows As DataRow() = Query("select AppDoc [审批单号], CrtDate [日期], AppLevel [审批级别], AppUser [审批人], BaseStatus [状态], Memo [意见], CrtUser [制单人] " &
+                                       " from [SJ_MMSAPPSLOGO] where ObjType = ? and BaseEntry = ? order by AppDoc, CrtDate", conn, sObjType, Trim(sDocNum))
         Dim oGrid As SAPbouiCOM.Grid = oForm.Items.Item(sGridUID).Specific
         If oGrid.DataTable Is Nothing Then oGrid.DataTable = oForm.DataSources.DataTables.Add("DT_" & sGridUID)
-        oGrid.DataTable.ExecuteQuery("select AppDoc [审批单号], CrtDate [日期], AppLevel [审批级别], AppUser [审批人], BaseStatus [状态], Memo [意见], CrtUser [制单人] " &
-                                     " from [SJ_MMSAPPSLOGO] where ObjType = N'" & sObjType & "' and BaseEntry = '" & lDocNum & "' order by AppDoc, CrtDate")
+        oGrid.DataTable.Clear()
+        For Each sCol As String In New String() {"审批单号", "日期", "审批级别", "审批人", "状态", "意见", "制单人"}
+            oGrid.DataTable.Columns.Add(sCol, SAPbouiCOM.BoFieldsType.ft_AlphaNumeric)
+        Next
+        For i As Integer = 0 To oRows.Length - 1
+            oGrid.DataTable.Rows.Add()
+            For j As Integer = 0 To 6
+                oGrid.DataTable.SetValue(j, i, oRows(i)(j).ToString)
+            Next
+        Next
         oGrid.AutoResizeColumns()
     End Sub
 #End Region
