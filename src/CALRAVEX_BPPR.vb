@@ -387,9 +387,9 @@ Public Class CALRAVEX_BPPR
                                         oDBDataSource.RemoveRecord(i)
                                     Else
                                         oDBDataSource.SetValue("VisOrder", i, i + 1)
+                                        oDBDataSource.SetValue("LineId", i, "")
                                         i = i + 1
                                     End If
-                                    oDBDataSource.SetValue("LineId", i, "")
                                 Loop
                             ElseIf oDBDataSource.Size = 1 Then
                                 oDBDataSource.SetValue("VisOrder", 1, 1)

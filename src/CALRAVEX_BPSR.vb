@@ -357,9 +357,9 @@ where t0.ExpDate <= GETDATE() "
                                     oDBDataSource.RemoveRecord(i)
                                 Else
                                     oDBDataSource.SetValue("VisOrder", i, i + 1)
+                                    oDBDataSource.SetValue("LineId", i, "")
                                     i = i + 1
                                 End If
-                                oDBDataSource.SetValue("LineId", i, "")
                             End While
                         ElseIf oDBDataSource.Size = 1 Then
                             oDBDataSource.SetValue("VisOrder", 1, 1)

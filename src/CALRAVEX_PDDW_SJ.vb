@@ -87,7 +87,7 @@ order by t0.DocEntry,t1.VisOrder "
                                         ' Form_ModuleHas maps that key to the UID of the open
                                         ' disposition form. The close handler removes both
                                         ' entries.
-                                        oForm1 = GlobalObject.SboApplication.Forms.Item(Form_ModuleHas(Module_FormModuleHas.Item(pVal.FormUID)))
+                                        oForm1 = GlobalObject.SboApplication.Forms.Item(Module_FormModuleHas.Item(pVal.FormUID))
                                         oForm1.Freeze(True)
                                         oMatrix = oForm1.Items.Item("Mat1").Specific
                                         pcbd = oForm1.DataSources.DBDataSources.Item("@SJ_PDDW1")
@@ -161,7 +161,7 @@ order by t0.DocEntry,t1.VisOrder "
                                 drs = PublicClass.PublicFun.Get_DataRow(oSql, GlobalObject.Connection)
                                 If drs.Length > 0 Then
                                     Try
-                                        oForm1 = GlobalObject.SboApplication.Forms.Item(Form_ModuleHas(Module_FormModuleHas.Item(pVal.FormUID)))
+                                        oForm1 = GlobalObject.SboApplication.Forms.Item(Module_FormModuleHas.Item(pVal.FormUID))
                                         oForm1.Freeze(True)
                                         oMatrix = oForm1.Items.Item("Mat1").Specific
                                         pcbd = oForm1.DataSources.DBDataSources.Item("@SJ_PDDW1")

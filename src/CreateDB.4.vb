@@ -163,7 +163,7 @@ Partial Public Class CreateDB
         Finally
             ' The DI object is released explicitly in Finally, so it is freed even when a property
             ' setter or Add throws.
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(mUserPermission)
+            If System.Runtime.InteropServices.Marshal.IsComObject(mUserPermission) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(mUserPermission)
             mUserPermission = Nothing
             GC.Collect()
         End Try

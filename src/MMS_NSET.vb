@@ -418,7 +418,7 @@ Public Class MMS_NSET
             If oUP.Add() <> 0 Then GlobalObject.SboCompany.GetLastError(lRetCode, sErrMsg)
         Finally
             '释放指定控件的COM对象
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUP)
+            If System.Runtime.InteropServices.Marshal.IsComObject(oUP) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oUP)
             oUP = Nothing
             GC.Collect()
         End Try

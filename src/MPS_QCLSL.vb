@@ -134,7 +134,7 @@ Public Class MPS_QCLSL
                                             ' Pushes the data source rows into the matrix; until
                                             ' this runs, the matrix keeps showing its old rows.
                                             oMatrix.LoadFromDataSource()
-                                            oForm.Items.Item("ImageTT").Specific.Picture = Trim(rowsArr1(0)("检图路径"))
+                                            oForme.Items.Item("ImageTT").Specific.Picture = Trim(rowsArr1(0)("检图路径"))
                                         Else
                                             oMatrix.Clear()
                                             oMatrix.AddRow()

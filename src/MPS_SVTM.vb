@@ -226,7 +226,7 @@ Public Class MPS_SVTM : Inherits BaseForm
                 BubbleEvent = False
             End If
         Else '如果 在删除行后 
-            Menu_Del_MatRow("@SJ_MMSMDLS1", "Mat1", oForm, "U_SItemName") '删除Matrix的行
+            Menu_Del_MatRow("@SJ_MMSTIMI1", "Mat1", oForm, "U_CardCode") '删除Matrix的行
         End If
     End Sub
     Public Sub MenuEvent_FormCreate(ByRef pVal As SAPbouiCOM.MenuEvent, ByRef BubbleEvent As Boolean, ByVal docFormXml As String, ByVal bModule As Boolean)

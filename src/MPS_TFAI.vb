@@ -230,7 +230,7 @@ Public Class MPS_TFAI
             PublicClass.PublicFun.Set_ItemValue("DocUser", oForm, GlobalObject.sSysUserName, "WL_XL")
             PublicClass.PublicFun.Set_ItemValue("DocDate", oForm, 0, "WL_XL")
 
-            PublicClass.PublicFun.Menu_Add_MatrixRest("@SJ_MMSPRLO1", "Mat1", oForm)
+            PublicClass.PublicFun.Menu_Add_MatrixRest("@SJ_MMSTFAI1", "Mat1", oForm)
             oForm.Freeze(False)
         End If
     End Sub
@@ -238,7 +238,7 @@ Public Class MPS_TFAI
     Private Sub Menu_AddRow(ByRef pVal As SAPbouiCOM.MenuEvent)
         If pVal.BeforeAction = False Then
             Dim oForm As SAPbouiCOM.Form = SboApplication.Forms.ActiveForm
-            PublicClass.PublicFun.Menu_Add_MatrixRow("@SJ_MMSPRLO1", "Mat1", oForm, "SGDoc", "")
+            PublicClass.PublicFun.Menu_Add_MatrixRow("@SJ_MMSTFAI1", "Mat1", oForm, "InspeCode", "")
         End If
     End Sub
     '删除行
@@ -252,7 +252,7 @@ Public Class MPS_TFAI
                 BubbleEvent = False
             End If
         Else
-            Menu_Del_MatRow("@SJ_MMSPRLO1", "Mat1", oForm, "U_SGDoc")
+            Menu_Del_MatRow("@SJ_MMSTFAI1", "Mat1", oForm, "U_InspeCode")
         End If
     End Sub
     '序列化

@@ -273,6 +273,7 @@ Public Module PublicFun
     Public Sub Menu_Add_MatrixRow(ByVal sTable As String, ByVal sMatrixUID As String, ByVal oForm As SAPbouiCOM.Form, ByVal sColUID As String, Optional ByVal sEmpty As String = "")
         Dim oMatrix As SAPbouiCOM.Matrix = oForm.Items.Item(sMatrixUID).Specific
         If oMatrix.RowCount > 0 AndAlso Trim(oMatrix.Columns.Item(sColUID).Cells.Item(oMatrix.RowCount).Specific.String) = sEmpty Then Exit Sub
+        If sTable = "" Then oMatrix.AddRow(1) : Exit Sub '未给数据源的调用只加矩阵行
         Dim oDBDS As SAPbouiCOM.DBDataSource = oForm.DataSources.DBDataSources.Item(sTable)
         oMatrix.FlushToDataSource()
         oDBDS.InsertRecord(oDBDS.Size)

@@ -65,9 +65,8 @@ Public Class SJ_OIGN
                         oForm.Visible = True
                         SboApplication.SetStatusBarMessage("数据加载完成！", SAPbouiCOM.BoMessageTime.bmt_Short, False)
 
-                        ' PostType is read from the selection form, which is already visible and
-                        ' registered before this check can exit.
-                        If oForm.Items.Item("PostType").Specific.selected.value = "A" Then
+                        ' PostType is read from this (the parent) form; the selection form has none.
+                        If SboApplication.Forms.Item(pVal.FormUID).Items.Item("PostType").Specific.selected.value = "A" Then
                             SboApplication.SetStatusBarMessage("已经收货完成不能,执行此操作!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
                             BubbleEvent = False
                             oForm.Freeze(False)

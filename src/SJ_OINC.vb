@@ -43,16 +43,15 @@ Public Class SJ_OINC
                         End If
                         ' This opens the purchase-order selection form from an embedded resource
                         ' and pre-fills it with this form's supplier.
-                        oForm = PublicClass.PublicFun.FormCreate(GlobalObject.SboApplication, System.Reflection.Assembly.GetExecutingAssembly().GetManifestResourceStream("MMS.选择采购订单.xml"), GlobalObject.FormCount, "")
+                        oForm = PublicClass.PublicFun.FormCreate(GlobalObject.SboApplication, System.Reflection.Assembly.GetExecutingAssembly().GetManifestResourceStream("MMS.选择采购订单_OINC.xml"), GlobalObject.FormCount, "")
                         GlobalObject.Form_ModuleHas.Add(pVal.FormUID, oForm.UniqueID)
                         GlobalObject.Module_FormModuleHas.Add(oForm.UniqueID, pVal.FormUID)
                         GlobalObject.SboApplication.SetStatusBarMessage("正在加载数据，请稍后...！", SAPbouiCOM.BoMessageTime.bmt_Short, False)
                         oForm.Items.Item("CardCode").Specific.string = strCardCode '商务伙伴
                         oForm.Visible = True
                         GlobalObject.SboApplication.SetStatusBarMessage("数据加载完成！", SAPbouiCOM.BoMessageTime.bmt_Short, False)
-                        ' oForm now refers to the selection form created above, so PostType is
-                        ' read from that form.
-                        If oForm.Items.Item("PostType").Specific.selected.value = "A" Then
+                        ' PostType is read from this (the parent) form; the selection form has none.
+                        If GlobalObject.SboApplication.Forms.Item(pVal.FormUID).Items.Item("PostType").Specific.selected.value = "A" Then
                             GlobalObject.SboApplication.SetStatusBarMessage("已经收货完成不能,执行此操作!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
                             BubbleEvent = False
                             oForm.Freeze(False)

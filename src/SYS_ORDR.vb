@@ -23,8 +23,7 @@ Public Class SYS_ORDR
                     m_strSQL = ""
                     m_strSQL = "SELECT ISNULL(U_SpField5,'N') FROM [@SJ_MMSNSET] WHERE ISNULL(U_SpField5,'N') = 'Y'"
                     RecordSet = PublicClass.PublicFun.Get_DataRow(m_strSQL, Connection, "")
-                    If RecordSet.Length > 0 Then
-                        If Trim(RecordSet(0).Item(0)) = "N" Then
+                    If RecordSet.Length = 0 OrElse Trim(RecordSet(0).Item(0)) = "N" Then
                             If Not pVal.BeforeAction Then
                                 Dim oItem As SAPbouiCOM.Item
                                 oItem = oForm.Items.Add("Copy", SAPbouiCOM.BoFormItemTypes.it_BUTTON)
@@ -38,7 +37,6 @@ Public Class SYS_ORDR
                                 oButton = oItem.Specific
                                 oButton.Caption = "同步销售订单"
                             End If
-                        End If
                     End If
 
                 Case SAPbouiCOM.BoEventTypes.et_CLICK

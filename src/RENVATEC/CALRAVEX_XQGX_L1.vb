@@ -19,7 +19,7 @@ Public Class CALRAVEX_XQGX_L1
                 Case SAPbouiCOM.BoEventTypes.et_CLICK
                     If pVal.ItemUID = "Select" And Not pVal.BeforeAction Then
                         Grid = SAPForm.Items.Item("Grid").Specific
-                        Dim selectedRows As SAPbouiCOM.SelectedRows
+                        Dim selectedRows As SAPbouiCOM.SelectedRows = Grid.Rows.SelectedRows
                         selectedRows = Grid.Rows.SelectedRows()
 
                         Dim IDOC As String = "("

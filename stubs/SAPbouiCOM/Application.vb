@@ -181,6 +181,13 @@ Public Class Application
         Return oForm
     End Function
 
+    'the user brings a form to the front: et_FORM_ACTIVATE before/after
+    Public Function ActivateForm(ByVal formUID As String) As Boolean
+        Dim oForm As Form = Forms.Item(formUID)
+        oForm.Select()
+        Return Play(New SAPbouiCOM.ItemEvent With {.FormUID = oForm.UniqueID, .FormTypeEx = oForm.TypeEx, .FormType = oForm.Type, .ItemUID = "", .ColUID = "", .Row = -1, .EventType = BoEventTypes.et_FORM_ACTIVATE})
+    End Function
+
     Public Sub ShutDown()
         Running = False
         RaiseEvent AppEvent(BoAppEventTypes.aet_ShutDown)
@@ -210,6 +217,8 @@ Public Class Application
         Select Case menuUID
             Case "1281" : If oForm IsNot Nothing Then oForm.Mode = BoFormMode.fm_FIND_MODE
             Case "1282" : If oForm IsNot Nothing Then oForm.Mode = BoFormMode.fm_ADD_MODE
+            Case "6913" 'the user-defined fields side form (type "-" & the form's type), the form stays active
+                If oForm IsNot Nothing AndAlso oForm.UDFFormUID = "" Then oForm.UDFForm = OpenSystemForm("-" & oForm.TypeEx).UniqueID : oForm.Select()
             Case "1288", "1289", "1290", "1291"
                 If oForm IsNot Nothing AndAlso oForm.BusinessObject.Type <> "" Then Return Failed("moving to another record")
         End Select

@@ -45,10 +45,11 @@ Public Class Form
         End Get
     End Property
 
-    'no user-defined fields side form here
+    'the user-defined fields side form, shown by menu 6913 ("" while it is not shown)
+    Friend UDFForm As String = ""
     Public ReadOnly Property UDFFormUID As String
         Get
-            Return ""
+            Return If(App.Forms.Contains(UDFForm), UDFForm, "")
         End Get
     End Property
 

@@ -1,0 +1,373 @@
+'MMS_* 屏幕、设置屏幕 (经 CreateDB 建立公司数据库对象) 及其选择窗体
+Public Class MmsTests
+    'DI 连接所需的设置 (SetCompany 读取)
+    Private Sub UseDI()
+        GlobalObject.sServer = "srv" : GlobalObject.sUserName = "manager" : GlobalObject.sUserPassword = "pw"
+    End Sub
+
+    '与插件同一公司数据库的 DI 连接 (读取桩公司保存的内容)
+    Private Function Company() As SAPbobsCOM.Company
+        Dim oCompany As SAPbobsCOM.Company = Nothing
+        UseDI()
+        PublicClass.PublicFun.SetCompany(False, GlobalObject.SboApplication, oCompany)
+        Return oCompany
+    End Function
+
+    Private Function Grid(ByVal oForm As SAPbouiCOM.Form, ByVal iRows As Integer) As SAPbouiCOM.DataTable
+        Dim oDT As SAPbouiCOM.DataTable = oForm.DataSources.DataTables.Item("DataTable")
+        oDT.Rows.Add(iRows)
+        Return oDT
+    End Function
+
+    <Fact>
+    Public Sub NsetUpdatesPermissionsOnlyForManager()
+        Dim oApp = App(), oForm = OpenScreen("MMS_NSET")
+        Assert.Equal("MMS_NSET", oForm.TypeEx)
+        oApp.Company.UserName = "clerk"
+        Try
+            oApp.ClickItem(oForm.UniqueID, "ChkUpAuth")
+        Finally
+            oApp.Company.UserName = "manager"
+        End Try
+        Assert.Equal("无操作权限，仅 manager 用户可执行此操作", oApp.StatusBarText)
+        UseDI()
+        oApp.ClickItem(oForm.UniqueID, "ChkUpAuth")
+        Assert.Equal({"您当前的操作是【更新操作权限】,是否继续?", "执行完毕!"}, oApp.MessageBoxes)
+        Dim oUP As SAPbobsCOM.UserPermissionTree = Company().GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserPermissionTree)
+        Assert.True(oUP.GetByKey("MMS_NSET"))
+        Assert.Equal("MMS_MMS", oUP.ParentID)
+        Assert.Null(GlobalObject.SboCompany)
+        oForm.Close()
+    End Sub
+
+    <Fact>
+    Public Sub NsetFullUpdateCreatesTablesFieldsAndObjects()
+        Dim oApp = App(), oForm = OpenScreen("MMS_NSET")
+        UseDI()
+        oApp.MessageBoxAnswer = 2 '全局更新
+        oApp.ClickItem(oForm.UniqueID, "ChkUpTable")
+        For i As Integer = 1 To 600
+            If oApp.MessageBoxes.Contains("执行完毕!") Then Exit For
+            Threading.Thread.Sleep(100)
+        Next
+        Assert.Contains("执行完毕!", oApp.MessageBoxes)
+        Dim oCompany = Company()
+        Assert.True(CType(oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserTables), SAPbobsCOM.UserTablesMD).GetByKey("SJ_MMSNSET"))
+        Assert.True(CType(oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields), SAPbobsCOM.UserFieldsMD).GetByKey("@SJ_MMSNSET", "ChkDB"))
+        Assert.True(CType(oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserObjectsMD), SAPbobsCOM.UserObjectsMD).GetByKey("SJ_NSET"))
+        Assert.True(CType(oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserObjectsMD), SAPbobsCOM.UserObjectsMD).GetByKey("SJ_CHESPEB"))
+        Assert.True(CType(oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserPermissionTree), SAPbobsCOM.UserPermissionTree).GetByKey("RL_QC0"))
+        oForm.Close()
+    End Sub
+
+    <Fact>
+    Public Sub BomCostUpdatesTheSelectedBomsOnly()
+        Dim oApp = App(), oForm = OpenScreen("BOM_COST")
+        Dim oDT = Grid(oForm, 2)
+        oDT.SetValue("选择", 0, "Y") : oDT.SetValue("物料清单", 0, "P100") : oDT.SetValue("费用代码", 0, "FEE01") : oDT.SetValue("制造费用", 0, 2.5)
+        oDT.SetValue("选择", 1, "N") : oDT.SetValue("物料清单", 1, "P200")
+        UseDI()
+        oApp.ClickItem(oForm.UniqueID, "Lock")
+        '桩公司中没有 P100 的物料清单: 更新失败的提示一次 (只有选中的行), 然后完毕; 之后的刷新需要公司数据库
+        Assert.Equal(2, oApp.MessageBoxes.Count)
+        Assert.Equal("制造费用更新完毕!", oApp.MessageBoxes(1))
+        Assert.True(oApp.StatusBarIsError)
+        oForm.Close()
+    End Sub
+
+    <Fact>
+    Public Sub CheSpebDropsTheEmptyLastRowBeforeAdding()
+        Dim oApp = App(), oForm = OpenScreen("CHE_SPEB")
+        oApp.ClickMenu("1282")
+        oApp.TypeValue(oForm.UniqueID, "Matrix", "外观", 1, "ChePrj")
+        oApp.TypeValue(oForm.UniqueID, "Matrix", "尺寸", 2, "ChePrj")
+        Dim oMatrix As SAPbouiCOM.Matrix = oForm.Items.Item("Matrix").Specific
+        Assert.Equal(3, oMatrix.RowCount)
+        Assert.False(oApp.ClickItem(oForm.UniqueID, "1"))
+        Assert.Equal(2, oMatrix.RowCount)
+        Assert.True(oApp.StatusBarIsError)
+        oForm.Close()
+    End Sub
+
+    <Fact>
+    Public Sub InspSumsTheChosenRows()
+        Dim oApp = App(), oForm = OpenScreen("MMS_INSP")
+        Dim oDT = Grid(oForm, 2)
+        oDT.SetValue("选择", 0, "Y") : oDT.SetValue("出货总额", 0, 100)
+        oDT.SetValue("选择", 1, "N") : oDT.SetValue("出货总额", 1, 50)
+        oApp.TypeValue(oForm.UniqueID, "Grid", "120", 0, "出货总额")
+        Assert.Equal(120.0, CDbl(oForm.Items.Item("PaySum").Specific.String))
+        oApp.ClickItem(oForm.UniqueID, "Find")
+        Assert.True(oApp.StatusBarIsError)
+        oForm.Close()
+    End Sub
+
+    <Fact>
+    Public Sub OpchCopyNeedsTheSupplierAndOpensThePicker()
+        Dim oApp = App(), oForm = OpenScreen("MMS_OPCH")
+        oApp.ClickItem(oForm.UniqueID, "Copy")
+        Assert.Equal("先选择供应商代码!", oApp.StatusBarText)
+        oApp.TypeValue(oForm.UniqueID, "CardCode", "V1001")
+        oApp.ClickItem(oForm.UniqueID, "Copy")
+        Dim oPick = oApp.Forms.ActiveForm
+        Assert.Equal("MMS_LOPCH", oPick.TypeEx)
+        Assert.Equal("V1001", oPick.Items.Item("CardCode").Specific.String)
+        oPick.Close()
+        oForm.Close()
+    End Sub
+
+    <Fact>
+    Public Sub LopchSelectNeedsARowAndCloseUnlinks()
+        Dim oApp = App(), oForm = OpenScreen("MMS_OPCH")
+        oApp.TypeValue(oForm.UniqueID, "CardCode", "V1002")
+        oApp.ClickItem(oForm.UniqueID, "Copy")
+        Dim oPick = oApp.Forms.ActiveForm
+        oApp.ClickItem(oPick.UniqueID, "Select")
+        Assert.Equal("请选择数据!", oApp.StatusBarText)
+        oApp.ClickItem(oPick.UniqueID, "DataLoad")
+        Assert.True(oApp.StatusBarIsError)
+        oApp.CloseForm(oPick.UniqueID)
+        Assert.False(GlobalObject.Form_ModuleHas.ContainsKey(oForm.UniqueID))
+        oForm.Close()
+    End Sub
+
+    <Fact>
+    Public Sub MhsSplitNeedsOkModeAndChecksTheTotal()
+        Dim oApp = App(), oForm = OpenScreen("MMS_MHS")
+        oApp.DoubleClickItem(oForm.UniqueID, "Mat1", 1, "ManHour")
+        Assert.Equal("请在确定模式下执行此操作!", oApp.StatusBarText)
+        oApp.ClickMenu("1292")
+        oApp.TypeValue(oForm.UniqueID, "Mat1", "12", 1, "EmpCode")
+        oApp.TypeValue(oForm.UniqueID, "Mat1", "7.5", 1, "ManHour")
+        oApp.TypeValue(oForm.UniqueID, "UserDate", "2024-01-05")
+        oForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
+        oApp.DoubleClickItem(oForm.UniqueID, "Mat1", 1, "ManHour")
+        Dim oPick = oApp.Forms.ActiveForm
+        Assert.Equal("MMS_LMHS", oPick.TypeEx)
+        Assert.Equal(7.5, CDbl(oPick.Items.Item("Qty").Specific.String))
+        oPick.Close()
+        oForm.Close()
+    End Sub
+    '批次选择窗体 (由父窗体按资源名打开): 双击分配数量带出本行可分配数; 超出可分配数量的行被拒绝
+    Private Sub BatchPicker(ByVal sResource As String, ByVal sClass As String)
+        Dim oApp = App()
+        Dim oForm = PublicClass.PublicFun.FormCreate(oApp, GetType(Start).Assembly.GetManifestResourceStream(sResource), GlobalObject.FormCount)
+        Assert.Equal(sClass, oForm.TypeEx)
+        Dim oDT = oForm.DataSources.DataTables.Item("DataTable")
+        If oDT.Columns.Count = 0 Then '父窗体查询的结果列
+            oDT.Columns.Add("批次号", SAPbouiCOM.BoFieldsType.ft_AlphaNumeric) : oDT.Columns.Add("内部批次", SAPbouiCOM.BoFieldsType.ft_AlphaNumeric)
+            For Each sCol As String In {"可分配数量", "已分配数量(本单)", "分配数量"}
+                oDT.Columns.Add(sCol, SAPbouiCOM.BoFieldsType.ft_Float)
+            Next
+        End If
+        oDT.Rows.Add(2)
+        oDT.SetValue("批次号", 0, "B1") : oDT.SetValue("可分配数量", 0, 5) : oDT.SetValue("已分配数量(本单)", 0, 1)
+        oDT.SetValue("批次号", 1, "B2") : oDT.SetValue("可分配数量", 1, 2) : oDT.SetValue("分配数量", 1, 9)
+        oApp.DoubleClickItem(oForm.UniqueID, "Grid", 0, "分配数量")
+        Assert.Equal(6.0, CDbl(oDT.GetValue("分配数量", 0)))
+        oApp.ClickItem(oForm.UniqueID, "Select")
+        Assert.Equal("批次号【B2】 - 超出可分配数量", oApp.MessageBoxes.Single())
+        oForm.Close()
+    End Sub
+
+    <Fact>
+    Public Sub CropBatchPicker()
+        BatchPicker("MMS.裁切计划单_批次_选择.xml", "CROP_LBatch")
+    End Sub
+
+    <Fact>
+    Public Sub CropShipBatchPicker()
+        BatchPicker("MMS.裁切计划单_出货批次_选择.xml", "CROP_TBatch")
+    End Sub
+
+    <Fact>
+    Public Sub IssueRequestBatchPicker()
+        BatchPicker("MMS.发货申请_批次_选择.xml", "OIGE_LBatch")
+    End Sub
+
+    <Fact>
+    Public Sub ProductionIssueBatchPicker()
+        BatchPicker("MMS.生产发料_申请_批次_选择.xml", "PROM_LBatch")
+    End Sub
+
+    <Fact>
+    Public Sub ProductionReturnBatchPicker()
+        BatchPicker("MMS.生产退料_申请_批次_选择.xml", "PROR_LBatch")
+    End Sub
+
+    <Fact>
+    Public Sub RelatedDeliveryBatchPicker()
+        BatchPicker("MMS.关联方交货_批次_选择.xml", "RPRE_LBatch")
+    End Sub
+
+    <Fact>
+    Public Sub CheckListBatchPicker()
+        BatchPicker("MMS.核料单_批次_选择.xml", "SCHL_LBatch")
+    End Sub
+    '客户端自身的窗体 (按窗体类型挂接): 载入时加按钮
+    Private Function ClientForm(ByVal sType As String) As SAPbouiCOM.Form
+        App().LoadBatchActions("<Application><forms><action type=""add""><form uid=""F" & sType & """ FormType=""" & sType & """ mode=""3""><items><action type=""add"">" &
+            "<item uid=""2"" type=""4"" left=""80"" top=""400"" width=""65"" height=""19""/><item uid=""5"" type=""16""/><item uid=""20"" type=""127""/><item uid=""23"" type=""127""/>" &
+            "</action></items></form></action></forms></Application>")
+        Return App().Forms.Item("F" & sType)
+    End Function
+
+    <Fact>
+    Public Sub OutgoingPaymentNeedsTheSupplier()
+        Dim oApp = App(), oForm = ClientForm("426")
+        Assert.Equal("选择对账", oForm.Items.Item("Select").Specific.Caption)
+        oApp.ClickItem(oForm.UniqueID, "Select")
+        Assert.Equal("先选择供应商代码!", oApp.StatusBarText)
+        oForm.Close()
+    End Sub
+
+    <Fact>
+    Public Sub IncomingPaymentLooksUpTheCustomerInvoices()
+        Dim oApp = App(), oForm = ClientForm("170")
+        oApp.TypeValue(oForm.UniqueID, "5", "C2001")
+        oApp.ClickItem(oForm.UniqueID, "Select")
+        Assert.True(oApp.StatusBarIsError) '查对账数据需要公司数据库
+        oForm.Close()
+    End Sub
+
+    <Fact>
+    Public Sub StockTransferOpensTheRepairPickerInAddModeOnly()
+        Dim oApp = App(), oForm = ClientForm("940")
+        oForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
+        oApp.ClickItem(oForm.UniqueID, "Report")
+        Assert.Equal("请在添加模式下操作!", oApp.StatusBarText)
+        oForm.Mode = SAPbouiCOM.BoFormMode.fm_ADD_MODE
+        oApp.ClickItem(oForm.UniqueID, "Report")
+        Dim oPick = oApp.Forms.ActiveForm
+        Assert.Equal("MMS_LOWTR", oPick.TypeEx)
+        oApp.ClickItem(oPick.UniqueID, "DataLoad")
+        Assert.True(oApp.StatusBarIsError)
+        oPick.Close()
+        Assert.False(GlobalObject.Form_ModuleHas.ContainsKey(oForm.UniqueID))
+        oForm.Close()
+    End Sub
+
+    '选择列表选中的一行: 列名, 值, 列名, 值...
+    Private Function Chosen(ByVal ParamArray sPairs() As String) As SAPbouiCOM.DataTable
+        Dim oDT As New SAPbouiCOM.DataTable()
+        For i As Integer = 0 To sPairs.Length - 1 Step 2
+            oDT.Columns.Add(sPairs(i), SAPbouiCOM.BoFieldsType.ft_AlphaNumeric)
+        Next
+        oDT.Rows.Add(1)
+        For i As Integer = 0 To sPairs.Length - 1 Step 2
+            oDT.SetValue(sPairs(i), 0, sPairs(i + 1))
+        Next
+        Return oDT
+    End Function
+
+    Private Function Cell(ByVal oForm As SAPbouiCOM.Form, ByVal sMatrix As String, ByVal sCol As String, ByVal iRow As Integer) As String
+        Return oForm.Items.Item(sMatrix).Specific.Columns.Item(sCol).Cells.Item(iRow).Specific.String
+    End Function
+
+    <Fact>
+    Public Sub ProjAddsAnEmployeeRowAndNeedsTheProjectCode()
+        Dim oApp = App(), oForm = OpenScreen("MMS_PROJ")
+        oApp.ClickMenu("1292")
+        oApp.TypeValue(oForm.UniqueID, "Mat1", "7", 1, "EmpCode")
+        oApp.TypeValue(oForm.UniqueID, "Mat1", "8", 2, "EmpCode")
+        Assert.Equal(3, oForm.Items.Item("Mat1").Specific.RowCount)
+        Assert.False(oApp.ClickItem(oForm.UniqueID, "1"))
+        Assert.Equal("项目代码不能为空!", oApp.StatusBarText)
+        Assert.Equal(2, oForm.Items.Item("Mat1").Specific.RowCount)
+        oApp.DoubleClickItem(oForm.UniqueID, "Mat1", 1, "SumManHour")
+        Assert.Equal("请在确定模式下执行此操作!", oApp.StatusBarText)
+        oForm.Close()
+    End Sub
+
+    '工时分配选择窗体: 分配合计须等于父窗体的工时, 相等时写入需要公司数据库
+    Private Sub HoursPicker(ByVal oApp As SAPbouiCOM.Application, ByVal oPick As SAPbouiCOM.Form, ByVal sClass As String, ByVal sMessage As String)
+        Assert.Equal(sClass, oPick.TypeEx)
+        Dim oDT = oPick.DataSources.DataTables.Item("DataTable")
+        oDT.Rows.Add(2)
+        oDT.SetValue("分配数量", 0, 3) : oDT.SetValue("分配数量", 1, 2.5)
+        oApp.ClickItem(oPick.UniqueID, "Select")
+        Assert.Equal(sMessage, oApp.MessageBoxes.Single())
+        oDT.SetValue("分配数量", 1, 4.5)
+        oApp.ClickItem(oPick.UniqueID, "Select")
+        Assert.True(oApp.StatusBarIsError)
+        Assert.Single(oApp.MessageBoxes)
+        oPick.Close()
+    End Sub
+
+    <Fact>
+    Public Sub LprojChecksTheHoursTotal()
+        Dim oApp = App(), oForm = OpenScreen("MMS_PROJ")
+        oApp.ClickMenu("1292")
+        oApp.TypeValue(oForm.UniqueID, "Mat1", "7.5", 1, "SumManHour")
+        oApp.TypeValue(oForm.UniqueID, "Mat1", "2024-01-01", 1, "StartDate")
+        oApp.TypeValue(oForm.UniqueID, "Mat1", "2024-01-31", 1, "EndDate")
+        oForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
+        oApp.DoubleClickItem(oForm.UniqueID, "Mat1", 1, "SumManHour")
+        HoursPicker(oApp, oApp.Forms.ActiveForm, "MMS_LPROJ", "当前分配汇总数量为：5.5  " & vbLf & "                                        不等于研发工时 7.5，请修正！")
+        Assert.False(GlobalObject.Form_ModuleHas.ContainsKey(oForm.UniqueID))
+        oForm.Close()
+    End Sub
+
+    <Fact>
+    Public Sub LmhsChecksTheHoursTotal()
+        Dim oApp = App(), oForm = OpenScreen("MMS_MHS")
+        oApp.ClickMenu("1292")
+        oApp.TypeValue(oForm.UniqueID, "Mat1", "7.5", 1, "ManHour")
+        oForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
+        oApp.DoubleClickItem(oForm.UniqueID, "Mat1", 1, "ManHour")
+        HoursPicker(oApp, oApp.Forms.ActiveForm, "MMS_LMHS", "当前分配汇总数量为：7.5  " & vbCrLf & "                                        不等于研发工时 5.5，请修正！")
+        oForm.Close()
+    End Sub
+
+    '物流合同与报价: 选择的线路填入本行并留一空行; 关闭单据须在确定模式
+    Private Sub LogisticsLines(ByVal sClass As String)
+        Dim oApp = App(), oForm = OpenScreen(sClass)
+        oApp.ClickMenu("1282")
+        oApp.ChooseFromList(oForm.UniqueID, "Mat", Chosen("Code", "L1", "U_LodsProv", "广东", "U_LodsCity", "深圳", "U_LodsCont", "CN"), 1, "LomkCode")
+        oApp.ChooseFromList(oForm.UniqueID, "Mat", Chosen("Code", "L2", "U_LodsProv", "江苏", "U_LodsCity", "苏州", "U_LodsCont", "CN"), 2, "LomkCode")
+        Assert.Equal(3, oForm.Items.Item("Mat").Specific.RowCount)
+        Assert.Equal("深圳", Cell(oForm, "Mat", "City", 1))
+        Assert.Equal("L2", Cell(oForm, "Mat", "LomkCode", 2))
+        oApp.ClickMenu("1286")
+        Assert.Equal("请在确定模式下操作!", oApp.StatusBarText)
+        oForm.Close()
+    End Sub
+
+    <Fact>
+    Public Sub LocoFillsTheChosenRoutes()
+        LogisticsLines("HJU_LOCO")
+    End Sub
+
+    <Fact>
+    Public Sub LokdFillsTheChosenRoutes()
+        LogisticsLines("HJU_LOKD")
+    End Sub
+
+    <Fact>
+    Public Sub Qc0FillsTheChosenItemAndCopiesInOkModeOnly()
+        Dim oApp = App(), oForm = OpenScreen("RL_QC0")
+        oApp.ClickMenu("1292")
+        oApp.ChooseFromList(oForm.UniqueID, "Mat1", Chosen("Code", "P1", "Name", "外观", "U_InspeType", "A", "U_IsKeyPro", "Y"), 1, "DetePro")
+        oApp.ChooseFromList(oForm.UniqueID, "Mat1", Chosen("Code", "P2", "Name", "尺寸", "U_InspeType", "B", "U_IsKeyPro", "N"), 2, "DetePro")
+        Dim oMatrix As SAPbouiCOM.Matrix = oForm.Items.Item("Mat1").Specific
+        Assert.Equal(3, oMatrix.RowCount)
+        Assert.Equal("尺寸", Cell(oForm, "Mat1", "DeteName", 2))
+        Assert.True(oMatrix.Columns.Item("IsKeyPro").Cells.Item(1).Specific.Checked)
+        Assert.False(oMatrix.Columns.Item("IsKeyPro").Cells.Item(2).Specific.Checked)
+        oApp.ClickItem(oForm.UniqueID, "Copy")
+        Assert.Equal("请在确定模式下进行此操作!", oApp.StatusBarText)
+        oForm.Close()
+    End Sub
+
+    '其余屏幕经菜单打开, 由各自的类处理; 权限查询需要公司数据库, 状态栏报告
+    <Fact>
+    Public Sub OtherScreensOpenFromTheMenu()
+        Dim oApp = App()
+        For Each sClass As String In {"FI_COST", "HJU_LOCO", "HJU_LOKD", "MMS_OULG", "MMS_PRDC", "MMS_PRIR", "MMS_PROJ", "MMS_TRAC", "RL_PCIR", "RL_PRORG", "RL_QC0", "SCM_RPRE"}
+            Dim oForm = OpenScreen(sClass)
+            Assert.Equal(sClass, oForm.TypeEx)
+            Assert.Equal(sClass, ClassOf(oForm.UniqueID).GetType().Name)
+            oForm.Close()
+        Next
+    End Sub
+End Class

@@ -1,0 +1,243 @@
+'SJ_* 窗体：经插件菜单或父窗体打开，按客户端的操作驱动
+Public Class SjTests
+    '批次设定、销售预测窗体：加行(1292)、批次栏离开时自动加行、确定时删去数量为空的行后需公司数据库
+    '（SJ_OWBA 按数量、其余按批次删空行）
+    <Theory, InlineData("SJ_CRBA", "Batch", 2), InlineData("SJ_OPBA", "Batch", 2), InlineData("SJ_REBA", "Batch", 2), InlineData("SJ_OWBA", "Batch", 1), InlineData("SJ_ORDR", "ShipDate", 1)>
+    Public Sub BatchScreen(ByVal sClass As String, ByVal sCol As String, ByVal iRows As Integer)
+        Dim oForm = OpenScreen(sClass)
+        Dim oMat As SAPbouiCOM.Matrix = oForm.Items.Item("Mat1").Specific
+        Assert.Equal(sClass, ClassOf(oForm.UniqueID).GetType().Name)
+        App().ClickMenu("1292")
+        App().TypeValue(oForm.UniqueID, "Mat1", "B001", 1, sCol)
+        App().TypeValue(oForm.UniqueID, "Mat1", "B002", 2, sCol)
+        Assert.Equal(3, oMat.RowCount)
+        App().TypeValue(oForm.UniqueID, "Mat1", "5", 1, "Qty")
+        Assert.False(App().ClickItem(oForm.UniqueID, "1"))
+        Assert.Equal(iRows, oMat.RowCount)
+        Assert.Equal("B001", oMat.Columns.Item(sCol).Cells.Item(1).Specific.String)
+        Assert.True(App().StatusBarIsError)
+        oForm.Close()
+    End Sub
+
+    '检验记录：由送检数量与合格数量算出不合格数量与合格率（SJ_CRIR 先按条件合格留下不合格 90，再输合格 60 超出送检数量，合格调为 0）
+    <Theory, InlineData("SJ_CRIR", 90, 0), InlineData("SJ_DNJL", 30, 60), InlineData("SJ_ONIR", 30, 60)>
+    Public Sub InspectionQuantities(ByVal sClass As String, ByVal dLQty As Double, ByVal dRate As Double)
+        Dim oForm = OpenScreen(sClass)
+        Dim oHead = oForm.DataSources.DBDataSources.Item("@" & sClass)
+        For Each sItem In {"SQty", "ChkQty"}
+            App().TypeValue(oForm.UniqueID, sItem, "100")
+        Next
+        App().TypeValue(oForm.UniqueID, "GoodQty2", "10")
+        App().TypeValue(oForm.UniqueID, "GoodQty", "60")
+        Assert.Equal(dLQty, CDbl(oHead.GetValue("U_LQty", 0)))
+        Assert.Equal(dRate, CDbl(oHead.GetValue("U_PassRate", 0)))
+        oForm.Close()
+    End Sub
+
+    '选择窗体：按父窗体的方式打开并登记父子关系；查询条件为空时提示（其余查询需公司数据库），关闭时撤销登记
+    <Theory, InlineData("SJ_DNQC", "MMS.出库检验_加载.xml", "SJ_DNQC1", "请录入要查询的客户编码或者包含的客户名称！"),
+        InlineData("SJ_QCPS", "MMS.不合格评审_加载.xml", "SJ_QCPS1", "请录入要查询的客户编码或采购订单编号！"),
+        InlineData("SJ_ONQC", "MMS.库存临期列表.xml", "SJ_ONQC1", "请录入要查询仓库！"),
+        InlineData("SJ_CKCJ", "MMS.重检管理_加载.xml", "SJ_CKCJ_L1", ""), InlineData("SJ_LHWO", "MMS.生产订单排单_选择.xml", "SJ_LHWO1", ""),
+        InlineData("SJ_INSA", "RENVATEC.批次选择.xml", "SJ_LINSA", ""), InlineData("SJ_REPL", "RENVATEC.选择采购订单.xml", "SJ_LREPL", ""),
+        InlineData("SJ_OIGN", "MMS.选择采购订单.xml", "SJ_OIGNL", ""), InlineData("SJ_OINC", "MMS.选择采购订单_OINC.xml", "SJ_OINCL", ""),
+        InlineData("SJ_SCHL", "MMS.核料单_加载.xml", "SJ_SCHL_ADD", ""), InlineData("SJ_WHSC", "MMS.选择仓库数量.xml", "SJ_WHSC1", "")>
+    Public Sub PickerQuery(ByVal sParent As String, ByVal sXml As String, ByVal sClass As String, ByVal sMsg As String)
+        Dim oParent = OpenScreen(sParent)
+        Dim oPicker = PublicClass.PublicFun.FormCreate(App(), GetType(MMS.BaseForm).Assembly.GetManifestResourceStream(sXml), MMS.FormCount)
+        MMS.Form_ModuleHas.Add(oParent.UniqueID, oPicker.UniqueID)
+        MMS.Module_FormModuleHas.Add(oPicker.UniqueID, oParent.UniqueID)
+        App().ClickItem(oPicker.UniqueID, "DataLoad")
+        Assert.Equal(sClass, ClassOf(oPicker.UniqueID).GetType().Name)
+        If sMsg <> "" Then Assert.Equal(sMsg, App().StatusBarText)
+        Assert.True(App().StatusBarIsError)
+        App().CloseForm(oPicker.UniqueID)
+        Assert.False(MMS.Module_FormModuleHas.ContainsKey(oPicker.UniqueID) Or MMS.Form_ModuleHas.ContainsKey(oParent.UniqueID))
+        oParent.Close()
+    End Sub
+    '客户端的发货/收货单（720/721）上的按钮：仅添加模式下打开发货/收货申请清单，并登记父子关系
+    <Theory, InlineData("720", "Out", "SJ_TOIGE1"), InlineData("721", "In", "SJ_TOIGN1")>
+    Public Sub RequestListFromClientDocument(ByVal sFormType As String, ByVal sButton As String, ByVal sPicker As String)
+        Dim oDoc = App().OpenSystemForm(sFormType)
+        oDoc.Items.Add(sButton, SAPbouiCOM.BoFormItemTypes.it_BUTTON)
+        App().ClickItem(oDoc.UniqueID, sButton)
+        Assert.Equal("请在添加模式下操作!", App().StatusBarText)
+        App().ClickMenu("1282")
+        App().ClickItem(oDoc.UniqueID, sButton)
+        Dim oList = App().Forms.ActiveForm
+        Assert.Equal(sPicker, ClassOf(oList.UniqueID).GetType().Name)
+        Assert.Equal(oList.UniqueID, MMS.Form_ModuleHas(oDoc.UniqueID))
+        App().CloseForm(oList.UniqueID)
+        Assert.False(MMS.Form_ModuleHas.ContainsKey(oDoc.UniqueID))
+        oDoc.Close()
+    End Sub
+
+    '保养登记：选择保养内容按钮打开选择窗体并带入设备代码；未选行时选择给出提示
+    <Fact>
+    Public Sub MaintenancePicksContent()
+        Dim oForm = OpenScreen("SJ_MAIN")
+        App().TypeValue(oForm.UniqueID, "Code", "EQ-01")
+        App().ClickItem(oForm.UniqueID, "Copy")
+        Dim oPick = App().Forms.ActiveForm
+        Assert.Equal("SJ_LMAIN", ClassOf(oPick.UniqueID).GetType().Name)
+        Assert.Equal("EQ-01", oPick.Items.Item("Code").Specific.String)
+        App().ClickItem(oPick.UniqueID, "Select")
+        Assert.Equal("请选择数据!", App().StatusBarText)
+        App().CloseForm(oPick.UniqueID)
+        oForm.Close()
+    End Sub
+    '父窗体按钮打开选择窗体：先犯一个可检查的错（缺供应商，或不在添加模式），再按父窗体的方式打开并登记父子关系、带入条件
+    <Theory, InlineData("SJ_DNQC", "CopyFrom", "SJ_DNQC1", "请选择供应商!", "CardCode"), InlineData("SJ_REPL", "DataLoad", "SJ_LREPL", "请选择供应商!", "CardCode"),
+        InlineData("SJ_OIGN", "DataLoad", "SJ_OIGNL", "请选择供应商!", "CardCode"), InlineData("SJ_OINC", "DataLoad", "SJ_OINCL", "请选择供应商!", "CardCode"),
+        InlineData("SJ_QCPS", "CopyFrom", "SJ_QCPS1", "请在添加模式下操作!", "CardCode"), InlineData("SJ_ONQC", "CopyFrom", "SJ_ONQC1", "请在添加模式下操作!", "ChkType"),
+        InlineData("SJ_CKCJ", "DataLoad", "SJ_CKCJ_L1", "请在添加模式下操作!", ""), InlineData("SJ_LHWO", "Copy", "SJ_LHWO1", "请在添加模式下执行此操作！", ""),
+        InlineData("SJ_INSA", "DataLoad", "SJ_LINSA", "请在添加模式下操作!", ""), InlineData("SJ_SCHL", "CopyFrom", "SJ_SCHL_ADD", "请在添加模式下操作!", ""),
+        InlineData("SJ_WHSC", "DataLoad", "SJ_WHSC1", "请在添加模式下操作!", "")>
+    Public Sub ParentOpensPicker(ByVal sClass As String, ByVal sButton As String, ByVal sPicker As String, ByVal sMsg As String, ByVal sKey As String)
+        Dim oForm = OpenScreen(sClass)
+        Dim bCard = sMsg = "请选择供应商!"
+        If Not bCard Then oForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
+        App().ClickItem(oForm.UniqueID, sButton)
+        Assert.Equal(sMsg, App().StatusBarText)
+        Assert.False(MMS.Form_ModuleHas.ContainsKey(oForm.UniqueID))
+        oForm.Mode = SAPbouiCOM.BoFormMode.fm_ADD_MODE
+        If sKey = "ChkType" Then App().SelectCombo(oForm.UniqueID, sKey, "B") Else If sKey <> "" Then App().TypeValue(oForm.UniqueID, sKey, "C001")
+        App().ClickItem(oForm.UniqueID, sButton)
+        Dim oPick = App().Forms.Item(MMS.Form_ModuleHas(oForm.UniqueID))
+        Assert.Equal(sPicker, ClassOf(oPick.UniqueID).GetType().Name)
+        If sKey <> "" Then Assert.Equal(If(sKey = "ChkType", "B", "C001"), oPick.Items.Item(sKey).Specific.Value)
+        App().CloseForm(oPick.UniqueID)
+        oForm.Close()
+    End Sub
+
+    '收货申请（按父窗体的收货类型）：已收货完成（A）时打开选择窗体后提示
+    <Fact>
+    Public Sub ReceiptDoneWarnsOnLoad()
+        Dim oForm = OpenScreen("SJ_OIGN")
+        App().TypeValue(oForm.UniqueID, "CardCode", "V01")
+        App().SelectCombo(oForm.UniqueID, "PostType", "A")
+        App().ClickItem(oForm.UniqueID, "DataLoad")
+        Assert.Equal("已经收货完成不能,执行此操作!", App().StatusBarText)
+        App().CloseForm(MMS.Form_ModuleHas(oForm.UniqueID))
+        oForm.Close()
+    End Sub
+
+    '发货申请、生产收货申请：保存前删去空行，剩一行缺仓库时提示；生产收货申请的类型 A 隐藏按钮并锁定明细
+    <Theory, InlineData("SJ_OIGE", "WhsCode", "请选择明细行-仓库信息!"), InlineData("SJ_BCPS", "WareCode", "第[1]行仓不能为空!")>
+    Public Sub RequestNeedsWarehouse(ByVal sClass As String, ByVal sWhsCol As String, ByVal sMsg As String)
+        Dim oForm = OpenScreen(sClass)
+        Dim oMat As SAPbouiCOM.Matrix = oForm.Items.Item("Mat1").Specific
+        If sClass = "SJ_BCPS" Then
+            App().SelectCombo(oForm.UniqueID, "DocType", "A")
+            Assert.False(oForm.Items.Item("1").Visible Or oForm.Items.Item("Mat1").Enabled)
+            App().SelectCombo(oForm.UniqueID, "DocType", "D")
+        Else
+            App().ClickMenu("1292")
+        End If
+        App().TypeValue(oForm.UniqueID, "Mat1", "A001", 1, "ItemCode")
+        App().ClickMenu("1292")
+        Assert.Equal(2, oMat.RowCount)
+        Assert.False(App().ClickItem(oForm.UniqueID, "1"))
+        Assert.Equal(sMsg, App().StatusBarText)
+        Assert.Equal(1, oMat.RowCount)
+        App().TypeValue(oForm.UniqueID, "Mat1", "W01", 1, sWhsCol)
+        Assert.False(App().ClickItem(oForm.UniqueID, "1"))
+        Assert.NotEqual(sMsg, App().StatusBarText)
+        oForm.Close()
+    End Sub
+
+    '裁切计划：计算按钮删去空行，逐行算出 数量=片数×每片数，利用率=数量/母卷数，面积=数量×宽度
+    <Fact>
+    Public Sub CuttingPlanCount()
+        Dim oForm = OpenScreen("SJ_CROP")
+        Dim oMat As SAPbouiCOM.Matrix = oForm.Items.Item("Mat2").Specific
+        App().ClickMenu("1292")
+        For r = 1 To 2
+            App().TypeValue(oForm.UniqueID, "Mat2", "M" & r, r, "MatCode")
+            App().TypeValue(oForm.UniqueID, "Mat2", CStr(r + 1), r, "PQty")
+            For Each c In {"MQty", "MJQty", "CQKD"}
+                App().TypeValue(oForm.UniqueID, "Mat2", "4", r, c)
+            Next
+        Next
+        Assert.Equal(3, oMat.RowCount)
+        App().ClickItem(oForm.UniqueID, "Count")
+        Dim oDS = oForm.DataSources.DBDataSources.Item("@SJ_CROP2")
+        Assert.Equal(2, oMat.RowCount)
+        Assert.Equal({8.0, 2.0, 32.0, 12.0}, {CDbl(oDS.GetValue("U_Count", 0)), CDbl(oDS.GetValue("U_Rate", 0)), CDbl(oDS.GetValue("U_Area", 0)), CDbl(oDS.GetValue("U_Count", 1))})
+        oForm.Close()
+    End Sub
+
+    '外箱标签、产品标签：新增时带出制单人与当天日期；未确认时不能发送打印
+    <Theory, InlineData("SJ_PLOI"), InlineData("SJ_PLOT")>
+    Public Sub LabelDefaults(ByVal sClass As String)
+        Dim oForm = OpenScreen(sClass)
+        App().ClickMenu("1282")
+        Assert.Equal(Today.ToString("yyyyMMdd"), oForm.Items.Item("Date").Specific.String)
+        Assert.Equal("manager", oForm.Items.Item("User").Specific.String)
+        App().ClickItem(oForm.UniqueID, "Create")
+        Assert.Equal("请在确认模式下操作!", App().StatusBarText)
+        oForm.Close()
+    End Sub
+
+    '临时信用额度：保存须有客户；审批须在确定模式，且额度、客户不能为空
+    <Fact>
+    Public Sub CreditApprovalChecks()
+        Dim oForm = OpenScreen("SJ_TEMCR")
+        Assert.False(App().ClickItem(oForm.UniqueID, "1"))
+        Assert.Equal("请选择授信客户代码!", App().StatusBarText)
+        App().ClickItem(oForm.UniqueID, "Approval")
+        Assert.Equal("请在确定模式下操作！", App().StatusBarText)
+        oForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
+        App().ClickItem(oForm.UniqueID, "Approval")
+        Assert.Equal("临时授信额度不能为空，请检查！", App().StatusBarText)
+        oForm.DataSources.DBDataSources.Item("@SJ_TEMCR").SetValue("U_Temcrel", 0, "5000")
+        App().ClickItem(oForm.UniqueID, "Approval")
+        Assert.Equal("客户编号不能为空，请检查！", App().StatusBarText)
+        oForm.Close()
+    End Sub
+
+    '项目核算：项目代码为空不能保存；载入后仅驳回（R）状态可改表头
+    <Fact>
+    Public Sub ProjectLocksUnlessRejected()
+        Dim oForm = OpenScreen("SJ_PRAT")
+        Assert.False(App().ClickItem(oForm.UniqueID, "1"))
+        Assert.Equal("不允许添加空数据!", App().StatusBarText)
+        Dim oDS = oForm.DataSources.DBDataSources.Item("@SJ_MMSPRAT")
+        For Each s In {"Y", "R"}
+            oDS.SetValue("U_WddStatus", 0, s)
+            App().RaiseFormData(oForm.UniqueID, SAPbouiCOM.BoEventTypes.et_FORM_DATA_LOAD)
+            Assert.Equal(s = "R", oForm.Items.Item("PratCode").Enabled And oForm.Items.Item("CardCode").Enabled)
+        Next
+        oForm.Close()
+    End Sub
+
+    '裁切计划设定：确认须在确定模式；加行后保存前删去空的物料行，添加需公司数据库
+    <Fact>
+    Public Sub CutSettingDropsEmptyRows()
+        Dim oForm = OpenScreen("SJ_SFXD")
+        Dim oMat As SAPbouiCOM.Matrix = oForm.Items.Item("Mat2").Specific
+        App().ClickItem(oForm.UniqueID, "App")
+        Assert.Equal("请在确定模式下执行此操作！", App().StatusBarText)
+        App().ClickMenu("1292")
+        For r = 1 To 2
+            App().TypeValue(oForm.UniqueID, "Mat2", "M" & r, r, "MatCode")
+            App().ClickMenu("1292")
+        Next
+        Assert.Equal(3, oMat.RowCount)
+        Assert.False(App().ClickItem(oForm.UniqueID, "1"))
+        Assert.Equal(2, oMat.RowCount)
+        Assert.True(App().StatusBarIsError)
+        oForm.Close()
+    End Sub
+
+    '采购订单交期：查询需公司数据库，失败显示在状态栏，表格不变
+    <Fact>
+    Public Sub DeliveryDateQueryReportsFailure()
+        Dim oForm = OpenScreen("SJ_ORDRL")
+        App().TypeValue(oForm.UniqueID, "PO", "15")
+        App().ClickItem(oForm.UniqueID, "Find")
+        Assert.True(App().StatusBarIsError)
+        Assert.Equal(0, CType(oForm.Items.Item("Grid").Specific, SAPbouiCOM.Grid).Rows.Count)
+        oForm.Close()
+    End Sub
+End Class
