@@ -52,7 +52,7 @@ Public Class MMS_TRAC
                             Dim sSQL As String
                             sSQL = "SELECT  [OriginNum]  FROM [dbo].[OWOR] " & _
                                      " where  [DocNum]='" & Replace(sSJ_Order_DocEntry, "'", "''") & "'"
-                            PublicClass.PublicFun.RecordSet(sSQL, GlobalObject.Connection, "")
+                            GlobalObject.RecordSet = PublicClass.PublicFun.RecordSet(sSQL, GlobalObject.Connection, "")
                             ' The OriginNum of the production order becomes the sales order number
                             ' used by every query below. If no row comes back, the exception lands
                             ' in the empty Catch and no tab is refreshed.

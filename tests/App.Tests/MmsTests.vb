@@ -322,7 +322,7 @@ Public Class MmsTests
     '物流合同与报价: 选择的线路填入本行并留一空行; 关闭单据须在确定模式
     Private Sub LogisticsLines(ByVal sClass As String)
         Dim oApp = App(), oForm = OpenScreen(sClass)
-        oApp.ClickMenu("1282")
+        oApp.ClickMenu("1281") : oApp.ClickMenu("1282") '新单据: 一空行
         oApp.ChooseFromList(oForm.UniqueID, "Mat", Chosen("Code", "L1", "U_LodsProv", "广东", "U_LodsCity", "深圳", "U_LodsCont", "CN"), 1, "LomkCode")
         oApp.ChooseFromList(oForm.UniqueID, "Mat", Chosen("Code", "L2", "U_LodsProv", "江苏", "U_LodsCity", "苏州", "U_LodsCont", "CN"), 2, "LomkCode")
         Assert.Equal(3, oForm.Items.Item("Mat").Specific.RowCount)
@@ -356,6 +356,81 @@ Public Class MmsTests
         Assert.False(oMatrix.Columns.Item("IsKeyPro").Cells.Item(2).Specific.Checked)
         oApp.ClickItem(oForm.UniqueID, "Copy")
         Assert.Equal("请在确定模式下进行此操作!", oApp.StatusBarText)
+        oForm.Close()
+    End Sub
+
+    <Fact>
+    Public Sub TracSwitchesPanesAndSwallowsTheQueryFailure()
+        Dim oApp = App(), oForm = OpenScreen("MMS_TRAC")
+        oApp.ClickItem(oForm.UniqueID, "hl3")
+        Assert.Equal(3, oForm.PaneLevel)
+        oApp.ClickItem(oForm.UniqueID, "hl2")
+        Assert.Equal(2, oForm.PaneLevel)
+        oApp.ClickItem(oForm.UniqueID, "Item2")
+        oApp.TypeValue(oForm.UniqueID, "SJ_WDOC", "1001")
+        oApp.SetStatusBarMessage("")
+        oApp.ClickItem(oForm.UniqueID, "BTN_QRY") '查询失败不报告 (空的 Catch)
+        Assert.Equal("", oApp.StatusBarText)
+        oForm.Close()
+    End Sub
+
+    <Fact>
+    Public Sub FiCostLoadNeedsAPlannedDocumentAndAPeriod()
+        Dim oApp = App(), oForm = OpenScreen("FI_COST")
+        oApp.ClickItem(oForm.UniqueID, "DataLoad")
+        Assert.Equal("只有计划状态的单据才可以进行此操作!", oApp.StatusBarText)
+        oApp.SelectCombo(oForm.UniqueID, "Status", "P")
+        oApp.ClickItem(oForm.UniqueID, "DataLoad")
+        Assert.Equal("请选选择要核算的会计期间，字段 -[期间]!", oApp.StatusBarText)
+        oApp.TypeValue(oForm.UniqueID, "PostPerd", "2024-01")
+        UseDI()
+        oApp.ClickItem(oForm.UniqueID, "DataLoad")
+        Assert.StartsWith("计算失败！", oApp.StatusBarText) '费用计算的存储过程需要公司数据库
+        oApp.ClickItem(oForm.UniqueID, "Operation")
+        Assert.Equal("请在确定模式下操作!", oApp.StatusBarText)
+        oForm.Close()
+    End Sub
+
+    '检验记录: 合格/不合格数量互相调整; 复制从打开订单列表, 列表关闭时解除父子关系
+    Private Function InspectionRecord(ByVal sClass As String, ByVal sListClass As String) As SAPbouiCOM.Form
+        Dim oApp = App(), oForm = OpenScreen(sClass)
+        oApp.TypeValue(oForm.UniqueID, "SQty", "100")
+        oApp.TypeValue(oForm.UniqueID, "ChkQty", "100")
+        oApp.TypeValue(oForm.UniqueID, "GoodQty", "80")
+        oApp.TypeValue(oForm.UniqueID, "GoodQty2", "30")
+        oApp.ClickItem(oForm.UniqueID, "CopyFrom")
+        Dim oList = oApp.Forms.ActiveForm
+        Assert.Equal(sListClass, oList.TypeEx)
+        Assert.True(GlobalObject.Form_ModuleHas.ContainsKey(oForm.UniqueID))
+        oApp.CloseForm(oList.UniqueID)
+        Assert.False(GlobalObject.Form_ModuleHas.ContainsKey(oForm.UniqueID))
+        Return oForm
+    End Function
+
+    Private Function Num(ByVal oForm As SAPbouiCOM.Form, ByVal sItem As String) As Double
+        Return CDbl(oForm.Items.Item(sItem).Specific.String)
+    End Function
+
+    <Fact>
+    Public Sub OulgCutsTheGoodQuantityBackToTheSample()
+        Dim oForm = InspectionRecord("MMS_OULG", "MMS_PRIR")
+        Assert.Equal({50.0, 30.0, 20.0, 50.0, 80.0}, {Num(oForm, "GoodQty"), Num(oForm, "GoodQty2"), Num(oForm, "LQty"), Num(oForm, "PassRate"), Num(oForm, "ComQty")})
+        Assert.Equal("合格总数量超出了送检数量,已自动调整!", App().StatusBarText)
+        oForm.Close()
+    End Sub
+
+    <Fact>
+    Public Sub PrirMovesTheRejectsIntoBothGoodQuantities()
+        Dim oApp = App(), oForm = InspectionRecord("MMS_PRIR", "MMS_PRIR")
+        oApp.TypeValue(oForm.UniqueID, "LQty", "60")
+        Assert.Equal({10.0, 30.0, 10.0, 40.0}, {Num(oForm, "GoodQty"), Num(oForm, "GoodQty2"), Num(oForm, "PassRate"), Num(oForm, "ComQty")})
+        oForm.Close()
+    End Sub
+
+    <Fact>
+    Public Sub PcirTakesTheRejectsFromTheSample()
+        Dim oForm = InspectionRecord("RL_PCIR", "RL_PCIR")
+        Assert.Equal({-10.0, 80.0}, {Num(oForm, "LQty"), Num(oForm, "PassRate")})
         oForm.Close()
     End Sub
 

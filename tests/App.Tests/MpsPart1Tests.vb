@@ -97,4 +97,148 @@ Public Class MpsPart1Tests
         Assert.False(GlobalObject.Form_ModuleHas.ContainsKey(f.UniqueID))
         Assert.True(App().ClickItem(f.UniqueID, "CardName"))
     End Sub
+
+    <Fact>
+    Public Sub OURT_SaveChecksEachRow()
+        Dim f As SAPbouiCOM.Form = OpenScreen("MPS_OURT")
+        Dim m As SAPbouiCOM.Matrix = f.Items.Item("Mat1").Specific
+        Assert.False(App().ClickItem(f.UniqueID, "1"))
+        Assert.Equal("不允许添加空数据!", App().StatusBarText)
+        m.AddRow(2)
+        For i As Integer = 1 To 2
+            App().TypeValue(f.UniqueID, "Mat1", "M0" & i, i, "ItemCode")
+        Next
+        App().TypeValue(f.UniqueID, "Mat1", "PD01", 1, "PchkDoc")
+        App().TypeValue(f.UniqueID, "Mat1", "1", 1, "PchkLine")
+        Assert.False(App().ClickItem(f.UniqueID, "1"))
+        Assert.Equal("第[2]行采购订单不能为空!", App().StatusBarText)
+    End Sub
+
+    <Fact>
+    Public Sub OURT_SJ_PickerTakesSupplierAndChecksFilters()
+        Dim f As SAPbouiCOM.Form = OpenScreen("MPS_OURT")
+        App().TypeValue(f.UniqueID, "CardCode", "V001")
+        Dim p As SAPbouiCOM.Form = OpenPickerFrom(f, "CopyFrom")
+        Assert.Equal("MPS_OURT_SJ", p.TypeEx)
+        Assert.Equal("S", p.DataSources.UserDataSources.Item("Type").Value)
+        Assert.Equal("V001", p.Items.Item("CardCode").Specific.String)
+        App().TypeValue(p.UniqueID, "CardCode", "")
+        App().ClickItem(p.UniqueID, "DataLoad")
+        Assert.Equal("请录入要查询的客户编码或采购订单编号！", App().StatusBarText)
+        App().ClickItem(p.UniqueID, "Select")
+        Assert.Equal("客户编码不能为空，请重新查询数据！", App().StatusBarText)
+        App().CloseForm(p.UniqueID)
+        Assert.False(GlobalObject.Form_ModuleHas.ContainsKey(f.UniqueID))
+    End Sub
+
+    <Fact>
+    Public Sub FBAK_SaveNeedsReportTypeAndShift()
+        Dim f As SAPbouiCOM.Form = OpenScreen("MPS_FBAK")
+        Dim m As SAPbouiCOM.Matrix = f.Items.Item("Mat").Specific
+        Assert.False(App().ClickItem(f.UniqueID, "1"))
+        Assert.Equal("报工类型缺失，请检查数据或者重新添加引用数据报工!", App().StatusBarText)
+        App().SelectCombo(f.UniqueID, "RepotType", "A")
+        m.AddRow(2)
+        App().TypeValue(f.UniqueID, "Mat", "101", 1, "SGDoc")
+        App().TypeValue(f.UniqueID, "Mat", "102", 2, "SGDoc")
+        App().TypeValue(f.UniqueID, "Mat", "D1", 1, "Shift")
+        App().TypeValue(f.UniqueID, "Mat", "0", 1, "STime")
+        Assert.False(App().ClickItem(f.UniqueID, "1"))
+        Assert.Equal("施工单【101】  标准单件工时缺失!", App().StatusBarText)
+    End Sub
+
+    <Fact>
+    Public Sub LFBAK_PickerFromDataLoadNeedsRows()
+        Dim f As SAPbouiCOM.Form = OpenScreen("MPS_FBAK")
+        App().SelectCombo(f.UniqueID, "RepotType", "B")
+        Dim p As SAPbouiCOM.Form = OpenPickerFrom(f, "DataLoad")
+        Assert.Equal("MPS_LFBAK", p.TypeEx)
+        App().ClickItem(p.UniqueID, "Select")
+        Assert.Equal("请选择数据!", App().StatusBarText)
+        App().TypeValue(p.UniqueID, "SGDoc", "101")
+        App().ClickItem(p.UniqueID, "DataLoad") '查询需要公司数据库，失败时网格为空
+        Assert.Equal(0, CType(p.Items.Item("Grid").Specific, SAPbouiCOM.Grid).DataTable.Rows.Count)
+        App().CloseForm(p.UniqueID)
+        Assert.False(GlobalObject.Form_ModuleHas.ContainsKey(f.UniqueID))
+    End Sub
+
+    <Fact>
+    Public Sub DSPH_ReportPaneNeedsLoadedOrder()
+        Dim f As SAPbouiCOM.Form = OpenScreen("MPS_DSPH")
+        Assert.Equal(SAPbouiCOM.BoFormMode.fm_FIND_MODE, f.Mode)
+        App().ClickItem(f.UniqueID, "F2")
+        Assert.Equal(2, f.PaneLevel)
+        Assert.False(f.Items.Item("G2").Visible)
+        Assert.Equal(175, f.Items.Item("G1").Height)
+        Assert.Equal("请导航或查找至有效单据进行此项操作!", App().StatusBarText)
+        App().ClickItem(f.UniqueID, "F1")
+        Assert.Equal(1, f.PaneLevel)
+    End Sub
+
+    <Fact>
+    Public Sub OUDE_SaveNeedsDueDateAndRows()
+        Dim f As SAPbouiCOM.Form = OpenScreen("MPS_OUDE")
+        Assert.False(App().ClickItem(f.UniqueID, "1"))
+        Assert.Equal("缺少交货日期： 字段 【交货日期】！", App().StatusBarText)
+        App().SelectCombo(f.UniqueID, "OutType", "B")
+        Assert.False(f.Items.Item("FromSGDoc").Enabled)
+        Assert.True(f.Items.Item("FromOutRe").Enabled)
+        App().TypeValue(f.UniqueID, "DocDueDate", "20240131")
+        Assert.False(App().ClickItem(f.UniqueID, "1"))
+        Assert.Equal("不允许添加空数据！", App().StatusBarText)
+    End Sub
+
+    <Fact>
+    Public Sub OUDE1_OrderPickerGetsSupplier()
+        Dim f As SAPbouiCOM.Form = OpenScreen("MPS_OUDE")
+        App().TypeValue(f.UniqueID, "CardCode", "V003")
+        App().SelectCombo(f.UniqueID, "OutType", "A")
+        Dim p As SAPbouiCOM.Form = OpenPickerFrom(f, "FromSGDoc")
+        Assert.Equal("MPS_OUDE1", p.TypeEx)
+        Assert.Equal("V003", p.DataSources.UserDataSources.Item("CardCode").Value)
+        App().ClickItem(p.UniqueID, "Select")
+        Assert.Equal("请选择数据!", App().StatusBarText)
+        App().CloseForm(p.UniqueID)
+        Assert.False(GlobalObject.Form_ModuleHas.ContainsKey(f.UniqueID))
+    End Sub
+
+    <Fact>
+    Public Sub OUDE2_ReceiptPickerForRework()
+        Dim f As SAPbouiCOM.Form = OpenScreen("MPS_OUDE")
+        App().SelectCombo(f.UniqueID, "OutType", "B")
+        Dim p As SAPbouiCOM.Form = OpenPickerFrom(f, "FromOutRe")
+        Assert.Equal("MPS_OUDE2", p.TypeEx)
+        App().ClickItem(p.UniqueID, "Select")
+        Assert.Equal("请选择数据!", App().StatusBarText)
+        Assert.False(App().ClickItem(f.UniqueID, "CardName")) '选择窗体打开时父窗体不可操作
+    End Sub
+
+    <Fact>
+    Public Sub OURE_CopyFromNeedsSupplier()
+        Dim f As SAPbouiCOM.Form = OpenScreen("MPS_OURE")
+        App().ClickItem(f.UniqueID, "FromZCOut")
+        Assert.Equal("请选择供应商编码！", App().StatusBarText)
+        Assert.Equal(f.UniqueID, App().Forms.ActiveForm.UniqueID)
+    End Sub
+
+    <Fact>
+    Public Sub OURE1_NormalShipmentPicker()
+        Dim f As SAPbouiCOM.Form = OpenScreen("MPS_OURE")
+        App().TypeValue(f.UniqueID, "CardCode", "V004")
+        Dim p As SAPbouiCOM.Form = OpenPickerFrom(f, "FromZCOut")
+        Assert.Equal("MPS_OURE1", p.TypeEx)
+        Assert.Equal("V004", p.Items.Item("CardCode").Specific.String)
+        App().ClickItem(p.UniqueID, "Select")
+        Assert.Equal("请选择数据!", App().StatusBarText)
+    End Sub
+
+    <Fact>
+    Public Sub OURE2_ReworkShipmentPicker()
+        Dim f As SAPbouiCOM.Form = OpenScreen("MPS_OURE")
+        App().TypeValue(f.UniqueID, "CardCode", "V005")
+        Dim p As SAPbouiCOM.Form = OpenPickerFrom(f, "FromFXOut")
+        Assert.Equal("MPS_OURE2", p.TypeEx)
+        App().ClickItem(p.UniqueID, "Select")
+        Assert.Equal("请选择数据!", App().StatusBarText)
+    End Sub
 End Class

@@ -77,4 +77,191 @@ Public Class MrpTests
         Assert.Equal("", oDT.GetValue("更新物料", 0))
         Assert.False(MMS.Form_ModuleHas.ContainsKey(oParent.UniqueID))
     End Sub
+
+    <Fact>
+    Public Sub BOMV_AddModeSetsUserAndSaveNeedsVersion()
+        Dim a = App()
+        OpenScreen("MRP_BOMV")  '菜单打开时按公司数据库的自定义字段补列：此处报错
+        Assert.True(a.StatusBarIsError)
+        Dim f = Pick("MMS.BOM版本管理.xml")
+        a.ClickMenu("1282")
+        Assert.Equal("manager", f.Items.Item("User").Specific.String)
+        Assert.False(f.Items.Item("Approve").Visible)
+        Assert.False(a.ClickItem(f.UniqueID, "1"))
+        Assert.Equal("请维护BOM版本号!", a.StatusBarText)
+        Assert.Equal(SAPbouiCOM.BoFormMode.fm_ADD_MODE, f.Mode)
+    End Sub
+
+    <Fact>
+    Public Sub BOMT_TreeFormUnlinksFromParentOnClose()
+        Dim a = App()
+        Dim f = Pick("MMS.BOM版本管理.xml")
+        a.TypeValue(f.UniqueID, "PrdCode", "P100")
+        a.ClickItem(f.UniqueID, "BomTree")
+        Dim t = a.Forms.Item(MMS.Form_ModuleHas(f.UniqueID).ToString)
+        Assert.Equal("MRP_BOMT", t.TypeEx)
+        Assert.True(a.StatusBarIsError)  'SJ_BOMlist 需公司数据库
+        a.CloseForm(t.UniqueID)
+        Assert.False(MMS.Form_ModuleHas.ContainsKey(f.UniqueID))
+        Assert.False(MMS.Module_FormModuleHas.ContainsKey(t.UniqueID))
+    End Sub
+
+    <Fact>
+    Public Sub COST_StepsRunToTheEndAndReturn()
+        Dim f = OpenScreen("MRP_COST"), a = App()
+        a.ClickItem(f.UniqueID, "Next")
+        Assert.Equal(2, f.PaneLevel)
+        Assert.True(f.Items.Item("110").Visible)
+        Assert.Equal("成本核算结束！", f.Items.Item("StepDes").Specific.Caption)
+        a.ClickItem(f.UniqueID, "Return")
+        Assert.Equal(1, f.PaneLevel)
+    End Sub
+
+    <Fact>
+    Public Sub ECNC_LoadOpensPickerAndLECNC_ChosenBomFillsHeader()
+        Dim a = App()
+        Dim f = Pick("MMS.ECN变更申请.xml")
+        a.ClickItem(f.UniqueID, "DataLoad2")
+        Dim p = a.Forms.ActiveForm
+        Assert.Equal("MRP_LECNC", p.TypeEx)
+        Assert.Equal("W", p.Items.Item("SelectCr").Specific.String)
+        Assert.Equal(2, p.PaneLevel)
+        Assert.Equal(p.UniqueID, MMS.Form_ModuleHas(f.UniqueID))
+        Rows(p, "Grid", "N|N", "P1|P2", "产品一|产品二", "V1|V2", "P|S", "A|Q", "20240101|20240201")
+        a.ClickItem(p.UniqueID, "Grid", 1)
+        a.ClickItem(p.UniqueID, "Select")
+        Dim oH = f.DataSources.DBDataSources.Item("@SJ_MMS010H")
+        Assert.Equal("P2", oH.GetValue("U_PrdCode", 0))
+        Assert.Equal("V2", oH.GetValue("U_BOMCode", 0))
+        Assert.Equal("Q", oH.GetValue("U_CType", 0))
+        Assert.Equal("W", oH.GetValue("U_FMemo", 0))
+    End Sub
+
+    <Fact>
+    Public Sub ECNU_TypeSwitchesOrderFilters()
+        Dim f = OpenScreen("MRP_ECNU"), a = App()
+        a.SelectCombo(f.UniqueID, "ECNType", "S")
+        Assert.True(f.Items.Item("OWORNO").Enabled)
+        a.SelectCombo(f.UniqueID, "ECNType", "W")
+        Assert.False(f.Items.Item("OWORNO").Enabled)
+        Assert.False(f.Items.Item("ECNDr").Enabled)
+        Assert.Equal("N", f.DataSources.UserDataSources.Item("ECNDr").Value)
+    End Sub
+
+    <Fact>
+    Public Sub LHWO_UpdateWithoutChoiceOnlyRefreshes()
+        Dim f = OpenScreen("MRP_LHWO"), a = App()
+        Rows(f, "Grid", "N|N", "11|12", "A1|A2", "甲|乙", "|", "2401|2402")
+        a.ClickItem(f.UniqueID, "Lock")
+        Assert.Equal("更新完毕!", a.MessageBoxes.Single())
+        Assert.True(a.StatusBarIsError)  '重新查询需公司数据库
+    End Sub
+
+    <Fact>
+    Public Sub PRCE_CloseWithoutChoiceOnlyRefreshes()
+        Dim f = OpenScreen("MRP_PRCE"), a = App()
+        Rows(f, "Grid", "N|N", "5|6", "1|1", "PJ|PJ", "B1|B2", "乙|丙")
+        a.ClickItem(f.UniqueID, "Lock")
+        Assert.Equal("关闭完毕!", a.MessageBoxes.Single())
+        a.ClickItem(f.UniqueID, "DataLoad")
+        Assert.True(a.StatusBarIsError)
+    End Sub
+
+    <Fact>
+    Public Sub REWP_ConfirmWithoutChoiceOnlyRefreshes()
+        Dim f = OpenScreen("MRP_REWP"), a = App()
+        Rows(f, "Grid", "N|N", "7|8", "0|1", "C1|C2", "丁|戊", "3|4", "|", "20240301|20240302", "|")
+        a.ClickItem(f.UniqueID, "Lock")
+        Assert.Equal("交期确认完毕!", a.MessageBoxes.Single())
+    End Sub
+
+    <Fact>
+    Public Sub WORE_SalesDateNeedsNewDateToUpdate()
+        Dim f = OpenScreen("MRP_WORE"), a = App()
+        a.SelectCombo(f.UniqueID, "FindType", "C")
+        Rows(f, "Grid", "Y|N", "7|8", "0|1", "C1|C2", "丁|戊", "3|4", "|20240405", "|", "|")
+        a.ClickItem(f.UniqueID, "Lock")
+        Assert.Equal("交期确认完毕!", a.MessageBoxes.Single())
+        Assert.True(a.StatusBarIsError)
+    End Sub
+
+    <Fact>
+    Public Sub PURA_AddModeSetsUserDateAndRows()
+        Dim f = OpenScreen("MRP_PURA"), a = App()
+        a.ClickMenu("1282")
+        Assert.Equal("manager", f.Items.Item("User").Specific.String)
+        Assert.Equal(Today.ToString("yyyyMMdd"), f.Items.Item("Date").Specific.String)
+        Assert.Equal(1, f.Items.Item("Mat2").Specific.RowCount)
+        Assert.True(f.Items.Item("ChkApp").Enabled)
+    End Sub
+
+    <Fact>
+    Public Sub PSAL_ClosingUnlinksParent()
+        Dim f = Pick("MMS.委外供应商指定.xml")
+        MMS.Form_ModuleHas("PRDA_X") = f.UniqueID
+        MMS.Module_FormModuleHas(f.UniqueID) = "PRDA_X"
+        App().CloseForm(f.UniqueID)
+        Assert.False(MMS.Form_ModuleHas.ContainsKey("PRDA_X"))
+        Assert.False(MMS.Module_FormModuleHas.ContainsKey(f.UniqueID))
+    End Sub
+
+    <Fact>
+    Public Sub MJLY_ConfirmApprovesAndSaves()
+        Dim f = OpenScreen("MRP_MJLY"), a = App()
+        a.ClickItem(f.UniqueID, "Confirm")
+        Assert.Equal("Y", f.DataSources.DBDataSources.Item("@SJ_MMSMJLY").GetValue("U_Status", 0))
+        Assert.Equal(SAPbouiCOM.BoFormMode.fm_UPDATE_MODE, f.Mode)
+        Assert.True(a.StatusBarIsError)  '更新单据需公司数据库
+    End Sub
+
+    <Fact>
+    Public Sub MJRK_LoadOpensLoanListAndMJRK_OK_FillsLines()
+        Dim f = OpenScreen("MRP_MJRK"), a = App()
+        a.ClickItem(f.UniqueID, "DataLoad")
+        Dim p = a.Forms.ActiveForm
+        Assert.Equal("MRP_MJRK_OK", p.TypeEx)
+        Rows(p, "Grid", "L1|L1|L2", "1|2|1", "T1|T2|T3", "刀具|夹具|量具", "2|1|5", "K1|K2|K3")
+        a.ClickItem(p.UniqueID, "Grid", 0)
+        p.Items.Item("Grid").Specific.Rows.SelectedRows.Add(2)
+        a.ClickItem(p.UniqueID, "Select")
+        Dim oL = f.DataSources.DBDataSources.Item("@SJ_MMSMJRK1")
+        Assert.Equal(2, f.Items.Item("Mat1").Specific.RowCount)
+        Assert.Equal("T3", oL.GetValue("U_ItemCode", 1))
+        Assert.Equal("L2", oL.GetValue("U_MJLYDoc", 1))
+    End Sub
+
+    <Fact>
+    Public Sub WOTR_LoadNeedsTeamThenLWOTR_NeedsChoice()
+        Dim f = OpenScreen("MRP_WOTR"), a = App()
+        a.SelectCombo(f.UniqueID, "IsWX", "N")
+        a.ClickItem(f.UniqueID, "DataLoad")
+        Assert.Equal("请先选择转出班组!", a.StatusBarText)
+        a.TypeValue(f.UniqueID, "Shift", "T01")
+        a.ClickItem(f.UniqueID, "DataLoad")
+        Dim p = a.Forms.ActiveForm
+        Assert.Equal("MRP_LWOTR", p.TypeEx)
+        Assert.Equal("T01", p.Items.Item("Shift").Specific.String)
+        Assert.Equal("N", p.Items.Item("IsWX").Specific.String)
+        a.ClickItem(p.UniqueID, "Select")
+        Assert.Equal("请选择数据!", a.StatusBarText)
+    End Sub
+
+    <Fact>
+    Public Sub TWOR_OnlyFirstVersionRowsAreReleased()
+        Dim f = OpenScreen("MRP_TWOR"), a = App()
+        Rows(f, "Grid", "Y|N", "S1|S2", "0|1", "C1|C1", "I1|I2", "G1|G2", "V2|V1", "5|6", "20240501|20240502")
+        a.ClickItem(f.UniqueID, "Select")
+        Assert.Equal("创建完毕,系统将重新查询数据!", a.MessageBoxes.Single())
+    End Sub
+
+    <Fact>
+    Public Sub ORIS_AddsIssueButtonToClientForm()
+        Dim a = App()
+        Dim s = a.OpenSystemForm("65213")
+        s.Items.Add("2", SAPbouiCOM.BoFormItemTypes.it_BUTTON).Left = 80
+        a.ClickMenu("MRP_ORIS")
+        Assert.Equal("生产发料", s.Title)
+        Assert.Equal("生产发料", s.Items.Item("Select").Specific.Caption)
+        Assert.True(s.Items.Item("Select").Left > 80)
+    End Sub
 End Class
