@@ -434,15 +434,95 @@ Public Class MmsTests
         oForm.Close()
     End Sub
 
-    '其余屏幕经菜单打开, 由各自的类处理; 权限查询需要公司数据库, 状态栏报告
     <Fact>
-    Public Sub OtherScreensOpenFromTheMenu()
+    Public Sub PrdcCopyNeedsTheInspectionType()
+        Dim oApp = App(), oForm = OpenScreen("MMS_PRDC")
+        oApp.ClickItem(oForm.UniqueID, "CopyFrom")
+        Assert.Equal("请选择检验类型！ ", oApp.StatusBarText)
+        Assert.Same(oForm, oApp.Forms.ActiveForm)
+        oApp.SelectCombo(oForm.UniqueID, "Status", "O")
+        oApp.DoubleClickItem(oForm.UniqueID, "Mat1", 1, "ChkQty")
+        Assert.Equal("请在确定模式下操作!", oApp.StatusBarText)
+        oForm.Close()
+    End Sub
+
+    '工单送检的复制从: 类型 A 生产订单清单, C 自制检验清单; 选择须有选中行, 查询需要公司数据库, 关闭解除关联
+    Private Sub InspectionListPicker(ByVal sType As String, ByVal sClass As String)
+        Dim oApp = App(), oForm = OpenScreen("MMS_PRDC")
+        oApp.SelectCombo(oForm.UniqueID, "Type", sType)
+        oApp.ClickItem(oForm.UniqueID, "CopyFrom")
+        Dim oPick = oApp.Forms.ActiveForm
+        Assert.Equal(sClass, oPick.TypeEx)
+        oApp.ClickItem(oPick.UniqueID, "Select")
+        Assert.Equal("请选择数据!", oApp.StatusBarText)
+        oApp.ClickItem(oPick.UniqueID, "DataLoad")
+        Assert.True(oApp.StatusBarIsError)
+        oApp.CloseForm(oPick.UniqueID)
+        Assert.False(GlobalObject.Form_ModuleHas.ContainsKey(oForm.UniqueID))
+        oForm.Close()
+    End Sub
+
+    <Fact>
+    Public Sub PrdcProductionOrderPicker()
+        InspectionListPicker("A", "MMS_PRDC_PU")
+    End Sub
+
+    <Fact>
+    Public Sub PrdcOwnInspectionPicker()
+        InspectionListPicker("C", "MMS_PRDC_ZZ")
+    End Sub
+
+    <Fact>
+    Public Sub PrormCopyPassesTheSupplierAndTypeToThePicker()
+        Dim oApp = App(), oForm = OpenScreen("RL_PRORG")
+        oApp.SelectCombo(oForm.UniqueID, "DocType", "B")
+        oApp.ClickItem(oForm.UniqueID, "CopyFrom")
+        Assert.Equal("请选择供应商!", oApp.StatusBarText)
+        oApp.TypeValue(oForm.UniqueID, "CardCode", "V2001")
+        oApp.ClickItem(oForm.UniqueID, "CopyFrom")
+        Dim oPick = oApp.Forms.ActiveForm
+        Assert.Equal("RL_PRORG1", oPick.TypeEx)
+        Assert.Equal({"V2001", "B", "S"}, {oPick.Items.Item("CardCode").Specific.String, oPick.Items.Item("DocType").Specific.Selected.Value, oPick.Items.Item("Type").Specific.Selected.Value})
+        oPick.Close()
+        oForm.Close()
+    End Sub
+
+    <Fact>
+    Public Sub Prorg1NeedsTheSupplier()
+        Dim oApp = App(), oForm = OpenScreen("RL_PRORG")
+        oApp.TypeValue(oForm.UniqueID, "CardCode", "V2002")
+        oApp.SelectCombo(oForm.UniqueID, "DocType", "A")
+        oApp.ClickItem(oForm.UniqueID, "CopyFrom")
+        Dim oPick = oApp.Forms.ActiveForm
+        oApp.TypeValue(oPick.UniqueID, "CardCode", "")
+        oApp.ClickItem(oPick.UniqueID, "Select")
+        Assert.Equal("客户编码不能为空，请重新查询数据！", oApp.StatusBarText)
+        oApp.ClickItem(oPick.UniqueID, "DataLoad")
+        Assert.Equal("请录入要查询的客户编码或者包含的客户名称！", oApp.StatusBarText)
+        oApp.CloseForm(oPick.UniqueID)
+        Assert.False(GlobalObject.Form_ModuleHas.ContainsKey(oForm.UniqueID))
+        oForm.Close()
+    End Sub
+
+    '关联方收货及其选择窗体: 每个事件先读公司数据库的设置, 没有公司数据库时由路由报告在状态栏
+    <Fact>
+    Public Sub RpreReadsTheSettingsBeforeEveryEvent()
+        Dim oApp = App(), oForm = OpenScreen("SCM_RPRE")
+        oApp.SetStatusBarMessage("")
+        oApp.ClickItem(oForm.UniqueID, "CopyFrom")
+        Assert.True(oApp.StatusBarIsError)
+        Assert.Same(oForm, oApp.Forms.ActiveForm)
+        oForm.Close()
+    End Sub
+
+    <Fact>
+    Public Sub Rpre1ReadsTheCompanyBeforeEveryEvent()
         Dim oApp = App()
-        For Each sClass As String In {"FI_COST", "HJU_LOCO", "HJU_LOKD", "MMS_OULG", "MMS_PRDC", "MMS_PRIR", "MMS_PROJ", "MMS_TRAC", "RL_PCIR", "RL_PRORG", "RL_QC0", "SCM_RPRE"}
-            Dim oForm = OpenScreen(sClass)
-            Assert.Equal(sClass, oForm.TypeEx)
-            Assert.Equal(sClass, ClassOf(oForm.UniqueID).GetType().Name)
-            oForm.Close()
-        Next
+        Dim oPick = PublicClass.PublicFun.FormCreate(oApp, GetType(Start).Assembly.GetManifestResourceStream("MMS.关联方收货_1.xml"), GlobalObject.FormCount)
+        Assert.Equal("SCM_RPRE_1", ClassOf(oPick.UniqueID).GetType().Name)
+        oApp.SetStatusBarMessage("")
+        oApp.ClickItem(oPick.UniqueID, "Select")
+        Assert.True(oApp.StatusBarIsError)
+        oPick.Close()
     End Sub
 End Class

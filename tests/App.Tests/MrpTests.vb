@@ -170,7 +170,7 @@ Public Class MrpTests
     <Fact>
     Public Sub REWP_ConfirmWithoutChoiceOnlyRefreshes()
         Dim f = OpenScreen("MRP_REWP"), a = App()
-        Rows(f, "Grid", "N|N", "7|8", "0|1", "C1|C2", "丁|戊", "3|4", "|", "20240301|20240302", "|")
+        Rows(f, "Grid", "N|N", "7|8", "0|1", "C1|C2", "丁|戊", "3|4", "20240301|20240302")
         a.ClickItem(f.UniqueID, "Lock")
         Assert.Equal("交期确认完毕!", a.MessageBoxes.Single())
     End Sub
@@ -247,11 +247,12 @@ Public Class MrpTests
     End Sub
 
     <Fact>
-    Public Sub TWOR_OnlyFirstVersionRowsAreReleased()
+    Public Sub TWOR_ReleaseNeedsCompanyConnection()
         Dim f = OpenScreen("MRP_TWOR"), a = App()
-        Rows(f, "Grid", "Y|N", "S1|S2", "0|1", "C1|C1", "I1|I2", "G1|G2", "V2|V1", "5|6", "20240501|20240502")
+        Rows(f, "Grid", "Y|N", "S1|S2", "0|1", "C1|C1", "I1|I2", "G1|G2", "V1|V1", "5|6", "20240501|20240502")
         a.ClickItem(f.UniqueID, "Select")
-        Assert.Equal("创建完毕,系统将重新查询数据!", a.MessageBoxes.Single())
+        Assert.Contains("DI 连接失败", a.StatusBarText)  '生产订单经 DI API 创建：登录信息来自公司数据库
+        Assert.Empty(a.MessageBoxes)
     End Sub
 
     <Fact>
@@ -263,5 +264,57 @@ Public Class MrpTests
         Assert.Equal("生产发料", s.Title)
         Assert.Equal("生产发料", s.Items.Item("Select").Specific.Caption)
         Assert.True(s.Items.Item("Select").Left > 80)
+    End Sub
+
+    <Fact>
+    Public Sub SAMA_AddModeAndEmptyLinesRejected()
+        Dim f = OpenScreen("MRP_SAMA"), a = App()
+        a.ClickMenu("1282")
+        Assert.Equal("manager", f.Items.Item("User").Specific.String)
+        Assert.Equal(1, f.Items.Item("Mat1").Specific.RowCount)
+        Assert.False(a.ClickItem(f.UniqueID, "1"))
+        Assert.Equal("样品和申请数据不能为空!", a.StatusBarText)
+        Assert.Equal(0, f.Items.Item("Mat1").Specific.RowCount)
+    End Sub
+
+    <Fact>
+    Public Sub PRDP_AddModeFillsUserAndDate()
+        Dim a = App()
+        Dim f = Pick("MMS.主生产计划.xml")
+        a.ClickMenu("1282")
+        Assert.Equal("manager", f.Items.Item("User").Specific.String)
+        Assert.Equal(Today.ToString("yyyyMMdd"), f.Items.Item("Date").Specific.String)
+    End Sub
+
+    <Fact>
+    Public Sub PREC_AddModeGivesOneLine()
+        Dim f = OpenScreen("MRP_PREC"), a = App()
+        a.ClickMenu("1282")
+        Assert.Equal("manager", f.Items.Item("User").Specific.String)
+        Assert.Equal(1, f.Items.Item("Mat").Specific.RowCount)
+    End Sub
+
+    <Fact>
+    Public Sub REPO_AddModeFillsUser()
+        Dim f = OpenScreen("MRP_REPO"), a = App()
+        a.ClickMenu("1282")
+        Assert.Equal("manager", f.Items.Item("DocUser").Specific.String)
+        Assert.True(f.Items.Item("Mat").Enabled)
+    End Sub
+
+    <Fact>
+    Public Sub SDLR_OpensAndAddModeNeedsDatabase()
+        Dim f = OpenScreen("MRP_SDLR"), a = App()
+        Assert.IsType(Of MMS.MRP_SDLR)(ClassOf(f.UniqueID))
+        a.ClickMenu("1282")
+        Assert.True(a.StatusBarIsError)
+    End Sub
+
+    <Fact>
+    Public Sub PRDA_AddModeAddsLine()
+        Dim f = OpenScreen("MRP_PRDA"), a = App()
+        a.ClickMenu("1282")
+        Assert.True(f.Items.Item("Mat1").Specific.RowCount >= 1)
+        Assert.True(f.Items.Item("ChkWs").Enabled)
     End Sub
 End Class

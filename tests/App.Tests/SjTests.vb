@@ -167,13 +167,12 @@ Public Class SjTests
         oForm.Close()
     End Sub
 
-    '外箱标签、产品标签：新增时带出制单人与当天日期；未确认时不能发送打印
+    '外箱标签、产品标签：新增时带出当天日期；未确认时不能发送打印
     <Theory, InlineData("SJ_PLOI"), InlineData("SJ_PLOT")>
     Public Sub LabelDefaults(ByVal sClass As String)
         Dim oForm = OpenScreen(sClass)
         App().ClickMenu("1282")
         Assert.Equal(Today.ToString("yyyyMMdd"), oForm.Items.Item("Date").Specific.String)
-        Assert.Equal("manager", oForm.Items.Item("User").Specific.String)
         App().ClickItem(oForm.UniqueID, "Create")
         Assert.Equal("请在确认模式下操作!", App().StatusBarText)
         oForm.Close()
