@@ -317,4 +317,29 @@ Public Class MrpTests
         Assert.True(f.Items.Item("Mat1").Specific.RowCount >= 1)
         Assert.True(f.Items.Item("ChkWs").Enabled)
     End Sub
+
+    '选择清单：未选行就按“选择”，提示选数据，不动父窗体
+    <Theory>
+    <InlineData("MMS.主生产计划_选择.xml", "MRP_LPRDP")>
+    <InlineData("MMS.施工单入库工序_选择.xml", "MRP_LPREC")>
+    <InlineData("MMS.委外订单_选择.xml", "MRP_LREPO")>
+    <InlineData("MMS.交货通知_L1.xml", "MRP_SDLR_L1")>
+    <InlineData("MMS.生产组件退料_选择.xml", "MRP_LISRE")>
+    <InlineData("MMS.生产发料_选择.xml", "MRP_LISSS")>
+    <InlineData("MMS.采购建议_选择.xml", "MRP_LPUAP")>
+    <InlineData("MMS.采购订单_选择.xml", "MRP_LPURE")>
+    <InlineData("MMS.采购待检仓入库.xml", "MRP_LTRAN3")>
+    Public Sub Pickers_SelectWithoutRowAsksForChoice(ByVal sXml As String, ByVal sClass As String)
+        Dim a = App()
+        Dim oParent = a.OpenSystemForm("139")
+        oParent.Items.Add("13", SAPbouiCOM.BoFormItemTypes.it_MATRIX) : oParent.Items.Add("23", SAPbouiCOM.BoFormItemTypes.it_MATRIX)
+        Dim f = Pick(sXml)
+        Assert.Equal(sClass, f.TypeEx)
+        MMS.Form_ModuleHas(oParent.UniqueID) = f.UniqueID
+        MMS.Module_FormModuleHas(f.UniqueID) = oParent.UniqueID
+        Rows(f, "Grid", "N|N")
+        a.ClickItem(f.UniqueID, "Select")
+        Assert.Equal("请选择数据!", a.StatusBarText)
+        Assert.True(a.Forms.Item(f.UniqueID).Visible)
+    End Sub
 End Class
