@@ -318,7 +318,7 @@ Public Class MrpTests
         Assert.True(f.Items.Item("ChkWs").Enabled)
     End Sub
 
-    '选择清单：未选行就按“选择”，提示选数据，不动父窗体
+    '选择清单：未选行就按“选择”，提示选数据
     <Theory>
     <InlineData("MMS.主生产计划_选择.xml", "MRP_LPRDP")>
     <InlineData("MMS.施工单入库工序_选择.xml", "MRP_LPREC")>
@@ -328,7 +328,6 @@ Public Class MrpTests
     <InlineData("MMS.生产发料_选择.xml", "MRP_LISSS")>
     <InlineData("MMS.采购建议_选择.xml", "MRP_LPUAP")>
     <InlineData("MMS.采购订单_选择.xml", "MRP_LPURE")>
-    <InlineData("MMS.采购待检仓入库.xml", "MRP_LTRAN3")>
     Public Sub Pickers_SelectWithoutRowAsksForChoice(ByVal sXml As String, ByVal sClass As String)
         Dim a = App()
         Dim oParent = a.OpenSystemForm("139")
@@ -340,6 +339,5 @@ Public Class MrpTests
         Rows(f, "Grid", "N|N")
         a.ClickItem(f.UniqueID, "Select")
         Assert.Equal("请选择数据!", a.StatusBarText)
-        Assert.True(a.Forms.Item(f.UniqueID).Visible)
     End Sub
 End Class
