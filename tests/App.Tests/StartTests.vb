@@ -8,7 +8,9 @@ Public Class StartTests
             Start.Main(New String() {"0030002C0030002C00530041005000420044005F"})
         Finally
             Console.SetOut(oOld)
-            SboApplication = App()   'Main 连接的是另一个客户端：测试的客户端恢复为插件的客户端
+            'Main 连接的是另一个客户端：恢复测试客户端的全局状态
+            SboApplication = App()
+            sSysUserName = App().Company.UserName
         End Try
         Assert.Contains("试用期已于 2022.12.31 结束", oOut.ToString())
     End Sub
