@@ -284,9 +284,9 @@ Public Class MPS_PRCV
                                             oForm2.DataSources.UserDataSources.Item("OPTeam").Value = RecordSet(0).Item("工艺参数")
 
                                             ' The team code found in the operation master is also
-                                            ' written back into the detail data source. It lands
-                                            ' at offset pVal.Row - 1.
-                                            odbdsDetail1.SetValue("U_ToShift", pVal.Row - 1, RecordSet(0).Item("班组代码"))
+                                            ' written back into the detail data source, at the
+                                            ' first row (offset 0) that seeded the child form.
+                                            odbdsDetail1.SetValue("U_ToShift", 0, RecordSet(0).Item("班组代码"))
 
                                         End If
 

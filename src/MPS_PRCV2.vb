@@ -37,7 +37,7 @@ Public Class MPS_PRCV2
             Case SAPbouiCOM.BoEventTypes.et_CLICK
                 ' Module_FormModuleHas maps this form to the form that opened it. A form opened
                 ' without that entry throws here on any click. Clicks work on @SJ_MMSPRCV1 of that
-                ' form, while the arrow keys below work on @SJ_MMSROUT.
+                ' form, and so do the arrow keys below.
                 moSubForm = SboApplication.Forms.Item(Module_FormModuleHas(pVal.FormUID))
                 moDBDataSource = moSubForm.DataSources.DBDataSources.Item("@SJ_MMSPRCV1")
                 ''@SJ_MMSPRCV1
@@ -385,14 +385,13 @@ Public Class MPS_PRCV2
                 ' space bar. Only the after-action event is handled.
                 If pVal.CharPressed = "38" And pVal.BeforeAction = False Then '向上
                     moSubForm = SboApplication.Forms.Item(Module_FormModuleHas(pVal.FormUID)) '子窗口
-                    ' The arrow keys move through @SJ_MMSROUT of the parent form, not
-                    ' @SJ_MMSPRCV1, which the Up and Down buttons use.
-                    moDBDataSource = moSubForm.DataSources.DBDataSources.Item("@SJ_MMSROUT")
+                    ' The arrow keys move through @SJ_MMSPRCV1 of the parent form, like the Up and Down buttons.
+                    moDBDataSource = moSubForm.DataSources.DBDataSources.Item("@SJ_MMSPRCV1")
                     RowUp(FormUID, oRowNum, moDBDataSource, BubbleEvent)
 
                 ElseIf pVal.CharPressed = "40" And pVal.BeforeAction = False Then '向下
                     moSubForm = SboApplication.Forms.Item(Module_FormModuleHas(pVal.FormUID)) '子窗口
-                    moDBDataSource = moSubForm.DataSources.DBDataSources.Item("@SJ_MMSROUT")
+                    moDBDataSource = moSubForm.DataSources.DBDataSources.Item("@SJ_MMSPRCV1")
                     RowDown(FormUID, oRowNum, moDBDataSource, BubbleEvent)
 
                 ElseIf pVal.CharPressed = "32" And pVal.BeforeAction = False Then '空格

@@ -241,4 +241,210 @@ Public Class MpsPart1Tests
         App().ClickItem(p.UniqueID, "Select")
         Assert.Equal("请选择数据!", App().StatusBarText)
     End Sub
+
+    <Fact>
+    Public Sub FAIH_OnlyReworkLinesTakeRouteAndApproveNeedsOkMode()
+        Dim f As SAPbouiCOM.Form = OpenScreen("MPS_FAIH")
+        Dim m As SAPbouiCOM.Matrix = f.Items.Item("Mat1").Specific
+        App().ClickItem(f.UniqueID, "Approve")
+        Assert.Equal("请在确定模式下操作!", App().StatusBarText)
+        m.AddRow(1)
+        App().TypeValue(f.UniqueID, "Mat1", "RT01", 1, "RTCode")
+        App().SelectCombo(f.UniqueID, "Mat1", "Z", 1, "HandType")
+        Assert.Equal("", m.Columns.Item("RTCode").Cells.Item(1).Specific.String) '换处理方式清空工艺
+        App().TypeValue(f.UniqueID, "Mat1", "3", 1, "HandQty")
+        App().ClickMenu("1292")
+        Assert.Equal(2, m.RowCount)
+        Assert.False(App().ClickItem(f.UniqueID, "Mat1", 2, "RTCode")) '非返修行不能录工艺
+        Assert.True(App().ClickItem(f.UniqueID, "Mat1", 1, "RTCode"))
+    End Sub
+
+    <Fact>
+    Public Sub LFAIH_DefectPickerFromDataLoad()
+        Dim f As SAPbouiCOM.Form = OpenScreen("MPS_FAIH")
+        Dim p As SAPbouiCOM.Form = OpenPickerFrom(f, "DataLoad")
+        Assert.Equal("MPS_LFAIH", p.TypeEx)
+        App().ClickItem(p.UniqueID, "Select")
+        Assert.Equal("请选择数据!", App().StatusBarText)
+        App().ClickItem(p.UniqueID, "ShowAll")
+        App().ClickItem(p.UniqueID, "DataLoad")
+        Assert.True(App().StatusBarIsError) '查询需要公司数据库
+        App().CloseForm(p.UniqueID)
+        Assert.False(GlobalObject.Form_ModuleHas.ContainsKey(f.UniqueID))
+    End Sub
+
+    <Fact>
+    Public Sub MEIS_QueryNeedsDateAndIssueIsUseMinusReturn()
+        Dim f As SAPbouiCOM.Form = OpenScreen("MPS_MEIS")
+        Dim m As SAPbouiCOM.Matrix = f.Items.Item("Mat2").Specific
+        App().ClickItem(f.UniqueID, "Query")
+        Assert.Equal("请录入需要合并发料的收发日期!", App().StatusBarText)
+        m.AddRow(2)
+        App().TypeValue(f.UniqueID, "Mat2", "10", 1, "ActUseQty")
+        App().TypeValue(f.UniqueID, "Mat2", "2.5", 1, "ReturnQty")
+        App().TypeValue(f.UniqueID, "Mat2", "6", 2, "ActUseQty")
+        Assert.Equal("7.5", m.Columns.Item("IssueQty").Cells.Item(1).Specific.String)
+        Assert.Equal("6", m.Columns.Item("IssueQty").Cells.Item(2).Specific.String)
+        App().ClickItem(f.UniqueID, "Delete2")
+        Assert.Equal(0, m.RowCount)
+    End Sub
+
+    <Fact>
+    Public Sub MEIS1_OrderPickerNeedsRows()
+        Dim f As SAPbouiCOM.Form = OpenScreen("MPS_MEIS")
+        Dim p As SAPbouiCOM.Form = OpenPickerFrom(f, "DataLoad")
+        Assert.Equal("MPS_MEIS1", p.TypeEx)
+        App().ClickItem(p.UniqueID, "Select")
+        Assert.Equal("请选择数据!", App().StatusBarText)
+        App().CloseForm(p.UniqueID)
+        Assert.False(GlobalObject.Form_ModuleHas.ContainsKey(f.UniqueID))
+    End Sub
+
+    <Fact>
+    Public Sub MEIS2_MaterialPickerOnlyInAddMode()
+        Dim f As SAPbouiCOM.Form = OpenScreen("MPS_MEIS")
+        App().ClickMenu("1281")
+        App().ClickItem(f.UniqueID, "Refresh")
+        Assert.Equal("请在添加模式下操作!", App().StatusBarText)
+        App().ClickMenu("1282")
+        Dim p As SAPbouiCOM.Form = OpenPickerFrom(f, "Refresh")
+        Assert.Equal("MPS_MEIS2", p.TypeEx)
+        App().ClickItem(p.UniqueID, "Select")
+        Assert.Equal("请选择数据!", App().StatusBarText)
+    End Sub
+
+    <Fact>
+    Public Sub OEPY_LineTotalsAndSaveChecks()
+        Dim f As SAPbouiCOM.Form = OpenScreen("MPS_OEPY")
+        Dim m As SAPbouiCOM.Matrix = f.Items.Item("Mat").Specific
+        Assert.False(App().ClickItem(f.UniqueID, "1"))
+        Assert.Equal("请选择供应商代码!", App().StatusBarText)
+        App().TypeValue(f.UniqueID, "CardCode", "V001")
+        App().TypeValue(f.UniqueID, "TaxCode", "J0")
+        m.AddRow(2)
+        For i As Integer = 1 To 2
+            App().TypeValue(f.UniqueID, "Mat", "R1", i, "OutDoc")
+            App().TypeValue(f.UniqueID, "Mat", i.ToString(), i, "OutLine")
+            App().TypeValue(f.UniqueID, "Mat", (2 * i).ToString(), i, "NOutQty")
+            App().TypeValue(f.UniqueID, "Mat", "2.5", i, "PriceBefDi")
+        Next
+        Assert.Equal("10", m.Columns.Item("LineTotal").Cells.Item(2).Specific.String)
+        Assert.Equal("15", f.Items.Item("DocTotal").Specific.String)
+        Assert.False(App().ClickItem(f.UniqueID, "1"))
+        Assert.Equal("请选择对应的费用类型，系统会自动获取对应科目!", App().StatusBarText)
+    End Sub
+
+    <Fact>
+    Public Sub OEPY1_CopyFromNeedsSupplierThenPicker()
+        Dim f As SAPbouiCOM.Form = OpenScreen("MPS_OEPY")
+        App().ClickItem(f.UniqueID, "CopyFrom")
+        Assert.Equal("请选择客户编码！", App().StatusBarText)
+        App().TypeValue(f.UniqueID, "CardCode", "V002")
+        Dim p As SAPbouiCOM.Form = OpenPickerFrom(f, "CopyFrom")
+        Assert.Equal("MPS_OEPY1", p.TypeEx)
+        Assert.Equal("V002", p.Items.Item("CardCode").Specific.String)
+        App().ClickItem(p.UniqueID, "Select")
+        Assert.Equal("请选择数据!", App().StatusBarText)
+        App().CloseForm(p.UniqueID)
+        Assert.False(GlobalObject.Form_ModuleHas.ContainsKey(f.UniqueID))
+    End Sub
+
+    <Fact>
+    Public Sub OUCK_FailedIsCheckedMinusGoodAndSplitNeedsRow()
+        Dim f As SAPbouiCOM.Form = OpenScreen("MPS_OUCK")
+        Dim m As SAPbouiCOM.Matrix = f.Items.Item("Mat1").Specific
+        m.AddRow(2)
+        For i As Integer = 1 To 2
+            App().TypeValue(f.UniqueID, "Mat1", "10", i, "CheckQty")
+            App().TypeValue(f.UniqueID, "Mat1", (6 + i).ToString(), i, "GoodQty")
+        Next
+        Assert.Equal("3", m.Columns.Item("FaiQty").Cells.Item(1).Specific.String)
+        Assert.Equal("2", m.Columns.Item("FaiQty").Cells.Item(2).Specific.String)
+        App().ClickItem(f.UniqueID, "SplitLine")
+        Assert.Equal("请选中需要拆分的行！", App().StatusBarText)
+        App().SelectCombo(f.UniqueID, "OutType", "B") '换委外类型清空明细
+        Assert.Equal(0, m.RowCount)
+    End Sub
+
+    <Fact>
+    Public Sub OUCK1_ReceiptPickerGetsSupplier()
+        Dim f As SAPbouiCOM.Form = OpenScreen("MPS_OUCK")
+        App().TypeValue(f.UniqueID, "CardCode", "V006")
+        Dim p As SAPbouiCOM.Form = OpenPickerFrom(f, "CopyFrom")
+        Assert.Equal("MPS_OUCK1", p.TypeEx)
+        Assert.Equal("V006", p.Items.Item("CardCode").Specific.String)
+        App().ClickItem(p.UniqueID, "Select")
+        Assert.Equal("请选择数据!", App().StatusBarText)
+        App().ClickItem(p.UniqueID, "DataLoad")
+        Assert.True(App().StatusBarIsError) '查询需要公司数据库
+    End Sub
+
+    <Fact>
+    Public Sub OUCK2_SplitMovesRestToNewRow()
+        Dim f As SAPbouiCOM.Form = OpenScreen("MPS_OUCK")
+        Dim m As SAPbouiCOM.Matrix = f.Items.Item("Mat1").Specific
+        m.AddRow(1)
+        For Each c As String In {"OUFBQty", "SQty", "GoodQty", "FaiQty", "CheckQty"}
+            App().TypeValue(f.UniqueID, "Mat1", If(c = "CheckQty", "10", "0"), 1, c)
+        Next
+        f.DataSources.DBDataSources.Item("@SJ_MMSOUCK1").SetValue("U_GoodQty2", 0, "0")
+        App().SelectCombo(f.UniqueID, "Mat1", "N", 1, "IsCheck")
+        App().ClickItem(f.UniqueID, "Mat1", 1)
+        Dim p As SAPbouiCOM.Form = OpenPickerFrom(f, "SplitLine")
+        Assert.Equal("10", p.Items.Item("Qty").Specific.String)
+        App().TypeValue(p.UniqueID, "PackQty", "0")
+        App().ClickItem(p.UniqueID, "Split")
+        Assert.Equal("拆分基准数量不能小于或等于0!", App().StatusBarText)
+        App().TypeValue(p.UniqueID, "PackQty", "4")
+        App().ClickItem(p.UniqueID, "Split")
+        Assert.Equal(2, m.RowCount)
+        Assert.Equal("4", m.Columns.Item("CheckQty").Cells.Item(1).Specific.String)
+        Assert.Equal("6", m.Columns.Item("CheckQty").Cells.Item(2).Specific.String)
+        Assert.False(GlobalObject.Form_ModuleHas.ContainsKey(f.UniqueID))
+    End Sub
+
+    <Fact>
+    Public Sub DSPH1_NormTimeChecksTeamAndProcess()
+        Dim f As SAPbouiCOM.Form = OpenScreen("MPS_DSPH")
+        Dim p As SAPbouiCOM.Form = OpenPickerFrom(f, "NormTime")
+        Assert.Equal("MPS_DSPH1", p.TypeEx)
+        Assert.Equal("A", p.DataSources.UserDataSources.Item("BendSide").Value)
+        App().ClickItem(p.UniqueID, "ComPut")
+        Assert.Equal("字段 - 班组代码/工序代码不能为空!", App().StatusBarText)
+        App().TypeValue(p.UniqueID, "TeamCode", "ZA01")
+        App().TypeValue(p.UniqueID, "ProCode", "P01")
+        App().ClickItem(p.UniqueID, "ComPut")
+        Assert.Equal("字段 - 工艺参数不能为空!", App().StatusBarText)
+    End Sub
+
+    <Fact>
+    Public Sub LWOPA_SchedulePickerNeedsRows()
+        Dim f As SAPbouiCOM.Form = OpenScreen("MPS_WOPA")
+        App().SelectCombo(f.UniqueID, "DocType", "A")
+        Dim p As SAPbouiCOM.Form = OpenPickerFrom(f, "DataLoad")
+        App().ClickItem(p.UniqueID, "Select")
+        Assert.Equal("请选择数据!", App().StatusBarText)
+        App().ClickItem(p.UniqueID, "DataLoad")
+        Assert.True(App().StatusBarIsError) '查询需要公司数据库
+        App().CloseForm(p.UniqueID)
+        Assert.False(GlobalObject.Form_ModuleHas.ContainsKey(f.UniqueID))
+    End Sub
+
+    <Fact>
+    Public Sub MWOPA_NormTimeFromScheduleLineChecksMachine()
+        Dim f As SAPbouiCOM.Form = OpenScreen("MPS_WOPA")
+        App().ClickItem(f.UniqueID, "F2")
+        CType(f.Items.Item("Mat2").Specific, SAPbouiCOM.Matrix).AddRow(1)
+        MMS_INIT.NormTimeEditable = True '设置：允许便捷录入标准工时
+        App().DoubleClickItem(f.UniqueID, "Mat2", 1, "OPName")
+        MMS_INIT.NormTimeEditable = False
+        Dim p As SAPbouiCOM.Form = App().Forms.ActiveForm
+        Assert.Equal("MPS_MWOPA", p.TypeEx)
+        Assert.Equal("1", p.DataSources.UserDataSources.Item("RowNum").Value)
+        For Each s As String In {"TeamCode=ZL01", "ProCode=P01", "AssTime=0", "PITTime=0"}
+            App().TypeValue(p.UniqueID, s.Split("="c)(0), s.Split("="c)(1))
+        Next
+        App().ClickItem(p.UniqueID, "ComPut")
+        Assert.Equal("字段 - 机台代码 理论运行时间不能为空!", App().StatusBarText)
+    End Sub
 End Class
