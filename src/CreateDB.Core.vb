@@ -407,8 +407,8 @@ Partial Public Class CreateDB
             "OutDoc,OutLine,PriceBefDi,QuaQty:Q,Remark:M,RTCode,RTName:N,SalesDoc,SalesLine,SCQty:Q,SetWay,SGDoc,SQty:Q," &
             "Weight:Q,WODoc")
         AddUDO(SboApplication, SboCompany, "SJ_OURE", "SJ_MMSOURE", "SJ_MMSOURE", "SJ_MMSOURE1")
-        Add_Table("SJ_MMSPRCV", SAPbobsCOM.BoUTBTableType.bott_Document, "Status")
-        Add_Table("SJ_MMSPRCV1", SAPbobsCOM.BoUTBTableType.bott_DocumentLines, "CardCode,CardName:N,DocType,DODCode,FrFDate:D,FrOPCode,FrSCHDoc,FrSCHLine,FrSDoc,FrSGDoc,FrTDate:D,FrWODoc," &
+        Add_Table("SJ_MMSPRCV", SAPbobsCOM.BoUTBTableType.bott_Document, "Status,DocUser,DocDate:D")
+        Add_Table("SJ_MMSPRCV1", SAPbobsCOM.BoUTBTableType.bott_DocumentLines, "CardCode,CardName:N,CVType,DocType,DODCode,FrFDate:D,FrOPCode,FrSCHDoc,FrSCHLine,FrSDoc,FrSGDoc,FrTDate:D,FrWODoc," &
             "HCVQty:Q,IsAss,ItemArea,ItemCode,ItemName:N,NCVQty:Q,Remark:M,ToBaseTime:Q,ToCheckDoc,ToFDate:D,ToIsCheck," &
             "ToOPCode,ToPTime:Q,ToShift,ToSubcont,ToTDate:D,ToWCRes")
         AddUDO(SboApplication, SboCompany, "SJ_PRCV", "SJ_MMSPRCV", "SJ_MMSPRCV", "SJ_MMSPRCV1")

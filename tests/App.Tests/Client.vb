@@ -11,6 +11,9 @@ Public Module Client
             oApp = oGui.GetApplication()
             oApp.Company.UserName = "manager"
             oApp.Company.DatabaseName = "SBODEMO"
+            '启动代码在试用期检查 (CodeInit) 时保存的登录信息，取自同一设置
+            Dim oCon As New Data.Common.DbConnectionStringBuilder With {.ConnectionString = Configuration.ConfigurationManager.ConnectionStrings("CompanyDB").ConnectionString}
+            sServer = oCon("Data Source") : sDatabase = oCon("Initial Catalog") : sUserName = oCon("User ID") : sUserPassword = oCon("Password")
             Start.Run(oApp)
         End If
         oApp.MessageBoxes.Clear()

@@ -1,14 +1,8 @@
 'MMS_* 屏幕、设置屏幕 (经 CreateDB 建立公司数据库对象) 及其选择窗体
 Public Class MmsTests
-    'DI 连接所需的设置 (SetCompany 读取)
-    Private Sub UseDI()
-        GlobalObject.sServer = "srv" : GlobalObject.sUserName = "manager" : GlobalObject.sUserPassword = "pw"
-    End Sub
-
     '与插件同一公司数据库的 DI 连接 (读取桩公司保存的内容)
     Private Function Company() As SAPbobsCOM.Company
         Dim oCompany As SAPbobsCOM.Company = Nothing
-        UseDI()
         PublicClass.PublicFun.SetCompany(False, GlobalObject.SboApplication, oCompany)
         Return oCompany
     End Function
@@ -30,7 +24,6 @@ Public Class MmsTests
             oApp.Company.UserName = "manager"
         End Try
         Assert.Equal("无操作权限，仅 manager 用户可执行此操作", oApp.StatusBarText)
-        UseDI()
         oApp.ClickItem(oForm.UniqueID, "ChkUpAuth")
         Assert.Equal({"您当前的操作是【更新操作权限】,是否继续?", "执行完毕!"}, oApp.MessageBoxes)
         Dim oUP As SAPbobsCOM.UserPermissionTree = Company().GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserPermissionTree)
@@ -43,7 +36,6 @@ Public Class MmsTests
     <Fact>
     Public Sub NsetFullUpdateCreatesTablesFieldsAndObjects()
         Dim oApp = App(), oForm = OpenScreen("MMS_NSET")
-        UseDI()
         oApp.MessageBoxAnswer = 2 '全局更新
         oApp.ClickItem(oForm.UniqueID, "ChkUpTable")
         For i As Integer = 1 To 600
@@ -66,7 +58,6 @@ Public Class MmsTests
         Dim oDT = Grid(oForm, 2)
         oDT.SetValue("选择", 0, "Y") : oDT.SetValue("物料清单", 0, "P100") : oDT.SetValue("费用代码", 0, "FEE01") : oDT.SetValue("制造费用", 0, 2.5)
         oDT.SetValue("选择", 1, "N") : oDT.SetValue("物料清单", 1, "P200")
-        UseDI()
         oApp.ClickItem(oForm.UniqueID, "Lock")
         '桩公司中没有 P100 的物料清单: 更新失败的提示一次 (只有选中的行), 然后完毕; 之后的刷新需要公司数据库
         Assert.Equal(2, oApp.MessageBoxes.Count)
@@ -383,7 +374,6 @@ Public Class MmsTests
         oApp.ClickItem(oForm.UniqueID, "DataLoad")
         Assert.Equal("请选选择要核算的会计期间，字段 -[期间]!", oApp.StatusBarText)
         oApp.TypeValue(oForm.UniqueID, "PostPerd", "2024-01")
-        UseDI()
         oApp.ClickItem(oForm.UniqueID, "DataLoad")
         Assert.StartsWith("计算失败！", oApp.StatusBarText) '费用计算的存储过程需要公司数据库
         oApp.ClickItem(oForm.UniqueID, "Operation")

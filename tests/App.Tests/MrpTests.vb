@@ -340,4 +340,113 @@ Public Class MrpTests
         a.ClickItem(f.UniqueID, "Select")
         Assert.Equal("请选择数据!", a.StatusBarText)
     End Sub
+
+    '客户端自身窗体：以最小的批量 XML 扮演，只含挂接读取的项目
+    Private Shared iSys As Integer
+    Private Function Sys(ByVal sType As String, ByVal iMode As Integer, ByVal sItems As String) As SAPbouiCOM.Form
+        iSys += 1
+        App().LoadBatchActions("<Application><forms><action type=""add""><form uid=""MRP" & iSys & """ FormType=""" & sType & """ mode=""" & iMode & """ visible=""1""><items><action type=""add"">" & sItems & "</action></items></form></action></forms></Application>")
+        Return App().Forms.Item("MRP" & iSys)
+    End Function
+
+    Private Function Mtx(ByVal sUID As String, ByVal sCols As String, Optional ByVal sMore As String = "") As String
+        Return "<item uid=""" & sUID & """ type=""127""><specific><columns><action type=""add"">" & String.Concat(sCols.Split(","c).Select(Function(c) "<column uid=""" & c & """ type=""16"" editable=""1""/>")) & sMore & "</action></columns></specific></item>"
+    End Function
+
+    <Fact>
+    Public Sub LBatch_OpenedFromDeliveryLineChecksEachBatchAndTheTotal()
+        Dim f = OpenScreen("MRP_SDLR"), a = App()
+        Dim m As SAPbouiCOM.Matrix = f.Items.Item("Mat").Specific
+        m.AddRow(1)
+        For Each c In {"ItemCode=A1", "Qty=10", "WhsCode=W1", "LineId=1"}
+            m.Columns.Item(c.Split("="c)(0)).Cells.Item(1).Specific.String = c.Split("="c)(1)
+        Next
+        f.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
+        a.DoubleClickItem(f.UniqueID, "Mat", 1, "Qty")
+        Dim p = a.Forms.ActiveForm
+        Assert.Equal("MRP_LBatch", p.TypeEx)
+        Assert.Equal("W1", p.Items.Item("WhsCode").Specific.String)
+        Assert.True(a.StatusBarIsError)  '批次库存需公司数据库
+        Dim oDT = Rows(p, "Grid", "20240101|20240201", "1|2", "B1|B2", "A1|A1", "|", "9|9", "3|4", "3|0", "5|2", "0|3")
+        a.DoubleClickItem(p.UniqueID, "Grid", 0, "分配数量")
+        Assert.Equal(8.0, oDT.GetValue("分配数量", 0))
+        a.ClickItem(p.UniqueID, "Select")
+        Assert.Equal("批次号【B2】 - 超出可分配数量", a.MessageBoxes.Single())
+        oDT.SetValue("分配数量", 1, 2)
+        a.ClickItem(p.UniqueID, "Select")
+        Assert.Equal("10", m.Columns.Item("AllQty").Cells.Item(1).Specific.String)
+        Assert.True(a.StatusBarIsError)  '写入批次分配需公司数据库
+    End Sub
+
+    <Fact>
+    Public Sub LPRDA_OpenedInAddModeNeedsChoiceAndKeepsParentLines()
+        Dim f = OpenScreen("MRP_PRDA"), a = App()
+        f.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
+        a.ClickItem(f.UniqueID, "DataLoad")
+        Assert.Equal("请在添加模式下操作!", a.StatusBarText)
+        a.ClickMenu("1282")
+        a.ClickItem(f.UniqueID, "DataLoad")
+        Dim p = a.Forms.ActiveForm
+        Assert.Equal("MRP_LPRDA", p.TypeEx)
+        a.ClickItem(p.UniqueID, "Select")
+        Assert.Equal("请选择数据!", a.StatusBarText)
+        Rows(p, "Grid", "|", "M|S", "3|1", "12|7")
+        a.ClickItem(p.UniqueID, "Grid", 1)
+        a.ClickItem(p.UniqueID, "Select")  '取计划行需公司数据库：错误被吞下，选择窗体仍开着
+        Assert.Equal(p.UniqueID, MMS.Form_ModuleHas(f.UniqueID))
+        Assert.Equal("", f.DataSources.DBDataSources.Item("@SJ_MMS100L").GetValue("U_MPSNO", 0))
+    End Sub
+
+    <Fact>
+    Public Sub OPOR_PurchaseLineDoubleClickNeedsOkModeThenDatabase()
+        Dim a = App()
+        Dim f = Sys("142", 3, "<item uid=""4"" type=""16""/><item uid=""8"" type=""16""/><item uid=""54"" type=""16""/>" & Mtx("38", "0,1,3,11,U_LineNum"))
+        Dim m As SAPbouiCOM.Matrix = f.Items.Item("38").Specific
+        m.AddRow(2)
+        m.Columns.Item("1").Cells.Item(1).Specific.String = "A1"
+        a.DoubleClickItem(f.UniqueID, "38", 1, "1")
+        Assert.Equal("请在确定模式下操作!", a.StatusBarText)
+        f.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
+        a.DoubleClickItem(f.UniqueID, "38", 2, "3")
+        Assert.Equal("请在确定模式下操作!", a.StatusBarText)  '空行不响应
+        a.DoubleClickItem(f.UniqueID, "38", 1, "3")
+        Assert.True(a.StatusBarIsError)  '交期记录在公司数据库中
+        Assert.False(MMS.Form_ModuleHas.ContainsKey(f.UniqueID))
+    End Sub
+
+    <Fact>
+    Public Sub POIF_ProductionOrderGetsProgressTabUsableInOkMode()
+        Dim a = App()
+        Dim f = Sys("65211", 3, "<item uid=""36"" type=""99"" left=""10"" width=""80""/><item uid=""18"" type=""16""/>" & Mtx("37", "1"))
+        Dim t = f.Items.Item("PrjDetail")
+        Assert.Equal("订单进度查询", t.Specific.Caption)
+        Assert.Equal(110, t.Left)
+        Assert.Equal(15, f.Items.Item("Grid").FromPane)
+        a.ClickItem(f.UniqueID, "PrjDetail")
+        Assert.Equal("请在确定模式下操作!", a.StatusBarText)
+        Assert.NotEqual(15, f.PaneLevel)
+        f.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
+        a.ClickItem(f.UniqueID, "PrjDetail")
+        Assert.Equal(15, f.PaneLevel)
+        Assert.True(a.StatusBarIsError)  '进度查询需公司数据库
+    End Sub
+
+    <Fact>
+    Public Sub LTRAN3_ChosenReceiptLinesFillTheTransfer()
+        Dim a = App()
+        Dim f = Sys("940", 1, "<item uid=""22"" type=""16""/>" & Mtx("23", "0,1,2,3,4,5,6,7,8,9,10,U_TLDoc,U_TLLin,U_TransWsType,U_NumAtCard,U_OWORNO",
+                    "<column uid=""U_FreeWhs"" type=""113""><ValidValues><action type=""add""><ValidValue value=""Y""/><ValidValue value=""N""/></action></ValidValues></column>"))
+        a.ClickMenu("1282")
+        a.ClickItem(f.UniqueID, "Select3")
+        Dim p = a.Forms.ActiveForm
+        Rows(p, "Grid", "采购入库|采购入库|采购入库", "5|5|6", "0|1|0", "A1|A2|A3", "4|2|7", "||", "||", "||", "|W9|", "S1||")
+        a.ClickItem(p.UniqueID, "Grid", 2)
+        p.Items.Item("Grid").Specific.Rows.SelectedRows.Add(0)
+        a.ClickItem(p.UniqueID, "Select")
+        Dim m As SAPbouiCOM.Matrix = f.Items.Item("23").Specific
+        Assert.Equal(2, m.RowCount)
+        Assert.Equal({"A3", "7", "6", "Y"}, {"1", "10", "U_TLDoc", "U_FreeWhs"}.Select(Function(c) CStr(m.Columns.Item(c).Cells.Item(1).Specific.Value)))
+        Assert.Equal({"A1", "S1", "N"}, {"1", "U_NumAtCard", "U_FreeWhs"}.Select(Function(c) CStr(m.Columns.Item(c).Cells.Item(2).Specific.Value)))
+        Assert.False(MMS.Form_ModuleHas.ContainsKey(f.UniqueID))
+    End Sub
 End Class
