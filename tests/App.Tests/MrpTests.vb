@@ -251,7 +251,7 @@ Public Class MrpTests
         Dim f = OpenScreen("MRP_TWOR"), a = App()
         Rows(f, "Grid", "Y|N", "S1|S2", "0|1", "C1|C1", "I1|I2", "G1|G2", "V1|V1", "5|6", "20240501|20240502")
         a.ClickItem(f.UniqueID, "Select")
-        Assert.Contains("DI 连接失败", a.StatusBarText)  '生产订单经 DI API 创建：登录信息来自公司数据库
+        Assert.True(a.StatusBarIsError)  'DI 连接后，第 1 行（勾选且 BOM 版本 V1）查工艺路线需公司数据库
         Assert.Empty(a.MessageBoxes)
     End Sub
 
@@ -392,9 +392,10 @@ Public Class MrpTests
         Assert.Equal("请选择数据!", a.StatusBarText)
         Rows(p, "Grid", "|", "M|S", "3|1", "12|7")
         a.ClickItem(p.UniqueID, "Grid", 1)
+        Dim n As Integer = f.Items.Item("Mat1").Specific.RowCount
         a.ClickItem(p.UniqueID, "Select")  '取计划行需公司数据库：错误被吞下，选择窗体仍开着
         Assert.Equal(p.UniqueID, MMS.Form_ModuleHas(f.UniqueID))
-        Assert.Equal("", f.DataSources.DBDataSources.Item("@SJ_MMS100L").GetValue("U_MPSNO", 0))
+        Assert.Equal(n, f.Items.Item("Mat1").Specific.RowCount)
     End Sub
 
     <Fact>
@@ -434,7 +435,7 @@ Public Class MrpTests
     <Fact>
     Public Sub LTRAN3_ChosenReceiptLinesFillTheTransfer()
         Dim a = App()
-        Dim f = Sys("940", 1, "<item uid=""22"" type=""16""/>" & Mtx("23", "0,1,2,3,4,5,6,7,8,9,10,U_TLDoc,U_TLLin,U_TransWsType,U_NumAtCard,U_OWORNO",
+        Dim f = Sys("940", 1, "<item uid=""2"" type=""4""/><item uid=""22"" type=""16""/>" & Mtx("23", "0,1,2,3,4,5,6,7,8,9,10,U_TLDoc,U_TLLin,U_TransWsType,U_NumAtCard,U_OWORNO",
                     "<column uid=""U_FreeWhs"" type=""113""><ValidValues><action type=""add""><ValidValue value=""Y""/><ValidValue value=""N""/></action></ValidValues></column>"))
         a.ClickMenu("1282")
         a.ClickItem(f.UniqueID, "Select3")
