@@ -672,7 +672,7 @@ Public Class SJ_PRAT
         Dim oForm As SAPbouiCOM.Form
         docFormXmlDoc = New XmlDocument
 
-        If pVal.BeforeAction Then
+        If Not pVal.BeforeAction Then
 
             '---------------------------------------------------------------------------------------------
             'If there is no such form then create it

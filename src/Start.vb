@@ -15,6 +15,9 @@ Public Module Start
     Public FormClasses As New Dictionary(Of String, List(Of Object))
     '客户端窗体类型 -> 挂接类名
     Private SysForms As New Dictionary(Of String, List(Of String))
+    '正在打开的窗体菜单的类实例；bOpening：其 MenuEvent_FormCreate 正在运行
+    Private oMenuClass As Object
+    Private bOpening As Boolean
 
     Sub Main(ByVal args() As String)
         Dim oGui As New SAPbouiCOM.SboGuiApi
@@ -104,6 +107,7 @@ Public Module Start
         End Try
         Dim oNames As New List(Of String)
         If SysForms.ContainsKey(sFormType) Then oNames.AddRange(SysForms(sFormType)) Else oNames.Add(sFormType)
+        If bOpening AndAlso oMenuClass.GetType().Name = sFormType Then oList.Add(oMenuClass) : oNames.Clear()
         For Each sName As String In oNames
             Dim oType As Type = FindClass(sName)
             If Not oType Is Nothing Then oList.Add(Activator.CreateInstance(oType))
@@ -146,15 +150,18 @@ Public Module Start
 
     Private Sub OnMenuEvent(ByRef pVal As SAPbouiCOM.MenuEvent, ByRef BubbleEvent As Boolean)
         If ScreenMenus.ContainsKey(pVal.MenuUID) Then
-            If Not pVal.BeforeAction Then Exit Sub
+            '菜单事件前新建窗体类，事件前后都交给它的 MenuEvent_FormCreate（由类决定在哪一步建窗体）
             Dim oType As Type = FindClass(pVal.MenuUID)
-            Dim oClass As Object = Activator.CreateInstance(oType)
+            If pVal.BeforeAction Then oMenuClass = Activator.CreateInstance(oType)
+            Dim oClass As Object = oMenuClass
             Dim oBefore As New List(Of String)
             For i As Integer = 0 To SboApplication.Forms.Count - 1
                 oBefore.Add(SboApplication.Forms.Item(i).UniqueID)
             Next
             DocFormTypeID = pVal.MenuUID : CurrentSBOFormID = pVal.MenuUID   '正在打开的窗体的权限ID
+            bOpening = True
             BubbleEvent = CallEvent(oClass, "MenuEvent_FormCreate", New Object() {pVal, BubbleEvent, ScreenMenus(pVal.MenuUID), False})
+            bOpening = False
             For i As Integer = 0 To SboApplication.Forms.Count - 1
                 Dim oForm As SAPbouiCOM.Form = SboApplication.Forms.Item(i)
                 If Not oBefore.Contains(oForm.UniqueID) AndAlso oForm.TypeEx = oType.Name Then FormClasses(oForm.UniqueID) = New List(Of Object) From {oClass}

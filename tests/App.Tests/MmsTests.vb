@@ -39,7 +39,7 @@ Public Class MmsTests
         oApp.MessageBoxAnswer = 2 '全局更新
         oApp.ClickItem(oForm.UniqueID, "ChkUpTable")
         For i As Integer = 1 To 600
-            If oApp.MessageBoxes.Contains("执行完毕!") Then Exit For
+            If oApp.MessageBoxes.Contains("执行完毕!") AndAlso GlobalObject.SboCompany Is Nothing Then Exit For  '更新线程的最后一步
             Threading.Thread.Sleep(100)
         Next
         Assert.Contains("执行完毕!", oApp.MessageBoxes)
