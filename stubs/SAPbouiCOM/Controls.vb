@@ -225,38 +225,10 @@ Public Class CheckBox
     End Property
 End Class
 
-Public Class OptionBtn
-    Private ReadOnly oItem As Item
-
+Public Class OptionBtn : Inherits Folder
     Friend Sub New(ByVal item As Item)
-        oItem = item
+        MyBase.New(item)
     End Sub
-
-    Public Property Selected As Boolean
-        Get
-            Return oItem.Selected
-        End Get
-        Set(ByVal v As Boolean)
-            If v Then oItem.SelectInGroup() Else oItem.Selected = False
-        End Set
-    End Property
-
-    Public Sub [Select]()
-        oItem.SelectInGroup()
-    End Sub
-
-    Public Sub GroupWith(ByVal itemUID As String)
-        oItem.GroupWith(itemUID)
-    End Sub
-
-    Public Property Caption As String
-        Get
-            Return oItem.Caption
-        End Get
-        Set(ByVal v As String)
-            oItem.Caption = v
-        End Set
-    End Property
 
     Public Property ValOn As String
         Get
@@ -266,16 +238,11 @@ Public Class OptionBtn
             oItem.ValOn = v
         End Set
     End Property
-
-    Public ReadOnly Property DataBind As DataBind
-        Get
-            Return New DataBind(AddressOf oItem.Bind)
-        End Get
-    End Property
 End Class
 
+'folder and option button: one selected in a group
 Public Class Folder
-    Private ReadOnly oItem As Item
+    Protected ReadOnly oItem As Item
 
     Friend Sub New(ByVal item As Item)
         oItem = item
