@@ -17,6 +17,7 @@ Public Module Client
             Start.Run(oApp)
         End If
         oApp.MessageBoxes.Clear()
+        oApp.StatusBarText = "" : oApp.StatusBarIsError = False
         oApp.MessageBoxAnswer = 1
         Return oApp
     End Function
@@ -25,6 +26,15 @@ Public Module Client
     Public Function OpenScreen(ByVal sMenuUID As String) As SAPbouiCOM.Form
         App().ClickMenu(sMenuUID)
         Return oApp.Forms.ActiveForm
+    End Function
+
+    '状态栏现在显示的内容（App() 会先清空它）
+    Public Function StatusBarText() As String
+        Return oApp.StatusBarText
+    End Function
+
+    Public Function StatusBarIsError() As Boolean
+        Return oApp.StatusBarIsError
     End Function
 
     '该窗体当前由哪个类处理

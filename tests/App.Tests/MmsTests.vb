@@ -405,7 +405,7 @@ Public Class MmsTests
     Public Sub OulgCutsTheGoodQuantityBackToTheSample()
         Dim oForm = InspectionRecord("MMS_OULG", "MMS_PRIR")
         Assert.Equal({50.0, 30.0, 20.0, 50.0, 80.0}, {Num(oForm, "GoodQty"), Num(oForm, "GoodQty2"), Num(oForm, "LQty"), Num(oForm, "PassRate"), Num(oForm, "ComQty")})
-        Assert.Equal("合格总数量超出了送检数量,已自动调整!", App().StatusBarText)
+        Assert.Equal("合格总数量超出了送检数量,已自动调整!", StatusBarText())
         oForm.Close()
     End Sub
 

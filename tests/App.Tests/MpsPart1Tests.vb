@@ -4,15 +4,15 @@ Public Class MpsPart1Tests
     Public Sub INIS_SaveChecksRequiredFields()
         Dim f As SAPbouiCOM.Form = OpenScreen("MPS_INIS")
         Assert.Equal("MPS_INIS", f.TypeEx)
-        Assert.True(App().StatusBarIsError) '权限检查需要公司数据库
+        Assert.True(StatusBarIsError()) '权限检查需要公司数据库
         Assert.False(App().ClickItem(f.UniqueID, "1"))
-        Assert.Equal("缺少检验项代码. 字段：检验项代码", App().StatusBarText)
+        Assert.Equal("缺少检验项代码. 字段：检验项代码", StatusBarText())
         App().TypeValue(f.UniqueID, "InspeCode", "JY01")
         App().TypeValue(f.UniqueID, "InspeName", "外观")
         App().TypeValue(f.UniqueID, "InspeType", "A")
         App().SelectCombo(f.UniqueID, "FieldType", "文字/数值")
         Assert.False(App().ClickItem(f.UniqueID, "1"))
-        Assert.Equal("请选择对应参数类型！", App().StatusBarText)
+        Assert.Equal("请选择对应参数类型！", StatusBarText())
         Assert.Equal(SAPbouiCOM.BoFormMode.fm_ADD_MODE, f.Mode)
     End Sub
 
@@ -28,7 +28,7 @@ Public Class MpsPart1Tests
         Assert.Equal(2, m.RowCount)
         Assert.False(App().ClickItem(f.UniqueID, "1")) '保存需要公司数据库
         Assert.Equal(1, m.RowCount)
-        Assert.True(App().StatusBarIsError)
+        Assert.True(StatusBarIsError())
     End Sub
 
     <Fact>
@@ -36,7 +36,7 @@ Public Class MpsPart1Tests
         Dim f As SAPbouiCOM.Form = OpenScreen("MPS_ISSE")
         Dim m As SAPbouiCOM.Matrix = f.Items.Item("Mat1").Specific
         App().ClickItem(f.UniqueID, "Query")
-        Assert.Equal("请录入需要原料领料的生产日期!", App().StatusBarText)
+        Assert.Equal("请录入需要原料领料的生产日期!", StatusBarText())
         m.AddRow(2)
         App().TypeValue(f.UniqueID, "PostDate", "2024-01-05")
         For i As Integer = 1 To 2
@@ -48,7 +48,7 @@ Public Class MpsPart1Tests
         Assert.Equal("9.5", m.Columns.Item("IssuedQty").Cells.Item(2).Specific.String)
         App().TypeValue(f.UniqueID, "Mat1", "9", 2, "IssuedQty")
         Assert.False(App().ClickItem(f.UniqueID, "1"))
-        Assert.Equal("物料- [M02]，实际发料 <> 实际领用 - 实际退料，请检查!", App().StatusBarText)
+        Assert.Equal("物料- [M02]，实际发料 <> 实际领用 - 实际退料，请检查!", StatusBarText())
     End Sub
 
     <Fact>
@@ -75,7 +75,7 @@ Public Class MpsPart1Tests
     Public Sub OICK_CopyFromNeedsCustomerThenOpensPicker()
         Dim f As SAPbouiCOM.Form = OpenScreen("MPS_OICK")
         App().ClickItem(f.UniqueID, "CopyFrom")
-        Assert.Equal("请选择客户编码！", App().StatusBarText)
+        Assert.Equal("请选择客户编码！", StatusBarText())
         App().TypeValue(f.UniqueID, "CardCode", "V001")
         App().ClickItem(f.UniqueID, "CopyFrom")
         Dim p As SAPbouiCOM.Form = App().Forms.ActiveForm
@@ -90,9 +90,9 @@ Public Class MpsPart1Tests
         App().TypeValue(f.UniqueID, "CardCode", "V002")
         Dim p As SAPbouiCOM.Form = OpenPickerFrom(f, "CopyFrom")
         App().ClickItem(p.UniqueID, "Select")
-        Assert.Equal("请选择数据!", App().StatusBarText)
+        Assert.Equal("请选择数据!", StatusBarText())
         App().ClickItem(p.UniqueID, "DataLoad")
-        Assert.True(App().StatusBarIsError) '查询需要公司数据库
+        Assert.True(StatusBarIsError()) '查询需要公司数据库
         App().CloseForm(p.UniqueID)
         Assert.False(GlobalObject.Form_ModuleHas.ContainsKey(f.UniqueID))
         Assert.True(App().ClickItem(f.UniqueID, "CardName"))
@@ -103,7 +103,7 @@ Public Class MpsPart1Tests
         Dim f As SAPbouiCOM.Form = OpenScreen("MPS_OURT")
         Dim m As SAPbouiCOM.Matrix = f.Items.Item("Mat1").Specific
         Assert.False(App().ClickItem(f.UniqueID, "1"))
-        Assert.Equal("不允许添加空数据!", App().StatusBarText)
+        Assert.Equal("不允许添加空数据!", StatusBarText())
         m.AddRow(2)
         For i As Integer = 1 To 2
             App().TypeValue(f.UniqueID, "Mat1", "M0" & i, i, "ItemCode")
@@ -111,7 +111,7 @@ Public Class MpsPart1Tests
         App().TypeValue(f.UniqueID, "Mat1", "PD01", 1, "PchkDoc")
         App().TypeValue(f.UniqueID, "Mat1", "1", 1, "PchkLine")
         Assert.False(App().ClickItem(f.UniqueID, "1"))
-        Assert.Equal("第[2]行采购订单不能为空!", App().StatusBarText)
+        Assert.Equal("第[2]行采购订单不能为空!", StatusBarText())
     End Sub
 
     <Fact>
@@ -124,9 +124,9 @@ Public Class MpsPart1Tests
         Assert.Equal("V001", p.Items.Item("CardCode").Specific.String)
         App().TypeValue(p.UniqueID, "CardCode", "")
         App().ClickItem(p.UniqueID, "DataLoad")
-        Assert.Equal("请录入要查询的客户编码或采购订单编号！", App().StatusBarText)
+        Assert.Equal("请录入要查询的客户编码或采购订单编号！", StatusBarText())
         App().ClickItem(p.UniqueID, "Select")
-        Assert.Equal("客户编码不能为空，请重新查询数据！", App().StatusBarText)
+        Assert.Equal("客户编码不能为空，请重新查询数据！", StatusBarText())
         App().CloseForm(p.UniqueID)
         Assert.False(GlobalObject.Form_ModuleHas.ContainsKey(f.UniqueID))
     End Sub
@@ -136,7 +136,7 @@ Public Class MpsPart1Tests
         Dim f As SAPbouiCOM.Form = OpenScreen("MPS_FBAK")
         Dim m As SAPbouiCOM.Matrix = f.Items.Item("Mat").Specific
         Assert.False(App().ClickItem(f.UniqueID, "1"))
-        Assert.Equal("报工类型缺失，请检查数据或者重新添加引用数据报工!", App().StatusBarText)
+        Assert.Equal("报工类型缺失，请检查数据或者重新添加引用数据报工!", StatusBarText())
         App().SelectCombo(f.UniqueID, "RepotType", "A")
         m.AddRow(2)
         App().TypeValue(f.UniqueID, "Mat", "101", 1, "SGDoc")
@@ -144,7 +144,7 @@ Public Class MpsPart1Tests
         App().TypeValue(f.UniqueID, "Mat", "D1", 1, "Shift")
         App().TypeValue(f.UniqueID, "Mat", "0", 1, "STime")
         Assert.False(App().ClickItem(f.UniqueID, "1"))
-        Assert.Equal("施工单【101】  标准单件工时缺失!", App().StatusBarText)
+        Assert.Equal("施工单【101】  标准单件工时缺失!", StatusBarText())
     End Sub
 
     <Fact>
@@ -154,7 +154,7 @@ Public Class MpsPart1Tests
         Dim p As SAPbouiCOM.Form = OpenPickerFrom(f, "DataLoad")
         Assert.Equal("MPS_LFBAK", p.TypeEx)
         App().ClickItem(p.UniqueID, "Select")
-        Assert.Equal("请选择数据!", App().StatusBarText)
+        Assert.Equal("请选择数据!", StatusBarText())
         App().TypeValue(p.UniqueID, "SGDoc", "101")
         App().ClickItem(p.UniqueID, "DataLoad") '查询需要公司数据库，失败时网格为空
         Assert.Equal(0, CType(p.Items.Item("Grid").Specific, SAPbouiCOM.Grid).DataTable.Rows.Count)
@@ -170,7 +170,7 @@ Public Class MpsPart1Tests
         Assert.Equal(2, f.PaneLevel)
         Assert.False(f.Items.Item("G2").Visible)
         Assert.Equal(175, f.Items.Item("G1").Height)
-        Assert.Equal("请导航或查找至有效单据进行此项操作!", App().StatusBarText)
+        Assert.Equal("请导航或查找至有效单据进行此项操作!", StatusBarText())
         App().ClickItem(f.UniqueID, "F1")
         Assert.Equal(1, f.PaneLevel)
     End Sub
@@ -179,13 +179,13 @@ Public Class MpsPart1Tests
     Public Sub OUDE_SaveNeedsDueDateAndRows()
         Dim f As SAPbouiCOM.Form = OpenScreen("MPS_OUDE")
         Assert.False(App().ClickItem(f.UniqueID, "1"))
-        Assert.Equal("缺少交货日期： 字段 【交货日期】！", App().StatusBarText)
+        Assert.Equal("缺少交货日期： 字段 【交货日期】！", StatusBarText())
         App().SelectCombo(f.UniqueID, "OutType", "B")
         Assert.False(f.Items.Item("FromSGDoc").Enabled)
         Assert.True(f.Items.Item("FromOutRe").Enabled)
         App().TypeValue(f.UniqueID, "DocDueDate", "20240131")
         Assert.False(App().ClickItem(f.UniqueID, "1"))
-        Assert.Equal("不允许添加空数据！", App().StatusBarText)
+        Assert.Equal("不允许添加空数据！", StatusBarText())
     End Sub
 
     <Fact>
@@ -197,7 +197,7 @@ Public Class MpsPart1Tests
         Assert.Equal("MPS_OUDE1", p.TypeEx)
         Assert.Equal("V003", p.DataSources.UserDataSources.Item("CardCode").Value)
         App().ClickItem(p.UniqueID, "Select")
-        Assert.Equal("请选择数据!", App().StatusBarText)
+        Assert.Equal("请选择数据!", StatusBarText())
         App().CloseForm(p.UniqueID)
         Assert.False(GlobalObject.Form_ModuleHas.ContainsKey(f.UniqueID))
     End Sub
@@ -209,7 +209,7 @@ Public Class MpsPart1Tests
         Dim p As SAPbouiCOM.Form = OpenPickerFrom(f, "FromOutRe")
         Assert.Equal("MPS_OUDE2", p.TypeEx)
         App().ClickItem(p.UniqueID, "Select")
-        Assert.Equal("请选择数据!", App().StatusBarText)
+        Assert.Equal("请选择数据!", StatusBarText())
         Assert.False(App().ClickItem(f.UniqueID, "CardName")) '选择窗体打开时父窗体不可操作
     End Sub
 
@@ -217,7 +217,7 @@ Public Class MpsPart1Tests
     Public Sub OURE_CopyFromNeedsSupplier()
         Dim f As SAPbouiCOM.Form = OpenScreen("MPS_OURE")
         App().ClickItem(f.UniqueID, "FromZCOut")
-        Assert.Equal("请选择供应商编码！", App().StatusBarText)
+        Assert.Equal("请选择供应商编码！", StatusBarText())
         Assert.Equal(f.UniqueID, App().Forms.ActiveForm.UniqueID)
     End Sub
 
@@ -229,7 +229,7 @@ Public Class MpsPart1Tests
         Assert.Equal("MPS_OURE1", p.TypeEx)
         Assert.Equal("V004", p.Items.Item("CardCode").Specific.String)
         App().ClickItem(p.UniqueID, "Select")
-        Assert.Equal("请选择数据!", App().StatusBarText)
+        Assert.Equal("请选择数据!", StatusBarText())
     End Sub
 
     <Fact>
@@ -239,7 +239,7 @@ Public Class MpsPart1Tests
         Dim p As SAPbouiCOM.Form = OpenPickerFrom(f, "FromFXOut")
         Assert.Equal("MPS_OURE2", p.TypeEx)
         App().ClickItem(p.UniqueID, "Select")
-        Assert.Equal("请选择数据!", App().StatusBarText)
+        Assert.Equal("请选择数据!", StatusBarText())
     End Sub
 
     <Fact>
@@ -247,7 +247,7 @@ Public Class MpsPart1Tests
         Dim f As SAPbouiCOM.Form = OpenScreen("MPS_FAIH")
         Dim m As SAPbouiCOM.Matrix = f.Items.Item("Mat1").Specific
         App().ClickItem(f.UniqueID, "Approve")
-        Assert.Equal("请在确定模式下操作!", App().StatusBarText)
+        Assert.Equal("请在确定模式下操作!", StatusBarText())
         m.AddRow(1)
         App().TypeValue(f.UniqueID, "Mat1", "RT01", 1, "RTCode")
         App().SelectCombo(f.UniqueID, "Mat1", "Z", 1, "HandType")
@@ -265,10 +265,10 @@ Public Class MpsPart1Tests
         Dim p As SAPbouiCOM.Form = OpenPickerFrom(f, "DataLoad")
         Assert.Equal("MPS_LFAIH", p.TypeEx)
         App().ClickItem(p.UniqueID, "Select")
-        Assert.Equal("请选择数据!", App().StatusBarText)
+        Assert.Equal("请选择数据!", StatusBarText())
         App().ClickItem(p.UniqueID, "ShowAll")
         App().ClickItem(p.UniqueID, "DataLoad")
-        Assert.True(App().StatusBarIsError) '查询需要公司数据库
+        Assert.True(StatusBarIsError()) '查询需要公司数据库
         App().CloseForm(p.UniqueID)
         Assert.False(GlobalObject.Form_ModuleHas.ContainsKey(f.UniqueID))
     End Sub
@@ -278,7 +278,7 @@ Public Class MpsPart1Tests
         Dim f As SAPbouiCOM.Form = OpenScreen("MPS_MEIS")
         Dim m As SAPbouiCOM.Matrix = f.Items.Item("Mat2").Specific
         App().ClickItem(f.UniqueID, "Query")
-        Assert.Equal("请录入需要合并发料的收发日期!", App().StatusBarText)
+        Assert.Equal("请录入需要合并发料的收发日期!", StatusBarText())
         m.AddRow(2)
         App().TypeValue(f.UniqueID, "Mat2", "10", 1, "ActUseQty")
         App().TypeValue(f.UniqueID, "Mat2", "2.5", 1, "ReturnQty")
@@ -295,7 +295,7 @@ Public Class MpsPart1Tests
         Dim p As SAPbouiCOM.Form = OpenPickerFrom(f, "DataLoad")
         Assert.Equal("MPS_MEIS1", p.TypeEx)
         App().ClickItem(p.UniqueID, "Select")
-        Assert.Equal("请选择数据!", App().StatusBarText)
+        Assert.Equal("请选择数据!", StatusBarText())
         App().CloseForm(p.UniqueID)
         Assert.False(GlobalObject.Form_ModuleHas.ContainsKey(f.UniqueID))
     End Sub
@@ -305,12 +305,12 @@ Public Class MpsPart1Tests
         Dim f As SAPbouiCOM.Form = OpenScreen("MPS_MEIS")
         App().ClickMenu("1281")
         App().ClickItem(f.UniqueID, "Refresh")
-        Assert.Equal("请在添加模式下操作!", App().StatusBarText)
+        Assert.Equal("请在添加模式下操作!", StatusBarText())
         App().ClickMenu("1282")
         Dim p As SAPbouiCOM.Form = OpenPickerFrom(f, "Refresh")
         Assert.Equal("MPS_MEIS2", p.TypeEx)
         App().ClickItem(p.UniqueID, "Select")
-        Assert.Equal("请选择数据!", App().StatusBarText)
+        Assert.Equal("请选择数据!", StatusBarText())
     End Sub
 
     <Fact>
@@ -318,7 +318,7 @@ Public Class MpsPart1Tests
         Dim f As SAPbouiCOM.Form = OpenScreen("MPS_OEPY")
         Dim m As SAPbouiCOM.Matrix = f.Items.Item("Mat").Specific
         Assert.False(App().ClickItem(f.UniqueID, "1"))
-        Assert.Equal("请选择供应商代码!", App().StatusBarText)
+        Assert.Equal("请选择供应商代码!", StatusBarText())
         App().TypeValue(f.UniqueID, "CardCode", "V001")
         App().TypeValue(f.UniqueID, "TaxCode", "J0")
         m.AddRow(2)
@@ -331,20 +331,20 @@ Public Class MpsPart1Tests
         Assert.Equal("10", m.Columns.Item("LineTotal").Cells.Item(2).Specific.String)
         Assert.Equal("15", f.Items.Item("DocTotal").Specific.String)
         Assert.False(App().ClickItem(f.UniqueID, "1"))
-        Assert.Equal("请选择对应的费用类型，系统会自动获取对应科目!", App().StatusBarText)
+        Assert.Equal("请选择对应的费用类型，系统会自动获取对应科目!", StatusBarText())
     End Sub
 
     <Fact>
     Public Sub OEPY1_CopyFromNeedsSupplierThenPicker()
         Dim f As SAPbouiCOM.Form = OpenScreen("MPS_OEPY")
         App().ClickItem(f.UniqueID, "CopyFrom")
-        Assert.Equal("请选择客户编码！", App().StatusBarText)
+        Assert.Equal("请选择客户编码！", StatusBarText())
         App().TypeValue(f.UniqueID, "CardCode", "V002")
         Dim p As SAPbouiCOM.Form = OpenPickerFrom(f, "CopyFrom")
         Assert.Equal("MPS_OEPY1", p.TypeEx)
         Assert.Equal("V002", p.Items.Item("CardCode").Specific.String)
         App().ClickItem(p.UniqueID, "Select")
-        Assert.Equal("请选择数据!", App().StatusBarText)
+        Assert.Equal("请选择数据!", StatusBarText())
         App().CloseForm(p.UniqueID)
         Assert.False(GlobalObject.Form_ModuleHas.ContainsKey(f.UniqueID))
     End Sub
@@ -361,7 +361,7 @@ Public Class MpsPart1Tests
         Assert.Equal("3", m.Columns.Item("FaiQty").Cells.Item(1).Specific.String)
         Assert.Equal("2", m.Columns.Item("FaiQty").Cells.Item(2).Specific.String)
         App().ClickItem(f.UniqueID, "SplitLine")
-        Assert.Equal("请选中需要拆分的行！", App().StatusBarText)
+        Assert.Equal("请选中需要拆分的行！", StatusBarText())
         App().SelectCombo(f.UniqueID, "OutType", "B") '换委外类型清空明细
         Assert.Equal(0, m.RowCount)
     End Sub
@@ -374,9 +374,9 @@ Public Class MpsPart1Tests
         Assert.Equal("MPS_OUCK1", p.TypeEx)
         Assert.Equal("V006", p.Items.Item("CardCode").Specific.String)
         App().ClickItem(p.UniqueID, "Select")
-        Assert.Equal("请选择数据!", App().StatusBarText)
+        Assert.Equal("请选择数据!", StatusBarText())
         App().ClickItem(p.UniqueID, "DataLoad")
-        Assert.True(App().StatusBarIsError) '查询需要公司数据库
+        Assert.True(StatusBarIsError()) '查询需要公司数据库
     End Sub
 
     <Fact>
@@ -394,7 +394,7 @@ Public Class MpsPart1Tests
         Assert.Equal("10", p.Items.Item("Qty").Specific.String)
         App().TypeValue(p.UniqueID, "PackQty", "0")
         App().ClickItem(p.UniqueID, "Split")
-        Assert.Equal("拆分基准数量不能小于或等于0!", App().StatusBarText)
+        Assert.Equal("拆分基准数量不能小于或等于0!", StatusBarText())
         App().TypeValue(p.UniqueID, "PackQty", "4")
         App().ClickItem(p.UniqueID, "Split")
         Assert.Equal(2, m.RowCount)
@@ -410,11 +410,11 @@ Public Class MpsPart1Tests
         Assert.Equal("MPS_DSPH1", p.TypeEx)
         Assert.Equal("A", p.DataSources.UserDataSources.Item("BendSide").Value)
         App().ClickItem(p.UniqueID, "ComPut")
-        Assert.Equal("字段 - 班组代码/工序代码不能为空!", App().StatusBarText)
+        Assert.Equal("字段 - 班组代码/工序代码不能为空!", StatusBarText())
         App().TypeValue(p.UniqueID, "TeamCode", "ZA01")
         App().TypeValue(p.UniqueID, "ProCode", "P01")
         App().ClickItem(p.UniqueID, "ComPut")
-        Assert.Equal("字段 - 工艺参数不能为空!", App().StatusBarText)
+        Assert.Equal("字段 - 工艺参数不能为空!", StatusBarText())
     End Sub
 
     <Fact>
@@ -423,9 +423,9 @@ Public Class MpsPart1Tests
         App().SelectCombo(f.UniqueID, "DocType", "A")
         Dim p As SAPbouiCOM.Form = OpenPickerFrom(f, "DataLoad")
         App().ClickItem(p.UniqueID, "Select")
-        Assert.Equal("请选择数据!", App().StatusBarText)
+        Assert.Equal("请选择数据!", StatusBarText())
         App().ClickItem(p.UniqueID, "DataLoad")
-        Assert.True(App().StatusBarIsError) '查询需要公司数据库
+        Assert.True(StatusBarIsError()) '查询需要公司数据库
         App().CloseForm(p.UniqueID)
         Assert.False(GlobalObject.Form_ModuleHas.ContainsKey(f.UniqueID))
     End Sub
@@ -445,6 +445,6 @@ Public Class MpsPart1Tests
             App().TypeValue(p.UniqueID, s.Split("="c)(0), s.Split("="c)(1))
         Next
         App().ClickItem(p.UniqueID, "ComPut")
-        Assert.Equal("字段 - 机台代码 理论运行时间不能为空!", App().StatusBarText)
+        Assert.Equal("字段 - 机台代码 理论运行时间不能为空!", StatusBarText())
     End Sub
 End Class

@@ -18,18 +18,18 @@ Public Class MpsPart2Tests
         Dim oForm As SAPbouiCOM.Form = OpenScreen("MPS_PROM")
         oForm.Items.Item("Code").Specific.Value = "W01"
         Assert.False(App().ClickItem(oForm.UniqueID, "1"))
-        Assert.Equal("车间名称不能为空!", App().StatusBarText)
+        Assert.Equal("车间名称不能为空!", StatusBarText())
         App().TypeValue(oForm.UniqueID, "WorkName", "一车间")
         App().ClickItem(oForm.UniqueID, "1")
         Assert.Equal("一车间", oForm.DataSources.DBDataSources.Item("@SJ_MMSPROM").GetValue("Name", 0))
-        Assert.NotEqual("车间名称不能为空!", App().StatusBarText)
+        Assert.NotEqual("车间名称不能为空!", StatusBarText())
     End Sub
 
     <Fact>
     Public Sub TEAM_TeamNameRequired()
         Dim oForm As SAPbouiCOM.Form = OpenScreen("MPS_TEAM")
         Assert.False(App().ClickItem(oForm.UniqueID, "1"))
-        Assert.Equal("班组名称不能为空!", App().StatusBarText)
+        Assert.Equal("班组名称不能为空!", StatusBarText())
         App().TypeValue(oForm.UniqueID, "Shift", "甲班")
         Assert.True(App().ClickItem(oForm.UniqueID, "1"))
         Assert.Equal(SAPbouiCOM.BoFormMode.fm_ADD_MODE, oForm.Mode)

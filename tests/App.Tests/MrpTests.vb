@@ -23,7 +23,7 @@ Public Class MrpTests
         Dim f = OpenScreen("MRP_APPL")
         Assert.IsType(Of MMS.MRP_APPL)(ClassOf(f.UniqueID))
         App().ClickItem(f.UniqueID, "Find")
-        Assert.True(App().StatusBarIsError)
+        Assert.True(StatusBarIsError())
         Assert.Equal(0, f.DataSources.DataTables.Item("DataTable").Rows.Count)
     End Sub
 
@@ -58,7 +58,7 @@ Public Class MrpTests
         Assert.Equal("P2", f.Items.Item("LPrd").Specific.Caption)
         Assert.Equal("多选", f.Items.Item("LSType").Specific.Caption)
         Assert.Equal("1", f.Items.Item("LLine").Specific.Caption)
-        Assert.True(App().StatusBarIsError)
+        Assert.True(StatusBarIsError())
     End Sub
 
     <Fact>

@@ -15,7 +15,7 @@ Public Class SjTests
         Assert.False(App().ClickItem(oForm.UniqueID, "1"))
         Assert.Equal(iRows, oMat.RowCount)
         Assert.Equal("B001", oMat.Columns.Item(sCol).Cells.Item(1).Specific.String)
-        Assert.True(App().StatusBarIsError)
+        Assert.True(StatusBarIsError())
         oForm.Close()
     End Sub
 
@@ -49,8 +49,8 @@ Public Class SjTests
         MMS.Module_FormModuleHas.Add(oPicker.UniqueID, oParent.UniqueID)
         App().ClickItem(oPicker.UniqueID, "DataLoad")
         Assert.Equal(sClass, ClassOf(oPicker.UniqueID).GetType().Name)
-        If sMsg <> "" Then Assert.Equal(sMsg, App().StatusBarText)
-        Assert.True(App().StatusBarIsError)
+        If sMsg <> "" Then Assert.Equal(sMsg, StatusBarText())
+        Assert.True(StatusBarIsError())
         App().CloseForm(oPicker.UniqueID)
         Assert.False(MMS.Module_FormModuleHas.ContainsKey(oPicker.UniqueID) Or MMS.Form_ModuleHas.ContainsKey(oParent.UniqueID))
         oParent.Close()
@@ -61,7 +61,7 @@ Public Class SjTests
         Dim oDoc = App().OpenSystemForm(sFormType)
         oDoc.Items.Add(sButton, SAPbouiCOM.BoFormItemTypes.it_BUTTON)
         App().ClickItem(oDoc.UniqueID, sButton)
-        Assert.Equal("请在添加模式下操作!", App().StatusBarText)
+        Assert.Equal("请在添加模式下操作!", StatusBarText())
         App().ClickMenu("1282")
         App().ClickItem(oDoc.UniqueID, sButton)
         Dim oList = App().Forms.ActiveForm
@@ -82,7 +82,7 @@ Public Class SjTests
         Assert.Equal("SJ_LMAIN", ClassOf(oPick.UniqueID).GetType().Name)
         Assert.Equal("EQ-01", oPick.Items.Item("Code").Specific.String)
         App().ClickItem(oPick.UniqueID, "Select")
-        Assert.Equal("请选择数据!", App().StatusBarText)
+        Assert.Equal("请选择数据!", StatusBarText())
         App().CloseForm(oPick.UniqueID)
         oForm.Close()
     End Sub
@@ -98,7 +98,7 @@ Public Class SjTests
         Dim bCard = sMsg = "请选择供应商!"
         If Not bCard Then oForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
         App().ClickItem(oForm.UniqueID, sButton)
-        Assert.Equal(sMsg, App().StatusBarText)
+        Assert.Equal(sMsg, StatusBarText())
         Assert.False(MMS.Form_ModuleHas.ContainsKey(oForm.UniqueID))
         oForm.Mode = SAPbouiCOM.BoFormMode.fm_ADD_MODE
         If sKey = "ChkType" Then App().SelectCombo(oForm.UniqueID, sKey, "B") Else If sKey <> "" Then App().TypeValue(oForm.UniqueID, sKey, "C001")
@@ -117,7 +117,7 @@ Public Class SjTests
         App().TypeValue(oForm.UniqueID, "CardCode", "V01")
         App().SelectCombo(oForm.UniqueID, "PostType", "A")
         App().ClickItem(oForm.UniqueID, "DataLoad")
-        Assert.Equal("已经收货完成不能,执行此操作!", App().StatusBarText)
+        Assert.Equal("已经收货完成不能,执行此操作!", StatusBarText())
         App().CloseForm(MMS.Form_ModuleHas(oForm.UniqueID))
         oForm.Close()
     End Sub
@@ -138,11 +138,11 @@ Public Class SjTests
         App().ClickMenu("1292")
         Assert.Equal(2, oMat.RowCount)
         Assert.False(App().ClickItem(oForm.UniqueID, "1"))
-        Assert.Equal(sMsg, App().StatusBarText)
+        Assert.Equal(sMsg, StatusBarText())
         Assert.Equal(1, oMat.RowCount)
         App().TypeValue(oForm.UniqueID, "Mat1", "W01", 1, sWhsCol)
         Assert.False(App().ClickItem(oForm.UniqueID, "1"))
-        Assert.NotEqual(sMsg, App().StatusBarText)
+        Assert.NotEqual(sMsg, StatusBarText())
         oForm.Close()
     End Sub
 
@@ -174,7 +174,7 @@ Public Class SjTests
         App().ClickMenu("1282")
         Assert.Equal(Today.ToString("yyyyMMdd"), oForm.Items.Item("Date").Specific.String)
         App().ClickItem(oForm.UniqueID, "Create")
-        Assert.Equal("请在确认模式下操作!", App().StatusBarText)
+        Assert.Equal("请在确认模式下操作!", StatusBarText())
         oForm.Close()
     End Sub
 
@@ -183,15 +183,15 @@ Public Class SjTests
     Public Sub CreditApprovalChecks()
         Dim oForm = OpenScreen("SJ_TEMCR")
         Assert.False(App().ClickItem(oForm.UniqueID, "1"))
-        Assert.Equal("请选择授信客户代码!", App().StatusBarText)
+        Assert.Equal("请选择授信客户代码!", StatusBarText())
         App().ClickItem(oForm.UniqueID, "Approval")
-        Assert.Equal("请在确定模式下操作！", App().StatusBarText)
+        Assert.Equal("请在确定模式下操作！", StatusBarText())
         oForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
         App().ClickItem(oForm.UniqueID, "Approval")
-        Assert.Equal("临时授信额度不能为空，请检查！", App().StatusBarText)
+        Assert.Equal("临时授信额度不能为空，请检查！", StatusBarText())
         oForm.DataSources.DBDataSources.Item("@SJ_TEMCR").SetValue("U_Temcrel", 0, "5000")
         App().ClickItem(oForm.UniqueID, "Approval")
-        Assert.Equal("客户编号不能为空，请检查！", App().StatusBarText)
+        Assert.Equal("客户编号不能为空，请检查！", StatusBarText())
         oForm.Close()
     End Sub
 
@@ -200,7 +200,7 @@ Public Class SjTests
     Public Sub ProjectLocksUnlessRejected()
         Dim oForm = OpenScreen("SJ_PRAT")
         Assert.False(App().ClickItem(oForm.UniqueID, "1"))
-        Assert.Equal("不允许添加空数据!", App().StatusBarText)
+        Assert.Equal("不允许添加空数据!", StatusBarText())
         Dim oDS = oForm.DataSources.DBDataSources.Item("@SJ_MMSPRAT")
         For Each s In {"Y", "R"}
             oDS.SetValue("U_WddStatus", 0, s)
@@ -216,7 +216,7 @@ Public Class SjTests
         Dim oForm = OpenScreen("SJ_SFXD")
         Dim oMat As SAPbouiCOM.Matrix = oForm.Items.Item("Mat2").Specific
         App().ClickItem(oForm.UniqueID, "App")
-        Assert.Equal("请在确定模式下执行此操作！", App().StatusBarText)
+        Assert.Equal("请在确定模式下执行此操作！", StatusBarText())
         App().ClickMenu("1292")
         For r = 1 To 2
             App().TypeValue(oForm.UniqueID, "Mat2", "M" & r, r, "MatCode")
@@ -225,7 +225,7 @@ Public Class SjTests
         Assert.Equal(3, oMat.RowCount)
         Assert.False(App().ClickItem(oForm.UniqueID, "1"))
         Assert.Equal(2, oMat.RowCount)
-        Assert.True(App().StatusBarIsError)
+        Assert.True(StatusBarIsError())
         oForm.Close()
     End Sub
 
@@ -235,7 +235,7 @@ Public Class SjTests
         Dim oForm = OpenScreen("SJ_ORDRL")
         App().TypeValue(oForm.UniqueID, "PO", "15")
         App().ClickItem(oForm.UniqueID, "Find")
-        Assert.True(App().StatusBarIsError)
+        Assert.True(StatusBarIsError())
         Assert.Equal(0, CType(oForm.Items.Item("Grid").Specific, SAPbouiCOM.Grid).Rows.Count)
         oForm.Close()
     End Sub

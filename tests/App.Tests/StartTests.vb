@@ -25,10 +25,10 @@ Public Class StartTests
         Assert.IsType(Of MPS_TEAM)(ClassOf(oFirst.UniqueID))
         Assert.NotSame(ClassOf(oFirst.UniqueID), ClassOf(oSecond.UniqueID))
         '权限检查需要公司数据库：失败报告在状态栏
-        Assert.True(App().StatusBarIsError)
+        Assert.True(StatusBarIsError())
         '窗体的事件到达其类：空班组名称被拒绝
         Assert.False(App().ClickItem(oFirst.UniqueID, "1"))
-        Assert.Equal("班组名称不能为空!", App().StatusBarText)
+        Assert.Equal("班组名称不能为空!", StatusBarText())
         App().CloseForm(oFirst.UniqueID)
         Assert.False(Start.FormClasses.ContainsKey(oFirst.UniqueID))
     End Sub
