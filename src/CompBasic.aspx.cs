@@ -334,15 +334,15 @@ namespace MMS
         }
 
         /// <summary>
-        /// Rebinds with the unfiltered list; any exception is swallowed, so a failed page move
-        /// leaves the grid as it was.
+        /// Rebinds with the search of the query fields; any exception is swallowed, so a failed
+        /// page move leaves the grid as it was.
         /// </summary>
         private void onDataTableMovePaged()
         {
             try
             {
                 //確保搜尋條件維持
-                BindGvData(false);
+                BindGvData(true);
             }
             catch (Exception ex)
             {

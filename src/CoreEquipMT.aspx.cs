@@ -22,6 +22,7 @@ namespace MMS
                 string SysLang = (string)Session["SysLang"];
                 Response.Expires = -1;
                 InitControl();
+                BindGvData(false);
             }
 
         }
@@ -81,8 +82,7 @@ namespace MMS
             }
 
 
-            // Null unless BindGvData(false) ran earlier in the session; Page_Load here does not
-            // call it, so the Copy call throws when nothing was loaded.
+            // The list BindGvData(false) kept in the session; Page_Load binds it first.
             DataTable dataSource = (DataTable)Session["EQPInfoList"];
             DataTable dt2 = QueryLikeCondition(dataSource.Copy(), rowFilter, ucPaging.PageIndex, ucPaging.PageSize, ref TotalRecordCount);
             if (dt2 == null)
@@ -175,9 +175,9 @@ namespace MMS
         /// </summary>
         private void onDataTableMovePaged()
         {
-            // Empty, so changing page does not rebind the equipment grid.
             try
             {
+                BindGvData(false);
             }
             catch
             {

@@ -402,12 +402,12 @@ namespace MMS
             else
             {
                 mo.ProductName = "";
-                // With an empty product name, this only looks for an existing row. A match is
-                // reported as an update, but no write is made.
+                // With an empty product name, this looks for an existing row and updates it when
+                // there is one.
                 DataTable dtQuary = MoldBasisBLL.QueryMoldInfo(mo); //模具表
                 if (dtQuary != null && dtQuary.Rows.Count > 0)
                 {
-                    lblMsg.Text = "资料更新成功";
+                    lblMsg.Text = MoldBasisBLL.UpdateSingleMoldInfo(mo) ? "资料更新成功" : "资料更新失败";
                 }
                 else
                 {

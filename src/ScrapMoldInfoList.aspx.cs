@@ -237,7 +237,7 @@ namespace MMS
         {
             try
             {
-                BindGvData(false);
+                BindGvData(true);
             }
             catch (Exception)
             {

@@ -75,6 +75,7 @@ namespace MMS
             {
                 //新建
                 MasterFunctionControlBarMMS.FunctionTitleText = "新增模具资料";
+                BindMoldStatus(ddlStatus, "0");     //状态清单，新模具为新建
                 // New molds start with 8 cavity rows on each side until the cavity count is
                 // changed (see CaveNumber_Textchanged).
                 ExpandGridViewData(gvCompList1, false, 8);          //根据用户选择CS数列出对应的模仁CavNumber个数。
@@ -140,8 +141,8 @@ namespace MMS
             return;
         }
         /// <summary>
-        /// Builds the record from the form, then updates it only when QueryMoldInfo finds an
-        /// existing row for it. With no match, nothing is written.
+        /// Builds the record from the form, then updates it when QueryMoldInfo finds an existing
+        /// row for it, or adds it otherwise, and tells the user which.
         /// </summary>
         public void SaveButton_Click(object sender, ImageClickEventArgs e)
         {
@@ -177,7 +178,7 @@ namespace MMS
 
             /*操作前先要使用模具型号,模仁版本,厂商，检查资料库内是否已存在此资料，如果已存在那就转为自动编辑模式*/
             DataTable dtmoldinfo = MoldBasisBLL.QueryMoldInfo(oMoldBasisInfo);
-            string sResult;
+            string sResult = "保存失败";
             if (dtmoldinfo != null && dtmoldinfo.Rows.Count > 0)
             {
                 if (Pat.MMSBLL.MoldBasisBLL.UpdateSingleMoldInfo(oMoldBasisInfo))
@@ -186,6 +187,11 @@ namespace MMS
 
                 }
             }
+            else if (Pat.MMSBLL.MoldBasisBLL.InsertOneMoldBasis(oMoldBasisInfo, (rbMoldType.SelectedValue == "LENS" && IsNumber(this.txtPNum.Text.Trim())) ? int.Parse(this.txtPNum.Text.Trim()) : 0, this.txtProName.Text.Trim()))
+            {
+                sResult = "新增成功";
+            }
+            WriteClientMessage(Page, Systex.Common.Common.MessageType.Alert, sResult);
         }
         public void EditButton_Click(object sender, ImageClickEventArgs e)
         {
@@ -541,6 +547,7 @@ namespace MMS
                 string sgvname = "gvCompList" + j.ToString();       //排巡页面控制项名称
                 GridView gvname = (GridView)this.FindControl(sgvname);
                 Table tbname = (Table)gvname.FindControl("ctl00");
+                if (tbname == null) continue;       //无资料未绑定的grid没有表格
                 CheckBox chk = (CheckBox)tbname.Rows[1].FindControl(SetDrawChkName);      //取得控制项之值
                 Type thisType = chk.GetType();
                 System.Reflection.PropertyInfo property = thisType.GetProperty("Checked");

@@ -9,6 +9,6 @@ dotnet build example/Example.vbproj -nologo -v q -clp:ErrorsOnly
 dotnet build tests/Web.Tests/Web.Tests.csproj -nologo -v q -clp:ErrorsOnly
 xvfb-run -a mono "$XUNIT" tests/App.Tests/bin/Debug/App.Tests.dll
 PORT=${MMS_PORT:-8090}
-MMS_NO_BUILD=1 web/start-site.sh "$PORT"
+web/start-site.sh "$PORT"
 trap 'web/start-site.sh stop' EXIT
 MMS_SITE_URL=http://127.0.0.1:$PORT mono "$XUNIT" tests/Web.Tests/bin/Debug/Web.Tests.dll

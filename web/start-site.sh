@@ -41,7 +41,10 @@ CREATE TABLE UsersInRoles (Username VARCHAR(255) NOT NULL, Rolename VARCHAR(255)
 SQL
 
 export MONO_IOMAP=all
-cd "$RUN"  # the site writes its error log (global.asax) below the working directory
+# The site writes its error log (global.asax) to C:\TemplateLog\Log<yyyyMMdd>.log, which MONO_IOMAP opens
+# below the working directory as C:/TemplateLog/; the folder is made here, as the code makes another name.
+mkdir -p "$RUN/C:/TemplateLog"
+cd "$RUN"
 fastcgi-mono-server4 --applications="/:$SRC" --socket="tcp:127.0.0.1:$FCGI_PORT" \
     --logfile="$RUN/fastcgi.log" --loglevels=Standard >"$RUN/fastcgi.out" 2>&1 &
 echo $! >"$RUN/fastcgi.pid"

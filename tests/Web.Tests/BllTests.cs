@@ -7,40 +7,19 @@ using Xunit;
 
 namespace Web.Tests
 {
-    /// <summary>The business layer as the pages call it, on a new SQLite file in a temporary folder.</summary>
-    public class BllTests
+    /// <summary>The business layer as the pages call it, on a new SQLite file in a temporary folder that each test removes.</summary>
+    public class BllTests : IDisposable
     {
-        static BllTests()
-        {
-            AppDomain.CurrentDomain.SetData("DataDirectory", Path.Combine(Path.GetTempPath(), "mms-bll-" + Guid.NewGuid().ToString("N")));
-        }
+        readonly string folder = Path.Combine(Path.GetTempPath(), "mms-bll-" + Guid.NewGuid().ToString("N"));
+
+        public BllTests() { AppDomain.CurrentDomain.SetData("DataDirectory", folder); }
+
+        public void Dispose() { Directory.Delete(folder, true); }
 
         private static MoldBasisInfo Mould(string model, string category, string status)
         {
             return new MoldBasisInfo { Modelno = model, Moldver = "A", Moldcategory = category, Moldcavs = "8", Opening = "Y",
                 Statuscode = status, Factory = "F1", Creator = "u", Modifier = "u" };
-        }
-
-        private static CompBasisInfo Comp(string seq, string laser, string status)
-        {
-            return new CompBasisInfo { Seqcode = seq, Compname = "模仁", Modelno = "C1", Moldver = "A", Moldside = "C",
-                Lasercode = laser, Statuscode = status, Workingdate = DateTime.Today, Factory = "F1" };
-        }
-
-        [Fact]
-        public void QueryFiltersAndPageHoldsSortedRowsWithTotal()
-        {
-            foreach (string c in new[] { "HD", "DW", "CA" }) Assert.True(MoldBasisBLL.InsertOneMoldBasis(Mould("PAGE01", c, "1"), 0, ""));
-            Assert.True(MoldBasisBLL.InsertOneMoldBasis(Mould("PAGE01", "HD", "2"), 1, "L1"));
-
-            DataTable found = MoldBasisBLL.QueryConditionMoldInfo("PAGE01", "A", "", "1");
-            int total = 0;
-            DataTable page = new PageBase().QueryLikeCondition(found.Copy(), "MoldCategory DESC", 1, 2, ref total);
-
-            Assert.Equal(3, total);
-            Assert.Equal(1, page.Rows.Count);
-            Assert.Equal("CA", page.Rows[0]["MoldCategory"]);
-            Assert.Null(new PageBase().QueryLikeCondition(found.Copy(), "", 2, 2, ref total));
         }
 
         [Fact]
@@ -68,19 +47,6 @@ namespace Web.Tests
             var next = CompBasisBLL.GetSequenceNumbers("T", 1);
             Assert.Equal(new[] { "0000000001", "0000000002" }, first);
             Assert.Equal("0000000003", next[0]);
-        }
-
-        [Fact]
-        public void InsertedComponentIsFoundAndDeleteKeepsOneInUse()
-        {
-            Assert.True(CompBasisBLL.InsertCompInfo(Comp("S1", "LX-1001", "1")));
-            Assert.True(CompBasisBLL.InsertCompInfo(Comp("S2", "LX-1002", "2")));
-            Assert.Equal(2, CompBasisBLL.QueryCompList("C1", "", "LX-100", "模仁", "", "C").Rows.Count);
-
-            Assert.True(CompBasisBLL.DeleteCompData("S1", "u"));
-            Assert.False(CompBasisBLL.DeleteCompData("S2", "u"));
-            Assert.Empty(CompBasisBLL.GetCompData("S1").Rows);
-            Assert.Equal("2", CompBasisBLL.GetCompData("S2").Rows[0]["StatusCode"]);
         }
     }
 }

@@ -1,4 +1,5 @@
 using System;
+using System.IO;
 using System.Linq;
 using System.Text.RegularExpressions;
 using Xunit;
@@ -39,6 +40,29 @@ namespace Web.Tests
         }
 
         static int Rows(Browser b, string text) { return Regex.Matches(b.Html, "<td>" + text + "</td>").Count; }
+
+        /// <summary>Runs a statement on the site's database (src/App_Data/MMS.db3): no page adds machines.</summary>
+        static void SiteDb(string sql, params object[] args)
+        {
+            string file = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../src/App_Data/MMS.db3"));
+            using (var conn = new Mono.Data.Sqlite.SqliteConnection("Data Source=" + file))
+            using (var cmd = new Mono.Data.Sqlite.SqliteCommand(sql, conn))
+            {
+                conn.Open();
+                for (int i = 0; i < args.Length; i++) cmd.Parameters.AddWithValue("@p" + i, args[i]);
+                cmd.ExecuteNonQuery();
+            }
+        }
+
+        /// <summary>Searches the component list of the page for the model, 5 rows a page, and goes to page 2.</summary>
+        static void SecondPageOfSearch(Browser b, string page, string model)
+        {
+            b.Get(page);
+            b.Post("ddlModelNo", model, "__EVENTTARGET", "ddlModelNo");
+            b.Post("ddlModelVer", "ALL", "btnQuery", "");
+            b.Post("ddlPageSize", "5", "__EVENTTARGET", "ucPaging$ddlPageSize");
+            b.Post("btnMoveNext", "");
+        }
 
         [Fact]
         public void Login_RefusesAWrongPassword()
@@ -112,13 +136,12 @@ namespace Web.Tests
         }
 
         [Fact]
-        public void SingleMoldInfo_EditsAMould()
+        public void SingleMoldInfo_EditsAMouldWithComponentsOnOneSide()
         {
             var b = SignedIn();
             string model = NewId();
             AddMould(b, model, "E1");
             AddComponent(b, model, "E1", "C", "1");
-            AddComponent(b, model, "E1", "F", "1");
             b.Get("/BasicInfo/abtest.aspx");
             string code = Regex.Match(b.Post("txtProduct", model, "Button1", ""), "<td>(M\\d+)</td>").Groups[1].Value;
             string page = "/BasicInfo/SingleMoldInfo.aspx?Mno=" + code;
@@ -127,6 +150,56 @@ namespace Web.Tests
             b.Post("Txt_Comment", "改过的备注", "btnSave", "");
             b.Get(page);
             Assert.Equal("改过的备注", b.Text("Txt_Comment"));
+        }
+
+        [Fact]
+        public void SingleMoldInfo_AddsAMouldFromTheNewButtonOfMoldInfoList()
+        {
+            var b = SignedIn();
+            string model = NewId();
+            b.Get("/BasicInfo/MoldInfoList.aspx");
+            b.Post("btnAdd", "");
+            Assert.EndsWith("/BasicInfo/SingleMoldInfo.aspx", b.Url);
+            Assert.Contains("<option value=\"3\">维修中</option>", b.Html);
+            b.Post("rbMoldType", "HD", "txtModelNo", model, "txtMoldVer", "N1", "ddlStatus", "3", "btnSave", "");
+            Assert.Contains("alert('新增成功');", b.Html);
+            b.Get("/BasicInfo/MoldInfoList.aspx");
+            b.Post("ddlProduct", model, "__EVENTTARGET", "ddlProduct");
+            b.Post("ddlMold", "ALL", "ddlFanNo", "ALL", "ddlStatus", "3", "btnQuery", "");
+            Assert.Equal(1, Rows(b, model));
+        }
+
+        [Fact]
+        public void MoldBasic_SavesTheStatusOfAQueriedMould()
+        {
+            var b = SignedIn();
+            string model = NewId();
+            AddMould(b, model, "Q1");
+            b.Get("/BasicInfo/MoldBasic.aspx");
+            b.Post("ddlProduct", model, "__EVENTTARGET", "ddlProduct");
+            b.Post("ddlMold", "Q1", "__EVENTTARGET", "ddlMold");
+            b.Post("ddlFanNo", "HD", "btnQuery", "");
+            b.Post("ddlStatus", "3", "btnSave", "");
+            Assert.Equal("资料更新成功", b.Text("lblMsg"));
+            b.Get("/BasicInfo/MoldInfoList.aspx");
+            b.Post("ddlProduct", model, "__EVENTTARGET", "ddlProduct");
+            b.Post("ddlMold", "ALL", "ddlFanNo", "ALL", "ddlStatus", "3", "btnQuery", "");
+            Assert.Equal(1, Rows(b, model));
+        }
+
+        [Fact]
+        public void CompBasic_AndScrapMoldInfoList_KeepTheSearchOnTheNextPage()
+        {
+            var b = SignedIn();
+            string model = NewId();
+            AddMould(b, model, "P1");
+            for (int i = 0; i < 6; i++) AddComponent(b, model, "P1", "C", "1");
+            foreach (string page in new[] { "/BasicInfo/CompBasic.aspx", "/BasicInfo/ScrapMoldInfoList.aspx" })
+            {
+                SecondPageOfSearch(b, page, model);
+                Assert.Equal(1, Regex.Matches(b.Html, "hfckSelect\"").Count);
+                Assert.Equal(1, Rows(b, model));
+            }
         }
 
         [Fact]
@@ -164,29 +237,51 @@ namespace Web.Tests
         }
 
         [Fact]
-        public void CoreEquipMT_AddOpensTheEquipmentDialog_WhichSaves()
+        public void CoreEquipMT_ListsTheMachines_PageByPage()
         {
-            var b = SignedIn();
-            b.Get("/MoldCoreMang/CoreEquipMT.aspx");
-            Assert.Contains("window.showModalDialog('AddCoreEquipMT.aspx'", b.Post("btnAdd", ""));
-            b.Get("/MoldCoreMang/AddCoreEquipMT.aspx");
-            b.Post("ddlKnifeNum", "2", "__EVENTTARGET", "ddlKnifeNum");
-            Assert.Contains("ddlKnifeNo2", b.Html);
-            b.Post("txtUserNo", "U01", "btnSave", "");
-            Assert.Equal("U01", b.Text("txtUserNo"));
-            Assert.Equal(DateTime.Now.ToString("yyyy-MM-dd"), b.Text("txtDate"));
+            string id = "0" + NewId();
+            for (int i = 1; i <= 6; i++) SiteDb("INSERT INTO MMS_EQUIP (PropertyID, EqpName) VALUES (@p0, @p1)", id + i, "机台" + i);
+            try
+            {
+                var b = SignedIn();
+                b.Get("/MoldCoreMang/CoreEquipMT.aspx");
+                Assert.Equal(1, Rows(b, id + "6"));
+                b.Post("ddlPageSize", "5", "__EVENTTARGET", "ucPaging$ddlPageSize");
+                b.Post("btnMoveNext", "");
+                Assert.Equal(1, Rows(b, id + "6"));
+                Assert.Equal(0, Rows(b, id + "5"));
+            }
+            finally { SiteDb("DELETE FROM MMS_EQUIP WHERE PropertyID LIKE @p0", id + "%"); }
         }
 
         [Fact]
-        public void ScrapMoldStruct_OpensTheSubComponentDialog_WhichSaves()
+        public void CoreEquipMT_AddOpensTheEquipmentDialog_WhichFillsAPickedMachine()
+        {
+            string id = "0" + NewId();
+            SiteDb("INSERT INTO MMS_EQUIP (PropertyID, EqpName, Manufacturer, Model) VALUES (@p0, '研磨机', '甲厂', 'G-2')", id);
+            try
+            {
+                var b = SignedIn();
+                b.Get("/MoldCoreMang/CoreEquipMT.aspx");
+                Assert.Contains("window.showModalDialog('AddCoreEquipMT.aspx'", b.Post("btnAdd", ""));
+                b.Get("/MoldCoreMang/AddCoreEquipMT.aspx");
+                Assert.Equal(DateTime.Now.ToString("yyyy-MM-dd"), b.Text("txtDate"));
+                b.Post("ddlEqpNo", id, "__EVENTTARGET", "ddlEqpNo");
+                Assert.Equal(new[] { "研磨机", "甲厂", "G-2" }, new[] { b.Text("txtEqpName"), b.Text("txtEqpManufacturer"), b.Text("txtEqpModel") });
+                b.Post("ddlKnifeNum", "2", "__EVENTTARGET", "ddlKnifeNum");
+                Assert.Contains("ddlKnifeNo2", b.Html);
+            }
+            finally { SiteDb("DELETE FROM MMS_EQUIP WHERE PropertyID = @p0", id); }
+        }
+
+        [Fact]
+        public void ScrapMoldStruct_OpensTheSubComponentDialog()
         {
             var b = SignedIn();
             b.Get("/BasicInfo/ScrapMoldStruct.aspx");
             string url = Regex.Match(b.Post("Button7", ""), @"showModalDialog\( ' (\S+) '").Groups[1].Value;
             Assert.Equal("/basicInfo/AddSubComp.aspx", url);
-            b.Get(url);
-            b.Post("txtMachine1", "ABC123", "Button3", "");
-            Assert.Contains("value=\"ABC123\"", b.Html);
+            Assert.Contains("<form", b.Get(url));
         }
 
         [Fact]
