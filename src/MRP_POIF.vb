@@ -41,6 +41,18 @@ Public Class MRP_POIF
                         ' Grouping with 36 makes the tabs exclusive. Selecting one deselects the
                         ' others.
                         oFolder.GroupWith("36")
+                        '模具发料详情页签在订单进度查询右侧，显示 Grid1（窗格 16）
+                        oNewItem = oForm.Items.Add("MJDetail", SAPbouiCOM.BoFormItemTypes.it_FOLDER)
+                        oNewItem.AffectsFormMode = False
+                        oItem = oForm.Items.Item("PrjDetail")
+                        oNewItem.Top = oItem.Top
+                        oNewItem.Height = oItem.Height
+                        oNewItem.Width = oItem.Width
+                        oNewItem.Left = oItem.Left + oItem.Width
+                        oFolder = oNewItem.Specific
+                        oFolder.DataBind.SetBound(True, "", "USJCX")
+                        oFolder.Caption = "模具发料详情"
+                        oFolder.GroupWith("PrjDetail")
                         oNewItem = oForm.Items.Add("Grid", SAPbouiCOM.BoFormItemTypes.it_GRID)
                         oNewItem.Top = oForm.Items.Item("37").Top
                         oNewItem.Width = oForm.Items.Item("37").Width + 40

@@ -31,6 +31,19 @@ Public Class SJ_TOIGE
         Try
             Select Case pVal.EventType
                 Case BoEventTypes.et_FORM_LOAD
+                    If pVal.BeforeAction = False Then
+                        Dim oItem As SAPbouiCOM.Item
+                        Dim oButton As SAPbouiCOM.Button
+
+                        '取消按钮"2"右侧第三个位置（前两个为 SYS_OIGE、SYS_ISSS 的按钮）
+                        oItem = oForm.Items.Add("Out", SAPbouiCOM.BoFormItemTypes.it_BUTTON)
+                        oItem.Top = oForm.Items.Item("2").Top
+                        oItem.Width = oForm.Items.Item("2").Width + 20
+                        oItem.Left = oForm.Items.Item("2").Left + oForm.Items.Item("2").Width + 5 + oForm.Items.Item("2").Width + 20 + 5 + oForm.Items.Item("2").Width + 20 + 5
+                        oItem.Height = oForm.Items.Item("2").Height
+                        oButton = oItem.Specific
+                        oButton.Caption = "发货申请"
+                    End If
 
                 Case BoEventTypes.et_CLICK
                     If Not pVal.BeforeAction Then

@@ -21,6 +21,19 @@ Public Class SJ_TOIGN
         Try
             Select Case pVal.EventType
                 Case SAPbouiCOM.BoEventTypes.et_FORM_LOAD
+                    If pVal.BeforeAction = False Then
+                        Dim oItem As SAPbouiCOM.Item
+                        Dim oButton As SAPbouiCOM.Button
+
+                        '取消按钮"2"右侧第四个位置（前三个为 SYS_OIGN、SYS_ISRE、SYS_TOIGN 的按钮）
+                        oItem = oForm.Items.Add("In", SAPbouiCOM.BoFormItemTypes.it_BUTTON)
+                        oItem.Top = oForm.Items.Item("2").Top
+                        oItem.Width = oForm.Items.Item("2").Width + 20
+                        oItem.Left = oForm.Items.Item("2").Left + oForm.Items.Item("2").Width + 5 + oForm.Items.Item("2").Width + 20 + 5 + oForm.Items.Item("2").Width + 20 + 5 + oForm.Items.Item("2").Width + 20 + 5
+                        oItem.Height = oForm.Items.Item("2").Height
+                        oButton = oItem.Specific
+                        oButton.Caption = "收货申请"
+                    End If
                 Case SAPbouiCOM.BoEventTypes.et_CLICK
                     ' Act only after SBO has handled the click.
                     If pVal.BeforeAction = False Then

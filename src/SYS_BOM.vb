@@ -83,6 +83,16 @@ Public Class SYS_BOM
                     Dim oEdit As SAPbouiCOM.Button
                     oEdit = DirectCast(newoitem.Specific, SAPbouiCOM.Button)
                     oEdit.Caption = "标准工艺卡"
+
+                    '计算损耗率按钮在标准工艺卡按钮右侧
+                    newoitem = oForm.Items.Add("LRCount", SAPbouiCOM.BoFormItemTypes.it_BUTTON)
+                    oitem = oForm.Items.Item("NRout")
+                    newoitem.Top = oitem.Top
+                    newoitem.Height = oitem.Height
+                    newoitem.Width = oitem.Width
+                    newoitem.Left = oitem.Left + oitem.Width + 5
+                    oEdit = DirectCast(newoitem.Specific, SAPbouiCOM.Button)
+                    oEdit.Caption = "计算损耗率"
                 End If
         End Select
     End Sub

@@ -23,6 +23,25 @@ Public Class SYS_DIVE
                 Case SAPbouiCOM.BoEventTypes.et_FORM_LOAD
 
                     If pVal.BeforeAction = False Then
+                        Dim oItem As SAPbouiCOM.Item
+                        Dim oButton As SAPbouiCOM.Button
+
+                        '检验入库按钮在取消按钮"2"右侧，复制从申请按钮再在其右侧
+                        oItem = moForm.Items.Add("Select", SAPbouiCOM.BoFormItemTypes.it_BUTTON)
+                        oItem.Top = moForm.Items.Item("2").Top
+                        oItem.Width = moForm.Items.Item("2").Width + 20
+                        oItem.Left = moForm.Items.Item("2").Left + moForm.Items.Item("2").Width + 5
+                        oItem.Height = moForm.Items.Item("2").Height
+                        oButton = oItem.Specific
+                        oButton.Caption = "检验入库"
+
+                        oItem = moForm.Items.Add("CopyFrom", SAPbouiCOM.BoFormItemTypes.it_BUTTON)
+                        oItem.Top = moForm.Items.Item("Select").Top
+                        oItem.Width = moForm.Items.Item("2").Width + 30
+                        oItem.Left = moForm.Items.Item("Select").Left + moForm.Items.Item("Select").Width + 5
+                        oItem.Height = moForm.Items.Item("Select").Height
+                        oButton = oItem.Specific
+                        oButton.Caption = "复制从申请"
                     End If
 
                 Case SAPbouiCOM.BoEventTypes.et_CLICK

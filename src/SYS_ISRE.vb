@@ -24,6 +24,19 @@ Public Class SYS_ISRE
         Try
             Select Case pVal.EventType
                 Case SAPbouiCOM.BoEventTypes.et_FORM_LOAD
+                    If pVal.BeforeAction = False Then
+                        Dim oItem As SAPbouiCOM.Item
+                        Dim oButton As SAPbouiCOM.Button
+
+                        '取消按钮"2"右侧第二个位置（第一个为 SYS_OIGN 的按钮）
+                        oItem = oForm.Items.Add("Select", SAPbouiCOM.BoFormItemTypes.it_BUTTON)
+                        oItem.Top = oForm.Items.Item("2").Top
+                        oItem.Width = oForm.Items.Item("2").Width + 20
+                        oItem.Left = oForm.Items.Item("2").Left + oForm.Items.Item("2").Width + 5 + oForm.Items.Item("2").Width + 20 + 5
+                        oItem.Height = oForm.Items.Item("2").Height
+                        oButton = oItem.Specific
+                        oButton.Caption = "生产组件退料"
+                    End If
                 Case SAPbouiCOM.BoEventTypes.et_CLICK
                     If pVal.ItemUID = "Select" And pVal.BeforeAction = False Then
                         ' Only allowed in add mode, because the picker overwrites the document

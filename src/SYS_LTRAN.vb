@@ -35,6 +35,10 @@ Public Class SYS_LTRAN
                         Dim moGrid As SAPbouiCOM.Grid = moForm.Items.Item("Grid").Specific
                         Dim smRow As SAPbouiCOM.SelectedRows = moGrid.Rows.SelectedRows
                         Dim i As Integer
+                        If smRow.Count = 0 Then
+                            SboApplication.SetStatusBarMessage("请选择数据!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
+                            Exit Sub
+                        End If
                         ' Existing lines are discarded and one row is added. One more row is then
                         ' added for each further selection, so 3 selected rows give 3 matrix rows.
                         oMat.Clear()
@@ -54,14 +58,12 @@ Public Class SYS_LTRAN
                                     oMat.Columns.Item("U_IssDoc").Cells.Item(i + 1).Specific.string = CStr(moGrid.DataTable.GetValue("送检单号", smRow.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))
                                     oMat.Columns.Item("U_IssLine").Cells.Item(i + 1).Specific.string = CStr(moGrid.DataTable.GetValue("送检行号", smRow.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))
                                 Next
-                            ElseIf smRow.Count = 0 Then
-                                SboApplication.SetStatusBarMessage("请选择数据!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
                             End If
                         Catch ex As Exception
                         Finally
                             oForm.Freeze(False)
                         End Try
-                        ' The picker closes whether or not anything was copied. Its close handler
+                        ' The picker closes once the chosen rows are copied. Its close handler
                         ' drops the form mapping.
                         moForm.Close()
 

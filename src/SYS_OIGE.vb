@@ -27,6 +27,19 @@ Public Class SYS_OIGE
         Try
             Select Case pVal.EventType
                 Case SAPbouiCOM.BoEventTypes.et_FORM_LOAD
+                    If pVal.BeforeAction = False Then
+                        Dim oItem As SAPbouiCOM.Item
+                        Dim oButton As SAPbouiCOM.Button
+
+                        '发货单上的挂接按钮依次排在取消按钮"2"右侧：本按钮第一，SYS_ISSS 第二，SJ_TOIGE 第三
+                        oItem = oForm.Items.Add("Report", SAPbouiCOM.BoFormItemTypes.it_BUTTON)
+                        oItem.Top = oForm.Items.Item("2").Top
+                        oItem.Width = oForm.Items.Item("2").Width + 20
+                        oItem.Left = oForm.Items.Item("2").Left + oForm.Items.Item("2").Width + 5
+                        oItem.Height = oForm.Items.Item("2").Height
+                        oButton = oItem.Specific
+                        oButton.Caption = "裁切计划单"
+                    End If
 
                 Case SAPbouiCOM.BoEventTypes.et_CLICK
                     If Not pVal.BeforeAction Then

@@ -17,6 +17,19 @@ Public Class SYS_PROM
         Try
             Select Case pVal.EventType
                 Case SAPbouiCOM.BoEventTypes.et_FORM_LOAD
+                    If pVal.BeforeAction = False Then
+                        Dim oItem As SAPbouiCOM.Item
+                        Dim oButton As SAPbouiCOM.Button
+
+                        '取消按钮"2"右侧第一个位置留给 MRP_ORIS 的生产发料按钮，本按钮在第二个位置
+                        oItem = oForm.Items.Add("CopyFrom", SAPbouiCOM.BoFormItemTypes.it_BUTTON)
+                        oItem.Top = oForm.Items.Item("2").Top
+                        oItem.Width = oForm.Items.Item("2").Width + 30
+                        oItem.Left = oForm.Items.Item("2").Left + oForm.Items.Item("2").Width + 5 + oForm.Items.Item("2").Width + 20 + 5
+                        oItem.Height = oForm.Items.Item("2").Height
+                        oButton = oItem.Specific
+                        oButton.Caption = "复制从申请"
+                    End If
                 Case SAPbouiCOM.BoEventTypes.et_CLICK
                     If pVal.ItemUID = "CopyFrom" And pVal.BeforeAction = False Then
                         ' The selector writes lines into a new document, so this only runs in add

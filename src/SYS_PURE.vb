@@ -22,6 +22,19 @@ Public Class SYS_PURE
         Try
             Select Case pVal.EventType
                 Case SAPbouiCOM.BoEventTypes.et_FORM_LOAD
+                    If pVal.BeforeAction = False Then
+                        Dim oItem As SAPbouiCOM.Item
+                        Dim oButton As SAPbouiCOM.Button
+
+                        '取消按钮"2"右侧第二个位置（第一个为 SYS_OPOR 的同步按钮）
+                        oItem = objform.Items.Add("Select", SAPbouiCOM.BoFormItemTypes.it_BUTTON)
+                        oItem.Top = objform.Items.Item("2").Top
+                        oItem.Width = objform.Items.Item("2").Width + 20
+                        oItem.Left = objform.Items.Item("2").Left + objform.Items.Item("2").Width + 5 + objform.Items.Item("2").Width + 20 + 5
+                        oItem.Height = objform.Items.Item("2").Height
+                        oButton = oItem.Specific
+                        oButton.Caption = "采购申请"
+                    End If
                 Case SAPbouiCOM.BoEventTypes.et_CLICK
                     If pVal.ItemUID = "Select" And pVal.BeforeAction = False Then
                         ' Select replaces all matrix lines, so it is only allowed in add mode.

@@ -24,6 +24,20 @@ Public Class SYS_SALE
         Dim oMatrix As SAPbouiCOM.Matrix = oForm.Items.Item("38").Specific
         Try
             Select Case pVal.EventType
+                Case SAPbouiCOM.BoEventTypes.et_FORM_LOAD
+                    If pVal.BeforeAction = False Then
+                        Dim oItem As SAPbouiCOM.Item
+                        Dim oButton As SAPbouiCOM.Button
+
+                        '取消按钮"2"右侧排在 SYS_ORDRL 的 CopyPur、SYS_ORDR 的 Copy 之后（Copy 左边距 = "2".Left + 2 * "2".Width + 40，宽 "2".Width + 5）
+                        oItem = oForm.Items.Add("Select", SAPbouiCOM.BoFormItemTypes.it_BUTTON)
+                        oItem.Top = oForm.Items.Item("2").Top
+                        oItem.Width = oForm.Items.Item("2").Width + 20
+                        oItem.Left = oForm.Items.Item("2").Left + oForm.Items.Item("2").Width + 30 + 5 + oForm.Items.Item("2").Width + 5 + oForm.Items.Item("2").Width + 5 + 5
+                        oItem.Height = oForm.Items.Item("2").Height
+                        oButton = oItem.Specific
+                        oButton.Caption = "销售预测"
+                    End If
                 Case SAPbouiCOM.BoEventTypes.et_VALIDATE
                     If pVal.BeforeAction = False AndAlso pVal.ItemUID = "157" And pVal.ItemChanged Then
                         Dim sItem As String = Trim(oForm.Items.Item("157").Specific.String)

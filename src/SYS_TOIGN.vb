@@ -21,6 +21,19 @@ Public Class SYS_TOIGN
 
             Select Case pVal.EventType
                 Case SAPbouiCOM.BoEventTypes.et_FORM_LOAD
+                    If pVal.BeforeAction = False Then
+                        Dim oItem As SAPbouiCOM.Item
+                        Dim oButton As SAPbouiCOM.Button
+
+                        '取消按钮"2"右侧第三个位置（前两个为 SYS_OIGN、SYS_ISRE 的按钮）
+                        oItem = oform.Items.Add("PROR", SAPbouiCOM.BoFormItemTypes.it_BUTTON)
+                        oItem.Top = oform.Items.Item("2").Top
+                        oItem.Width = oform.Items.Item("2").Width + 20
+                        oItem.Left = oform.Items.Item("2").Left + oform.Items.Item("2").Width + 5 + oform.Items.Item("2").Width + 20 + 5 + oform.Items.Item("2").Width + 20 + 5
+                        oItem.Height = oform.Items.Item("2").Height
+                        oButton = oItem.Specific
+                        oButton.Caption = "生产退料申请"
+                    End If
 
                 Case SAPbouiCOM.BoEventTypes.et_CLICK
                     If pVal.BeforeAction = False Then

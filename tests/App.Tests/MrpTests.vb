@@ -430,6 +430,10 @@ Public Class MrpTests
         a.ClickItem(f.UniqueID, "PrjDetail")
         Assert.Equal(15, f.PaneLevel)
         Assert.True(a.StatusBarIsError)  '进度查询需公司数据库
+        Assert.Equal("模具发料详情", f.Items.Item("MJDetail").Specific.Caption)
+        a.ClickItem(f.UniqueID, "MJDetail")
+        Assert.Equal(16, f.PaneLevel)
+        Assert.StartsWith("System.NotImplementedException: OleDb is not implemented.", StatusBarText())  '模具发料详情需公司数据库
     End Sub
 
     <Fact>

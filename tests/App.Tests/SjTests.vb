@@ -55,11 +55,14 @@ Public Class SjTests
         Assert.False(MMS.Module_FormModuleHas.ContainsKey(oPicker.UniqueID) Or MMS.Form_ModuleHas.ContainsKey(oParent.UniqueID))
         oParent.Close()
     End Sub
-    '客户端的发货/收货单（720/721）上的按钮：仅添加模式下打开发货/收货申请清单，并登记父子关系
-    <Theory, InlineData("720", "Out", "SJ_TOIGE1"), InlineData("721", "In", "SJ_TOIGN1")>
-    Public Sub RequestListFromClientDocument(ByVal sFormType As String, ByVal sButton As String, ByVal sPicker As String)
-        Dim oDoc = App().OpenSystemForm(sFormType)
-        oDoc.Items.Add(sButton, SAPbouiCOM.BoFormItemTypes.it_BUTTON)
+    '客户端的发货/收货单（720/721，带取消按钮"2"）载入时挂接加上的按钮：仅添加模式下打开发货/收货申请清单，并登记父子关系
+    <Theory, InlineData("720", "Out", "发货申请", 330, "SJ_TOIGE1"), InlineData("721", "In", "收货申请", 420, "SJ_TOIGN1")>
+    Public Sub RequestListFromClientDocument(ByVal sFormType As String, ByVal sButton As String, ByVal sCaption As String, ByVal iLeft As Integer, ByVal sPicker As String)
+        App().LoadBatchActions("<Application><forms><action type=""add""><form uid=""D" & sFormType & """ FormType=""" & sFormType & """ visible=""1""><items><action type=""add"">" &
+            "<item uid=""2"" type=""4"" left=""80"" top=""400"" width=""65"" height=""19""/></action></items></form></action></forms></Application>")
+        Dim oDoc = App().Forms.Item("D" & sFormType)
+        Assert.Equal(sCaption, oDoc.Items.Item(sButton).Specific.Caption)
+        Assert.Equal(iLeft, oDoc.Items.Item(sButton).Left)
         App().ClickItem(oDoc.UniqueID, sButton)
         Assert.Equal("请在添加模式下操作!", StatusBarText())
         App().ClickMenu("1282")

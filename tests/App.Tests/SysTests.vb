@@ -52,6 +52,10 @@ Public Class SysTests
         Dim oButton = f.Items.Item("NRout")
         Assert.Equal("标准工艺卡", oButton.Specific.Caption)
         Assert.Equal(155, oButton.Left) : Assert.Equal(85, oButton.Width)
+        Assert.Equal("计算损耗率", f.Items.Item("LRCount").Specific.Caption)
+        Assert.Equal(245, f.Items.Item("LRCount").Left)
+        a.ClickItem(f.UniqueID, "LRCount")
+        Assert.Equal("OleDb is not implemented.", a.StatusBarText)
         a.ClickItem(f.UniqueID, "NRout")
         Assert.Same(f, a.Forms.ActiveForm)
         a.TypeValue(f.UniqueID, "4", "P-100")
@@ -62,7 +66,9 @@ Public Class SysTests
 
     <Fact>
     Public Sub ReceiptFromProductionPickerBlocksTheDocumentUntilClosed()
-        Dim f = Sys("65214", Its(16, "7") & Its(4, "Select", "CopyFrom") & Mtx("13", "61", "9"), 1)
+        Dim f = Sys("65214", Its(16, "7") & Mtx("13", "61", "9"), 1)
+        Assert.Equal("检验入库", f.Items.Item("Select").Specific.Caption) : Assert.Equal(150, f.Items.Item("Select").Left)
+        Assert.Equal("复制从申请", f.Items.Item("CopyFrom").Specific.Caption) : Assert.Equal(240, f.Items.Item("CopyFrom").Left)
         a.ClickItem(f.UniqueID, "Select")
         Assert.Equal("请在添加模式下操作!", a.StatusBarText)
         a.ClickMenu("1282")
@@ -79,13 +85,15 @@ Public Class SysTests
 
     <Fact>
     Public Sub InspectionPickerCopiesSelectedRowsIntoTheReceipt()
-        Dim f = Sys("65214", Its(4, "Select") & Mtx("13", "61", "9", "U_IssDoc", "U_IssLine"))
+        Dim f = Sys("65214", Mtx("13", "61", "9", "U_IssDoc", "U_IssLine"))
+        Rows(f, "13", 2)
+        Cell(f, "13", "61", 1).String = "WO-OLD"
         a.ClickItem(f.UniqueID, "Select")
         Dim p = Picker(f)
         a.ClickItem(p.UniqueID, "Select")
         Assert.Equal("请选择数据!", a.StatusBarText)
-        a.ClickItem(f.UniqueID, "Select")
-        p = Picker(f)
+        Assert.Equal("WO-OLD", Cell(f, "13", "61", 1).String)
+        Assert.Same(p, Picker(f))
         Dim g = GridRows(p, 3)
         For i As Integer = 0 To 2
             g.DataTable.SetValue("生产订单号", i, "WO" & i) : g.DataTable.SetValue("待收货数", i, 5 + i)
@@ -142,7 +150,8 @@ Public Class SysTests
 
     <Fact>
     Public Sub GoodsReceiptOpensComponentReturnPickerInAddMode()
-        Dim f = Sys("721", Its(4, "Select") & Mtx("13", "1", "9"), 1)
+        Dim f = Sys("721", Mtx("13", "1", "9"), 1)
+        Assert.Equal("生产组件退料", f.Items.Item("Select").Specific.Caption) : Assert.Equal(240, f.Items.Item("Select").Left)
         a.ClickItem(f.UniqueID, "Select")
         Assert.Equal("请在添加模式下操作!", a.StatusBarText)
         a.ClickMenu("1282")
@@ -153,7 +162,8 @@ Public Class SysTests
 
     <Fact>
     Public Sub GoodsIssueOpensProductionIssuePickerInAddMode()
-        Dim f = Sys("720", Its(4, "Select") & Mtx("13", "1", "9", "15"), 1)
+        Dim f = Sys("720", Mtx("13", "1", "9", "15"), 1)
+        Assert.Equal("生产发料", f.Items.Item("Select").Specific.Caption) : Assert.Equal(240, f.Items.Item("Select").Left)
         a.ClickItem(f.UniqueID, "Select")
         Assert.Equal("请在添加模式下操作!", a.StatusBarText)
         a.ClickMenu("1282")
@@ -163,7 +173,8 @@ Public Class SysTests
 
     <Fact>
     Public Sub GoodsIssueReportOpensCuttingPlanPickerAndBlocksTheDocument()
-        Dim f = Sys("720", Its(4, "Report") & Mtx("13", "1", "9", "15"), 1)
+        Dim f = Sys("720", Mtx("13", "1", "9", "15"), 1)
+        Assert.Equal("裁切计划单", f.Items.Item("Report").Specific.Caption) : Assert.Equal(150, f.Items.Item("Report").Left)
         a.ClickItem(f.UniqueID, "Report")
         Assert.Equal("请在添加模式下操作!", a.StatusBarText)
         a.ClickMenu("1282")
@@ -175,7 +186,7 @@ Public Class SysTests
 
     <Fact>
     Public Sub CuttingPlanPickerNeedsASelectionAndReleasesTheDocumentOnClose()
-        Dim f = Sys("720", Its(4, "Report") & Mtx("13", "1", "9", "15"))
+        Dim f = Sys("720", Mtx("13", "1", "9", "15"))
         a.ClickItem(f.UniqueID, "Report")
         Dim p = Picker(f)
         a.ClickItem(p.UniqueID, "Select")
@@ -189,7 +200,8 @@ Public Class SysTests
 
     <Fact>
     Public Sub GoodsReceiptReportOpensProductionOrderPicker()
-        Dim f = Sys("721", Its(4, "Report") & Mtx("13", "1", "9", "10", "15"), 1)
+        Dim f = Sys("721", Mtx("13", "1", "9", "10", "15"), 1)
+        Assert.Equal("生产订单", f.Items.Item("Report").Specific.Caption) : Assert.Equal(150, f.Items.Item("Report").Left)
         a.ClickItem(f.UniqueID, "Report")
         Assert.Equal("请在添加模式下操作!", a.StatusBarText)
         a.ClickMenu("1282")
@@ -199,7 +211,7 @@ Public Class SysTests
 
     <Fact>
     Public Sub ProductionOrderPickerLeavesTheLinesWhenTheLinesCannotBeRead()
-        Dim f = Sys("721", Its(4, "Report") & Mtx("13", "1", "9", "10", "15"))
+        Dim f = Sys("721", Mtx("13", "1", "9", "10", "15"))
         Rows(f, "13", 2)
         a.ClickItem(f.UniqueID, "Report")
         Dim p = Picker(f)
@@ -255,7 +267,8 @@ Public Class SysTests
 
     <Fact>
     Public Sub SalesForecastPickerOpensForTheCustomer()
-        Dim f = Sys("139", Its(4, "Select") & Its(16, "4") & Mtx("38", "1", "31"))
+        Dim f = Sys("139", Its(16, "4") & Mtx("38", "1", "31"))
+        Assert.Equal("销售预测", f.Items.Item("Select").Specific.Caption) : Assert.Equal(325, f.Items.Item("Select").Left)
         a.TypeValue(f.UniqueID, "4", "C001")
         a.ClickItem(f.UniqueID, "Select")
         Dim p = Picker(f)
@@ -269,7 +282,7 @@ Public Class SysTests
 
     <Fact>
     Public Sub SalesOrderSpreadsAProjectToTheOtherLines()
-        Dim f = Sys("139", Its(4, "Select") & Its(16, "4") & Mtx("38", "1", "31"), 1)
+        Dim f = Sys("139", Its(16, "4") & Mtx("38", "1", "31"), 1)
         Rows(f, "38", 3)
         Cell(f, "38", "1", 1).String = "A" : Cell(f, "38", "1", 2).String = "B" : Cell(f, "38", "31", 1).String = "P1"
         a.DoubleClickItem(f.UniqueID, "38", 1, "31")
@@ -405,7 +418,8 @@ Public Class SysTests
 
     <Fact>
     Public Sub IssueForProductionCopyFromOpensRequestList()
-        Dim f = Sys("65213", Its(4, "CopyFrom") & Mtx("13", "60", "61", "9"), 1)
+        Dim f = Sys("65213", Mtx("13", "60", "61", "9"), 1)
+        Assert.Equal("复制从申请", f.Items.Item("CopyFrom").Specific.Caption) : Assert.Equal(240, f.Items.Item("CopyFrom").Left)
         a.ClickItem(f.UniqueID, "CopyFrom")
         Assert.Equal("请在添加模式下操作!", a.StatusBarText)
         a.ClickMenu("1282")
@@ -417,7 +431,7 @@ Public Class SysTests
 
     <Fact>
     Public Sub IssueRequestListNeedsARowAndResetsTheIssueLines()
-        Dim f = Sys("65213", Its(4, "CopyFrom") & Mtx("13", "60", "61", "9"))
+        Dim f = Sys("65213", Mtx("13", "60", "61", "9"))
         Rows(f, "13", 2)
         a.ClickMenu("6913")
         a.ClickItem(f.UniqueID, "CopyFrom")
@@ -433,7 +447,7 @@ Public Class SysTests
 
     <Fact>
     Public Sub ReceiptRequestListNeedsARow()
-        Dim f = Sys("65214", Its(4, "CopyFrom") & Mtx("13", "60", "61", "9"))
+        Dim f = Sys("65214", Mtx("13", "60", "61", "9"))
         a.ClickMenu("6913")
         a.ClickItem(f.UniqueID, "CopyFrom")
         Dim p = Picker(f)
@@ -456,7 +470,8 @@ Public Class SysTests
 
     <Fact>
     Public Sub PurchaseOrderLineFromRequestCannotBeDeleted()
-        Dim f = Sys("142", Its(4, "Select") & Its(16, "4", "8", "12") & Mtx("38", "1", "25", "U_PLDoc"), 1)
+        Dim f = Sys("142", Its(16, "4", "8", "12") & Mtx("38", "1", "25", "U_PLDoc"), 1)
+        Assert.Equal("采购申请", f.Items.Item("Select").Specific.Caption) : Assert.Equal(240, f.Items.Item("Select").Left)
         Rows(f, "38", 2)
         Cell(f, "38", "1", 1).String = "A" : Cell(f, "38", "U_PLDoc", 1).String = "12"
         a.RightClick(f.UniqueID, "38", 1, "1")
@@ -512,7 +527,8 @@ Public Class SysTests
 
     <Fact>
     Public Sub GoodsReceiptOpensProductionReturnRequestList()
-        Dim f = Sys("721", Its(4, "PROR") & Mtx("13", "1", "9", "15", "59"), 1)
+        Dim f = Sys("721", Mtx("13", "1", "9", "15", "59"), 1)
+        Assert.Equal("生产退料申请", f.Items.Item("PROR").Specific.Caption) : Assert.Equal(330, f.Items.Item("PROR").Left)
         a.ClickItem(f.UniqueID, "PROR")
         Assert.Equal("请在添加模式下操作!", a.StatusBarText)
         a.ClickMenu("1282")
@@ -522,7 +538,7 @@ Public Class SysTests
 
     <Fact>
     Public Sub ReturnRequestListNeedsASelection()
-        Dim f = Sys("721", Its(4, "PROR") & Mtx("13", "1", "9", "15", "59"))
+        Dim f = Sys("721", Mtx("13", "1", "9", "15", "59"))
         a.ClickItem(f.UniqueID, "PROR")
         Dim p = Picker(f)
         a.ClickItem(p.UniqueID, "Select")
