@@ -168,6 +168,7 @@ Public Class CompanyService
     End Sub
 
     Public Function GetBusinessService(ServiceType As ServiceTypes) As Object
+        If ServiceType <> ServiceTypes.BatchNumberDetailsService Then Throw New NotSupportedException("GetBusinessService: " & ServiceType.ToString())
         Return New BatchNumberDetailsService(Company)
     End Function
 End Class
@@ -183,6 +184,7 @@ Public Class BatchNumberDetailsService
     End Sub
 
     Public Function GetDataInterface(Type As BatchNumberDetailsServiceDataInterfaces) As Object
+        If Type <> BatchNumberDetailsServiceDataInterfaces.bndsBatchNumberDetailParams Then Throw New NotSupportedException("GetDataInterface: " & Type.ToString())
         Return New BatchNumberDetailParams
     End Function
 

@@ -136,9 +136,3 @@ Public Enum AlertManagementFrequencyType
     atfi_Hours
     atfi_Days
 End Enum
-
-Public Enum AlertManagementPriorityEnum
-    atp_Low
-    atp_Normal
-    atp_High
-End Enum

@@ -65,15 +65,8 @@ Public Class UserObjectsMD
     Public Property ObjectType As BoUDOObjType
     Public Property TableName As String
     Public ReadOnly Property ChildTables As New UserObjectMD_ChildTables
-    Public ReadOnly Property FindColumns As New UserObjectMD_FindColumns
     Public Property CanFind As BoYesNoEnum
     Public Property CanDelete As BoYesNoEnum
-    Public Property CanCancel As BoYesNoEnum
-    Public Property CanClose As BoYesNoEnum
-    Public Property CanLog As BoYesNoEnum
-    Public Property CanYearTransfer As BoYesNoEnum
-    Public Property ManageSeries As BoYesNoEnum
-    Public Property CanCreateDefaultForm As BoYesNoEnum
 
     Friend Overrides Function NaturalKey() As String
         Return Trim(Code)
@@ -104,11 +97,6 @@ End Class
 Public Class UserObjectMD_ChildTables
     Inherits DILines
     Public Property TableName As String
-End Class
-
-Public Class UserObjectMD_FindColumns
-    Inherits DILines
-    Public Property ColumnAlias As String
 End Class
 
 Public Class QueryCategories
@@ -145,9 +133,6 @@ Public Class FormattedSearches
     Public Property Action As BoFormattedSearchActionEnum
     Public Property QueryID As Integer
     Public Property Refresh As BoYesNoEnum
-    Public Property FieldID As String
-    Public Property ForceRefresh As BoYesNoEnum
-    Public Property ByField As BoYesNoEnum
 
     Friend Overrides Function Check() As String
         If Trim(FormID) = "" Then Return "FormID is missing"
@@ -166,8 +151,6 @@ Public Class AlertManagement
     Public Property FrequencyInterval As Integer
     Public Property FrequencyType As AlertManagementFrequencyType
     Public Property QueryID As Integer
-    Public Property Priority As AlertManagementPriorityEnum
-    Public ReadOnly Property Recipients As New AlertManagementRecipients
 
     Friend Overrides Function Check() As String
         If Trim(Name) = "" Then Return "Name is missing"
@@ -175,10 +158,4 @@ Public Class AlertManagement
         If FrequencyInterval <= 0 Then Return "FrequencyInterval must be greater than zero"
         Return Nothing
     End Function
-End Class
-
-Public Class AlertManagementRecipients
-    Inherits DILines
-    Public Property UserCode As Integer
-    Public Property SendInternal As BoYesNoEnum
 End Class
