@@ -83,10 +83,9 @@ order by t0.DocEntry,t1.VisOrder "
                                 drs = PublicClass.PublicFun.Get_DataRow(oSql, GlobalObject.Connection)
                                 If drs.Length > 0 Then
                                     Try
-                                        ' Module_FormModuleHas maps this form's UID to a key, and
-                                        ' Form_ModuleHas maps that key to the UID of the open
-                                        ' disposition form. The close handler removes both
-                                        ' entries.
+                                        ' Module_FormModuleHas maps this form's UID to the UID of
+                                        ' the disposition form that opened it. The close handler
+                                        ' removes both entries.
                                         oForm1 = GlobalObject.SboApplication.Forms.Item(Module_FormModuleHas.Item(pVal.FormUID))
                                         oForm1.Freeze(True)
                                         oMatrix = oForm1.Items.Item("Mat1").Specific

@@ -1,7 +1,7 @@
 Namespace PublicClass
     ''' <summary>
     ''' 通过 DI API 的元数据对象创建用户表、用户字段、UDO、查询目录、查询、格式化搜索和预警(CreateDB 使用)。
-    ''' 每个函数在 Add 失败时把 DI 的错误信息显示在状态栏并返回失败(已存在的对象再次创建时也会如此)。
+    ''' 每个函数在 Add 失败时把 DI 的错误信息显示在状态栏并返回失败; 用户表与 UDO 已存在时直接返回成功。
     ''' </summary>
     Public Module DBPubFun
 

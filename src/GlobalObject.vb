@@ -7,7 +7,7 @@ Namespace MMS
         Public SboApplication As SAPbouiCOM.Application
         Public SboCompany As SAPbobsCOM.Company
         Public Connection As OleDb.OleDbConnection
-        '最近一次 PublicFun.RecordSet/Get_DataRow 的结果
+        '调用方存放 PublicFun.RecordSet/Get_DataRow 返回的结果行
         Public RecordSet As DataRow()
 
         '父窗体UID -> 子窗体UID, 子窗体UID -> 父窗体UID

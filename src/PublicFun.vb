@@ -159,10 +159,10 @@ Public Module PublicFun
         Next
     End Sub
 
-    ''' <summary>网格行头显示行号 1..n (RowHeaders.SetText 按后期绑定调用)</summary>
+    ''' <summary>网格行头显示行号 1..n</summary>
     Public Sub Set_GridRowNO(ByVal oGrid As SAPbouiCOM.Grid)
         For i As Integer = 0 To oGrid.Rows.Count - 1
-            CObj(oGrid.RowHeaders).SetText(i, CStr(i + 1))
+            oGrid.RowHeaders.SetText(i, CStr(i + 1))
         Next
     End Sub
 
@@ -297,7 +297,7 @@ Public Module PublicFun
         oMatrix.FlushToDataSource()
     End Sub
 
-    ''' <summary>删除关键列等于 sKeyValue (及 sKeyCode2 等于 sKeyValue2) 的数据行, 从后往前</summary>
+    ''' <summary>删除关键列等于 sKeyValue (及 sKeyCode2 等于 sKeyValue2) 的数据行, 从后往前; 全部删去时留一行空行</summary>
     Public Sub Menu_Del_MatErrRow(ByVal sMatrixUID As String, ByVal sTable As String, ByVal oForm As SAPbouiCOM.Form, ByVal sKeyCode As String, Optional ByVal sKeyValue As Object = "", Optional ByVal sKeyCode2 As Object = "", Optional ByVal sKeyValue2 As Object = "")
         Dim oMatrix As SAPbouiCOM.Matrix = oForm.Items.Item(sMatrixUID).Specific
         Dim oDBDS As SAPbouiCOM.DBDataSource = oForm.DataSources.DBDataSources.Item(sTable)
@@ -308,6 +308,7 @@ Public Module PublicFun
             End If
         Next
         oMatrix.LoadFromDataSource()
+        If oMatrix.RowCount = 0 Then oMatrix.AddRow(1) : oMatrix.FlushToDataSource()
     End Sub
 
     ''' <summary>
@@ -561,7 +562,7 @@ Public Module PublicFun
     End Function
 
     ''' <summary>
-    ''' 网格 sGridUID 显示单据的审批日志。UI 的 DataTable.ExecuteQuery 不带参数, 所以单号须为数字、对象类型须为字母数字
+    ''' 网格 sGridUID 显示单据的审批日志
     ''' </summary>
     Public Sub App_View(ByVal sObjType As String, ByVal sDocNum As String, ByVal sGridUID As String, ByVal oForm As SAPbouiCOM.Form, ByVal conn As OleDbConnection)
         Dim oRows As DataRow() = Query("select AppDoc [审批单号], CrtDate [日期], AppLevel [审批级别], AppUser [审批人], BaseStatus [状态], Memo [意见], CrtUser [制单人] " &

@@ -1,7 +1,7 @@
 ' Stand-in for the ERP client's UI API (the COM library SAPbouiCOM): the client application with its forms,
 ' menus, status bar, message boxes and events, all in memory. There is no company database behind it: what
 ' needs one fails plainly. Besides the members the add-on calls, Application has the calls that play the
-' user's part (ClickMenu, ClickItem, TypeValue, ...), described in STUB-UI-CLIENT-API.md.
+' user's part (ClickMenu, ClickItem, TypeValue, ...).
 Imports System.Collections.Generic
 
 Public Class SboGuiApi
@@ -70,6 +70,7 @@ Public Class Application
     End Sub
 
     Public Function CreateObject(ByVal type As BoCreatableObjectType) As Object
+        If type <> BoCreatableObjectType.cot_MenuCreationParams Then Throw New NotSupportedException("CreateObject: " & type.ToString())
         Return New MenuCreationParams
     End Function
 
@@ -174,9 +175,17 @@ Public Class Application
 
     'a client's own form: empty, of the given type; hook classes add their items on et_FORM_LOAD
     Public Function OpenSystemForm(ByVal formType As String, Optional ByVal uid As String = "") As Form
+        Return OpenClientForm(formType, uid)
+    End Function
+
+    'the client's form, with the client's own buttons already on it when the hooks see it load
+    Private Function OpenClientForm(ByVal formType As String, ByVal uid As String, ByVal ParamArray buttonUIDs() As String) As Form
         iSystemForms += 1
         Dim oForm As New Form(Me, If(uid = "", formType & "_" & iSystemForms, uid), formType)
         Forms.Add(oForm)
+        For Each sUID As String In buttonUIDs
+            oForm.Items.Add(sUID, BoFormItemTypes.it_BUTTON)
+        Next
         Loaded(oForm)
         Return oForm
     End Function
@@ -217,6 +226,8 @@ Public Class Application
         Select Case menuUID
             Case "1281" : If oForm IsNot Nothing Then oForm.Mode = BoFormMode.fm_FIND_MODE
             Case "1282" : If oForm IsNot Nothing Then oForm.Mode = BoFormMode.fm_ADD_MODE
+            Case "3079" 'issue for production: the client opens its form of type 65213, with its buttons OK (1) and Cancel (2)
+                OpenClientForm("65213", "", "1", "2")
             Case "6913" 'the user-defined fields side form (type "-" & the form's type), the form stays active
                 If oForm IsNot Nothing AndAlso oForm.UDFFormUID = "" Then oForm.UDFForm = OpenSystemForm("-" & oForm.TypeEx).UniqueID : oForm.Select()
             Case "1288", "1289", "1290", "1291"

@@ -58,15 +58,6 @@ Public Class EditText
             oItem.CflUID = v
         End Set
     End Property
-
-    Public Property ChooseFromListAlias As String
-        Get
-            Return oItem.CflAlias
-        End Get
-        Set(ByVal v As String)
-            oItem.CflAlias = v
-        End Set
-    End Property
 End Class
 
 Public Class ValidValue
@@ -181,31 +172,13 @@ Public Class CheckBox
         oItem = item : oStore = store : oCol = col
     End Sub
 
-    Public Property ValOn As String
-        Get
-            Return If(oCol Is Nothing, oItem.ValOn, oCol.ValOn)
-        End Get
-        Set(ByVal v As String)
-            If oCol Is Nothing Then oItem.ValOn = v Else oCol.ValOn = v
-        End Set
-    End Property
-
-    Public Property ValOff As String
-        Get
-            Return If(oCol Is Nothing, oItem.ValOff, oCol.ValOff)
-        End Get
-        Set(ByVal v As String)
-            If oCol Is Nothing Then oItem.ValOff = v Else oCol.ValOff = v
-        End Set
-    End Property
-
     Public Property Checked As Boolean
         Get
-            Return If(oStore, oItem.Store).Value = ValOn
+            Return If(oStore, oItem.Store).Value = If(oCol Is Nothing, oItem.ValOn, oCol.ValOn)
         End Get
         Set(ByVal v As Boolean)
             Dim oS As Store = If(oStore, oItem.Store)
-            oS.Value = If(v, ValOn, ValOff)
+            If oCol Is Nothing Then oS.Value = If(v, oItem.ValOn, oItem.ValOff) Else oS.Value = If(v, oCol.ValOn, oCol.ValOff)
         End Set
     End Property
 
@@ -229,15 +202,6 @@ Public Class OptionBtn : Inherits Folder
     Friend Sub New(ByVal item As Item)
         MyBase.New(item)
     End Sub
-
-    Public Property ValOn As String
-        Get
-            Return oItem.ValOn
-        End Get
-        Set(ByVal v As String)
-            oItem.ValOn = v
-        End Set
-    End Property
 End Class
 
 'folder and option button: one selected in a group
@@ -346,15 +310,6 @@ Public Class LinkedButton
     End Sub
 
     Public Property LinkedObjectType As String
-        Get
-            Return oItem.LinkedObject
-        End Get
-        Set(ByVal v As String)
-            oItem.LinkedObject = v
-        End Set
-    End Property
-
-    Public Property LinkedObject As String
         Get
             Return oItem.LinkedObject
         End Get
@@ -584,7 +539,6 @@ Public Class Column
     Friend Table As String = ""
     Friend [Alias] As String = ""
     Friend CflUID As String = ""
-    Friend CflAlias As String = ""
     Friend ValOn As String = "Y"
     Friend ValOff As String = "N"
     Public ReadOnly Property UniqueID As String
@@ -634,6 +588,12 @@ End Class
 
 Public Class RowHeaders
     Public ReadOnly Property TitleObject As ColumnTitle = New ColumnTitle
+    Friend ReadOnly Texts As New Dictionary(Of Integer, String)
+
+    'the text shown in the header of grid row `row` (0-based)
+    Public Sub SetText(ByVal row As Integer, ByVal text As String)
+        Texts(row) = text
+    End Sub
 End Class
 
 Public Class Cells
@@ -752,8 +712,9 @@ Public Class Grid
         End Set
     End Property
 
-    'rows are not grouped here: a grid row is the data table's row
+    'ungrouped, a grid row is the data table's row; grouped rows (CollapseLevel) are not kept here
     Public Function GetDataTableRowIndex(ByVal rowIndex As Integer) As Integer
+        If CollapseLevel <> 0 Then Throw New NotSupportedException("Grid " & Item.UniqueID & " - rows grouped by CollapseLevel " & CollapseLevel & " are not kept here")
         Return rowIndex
     End Function
 

@@ -176,7 +176,6 @@ Public Class Item
     Friend Group As String
     Friend ValidValues As New ValidValues
     Friend CflUID As String = ""
-    Friend CflAlias As String = ""
     Friend LinkedObject As String = ""
     Friend Picture As String = ""
     Friend Table As String = ""
@@ -376,7 +375,8 @@ Public Class DataBind
     End Sub
 
     Public Sub SetBound(ByVal bound As Boolean, ByVal tableName As String, ByVal [alias] As String)
-        If bound Then oSetBound(tableName, [alias]) Else oSetBound(Nothing, Nothing)
+        If Not bound Then Throw New NotSupportedException("DataBind.SetBound(False, ...) is not kept here")
+        oSetBound(tableName, [alias])
     End Sub
 End Class
 
@@ -569,7 +569,7 @@ Public Class Condition
     Public Property Relationship As BoConditionRelationship
 End Class
 
-'---- the client's batch XML (see LAYOUT-FORMAT.md) ----
+'---- the client's batch XML ----
 Friend Module BatchXml
     Friend Function A(ByVal n As XmlNode, ByVal name As String, Optional ByVal def As String = Nothing) As String
         If n IsNot Nothing AndAlso n.Attributes IsNot Nothing Then
@@ -657,7 +657,7 @@ Friend Module BatchXml
         If s Is Nothing Then Return
         it.Caption = A(s, "caption", it.Caption)
         it.ValOn = A(s, "val_on", it.ValOn) : it.ValOff = A(s, "val_off", it.ValOff)
-        it.CflUID = A(s, "ChooseFromListUID", it.CflUID) : it.CflAlias = A(s, "ChooseFromListAlias", it.CflAlias)
+        it.CflUID = A(s, "ChooseFromListUID", it.CflUID)
         it.LinkedObject = A(s, "linkedObject", A(s, "LinkedObjectType", it.LinkedObject))
         it.Picture = A(s, "picture", it.Picture)
         Dim d As XmlNode = s.SelectSingleNode("databind")
@@ -674,7 +674,7 @@ Friend Module BatchXml
                 oCol.Editable = B(c, "editable", oCol.Editable) : oCol.Visible = B(c, "visible", oCol.Visible)
                 oCol.Width = I(c, "width", oCol.Width) : oCol.RightJustified = B(c, "right_just", oCol.RightJustified)
                 oCol.ValOn = A(c, "val_on", oCol.ValOn) : oCol.ValOff = A(c, "val_off", oCol.ValOff)
-                oCol.CflUID = A(c, "ChooseFromListUID", oCol.CflUID) : oCol.CflAlias = A(c, "ChooseFromListAlias", oCol.CflAlias)
+                oCol.CflUID = A(c, "ChooseFromListUID", oCol.CflUID)
                 oCol.ExtendedObject.LinkedObjectType = A(c.SelectSingleNode("ExtendedObject"), "linkedObject", oCol.ExtendedObject.LinkedObjectType)
                 d = c.SelectSingleNode("databind")
                 If d IsNot Nothing AndAlso B(d, "databound", True) AndAlso A(d, "alias", "") <> "" Then oCol.Bind(A(d, "table", ""), A(d, "alias"))

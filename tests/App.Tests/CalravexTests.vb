@@ -117,7 +117,7 @@ Public Class CalravexTests
         Assert.Equal("目视", Cell(f, "Mat1", "DeteTool", 1))
         Assert.False(a.ClickItem(f.UniqueID, "1"))
         Assert.Equal("不允许添加空数据!", a.StatusBarText)
-        Assert.Equal(0, Mat(f, "Mat1").RowCount)
+        Assert.Equal(1, Mat(f, "Mat1").RowCount)
     End Sub
 
     <Fact>

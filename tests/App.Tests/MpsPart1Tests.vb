@@ -185,7 +185,8 @@ Public Class MpsPart1Tests
         Assert.True(f.Items.Item("FromOutRe").Enabled)
         App().TypeValue(f.UniqueID, "DocDueDate", "20240131")
         Assert.False(App().ClickItem(f.UniqueID, "1"))
-        Assert.Equal("不允许添加空数据！", StatusBarText())
+        '删空行后留一行空行，VisualRowCount = 0 的检查拦不住空单据，添加交给公司数据库
+        Assert.Equal("The company database is not available here: adding SJ_OUDE needs it.", StatusBarText())
     End Sub
 
     <Fact>

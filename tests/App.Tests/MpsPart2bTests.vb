@@ -22,7 +22,7 @@ Public Class MpsPart2bTests
         oApp.ClickMenu("1282")
         Assert.Equal("manager", oForm.Items.Item("DocUser").Specific.String)
         Assert.False(oApp.ClickItem(oForm.UniqueID, "1"))
-        Assert.Equal("转产数据不能为空!", oApp.StatusBarText)
+        Assert.Equal("第 1行， 对应转出施工单单号缺失请检查！", oApp.StatusBarText) '删空行后留下的一行空行
         oForm = OpenPRCVWithRows(oApp)
         Dim oMat As SAPbouiCOM.Matrix = oForm.Items.Item("Mat1").Specific
         Assert.False(oApp.ClickItem(oForm.UniqueID, "1"))

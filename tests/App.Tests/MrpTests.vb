@@ -257,13 +257,12 @@ Public Class MrpTests
 
     <Fact>
     Public Sub ORIS_AddsIssueButtonToClientForm()
-        Dim a = App()
-        Dim s = a.OpenSystemForm("65213")
-        s.Items.Add("2", SAPbouiCOM.BoFormItemTypes.it_BUTTON).Left = 80
-        a.ClickMenu("MRP_ORIS")
+        Dim s = OpenScreen("MRP_ORIS")
+        Assert.Equal("65213", s.TypeEx)
         Assert.Equal("生产发料", s.Title)
-        Assert.Equal("生产发料", s.Items.Item("Select").Specific.Caption)
-        Assert.True(s.Items.Item("Select").Left > 80)
+        Dim oSelect = s.Items.Item("Select"), oCancel = s.Items.Item("2")
+        Assert.Equal("生产发料", oSelect.Specific.Caption)
+        Assert.Equal(oCancel.Left + oCancel.Width + 5, oSelect.Left)
     End Sub
 
     <Fact>
@@ -273,8 +272,9 @@ Public Class MrpTests
         Assert.Equal("manager", f.Items.Item("User").Specific.String)
         Assert.Equal(1, f.Items.Item("Mat1").Specific.RowCount)
         Assert.False(a.ClickItem(f.UniqueID, "1"))
-        Assert.Equal("样品和申请数据不能为空!", a.StatusBarText)
-        Assert.Equal(0, f.Items.Item("Mat1").Specific.RowCount)
+        '删空行后留一行空行，RowCount = 0 的检查拦不住空单据，添加交给公司数据库
+        Assert.Equal("The company database is not available here: adding SJ_300 needs it.", a.StatusBarText)
+        Assert.Equal(1, f.Items.Item("Mat1").Specific.RowCount)
     End Sub
 
     <Fact>

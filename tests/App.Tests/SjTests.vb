@@ -72,10 +72,12 @@ Public Class SjTests
         oDoc.Close()
     End Sub
 
-    '保养登记：选择保养内容按钮打开选择窗体并带入设备代码；未选行时选择给出提示
+    '保养登记：没有保养内容时不能保存；选择保养内容按钮打开选择窗体并带入设备代码；未选行时选择给出提示
     <Fact>
     Public Sub MaintenancePicksContent()
         Dim oForm = OpenScreen("SJ_MAIN")
+        Assert.False(App().ClickItem(oForm.UniqueID, "1"))
+        Assert.Equal("不允许添加空数据!", StatusBarText())
         App().TypeValue(oForm.UniqueID, "Code", "EQ-01")
         App().ClickItem(oForm.UniqueID, "Copy")
         Dim oPick = App().Forms.ActiveForm
@@ -152,6 +154,8 @@ Public Class SjTests
         Dim oForm = OpenScreen("SJ_CROP")
         Dim oMat As SAPbouiCOM.Matrix = oForm.Items.Item("Mat2").Specific
         App().ClickMenu("1292")
+        App().TypeValue(oForm.UniqueID, "Mat1", "5", 1, "Quantity")
+        App().TypeValue(oForm.UniqueID, "Mat1", "P1", 1, "ProtCode")
         For r = 1 To 2
             App().TypeValue(oForm.UniqueID, "Mat2", "M" & r, r, "MatCode")
             App().TypeValue(oForm.UniqueID, "Mat2", CStr(r + 1), r, "PQty")
