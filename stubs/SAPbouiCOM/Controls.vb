@@ -172,13 +172,19 @@ Public Class CheckBox
         oItem = item : oStore = store : oCol = col
     End Sub
 
+    'the layout's val_on / val_off, of the column for a cell
+    Private Function OnOff(ByVal bOn As Boolean) As String
+        If oCol Is Nothing Then Return If(bOn, oItem.ValOn, oItem.ValOff)
+        Return If(bOn, oCol.ValOn, oCol.ValOff)
+    End Function
+
     Public Property Checked As Boolean
         Get
-            Return If(oStore, oItem.Store).Value = If(oCol Is Nothing, oItem.ValOn, oCol.ValOn)
+            Return If(oStore, oItem.Store).Value = OnOff(True)
         End Get
         Set(ByVal v As Boolean)
             Dim oS As Store = If(oStore, oItem.Store)
-            If oCol Is Nothing Then oS.Value = If(v, oItem.ValOn, oItem.ValOff) Else oS.Value = If(v, oCol.ValOn, oCol.ValOff)
+            oS.Value = OnOff(v)
         End Set
     End Property
 
@@ -590,7 +596,7 @@ Public Class RowHeaders
     Public ReadOnly Property TitleObject As ColumnTitle = New ColumnTitle
     Friend ReadOnly Texts As New Dictionary(Of Integer, String)
 
-    'the text shown in the header of grid row `row` (0-based)
+    'the text shown in the header of a grid row (row is 0-based)
     Public Sub SetText(ByVal row As Integer, ByVal text As String)
         Texts(row) = text
     End Sub
