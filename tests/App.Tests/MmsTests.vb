@@ -139,10 +139,24 @@ Public Class MmsTests
         oPick.Close()
         oForm.Close()
     End Sub
-    '批次选择窗体 (由父窗体按资源名打开): 双击分配数量带出本行可分配数; 超出可分配数量的行被拒绝
-    Private Sub BatchPicker(ByVal sResource As String, ByVal sClass As String)
-        Dim oApp = App()
-        Dim oForm = PublicClass.PublicFun.FormCreate(oApp, GetType(Start).Assembly.GetManifestResourceStream(sResource), GlobalObject.FormCount)
+    '批次选择窗体: 父窗体在确定模式下双击明细行的数量打开;
+    '双击分配数量带出本行可分配数; 超出可分配数量的行被拒绝
+    Private Sub BatchPicker(ByVal sParent As String, ByVal sMat As String, ByVal sCol As String, ByVal sClass As String, ByVal ParamArray sCombos() As String)
+        Dim oApp = App(), oParent = OpenScreen(sParent)
+        For Each s As String In sCombos '父窗体读取的下拉选择
+            oApp.SelectCombo(oParent.UniqueID, s.Split("="c)(0), s.Split("="c)(1))
+        Next
+        CType(oParent.Items.Item(sMat).Specific, SAPbouiCOM.Matrix).AddRow(1)
+        oApp.DoubleClickItem(oParent.UniqueID, sMat, 1, sCol)
+        Assert.Equal("请在确定模式下执行此操作!", oApp.StatusBarText)
+        oParent.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
+        oApp.DoubleClickItem(oParent.UniqueID, sMat, 1, sCol)
+        Assert.Contains("OleDb is not implemented.", StatusBarText()) '批次库存由父窗体查公司数据库
+        BatchRows(oApp, oApp.Forms.ActiveForm, sClass)
+        oParent.Close()
+    End Sub
+
+    Private Sub BatchRows(ByVal oApp As SAPbouiCOM.Application, ByVal oForm As SAPbouiCOM.Form, ByVal sClass As String)
         Assert.Equal(sClass, oForm.TypeEx)
         Dim oDT = oForm.DataSources.DataTables.Item("DataTable")
         If oDT.Columns.Count = 0 Then '父窗体查询的结果列
@@ -163,37 +177,39 @@ Public Class MmsTests
 
     <Fact>
     Public Sub CropBatchPicker()
-        BatchPicker("MMS.裁切计划单_批次_选择.xml", "CROP_LBatch")
+        BatchPicker("SJ_CROP", "Mat1", "Quantity", "CROP_LBatch")
     End Sub
 
     <Fact>
     Public Sub CropShipBatchPicker()
-        BatchPicker("MMS.裁切计划单_出货批次_选择.xml", "CROP_TBatch")
+        BatchPicker("SJ_CROP", "Mat1", "ActQty", "CROP_TBatch")
     End Sub
 
     <Fact>
     Public Sub IssueRequestBatchPicker()
-        BatchPicker("MMS.发货申请_批次_选择.xml", "OIGE_LBatch")
+        BatchPicker("SJ_OIGE", "Mat1", "Qty", "OIGE_LBatch")
     End Sub
 
     <Fact>
     Public Sub ProductionIssueBatchPicker()
-        BatchPicker("MMS.生产发料_申请_批次_选择.xml", "PROM_LBatch")
+        BatchPicker("CALRAVEX_PROM", "Mat", "Quantity", "PROM_LBatch")
     End Sub
 
     <Fact>
     Public Sub ProductionReturnBatchPicker()
-        BatchPicker("MMS.生产退料_申请_批次_选择.xml", "PROR_LBatch")
+        BatchPicker("CALRAVEX_PROR", "Mat", "Quantity", "PROR_LBatch", "DocType=B", "IsEntity=Y")
     End Sub
 
     <Fact>
     Public Sub RelatedDeliveryBatchPicker()
-        BatchPicker("MMS.关联方交货_批次_选择.xml", "RPRE_LBatch")
+        Dim oApp = App()
+        '父窗体 SCM_RPRE 每个事件先读公司数据库的设置 (见 RpreReadsTheSettingsBeforeEveryEvent), 打不开选择窗体: 按资源名打开
+        BatchRows(oApp, PublicClass.PublicFun.FormCreate(oApp, GetType(Start).Assembly.GetManifestResourceStream("MMS.关联方交货_批次_选择.xml"), GlobalObject.FormCount), "RPRE_LBatch")
     End Sub
 
     <Fact>
     Public Sub CheckListBatchPicker()
-        BatchPicker("MMS.核料单_批次_选择.xml", "SCHL_LBatch")
+        BatchPicker("SJ_SCHL", "Mat", "Qty", "SCHL_LBatch")
     End Sub
     '客户端自身的窗体 (按窗体类型挂接): 载入时加按钮
     Private Function ClientForm(ByVal sType As String) As SAPbouiCOM.Form
@@ -217,7 +233,7 @@ Public Class MmsTests
         Dim oApp = App(), oForm = ClientForm("170")
         oApp.TypeValue(oForm.UniqueID, "5", "C2001")
         oApp.ClickItem(oForm.UniqueID, "Select")
-        Assert.True(oApp.StatusBarIsError) '查对账数据需要公司数据库
+        Assert.StartsWith("System.NotImplementedException: OleDb is not implemented.", oApp.StatusBarText) '查对账数据需要公司数据库
         oForm.Close()
     End Sub
 
@@ -500,7 +516,7 @@ Public Class MmsTests
         Dim oApp = App(), oForm = OpenScreen("SCM_RPRE")
         oApp.SetStatusBarMessage("")
         oApp.ClickItem(oForm.UniqueID, "CopyFrom")
-        Assert.True(oApp.StatusBarIsError)
+        Assert.Equal("OleDb is not implemented.", oApp.StatusBarText)
         Assert.Same(oForm, oApp.Forms.ActiveForm)
         oForm.Close()
     End Sub
@@ -512,7 +528,7 @@ Public Class MmsTests
         Assert.Equal("SCM_RPRE_1", ClassOf(oPick.UniqueID).GetType().Name)
         oApp.SetStatusBarMessage("")
         oApp.ClickItem(oPick.UniqueID, "Select")
-        Assert.True(oApp.StatusBarIsError)
+        Assert.Equal("OleDb is not implemented.", oApp.StatusBarText)
         oPick.Close()
     End Sub
 End Class

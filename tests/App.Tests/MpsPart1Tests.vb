@@ -4,7 +4,7 @@ Public Class MpsPart1Tests
     Public Sub INIS_SaveChecksRequiredFields()
         Dim f As SAPbouiCOM.Form = OpenScreen("MPS_INIS")
         Assert.Equal("MPS_INIS", f.TypeEx)
-        Assert.True(StatusBarIsError()) '权限检查需要公司数据库
+        Assert.Equal("OleDb is not implemented.", StatusBarText()) '权限检查需要公司数据库，失败经路由报告
         Assert.False(App().ClickItem(f.UniqueID, "1"))
         Assert.Equal("缺少检验项代码. 字段：检验项代码", StatusBarText())
         App().TypeValue(f.UniqueID, "InspeCode", "JY01")
@@ -92,7 +92,7 @@ Public Class MpsPart1Tests
         App().ClickItem(p.UniqueID, "Select")
         Assert.Equal("请选择数据!", StatusBarText())
         App().ClickItem(p.UniqueID, "DataLoad")
-        Assert.True(StatusBarIsError()) '查询需要公司数据库
+        Assert.StartsWith("System.NotImplementedException: OleDb is not implemented.", StatusBarText()) '查询需要公司数据库
         App().CloseForm(p.UniqueID)
         Assert.False(GlobalObject.Form_ModuleHas.ContainsKey(f.UniqueID))
         Assert.True(App().ClickItem(f.UniqueID, "CardName"))
@@ -156,8 +156,11 @@ Public Class MpsPart1Tests
         App().ClickItem(p.UniqueID, "Select")
         Assert.Equal("请选择数据!", StatusBarText())
         App().TypeValue(p.UniqueID, "SGDoc", "101")
-        App().ClickItem(p.UniqueID, "DataLoad") '查询需要公司数据库，失败时网格为空
-        Assert.Equal(0, CType(p.Items.Item("Grid").Specific, SAPbouiCOM.Grid).DataTable.Rows.Count)
+        Dim oDT As SAPbouiCOM.DataTable = CType(p.Items.Item("Grid").Specific, SAPbouiCOM.Grid).DataTable
+        oDT.Rows.Add(1) '上次查询的结果
+        App().ClickItem(p.UniqueID, "DataLoad") '先清空网格再查询；查询需要公司数据库，失败不报告
+        Assert.Equal(0, oDT.Rows.Count)
+        Assert.Equal("", StatusBarText())
         App().CloseForm(p.UniqueID)
         Assert.False(GlobalObject.Form_ModuleHas.ContainsKey(f.UniqueID))
     End Sub
@@ -268,7 +271,7 @@ Public Class MpsPart1Tests
         Assert.Equal("请选择数据!", StatusBarText())
         App().ClickItem(p.UniqueID, "ShowAll")
         App().ClickItem(p.UniqueID, "DataLoad")
-        Assert.True(StatusBarIsError()) '查询需要公司数据库
+        Assert.StartsWith("System.NotImplementedException: OleDb is not implemented.", StatusBarText()) '查询需要公司数据库
         App().CloseForm(p.UniqueID)
         Assert.False(GlobalObject.Form_ModuleHas.ContainsKey(f.UniqueID))
     End Sub
@@ -376,7 +379,7 @@ Public Class MpsPart1Tests
         App().ClickItem(p.UniqueID, "Select")
         Assert.Equal("请选择数据!", StatusBarText())
         App().ClickItem(p.UniqueID, "DataLoad")
-        Assert.True(StatusBarIsError()) '查询需要公司数据库
+        Assert.StartsWith("System.NotImplementedException: OleDb is not implemented.", StatusBarText()) '查询需要公司数据库
     End Sub
 
     <Fact>
@@ -425,7 +428,7 @@ Public Class MpsPart1Tests
         App().ClickItem(p.UniqueID, "Select")
         Assert.Equal("请选择数据!", StatusBarText())
         App().ClickItem(p.UniqueID, "DataLoad")
-        Assert.True(StatusBarIsError()) '查询需要公司数据库
+        Assert.StartsWith("System.NotImplementedException: OleDb is not implemented.", StatusBarText()) '查询需要公司数据库
         App().CloseForm(p.UniqueID)
         Assert.False(GlobalObject.Form_ModuleHas.ContainsKey(f.UniqueID))
     End Sub

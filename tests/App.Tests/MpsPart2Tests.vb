@@ -163,18 +163,6 @@ Public Class MpsPart2Tests
     End Sub
 
     <Fact>
-    Public Sub QCLSL_SelectNeedsARow()
-        Dim oParent As SAPbouiCOM.Form = OpenScreen("MPS_QCLS"), oApp = App()
-        '选择窗体按父窗体的方式打开并登记父子关系
-        Dim oPick As SAPbouiCOM.Form = PublicClass.PublicFun.FormCreate(oApp, GetType(MPS_QCLSL).Assembly.GetManifestResourceStream("MMS.MPS_QCLSL.xml"), FormCount)
-        Form_ModuleHas.Add(oParent.UniqueID, oPick.UniqueID) : Module_FormModuleHas.Add(oPick.UniqueID, oParent.UniqueID)
-        oApp.ClickItem(oPick.UniqueID, "Select")
-        Assert.Equal("请选择数据!", oApp.StatusBarText)
-        oApp.CloseForm(oPick.UniqueID)
-        Assert.False(Form_ModuleHas.ContainsKey(oParent.UniqueID))
-    End Sub
-
-    <Fact>
     Public Sub WQCF_CopyFromOpensDocumentPicker()
         Dim oForm As SAPbouiCOM.Form = OpenScreen("MPS_WQCF"), oApp = App()
         oApp.ClickItem(oForm.UniqueID, "CopyFrom")

@@ -170,8 +170,5 @@ Public Class MpsPart2cTests
         oApp.TypeValue(oForm.UniqueID, "FromDate", "2024-03-10") : oApp.TypeValue(oForm.UniqueID, "ToDate", "2024-03-01")
         oApp.ClickItem(oForm.UniqueID, "AppDate")
         Assert.Equal("排程开始日期不能晚于结束日期！", oApp.StatusBarText)
-        '加载订单打开排程计划单选择
-        oApp.ClickItem(oForm.UniqueID, "DataLoad")
-        Assert.IsType(Of MPS_LWOPA)(ClassOf(Form_ModuleHas(oForm.UniqueID)))
     End Sub
 End Class

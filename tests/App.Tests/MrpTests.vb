@@ -23,7 +23,7 @@ Public Class MrpTests
         Dim f = OpenScreen("MRP_APPL")
         Assert.IsType(Of MMS.MRP_APPL)(ClassOf(f.UniqueID))
         App().ClickItem(f.UniqueID, "Find")
-        Assert.True(StatusBarIsError())
+        Assert.StartsWith("System.NotImplementedException: OleDb is not implemented.", StatusBarText())
         Assert.Equal(0, f.DataSources.DataTables.Item("DataTable").Rows.Count)
     End Sub
 
@@ -58,7 +58,7 @@ Public Class MrpTests
         Assert.Equal("P2", f.Items.Item("LPrd").Specific.Caption)
         Assert.Equal("多选", f.Items.Item("LSType").Specific.Caption)
         Assert.Equal("1", f.Items.Item("LLine").Specific.Caption)
-        Assert.True(StatusBarIsError())
+        Assert.StartsWith("System.NotImplementedException: OleDb is not implemented.", StatusBarText()) '该产品的选配明细需公司数据库
     End Sub
 
     <Fact>
@@ -82,7 +82,7 @@ Public Class MrpTests
     Public Sub BOMV_AddModeSetsUserAndSaveNeedsVersion()
         Dim a = App()
         OpenScreen("MRP_BOMV")  '菜单打开时按公司数据库的自定义字段补列：此处报错
-        Assert.True(a.StatusBarIsError)
+        Assert.Equal("OleDb is not implemented.", a.StatusBarText)
         Dim f = Pick("MMS.BOM版本管理.xml")
         a.ClickMenu("1282")
         Assert.Equal("manager", f.Items.Item("User").Specific.String)
@@ -100,7 +100,7 @@ Public Class MrpTests
         a.ClickItem(f.UniqueID, "BomTree")
         Dim t = a.Forms.Item(MMS.Form_ModuleHas(f.UniqueID).ToString)
         Assert.Equal("MRP_BOMT", t.TypeEx)
-        Assert.True(a.StatusBarIsError)  'SJ_BOMlist 需公司数据库
+        Assert.Equal("The company database is not available here: the query of data table DataTable needs it.", a.StatusBarText)  'SJ_BOMlist 需公司数据库
         a.CloseForm(t.UniqueID)
         Assert.False(MMS.Form_ModuleHas.ContainsKey(f.UniqueID))
         Assert.False(MMS.Module_FormModuleHas.ContainsKey(t.UniqueID))
@@ -154,7 +154,8 @@ Public Class MrpTests
         Rows(f, "Grid", "N|N", "11|12", "A1|A2", "甲|乙", "|", "2401|2402")
         a.ClickItem(f.UniqueID, "Lock")
         Assert.Equal("更新完毕!", a.MessageBoxes.Single())
-        Assert.True(a.StatusBarIsError)  '重新查询需公司数据库
+        Assert.StartsWith("System.NotImplementedException: OleDb is not implemented.", a.StatusBarText)  '重新查询需公司数据库
+        Assert.Contains("MRP_LHWO.Find_data_", a.StatusBarText)
     End Sub
 
     <Fact>
@@ -163,8 +164,10 @@ Public Class MrpTests
         Rows(f, "Grid", "N|N", "5|6", "1|1", "PJ|PJ", "B1|B2", "乙|丙")
         a.ClickItem(f.UniqueID, "Lock")
         Assert.Equal("关闭完毕!", a.MessageBoxes.Single())
-        a.ClickItem(f.UniqueID, "DataLoad")
-        Assert.True(a.StatusBarIsError)
+        Assert.StartsWith("System.NotImplementedException: OleDb is not implemented.", a.StatusBarText)  '重新查询需公司数据库
+        Assert.Contains("MRP_PRCE.Find_data_", a.StatusBarText)
+        App().ClickItem(f.UniqueID, "DataLoad")
+        Assert.StartsWith("System.NotImplementedException: OleDb is not implemented.", StatusBarText())
     End Sub
 
     <Fact>
@@ -182,7 +185,8 @@ Public Class MrpTests
         Rows(f, "Grid", "Y|N", "7|8", "0|1", "C1|C2", "丁|戊", "3|4", "|20240405", "|", "|")
         a.ClickItem(f.UniqueID, "Lock")
         Assert.Equal("交期确认完毕!", a.MessageBoxes.Single())
-        Assert.True(a.StatusBarIsError)
+        Assert.StartsWith("System.NotImplementedException: OleDb is not implemented.", a.StatusBarText)  '重新查询需公司数据库
+        Assert.Contains("MRP_WORE.Find_data_", a.StatusBarText)
     End Sub
 
     <Fact>
@@ -197,11 +201,13 @@ Public Class MrpTests
 
     <Fact>
     Public Sub PSAL_ClosingUnlinksParent()
+        Dim oParent = OpenScreen("MRP_PRDA")
+        '父窗体 MRP_PRDA 先查公司数据库的 BOM 再打开本窗体：按资源名打开，登记父子关系
         Dim f = Pick("MMS.委外供应商指定.xml")
-        MMS.Form_ModuleHas("PRDA_X") = f.UniqueID
-        MMS.Module_FormModuleHas(f.UniqueID) = "PRDA_X"
+        MMS.Form_ModuleHas.Add(oParent.UniqueID, f.UniqueID)
+        MMS.Module_FormModuleHas.Add(f.UniqueID, oParent.UniqueID)
         App().CloseForm(f.UniqueID)
-        Assert.False(MMS.Form_ModuleHas.ContainsKey("PRDA_X"))
+        Assert.False(MMS.Form_ModuleHas.ContainsKey(oParent.UniqueID))
         Assert.False(MMS.Module_FormModuleHas.ContainsKey(f.UniqueID))
     End Sub
 
@@ -211,7 +217,7 @@ Public Class MrpTests
         a.ClickItem(f.UniqueID, "Confirm")
         Assert.Equal("Y", f.DataSources.DBDataSources.Item("@SJ_MMSMJLY").GetValue("U_Status", 0))
         Assert.Equal(SAPbouiCOM.BoFormMode.fm_UPDATE_MODE, f.Mode)
-        Assert.True(a.StatusBarIsError)  '更新单据需公司数据库
+        Assert.Equal("The company database is not available here: updating SJ_MJLY needs it.", a.StatusBarText)
     End Sub
 
     <Fact>
@@ -251,7 +257,7 @@ Public Class MrpTests
         Dim f = OpenScreen("MRP_TWOR"), a = App()
         Rows(f, "Grid", "Y|N", "S1|S2", "0|1", "C1|C1", "I1|I2", "G1|G2", "V1|V1", "5|6", "20240501|20240502")
         a.ClickItem(f.UniqueID, "Select")
-        Assert.True(a.StatusBarIsError)  'DI 连接后，第 1 行（勾选且 BOM 版本 V1）查工艺路线需公司数据库
+        Assert.StartsWith("System.NotImplementedException: OleDb is not implemented.", a.StatusBarText)  'DI 连接后，第 1 行（勾选且 BOM 版本 V1）查工艺路线需公司数据库
         Assert.Empty(a.MessageBoxes)
     End Sub
 
@@ -307,7 +313,7 @@ Public Class MrpTests
         Dim f = OpenScreen("MRP_SDLR"), a = App()
         Assert.IsType(Of MMS.MRP_SDLR)(ClassOf(f.UniqueID))
         a.ClickMenu("1282")
-        Assert.True(a.StatusBarIsError)
+        Assert.StartsWith("System.NotImplementedException: OleDb is not implemented.", a.StatusBarText)  '新单据的默认值需公司数据库
     End Sub
 
     <Fact>

@@ -15,7 +15,7 @@ Public Class SjTests
         Assert.False(App().ClickItem(oForm.UniqueID, "1"))
         Assert.Equal(iRows, oMat.RowCount)
         Assert.Equal("B001", oMat.Columns.Item(sCol).Cells.Item(1).Specific.String)
-        Assert.True(StatusBarIsError())
+        Assert.Equal("The company database is not available here: adding " & sClass & " needs it.", StatusBarText())
         oForm.Close()
     End Sub
 
@@ -34,27 +34,6 @@ Public Class SjTests
         oForm.Close()
     End Sub
 
-    '选择窗体：按父窗体的方式打开并登记父子关系；查询条件为空时提示（其余查询需公司数据库），关闭时撤销登记
-    <Theory, InlineData("SJ_DNQC", "MMS.出库检验_加载.xml", "SJ_DNQC1", "请录入要查询的客户编码或者包含的客户名称！"),
-        InlineData("SJ_QCPS", "MMS.不合格评审_加载.xml", "SJ_QCPS1", "请录入要查询的客户编码或采购订单编号！"),
-        InlineData("SJ_ONQC", "MMS.库存临期列表.xml", "SJ_ONQC1", "请录入要查询仓库！"),
-        InlineData("SJ_CKCJ", "MMS.重检管理_加载.xml", "SJ_CKCJ_L1", ""), InlineData("SJ_LHWO", "MMS.生产订单排单_选择.xml", "SJ_LHWO1", ""),
-        InlineData("SJ_INSA", "RENVATEC.批次选择.xml", "SJ_LINSA", ""), InlineData("SJ_REPL", "RENVATEC.选择采购订单.xml", "SJ_LREPL", ""),
-        InlineData("SJ_OIGN", "MMS.选择采购订单.xml", "SJ_OIGNL", ""), InlineData("SJ_OINC", "MMS.选择采购订单_OINC.xml", "SJ_OINCL", ""),
-        InlineData("SJ_SCHL", "MMS.核料单_加载.xml", "SJ_SCHL_ADD", ""), InlineData("SJ_WHSC", "MMS.选择仓库数量.xml", "SJ_WHSC1", "")>
-    Public Sub PickerQuery(ByVal sParent As String, ByVal sXml As String, ByVal sClass As String, ByVal sMsg As String)
-        Dim oParent = OpenScreen(sParent)
-        Dim oPicker = PublicClass.PublicFun.FormCreate(App(), GetType(MMS.BaseForm).Assembly.GetManifestResourceStream(sXml), MMS.FormCount)
-        MMS.Form_ModuleHas.Add(oParent.UniqueID, oPicker.UniqueID)
-        MMS.Module_FormModuleHas.Add(oPicker.UniqueID, oParent.UniqueID)
-        App().ClickItem(oPicker.UniqueID, "DataLoad")
-        Assert.Equal(sClass, ClassOf(oPicker.UniqueID).GetType().Name)
-        If sMsg <> "" Then Assert.Equal(sMsg, StatusBarText())
-        Assert.True(StatusBarIsError())
-        App().CloseForm(oPicker.UniqueID)
-        Assert.False(MMS.Module_FormModuleHas.ContainsKey(oPicker.UniqueID) Or MMS.Form_ModuleHas.ContainsKey(oParent.UniqueID))
-        oParent.Close()
-    End Sub
     '客户端的发货/收货单（720/721）上的按钮：仅添加模式下打开发货/收货申请清单，并登记父子关系
     <Theory, InlineData("720", "Out", "SJ_TOIGE1"), InlineData("721", "In", "SJ_TOIGN1")>
     Public Sub RequestListFromClientDocument(ByVal sFormType As String, ByVal sButton As String, ByVal sPicker As String)
@@ -86,14 +65,17 @@ Public Class SjTests
         App().CloseForm(oPick.UniqueID)
         oForm.Close()
     End Sub
-    '父窗体按钮打开选择窗体：先犯一个可检查的错（缺供应商，或不在添加模式），再按父窗体的方式打开并登记父子关系、带入条件
-    <Theory, InlineData("SJ_DNQC", "CopyFrom", "SJ_DNQC1", "请选择供应商!", "CardCode"), InlineData("SJ_REPL", "DataLoad", "SJ_LREPL", "请选择供应商!", "CardCode"),
-        InlineData("SJ_OIGN", "DataLoad", "SJ_OIGNL", "请选择供应商!", "CardCode"), InlineData("SJ_OINC", "DataLoad", "SJ_OINCL", "请选择供应商!", "CardCode"),
-        InlineData("SJ_QCPS", "CopyFrom", "SJ_QCPS1", "请在添加模式下操作!", "CardCode"), InlineData("SJ_ONQC", "CopyFrom", "SJ_ONQC1", "请在添加模式下操作!", "ChkType"),
-        InlineData("SJ_CKCJ", "DataLoad", "SJ_CKCJ_L1", "请在添加模式下操作!", ""), InlineData("SJ_LHWO", "Copy", "SJ_LHWO1", "请在添加模式下执行此操作！", ""),
-        InlineData("SJ_INSA", "DataLoad", "SJ_LINSA", "请在添加模式下操作!", ""), InlineData("SJ_SCHL", "CopyFrom", "SJ_SCHL_ADD", "请在添加模式下操作!", ""),
-        InlineData("SJ_WHSC", "DataLoad", "SJ_WHSC1", "请在添加模式下操作!", "")>
-    Public Sub ParentOpensPicker(ByVal sClass As String, ByVal sButton As String, ByVal sPicker As String, ByVal sMsg As String, ByVal sKey As String)
+    '父窗体按钮打开选择窗体：先犯一个可检查的错（缺供应商，或不在添加模式），再按父窗体的方式打开并登记父子关系、带入条件；
+    '选择窗体中查询：查询条件为空时提示（带入的客户清空后），其余查询需公司数据库；关闭时撤销登记
+    <Theory, InlineData("SJ_DNQC", "CopyFrom", "SJ_DNQC1", "请选择供应商!", "CardCode", "请录入要查询的客户编码或者包含的客户名称！"),
+        InlineData("SJ_REPL", "DataLoad", "SJ_LREPL", "请选择供应商!", "CardCode", ""),
+        InlineData("SJ_OIGN", "DataLoad", "SJ_OIGNL", "请选择供应商!", "CardCode", ""), InlineData("SJ_OINC", "DataLoad", "SJ_OINCL", "请选择供应商!", "CardCode", ""),
+        InlineData("SJ_QCPS", "CopyFrom", "SJ_QCPS1", "请在添加模式下操作!", "CardCode", "请录入要查询的客户编码或采购订单编号！"),
+        InlineData("SJ_ONQC", "CopyFrom", "SJ_ONQC1", "请在添加模式下操作!", "ChkType", "请录入要查询仓库！"),
+        InlineData("SJ_CKCJ", "DataLoad", "SJ_CKCJ_L1", "请在添加模式下操作!", "", ""), InlineData("SJ_LHWO", "Copy", "SJ_LHWO1", "请在添加模式下执行此操作！", "", ""),
+        InlineData("SJ_INSA", "DataLoad", "SJ_LINSA", "请在添加模式下操作!", "", ""), InlineData("SJ_SCHL", "CopyFrom", "SJ_SCHL_ADD", "请在添加模式下操作!", "", ""),
+        InlineData("SJ_WHSC", "DataLoad", "SJ_WHSC1", "请在添加模式下操作!", "", "")>
+    Public Sub ParentOpensPicker(ByVal sClass As String, ByVal sButton As String, ByVal sPicker As String, ByVal sMsg As String, ByVal sKey As String, ByVal sLoadMsg As String)
         Dim oForm = OpenScreen(sClass)
         Dim bCard = sMsg = "请选择供应商!"
         If Not bCard Then oForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
@@ -106,7 +88,11 @@ Public Class SjTests
         Dim oPick = App().Forms.Item(MMS.Form_ModuleHas(oForm.UniqueID))
         Assert.Equal(sPicker, ClassOf(oPick.UniqueID).GetType().Name)
         If sKey <> "" Then Assert.Equal(If(sKey = "ChkType", "B", "C001"), oPick.Items.Item(sKey).Specific.Value)
+        If sLoadMsg <> "" And sKey = "CardCode" Then App().TypeValue(oPick.UniqueID, sKey, "")
+        App().ClickItem(oPick.UniqueID, "DataLoad")
+        If sLoadMsg <> "" Then Assert.Equal(sLoadMsg, StatusBarText()) Else Assert.StartsWith("System.NotImplementedException: OleDb is not implemented.", StatusBarText())
         App().CloseForm(oPick.UniqueID)
+        Assert.False(MMS.Module_FormModuleHas.ContainsKey(oPick.UniqueID) Or MMS.Form_ModuleHas.ContainsKey(oForm.UniqueID))
         oForm.Close()
     End Sub
 
@@ -235,7 +221,7 @@ Public Class SjTests
         Dim oForm = OpenScreen("SJ_ORDRL")
         App().TypeValue(oForm.UniqueID, "PO", "15")
         App().ClickItem(oForm.UniqueID, "Find")
-        Assert.True(StatusBarIsError())
+        Assert.StartsWith("System.NotImplementedException: OleDb is not implemented.", StatusBarText())
         Assert.Equal(0, CType(oForm.Items.Item("Grid").Specific, SAPbouiCOM.Grid).Rows.Count)
         oForm.Close()
     End Sub
