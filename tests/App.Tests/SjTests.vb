@@ -167,14 +167,16 @@ Public Class SjTests
         oForm.Close()
     End Sub
 
-    '外箱标签、产品标签：新增时带出当天日期；未确认时不能发送打印
-    <Theory, InlineData("SJ_PLOI"), InlineData("SJ_PLOT")>
-    Public Sub LabelDefaults(ByVal sClass As String)
+    '外箱标签、产品标签：新增时带出当天日期；未确认时不能发送打印；加载数据（外箱标签查公司数据库，产品标签须有来源单号）
+    <Theory, InlineData("SJ_PLOI", "OleDb is not implemented."), InlineData("SJ_PLOT", "请选择或者扫描录来源单号!")>
+    Public Sub LabelDefaults(ByVal sClass As String, ByVal sScanMsg As String)
         Dim oForm = OpenScreen(sClass)
         App().ClickMenu("1282")
         Assert.Equal(Today.ToString("yyyyMMdd"), oForm.Items.Item("Date").Specific.String)
         App().ClickItem(oForm.UniqueID, "Create")
         Assert.Equal("请在确认模式下操作!", StatusBarText())
+        App().ClickItem(oForm.UniqueID, "ScanLoca")
+        Assert.Equal(sScanMsg, StatusBarText())
         oForm.Close()
     End Sub
 
@@ -195,7 +197,7 @@ Public Class SjTests
         oForm.Close()
     End Sub
 
-    '项目核算：项目代码为空不能保存；载入后仅驳回（R）状态可改表头
+    '项目核算：项目代码为空不能保存；载入后仅驳回（R）状态可改表头；链接与页签可按
     <Fact>
     Public Sub ProjectLocksUnlessRejected()
         Dim oForm = OpenScreen("SJ_PRAT")
@@ -207,14 +209,75 @@ Public Class SjTests
             App().RaiseFormData(oForm.UniqueID, SAPbouiCOM.BoEventTypes.et_FORM_DATA_LOAD)
             Assert.Equal(s = "R", oForm.Items.Item("PratCode").Enabled And oForm.Items.Item("CardCode").Enabled)
         Next
+        App().ClickItem(oForm.UniqueID, "LPratCode")
+        App().ClickItem(oForm.UniqueID, "F8")
+        Assert.Equal(8, oForm.PaneLevel)
         oForm.Close()
     End Sub
 
-    '裁切计划设定：确认须在确定模式；加行后保存前删去空的物料行，添加需公司数据库
+    '须保存后（确定模式）才可用的按钮与页签：添加模式下按下时提示，逐个按下
+    <Theory, InlineData("SJ_CKCJ", "UpDate", "请在确定模式下操作!"), InlineData("SJ_INSA", "TrBatch", "请在确定模式下操作！"),
+        InlineData("SJ_OIGN", "CreBNum", "请添加或更新单据,请在【确认】模式下操作!"), InlineData("SJ_OIGN", "F3 F4", "请在确定模式下操作!"),
+        InlineData("SJ_OINC", "CreBNum", "请添加或更新单据,请在【确认】模式下操作!"), InlineData("SJ_OINC", "F3 F4", "请在确定模式下操作!"),
+        InlineData("SJ_SCHL", "DataPostJH APSend Approve Approve2 REJ", "请在确定模式下执行此操作!"), InlineData("SJ_SCHL", "F3 F4", "请在确定模式下操作!"),
+        InlineData("SJ_REPL", "CreScan", "请在确定模式下操作!")>
+    Public Sub SavedDocumentOnly(ByVal sClass As String, ByVal sItems As String, ByVal sMsg As String)
+        Dim oForm = OpenScreen(sClass)
+        For Each sItem In sItems.Split(" "c)
+            App().ClickItem(oForm.UniqueID, sItem)
+            Assert.Equal(sMsg, StatusBarText())
+        Next
+        oForm.Close()
+    End Sub
+
+    '核料单：已创建发料单的不再一键出库；收货计划：发送打印须先选打印机
+    <Theory, InlineData("SJ_SCHL", "U_DNnum", "12", "DataPostJH", "该单据已经创建发料单，操作终止！"),
+        InlineData("SJ_REPL", "U_Wprint", "", "CreScan", "请您先选择打印机在操作！")>
+    Public Sub SavedDocumentChecks(ByVal sClass As String, ByVal sField As String, ByVal sValue As String, ByVal sButton As String, ByVal sMsg As String)
+        Dim oForm = OpenScreen(sClass)
+        oForm.DataSources.DBDataSources.Item("@" & sClass).SetValue(sField, 0, sValue)
+        oForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
+        App().ClickItem(oForm.UniqueID, sButton)
+        Assert.Equal(sMsg, StatusBarText())
+        oForm.Close()
+    End Sub
+
+    '库存检验：更新按检验类型写选中行的日期（无选中行时也提示完毕）；批次页签查询需公司数据库
+    <Fact>
+    Public Sub StockCheckUpdate()
+        Dim oForm = OpenScreen("SJ_ONQC")
+        App().SelectCombo(oForm.UniqueID, "ChkType", "B")
+        Dim a = App()
+        a.ClickItem(oForm.UniqueID, "Update")
+        Assert.Equal({"更新完毕!"}, a.MessageBoxes)
+        App().ClickItem(oForm.UniqueID, "F3")
+        Assert.Equal(3, oForm.PaneLevel)
+        Assert.StartsWith("System.NotImplementedException: OleDb is not implemented.", StatusBarText())
+        oForm.Close()
+    End Sub
+
+    '生产订单排单、仓库标签：页签切换；复制 Excel 先查打印状态，需公司数据库
+    <Fact>
+    Public Sub OrderSplitTabsAndLabelRows()
+        Dim oForm = OpenScreen("SJ_LHWO")
+        App().ClickItem(oForm.UniqueID, "F2")
+        Assert.Equal(2, oForm.PaneLevel)
+        App().ClickItem(oForm.UniqueID, "F1")
+        Assert.Equal(1, oForm.PaneLevel)
+        oForm.Close()
+        oForm = OpenScreen("SJ_WHSC")
+        App().ClickItem(oForm.UniqueID, "CopyExcle")
+        Assert.Equal("OleDb is not implemented.", StatusBarText())
+        oForm.Close()
+    End Sub
+
+    '裁切计划设定：确认须在确定模式；加行后保存前删去空的物料行，添加需公司数据库；载入已确认的单据锁定明细
     <Fact>
     Public Sub CutSettingDropsEmptyRows()
         Dim oForm = OpenScreen("SJ_SFXD")
         Dim oMat As SAPbouiCOM.Matrix = oForm.Items.Item("Mat2").Specific
+        App().ClickItem(oForm.UniqueID, "F2")
+        Assert.Equal(2, oForm.PaneLevel)
         App().ClickItem(oForm.UniqueID, "App")
         Assert.Equal("请在确定模式下执行此操作！", StatusBarText())
         App().ClickMenu("1292")
@@ -226,6 +289,9 @@ Public Class SjTests
         Assert.False(App().ClickItem(oForm.UniqueID, "1"))
         Assert.Equal(2, oMat.RowCount)
         Assert.True(StatusBarIsError())
+        oForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
+        App().RaiseFormData(oForm.UniqueID, SAPbouiCOM.BoEventTypes.et_FORM_DATA_LOAD)
+        Assert.False(oForm.Items.Item("Mat").Enabled Or oForm.Items.Item("ItemCode").Enabled)
         oForm.Close()
     End Sub
 
