@@ -146,11 +146,17 @@ Public Class SjTests
         oForm.Close()
     End Sub
 
-    '裁切计划：计算按钮删去空行，逐行算出 数量=片数×每片数，利用率=数量/母卷数，面积=数量×宽度
+    '裁切计划：分配与批次页签须已保存的单据；计算按钮删去空行，逐行算出 数量=片数×每片数，利用率=数量/母卷数，面积=数量×宽度
     <Fact>
     Public Sub CuttingPlanCount()
         Dim oForm = OpenScreen("SJ_CROP")
         Dim oMat As SAPbouiCOM.Matrix = oForm.Items.Item("Mat2").Specific
+        App().ClickItem(oForm.UniqueID, "F2")
+        Assert.Equal(2, oForm.PaneLevel)
+        For Each sTab In {"F3", "F4", "F5", "F6"}
+            App().ClickItem(oForm.UniqueID, sTab)
+            Assert.Equal("请在确定模式下操作!", StatusBarText())
+        Next
         App().ClickMenu("1292")
         For r = 1 To 2
             App().TypeValue(oForm.UniqueID, "Mat2", "M" & r, r, "MatCode")
@@ -220,12 +226,24 @@ Public Class SjTests
         InlineData("SJ_OIGN", "CreBNum", "请添加或更新单据,请在【确认】模式下操作!"), InlineData("SJ_OIGN", "F3 F4", "请在确定模式下操作!"),
         InlineData("SJ_OINC", "CreBNum", "请添加或更新单据,请在【确认】模式下操作!"), InlineData("SJ_OINC", "F3 F4", "请在确定模式下操作!"),
         InlineData("SJ_SCHL", "DataPostJH APSend Approve Approve2 REJ", "请在确定模式下执行此操作!"), InlineData("SJ_SCHL", "F3 F4", "请在确定模式下操作!"),
-        InlineData("SJ_REPL", "CreScan", "请在确定模式下操作!")>
+        InlineData("SJ_REPL", "CreScan", "请在确定模式下操作!"), InlineData("SJ_OIGE", "F3 F4", "请在确定模式下操作!")>
     Public Sub SavedDocumentOnly(ByVal sClass As String, ByVal sItems As String, ByVal sMsg As String)
         Dim oForm = OpenScreen(sClass)
         For Each sItem In sItems.Split(" "c)
             App().ClickItem(oForm.UniqueID, sItem)
             Assert.Equal(sMsg, StatusBarText())
+        Next
+        oForm.Close()
+    End Sub
+
+    '页签：切换到该页后查询需公司数据库，失败显示在状态栏
+    <Theory, InlineData("SJ_BCPS", "F2"), InlineData("SJ_DNQC", "F3 F4")>
+    Public Sub TabQueryNeedsDatabase(ByVal sClass As String, ByVal sTabs As String)
+        Dim oForm = OpenScreen(sClass)
+        For Each sTab In sTabs.Split(" "c)
+            App().ClickItem(oForm.UniqueID, sTab)
+            Assert.Equal(CInt(sTab.Substring(1)), oForm.PaneLevel)
+            Assert.Contains("OleDb is not implemented.", StatusBarText())
         Next
         oForm.Close()
     End Sub
