@@ -274,16 +274,21 @@ Public Class SjTests
         oForm.Close()
     End Sub
 
-    '生产订单排单、仓库标签：页签切换；复制 Excel 先查打印状态，需公司数据库
+    '生产订单排单：页签切换
     <Fact>
-    Public Sub OrderSplitTabsAndLabelRows()
+    Public Sub OrderSplitTabs()
         Dim oForm = OpenScreen("SJ_LHWO")
         App().ClickItem(oForm.UniqueID, "F2")
         Assert.Equal(2, oForm.PaneLevel)
         App().ClickItem(oForm.UniqueID, "F1")
         Assert.Equal(1, oForm.PaneLevel)
         oForm.Close()
-        oForm = OpenScreen("SJ_WHSC")
+    End Sub
+
+    '仓库标签：复制 Excel 先查打印状态，需公司数据库
+    <Fact>
+    Public Sub LabelRowsCheckPrintState()
+        Dim oForm = OpenScreen("SJ_WHSC")
         App().ClickItem(oForm.UniqueID, "CopyExcle")
         Assert.Equal("OleDb is not implemented.", StatusBarText())
         oForm.Close()
