@@ -36,6 +36,10 @@ Partial Public Class CreateDB
         AddUserField(SboApplication, SboCompany, "@SJ_MMSNSET", "WhsCodeM", "MRB仓", SAPbobsCOM.BoFieldTypes.db_Alpha, 50)
         '废品仓
         AddUserField(SboApplication, SboCompany, "@SJ_MMSNSET", "WhsCodeS", "废品仓", SAPbobsCOM.BoFieldTypes.db_Alpha, 50)
+        '发料仓(原料领料、合并发料从此仓发出)
+        AddUserField(SboApplication, SboCompany, "@SJ_MMSNSET", "WhsCodeD", "发料仓", SAPbobsCOM.BoFieldTypes.db_Alpha, 50)
+        '备货仓(用车交货从此仓发出, 未交的调回原仓)
+        AddUserField(SboApplication, SboCompany, "@SJ_MMSNSET", "WhsCodeB", "备货仓", SAPbobsCOM.BoFieldTypes.db_Alpha, 50)
         'BOM初始版本号
         AddUserField(SboApplication, SboCompany, "@SJ_MMSNSET", "BOMVer", "BOM初始版本", SAPbobsCOM.BoFieldTypes.db_Alpha, 50)
         '委外在制品库存科目

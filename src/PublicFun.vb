@@ -689,7 +689,7 @@ Public Module PublicFun
                       MMS.GlobalObject.Connection, sWhsCode, sItemCode)
     End Function
 
-    ''' <summary>常规设置 [@SJ_MMSNSET] 中类别为 sType 的仓库 (U_WhsCode + 类别字母, 如 T 待检、M MRB、S 废品)</summary>
+    ''' <summary>常规设置 [@SJ_MMSNSET] 中类别为 sType 的仓库 (U_WhsCode + 类别字母: T 待检、M MRB、S 废品、D 发料、B 备货)</summary>
     Public Function Get_WarehouseCode(ByVal sType As String, Optional ByVal sDB As String = "") As String
         If Not Text.RegularExpressions.Regex.IsMatch(sType, "^[A-Za-z]$") Then Throw New ArgumentException("仓库类别无效: " & sType)
         Return Scalar("select isnull(U_WhsCode" & sType & ",'') from " & DBName(sDB) & "[@SJ_MMSNSET] where DocEntry = 1", MMS.GlobalObject.Connection)

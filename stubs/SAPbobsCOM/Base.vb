@@ -290,7 +290,7 @@ Public MustInherit Class BusinessObject
         Dim o As DIObject = Nothing
         If Not Store().TryGetValue(k, o) Then Return Company.Fail(-30, "No matching records found: " & Kind & " " & k.Replace(vbTab, ", ")) = 0
         Dim c = o.Copy()
-        For Each f In DataFields()
+        For Each f In DataFields().Where(Function(x) x.Name <> "Company")  ' the reader stays on its own connection
             f.SetValue(Me, f.GetValue(c))
         Next
         Return Company.Ok() = 0

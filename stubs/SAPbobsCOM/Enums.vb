@@ -120,6 +120,7 @@ Public Enum BoFldSubTypes
     st_None
     st_Quantity
     st_Sum
+    st_Price
 End Enum
 
 Public Enum BoUDOObjType

@@ -36,16 +36,35 @@ Public Class MmsTests
     <Fact>
     Public Sub NsetFullUpdateCreatesTablesFieldsAndObjects()
         Dim oApp = App(), oForm = OpenScreen("MMS_NSET")
-        oApp.MessageBoxAnswer = 2 '全局更新
-        oApp.ClickItem(oForm.UniqueID, "ChkUpTable")
-        For i As Integer = 1 To 600
-            If oApp.MessageBoxes.Contains("执行完毕!") AndAlso GlobalObject.SboCompany Is Nothing Then Exit For  '更新线程的最后一步
-            Threading.Thread.Sleep(100)
-        Next
+        MMS_INIT.IsPM = True '设置：启用车间管理 (车间用户表随之建立)
+        Try
+            oApp.MessageBoxAnswer = 2 '全局更新
+            oApp.ClickItem(oForm.UniqueID, "ChkUpTable")
+            For i As Integer = 1 To 600
+                If oApp.MessageBoxes.Contains("执行完毕!") AndAlso GlobalObject.SboCompany Is Nothing Then Exit For  '更新线程的最后一步
+                Threading.Thread.Sleep(100)
+            Next
+        Finally
+            MMS_INIT.IsPM = False
+        End Try
         Assert.Contains("执行完毕!", oApp.MessageBoxes)
         Dim oCompany = Company()
-        Assert.True(CType(oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserTables), SAPbobsCOM.UserTablesMD).GetByKey("SJ_MMSNSET"))
-        Assert.True(CType(oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields), SAPbobsCOM.UserFieldsMD).GetByKey("@SJ_MMSNSET", "ChkDB"))
+        Dim oTables As SAPbobsCOM.UserTablesMD = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserTables)
+        Dim oFields As SAPbobsCOM.UserFieldsMD = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
+        '随插件发布的每个窗体布局所绑定的用户表与用户字段都已建立
+        Dim oMissing As New List(Of String)
+        Dim oAssembly = GetType(Start).Assembly
+        For Each sXml As String In oAssembly.GetManifestResourceNames().Where(Function(n) n.EndsWith(".xml"))
+            Dim oDoc As New Xml.XmlDocument
+            oDoc.Load(oAssembly.GetManifestResourceStream(sXml))
+            For Each oNode As Xml.XmlElement In oDoc.SelectNodes("//datasource[starts-with(@tablename,'@')] | //databind[starts-with(@table,'@')]")
+                Dim sTable As String = If(oNode.Name = "datasource", oNode.GetAttribute("tablename"), oNode.GetAttribute("table"))
+                If Not oTables.GetByKey(sTable.Substring(1)) Then oMissing.Add(sXml & ": " & sTable)
+                Dim sAlias As String = oNode.GetAttribute("alias")
+                If sAlias.StartsWith("U_") AndAlso Not oFields.GetByKey(sTable, sAlias.Substring(2)) Then oMissing.Add(sXml & ": " & sTable & "." & sAlias)
+            Next
+        Next
+        Assert.Empty(oMissing.Distinct())
         Assert.True(CType(oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserObjectsMD), SAPbobsCOM.UserObjectsMD).GetByKey("SJ_NSET"))
         Assert.True(CType(oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserObjectsMD), SAPbobsCOM.UserObjectsMD).GetByKey("SJ_CHESPEB"))
         Assert.True(CType(oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserPermissionTree), SAPbobsCOM.UserPermissionTree).GetByKey("RL_QC0"))
