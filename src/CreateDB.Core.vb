@@ -4,7 +4,7 @@ Partial Public Class CreateDB
 
     ''' <summary>
     ''' 核心用户表: 各窗体读写(DBDataSources、SQL 中的 [@表])而 Base_Table 未建的用户表及其字段,
-    ''' 每个主表及其明细表建好之后注册 UDO(代码为表名去掉 MMS, 如 SJ_MMSDSPH -> SJ_DSPH)。
+    ''' 窗体以 UDO 存取的主表及其明细表建好之后注册 UDO(代码为表名去掉 MMS, 如 SJ_MMSDSPH -> SJ_DSPH)。
     ''' </summary>
     Public Shared Sub Core_Table(ByVal sPrdName As String)
         Add_Table("SJ_BACT", SAPbobsCOM.BoUTBTableType.bott_MasterData, "")
@@ -105,9 +105,9 @@ Partial Public Class CreateDB
         Add_Table("SJ_MMS100L", SAPbobsCOM.BoUTBTableType.bott_DocumentLines, "BOM,CardCode,CardName:N,CreDate:D,DocDate:D,DocType,DTL010,FinDate:D,FItemCode,ItemCode," &
             "ItemGG,ItemName:N,LeadTime:Q,MNO,MPSLN,MPSNO,NQTY:Q,ORLN,ORNO,OWORNO,PFDate:D,PO,QTY:Q,ReRQty:Q,ReType,RQty:Q," &
             "RTCode,Select,User")
-        Add_Table("SJ_MMS100T", SAPbobsCOM.BoUTBTableType.bott_DocumentLines, "BOM,BOMLevel,BOMType,CardCode,CardName:N,CreDate:D,Cretime,DcoDate:D,DocType,DTL010,FinDate:D,FItem,FItemCode," &
-            "ItemCode,ItemGG,ItemName:N,LeadTime:Q,MNO,MPSLN,MPSNO,NQTY:Q,ORLN,ORNO,OWORNO,PO,QTY:Q,ReRQty:Q,ReType,RQty:Q," &
-            "RTCode,Select,Tree,User")
+        Add_Table("SJ_MMS100T", SAPbobsCOM.BoUTBTableType.bott_DocumentLines, "BOM,BOMLevel,BOMType,CardCode,CardName:N,CreDate:D,Cretime,DcoDate:D,DocType,DTL010," &
+            "FinDate:D,FItem,FItemCode,IsCheck,ItemCode,ItemGG,ItemName:N,LeadTime:Q,MNO,MPSLN,MPSNO,NQTY:Q,ORLN,ORNO," &
+            "OWORNO,PO,QTY:Q,ReRQty:Q,ReType,RQty:Q,RTCode,Select,SJ_Lot,Tree,User")
         AddUDO(SboApplication, SboCompany, "SJ_100", "SJ_MMS100H", "SJ_MMS100H", "SJ_MMS100K", "SJ_MMS100L", "SJ_MMS100T")
         Add_Table("SJ_MMS200H", SAPbobsCOM.BoUTBTableType.bott_Document, "BOM,Date:D,DocType,DTL010,DueDate:D,FinDate:D,IsCheck,ItemCode,ItemName:N,LeadTime:Q,ORNO," &
             "OWORNO,PO,QTY:Q,SJ_Lot,Status,User,Verifier")
@@ -120,12 +120,13 @@ Partial Public Class CreateDB
         AddUDO(SboApplication, SboCompany, "SJ_300", "SJ_MMS300H", "SJ_MMS300H", "SJ_MMS300L")
         Add_Table("SJ_MMS800H", SAPbobsCOM.BoUTBTableType.bott_Document, "ChkApp,ChkDate:D,ChkWs,Date:D,Status,User")
         Add_Table("SJ_MMS800L", SAPbobsCOM.BoUTBTableType.bott_DocumentLines, "BOM,DocDate:D,DocType,DocType2,DTL010,FinDate:D,ItemCode,ItemGG,ItemName:N,MPSLN,MPSNO,ORNO,ORNO2,PO,QTY:Q")
-        Add_Table("SJ_MMS800R", SAPbobsCOM.BoUTBTableType.bott_DocumentLines, "CardCode,CardName:N,DueDate:D,fqty:Q,InvntryUom,ItemCode,ItemName:N,PlannedQty:Q,PostDate:D,PrdDoc,Project," &
-            "QCDate:D,SaleDoc")
+        Add_Table("SJ_MMS800R", SAPbobsCOM.BoUTBTableType.bott_DocumentLines, "CardCode,CardName:N,DueDate:D,fqty:Q,InvntryUom,ItemCode,ItemName:N,PlannedQty:Q," &
+            "PostDate:D,PrdDoc,Project,QCDate:D,SaleDoc,SJ_Lot")
         Add_Table("SJ_MMS800T", SAPbobsCOM.BoUTBTableType.bott_DocumentLines, "ItemCode,ODate:D,OWORNO,PO")
         AddUDO(SboApplication, SboCompany, "SJ_800", "SJ_MMS800H", "SJ_MMS800H", "SJ_MMS800L", "SJ_MMS800R", "SJ_MMS800T")
-        Add_Table("SJ_MMS900H", SAPbobsCOM.BoUTBTableType.bott_Document, "OrderDate:D")
-        Add_Table("SJ_MMS900L", SAPbobsCOM.BoUTBTableType.bott_DocumentLines, "CardCode,CardName:N,DTL010,ORNO,PO,PosDate:D")
+        Add_Table("SJ_MMS900H", SAPbobsCOM.BoUTBTableType.bott_Document, "DocDate:D,OrderDate:D,Status")
+        Add_Table("SJ_MMS900L", SAPbobsCOM.BoUTBTableType.bott_DocumentLines, "CardCode,CardName:N,DTL010,FLN,FNO,ItemCode,ItemName:N,ORNO,OWORNO,PO,PosDate:D,PQty:Q," &
+            "PurType,QTY:Q")
         AddUDO(SboApplication, SboCompany, "SJ_900", "SJ_MMS900H", "SJ_MMS900H", "SJ_MMS900L")
         Add_Table("SJ_MMSAPPR", SAPbobsCOM.BoUTBTableType.bott_Document, "Active,AppName:N,FormType")
         Add_Table("SJ_MMSAPPR1", SAPbobsCOM.BoUTBTableType.bott_DocumentLines, "APLevel,APSQL:M,APType,AUcode,AUKey")
@@ -329,7 +330,7 @@ Partial Public Class CreateDB
         AddUDO(SboApplication, SboCompany, "SJ_SCHL", "SJ_SCHL", "SJ_SCHL", "SJ_SCHL1")
         Add_Table("SJ_SFXD", SAPbobsCOM.BoUTBTableType.bott_Document, "DueDate:D,ItemCode,ItemName:N,OmType,PlanQty:Q,PlansQty:Q,StartDate:D,Status,TaxDate:D,User,Warehouse," &
             "WCardCode,WCardName:N")
-        Add_Table("SJ_SFXD1", SAPbobsCOM.BoUTBTableType.bott_DocumentLines, "ComQty:Q,OutQty:Q,ProtCode,ProtName:N,Quantity:Q,WareCode")
+        Add_Table("SJ_SFXD1", SAPbobsCOM.BoUTBTableType.bott_DocumentLines, "AvgPrice:P,ComQty:Q,OutQty:Q,ProtCode,ProtName:N,Quantity:Q,WareCode")
         Add_Table("SJ_SFXD2", SAPbobsCOM.BoUTBTableType.bott_DocumentLines, "Count:Q,Entrepot,MatCode,MatName:N,RecQty:Q")
         AddUDO(SboApplication, SboCompany, "SJ_SFXD", "SJ_SFXD", "SJ_SFXD", "SJ_SFXD1", "SJ_SFXD2")
         Add_Table("SJ_SLPC", SAPbobsCOM.BoUTBTableType.bott_MasterData, "")
@@ -423,7 +424,8 @@ Partial Public Class CreateDB
             "WCRes,WCResName:N")
         Add_Table("SJ_MMSOPRE1", SAPbobsCOM.BoUTBTableType.bott_MasterDataLines, "PCode,PName:N,Remark:M,Unit,Variable,Variable2,Variable3,Variable4,Variable5")
         AddMasterUDO(SboApplication, SboCompany, "SJ_OPRE", "SJ_MMSOPRE", "SJ_MMSOPRE", "SJ_MMSOPRE1")
-        Add_Table("SJ_MMSOUCK", SAPbobsCOM.BoUTBTableType.bott_Document, "CardCode,CardName:N,CheckUser,DocDate:D,DocUser,DueDate:D,NAME:N,OutType,Remark:M,Status")
+        Add_Table("SJ_MMSOUCK", SAPbobsCOM.BoUTBTableType.bott_Document, "CardCode,CardName:N,CheckUser,DocDate:D,DocUser,DueDate:D,NAME:N,OutType,PrtDate:D,Remark:M," &
+            "Status")
         Add_Table("SJ_MMSOUCK1", SAPbobsCOM.BoUTBTableType.bott_DocumentLines, "BatchNo,CardCode,CardName:N,CheckQty:Q,CheckUser,Choose,ClaimDate:D,ClaimTime,DueDate:D,DueTime,FaiQty:Q," &
             "FResult,GoodQty:Q,GoodQty2,IsCheck,IsConfirm,IsCreate,IsDefault,IsReturn,ItemCode,ItemName:N,Location," &
             "OUFBQty:Q,OWORNO,PlanTDate:D,PlanTTime,PurDoc,PurFBDoc,PurLine,RetDoc,SalesDoc,SQty:Q,SResult,TransLot,WhsCode")
