@@ -491,13 +491,13 @@ Public Class UserDataSources
 
     Public Function Add(ByVal uid As String, ByVal dataType As BoDataType, Optional ByVal length As Integer = 0) As UserDataSource
         If oList.Exists(Function(u) u.UID = uid) Then Throw New ArgumentException("UserDataSource - Already exists: " & uid)
-        Return GetOrAdd(uid)
+        Return GetOrAdd(uid, dataType)
     End Function
 
-    Friend Function GetOrAdd(ByVal uid As String) As UserDataSource
+    Friend Function GetOrAdd(ByVal uid As String, Optional ByVal dataType As BoDataType = BoDataType.dt_SHORT_TEXT) As UserDataSource
         Dim oUDS As UserDataSource = oList.Find(Function(u) u.UID = uid)
         If oUDS Is Nothing Then
-            oUDS = New UserDataSource With {.UID = uid}
+            oUDS = New UserDataSource With {.UID = uid, .Numeric = dataType < 8}
             oList.Add(oUDS)
         End If
         Return oUDS
@@ -506,7 +506,16 @@ End Class
 
 Public Class UserDataSource
     Public Property UID As String
-    Public Property Value As String = ""
+    Friend Numeric As Boolean 'types 0-7 are numbers: blank reads as 0
+    Private sValue As String = ""
+    Public Property Value As String
+        Get
+            Return If(Numeric AndAlso sValue = "", "0", sValue)
+        End Get
+        Set(ByVal value As String)
+            sValue = value
+        End Set
+    End Property
 End Class
 
 '---- choose from lists ----
@@ -627,7 +636,7 @@ Friend Module BatchXml
             f.DataSources.DBDataSources.GetOrAdd(A(d, "tablename"))
         Next
         For Each d As XmlNode In x.SelectNodes("datasources/userdatasources/action/datasource")
-            f.DataSources.UserDataSources.GetOrAdd(A(d, "uid"))
+            f.DataSources.UserDataSources.GetOrAdd(A(d, "uid"), CType(I(d, "type", 9), BoDataType))
         Next
         For Each d As XmlNode In x.SelectNodes("datasources/DataTables/DataTable")
             Dim oDT As DataTable = f.DataSources.DataTables.GetOrAdd(A(d, "Uid"))

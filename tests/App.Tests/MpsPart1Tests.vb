@@ -415,6 +415,11 @@ Public Class MpsPart1Tests
         App().TypeValue(p.UniqueID, "ProCode", "P01")
         App().ClickItem(p.UniqueID, "ComPut")
         Assert.Equal("字段 - 工艺参数不能为空!", StatusBarText())
+        App().TypeValue(p.UniqueID, "TeamCode", "ZL01")
+        App().TypeValue(p.UniqueID, "McCode", "M01")
+        App().TypeValue(p.UniqueID, "PITTime", "") '数值字段留空即为 0
+        App().ClickItem(p.UniqueID, "ComPut")
+        Assert.Equal("字段 - 机台代码 理论运行时间不能为空!", StatusBarText())
     End Sub
 
     <Fact>

@@ -112,6 +112,11 @@ Public Class MpsPart2Tests
     <Fact>
     Public Sub REPY_RequiredHeaderAndCopyFromPicker()
         Dim oForm As SAPbouiCOM.Form = OpenScreen("MPS_REPY"), oApp = App()
+        '明细行号：生成采购收货时作为基本行
+        oForm.DataSources.DBDataSources.Item("@SJ_MMSOUPY1").SetValue("LineId", 0, "3")
+        Dim oMat As SAPbouiCOM.Matrix = oForm.Items.Item("Mat").Specific
+        oMat.LoadFromDataSource()
+        Assert.Equal("3", oMat.Columns.Item("LineId").Cells.Item(1).Specific.String)
         Assert.False(oApp.ClickItem(oForm.UniqueID, "1"))
         Assert.Equal("请选择供应商代码!", oApp.StatusBarText)
         oApp.ClickItem(oForm.UniqueID, "CopyFrom")
@@ -189,5 +194,10 @@ Public Class MpsPart2Tests
         Assert.Equal("2", oPick.Items.Item("TrnspCode").Specific.String)
         oApp.ClickItem(oPick.UniqueID, "Select")
         Assert.Equal("请选择数据!", oApp.StatusBarText)
+        '新单据：过账日期为今天，再重取承运商清单（需要公司数据库）
+        oApp.CloseForm(oPick.UniqueID)
+        oApp.ClickMenu("1282")
+        Assert.Equal(Today.ToString("yyyyMMdd"), oForm.Items.Item("TaxDate").Specific.String)
+        Assert.Equal(0, oForm.Items.Item("TrnspCode").Specific.ValidValues.Count)
     End Sub
 End Class

@@ -91,6 +91,18 @@ Public Class MpsPart2cTests
     <Fact>
     Public Sub UCAR_RequiredTypeAndCancelMode()
         Dim oForm As SAPbouiCOM.Form = OpenScreen("MPS_UCAR"), oApp = App()
+        '箱数合计到表头；选车后车辆明细末尾加空行并重排序号
+        Dim oMat1 As SAPbouiCOM.Matrix = oForm.Items.Item("Mat1").Specific, oMat2 As SAPbouiCOM.Matrix = oForm.Items.Item("Mat2").Specific
+        oMat1.AddRow(1)
+        oApp.TypeValue(oForm.UniqueID, "Mat1", "3", 1, "BoxQty")
+        Assert.Equal("3", oForm.Items.Item("BoxQty").Specific.String)
+        oForm.DataSources.DBDataSources.Item("@SJ_MMSUCAR").SetValue("U_MatRow", 0, "1")
+        oMat2.AddRow(1)
+        Dim oCar As New SAPbouiCOM.DataTable()
+        oCar.Columns.Add("Code", SAPbouiCOM.BoFieldsType.ft_AlphaNumeric) : oCar.Rows.Add(1) : oCar.SetValue("Code", 0, "粤A001")
+        oApp.ChooseFromList(oForm.UniqueID, "Mat2", oCar, 1, "CarNO")
+        Assert.Equal(2, oMat2.RowCount)
+        Assert.Equal("2", oMat2.Columns.Item("VisOrder").Cells.Item(2).Specific.String)
         Assert.False(oApp.ClickItem(oForm.UniqueID, "1"))
         Assert.Equal("请选择派车类型，字段-【装运类型】!", oApp.StatusBarText)
         oApp.ClickItem(oForm.UniqueID, "Cancel")
