@@ -186,6 +186,12 @@ Public Class MpsPart1Tests
         App().TypeValue(f.UniqueID, "DocDueDate", "20240131")
         Assert.False(App().ClickItem(f.UniqueID, "1"))
         Assert.Equal("不允许添加空数据！", StatusBarText())
+        '有结算方式的行改重量：重取委外价格（需要公司数据库，取不到则留原价）并重算合计
+        Dim oLines As SAPbouiCOM.DBDataSource = f.DataSources.DBDataSources.Item("@SJ_MMSOUDE1")
+        oLines.InsertRecord(0) : oLines.SetValue("U_SetWay", 0, "A") : oLines.SetValue("U_NOutQty", 0, "2") : oLines.SetValue("U_PriceBefDi", 0, "5")
+        CType(f.Items.Item("Mat").Specific, SAPbouiCOM.Matrix).LoadFromDataSource()
+        App().TypeValue(f.UniqueID, "Mat", "3", 1, "Weight")
+        Assert.Equal("10", f.Items.Item("DocTotal").Specific.String)
     End Sub
 
     <Fact>
@@ -364,6 +370,14 @@ Public Class MpsPart1Tests
         Assert.Equal("请选中需要拆分的行！", StatusBarText())
         App().SelectCombo(f.UniqueID, "OutType", "B") '换委外类型清空明细
         Assert.Equal(0, m.RowCount)
+        '双击已存单据的行：按单据与行号查检验记录（需要公司数据库）
+        Dim oLines As SAPbouiCOM.DBDataSource = f.DataSources.DBDataSources.Item("@SJ_MMSOUCK1")
+        oLines.InsertRecord(0) : oLines.SetValue("U_ItemCode", 0, "A001") : oLines.SetValue("U_CheckQty", 0, "5") : oLines.SetValue("LineId", 0, "1")
+        m.LoadFromDataSource()
+        App().SelectCombo(f.UniqueID, "Status", "O")
+        f.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
+        App().DoubleClickItem(f.UniqueID, "Mat1", 1, "ItemCode")
+        Assert.StartsWith("System.NotImplementedException: OleDb is not implemented.", StatusBarText())
     End Sub
 
     <Fact>
@@ -446,7 +460,7 @@ Public Class MpsPart1Tests
         Dim p As SAPbouiCOM.Form = App().Forms.ActiveForm
         Assert.Equal("MPS_MWOPA", p.TypeEx)
         Assert.Equal("1", p.DataSources.UserDataSources.Item("RowNum").Value)
-        For Each s As String In {"TeamCode=ZL01", "ProCode=P01", "AssTime=0", "PITTime=0"}
+        For Each s As String In {"TeamCode=ZL01", "ProCode=P01"}
             App().TypeValue(p.UniqueID, s.Split("="c)(0), s.Split("="c)(1))
         Next
         App().ClickItem(p.UniqueID, "ComPut")

@@ -69,6 +69,11 @@ Public Class MpsPart2bTests
         Assert.True(oTime.Items.Item("McCode").Visible)
         Assert.False(oApp.ClickItem(oTime.UniqueID, "ComPut"))
         Assert.Equal("字段 - 机台代码 理论运行时间不能为空!", oApp.StatusBarText)
+        '填机台与理论运行时间，其余数值栏位留空即为 0：写回转产行后计算标准工时（需要公司数据库）
+        oUDS.Item("McCode").Value = "M01" : oUDS.Item("PITTime").Value = "30"
+        oApp.ClickItem(oTime.UniqueID, "ComPut")
+        Assert.Equal("M01", oForm.DataSources.DBDataSources.Item("@SJ_MMSPRCV1").GetValue("U_ToWCRes", 1))
+        Assert.Equal("OleDb is not implemented.", oApp.StatusBarText)
         '向上键回到第一行
         oApp.PressKey(oTime.UniqueID, "WL_XL", 38)
         Assert.Equal({"1", "ZH01", "N"}, {oUDS.Item("RowNum").Value, oUDS.Item("TeamCode").Value, oUDS.Item("IsOpen").Value})
@@ -143,9 +148,9 @@ Public Class MpsPart2bTests
         Assert.Equal("9", oTime.Items.Item("Second").Specific.String)
         oApp.ClickItem(oTime.UniqueID, "Clear")
         Assert.Equal("0", oTime.Items.Item("Second").Specific.String)
-        oApp.TypeValue(oTime.UniqueID, "Hour", "1") : oApp.TypeValue(oTime.UniqueID, "Minute", "2") : oApp.TypeValue(oTime.UniqueID, "Second", "3")
+        oApp.TypeValue(oTime.UniqueID, "Hour", "1") : oApp.TypeValue(oTime.UniqueID, "Minute", "") : oApp.TypeValue(oTime.UniqueID, "Second", "3")
         oApp.ClickItem(oTime.UniqueID, "Select")
-        Assert.Equal({"3723", "2"}, {oDS.GetValue("U_NSumTime", 0), oDS.GetValue("U_Minute", 0)})
+        Assert.Equal({"3603", "0"}, {oDS.GetValue("U_NSumTime", 0), oDS.GetValue("U_Minute", 0)}) '分钟留空即为 0
         Assert.False(Form_ModuleHas.ContainsKey(oForm.UniqueID))
     End Sub
 End Class

@@ -26,7 +26,7 @@ Public Class MpsPart2cTests
         oApp.ClickMenu("1282")
         oApp.TypeValue(oForm.UniqueID, "ItemCode", "A100")
         oRout = oForm.DataSources.DBDataSources.Item("@SJ_MMSROUT")
-        For Each s As String In {"OPCode:OP10", "Shift:ZL01", "OPTeam:数控", "ItemArea:2", "STime:1", "WorkTime:0", "SGLUTime:0", "JoinLgth:0", "PolLgth:0", "Worklgth:0"}
+        For Each s As String In {"OPCode:OP10", "Shift:ZL01", "OPTeam:数控", "ItemArea:2", "STime:1"}
             oRout.SetValue("U_" & s.Split(":")(0), 0, s.Split(":")(1))
         Next
         oForm.Items.Item("Matrix1").Specific.LoadFromDataSource()
