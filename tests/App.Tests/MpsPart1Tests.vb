@@ -190,6 +190,12 @@ Public Class MpsPart1Tests
         Assert.False(App().ClickItem(f.UniqueID, "1"))
         '删空行后留一行空行，VisualRowCount = 0 的检查拦不住空单据，添加交给公司数据库
         Assert.Equal("The company database is not available here: adding SJ_OUDE needs it.", StatusBarText())
+        '留下的空行设结算方式后改重量：重取委外价格（需要公司数据库，取不到则留原价）并重算合计
+        Dim oLines As SAPbouiCOM.DBDataSource = f.DataSources.DBDataSources.Item("@SJ_MMSOUDE1")
+        oLines.SetValue("U_SetWay", 0, "A") : oLines.SetValue("U_NOutQty", 0, "2") : oLines.SetValue("U_PriceBefDi", 0, "5")
+        CType(f.Items.Item("Mat").Specific, SAPbouiCOM.Matrix).LoadFromDataSource()
+        App().TypeValue(f.UniqueID, "Mat", "3", 1, "Weight")
+        Assert.Equal("10", f.Items.Item("DocTotal").Specific.String)
     End Sub
 
     <Fact>
@@ -368,6 +374,14 @@ Public Class MpsPart1Tests
         Assert.Equal("请选中需要拆分的行！", StatusBarText())
         App().SelectCombo(f.UniqueID, "OutType", "B") '换委外类型清空明细
         Assert.Equal(0, m.RowCount)
+        '双击已存单据的行：按单据与行号查检验记录（需要公司数据库）
+        Dim oLines As SAPbouiCOM.DBDataSource = f.DataSources.DBDataSources.Item("@SJ_MMSOUCK1")
+        oLines.InsertRecord(0) : oLines.SetValue("U_ItemCode", 0, "A001") : oLines.SetValue("U_CheckQty", 0, "5") : oLines.SetValue("LineId", 0, "1")
+        m.LoadFromDataSource()
+        App().SelectCombo(f.UniqueID, "Status", "O")
+        f.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
+        App().DoubleClickItem(f.UniqueID, "Mat1", 1, "ItemCode")
+        Assert.StartsWith("System.NotImplementedException: OleDb is not implemented.", StatusBarText())
     End Sub
 
     <Fact>
@@ -419,6 +433,11 @@ Public Class MpsPart1Tests
         App().TypeValue(p.UniqueID, "ProCode", "P01")
         App().ClickItem(p.UniqueID, "ComPut")
         Assert.Equal("字段 - 工艺参数不能为空!", StatusBarText())
+        App().TypeValue(p.UniqueID, "TeamCode", "ZL01")
+        App().TypeValue(p.UniqueID, "McCode", "M01")
+        App().TypeValue(p.UniqueID, "PITTime", "") '数值字段留空即为 0
+        App().ClickItem(p.UniqueID, "ComPut")
+        Assert.Equal("字段 - 机台代码 理论运行时间不能为空!", StatusBarText())
     End Sub
 
     <Fact>
@@ -445,7 +464,7 @@ Public Class MpsPart1Tests
         Dim p As SAPbouiCOM.Form = App().Forms.ActiveForm
         Assert.Equal("MPS_MWOPA", p.TypeEx)
         Assert.Equal("1", p.DataSources.UserDataSources.Item("RowNum").Value)
-        For Each s As String In {"TeamCode=ZL01", "ProCode=P01", "AssTime=0", "PITTime=0"}
+        For Each s As String In {"TeamCode=ZL01", "ProCode=P01"}
             App().TypeValue(p.UniqueID, s.Split("="c)(0), s.Split("="c)(1))
         Next
         App().ClickItem(p.UniqueID, "ComPut")
