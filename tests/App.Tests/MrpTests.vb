@@ -178,6 +178,10 @@ Public Class MrpTests
     <Fact>
     Public Sub WORE_SalesDateNeedsNewDateToUpdate()
         Dim f = OpenScreen("MRP_WORE"), a = App()
+        '已确认交期 (B) 查询公司数据库
+        a.SelectCombo(f.UniqueID, "FindType", "B")
+        a.ClickItem(f.UniqueID, "Find")
+        Assert.StartsWith("System.NotImplementedException: OleDb is not implemented.", StatusBarText())
         a.SelectCombo(f.UniqueID, "FindType", "C")
         Rows(f, "Grid", "Y|N", "7|8", "0|1", "C1|C2", "丁|戊", "3|4", "|20240405", "|", "|")
         a.ClickItem(f.UniqueID, "Lock")
@@ -279,11 +283,17 @@ Public Class MrpTests
 
     <Fact>
     Public Sub PRDP_AddModeFillsUserAndDate()
+        '菜单打开前要读公司数据库 (FormCreate_AddFields)，故直接建窗体
         Dim a = App()
         Dim f = Pick("MMS.主生产计划.xml")
         a.ClickMenu("1282")
         Assert.Equal("manager", f.Items.Item("User").Specific.String)
         Assert.Equal(Today.ToString("yyyyMMdd"), f.Items.Item("Date").Specific.String)
+        '取消与审批只在确定模式下
+        a.ClickItem(f.UniqueID, "Cancel")
+        Assert.Equal("请在确定模式下执行此操作!", StatusBarText())
+        a.ClickItem(f.UniqueID, "BOM")
+        Assert.Equal("请在确定模式下操作!", StatusBarText())
     End Sub
 
     <Fact>
@@ -292,6 +302,8 @@ Public Class MrpTests
         a.ClickMenu("1282")
         Assert.Equal("manager", f.Items.Item("User").Specific.String)
         Assert.Equal(1, f.Items.Item("Mat").Specific.RowCount)
+        a.ClickItem(f.UniqueID, "Approve")
+        Assert.Equal("请在确定模式下操作!", StatusBarText())
     End Sub
 
     <Fact>
@@ -300,6 +312,9 @@ Public Class MrpTests
         a.ClickMenu("1282")
         Assert.Equal("manager", f.Items.Item("DocUser").Specific.String)
         Assert.True(f.Items.Item("Mat").Enabled)
+        f.Items.Item("Mat").Specific.AddRow(1)
+        a.ClickItem(f.UniqueID, "Create")
+        Assert.Equal("请在确定模式下操作!", StatusBarText())
     End Sub
 
     <Fact>
@@ -308,6 +323,13 @@ Public Class MrpTests
         Assert.IsType(Of MMS.MRP_SDLR)(ClassOf(f.UniqueID))
         a.ClickMenu("1282")
         Assert.True(a.StatusBarIsError)
+        a.ClickItem(f.UniqueID, "CopyFrom")
+        Assert.Equal("缺少业务伙伴编号!", StatusBarText())
+        a.ClickItem(f.UniqueID, "F3")
+        Assert.StartsWith("System.NotImplementedException: OleDb is not implemented.", StatusBarText())
+        Assert.Equal(3, f.PaneLevel)
+        a.ClickItem(f.UniqueID, "F4")
+        Assert.Equal(4, f.PaneLevel)
     End Sub
 
     <Fact>
@@ -316,14 +338,25 @@ Public Class MrpTests
         a.ClickMenu("1282")
         Assert.True(f.Items.Item("Mat1").Specific.RowCount >= 1)
         Assert.True(f.Items.Item("ChkWs").Enabled)
+        a.ClickItem(f.UniqueID, "List")
+        Assert.Equal("OleDb is not implemented.", StatusBarText())
+        a.ClickItem(f.UniqueID, "Cancel")
+        Assert.Equal("添加状态不可执行此操作!", a.MessageBoxes.Single())
+        a.ClickItem(f.UniqueID, "F2")
+        Assert.Equal("请在确定模式下操作!", StatusBarText())
+        a.ClickItem(f.UniqueID, "F4")
+        Assert.Equal(4, f.PaneLevel)
+        a.ClickItem(f.UniqueID, "Create")
+        Assert.Equal("请在确定模式下操作!", StatusBarText())
+        '更新工单状态：代码不报数据库的失败
+        a.ClickItem(f.UniqueID, "TStatus")
+        Assert.Equal("操作成功!", StatusBarText())
     End Sub
 
     '选择清单：未选行就按“选择”，提示选数据
     <Theory>
     <InlineData("MMS.主生产计划_选择.xml", "MRP_LPRDP")>
     <InlineData("MMS.施工单入库工序_选择.xml", "MRP_LPREC")>
-    <InlineData("MMS.委外订单_选择.xml", "MRP_LREPO")>
-    <InlineData("MMS.交货通知_L1.xml", "MRP_SDLR_L1")>
     <InlineData("MMS.生产组件退料_选择.xml", "MRP_LISRE")>
     <InlineData("MMS.生产发料_选择.xml", "MRP_LISSS")>
     <InlineData("MMS.采购建议_选择.xml", "MRP_LPUAP")>
@@ -339,6 +372,22 @@ Public Class MrpTests
         Rows(f, "Grid", "N|N")
         a.ClickItem(f.UniqueID, "Select")
         Assert.Equal("请选择数据!", a.StatusBarText)
+    End Sub
+
+    '由父窗体的“选择订单”打开的选择清单：未选行就按“选择”，提示选数据
+    <Theory>
+    <InlineData("MRP_REPO", "", "MRP_LREPO")>
+    <InlineData("MRP_SDLR", "C1", "MRP_SDLR_L1")>
+    Public Sub Pickers_OpenedByCopyFromAskForChoice(ByVal sParent As String, ByVal sCard As String, ByVal sClass As String)
+        Dim p = OpenScreen(sParent), a = App()
+        a.ClickMenu("1282")
+        If sCard <> "" Then a.TypeValue(p.UniqueID, "CardCode", sCard)
+        a.ClickItem(p.UniqueID, "CopyFrom")
+        Dim f = a.Forms.ActiveForm
+        Assert.Equal(sClass, f.TypeEx)
+        Rows(f, "Grid", "N|N")
+        a.ClickItem(f.UniqueID, "Select")
+        Assert.Equal("请选择数据!", StatusBarText())
     End Sub
 
     '客户端自身窗体：以最小的批量 XML 扮演，只含挂接读取的项目
