@@ -433,6 +433,11 @@ Public Class MmsTests
         oApp.SelectCombo(oForm.UniqueID, "Status", "O")
         oApp.DoubleClickItem(oForm.UniqueID, "Mat1", 1, "ChkQty")
         Assert.Equal("请在确定模式下操作!", oApp.StatusBarText)
+        '已存单据：按行号 (LineId) 查检验记录
+        oForm.Items.Item("Mat1").Specific.AddRow(1)
+        oForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
+        oApp.DoubleClickItem(oForm.UniqueID, "Mat1", 1, "ChkQty")
+        Assert.StartsWith("System.NotImplementedException: OleDb is not implemented.", StatusBarText())
         oForm.Close()
     End Sub
 
@@ -474,6 +479,13 @@ Public Class MmsTests
         Assert.Equal("RL_PRORG1", oPick.TypeEx)
         Assert.Equal({"V2001", "B", "S"}, {oPick.Items.Item("CardCode").Specific.String, oPick.Items.Item("DocType").Specific.Selected.Value, oPick.Items.Item("Type").Specific.Selected.Value})
         oPick.Close()
+        '已存单据的行：按行号 (LineId) 查批次设定
+        oForm.Items.Item("Mat1").Specific.AddRow(1)
+        oApp.TypeValue(oForm.UniqueID, "Mat1", "5", 1, "ChkQty")
+        oForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
+        oApp.SetStatusBarMessage("")
+        oApp.DoubleClickItem(oForm.UniqueID, "Mat1", 1, "ChkQty")
+        Assert.StartsWith("System.NotImplementedException: OleDb is not implemented.", StatusBarText())
         oForm.Close()
     End Sub
 

@@ -90,6 +90,15 @@ Public Class MrpTests
         Assert.False(a.ClickItem(f.UniqueID, "1"))
         Assert.Equal("请维护BOM版本号!", a.StatusBarText)
         Assert.Equal(SAPbouiCOM.BoFormMode.fm_ADD_MODE, f.Mode)
+        '替代料选择 (多选) 写入已有替代料的行：先问是否保留
+        Dim m As SAPbouiCOM.Matrix = f.Items.Item("Matrix").Specific
+        If m.RowCount = 0 Then m.AddRow(1)
+        a.TypeValue(f.UniqueID, "Matrix", "A1", 1, "BItemCode")
+        Dim dt As New SAPbouiCOM.DataTable()
+        dt.Columns.Add("ItemCode", SAPbouiCOM.BoFieldsType.ft_AlphaNumeric)
+        dt.Rows.Add(1) : dt.SetValue(0, 0, "B1")
+        a.ChooseFromList(f.UniqueID, "Matrix", dt, 1, "BSItemCode")
+        Assert.Equal("当前替代料已存在物料数据,是否保留原有数据?", a.MessageBoxes.Single())
     End Sub
 
     <Fact>
