@@ -355,6 +355,13 @@ Public Class MrpTests
         Assert.Equal("请在确定模式下操作!", StatusBarText())
         a.ClickItem(f.UniqueID, "F4")
         Assert.Equal(4, f.PaneLevel)
+        '需求行的委外类型 (O)：双击查外加工费用物料
+        a.ClickItem(f.UniqueID, "F3")
+        f.Items.Item("Mat2").Specific.AddRow(1)
+        a.SelectCombo(f.UniqueID, "Mat2", "O", 1, "ReType")
+        a.SetStatusBarMessage("")
+        a.DoubleClickItem(f.UniqueID, "Mat2", 1, "ReType")
+        Assert.Equal("OleDb is not implemented.", StatusBarText())
         a.ClickItem(f.UniqueID, "Create")
         Assert.Equal("请在确定模式下操作!", StatusBarText())
         '更新工单状态：代码不报数据库的失败
