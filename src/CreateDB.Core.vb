@@ -24,7 +24,7 @@ Partial Public Class CreateDB
         Add_Table("SJ_CHESPEB1", SAPbobsCOM.BoUTBTableType.bott_DocumentLines, "ChePrj,CheStd")
         AddUDO(SboApplication, SboCompany, "SJ_CHESPEB", "SJ_CHESPEB", "SJ_CHESPEB", "SJ_CHESPEB1")
         Add_Table("SJ_CKCJ", SAPbobsCOM.BoUTBTableType.bott_Document, "DocDate:D,DocUser,ItemCode,ItemName:N,OriginOf,Spec,Status")
-        Add_Table("SJ_CKCJ1", SAPbobsCOM.BoUTBTableType.bott_DocumentLines, "AbsEntry,BatchNum,Checked,ExpDate:D,PExpDate:D,status")
+        Add_Table("SJ_CKCJ1", SAPbobsCOM.BoUTBTableType.bott_DocumentLines, "AbsEntry,BatchNum,Checked,ExpDate:D,PExpDate:D,status,CKxpDate:D,DistNumber,InDate:D,ItemCode,ItemName:N,MnfDate:D")
         AddUDO(SboApplication, SboCompany, "SJ_CKCJ", "SJ_CKCJ", "SJ_CKCJ", "SJ_CKCJ1")
         Add_Table("SJ_CONF", SAPbobsCOM.BoUTBTableType.bott_MasterData, "CompanyDB,DbPwd,DbUser,IsGY,LicenseS,Password,Server,UserName:N")
         AddMasterUDO(SboApplication, SboCompany, "SJ_CONF", "SJ_CONF", "SJ_CONF")
@@ -186,13 +186,14 @@ Partial Public Class CreateDB
             "Remark:M,SalDoc,SalDoc2,SCardCode,SCardName:N,SlpCode,Status,TaxDate:D,User")
         Add_Table("SJ_MMSRPRE1", SAPbobsCOM.BoUTBTableType.bott_DocumentLines, "BaseEntry,BaseLine,BaseNum,BaseType,CardSO,CCardCode,CCardName:N,DocQty:Q,DocYPQty:Q," &
             "FLocation,IsCreate,ItemCode,ItemGG,ItemName:N,ODLNQty:Q,ODLNYPQty:Q,PODoc,POLine,Price:P,PriceBefDi,Qty:Q," &
-            "SalDoc,SalLine,SItemCode,TreeType,VatGroup,VirSplit,WhsCode")
+            "SalDoc,SalLine,SItemCode,TreeType,VatGroup,VirSplit,WhsCode,FPQty:Q")
         AddUDO(SboApplication, SboCompany, "SJ_RPRE", "SJ_MMSRPRE", "SJ_MMSRPRE", "SJ_MMSRPRE1")
         Add_Table("SJ_MMSSDLR", SAPbobsCOM.BoUTBTableType.bott_Document, "BatchCY,CardCode,CardName:N,CntctCode,DNnum,DocDate:D,DocType,DueDate:D,IsBatch,ItemCode," &
             "NumAtCard,OwnerCode,Qty:Q,QtyCY:Q,SlpCode,Status,STDoc,TaxDate:D,User,WddStatus")
         Add_Table("SJ_MMSSDLR1", SAPbobsCOM.BoUTBTableType.bott_DocumentLines, "AllQty:Q,BaseEntry,BaseLine,CheckQty:Q,DelReqQty:Q,DNnum,DocQty:Q,DocYPQty:Q,ItemCode," &
             "ItemName:N,ODLNQty:Q,ODLNYPQty:Q,PickQty:Q,Qty:Q,STDoc,TreeType,TWhsCode,TWhsName:N,VirSplit,VisOrder," &
-            "WddStatus,WhsCode,WhsName:N")
+            "WddStatus,WhsCode,WhsName:N,AppRate:Q,BaseNum,BaseType,CardSO,DiscPrcnt:Q,DocTotal:S,ItemGG,LineTotal:S,Price:P," &
+            "PriceBefDi:P,Project,SCardCode,SCardName:N,SItemCode,ShipDate:D,StockPrice:P,SumApplied:S,VatGroup,xqjhrq:D")
         AddUDO(SboApplication, SboCompany, "SJ_SDLR", "SJ_MMSSDLR", "SJ_MMSSDLR", "SJ_MMSSDLR1")
         Add_Table("SJ_MMSTASK", SAPbobsCOM.BoUTBTableType.bott_Document, "Cell,CellQty:Q,CmpRate:Q,CmpTotal:S,PratCode,PratName:N,Price:P,Quantity:Q,SumQty:Q,SumTotal:S,TaskCode," &
             "TaskName:N,TkDoc,Total:S,unit")
@@ -206,7 +207,7 @@ Partial Public Class CreateDB
         Add_Table("SJ_MMSWOTR", SAPbobsCOM.BoUTBTableType.bott_Document, "AppShift,AppTeName:N,AppUser,DocDate:D,DueDate:D,EplCode,EplCode2,EplName:N,EplName2:N,FShift," &
             "ISWX,JQty:Q,Shift,Status,TaxDate:D,TeamName:N,User")
         Add_Table("SJ_MMSWOTR1", SAPbobsCOM.BoUTBTableType.bott_DocumentLines, "CardCode,CardCodeC,CardName:N,INDoc,INLine,ItemCode,ItemName:N,OutQty:Q,PQty:Q,Qty:Q," &
-            "SalDoc,SBODoc,SGDoc,Shift,Status,Subcont,Type")
+            "SalDoc,SBODoc,SGDoc,Shift,Status,Subcont,Type,TeamName:N")
         AddUDO(SboApplication, SboCompany, "SJ_WOTR", "SJ_MMSWOTR", "SJ_MMSWOTR", "SJ_MMSWOTR1")
         Add_Table("SJ_ODLN1", SAPbobsCOM.BoUTBTableType.bott_NoObject, "")
         Add_Table("SJ_OIGE", SAPbobsCOM.BoUTBTableType.bott_Document, "ASN,CardCode,CardName:N,Depart,DocDate:D,ItemCode,OINVDate:D,OutType,PostType,Project,Qty:Q," &
@@ -243,7 +244,7 @@ Partial Public Class CreateDB
         Add_Table("SJ_OPBA1", SAPbobsCOM.BoUTBTableType.bott_DocumentLines, "Batch,Qty:Q")
         AddUDO(SboApplication, SboCompany, "SJ_OPBA", "SJ_OPBA", "SJ_OPBA", "SJ_OPBA1")
         Add_Table("SJ_OPCH", SAPbobsCOM.BoUTBTableType.bott_Document, "CardCode,CardName:N,Comments:M,DocDate:D,PaySum:S,Status,TotalSum:S,User")
-        Add_Table("SJ_OPCH1", SAPbobsCOM.BoUTBTableType.bott_DocumentLines, "Currency,ItemCode,ItemName:N,PayTotal:S,SBODoc,SBOLine,Select,THDoc,Total:S")
+        Add_Table("SJ_OPCH1", SAPbobsCOM.BoUTBTableType.bott_DocumentLines, "Currency,ItemCode,ItemName:N,PayTotal:S,SBODoc,SBOLine,Select,THDoc,Total:S,InvDoc,Price:P,Quantity:Q")
         AddUDO(SboApplication, SboCompany, "SJ_OPCH", "SJ_OPCH", "SJ_OPCH", "SJ_OPCH1")
         Add_Table("SJ_ORDR", SAPbobsCOM.BoUTBTableType.bott_Document, "CardCode,CardName:N,Date:D,DocDate:D,DocEntry,ItemCode,ItemName:N,LineID,Qty:Q,ShipDate:D,User")
         Add_Table("SJ_ORDR1", SAPbobsCOM.BoUTBTableType.bott_DocumentLines, "desc:M,DocDate:D,OKQty:Q,Qty:Q,ShipDate:D")
@@ -326,7 +327,7 @@ Partial Public Class CreateDB
             "Rate:Q,ShipDate:D,Status,UNIT,VatGroup,WhsCode,WhsName:N")
         AddUDO(SboApplication, SboCompany, "SJ_REPL", "SJ_REPL", "SJ_REPL", "SJ_REPL1")
         Add_Table("SJ_SCHL", SAPbobsCOM.BoUTBTableType.bott_Document, "CardCode,CardName:N,DNnum,DocDate:D,ItemCode,Qty:Q,Status,User")
-        Add_Table("SJ_SCHL1", SAPbobsCOM.BoUTBTableType.bott_DocumentLines, "BaseEntry,BaseLine,BaseType,FPQty:Q,ItemCode,ItemName:N,Qty:Q,VirSplit,WhsCode,WhsName:N")
+        Add_Table("SJ_SCHL1", SAPbobsCOM.BoUTBTableType.bott_DocumentLines, "BaseEntry,BaseLine,BaseType,FPQty:Q,ItemCode,ItemName:N,Qty:Q,VirSplit,WhsCode,WhsName:N,BaseNum,OPCode,OPDesc,OPName,OPOrder,SalesDoc,SalesLine,SGDoc,Unit,WODOC")
         AddUDO(SboApplication, SboCompany, "SJ_SCHL", "SJ_SCHL", "SJ_SCHL", "SJ_SCHL1")
         Add_Table("SJ_SFXD", SAPbobsCOM.BoUTBTableType.bott_Document, "DueDate:D,ItemCode,ItemName:N,OmType,PlanQty:Q,PlansQty:Q,StartDate:D,Status,TaxDate:D,User,Warehouse," &
             "WCardCode,WCardName:N")
@@ -487,7 +488,7 @@ Partial Public Class CreateDB
         Add_Table("SJ_MMSSCT", SAPbobsCOM.BoUTBTableType.bott_MasterData, "")
         AddMasterUDO(SboApplication, SboCompany, "SJ_SCT", "SJ_MMSSCT", "SJ_MMSSCT")
         Add_Table("SJ_MMSTDIS", SAPbobsCOM.BoUTBTableType.bott_Document, "CardCode,CardName:N,CntctCode,DocDate:D,DocTotal:S,DocUser,DueDate:D,PurInvo,Remark:M,Status," &
-            "TranType")
+            "TranType,TaxDate:D")
         Add_Table("SJ_MMSTDIS1", SAPbobsCOM.BoUTBTableType.bott_DocumentLines, "ActFee:S,ActPricV:S,ActPricW:S,Address:M,CardCode,CardName:N,DAddress:M,DelivFee:S,DiffPerc,DisFee:S,DocFee:S," &
             "ForkFee:S,GetFee:S,InsFee:S,IsZY,ReceFee:S,Remark:M,SOBase,SOrder,Status,TaxDate:D,TranType,UnitFee:S," &
             "UnitPricV:S,UnitPricW:S,Volume:Q,Weight:Q")
