@@ -40,7 +40,7 @@ Public Class CalravexTests
     <Fact>
     Public Sub BPPR_ChosenItemsBecomeLinesAndTakeHeaderDate()
         Dim f = OpenScreen("CALRAVEX_BPPR")
-        Assert.True(a.StatusBarIsError) '公司数据库不在：权限检查的失败经路由报告
+        Assert.Equal("OleDb is not implemented.", a.StatusBarText) '公司数据库不在：权限检查的失败经路由报告
         a.ClickMenu("1282")
         Assert.Equal(Date.Now.ToString("yyyyMMdd"), Text(f, "DocDate"))
         a.ChooseFromList(f.UniqueID, "Mat1", Chosen("ItemCode", "A001", "ItemName", "螺丝"), 1, "ItemCode")
@@ -131,7 +131,7 @@ Public Class CalravexTests
         a.ClickItem(p.UniqueID, "Select")
         Assert.Equal("请选择数据!", a.StatusBarText)
         a.ClickItem(p.UniqueID, "DataLoad")
-        Assert.True(a.StatusBarIsError)
+        Assert.StartsWith("System.NotImplementedException: OleDb is not implemented.", a.StatusBarText)
         a.CloseForm(p.UniqueID)
         Assert.False(GlobalObject.Form_ModuleHas.ContainsKey(f.UniqueID))
     End Sub
@@ -183,7 +183,7 @@ Public Class CalravexTests
         a.SelectCombo(f.UniqueID, "DocType", "A")
         Dim p = Picker(f, "ProReceipt")
         Assert.IsType(Of CALRAVEX_PROM1)(ClassOf(p.UniqueID))
-        Assert.True(a.StatusBarIsError) '制单人清单要查公司数据库
+        Assert.Equal("OleDb is not implemented.", a.StatusBarText) '制单人清单要查公司数据库
         a.ClickItem(p.UniqueID, "Select")
         Assert.Equal("请选择数据!", a.StatusBarText)
         a.CloseForm(p.UniqueID)
@@ -278,7 +278,7 @@ Public Class CalravexTests
         a.TypeValue(f.UniqueID, "Grid", "20", 2, "到账金额")
         Assert.Equal("80", Text(f, "ActPaySum"))
         a.ClickItem(f.UniqueID, "Find")
-        Assert.True(a.StatusBarIsError)
+        Assert.StartsWith("System.NotImplementedException: OleDb is not implemented.", a.StatusBarText)
     End Sub
 
     <Fact>
@@ -333,6 +333,6 @@ Public Class CalravexTests
         Assert.IsType(Of RENVATEC.XS_LVATI)(ClassOf(p.UniqueID))
         Assert.Equal("C002", Text(p, "CardCode"))
         a.ClickItem(p.UniqueID, "DataLoad")
-        Assert.True(a.StatusBarIsError)
+        Assert.StartsWith("System.NotImplementedException: OleDb is not implemented.", a.StatusBarText)
     End Sub
 End Class

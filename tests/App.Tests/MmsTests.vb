@@ -81,7 +81,7 @@ Public Class MmsTests
         '桩公司中没有 P100 的物料清单: 更新失败的提示一次 (只有选中的行), 然后完毕; 之后的刷新需要公司数据库
         Assert.Equal(2, oApp.MessageBoxes.Count)
         Assert.Equal("制造费用更新完毕!", oApp.MessageBoxes(1))
-        Assert.True(oApp.StatusBarIsError)
+        Assert.StartsWith("System.NotImplementedException: OleDb is not implemented.", oApp.StatusBarText)
         oForm.Close()
     End Sub
 
@@ -95,7 +95,7 @@ Public Class MmsTests
         Assert.Equal(3, oMatrix.RowCount)
         Assert.False(oApp.ClickItem(oForm.UniqueID, "1"))
         Assert.Equal(2, oMatrix.RowCount)
-        Assert.True(oApp.StatusBarIsError)
+        Assert.Equal("The company database is not available here: adding SJ_CHESPEB needs it.", oApp.StatusBarText)
         oForm.Close()
     End Sub
 
@@ -108,7 +108,7 @@ Public Class MmsTests
         oApp.TypeValue(oForm.UniqueID, "Grid", "120", 0, "出货总额")
         Assert.Equal(120.0, CDbl(oForm.Items.Item("PaySum").Specific.String))
         oApp.ClickItem(oForm.UniqueID, "Find")
-        Assert.True(oApp.StatusBarIsError)
+        Assert.StartsWith("System.NotImplementedException: OleDb is not implemented.", oApp.StatusBarText)
         oForm.Close()
     End Sub
 
@@ -135,7 +135,7 @@ Public Class MmsTests
         oApp.ClickItem(oPick.UniqueID, "Select")
         Assert.Equal("请选择数据!", oApp.StatusBarText)
         oApp.ClickItem(oPick.UniqueID, "DataLoad")
-        Assert.True(oApp.StatusBarIsError)
+        Assert.StartsWith("System.NotImplementedException: OleDb is not implemented.", oApp.StatusBarText)
         oApp.CloseForm(oPick.UniqueID)
         Assert.False(GlobalObject.Form_ModuleHas.ContainsKey(oForm.UniqueID))
         oForm.Close()
@@ -267,7 +267,7 @@ Public Class MmsTests
         Dim oPick = oApp.Forms.ActiveForm
         Assert.Equal("MMS_LOWTR", oPick.TypeEx)
         oApp.ClickItem(oPick.UniqueID, "DataLoad")
-        Assert.True(oApp.StatusBarIsError)
+        Assert.StartsWith("System.NotImplementedException: OleDb is not implemented.", oApp.StatusBarText)
         oPick.Close()
         Assert.False(GlobalObject.Form_ModuleHas.ContainsKey(oForm.UniqueID))
         oForm.Close()
@@ -315,7 +315,7 @@ Public Class MmsTests
         Assert.Equal(sMessage, oApp.MessageBoxes.Single())
         oDT.SetValue("分配数量", 1, 4.5)
         oApp.ClickItem(oPick.UniqueID, "Select")
-        Assert.True(oApp.StatusBarIsError)
+        Assert.StartsWith("System.NotImplementedException: OleDb is not implemented.", oApp.StatusBarText)
         Assert.Single(oApp.MessageBoxes)
         oPick.Close()
     End Sub
@@ -486,7 +486,7 @@ Public Class MmsTests
         oApp.ClickItem(oPick.UniqueID, "Select")
         Assert.Equal("请选择数据!", oApp.StatusBarText)
         oApp.ClickItem(oPick.UniqueID, "DataLoad")
-        Assert.True(oApp.StatusBarIsError)
+        Assert.StartsWith("System.NotImplementedException: OleDb is not implemented.", oApp.StatusBarText)
         oApp.CloseForm(oPick.UniqueID)
         Assert.False(GlobalObject.Form_ModuleHas.ContainsKey(oForm.UniqueID))
         oForm.Close()

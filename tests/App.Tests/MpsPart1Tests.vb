@@ -28,7 +28,7 @@ Public Class MpsPart1Tests
         Assert.Equal(2, m.RowCount)
         Assert.False(App().ClickItem(f.UniqueID, "1")) '保存需要公司数据库
         Assert.Equal(1, m.RowCount)
-        Assert.True(StatusBarIsError())
+        Assert.Equal("The company database is not available here: adding SJ_OPRE needs it.", StatusBarText())
     End Sub
 
     <Fact>
@@ -340,6 +340,9 @@ Public Class MpsPart1Tests
         Next
         Assert.Equal("10", m.Columns.Item("LineTotal").Cells.Item(2).Specific.String)
         Assert.Equal("15", f.Items.Item("DocTotal").Specific.String)
+        App().TypeValue(f.UniqueID, "Mat", "6", 1, "NOutQty") '价格之后改数量：行金额与总额随之改变
+        Assert.Equal("15", m.Columns.Item("LineTotal").Cells.Item(1).Specific.String)
+        Assert.Equal("25", f.Items.Item("DocTotal").Specific.String)
         Assert.False(App().ClickItem(f.UniqueID, "1"))
         Assert.Equal("请选择对应的费用类型，系统会自动获取对应科目!", StatusBarText())
     End Sub

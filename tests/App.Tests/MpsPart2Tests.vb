@@ -90,7 +90,7 @@ Public Class MpsPart2Tests
         oForm.Items.Item("Code").Specific.Value = "WC01"
         Assert.False(oApp.ClickItem(oForm.UniqueID, "1"))
         Assert.Equal(1, oMat2.RowCount)
-        Assert.True(oApp.StatusBarIsError)
+        Assert.Equal("The company database is not available here: adding SJ_WCGP needs it.", oApp.StatusBarText)
     End Sub
 
     <Fact>

@@ -49,7 +49,7 @@ Public Class MpsPart2bTests
         '查询需要公司数据库：错误显示在状态栏
         oApp.TypeValue(oPick.UniqueID, "SGDoc", "101")
         oApp.ClickItem(oPick.UniqueID, "DataLoad")
-        Assert.True(oApp.StatusBarIsError)
+        Assert.StartsWith("System.NotImplementedException: OleDb is not implemented.", oApp.StatusBarText)
         oApp.CloseForm(oPick.UniqueID)
         Assert.False(Form_ModuleHas.ContainsKey(oForm.UniqueID))
     End Sub

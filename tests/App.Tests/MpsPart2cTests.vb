@@ -49,7 +49,7 @@ Public Class MpsPart2cTests
         oApp.ClickItem(oDlg.UniqueID, "ComPut")
         Assert.Equal("M01", oRout.GetValue("U_WCRes", 0))
         Assert.Equal("30", oRout.GetValue("U_PITTime", 0))
-        Assert.True(oApp.StatusBarIsError)
+        Assert.Equal("OleDb is not implemented.", oApp.StatusBarText)
     End Sub
 
     <Fact>
@@ -109,7 +109,7 @@ Public Class MpsPart2cTests
         Assert.Equal("请在确定模式下操作!", oApp.StatusBarText)
         '选择车辆先查车辆主数据：需要公司数据库
         oApp.ClickItem(oForm.UniqueID, "CarLoad")
-        Assert.True(oApp.StatusBarIsError)
+        Assert.StartsWith("System.NotImplementedException: OleDb is not implemented.", oApp.StatusBarText)
         Assert.False(Form_ModuleHas.ContainsKey(oForm.UniqueID))
     End Sub
 
@@ -123,7 +123,7 @@ Public Class MpsPart2cTests
         oApp.ClickItem(oForm.UniqueID, "DataLoad")
         Dim oPick As SAPbouiCOM.Form = oApp.Forms.Item(Form_ModuleHas(oForm.UniqueID))
         Assert.IsType(Of MPS_UCAR_ST)(ClassOf(oPick.UniqueID))
-        Assert.True(oApp.StatusBarIsError)
+        Assert.Equal("OleDb is not implemented.", oApp.StatusBarText)
         oApp.ClickItem(oPick.UniqueID, "Select")
         Assert.Equal("请选择数据!", oApp.StatusBarText)
         Dim oDT As SAPbouiCOM.DataTable = oPick.DataSources.DataTables.Item("DataTable")

@@ -437,7 +437,7 @@ Public Class MrpTests
         Dim p = a.Forms.ActiveForm
         Assert.Equal("MRP_LBatch", p.TypeEx)
         Assert.Equal("W1", p.Items.Item("WhsCode").Specific.String)
-        Assert.True(a.StatusBarIsError)  '批次库存需公司数据库
+        Assert.StartsWith("System.NotImplementedException: OleDb is not implemented.", a.StatusBarText)  '批次库存需公司数据库
         Dim oDT = Rows(p, "Grid", "20240101|20240201", "1|2", "B1|B2", "A1|A1", "|", "9|9", "3|4", "3|0", "5|2", "0|3")
         a.DoubleClickItem(p.UniqueID, "Grid", 0, "分配数量")
         Assert.Equal(8.0, oDT.GetValue("分配数量", 0))
@@ -446,7 +446,8 @@ Public Class MrpTests
         oDT.SetValue("分配数量", 1, 2)
         a.ClickItem(p.UniqueID, "Select")
         Assert.Equal("10", m.Columns.Item("AllQty").Cells.Item(1).Specific.String)
-        Assert.True(a.StatusBarIsError)  '写入批次分配需公司数据库
+        Assert.StartsWith("System.NotImplementedException: OleDb is not implemented.", a.StatusBarText)  '写入批次分配需公司数据库
+        Assert.Contains("at MMS.MRP_LBatch.ItemEvent", a.StatusBarText)  '是选择窗体的写入失败，不是打开时留下的
     End Sub
 
     <Fact>
@@ -482,7 +483,7 @@ Public Class MrpTests
         a.DoubleClickItem(f.UniqueID, "38", 2, "3")
         Assert.Equal("请在确定模式下操作!", a.StatusBarText)  '空行不响应
         a.DoubleClickItem(f.UniqueID, "38", 1, "3")
-        Assert.True(a.StatusBarIsError)  '交期记录在公司数据库中
+        Assert.StartsWith("System.NotImplementedException: OleDb is not implemented.", a.StatusBarText)  '交期记录在公司数据库中
         Assert.False(MMS.Form_ModuleHas.ContainsKey(f.UniqueID))
     End Sub
 
@@ -500,7 +501,7 @@ Public Class MrpTests
         f.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
         a.ClickItem(f.UniqueID, "PrjDetail")
         Assert.Equal(15, f.PaneLevel)
-        Assert.True(a.StatusBarIsError)  '进度查询需公司数据库
+        Assert.StartsWith("System.NotImplementedException: OleDb is not implemented.", a.StatusBarText)  '进度查询需公司数据库
         Assert.Equal("模具发料详情", f.Items.Item("MJDetail").Specific.Caption)
         a.ClickItem(f.UniqueID, "MJDetail")
         Assert.Equal(16, f.PaneLevel)

@@ -304,7 +304,7 @@ Public Class SjTests
         Assert.Equal(3, oMat.RowCount)
         Assert.False(App().ClickItem(oForm.UniqueID, "1"))
         Assert.Equal(2, oMat.RowCount)
-        Assert.True(StatusBarIsError())
+        Assert.Equal("The company database is not available here: adding SJ_SFXD needs it.", StatusBarText())
         oForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
         App().RaiseFormData(oForm.UniqueID, SAPbouiCOM.BoEventTypes.et_FORM_DATA_LOAD)
         Assert.False(oForm.Items.Item("Mat").Enabled Or oForm.Items.Item("ItemCode").Enabled)

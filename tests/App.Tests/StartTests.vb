@@ -25,7 +25,7 @@ Public Class StartTests
         Assert.IsType(Of MPS_TEAM)(ClassOf(oFirst.UniqueID))
         Assert.NotSame(ClassOf(oFirst.UniqueID), ClassOf(oSecond.UniqueID))
         '权限检查需要公司数据库：失败报告在状态栏
-        Assert.True(StatusBarIsError())
+        Assert.Equal("OleDb is not implemented.", StatusBarText())
         '窗体的事件到达其类：空班组名称被拒绝
         Assert.False(App().ClickItem(oFirst.UniqueID, "1"))
         Assert.Equal("班组名称不能为空!", StatusBarText())

@@ -118,7 +118,7 @@ Public Class SysTests
         Assert.Contains("系统将按照当前询价结果更新采购策略,是否继续此操作?", a.MessageBoxes)
         a.MessageBoxAnswer = 1
         a.ClickItem(f.UniqueID, "Update")
-        Assert.True(a.StatusBarIsError)
+        Assert.StartsWith("System.NotImplementedException: OleDb is not implemented.", a.StatusBarText)
         a.TypeValue(f.UniqueID, "54", "供应商甲")
         a.ClickItem(f.UniqueID, "Update")
         Assert.Equal("单据必须为确定状态才能执行此操作!", a.StatusBarText)
@@ -193,7 +193,7 @@ Public Class SysTests
         Assert.Equal("请选择数据!", a.StatusBarText)
         a.TypeValue(p.UniqueID, "ItemCode", "A'1")
         a.ClickItem(p.UniqueID, "DataLoad")
-        Assert.True(a.StatusBarIsError)
+        Assert.StartsWith("System.NotImplementedException: OleDb is not implemented.", a.StatusBarText)
         a.CloseForm(p.UniqueID)
         Assert.False(GlobalObject.Form_ModuleHas.ContainsKey(f.UniqueID))
     End Sub
@@ -221,7 +221,7 @@ Public Class SysTests
         g.DataTable.SetValue("订单编号", 1, "7") : g.DataTable.SetValue("行号", 1, "0")
         a.ClickItem(p.UniqueID, "Grid", 1)
         a.ClickItem(p.UniqueID, "Select")
-        Assert.True(a.StatusBarIsError)
+        Assert.StartsWith("System.NotImplementedException: OleDb is not implemented.", a.StatusBarText)
         Assert.Equal(2, CType(f.Items.Item("13").Specific, SAPbouiCOM.Matrix).RowCount)
         Assert.Same(p, Picker(f))
     End Sub
@@ -236,7 +236,7 @@ Public Class SysTests
         Assert.Equal(0, g.DataTable.Rows.Count)
         a.TypeValue(p.UniqueID, "CardCode", "C001")
         a.ClickItem(p.UniqueID, "DataLoad")
-        Assert.True(a.StatusBarIsError)
+        Assert.StartsWith("System.NotImplementedException: OleDb is not implemented.", a.StatusBarText)
     End Sub
 
     <Fact>
@@ -250,7 +250,7 @@ Public Class SysTests
         Assert.Equal("请选择数据!", a.StatusBarText)
         a.TypeValue(p.UniqueID, "FrDate", "20240101")
         a.ClickItem(p.UniqueID, "DataLoad")
-        Assert.True(a.StatusBarIsError)
+        Assert.StartsWith("System.NotImplementedException: OleDb is not implemented.", a.StatusBarText)
     End Sub
 
     <Fact>
@@ -277,7 +277,7 @@ Public Class SysTests
         a.ClickItem(p.UniqueID, "Select")
         Assert.Equal("请选择数据!", a.StatusBarText)
         a.ClickItem(p.UniqueID, "DataLoad")
-        Assert.True(a.StatusBarIsError)
+        Assert.StartsWith("System.NotImplementedException: OleDb is not implemented.", a.StatusBarText)
     End Sub
 
     <Fact>
@@ -304,7 +304,7 @@ Public Class SysTests
         Assert.Contains("必须在确认状态下进行同步！", a.MessageBoxes)
         f.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
         a.ClickItem(f.UniqueID, "Trans")
-        Assert.True(a.StatusBarIsError)
+        Assert.Equal("OleDb is not implemented.", a.StatusBarText)
     End Sub
 
     <Fact>
@@ -343,7 +343,7 @@ Public Class SysTests
         Assert.Equal("请选择数据!", a.StatusBarText)
         a.TypeValue(p.UniqueID, "FDocDate", "2024-01-01")
         a.ClickItem(p.UniqueID, "DataLoad")
-        Assert.True(a.StatusBarIsError)
+        Assert.Equal("OleDb is not implemented.", a.StatusBarText)
         a.CloseForm(p.UniqueID)
         Assert.False(GlobalObject.Form_ModuleHas.ContainsKey(f.UniqueID))
     End Sub
@@ -355,7 +355,7 @@ Public Class SysTests
         Assert.Equal("请在确认模式下操作!", a.StatusBarText)
         f.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
         a.ClickItem(f.UniqueID, "Trans")
-        Assert.True(a.StatusBarIsError)
+        Assert.StartsWith("System.NotImplementedException: OleDb is not implemented.", a.StatusBarText)
         Assert.Empty(a.MessageBoxes)
     End Sub
 
@@ -370,7 +370,7 @@ Public Class SysTests
         Assert.Equal("请选择分支!", a.StatusBarText)
         a.SelectCombo(f.UniqueID, "2001", "1")
         a.ClickItem(f.UniqueID, "Copy")
-        Assert.True(a.StatusBarIsError)
+        Assert.StartsWith("System.NotImplementedException: OleDb is not implemented.", a.StatusBarText)
         Assert.False(GlobalObject.Form_ModuleHas.ContainsKey(f.UniqueID))
     End Sub
 
@@ -380,7 +380,7 @@ Public Class SysTests
         Dim f = Sys("139", Its(4, "CopyPur", "CopySal") & Its(16, "8") & Mtx("38", "1"), 1,
                     "<datasources><dbdatasources><action type=""add""><datasource tablename=""ORDR""/><datasource tablename=""RDR1""/></action></dbdatasources></datasources>")
         a.ClickItem(f.UniqueID, "CopyPur")
-        Assert.True(a.StatusBarIsError)
+        Assert.StartsWith("System.NotImplementedException: OleDb is not implemented.", a.StatusBarText)
         Assert.Empty(a.MessageBoxes)
         Assert.Equal(SAPbouiCOM.BoFormMode.fm_OK_MODE, f.Mode)
     End Sub
@@ -397,7 +397,7 @@ Public Class SysTests
         a.ClickMenu("6913")
         a.ClickItem(f.UniqueID, "CopyFrom")
         Assert.Equal("SYS_OWTR1", Picker(f).TypeEx)
-        Assert.True(a.StatusBarIsError)
+        Assert.StartsWith("System.NotImplementedException: OleDb is not implemented.", a.StatusBarText)
     End Sub
 
     <Fact>
@@ -426,7 +426,7 @@ Public Class SysTests
         a.ClickMenu("6913")
         a.ClickItem(f.UniqueID, "CopyFrom")
         Assert.Equal("SYS_PROM1", Picker(f).TypeEx)
-        Assert.True(a.StatusBarIsError)
+        Assert.StartsWith("System.NotImplementedException: OleDb is not implemented.", a.StatusBarText)
     End Sub
 
     <Fact>
@@ -465,7 +465,7 @@ Public Class SysTests
         a.ClickMenu("1282")
         a.ClickItem(f.UniqueID, "Select")
         Assert.Equal("MRP_LPUAP", Picker(f).TypeEx)
-        Assert.True(a.StatusBarIsError)
+        Assert.StartsWith("System.NotImplementedException: OleDb is not implemented.", a.StatusBarText)
     End Sub
 
     <Fact>
@@ -496,7 +496,7 @@ Public Class SysTests
         Cell(f, "35", "5", 1).String = "A"
         a.ClickItem(f.UniqueID, "AutoS")
         Assert.Equal(1, CType(f.Items.Item("3").Specific, SAPbouiCOM.Matrix).VisualRowCount)
-        Assert.True(a.StatusBarIsError)
+        Assert.StartsWith("System.NotImplementedException: OleDb is not implemented.", a.StatusBarText)
     End Sub
 
     <Fact>
@@ -545,7 +545,7 @@ Public Class SysTests
         Assert.Equal("请选择数据!", a.StatusBarText)
         a.TypeValue(p.UniqueID, "InType", "B")
         a.ClickItem(p.UniqueID, "DataLoad")
-        Assert.True(a.StatusBarIsError)
+        Assert.StartsWith("System.NotImplementedException: OleDb is not implemented.", a.StatusBarText)
         Assert.Same(p, Picker(f))
     End Sub
 
