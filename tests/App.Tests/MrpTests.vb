@@ -503,6 +503,10 @@ Public Class MrpTests
         Assert.Equal(15, f.PaneLevel)
         Assert.StartsWith("System.NotImplementedException: OleDb is not implemented.", a.StatusBarText)  '进度查询需公司数据库
         Assert.Equal("模具发料详情", f.Items.Item("MJDetail").Specific.Caption)
+        f.Mode = SAPbouiCOM.BoFormMode.fm_ADD_MODE
+        a.ClickItem(f.UniqueID, "MJDetail")
+        Assert.Equal("请在确定模式下操作!", a.StatusBarText)  '模具发料详情同样只在确定模式下可用：之后的失败才是它自己的查询
+        f.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
         a.ClickItem(f.UniqueID, "MJDetail")
         Assert.Equal(16, f.PaneLevel)
         Assert.StartsWith("System.NotImplementedException: OleDb is not implemented.", StatusBarText())  '模具发料详情需公司数据库

@@ -381,6 +381,7 @@ Public Class SysTests
                     "<datasources><dbdatasources><action type=""add""><datasource tablename=""ORDR""/><datasource tablename=""RDR1""/></action></dbdatasources></datasources>")
         a.ClickItem(f.UniqueID, "CopyPur")
         Assert.StartsWith("System.NotImplementedException: OleDb is not implemented.", a.StatusBarText)
+        Assert.Contains("at MMS.SYS_ORDRL.ItemEvent", a.StatusBarText) '是点击时 SYS_ORDRL 的汇率查询（打开时最后报告失败的是 SYS_ORDR）
         Assert.Empty(a.MessageBoxes)
         Assert.Equal(SAPbouiCOM.BoFormMode.fm_OK_MODE, f.Mode)
     End Sub
