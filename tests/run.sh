@@ -11,4 +11,5 @@ xvfb-run -a mono "$XUNIT" tests/App.Tests/bin/Debug/App.Tests.dll
 PORT=${MMS_PORT:-8090}
 web/start-site.sh "$PORT"
 trap 'web/start-site.sh stop' EXIT
-MMS_SITE_URL=http://127.0.0.1:$PORT mono "$XUNIT" tests/Web.Tests/bin/Debug/Web.Tests.dll
+# -noappdomain: unloading the test domain can hang Mono (its timer thread is aborted mid-sort)
+MMS_SITE_URL=http://127.0.0.1:$PORT mono "$XUNIT" tests/Web.Tests/bin/Debug/Web.Tests.dll -noappdomain

@@ -44,7 +44,7 @@ namespace Web.Tests
         /// <summary>Runs a statement on the site's database (src/App_Data/MMS.db3): no page adds machines.</summary>
         static void SiteDb(string sql, params object[] args)
         {
-            string file = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../src/App_Data/MMS.db3"));
+            string file = Path.GetFullPath(Path.Combine(Path.GetDirectoryName(typeof(SiteTests).Assembly.Location), "../../../../src/App_Data/MMS.db3"));
             using (var conn = new Mono.Data.Sqlite.SqliteConnection("Data Source=" + file))
             using (var cmd = new Mono.Data.Sqlite.SqliteCommand(sql, conn))
             {
