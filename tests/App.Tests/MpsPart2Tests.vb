@@ -16,7 +16,7 @@ Public Class MpsPart2Tests
     <Fact>
     Public Sub PROM_WorkshopNameRequired()
         Dim oForm As SAPbouiCOM.Form = OpenScreen("MPS_PROM")
-        oForm.Items.Item("Code").Specific.Value = "W01"
+        oForm.Items.Item("WorkCode").Specific.Value = "W01"
         Assert.False(App().ClickItem(oForm.UniqueID, "1"))
         Assert.Equal("车间名称不能为空!", StatusBarText())
         App().TypeValue(oForm.UniqueID, "WorkName", "一车间")
