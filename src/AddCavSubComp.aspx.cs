@@ -365,7 +365,7 @@ namespace MMS
                             info.Worker = TxtWorker.Text;
                             // This throws if the date text does not parse under the current
                             // culture.
-                            info.Workingdate = Convert.ToDateTime(txtManuDate.Text);
+                            info.Workingdate = txtManuDate.Text.Trim().Length < 1 ? DateTime.Now : Convert.ToDateTime(txtManuDate.Text);
                             info.Equipcode = txtManuEquip.Text;
                             info.Moldside = ddlMoldSide.Text.Trim().ToUpper();
                             info.Lasercode = TxtLaserCode.Text;
