@@ -134,8 +134,13 @@ namespace MMS
                 rowFilter = string.Format("{0} {1}", sortExpression, sortDirection);
 
             }
-            // Throws when the session holds no equipment table.
+            // Loads the equipment table when the session holds none.
             DataTable dataSource = (DataTable)Session["EQPInfoList"];
+            if (dataSource == null)
+            {
+                dataSource = EquipDetailBLL.QueryAllEquipInfo();
+                Session["EQPInfoList"] = dataSource;
+            }
             DataTable dt = QueryLikeCondition(dataSource.Copy(), rowFilter, ucPaging.PageIndex, ucPaging.PageSize, ref TotalRecordCount);
             if (dt == null)
             {
@@ -222,7 +227,7 @@ namespace MMS
                 string mno = ((Button)(e.Row.FindControl("btnModify"))).CommandArgument.ToString();
                 // Double-click opens the mold detail page with the row's btnModify argument, not
                 // an equipment page.
-                string url = "window.showModalDialog('SingleMoldInfo.aspx?Mno=" + mno + "',window,'dialogTop=100px;dialogLeft=300px;dialogWidth=950px;dialogHeight=800px;');";
+                string url = "window.showModalDialog('SingleMoldInfo.aspx?Mno=" + HttpUtility.UrlEncode(mno).Replace("'", "%27") + "',window,'dialogTop=100px;dialogLeft=300px;dialogWidth=950px;dialogHeight=800px;');";
                 e.Row.Attributes.Add("ondblclick", "javascript:" + url);
             }
             catch
@@ -239,30 +244,33 @@ namespace MMS
             string sStatusName = "";
             if (iStatusCode.ToString().Trim().Length < 1) return "";
 
-            if (StatusTable.Count > 0)
+            Dictionary<string, string> statusDic = StatusTable;
+            if (statusDic.Count > 0)
             {
-                if (StatusTable.ContainsKey(iStatusCode.ToString().Trim()))
-                    sStatusName = StatusTable[iStatusCode.ToString().Trim()];
+                if (statusDic.ContainsKey(iStatusCode.ToString().Trim()))
+                    sStatusName = statusDic[iStatusCode.ToString().Trim()];
             }
             return sStatusName;
         }
         /// <summary>
-        /// Keys are row positions, not codes, as in MoldInfoList.GetStatusDic.
+        /// Keys are the trimmed CODE column values, as in MoldInfoList.GetStatusDic.
         /// </summary>
         public void GetStatusDic(DataTable table)
         {
-            StatusTable.Clear();
+            Dictionary<string, string> statusDic = new Dictionary<string, string>();
             IEnumerable<string> q = from tbStatusTable in table.AsEnumerable()
                                     select tbStatusTable.Field<string>("CODENAME");
             int i = 0;
             foreach (string element in q)
             {
-                if (!StatusTable.ContainsKey(i.ToString()))
+                string code = table.Rows[i]["CODE"].ToString().Trim();
+                if (!statusDic.ContainsKey(code))
                 {
-                    StatusTable.Add(i.ToString(), element);
-                    i++;
+                    statusDic.Add(code, element);
                 }
+                i++;
             }
+            StatusTable = statusDic;
         }
     }
 }
