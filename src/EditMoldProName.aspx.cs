@@ -12,10 +12,20 @@ namespace MMS
     public partial class EditMoldProName : Pat.MMSBLL.PageBase
     {
         /// <summary>
-        /// Static, so one value is shared by every user and request in the application; the save
-        /// handler reads it on a later postback, when another request may have changed it.
+        /// Kept in ViewState, so each open dialog keeps its own count; the save handler reads it
+        /// on a later postback of the same page.
         /// </summary>
-        private static int ProductNum;
+        private int ProductNum
+        {
+            get
+            {
+                return (ViewState["ProductNum"] != null ? Convert.ToInt32(ViewState["ProductNum"]) : 0);
+            }
+            set
+            {
+                this.ViewState["ProductNum"] = value;
+            }
+        }
 
         public string Mode
         {
@@ -43,8 +53,7 @@ namespace MMS
                     //检查输入
                     if (PageBase.IsNumber(str_pno.Trim()))
                     {
-                        // Only a numeric pno is accepted; anything else leaves ProductNum as it
-                        // was.
+                        // Only a numeric pno is accepted; anything else leaves ProductNum at 0.
                         ProductNum = Int32.Parse(str_pno.Trim());
                     }
                 }
