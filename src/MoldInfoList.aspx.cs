@@ -26,8 +26,7 @@ namespace MMS
         /// </summary>
         public static Dictionary<string, string> StatusTable = new Dictionary<string, string>();
         /// <summary>
-        /// Static as well: one user pressing Query switches paging into query mode for every other
-        /// user until someone reloads the page.
+        /// Static as well; paging reads the query mode from the page's own ViewState instead.
         /// </summary>
         public static bool fromQueryFlag;
 
@@ -324,7 +323,7 @@ namespace MMS
         {
             try
             {
-                BindGvData(fromQueryFlag);
+                BindGvData(ViewState["fromQueryFlag"] is bool && (bool)ViewState["fromQueryFlag"]);
             }
             catch
             {
@@ -368,8 +367,8 @@ namespace MMS
             {
                 cb.Attributes.Add("onclick", "ChangeGet(" + cb.ClientID + ")");
                 string mno = ((Button)(e.Row.FindControl("btnModify"))).CommandArgument.ToString();
-                // The mold number from the Modify button is put unencoded into the dialog URL.
-                string url = "window.showModalDialog('SingleMoldInfo.aspx?Mno=" + mno + "',window,'dialogTop=100px;dialogLeft=300px;dialogWidth=950px;dialogHeight=800px;');";
+                // The mold number from the Modify button is URL-encoded into the dialog URL.
+                string url = "window.showModalDialog('SingleMoldInfo.aspx?Mno=" + HttpUtility.UrlEncode(mno).Replace("'", "%27") + "',window,'dialogTop=100px;dialogLeft=300px;dialogWidth=950px;dialogHeight=800px;');";
                 e.Row.Attributes.Add("ondblclick", "javascript:" + url);
             }
             catch
@@ -388,20 +387,20 @@ namespace MMS
             // yield "".
             if (iStatusCode.ToString().Trim().Length < 1) return "";
 
-            if (StatusTable.Count > 0)
+            Dictionary<string, string> statusDic = StatusTable;
+            if (statusDic.Count > 0)
             {
-                if (StatusTable.ContainsKey(iStatusCode.ToString().Trim()))
-                    sStatusName = StatusTable[iStatusCode.ToString().Trim()];
+                if (statusDic.ContainsKey(iStatusCode.ToString().Trim()))
+                    sStatusName = statusDic[iStatusCode.ToString().Trim()];
             }
             return sStatusName;
         }
         /// <summary>
-        /// Keys are row positions "0", "1", "2"... in query order, not the CODE column, so a code
-        /// only maps to the right name when codes equal row positions.
+        /// Keys are the trimmed CODE column values of each row; the first name for a code is kept.
         /// </summary>
         public void GetStatusDic(DataTable table)
         {
-            StatusTable.Clear();
+            Dictionary<string, string> statusDic = new Dictionary<string, string>();
             // The query is lazy and runs in the foreach below; a non-string CODENAME column throws
             // there.
             IEnumerable<string> q = from tbStatusTable in table.AsEnumerable()
@@ -409,20 +408,22 @@ namespace MMS
             int i = 0;
             foreach (string element in q)
             {
-                // Always true, since i only grows and the dictionary was just cleared.
-                if (!StatusTable.ContainsKey(i.ToString()))
+                // Skips a code already present, so duplicates keep the first name.
+                string code = table.Rows[i]["CODE"].ToString().Trim();
+                if (!statusDic.ContainsKey(code))
                 {
-                    StatusTable.Add(i.ToString(), element);
-                    i++;
+                    statusDic.Add(code, element);
                 }
+                i++;
             }
+            StatusTable = statusDic;
         }
         protected void btnQuery_Click(object sender, ImageClickEventArgs e)
         {
-            // Sets the shared static flag, so later paging by any user re-runs this filter with
-            // that user's current drop-down values.
-            fromQueryFlag = true;
-            BindGvData(fromQueryFlag);
+            // Records query mode in this page's ViewState, so later paging re-runs this filter
+            // with this user's current drop-down values.
+            ViewState["fromQueryFlag"] = true;
+            BindGvData(true);
         }
     }
 }
