@@ -77,7 +77,7 @@ namespace MMS
             string Js = "";
             // The dialog opens AddCavSubComp.aspx at 600x400 and receives this window as its
             // dialog argument.
-            Js = "window.showModalDialog('AddCavSubComp.aspx',window,'center=yes;dialogWidth=600px;dialogHeight=400px;');window.location.reload;";
+            Js = "window.showModalDialog('AddCavSubComp.aspx',window,'center=yes;dialogWidth=600px;dialogHeight=400px;');window.location.reload();";
 
             // The key "Query" is registered per page type. A second registration with the same key
             // in one request is ignored.
