@@ -246,6 +246,7 @@ namespace SelteRia.UserControl
             {
                 dpdnPagaIndex.Items.Add(new ListItem(i.ToString()));
             }
+            dpdnPagaIndex.SelectedIndex = totalPageCount <= 0 ? -1 : pageIndex;
             lblCurrentPageValue.Text = string.Format("{0} ", totalPageCount);
             lbTotalRecordCountValue.Text = string.Format("{0} ", totalRecordCount);
             BindingGridView();
@@ -268,6 +269,7 @@ namespace SelteRia.UserControl
             {
                 dpdnPagaIndex.Items.Add(new ListItem(i.ToString()));
             }
+            dpdnPagaIndex.SelectedIndex = totalPageCount <= 0 ? -1 : pageIndex;
             lblCurrentPageValue.Text = string.Format("{0} ", totalPageCount);
             lbTotalRecordCountValue.Text = string.Format("{0} ", totalRecordCount);
             BindingGridView();
