@@ -14,12 +14,16 @@ namespace MMS
     public partial class SingleMoldInfo : PageBase
     {
         /// <summary>
-        /// Static, so one value is shared by every request and every user in the application
-        /// domain, and it survives across page instances. EditButton_Click sets it and
+        /// Kept in ViewState, so each page keeps its own value across postbacks. It reads as false
+        /// until a value is stored. EditButton_Click sets it and
         /// SaveButton_Click reads it to choose between stamping creator and modifier or only
         /// modifier.
         /// </summary>
-        static Boolean bEdit = false;
+        Boolean bEdit
+        {
+            get { return (this.ViewState["bEdit"] != null) && Convert.ToBoolean(ViewState["bEdit"]); }
+            set { this.ViewState["bEdit"] = value; }
+        }
         public static string SetDrawChkName = "Chk_AllMoldDraw";
         public static string GetAllDrawName = "Txt_AllMoldDraw";
         /// <summary>
