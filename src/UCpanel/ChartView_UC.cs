@@ -52,8 +52,8 @@ namespace MMS.UCpanel
                 connect.NetworkStatus();
                 ran = new Random();
                 connect.ComboBoxDataLoad(product_name_combo, "items", "name", "name");
-                // Index 1 picks the second loaded name, so fewer than two items throws here.
-                product_name_combo.SelectedIndex = 1;
+                // Index 0 picks the first loaded name when any names were loaded.
+                if (product_name_combo.Items.Count > 0) product_name_combo.SelectedIndex = 0;
                 LineChartView.XAxis.Title = "Time";
                 LineChartView.YAxis.Title = "Amount";
                 LineChartView.XAxis.MinValue = 0;
