@@ -31,7 +31,6 @@ namespace MMS.UCpanel
         public Item_Importer_UC()
         {
             InitializeComponent();
-            DgvReload();
             checkbox_panel.Visible = true;
         }
 
@@ -95,14 +94,12 @@ namespace MMS.UCpanel
             tax_cur_combo.Text = "";
         }
         /// <summary>
-        /// Runs after the constructor, so the grid is loaded a second time here. Each currency
+        /// Runs after the constructor and loads the grid once, with its row status check. Each currency
         /// combo is filled separately from the same currency table.
         /// </summary>
         private void Item_Importer_UC_Load(object sender, EventArgs e)
         {
-            string all = String.Empty;
-            string userSelection = connect.TableColumnsShow(name_cb, price_cb, curunit_cb, type_cb, quantity_cb, tax_cb, invoiceNo_cb, barcode_cb, model_cb, outdate_cb, indate_cb, unit_cb, all);
-            connect.Selector("items", userSelection, "type", all, Import_table);
+            DgvReload();
 
             connect.ComboBoxDataLoad(supplier_combo, "supplier_table", "*", "name");
             connect.ComboBoxDataLoad(unit_combo, "unit_table", "*", "sign");
@@ -186,6 +183,7 @@ namespace MMS.UCpanel
             }
             catch (Exception ee)
             {
+                timer.Stop();
                 MessageBox.Show("Please check server connection! \n\n\n" + ee);
             }
             
