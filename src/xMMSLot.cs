@@ -453,7 +453,7 @@ namespace MMS
 
 			if( qty > size && !bForce )
 				return;
-			if( qty <= size && !_mo.bIfAutoTerminate )
+			if( qty <= size && !_mo.bIfAutoTerminate && !bForce )
 				return;
 
 			writeDefault();
@@ -466,9 +466,9 @@ namespace MMS
 
 			addLotSql( DbAct.Update );
 
-			string sql = string.Format( SQL_TERMINATE_1, quote( _mo.mlot ) );
+			string sql = string.Format( SQL_TERMINATE_1, quote( MLot ) );
 			addSql( sql );
-			sql = string.Format( SQL_TERMINATE_2, quote( _mo.mlot ) );
+			sql = string.Format( SQL_TERMINATE_2, quote( MLot ) );
 			addSql( sql );
 
 			_query.DoTrans( getSql() );
