@@ -499,11 +499,12 @@ namespace MMS
             }
             else
             {
-                if (StatusTable.Count > 0)
+                Dictionary<string, string> statusDic = StatusTable;
+                if (statusDic.Count > 0)
                 {
-                    if (StatusTable.ContainsKey(iStatusCode.ToString().Trim()))
+                    if (statusDic.ContainsKey(iStatusCode.ToString().Trim()))
                     {
-                        strCompStatus = StatusTable[iStatusCode.ToString().Trim()];
+                        strCompStatus = statusDic[iStatusCode.ToString().Trim()];
                     }
                     
                 }               
@@ -514,7 +515,7 @@ namespace MMS
         //零件狀態
         public void GetStatusDic(DataTable table)
         {
-            StatusTable.Clear();
+            Dictionary<string, string> statusDic = new Dictionary<string, string>();
 
             //Select==>得到CODENAME欄位
             //此行等同于 SELECT CODENAME FROM table
@@ -524,12 +525,14 @@ namespace MMS
             int s = 0;
             foreach (var chi in linqStatusTable)
             {
-                if (!StatusTable.ContainsKey(s.ToString()))
+                string code = table.Rows[s]["CODE"].ToString().Trim();
+                if (!statusDic.ContainsKey(code))
                 {
-                    StatusTable.Add(s.ToString(), chi);
-                    s++;
+                    statusDic.Add(code, chi);
                 }
+                s++;
             }
+            StatusTable = statusDic;
         }
 
         private void BindCompStatus()

@@ -419,11 +419,12 @@ namespace MMS
             {
                 return "";
             }
-            if (StatusTable.Count > 0)
+            Dictionary<string, string> statusDic = StatusTable;
+            if (statusDic.Count > 0)
             {
-                if (StatusTable.ContainsKey(iStatusCode.ToString().Trim()))
+                if (statusDic.ContainsKey(iStatusCode.ToString().Trim()))
                 {
-                    rStatus = StatusTable[iStatusCode.ToString().Trim()];
+                    rStatus = statusDic[iStatusCode.ToString().Trim()];
                 }
             }
             return rStatus;
@@ -435,20 +436,20 @@ namespace MMS
         /// <param name="table">字典列表</param>
         public void GetStatusDic(DataTable table)
         {
-            // Keys are the running row position "0", "1", …, in table order, not the CODE column
-            // the status dropdown uses as its value.
-            StatusTable.Clear();
+            // Keys are the trimmed CODE column values, which the status dropdown uses as its value.
+            Dictionary<string, string> statusDic = new Dictionary<string, string>();
             var tbStatusTable = from sName in table.AsEnumerable() select sName.Field<string>("CODENAME");
             int i = 0;
             foreach (string iStatusName in tbStatusTable)
             {
-                // Always true, since i only goes up, so every CODENAME is added in order.
-                if (!StatusTable.ContainsKey(i.ToString()))
+                string code = table.Rows[i]["CODE"].ToString().Trim();
+                if (!statusDic.ContainsKey(code))
                 {
-                    StatusTable.Add(i.ToString(), iStatusName);
-                    i++;
+                    statusDic.Add(code, iStatusName);
                 }
+                i++;
             }
+            StatusTable = statusDic;
         }
 
        

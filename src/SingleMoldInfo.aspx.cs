@@ -231,34 +231,36 @@ namespace MMS
                 DataTable dt = CompBasisBLL.BindCompStatus();
                 GetStatusDic(dt);
             }
-            if (StatusTable.Count > 0)
+            Dictionary<string, string> statusDic = StatusTable;
+            if (statusDic.Count > 0)
             {
-                if (StatusTable.ContainsKey(iStatusCode.ToString().Trim()))
+                if (statusDic.ContainsKey(iStatusCode.ToString().Trim()))
                 {
-                    sCompStatus = StatusTable[iStatusCode.ToString().Trim()];
+                    sCompStatus = statusDic[iStatusCode.ToString().Trim()];
                 }
             }
             return sCompStatus;
         }
         /// <summary>
-        /// Keys are each row's zero-based position as a string ("0", "1", …), not the CODE column.
-        /// The first CODENAME row becomes key "0".
+        /// Keys are the trimmed CODE column values; the first name for a code is kept.
         /// </summary>
         public void GetStatusDic(DataTable table)
         {
-            StatusTable.Clear();
+            Dictionary<string, string> statusDic = new Dictionary<string, string>();
             System.Collections.Generic.IEnumerable<string> statusList =
                 from tbStatusTable in table.AsEnumerable()
                 select tbStatusTable.Field<string>("CODENAME");
             int k = 0;
             foreach (string sValue in statusList)
             {
-                if (!StatusTable.ContainsKey(k.ToString()))
+                string code = table.Rows[k]["CODE"].ToString().Trim();
+                if (!statusDic.ContainsKey(code))
                 {
-                    StatusTable.Add(k.ToString(), sValue);
-                    k += 1;
+                    statusDic.Add(code, sValue);
                 }
+                k += 1;
             }
+            StatusTable = statusDic;
         }
         #endregion
         #region 绑定值得方法

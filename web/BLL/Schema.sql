@@ -1,5 +1,5 @@
 -- Schema of the web site's business layer (SQLite), created on first use with the status code rows the lists need.
--- Status codes are the positions "0".."n" of their list (the pages map codes to names by position); 2 = in use.
+-- Status codes and the names the lists show for them; 2 = in use.
 
 CREATE TABLE MMS_MOLD (
     MoldCode     TEXT PRIMARY KEY,
