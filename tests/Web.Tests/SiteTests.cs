@@ -130,7 +130,9 @@ namespace Web.Tests
             Assert.Equal(6, Rows(b, model));
             b.Post("ddlPageSize", "5", "__EVENTTARGET", "ucPaging$ddlPageSize");
             Assert.Equal(5, Rows(b, model));
+            SignedIn().Get("/BasicInfo/MoldInfoList.aspx");
             b.Post("btnMoveNext", "");
+            Assert.Equal(1, Regex.Matches(b.Html, "\\$ckSelect\"").Count);
             Assert.Equal(1, Rows(b, model));
             Assert.Equal("V1", Regex.Match(b.Html, "<td>" + model + "</td><td>(V\\d)</td>").Groups[1].Value);
         }
@@ -209,8 +211,12 @@ namespace Web.Tests
             string model = NewId();
             AddMould(b, model, "C1");
             b.Get("/BasicInfo/MoldSubCompList.aspx");
-            Assert.Contains("window.showModalDialog('AddCavSubComp.aspx'", b.Post("btnAdd", ""));
+            Assert.Contains("window.showModalDialog('AddCavSubComp.aspx',window,'center=yes;dialogWidth=600px;dialogHeight=400px;');window.location.reload();", b.Post("btnAdd", ""));
             string laser = AddComponent(b, model, "C1", "C", "1");
+            b.Get("/BasicInfo/AddCavSubComp.aspx");
+            b.Post("txtManuDate", "", "ddlCompName", "顶针", "__EVENTTARGET", "ddlCompName");
+            b.Post("ddlMoldSide", "F", "TxtLaserCode", NewId(), "btnSave", "");
+            Assert.Equal("零配件资料新增成功！", b.Text("lblMsg"));
             b.Get("/BasicInfo/CompBasic.aspx");
             b.Post("TextLaserCode", laser, "btnQuery", "");
             b.Post(RowOf(b, laser) + "ckSelect", "on", "btnDelete", "");
