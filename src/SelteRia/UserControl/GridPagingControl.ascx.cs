@@ -66,10 +66,10 @@ namespace SelteRia.UserControl
             int selectedIndex = this.dpdnPagaIndex.SelectedIndex;
             // This label holds the page count as BindUI writes it, e.g. "4 ". Convert.ToInt32
             // accepts the trailing space.
-            int totalRecordCount = Convert.ToInt32(lblCurrentPageValue.Text);
+            int totalPageCount = Convert.ToInt32(lblCurrentPageValue.Text);
             // With zero pages, all four buttons are disabled and the position checks below are
             // skipped.
-            if (totalRecordCount == 0)
+            if (totalPageCount == 0)
             {
                 this.btnMoveFirst.Enabled  = false;
                 this.btnMovePrevious.Enabled = false;
@@ -99,7 +99,7 @@ namespace SelteRia.UserControl
             }
 
             // With a single page, this and the check above together disable all four buttons.
-            if (selectedIndex == (totalRecordCount - 1))
+            if (selectedIndex == (totalPageCount - 1))
             {
                 this.btnMoveNext.Enabled  = false;
                 this.btnMoveNext.ImageUrl = "../images/button-next-01-disabled.png";
@@ -365,7 +365,7 @@ namespace SelteRia.UserControl
         protected void MoveButton_Click(object sender, ImageClickEventArgs e)
         {
             int selectedIndex    = this.dpdnPagaIndex.SelectedIndex;
-            int totalRecordCount = Convert.ToInt32(lblCurrentPageValue.Text);
+            int totalPageCount   = Convert.ToInt32(lblCurrentPageValue.Text);
 
             ImageButton btndirection = (ImageButton)sender;
             // Expected values are first, previous, next and last. Any other value leaves the index
@@ -389,7 +389,7 @@ namespace SelteRia.UserControl
                     break;
 
                 case "next":
-                    if (selectedIndex < totalRecordCount - 1)
+                    if (selectedIndex < totalPageCount - 1)
                     {
                         selectedIndex++;
                     }
@@ -397,7 +397,7 @@ namespace SelteRia.UserControl
 
                 case "last":
                     // With zero pages this gives -1, which clears the selection.
-                    selectedIndex = totalRecordCount - 1;
+                    selectedIndex = totalPageCount - 1;
                     break;
             }
             // Must be set before MovePage, which reads the page from the dropdown.
