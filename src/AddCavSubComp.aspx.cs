@@ -100,8 +100,8 @@ namespace MMS
             if (System.Configuration.ConfigurationManager.AppSettings["CompNumber"].ToString().Length > 0)
             {
                 // Convert.ToInt16 limits CompNumber to 32767 and throws on non-numeric text.
-                int iCompNUmber = Convert.ToInt16(System.Configuration.ConfigurationManager.AppSettings["CompNumber"].ToString()); ;
-                for (int intCount = 0; intCount < iCompNUmber; intCount++)
+                int iCompNumber = Convert.ToInt16(System.Configuration.ConfigurationManager.AppSettings["CompNumber"].ToString()); ;
+                for (int intCount = 0; intCount < iCompNumber; intCount++)
                 {
                     int intCurrentInfo = intCount + 1;
                     string strCompInfo = "Comp_Key" + intCurrentInfo.ToString();
