@@ -278,7 +278,7 @@ namespace MMS
             else
             {
                 MasterFunctionControlBarMMS.FunctionTitleText = "编辑零配件";
-                BindEditInfo(hfSeqCode.Value.ToString());
+                BindEditInfo(hfSeqCode.Value);
 
                 MasterFunctionControlBarMMS.AddButton.Enabled = false;
                 MasterFunctionControlBarMMS.AddButton.ImageUrl = "../Images/Toolbar-Add_Disable.png";

@@ -170,11 +170,11 @@ namespace MMS
                     ComponentName = ddlCompName.SelectedValue;
                 }
 
-                _LaserCode = TextLaserCode.Text.ToString();
+                _LaserCode = TextLaserCode.Text;
 
                 if (!ddlStatus.SelectedValue.Equals("ALL"))
                 {
-                    _Status = ddlStatus.SelectedValue.ToString();
+                    _Status = ddlStatus.SelectedValue;
                 }
 
                 // The query takes its model, version, laser and name values from the controls'
@@ -379,7 +379,7 @@ namespace MMS
             {
                 // The system number is taken from the modify button's CommandArgument, so the
                 // markup must set it on every data row.
-                string comp_SysNo = ((Button)e.Row.FindControl("btnModify")).CommandArgument.ToString();
+                string comp_SysNo = ((Button)e.Row.FindControl("btnModify")).CommandArgument;
                 string _Script = "window.showModalDialog('AddCavSubComp.aspx?SysNo=" + comp_SysNo + "'" + ",window,'dialogTop=100px;dialogLeft=300px;dialogWidth=800px;dialogHeight=600px;');";
                 e.Row.Attributes.Add("ondblclick", "javascript:" + _Script);
             }
@@ -493,7 +493,7 @@ namespace MMS
         public string getCompStatus(string iStatusCode)
         {
             string strCompStatus="";
-            if (iStatusCode.ToString().Trim().Length < 1)
+            if (iStatusCode.Trim().Length < 1)
             {
                 return "";
             }
@@ -502,9 +502,9 @@ namespace MMS
                 Dictionary<string, string> statusDic = StatusTable;
                 if (statusDic.Count > 0)
                 {
-                    if (statusDic.ContainsKey(iStatusCode.ToString().Trim()))
+                    if (statusDic.ContainsKey(iStatusCode.Trim()))
                     {
-                        strCompStatus = statusDic[iStatusCode.ToString().Trim()];
+                        strCompStatus = statusDic[iStatusCode.Trim()];
                     }
                     
                 }               

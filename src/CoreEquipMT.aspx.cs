@@ -224,7 +224,7 @@ namespace MMS
             try
             {
                 cb.Attributes.Add("onclick", "ChangeGet(" + cb.ClientID + ")");
-                string mno = ((Button)(e.Row.FindControl("btnModify"))).CommandArgument.ToString();
+                string mno = ((Button)(e.Row.FindControl("btnModify"))).CommandArgument;
                 // Double-click opens the mold detail page with the row's btnModify argument, not
                 // an equipment page.
                 string url = "window.showModalDialog('SingleMoldInfo.aspx?Mno=" + HttpUtility.UrlEncode(mno).Replace("'", "%27") + "',window,'dialogTop=100px;dialogLeft=300px;dialogWidth=950px;dialogHeight=800px;');";
@@ -242,13 +242,13 @@ namespace MMS
         public string getMoldStatus(string iStatusCode)
         {
             string sStatusName = "";
-            if (iStatusCode.ToString().Trim().Length < 1) return "";
+            if (iStatusCode.Trim().Length < 1) return "";
 
             Dictionary<string, string> statusDic = StatusTable;
             if (statusDic.Count > 0)
             {
-                if (statusDic.ContainsKey(iStatusCode.ToString().Trim()))
-                    sStatusName = statusDic[iStatusCode.ToString().Trim()];
+                if (statusDic.ContainsKey(iStatusCode.Trim()))
+                    sStatusName = statusDic[iStatusCode.Trim()];
             }
             return sStatusName;
         }

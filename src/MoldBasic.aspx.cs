@@ -143,7 +143,7 @@ namespace MMS
         {
             // The "LENS" entry in ddlFanNo stands for all numeric categories, so it is sent as an
             // empty category to match every lens row.
-            DataTable dt = MoldBasisBLL.QueryConditionMoldInfo(ddlProduct.SelectedValue.ToString(), ddlMold.SelectedValue.ToString(), ddlFanNo.SelectedValue.ToString().Trim() == "LENS" ? "" : ddlFanNo.SelectedValue.ToString().Trim(),"");
+            DataTable dt = MoldBasisBLL.QueryConditionMoldInfo(ddlProduct.SelectedValue, ddlMold.SelectedValue, ddlFanNo.SelectedValue.Trim() == "LENS" ? "" : ddlFanNo.SelectedValue.Trim(),"");
             if (dt != null && dt.Rows.Count > 0)
             {
                 Mode = "Edit";
@@ -254,7 +254,7 @@ namespace MMS
                 }
                 else
                 {
-                    p = Convert.ToInt16(txtPNum.Text.ToString().Trim());
+                    p = Convert.ToInt16(txtPNum.Text.Trim());
                 }
 
                 string extCmd = "window.showModalDialog('EditMoldProName.aspx?pno=" + p.ToString() + "',window,'dialogTop=100px;dialogLeft=300px;dialogWidth=300px;dialogHeight=300px;');";
@@ -625,7 +625,7 @@ namespace MMS
             }
             else
             {
-                Session["pno"] = txtPNum.Text.ToString().Trim();
+                Session["pno"] = txtPNum.Text.Trim();
                 Session["pStruct"] = null;
             }
         }

@@ -366,7 +366,7 @@ namespace MMS
             try
             {
                 cb.Attributes.Add("onclick", "ChangeGet(" + cb.ClientID + ")");
-                string mno = ((Button)(e.Row.FindControl("btnModify"))).CommandArgument.ToString();
+                string mno = ((Button)(e.Row.FindControl("btnModify"))).CommandArgument;
                 // The mold number from the Modify button is URL-encoded into the dialog URL.
                 string url = "window.showModalDialog('SingleMoldInfo.aspx?Mno=" + HttpUtility.UrlEncode(mno).Replace("'", "%27") + "',window,'dialogTop=100px;dialogLeft=300px;dialogWidth=950px;dialogHeight=800px;');";
                 e.Row.Attributes.Add("ondblclick", "javascript:" + url);
@@ -385,13 +385,13 @@ namespace MMS
             string sStatusName = "";
             // Throws NullReferenceException when given a null code; blank or whitespace codes
             // yield "".
-            if (iStatusCode.ToString().Trim().Length < 1) return "";
+            if (iStatusCode.Trim().Length < 1) return "";
 
             Dictionary<string, string> statusDic = StatusTable;
             if (statusDic.Count > 0)
             {
-                if (statusDic.ContainsKey(iStatusCode.ToString().Trim()))
-                    sStatusName = statusDic[iStatusCode.ToString().Trim()];
+                if (statusDic.ContainsKey(iStatusCode.Trim()))
+                    sStatusName = statusDic[iStatusCode.Trim()];
             }
             return sStatusName;
         }

@@ -323,14 +323,14 @@ namespace MMS
                 {
                     compname = this.ddlCompName.SelectedValue;
                 }
-                laserCode = this.TextLaserCode.Text.ToString();
+                laserCode = this.TextLaserCode.Text;
                 if (this.ddlStatus.SelectedValue.Equals("ALL"))
                 {
                     status = "";
                 }
                 else
                 {
-                    status = this.ddlStatus.SelectedValue.ToString();
+                    status = this.ddlStatus.SelectedValue;
                 }
                 // The product, version and part name filters are passed from the controls' Text
                 // here; only status comes from the variables set above. A laser code of exactly
@@ -415,16 +415,16 @@ namespace MMS
         public string getCompStatus(string iStatusCode)
         {
             string rStatus = "";
-            if (iStatusCode.ToString().Trim().Length < 1)
+            if (iStatusCode.Trim().Length < 1)
             {
                 return "";
             }
             Dictionary<string, string> statusDic = StatusTable;
             if (statusDic.Count > 0)
             {
-                if (statusDic.ContainsKey(iStatusCode.ToString().Trim()))
+                if (statusDic.ContainsKey(iStatusCode.Trim()))
                 {
-                    rStatus = statusDic[iStatusCode.ToString().Trim()];
+                    rStatus = statusDic[iStatusCode.Trim()];
                 }
             }
             return rStatus;

@@ -97,7 +97,7 @@ namespace MMS
             {
                 //编辑
                 MasterFunctionControlBarMMS.FunctionTitleText = "编辑模具资料";
-                BindEditInfo(hfMoldCode.Value.ToString());
+                BindEditInfo(hfMoldCode.Value);
 
                 // Model, version, type, lens count and cavity count identify the mold, so they
                 // stay locked while editing.
@@ -152,7 +152,7 @@ namespace MMS
         {
             MoldBasisInfo oMoldBasisInfo = new MoldBasisInfo();
             // An empty hidden field means a new mold, so Moldcode is left unset.
-            if (this.hfMoldCode.Value.ToString().Length > 0)
+            if (this.hfMoldCode.Value.Length > 0)
             {
                 oMoldBasisInfo.Moldcode = hfMoldCode.Value;
             }
@@ -223,7 +223,7 @@ namespace MMS
         public string getCompStatus(string iStatusCode)
         {
             string sCompStatus = "";
-            if (iStatusCode.ToString().Trim().Length < 1) return "";
+            if (iStatusCode.Trim().Length < 1) return "";
             // The table loads only when the cache is empty, so the first caller fills it for
             // everyone.
             if (StatusTable.Count < 1)
@@ -234,9 +234,9 @@ namespace MMS
             Dictionary<string, string> statusDic = StatusTable;
             if (statusDic.Count > 0)
             {
-                if (statusDic.ContainsKey(iStatusCode.ToString().Trim()))
+                if (statusDic.ContainsKey(iStatusCode.Trim()))
                 {
-                    sCompStatus = statusDic[iStatusCode.ToString().Trim()];
+                    sCompStatus = statusDic[iStatusCode.Trim()];
                 }
             }
             return sCompStatus;
@@ -346,7 +346,7 @@ namespace MMS
                 // "ALL" means no status filter and is sent as an empty string.
                 if (!this.ddlStatus.SelectedValue.Equals("ALL"))
                 {
-                    sStatusValue = ddlStatus.SelectedValue.ToString();
+                    sStatusValue = ddlStatus.SelectedValue;
                 }
                 dt = CompBasisBLL.QueryCompList((txtModelNo.Text == "ALL") ? "" : txtModelNo.Text
                                             , (txtMoldVer.Text == "ALL") ? "" : txtMoldVer.Text

@@ -370,7 +370,7 @@ namespace SelteRia.UserControl
             ImageButton btndirection = (ImageButton)sender;
             // Expected values are first, previous, next and last. Any other value leaves the index
             // unchanged.
-            string direction = btndirection.CommandArgument.ToString();
+            string direction = btndirection.CommandArgument;
 
             switch (direction)
             {
