@@ -61,7 +61,7 @@ namespace MMS
 
                     // The key is held in a hidden field so InitControl and later postbacks can
                     // read it.
-                    hfSeqCode.Value = Convert.ToString(Request.QueryString["SysNo"]);
+                    hfSeqCode.Value = Request.QueryString["SysNo"];
                 }
                 else
                 {

@@ -223,7 +223,7 @@ namespace MMS
                 {
                     if (!chkList.ContainsKey(i))
                     {
-                        chkList.Add(i, Convert.ToString(chkHidden.Value));
+                        chkList.Add(i, chkHidden.Value);
                     }
                 }
             }
@@ -238,7 +238,7 @@ namespace MMS
                 CheckBox chk = this.gvCompsList.Rows[i].FindControl("ckSelect") as CheckBox;
                 HiddenField chkHidden = this.gvCompsList.Rows[i].FindControl("hfckSelect") as HiddenField;
                 if (chk.Checked)
-                    chkList.Add(Convert.ToString(chkHidden.Value));
+                    chkList.Add(chkHidden.Value);
             }
             return chkList;
         }

@@ -49,7 +49,7 @@ namespace MMS
                 //工模号码
                 if (Request.QueryString["pno"] != null)
                 {
-                    string str_pno = Convert.ToString(Request.QueryString["pno"]);
+                    string str_pno = Request.QueryString["pno"];
                     //检查输入
                     if (PageBase.IsNumber(str_pno.Trim()))
                     {

@@ -183,7 +183,7 @@ namespace MMS
                 {
                     if (!dic.ContainsKey(i))
                     {
-                        dic.Add(i, Convert.ToString(hfck.Value));
+                        dic.Add(i, hfck.Value);
                     }
                 }
             }
@@ -197,7 +197,7 @@ namespace MMS
             {
                 CheckBox cBox = this.gvDisCompsList.Rows[i].FindControl("ckSelect") as CheckBox;
                 HiddenField hfck = this.gvDisCompsList.Rows[i].FindControl("hfckSelect") as HiddenField;
-                if (cBox.Checked) li.Add(Convert.ToString(hfck.Value));
+                if (cBox.Checked) li.Add(hfck.Value);
             }
             return li;
         }

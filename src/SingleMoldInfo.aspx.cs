@@ -51,7 +51,7 @@ namespace MMS
                     // fetches the edit page again rather than showing a cached copy.
                     Response.Expires = -1;
                     Mode = "Edit";
-                    hfMoldCode.Value = Convert.ToString(Request.QueryString["Mno"]);
+                    hfMoldCode.Value = Request.QueryString["Mno"];
                 }
                 else//新建
                 {
