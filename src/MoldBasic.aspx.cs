@@ -76,8 +76,8 @@ namespace MMS
             {
                 // The key must exist in AppSettings, otherwise ToString throws. When it is "True",
                 // product names per lens are not edited on this page, so the button is hidden.
-                string Alc = System.Configuration.ConfigurationManager.AppSettings["ProductNameSetting"].ToString();
-                if (Alc.Equals("True")) {
+                string productNameSetting = System.Configuration.ConfigurationManager.AppSettings["ProductNameSetting"].ToString();
+                if (productNameSetting.Equals("True")) {
                 BtnOpenProductName.Visible = false;
                 }
 
@@ -168,8 +168,8 @@ namespace MMS
                     txtMold.Text = dt.Rows[0]["MoldVer"].ToString();
                     txtCaveNum.Text = dt.Rows[0]["MoldCavs"].ToString();
                     rbMoldType.SelectedValue ="LENS";
-                    string Alc = System.Configuration.ConfigurationManager.AppSettings["ProductNameSetting"].ToString();
-                    if (Alc.Equals("True"))
+                    string productNameSetting = System.Configuration.ConfigurationManager.AppSettings["ProductNameSetting"].ToString();
+                    if (productNameSetting.Equals("True"))
                     {
                         BtnOpenProductName.Visible = false;
                     }
@@ -340,13 +340,13 @@ namespace MMS
             // single-row path below.
             if (IsNumber(txtPNum.Text.Trim()))
             {
-                string Alc = System.Configuration.ConfigurationManager.AppSettings["ProductNameSetting"].ToString();
-                if (Alc.Equals("True"))
+                string productNameSetting = System.Configuration.ConfigurationManager.AppSettings["ProductNameSetting"].ToString();
+                if (productNameSetting.Equals("True"))
                 {
                 }
                 else
                 {
-                    bool fes = false;
+                    bool bSaved = false;
                     // A null ProdDic is replaced by an empty one, so nothing is saved. Entries
                     // with an empty product name are skipped.
                     foreach (KeyValuePair<string, string> kvp in s.ProdDic ?? new Dictionary<string, string>())
@@ -358,14 +358,14 @@ namespace MMS
                             // get inserted after a duplicate check.
                             if (base.CutstringBefore(kvp.Key).Trim().Length > 0)
                             {
-                                string sst = base.CutstringBefore(kvp.Key).Trim();
+                                string sMoldCode = base.CutstringBefore(kvp.Key).Trim();
                                 // mo is reused across iterations, so category, product name and
                                 // mold code are overwritten for each entry.
                                 mo.Moldcategory = base.CutstringEnd(kvp.Key).Trim();
                                 mo.ProductName = kvp.Value;
-                                mo.Moldcode = sst;
-                                bool ddd = MoldBasisBLL.UpdateSingleMoldInfo(mo);
-                                if(ddd)
+                                mo.Moldcode = sMoldCode;
+                                bool bUpdated = MoldBasisBLL.UpdateSingleMoldInfo(mo);
+                                if(bUpdated)
                                 {
                                     lblMsg.Text = "机种模具资料更新成功！";
                                 }
@@ -378,17 +378,17 @@ namespace MMS
                             {
                                 mo.Moldcategory = base.CutstringEnd(kvp.Key).Trim();
                                 mo.ProductName = kvp.Value;
-                                DataTable dtQuary = MoldBasisBLL.QueryMoldInfo(mo);
-                                if(dtQuary!=null && dtQuary.Rows.Count > 0)
+                                DataTable dtQuery = MoldBasisBLL.QueryMoldInfo(mo);
+                                if(dtQuery!=null && dtQuery.Rows.Count > 0)
                                 {
                                     lblMsg.Text = "机种模具资料已重复存在！";
-                                    fes = false;
+                                    bSaved = false;
                                 }
                                 else
                                 {
                                     string MoldCat = base.CutstringEnd(kvp.Key).Trim();
-                                    bool A1 = MoldBasisBLL.InsertOneMoldBasis(mo, int.Parse(MoldCat), kvp.Value);
-                                    fes = A1;
+                                    bool bInserted = MoldBasisBLL.InsertOneMoldBasis(mo, int.Parse(MoldCat), kvp.Value);
+                                    bSaved = bInserted;
                                     lblMsg.Text = "机种模具资料新增成功！";
                                     // CleanAll clears the session struct, but this loop keeps
                                     // working on its local reference s.
@@ -404,15 +404,15 @@ namespace MMS
                 mo.ProductName = "";
                 // With an empty product name, this looks for an existing row and updates it when
                 // there is one.
-                DataTable dtQuary = MoldBasisBLL.QueryMoldInfo(mo); //模具表
-                if (dtQuary != null && dtQuary.Rows.Count > 0)
+                DataTable dtQuery = MoldBasisBLL.QueryMoldInfo(mo); //模具表
+                if (dtQuery != null && dtQuery.Rows.Count > 0)
                 {
                     lblMsg.Text = MoldBasisBLL.UpdateSingleMoldInfo(mo) ? "资料更新成功" : "资料更新失败";
                 }
                 else
                 {
-                        bool A3 = MoldBasisBLL.InsertOneMoldBasis(mo, 0, mo.ProductName);
-                        if (A3)
+                        bool bInserted = MoldBasisBLL.InsertOneMoldBasis(mo, 0, mo.ProductName);
+                        if (bInserted)
                         {
                             lblMsg.Text = "机种模具资料新增成功！";
                             CleanAll();
