@@ -295,8 +295,8 @@ namespace MMS
 
             //從下一頁開始要重新利用rowFilter(之前所設的rowFilter會消失)
             //需要重新設定rowFilter OR 重新抓取Table(因為原本抓的值會消失)
-            DataTable _dtSortReselt = QueryLikeCondition(source.Copy(), rowFilter, ucPaging.PageIndex, ucPaging.PageSize, ref TotalRecordCount);
-            if (_dtSortReselt == null)
+            DataTable _dtSortResult = QueryLikeCondition(source.Copy(), rowFilter, ucPaging.PageIndex, ucPaging.PageSize, ref TotalRecordCount);
+            if (_dtSortResult == null)
             {
                 this.ucPaging.BindUI(this.gvCompsList.ID, source, 0, 0, 0);
             }
@@ -308,7 +308,7 @@ namespace MMS
 
                 this.ucPaging.BindUI(this.gvCompsList.ID, source, ucPaging.PageIndex, this.TotalRecordCount, this.TotalPageCount);
 
-                this.gvCompsList.DataSource = _dtSortReselt;
+                this.gvCompsList.DataSource = _dtSortResult;
                 this.gvCompsList.DataBind();
             }
         }
@@ -421,8 +421,8 @@ namespace MMS
 
             //從下一頁開始要重新利用rowFilter(之前所設的rowFilter會消失)
             //需要重新設定rowFilter OR 重新抓取Table(因為原本抓的值會消失)
-            DataTable _dtSortReselt = QueryLikeCondition(source.Copy(), rowFilter, ucPaging.PageIndex, ucPaging.PageSize, ref TotalRecordCount);
-            if (_dtSortReselt == null)
+            DataTable _dtSortResult = QueryLikeCondition(source.Copy(), rowFilter, ucPaging.PageIndex, ucPaging.PageSize, ref TotalRecordCount);
+            if (_dtSortResult == null)
             {
                 this.ucPaging.BindUI(this.gvCompsList.ID, result, 0, 0, 0);
             }
@@ -432,7 +432,7 @@ namespace MMS
 
                 this.ucPaging.BindUI(this.gvCompsList.ID, result, ucPaging.PageIndex, this.TotalRecordCount, this.TotalPageCount);
 
-                this.gvCompsList.DataSource = _dtSortReselt;
+                this.gvCompsList.DataSource = _dtSortResult;
                 this.gvCompsList.DataBind();
             }
         }
@@ -522,15 +522,15 @@ namespace MMS
             var linqStatusTable = table.AsEnumerable().Select(tbStatusTable => tbStatusTable.Field<string>("CODENAME"));
 
             //存取dictionary
-            int s = 0;
-            foreach (var chi in linqStatusTable)
+            int i = 0;
+            foreach (var codeName in linqStatusTable)
             {
-                string code = table.Rows[s]["CODE"].ToString().Trim();
+                string code = table.Rows[i]["CODE"].ToString().Trim();
                 if (!statusDic.ContainsKey(code))
                 {
-                    statusDic.Add(code, chi);
+                    statusDic.Add(code, codeName);
                 }
-                s++;
+                i++;
             }
             StatusTable = statusDic;
         }

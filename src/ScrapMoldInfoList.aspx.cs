@@ -440,12 +440,12 @@ namespace MMS
             Dictionary<string, string> statusDic = new Dictionary<string, string>();
             var tbStatusTable = from sName in table.AsEnumerable() select sName.Field<string>("CODENAME");
             int i = 0;
-            foreach (string iStatusName in tbStatusTable)
+            foreach (string sStatusName in tbStatusTable)
             {
                 string code = table.Rows[i]["CODE"].ToString().Trim();
                 if (!statusDic.ContainsKey(code))
                 {
-                    statusDic.Add(code, iStatusName);
+                    statusDic.Add(code, sStatusName);
                 }
                 i++;
             }

@@ -23,14 +23,14 @@ namespace MMS
             // Request path and the full exception text are joined with no separator after the
             // "Url" prefix.
             strerr = string.Format("Url{0}{1}", Request.Path, Server.GetLastError().ToString());
-            string lgfd = "C:\\\\TemplateLog";
-            if (!System.IO.Directory.Exists(lgfd))
+            string logFolder = "C:\\\\TemplateLog";
+            if (!System.IO.Directory.Exists(logFolder))
             {
-                System.IO.Directory.CreateDirectory(lgfd);
+                System.IO.Directory.CreateDirectory(logFolder);
             }
             // One log file per day, named from the server's local date, e.g. Log20240131.log under
             // the folder above.
-            string logFile = lgfd + "\\Log" + System.DateTime.Now.ToString("yyyyMMdd") + ".log";
+            string logFile = logFolder + "\\Log" + System.DateTime.Now.ToString("yyyyMMdd") + ".log";
             FileInfo fileInfo = new FileInfo(logFile);
             // Append mode creates the file if absent; FileShare.Read lets others read it while it
             // is open, but a second writer at the same moment gets an IOException.
