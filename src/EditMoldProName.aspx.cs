@@ -116,7 +116,7 @@ namespace MMS
                             // The key is cut down to the cavity index that names the text box; a
                             // key with no matching box throws and the catch below stops the
                             // remaining entries.
-                            string id1 = CutstringEnd(kvp.Key.ToString().Trim());
+                            string id1 = CutstringEnd(kvp.Key.Trim());
                             string txt_id = "txt_Lens" + id1;
                             Control c = FindControl(txt_id);
                             Type ctrType = c.GetType();
@@ -205,7 +205,7 @@ namespace MMS
                     {
                         string index = CutstringEnd(kvp.Key);
 
-                        string txt_id = "txt_Lens" + index.ToString();
+                        string txt_id = "txt_Lens" + index;
                         Control c = FindControl(txt_id);
                         Type ctrType = c.GetType();
                         PropertyInfo ppt0 = ctrType.GetProperty("Text");
