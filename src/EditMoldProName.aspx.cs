@@ -200,7 +200,7 @@ namespace MMS
                 {
                     // A new dictionary is built so values are read from the text boxes and keyed
                     // as before; a duplicate key keeps the first value.
-                    Dictionary<string, string> dt = new Dictionary<string, string>();
+                    Dictionary<string, string> prodDic = new Dictionary<string, string>();
                     foreach (KeyValuePair<string, string> kvp in s.ProdDic)
                     {
                         string index = CutstringEnd(kvp.Key);
@@ -216,14 +216,14 @@ namespace MMS
                             // from ViewState, so locked entries keep their shown text.
                             ln = ppt0.GetValue(c, null).ToString();
                         }
-                        if (!dt.ContainsKey(kvp.Key))
+                        if (!prodDic.ContainsKey(kvp.Key))
                         {
-                            dt.Add(kvp.Key, ln);
+                            prodDic.Add(kvp.Key, ln);
                         }
 
                     }
                     // On any exception in the loop the old dictionary is kept unchanged.
-                    s.ProdDic = dt;
+                    s.ProdDic = prodDic;
                 }
             }
             catch
