@@ -245,9 +245,9 @@ namespace MMS
             // Returns with the list cleared, so it is empty rather than left holding an old
             // version's categories.
             if (ddlMold.SelectedValue == "" || ddlProduct.SelectedValue == "") return;
-            DataTable dtM = BasicBLL.QueryMoldCategoryByProductAndMold(ddlProduct.SelectedValue, ddlMold.SelectedValue);
+            DataTable dtC = BasicBLL.QueryMoldCategoryByProductAndMold(ddlProduct.SelectedValue, ddlMold.SelectedValue);
             ddlFanNo.Items.Clear();
-            ddlFanNo.DataSource = dtM;
+            ddlFanNo.DataSource = dtC;
             ddlFanNo.DataTextField = "MOLDCATEGORY";
             ddlFanNo.DataValueField = "MOLDCATEGORY";
             ddlFanNo.DataBind();
