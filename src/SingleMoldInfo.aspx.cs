@@ -574,7 +574,7 @@ namespace MMS
                 }
                 // Text boxes and dropdowns are looked up by template ID in every data row, so each
                 // row must contain all of them.
-                for (int k = Convert.ToInt32(gvname.Rows.Count), y = 0; y < k; y++)
+                for (int k = gvname.Rows.Count, y = 0; y < k; y++)
                 {
                     ((TextBox)gvname.Rows[y].FindControl("txtLaserCode")).Enabled = btnenable;
                     ((TextBox)gvname.Rows[y].FindControl("txtMoldDrawVer")).Enabled = !btnc;
