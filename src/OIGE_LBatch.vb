@@ -22,7 +22,7 @@ Public Class OIGE_LBatch : Inherits BaseForm
                     End If
                 Case SAPbouiCOM.BoEventTypes.et_CLICK
                     If pVal.ItemUID = "Select" And pVal.BeforeAction = False Then
-                        Dim fordm As SAPbouiCOM.Form
+                        Dim oBaseForm As SAPbouiCOM.Form
                         Dim Mat As SAPbouiCOM.Matrix
                         Dim strsql1 As String = ""
                         Dim Sumqty As Double = 0
@@ -52,8 +52,8 @@ Public Class OIGE_LBatch : Inherits BaseForm
                                 End If
                             End If
                         Next
-                        fordm = GlobalObject.SboApplication.Forms.Item(GlobalObject.Module_FormModuleHas(pVal.FormUID))
-                        Mat = fordm.Items.Item("Mat1").Specific
+                        oBaseForm = GlobalObject.SboApplication.Forms.Item(GlobalObject.Module_FormModuleHas(pVal.FormUID))
+                        Mat = oBaseForm.Items.Item("Mat1").Specific
                         ' The total over all rows must not exceed the line quantity. This is also
                         ' checked before any table change.
                         If Sumqty > oForm.Items.Item("Quantity").Specific.string Then
@@ -72,19 +72,19 @@ Public Class OIGE_LBatch : Inherits BaseForm
                         ' Old choices for this document line are deleted before the new ones are
                         ' inserted, so saving again replaces them. If no row is above zero, the
                         ' line ends up with no batches.
-                        Dim ds As String = " delete [SJ_BatchSelect] where DocType='SJ_OIGE' and DocEntry = '" & SqlText(oForm.Items.Item("DocEntry").Specific.string) & "' 
+                        Dim strDelete As String = " delete [SJ_BatchSelect] where DocType='SJ_OIGE' and DocEntry = '" & SqlText(oForm.Items.Item("DocEntry").Specific.string) & "' 
                                                 and LineId =  '" & SqlText(oForm.Items.Item("LineId").Specific.string) & "' "
-                        PublicClass.PublicFun.Get_DataRow(ds, GlobalObject.Connection, "")
+                        PublicClass.PublicFun.Get_DataRow(strDelete, GlobalObject.Connection, "")
                         If strsql1 <> "" Then
                             PublicClass.PublicFun.Get_DataRow(strsql1, GlobalObject.Connection, "")
                         End If
                         oForm.Close()
-                        fordm.Freeze(True)
-                        fordm.Mode = SAPbouiCOM.BoFormMode.fm_UPDATE_MODE
+                        oBaseForm.Freeze(True)
+                        oBaseForm.Mode = SAPbouiCOM.BoFormMode.fm_UPDATE_MODE
                         ' Clicking item 1 in update mode saves the parent with the new FPQty.
-                        fordm.Items.Item("1").Click(SAPbouiCOM.BoCellClickType.ct_Regular)
+                        oBaseForm.Items.Item("1").Click(SAPbouiCOM.BoCellClickType.ct_Regular)
                         Mat.SelectRow(GlobalObject.IsSelectRow, True, True)
-                        fordm.Freeze(False)
+                        oBaseForm.Freeze(False)
                     End If
                 Case SAPbouiCOM.BoEventTypes.et_FORM_CLOSE
 

@@ -70,9 +70,9 @@ Public Class PROM_LBatch : Inherits BaseForm
                         End Try
                         ' The delete must run before the inserts, so the saved set replaces the
                         ' earlier selection instead of adding to it.
-                        Dim sql4 As String = " delete [SJ_BatchSelect] where DocType='SJ_PROM' and DocEntry = '" & SqlText(oForm.Items.Item("DocEntry").Specific.string) & "' 
+                        Dim deleteSql As String = " delete [SJ_BatchSelect] where DocType='SJ_PROM' and DocEntry = '" & SqlText(oForm.Items.Item("DocEntry").Specific.string) & "' 
                                                 and LineId =  '" & SqlText(oForm.Items.Item("LineId").Specific.string) & "' "
-                        PublicClass.PublicFun.Get_DataRow(sql4, Connection, "")
+                        PublicClass.PublicFun.Get_DataRow(deleteSql, Connection, "")
                         PublicClass.PublicFun.Get_DataRow(BatchSql, Connection, "")
                         oForm.Close()
                         oForm1.Freeze(True)

@@ -30,7 +30,7 @@ Public Class PROR_LBatch : Inherits BaseForm
                     End If
                 Case SAPbouiCOM.BoEventTypes.et_CLICK
                     If pVal.ItemUID = "Select" And pVal.BeforeAction = False Then
-                        Dim oFormpor As SAPbouiCOM.Form
+                        Dim oBaseForm As SAPbouiCOM.Form
                         Dim sSql As String = ""
                         Dim Qty As Double = 0
                         oGrid = oForm.Items.Item("Grid").Specific
@@ -65,8 +65,8 @@ Public Class PROR_LBatch : Inherits BaseForm
                         Next
                         ' The parent is fetched before the Close call, because closing this form
                         ' removes the mapping it is looked up by.
-                        oFormpor = SboApplication.Forms.Item(Module_FormModuleHas(pVal.FormUID))
-                        Dim otemp As SAPbouiCOM.Matrix = oFormpor.Items.Item("Mat").Specific
+                        oBaseForm = SboApplication.Forms.Item(Module_FormModuleHas(pVal.FormUID))
+                        Dim oBaseMatrix As SAPbouiCOM.Matrix = oBaseForm.Items.Item("Mat").Specific
                         '判断分配的数量不能大于给数量
                         If Qty > oForm.Items.Item("Quantity").Specific.string Then
                             SboApplication.MessageBox("分配累计数量超出生产退料数量")
@@ -75,7 +75,7 @@ Public Class PROR_LBatch : Inherits BaseForm
                             Try
                                 ' The allocated total goes into FPQty on the parent row
                                 ' IsSelectRow.
-                                otemp.Columns.Item("FPQty").Cells.Item(IsSelectRow).Specific.string = Qty
+                                oBaseMatrix.Columns.Item("FPQty").Cells.Item(IsSelectRow).Specific.string = Qty
                             Catch ex As Exception
                             End Try
                         End If
@@ -93,11 +93,11 @@ Public Class PROR_LBatch : Inherits BaseForm
                         oForm.Close()
                         ' The parent is put in update mode and button "1" is clicked so the new
                         ' total is saved; the freeze limits redraws.
-                        oFormpor.Freeze(True)
-                        oFormpor.Mode = SAPbouiCOM.BoFormMode.fm_UPDATE_MODE
-                        oFormpor.Items.Item("1").Click(SAPbouiCOM.BoCellClickType.ct_Regular)
-                        otemp.SelectRow(IsSelectRow, True, True)
-                        oFormpor.Freeze(False)
+                        oBaseForm.Freeze(True)
+                        oBaseForm.Mode = SAPbouiCOM.BoFormMode.fm_UPDATE_MODE
+                        oBaseForm.Items.Item("1").Click(SAPbouiCOM.BoCellClickType.ct_Regular)
+                        oBaseMatrix.SelectRow(IsSelectRow, True, True)
+                        oBaseForm.Freeze(False)
                     End If
                 Case SAPbouiCOM.BoEventTypes.et_FORM_CLOSE
                     ' Both dictionary entries are removed before the form closes, so the
