@@ -16,8 +16,8 @@ Public Class CALRAVEX_REPY1
                         Dim str As String = "("
                         Dim oGrid As SAPbouiCOM.Grid
                         oGrid = oForm.Items.Item("Grid").Specific
-                        Dim ooData As SAPbouiCOM.SelectedRows = oGrid.Rows.SelectedRows
-                        If ooData.Count > 0 Then
+                        Dim oSelectedRows As SAPbouiCOM.SelectedRows = oGrid.Rows.SelectedRows
+                        If oSelectedRows.Count > 0 Then
                             ' The unit price lookup filters on this item group. Without it, no
                             ' line could get a price, so loading stops before anything is changed.
                             If Trim(MMS_INIT.OutsItemGrpCod) = "" Then
@@ -26,8 +26,8 @@ Public Class CALRAVEX_REPY1
                                 Exit Sub
                             End If
                             Dim i As Integer = 0
-                            For i = 0 To ooData.Count - 1
-                                str = str & "'" & oGrid.DataTable.GetValue("收货单号", oGrid.GetDataTableRowIndex(ooData.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder))) & "*" & oGrid.DataTable.GetValue("收货单行", oGrid.GetDataTableRowIndex(ooData.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder))) & "',"
+                            For i = 0 To oSelectedRows.Count - 1
+                                str = str & "'" & oGrid.DataTable.GetValue("收货单号", oGrid.GetDataTableRowIndex(oSelectedRows.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder))) & "*" & oGrid.DataTable.GetValue("收货单行", oGrid.GetDataTableRowIndex(oSelectedRows.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder))) & "',"
                             Next
                             ' The empty literal closes the list after the trailing comma, giving a
                             ' list such as ('15*2','16*0','').
@@ -58,24 +58,24 @@ Public Class CALRAVEX_REPY1
                             Dim Mat1 As SAPbouiCOM.Matrix = NewForm.Items.Item("Mat").Specific
                             i = 0
                             Dim TotalLine As Double = 0
-                            Dim oDBdatasorce1 As SAPbouiCOM.DBDataSource = NewForm.DataSources.DBDataSources.Item("@SJ_MMSOUDP1")
-                            Dim oDBdatasorce As SAPbouiCOM.DBDataSource = NewForm.DataSources.DBDataSources.Item("@SJ_MMSOUDP")
+                            Dim oDBDataSource1 As SAPbouiCOM.DBDataSource = NewForm.DataSources.DBDataSources.Item("@SJ_MMSOUDP1")
+                            Dim oDBDataSource As SAPbouiCOM.DBDataSource = NewForm.DataSources.DBDataSources.Item("@SJ_MMSOUDP")
                             ' Existing lines are dropped, so the selection replaces the document's
                             ' lines rather than adding to them.
-                            oDBdatasorce1.Clear()
+                            oDBDataSource1.Clear()
                             Try
                                 If Rs.Length > 0 Then
                                     For i = 0 To Rs.Length - 1
-                                        oDBdatasorce1.InsertRecord(i)
+                                        oDBDataSource1.InsertRecord(i)
                                         ' After inserting into the cleared source in order, Size -
                                         ' 1 is the record just inserted.
-                                        oDBdatasorce1.SetValue("U_ProRDoc", oDBdatasorce1.Size - 1, Rs(i).Item("生产收货"))
-                                        oDBdatasorce1.SetValue("U_ProRLine", oDBdatasorce1.Size - 1, Rs(i).Item("生产收货行"))
-                                        oDBdatasorce1.SetValue("U_OWORNO", oDBdatasorce1.Size - 1, Rs(i).Item("生产订单"))
-                                        oDBdatasorce1.SetValue("U_ItemCode", oDBdatasorce1.Size - 1, Rs(i).Item("物料编码"))
-                                        oDBdatasorce1.SetValue("U_ItemName", oDBdatasorce1.Size - 1, Rs(i).Item("物料描述"))
-                                        oDBdatasorce1.SetValue("U_Weight", oDBdatasorce1.Size - 1, Rs(i).Item("重量"))
-                                        oDBdatasorce1.SetValue("U_Acreage", oDBdatasorce1.Size - 1, Rs(i).Item("表面积"))
+                                        oDBDataSource1.SetValue("U_ProRDoc", oDBDataSource1.Size - 1, Rs(i).Item("生产收货"))
+                                        oDBDataSource1.SetValue("U_ProRLine", oDBDataSource1.Size - 1, Rs(i).Item("生产收货行"))
+                                        oDBDataSource1.SetValue("U_OWORNO", oDBDataSource1.Size - 1, Rs(i).Item("生产订单"))
+                                        oDBDataSource1.SetValue("U_ItemCode", oDBDataSource1.Size - 1, Rs(i).Item("物料编码"))
+                                        oDBDataSource1.SetValue("U_ItemName", oDBDataSource1.Size - 1, Rs(i).Item("物料描述"))
+                                        oDBDataSource1.SetValue("U_Weight", oDBDataSource1.Size - 1, Rs(i).Item("重量"))
+                                        oDBDataSource1.SetValue("U_Acreage", oDBDataSource1.Size - 1, Rs(i).Item("表面积"))
                                         ' Unit price is the component's planned quantity per unit
                                         ' of the order times its average price. For example, an
                                         ' order planned for 100 with a component planned for 50 at
@@ -90,33 +90,33 @@ Public Class CALRAVEX_REPY1
                                         RecordSet = PublicClass.PublicFun.Get_DataRow(Str_SQL, Connection, "")
                                         If RecordSet.Length > 0 Then
 
-                                            oDBdatasorce1.SetValue("U_PriceBefDi", oDBdatasorce1.Size - 1, RecordSet(0).Item("U_Price"))
+                                            oDBDataSource1.SetValue("U_PriceBefDi", oDBDataSource1.Size - 1, RecordSet(0).Item("U_Price"))
                                             ' Line total is the unit price times this receipt's
                                             ' quantity, for example 2 × 30 = 60.
-                                            oDBdatasorce1.SetValue("U_LineTotal", oDBdatasorce1.Size - 1, RecordSet(0).Item("U_Price") * Rs(i).Item("本次收货数量"))
+                                            oDBDataSource1.SetValue("U_LineTotal", oDBDataSource1.Size - 1, RecordSet(0).Item("U_Price") * Rs(i).Item("本次收货数量"))
                                         Else
                                             ' An order with no component in the cost group gets a
                                             ' price of 0.
-                                            oDBdatasorce1.SetValue("U_PriceBefDi", oDBdatasorce1.Size - 1, 0)
+                                            oDBDataSource1.SetValue("U_PriceBefDi", oDBDataSource1.Size - 1, 0)
                                         End If
-                                        oDBdatasorce1.SetValue("U_AffiType", oDBdatasorce1.Size - 1, Rs(i).Item("表面处理方式"))
-                                        oDBdatasorce1.SetValue("U_OUFBQty", oDBdatasorce1.Size - 1, Rs(i).Item("本次收货数量"))
+                                        oDBDataSource1.SetValue("U_AffiType", oDBDataSource1.Size - 1, Rs(i).Item("表面处理方式"))
+                                        oDBDataSource1.SetValue("U_OUFBQty", oDBDataSource1.Size - 1, Rs(i).Item("本次收货数量"))
                                         ' The checked and good quantities start out equal to the
                                         ' received quantity.
-                                        oDBdatasorce1.SetValue("U_CheckQty", oDBdatasorce1.Size - 1, Rs(i).Item("本次收货数量"))
-                                        oDBdatasorce1.SetValue("U_GoodQty", oDBdatasorce1.Size - 1, Rs(i).Item("本次收货数量"))
-                                        oDBdatasorce1.SetValue("U_FaiQty", oDBdatasorce1.Size - 1, Rs(i).Item("本次收货数量") - Rs(i).Item("本次收货数量"))
+                                        oDBDataSource1.SetValue("U_CheckQty", oDBDataSource1.Size - 1, Rs(i).Item("本次收货数量"))
+                                        oDBDataSource1.SetValue("U_GoodQty", oDBDataSource1.Size - 1, Rs(i).Item("本次收货数量"))
+                                        oDBDataSource1.SetValue("U_FaiQty", oDBDataSource1.Size - 1, Rs(i).Item("本次收货数量") - Rs(i).Item("本次收货数量"))
                                     Next
                                     ' Totals are summed only after every line is set, and VisOrder
                                     ' is numbered from 1.
-                                    For i = 0 To oDBdatasorce1.Size - 1
-                                        oDBdatasorce1.SetValue("VisOrder", i, i + 1)
-                                        TotalLine = TotalLine + oDBdatasorce1.GetValue("U_LineTotal", i)
+                                    For i = 0 To oDBDataSource1.Size - 1
+                                        oDBDataSource1.SetValue("VisOrder", i, i + 1)
+                                        TotalLine = TotalLine + oDBDataSource1.GetValue("U_LineTotal", i)
                                     Next
                                     Mat1.LoadFromDataSource()
                                     ' Header values go into row 0 of the document's header source.
-                                    oDBdatasorce.SetValue("U_DocToTal", 0, TotalLine)
-                                    oDBdatasorce.SetValue("U_Remark", 0, "基于 委外收货单.")
+                                    oDBDataSource.SetValue("U_DocToTal", 0, TotalLine)
+                                    oDBDataSource.SetValue("U_Remark", 0, "基于 委外收货单.")
                                 End If
                             Catch ex As Exception
                                 SboApplication.SetStatusBarMessage("数据加载失败! - " + ex.Message, SAPbouiCOM.BoMessageTime.bmt_Short, True)
@@ -126,7 +126,7 @@ Public Class CALRAVEX_REPY1
                             ' The picker closes only after a successful load. On an error, the
                             ' Exit Sub above keeps it open.
                             oForm.Close()
-                        ElseIf ooData.Count = 0 Then
+                        ElseIf oSelectedRows.Count = 0 Then
                             SboApplication.SetStatusBarMessage("请选择数据!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
                             BubbleEvent = False
                             Exit Sub
@@ -141,8 +141,8 @@ Public Class CALRAVEX_REPY1
                         Dim Str_FromDate As String = Trim(oForm.Items.Item("PlFFDate").Specific.String)
                         Dim Str_ToDate As String = Trim(oForm.Items.Item("PlFTDate").Specific.string)
                         Dim NewForm As SAPbouiCOM.Form = SboApplication.Forms.Item(Module_FormModuleHas(pVal.FormUID))
-                        Dim oDBdatasorce As SAPbouiCOM.DBDataSource = NewForm.DataSources.DBDataSources.Item("@SJ_MMSOUDP")
-                        Dim WsType As String = Trim(oDBdatasorce.GetValue("U_OutType", 0))
+                        Dim oDBDataSource As SAPbouiCOM.DBDataSource = NewForm.DataSources.DBDataSources.Item("@SJ_MMSOUDP")
+                        Dim WsType As String = Trim(oDBDataSource.GetValue("U_OutType", 0))
                         If Str_WorkOrder <> "" Then
                             ' An order number of 0 adds no order filter.
                             If Str_WorkOrder <> 0 Then
