@@ -14,7 +14,7 @@ Public Class CHE_SPEB
     ''' Comma-separated "itemUID-message" pairs, e.g. "ItemCode-msg1,CardCode-msg2". When empty, no
     ''' field is checked.
     ''' </summary>
-    Private sIsNullFileds As String = ""     '过滤输入为空的列
+    Private sIsNullFields As String = ""     '过滤输入为空的列
     Private sTable As String = "@SJ_CHESPEB"
 #End Region
 
@@ -53,12 +53,12 @@ Public Class CHE_SPEB
                     ' Runs before a save in Add or Update mode. Required fields are checked first,
                     ' then a blank last line is dropped.
                     If oForm.Mode = BoFormMode.fm_ADD_MODE Or oForm.Mode = BoFormMode.fm_UPDATE_MODE Then
-                        If sIsNullFileds <> "" Then
-                            Dim sFiledsArr() As String = sIsNullFileds.Split(",")
-                            For i As Integer = 0 To sFiledsArr.Length - 1
+                        If sIsNullFields <> "" Then
+                            Dim sFieldsArr() As String = sIsNullFields.Split(",")
+                            For i As Integer = 0 To sFieldsArr.Length - 1
                                 ' Part 0 is the item UID and part 1 the message. Any text after a
                                 ' second '-' is not shown.
-                                Dim sValsArr() As String = sFiledsArr(i).Split("-")
+                                Dim sValsArr() As String = sFieldsArr(i).Split("-")
                                 If oForm.Items.Item(sValsArr(0)).Specific.string = "" Then
                                     Set_StatusBarMessage(SboApplication, SBOLanguage, sValsArr(1), "", BoMessageTime.bmt_Short, False)
                                     ' Setting BubbleEvent to False cancels the save at the first
