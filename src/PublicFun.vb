@@ -424,14 +424,14 @@ Public Module PublicFun
         Select Case Trim(oDBDS.GetValue("U_Status", 0))
             Case "N"
                 Dim sUser As String = Trim(oForm.Items.Item("User").Specific.String)
-                Dim oTemple As DataRow() = Query("select top 1 t1.DocEntry, t1.U_AppName from [@SJ_MMSAPPR] t1 inner join [@SJ_MMSAPPR2] t2 on t1.DocEntry = t2.DocEntry " &
+                Dim oTemplate As DataRow() = Query("select top 1 t1.DocEntry, t1.U_AppName from [@SJ_MMSAPPR] t1 inner join [@SJ_MMSAPPR2] t2 on t1.DocEntry = t2.DocEntry " &
                                                  " where isnull(t1.U_Active,'') = 'Y' and t1.U_FormType = ? and t2.U_AUcode = ?", conn, oForm.TypeEx, sUser)
-                If oTemple.Length = 0 Then
+                If oTemplate.Length = 0 Then
                     SBO_Application.SetStatusBarMessage("当前单据没有有效的审批模板!", SAPbouiCOM.BoMessageTime.bmt_Short, True)
                     Return False
                 End If
                 Dim sAPUser As String = ""
-                Dim sLevel As String = Get_NextAPLevel(oForm, oTemple(0)(0).ToString, "", conn, sAPUser)
+                Dim sLevel As String = Get_NextAPLevel(oForm, oTemplate(0)(0).ToString, "", conn, sAPUser)
                 If sLevel = "" Then
                     SBO_Application.MessageBox("当前单据无法追踪到审批人员，单据可以直接审批!", 1, "确定", "", "")
                     Set_AppButtons(oForm, "Approve2")
@@ -440,7 +440,7 @@ Public Module PublicFun
                 Query("declare @MaxID int select @MaxID = isnull(max(AppDoc),0) + 1 from [SJ_MMSAPPS] " &
                       " insert into [SJ_MMSAPPS](" & APPS_COLS & ") values(@MaxID, getdate(), ?, ?, N'待审批', ?, ?, ?, ?, ?, '', ?, 'N') " &
                       " insert into [SJ_MMSAPPSLOGO](" & APPS_COLS & ") select " & APPS_COLS & " from [SJ_MMSAPPS] where AppDoc = @MaxID",
-                      conn, oForm.TypeEx, sDocNum, sAPUser, sLevel, sUser, oTemple(0)(0), oTemple(0)(1), oForm.Title & "-审批")
+                      conn, oForm.TypeEx, sDocNum, sAPUser, sLevel, sUser, oTemplate(0)(0), oTemplate(0)(1), oForm.Title & "-审批")
                 oDBDS.SetValue("U_APUser", 0, sAPUser)
                 oDBDS.SetValue("U_APLevel", 0, sLevel)
             Case "R"
