@@ -214,7 +214,7 @@ Public Class MMS_PRDC
                         If pVal.ItemUID = "Mat1" And pVal.ColUID = "ChkQty" And pVal.BeforeAction = False Then
                             Dim itmCode, ItmTName, PODoc, POLine, CardCode, CardName, sPath, DocEntry, LineId As String
                             Dim ChkQty As Double
-                            Dim searchMgs As String
+                            Dim searchSql As String
                             Dim oDataTable As SAPbobsCOM.Recordset
                             Dim buttonPressed As Integer
                             Dim Val_1, Val_2, Val_3, Val_4 As String
@@ -238,10 +238,10 @@ Public Class MMS_PRDC
                             ' Batch settings are tied to a document line by U_ChkPDoc holding
                             ' DocEntry and U_ChkPLine holding LineId. An existing setting is
                             ' opened by its DocNum; otherwise a new one is prefilled.
-                            searchMgs = " select DocNum from [@SJ_OWBA]" & _
+                            searchSql = " select DocNum from [@SJ_OWBA]" & _
                                          " where U_ChkPDoc = '" & Replace(DocEntry, "'", "''") & "' and U_ChkPLine = '" & Replace(LineId, "'", "''") & "' "
 
-                            Matrix_Rec = Get_DataRow(searchMgs, Connection, "")
+                            Matrix_Rec = Get_DataRow(searchSql, Connection, "")
                             If Matrix_Rec.Length > 0 Then
                                 Dim FormID As String
                                 Dim DocGuid As String
@@ -305,7 +305,7 @@ Public Class MMS_PRDC
                         If pVal.ItemUID = "Mat1" And (pVal.ColUID = "ItemCode" Or pVal.ColUID = "ItemName") And pVal.BeforeAction = False Then
                             Dim itmCode, itmName, PODoc, POLine, CardCode, CardName, sPath, DocEntry, LineId As String
                             Dim ChkQty As Double
-                            Dim searchMgs As String
+                            Dim searchSql As String
                             Dim oDataTable As SAPbobsCOM.Recordset
                             Dim buttonPressed As Integer
                             Dim Val_1, Val_2, Val_3, Val_4 As String
@@ -326,9 +326,9 @@ Public Class MMS_PRDC
 
                             ' Inspection records use the same DocEntry and LineId pair, so an
                             ' existing record is opened instead of a second one being created.
-                            searchMgs = " select DocNum from [@SJ_PRIR] where  U_ChkPDoc = '" & Replace(DocEntry, "'", "''") & "' and  U_ChkPLine = '" & Replace(LineId, "'", "''") & "' "
+                            searchSql = " select DocNum from [@SJ_PRIR] where  U_ChkPDoc = '" & Replace(DocEntry, "'", "''") & "' and  U_ChkPLine = '" & Replace(LineId, "'", "''") & "' "
 
-                            Matrix_Rec = Get_DataRow(searchMgs, Connection, "")
+                            Matrix_Rec = Get_DataRow(searchSql, Connection, "")
                             If Matrix_Rec.Length > 0 Then
                                 Dim FormID As String
                                 Dim DocGuid As String
@@ -360,7 +360,7 @@ Public Class MMS_PRDC
                                 Call DBS_Head.SetValue("U_ChkQty", 0, ChkQty)
 
                                 '通过送检数量获得抽检数量
-                                searchMgs = "declare @cjQty as numeric(18,6),  " & vbLf & _
+                                searchSql = "declare @cjQty as numeric(18,6),  " & vbLf & _
                                        "		@lower as numeric(18,6), " & vbLf & _
                                        "		@planQty as numeric(18,6)," & vbLf & _
                                        "		@planQty2 as numeric(18,6) " & vbLf & _
@@ -394,7 +394,7 @@ Public Class MMS_PRDC
                                        "	select isnull(@lower,0) " & vbLf & _
                                        "end "
                                 '获取默认抽检数量
-                                Matrix_Rec = Get_DataRow(searchMgs, Connection, "")
+                                Matrix_Rec = Get_DataRow(searchSql, Connection, "")
                                 ' The sampling query above always ends in a single select. The
                                 ' rule whose range has U_From below the sent quantity and U_To at
                                 ' or above it supplies two values: a percentage quantity, U_PRT
@@ -476,7 +476,7 @@ Public Class MMS_PRDC
                                 ' Lines with field type C start with the value 符合 and all others
                                 ' start empty. When no step matches, no rows are selected and the
                                 ' matrix is loaded from the untouched line source.
-                                searchMgs = "IF EXISTS(SELECT TOP 1 1 FROM [@SJ_QC0] WHERE U_ItemCode = '" & Replace(itmCode, "'", "''") & "') " & vbLf & _
+                                searchSql = "IF EXISTS(SELECT TOP 1 1 FROM [@SJ_QC0] WHERE U_ItemCode = '" & Replace(itmCode, "'", "''") & "') " & vbLf & _
                                             "	SELECT	ISNULL(t2.U_DetePro,'') 检验代码," & vbLf & _
                                             "			ISNULL(t2.U_DeteType,'') 检验类别," & vbLf & _
                                             "			ISNULL(t2.U_DeteName,'') 检验内容," & vbLf & _
@@ -516,7 +516,7 @@ Public Class MMS_PRDC
                                             "								AND  ISNULL(T1.U_InspeGrop,'') = (SELECT CAST(ItmsGrpCod as nvarchar(20)) FROM OITM WHERE ItemCode = '" & Replace(itmCode, "'", "''") & "' )  " & vbLf & _
                                             "								AND  ISNULL(T1.U_ItemType,'') <> ''  " & vbLf & _
                                             "								AND  ISNULL(T1.U_InspeGrop,'') <> '' ) "
-                                Matrix_Rec = Get_DataRow(searchMgs, Connection, "")
+                                Matrix_Rec = Get_DataRow(searchSql, Connection, "")
                                 If Matrix_Rec.Length > 0 Then
                                     Matrix = oForm.Items.Item("Mat1").Specific
                                     Matrix.Clear()
@@ -571,14 +571,14 @@ Public Class MMS_PRDC
                         Dim oColumn As SAPbouiCOM.EditTextColumn
                         Dim oColumnTemp As SAPbouiCOM.EditTextColumn
 
-                        Dim searchMgs As String
+                        Dim searchSql As String
                         Dim oDataTable As SAPbobsCOM.Recordset
                         Dim buttonPressed As Integer
                         Dim val1 As String
 
                         Dim TMatrix_Rec() As System.Data.DataRow
 
-                        searchMgs = "select t0.U_ChkPLine 送检单行号,t0.DocNum 检验记录单号,t0.U_ItemCode 物料编号,t0.U_ItemName 物料描述,t3.U_ItemGG 规格型号,t0.U_BatchNo 批次号,t0.U_ChkQty 送检数量," & vbCrLf & _
+                        searchSql = "select t0.U_ChkPLine 送检单行号,t0.DocNum 检验记录单号,t0.U_ItemCode 物料编号,t0.U_ItemName 物料描述,t3.U_ItemGG 规格型号,t0.U_BatchNo 批次号,t0.U_ChkQty 送检数量," & vbCrLf & _
                                         "	                                t0.U_SQty 抽检数量,t0.U_GoodQty 合格数,t0.U_GoodQty2 让步合格,t0.U_LQty 不合格数,t0.U_ComQty 收货数量,t0.U_PassRate 合格率,t0.U_ChkDate 检验日期," & vbCrLf & _
                                         "	                                t0.U_ChkTime 检验时间,t0.U_FResult 检验结论,t0.U_BResult 备注" & vbCrLf & _
                                         "                                from [@SJ_PRIR] t0 left join OITM t3 on t0.U_ItemCode=t3.ItemCode" & vbCrLf & _
@@ -588,13 +588,13 @@ Public Class MMS_PRDC
                         ' This query runs once only to see whether there are rows. With none, the
                         ' grid is bound and cleared so results from another document do not stay
                         ' on screen.
-                        TMatrix_Rec = Get_DataRow(searchMgs, Connection, "")
+                        TMatrix_Rec = Get_DataRow(searchSql, Connection, "")
                         If TMatrix_Rec.Length > 0 Then
 
                             oForm.Freeze(True)
                             oGrid3 = oForm.Items.Item("SGrid3").Specific
                             oForm.DataSources.DataTables.Item("DataTable")
-                            oForm.DataSources.DataTables.Item(0).ExecuteQuery(searchMgs)
+                            oForm.DataSources.DataTables.Item(0).ExecuteQuery(searchSql)
                             oGrid3.DataTable = oForm.DataSources.DataTables.Item("DataTable")
                             ' The links turn record numbers and item codes into jumps. The
                             ' inspection record link is handled in the MATRIX_LINK_PRESSED case.
@@ -623,14 +623,14 @@ Public Class MMS_PRDC
                         Dim oColumn As SAPbouiCOM.EditTextColumn
                         Dim oColumnTemp As SAPbouiCOM.EditTextColumn
 
-                        Dim searchMgs As String
+                        Dim searchSql As String
                         Dim oDataTable As SAPbobsCOM.Recordset
                         Dim buttonPressed As Integer
                         Dim val1 As String
 
                         Dim TMatrix_Rec() As System.Data.DataRow
 
-                        searchMgs = "select  t2.U_OWORNO 生产订单,t2.U_OWORLine 生产单行号, t1.ItemCode 物料编号,t4.ItemName 物料名称,t4.U_ItemGG 规格型号,t1.DistNumber 批次 ," & vbCrLf & _
+                        searchSql = "select  t2.U_OWORNO 生产订单,t2.U_OWORLine 生产单行号, t1.ItemCode 物料编号,t4.ItemName 物料名称,t4.U_ItemGG 规格型号,t1.DistNumber 批次 ," & vbCrLf & _
                                         "                                    t1.Quantity 数量 ,t1.Quantity-isnull(t1.ChkQty,0) 检验合格数量 ,t2.U_Warehouse 仓库代码,t3.WhsName 仓库名称" & vbCrLf & _
                                         "                                from SJ_BatchSelect t1 left join [@SJ_INVC1] t2 on t1.DocEntry =t2.DocEntry and t1.LineId = t2.LineId " & vbCrLf & _
                                         "                                left join OWHS t3 on t3.WhsCode =t2.U_Warehouse " & vbCrLf & _
@@ -638,13 +638,13 @@ Public Class MMS_PRDC
                                         "                                where t1.DocType='SJ_INVC' and t2.DocEntry='" & Replace(oForm.Items.Item("DocNum").Specific.string, "'", "''") & "'" & vbCrLf & _
                                         "                                order by t2.LineId,t2.U_ItemCode,t1.DistNumber " & vbLf
 
-                        TMatrix_Rec = Get_DataRow(searchMgs, Connection, "")
+                        TMatrix_Rec = Get_DataRow(searchSql, Connection, "")
                         If TMatrix_Rec.Length > 0 Then
 
                             oForm.Freeze(True)
                             oGrid4 = oForm.Items.Item("SGrid4").Specific
                             oForm.DataSources.DataTables.Item("DataTable")
-                            oForm.DataSources.DataTables.Item(0).ExecuteQuery(searchMgs)
+                            oForm.DataSources.DataTables.Item(0).ExecuteQuery(searchSql)
                             oGrid4.DataTable = oForm.DataSources.DataTables.Item("DataTable")
                             ' The production order and item columns are linked the same way.
                             oGrid4.Columns.Item("生产订单").LinkedObjectType = "202"
@@ -717,21 +717,21 @@ Public Class MMS_PRDC
                             Else
                                 Dim DBS_Head, DBS_Line As SAPbouiCOM.DBDataSource
                                 Dim ML_Val As String
-                                Dim searchMgs As String
+                                Dim searchSql As String
 
 
                                 ' Cancelled (C) and fully received (Y) documents are refused
                                 ' before the line checks.
-                                searchMgs = "select DocNum from  [@SJ_INVC] where   DocNum = '" & Replace(Trim(oForm.Items.Item("DocNum").Specific.string), "'", "''") & "' AND  U_Status = N'C' "
-                                Matrix_Rec = Get_DataRow(searchMgs, Connection, "")
+                                searchSql = "select DocNum from  [@SJ_INVC] where   DocNum = '" & Replace(Trim(oForm.Items.Item("DocNum").Specific.string), "'", "''") & "' AND  U_Status = N'C' "
+                                Matrix_Rec = Get_DataRow(searchSql, Connection, "")
                                 If Matrix_Rec.Length > 0 Then
                                     Call SboApplication.SetStatusBarMessage("该单据已已取消,操作终止!", SAPbouiCOM.BoMessageTime.bmt_Short, True)
                                     BubbleEvent = False
                                     Exit Sub
                                 End If
 
-                                searchMgs = "select DocNum from  [@SJ_INVC] where   DocNum = '" & Replace(Trim(oForm.Items.Item("DocNum").Specific.string), "'", "''") & "' AND  U_Status = N'Y' "
-                                Matrix_Rec = Get_DataRow(searchMgs, Connection, "")
+                                searchSql = "select DocNum from  [@SJ_INVC] where   DocNum = '" & Replace(Trim(oForm.Items.Item("DocNum").Specific.string), "'", "''") & "' AND  U_Status = N'Y' "
+                                Matrix_Rec = Get_DataRow(searchSql, Connection, "")
                                 If Matrix_Rec.Length > 0 Then
                                     Call SboApplication.SetStatusBarMessage("该单据已创建交货单,操作终止!", SAPbouiCOM.BoMessageTime.bmt_Short, True)
                                     BubbleEvent = False
@@ -740,11 +740,11 @@ Public Class MMS_PRDC
 
                                 ' Every line whose warehouse uses bins must have a receipt bin.
                                 ' The first such warehouse is named in the message.
-                                searchMgs = "select TOP 1 U_Warehouse VisOrder " & vbLf & _
+                                searchSql = "select TOP 1 U_Warehouse VisOrder " & vbLf & _
                                             "from  [@SJ_INVC1] t0 " & vbLf & _
                                             "	inner join OWHS t1 on t0.U_Warehouse = t1.WhsCode  " & vbLf & _
                                             "where  t0.DocEntry = '" & Replace(Trim(oForm.Items.Item("DocEntry").Specific.string), "'", "''") & "' and  ISNULL(t0.U_Location,'') = '' and t1.BinActivat = 'Y'"
-                                Matrix_Rec = Get_DataRow(searchMgs, Connection, "")
+                                Matrix_Rec = Get_DataRow(searchSql, Connection, "")
                                 If Matrix_Rec.Length > 0 Then
                                     Call SboApplication.SetStatusBarMessage("请确认收货仓库[" & Trim(Matrix_Rec(0)(0)) & "]对应的数据行， 已录入了收货库位！", SAPbouiCOM.BoMessageTime.bmt_Short, True)
                                     BubbleEvent = False
@@ -753,12 +753,12 @@ Public Class MMS_PRDC
 
                                 ' A bin that is filled in must exist in OBIN for that line's
                                 ' warehouse.
-                                searchMgs = "select TOP 1 U_Warehouse VisOrder " & vbLf & _
+                                searchSql = "select TOP 1 U_Warehouse VisOrder " & vbLf & _
                                             "from  [@SJ_INVC1] t0 " & vbLf & _
                                             "	inner join OWHS t1 on t0.U_Warehouse = t1.WhsCode  " & vbLf & _
                                             "	left outer join OBIN t2 on t2.WhsCode = t1.WhsCode and t2.BinCode = t0.U_Location  " & vbLf & _
                                             "where  t0.DocEntry = '" & Replace(Trim(oForm.Items.Item("DocEntry").Specific.string), "'", "''") & "' and  ISNULL(t0.U_Location,'') <> ''  and t1.BinActivat = 'Y' and t2.WhsCode is null"
-                                Matrix_Rec = Get_DataRow(searchMgs, Connection, "")
+                                Matrix_Rec = Get_DataRow(searchSql, Connection, "")
                                 If Matrix_Rec.Length > 0 Then
                                     Call SboApplication.SetStatusBarMessage("请确认收货仓库[" & Trim(Matrix_Rec(0)(0)) & "]对应的数据行， 已录入了正确的收货库位！", SAPbouiCOM.BoMessageTime.bmt_Short, True)
                                     BubbleEvent = False
@@ -768,13 +768,13 @@ Public Class MMS_PRDC
                                 ' At least one line must be selected, not yet received and
                                 ' inspected with U_Check Y. When U_CheckO is Y, the line must also
                                 ' have U_IsCheckO Y.
-                                searchMgs = "select top 1 1 from [@SJ_INVC1] t0  " & vbLf & _
+                                searchSql = "select top 1 1 from [@SJ_INVC1] t0  " & vbLf & _
                                             "where t0.DocEntry = '" & Replace(Trim(oForm.Items.Item("DocEntry").Specific.string), "'", "''") & "'   " & vbLf & _
                                             "	and isnull(t0.U_Choose,N'N') = N'Y'  " & vbLf & _
                                             "	and isnull(t0.U_IsCreate,N'N') = N'N'  " & vbLf & _
                                             "	and ((isnull(t0.U_IsCheck,N'N') = N'Y' AND isnull(t0.U_Check,N'N') = N'Y' and isnull(t0.U_CheckO,N'N') = N'N' )  " & vbLf & _
                                             "		or  (isnull(t0.U_IsCheck,N'N') = N'Y' AND isnull(t0.U_Check,N'N') = 'Y' and isnull(t0.U_CheckO,N'N') = N'Y' AND isnull(T0.U_IsCheckO,N'N') = N'Y')) "
-                                Matrix_Rec = Get_DataRow(searchMgs, Connection, "")
+                                Matrix_Rec = Get_DataRow(searchSql, Connection, "")
                                 If Matrix_Rec.Length = 0 Then
                                     Call SboApplication.SetStatusBarMessage("没有可以入库的行，请确认选中行是否检验完成！", SAPbouiCOM.BoMessageTime.bmt_Short, True)
                                     BubbleEvent = False
@@ -783,8 +783,8 @@ Public Class MMS_PRDC
 
                                 ' If any line has no received quantity, a different question is
                                 ' asked. Declining either prompt stops before anything is posted.
-                                searchMgs = "select DocEntry from  [@SJ_INVC1] where   DocEntry = N'" & Replace(Trim(oForm.Items.Item("DocEntry").Specific.string), "'", "''") & "' AND  ISNULL(U_InQty,0) = 0 "
-                                Matrix_Rec = Get_DataRow(searchMgs, Connection, "")
+                                searchSql = "select DocEntry from  [@SJ_INVC1] where   DocEntry = N'" & Replace(Trim(oForm.Items.Item("DocEntry").Specific.string), "'", "''") & "' AND  ISNULL(U_InQty,0) = 0 "
+                                Matrix_Rec = Get_DataRow(searchSql, Connection, "")
                                 If Matrix_Rec.Length > 0 Then
                                     If Set_MsgBox(SboApplication, SBOLanguage, "有收货数量为0的生产订单，您确定要继续进行收货吗?", "Do you want to Create delivery?", "是", "否", "Yes", "No") Then
                                     Else
@@ -802,7 +802,7 @@ Public Class MMS_PRDC
                                 Dim oRt As SAPbobsCOM.Documents
 
                                 Dim DOGuid As String = ""
-                                Dim IsA As Boolean = False
+                                Dim HasLine As Boolean = False
 
                                 DBS_Head = oForm.DataSources.DBDataSources.Item("@SJ_INVC")
                                 DBS_Line = oForm.DataSources.DBDataSources.Item("@SJ_INVC1")
@@ -824,9 +824,9 @@ Public Class MMS_PRDC
 
                                 For i As Integer = 0 To DBS_Line.Size - 1
                                     '生产收货部分
-                                    searchMgs = " select DocEntry from OWOR where DocNum = '" & _
+                                    searchSql = " select DocEntry from OWOR where DocNum = '" & _
                                                 Replace(Trim(DBS_Line.GetValue("U_OWORNO", i)), "'", "''") & "' "
-                                    RecordSet = Get_DataRow(searchMgs, Connection, "")
+                                    RecordSet = Get_DataRow(searchSql, Connection, "")
                                     If Trim(RecordSet(0)("DocEntry")) <> "" Then
                                         ' Only lines that are selected, marked for inspection and
                                         ' not yet received are posted. When U_CheckO is N that is
@@ -874,9 +874,9 @@ Public Class MMS_PRDC
                                                     Dim Batch As String
                                                     Dim BatchQty As Double
                                                     '-------------------------------
-                                                    searchMgs = " select DistNumber,t1.Quantity-isnull(t1.ChkQty,0) ChkQty from SJ_BatchSelect t1 where DocType='SJ_INVC' and  DocEntry = '" & _
+                                                    searchSql = " select DistNumber,t1.Quantity-isnull(t1.ChkQty,0) ChkQty from SJ_BatchSelect t1 where DocType='SJ_INVC' and  DocEntry = '" & _
                                                         Replace(Trim(oForm.Items.Item("DocEntry").Specific.String), "'", "''") & "'  and LineId = '" & Replace(Trim(DBS_Line.GetValue("LineId", i)), "'", "''") & "' "
-                                                    Matrix_Rec = Get_DataRow(searchMgs, Connection, "")
+                                                    Matrix_Rec = Get_DataRow(searchSql, Connection, "")
                                                     If Matrix_Rec.Length > 0 Then
                                                         ' Each SJ_BatchSelect row for this document line
                                                         ' becomes one batch on the receipt line. Here the
@@ -936,9 +936,9 @@ Public Class MMS_PRDC
                                                     Dim Batch As String
                                                     Dim BatchQty As Double
                                                     '-------------------------------
-                                                    searchMgs = " select DistNumber,ChkQty from SJ_BatchSelect where DocType='SJ_INVC' and  DocEntry = '" & _
+                                                    searchSql = " select DistNumber,ChkQty from SJ_BatchSelect where DocType='SJ_INVC' and  DocEntry = '" & _
                                                         Replace(Trim(oForm.Items.Item("DocEntry").Specific.String), "'", "''") & "'  and LineId = '" & Replace(Trim(DBS_Line.GetValue("LineId", i)), "'", "''") & "' "
-                                                    Matrix_Rec = Get_DataRow(searchMgs, Connection, "")
+                                                    Matrix_Rec = Get_DataRow(searchSql, Connection, "")
                                                     If Matrix_Rec.Length > 0 Then
                                                         ' The second line takes each batch's ChkQty instead.
                                                         ' With the numbers above, that batch gets 3 on this
@@ -970,7 +970,7 @@ Public Class MMS_PRDC
                                             ' the check above, even when neither quantity left
                                             ' anything to receive.
                                             DOGuid = DOGuid & Trim(DBS_Line.GetValue("LineId", i)) & ","
-                                            IsA = True
+                                            HasLine = True
                                         End If
                                     End If
                                 Next
@@ -979,7 +979,7 @@ Public Class MMS_PRDC
                                 DOGuid = "(" & DOGuid & "'')"
                                 ' All posted lines go into one DI API document, so either every
                                 ' queued line is received or none is.
-                                If IsA = True Then
+                                If HasLine = True Then
 
                                     ' When the add fails, the DI API error is shown and no line is
                                     ' marked as created, so the same lines can be posted again.
@@ -996,10 +996,10 @@ Public Class MMS_PRDC
                                         ' added. It is written to U_STDoc on every line that went
                                         ' into it.
                                         SboCompany.GetNewObjectCode(DocNum1)
-                                        searchMgs = " update [@SJ_INVC1] set U_IsCreate = N'Y',U_STDoc = N'" & DocNum1 & "' where   docentry = '" & Replace(Trim(oForm.Items.Item("DocEntry").Specific.string), "'", "''") & "' and LineId in " & DOGuid & " "
-                                        PublicClass.PublicFun.RecordSet(searchMgs, Connection, "")
+                                        searchSql = " update [@SJ_INVC1] set U_IsCreate = N'Y',U_STDoc = N'" & DocNum1 & "' where   docentry = '" & Replace(Trim(oForm.Items.Item("DocEntry").Specific.string), "'", "''") & "' and LineId in " & DOGuid & " "
+                                        PublicClass.PublicFun.RecordSet(searchSql, Connection, "")
 
-                                        searchMgs = "IF EXISTS(SELECT TOP 1 1  FROM [@SJ_INVC1] WHERE DocEntry = '" & Replace(Trim(oForm.Items.Item("DocEntry").Specific.string), "'", "''") & "' AND ISNULL(U_IsCreate,'N') <> N'N')  " & vbLf & _
+                                        searchSql = "IF EXISTS(SELECT TOP 1 1  FROM [@SJ_INVC1] WHERE DocEntry = '" & Replace(Trim(oForm.Items.Item("DocEntry").Specific.string), "'", "''") & "' AND ISNULL(U_IsCreate,'N') <> N'N')  " & vbLf & _
                                                      "SELECT 'TRUE'  " & vbLf & _
                                                      "ELSE  " & vbLf & _
                                                      "SELECT 'FALSE' "
@@ -1007,9 +1007,9 @@ Public Class MMS_PRDC
                                         ' still has U_IsCreate N, with a null counted as N. A
                                         ' partly received document stays open for its remaining
                                         ' lines.
-                                        searchMgs = "IF NOT EXISTS(SELECT TOP 1 1  FROM [@SJ_INVC1] WHERE DocEntry = '" & Replace(Trim(oForm.Items.Item("DocEntry").Specific.string), "'", "''") & "' AND ISNULL(U_IsCreate,'N') = N'N') " & vbLf & _
+                                        searchSql = "IF NOT EXISTS(SELECT TOP 1 1  FROM [@SJ_INVC1] WHERE DocEntry = '" & Replace(Trim(oForm.Items.Item("DocEntry").Specific.string), "'", "''") & "' AND ISNULL(U_IsCreate,'N') = N'N') " & vbLf & _
                                                      "UPDATE [@SJ_INVC] SET U_Status = 'Y' WHERE DocEntry = '" & Replace(Trim(oForm.Items.Item("DocEntry").Specific.string), "'", "''") & "' "
-                                        PublicClass.PublicFun.RecordSet(searchMgs, Connection, "")
+                                        PublicClass.PublicFun.RecordSet(searchSql, Connection, "")
 
                                         Call SboApplication.MessageBox("生产收货完成！", 1, "Ok", "", "")
 
@@ -1017,16 +1017,16 @@ Public Class MMS_PRDC
                                 Else
                                     ' No line qualified, so no receipt is posted and only the flag
                                     ' updates run.
-                                    searchMgs = " update [@SJ_INVC1] set U_IsCreate = N'Y' where   docentry = '" & Replace(Trim(oForm.Items.Item("DocEntry").Specific.string), "'", "''") & "' and LineId in " & DOGuid & " "
-                                    PublicClass.PublicFun.RecordSet(searchMgs, Connection, "")
+                                    searchSql = " update [@SJ_INVC1] set U_IsCreate = N'Y' where   docentry = '" & Replace(Trim(oForm.Items.Item("DocEntry").Specific.string), "'", "''") & "' and LineId in " & DOGuid & " "
+                                    PublicClass.PublicFun.RecordSet(searchSql, Connection, "")
 
-                                    searchMgs = "IF EXISTS(SELECT TOP 1 1  FROM [@SJ_INVC1] WHERE DocEntry = '" & Replace(Trim(oForm.Items.Item("DocEntry").Specific.string), "'", "''") & "' AND ISNULL(U_IsCreate,'N') <> N'N')  " & vbLf & _
+                                    searchSql = "IF EXISTS(SELECT TOP 1 1  FROM [@SJ_INVC1] WHERE DocEntry = '" & Replace(Trim(oForm.Items.Item("DocEntry").Specific.string), "'", "''") & "' AND ISNULL(U_IsCreate,'N') <> N'N')  " & vbLf & _
                                                  "SELECT 'TRUE'  " & vbLf & _
                                                  "ELSE  " & vbLf & _
                                                  "SELECT 'FALSE' "
-                                    searchMgs = "IF NOT EXISTS(SELECT TOP 1 1  FROM [@SJ_INVC1] WHERE DocEntry = '" & Replace(Trim(oForm.Items.Item("DocEntry").Specific.string), "'", "''") & "' AND ISNULL(U_IsCreate,'N') = N'N') " & vbLf & _
+                                    searchSql = "IF NOT EXISTS(SELECT TOP 1 1  FROM [@SJ_INVC1] WHERE DocEntry = '" & Replace(Trim(oForm.Items.Item("DocEntry").Specific.string), "'", "''") & "' AND ISNULL(U_IsCreate,'N') = N'N') " & vbLf & _
                                                     "UPDATE [@SJ_INVC] SET U_Status = 'Y' WHERE DocEntry = '" & Replace(Trim(oForm.Items.Item("DocEntry").Specific.string), "'", "''") & "' "
-                                    PublicClass.PublicFun.RecordSet(searchMgs, Connection, "")
+                                    PublicClass.PublicFun.RecordSet(searchSql, Connection, "")
                                     Call SboApplication.MessageBox("生产收货完成！", 1, "Ok", "", "")
                                 End If
                                 If SboCompany.Connected Then SboCompany.Disconnect()
@@ -1052,7 +1052,7 @@ Public Class MMS_PRDC
 
                         ElseIf pVal.ItemUID = "Mat1" Then
                             Dim oMatrix As SAPbouiCOM.Matrix
-                            Dim searchMgs As String
+                            Dim searchSql As String
                             Dim buttonPressed As Integer
                             Dim val1 As String
 
