@@ -95,7 +95,7 @@ Public Class BOM_COST
 
                 Else
                     GlobalObject.SboCompany.GetLastError(ll_RetCode, ls_ErrMsg)
-                    GlobalObject.SboApplication.MessageBox(ls_ErrMsg.ToString, 1, "Ok", "", "")
+                    GlobalObject.SboApplication.MessageBox(ls_ErrMsg, 1, "Ok", "", "")
                 End If
             End If
 

@@ -250,7 +250,7 @@ Public Class CALRAVEX_BPPR
                                             Dim errMsg As String = ""
                                             SboCompany.GetLastError(errCode, errMsg)
                                             Dim errCode2 As String = ""
-                                            SboApplication.MessageBox("批准并成成业务伙伴特殊价格 失败！ - " & errMsg.ToString, 1, "Ok")
+                                            SboApplication.MessageBox("批准并成成业务伙伴特殊价格 失败！ - " & errMsg, 1, "Ok")
                                             Return
                                         Else
                                             ' The status is set to 'Y' after every successful Add,
@@ -274,7 +274,7 @@ Public Class CALRAVEX_BPPR
                                             Dim errMsg As String = ""
                                             SboCompany.GetLastError(errCode, errMsg)
                                             Dim errCode2 As String = ""
-                                            SboApplication.MessageBox("批准并成成业务伙伴特殊价格 失败！ - " & errMsg.ToString, 1, "Ok")
+                                            SboApplication.MessageBox("批准并成成业务伙伴特殊价格 失败！ - " & errMsg, 1, "Ok")
                                             Return
                                         Else
                                             sSql = "update [@SJ_BPPR] set u_status = 'Y' WHERE docentry  = '" & Replace(Trim(oForm.Items.Item("DocEntry").Specific.String), "'", "''") & "'"

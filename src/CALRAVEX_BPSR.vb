@@ -226,7 +226,7 @@ where t0.ExpDate <= GETDATE() "
                                         Dim errMsg As String = ""
                                         SboCompany.GetLastError(errCode, errMsg)
                                         Dim key As String = ""
-                                        SboApplication.MessageBox("批准并成成业务伙伴特殊价格 失败！ - " + errMsg.ToString(), 1, "Ok", "", "")
+                                        SboApplication.MessageBox("批准并成成业务伙伴特殊价格 失败！ - " + errMsg, 1, "Ok", "", "")
                                         Exit Sub
                                     Else
                                         ' Status becomes 'Y' after each written row, not once at
@@ -252,7 +252,7 @@ where t0.ExpDate <= GETDATE() "
                                         Dim errMsg As String = ""
                                         SboCompany.GetLastError(errCode, errMsg)
                                         Dim key As String = ""
-                                        SboApplication.MessageBox("批准并成成业务伙伴特殊价格 失败！ - " + errMsg.ToString(), 1, "Ok", "", "")
+                                        SboApplication.MessageBox("批准并成成业务伙伴特殊价格 失败！ - " + errMsg, 1, "Ok", "", "")
                                         Exit Sub
                                     Else
                                         sSql = "update [@SJ_BPSR] set u_status = 'Y' WHERE docentry  = '" + Replace(Trim(oForm.Items.Item("DocEntry").Specific.String), "'", "''") + "'"

@@ -593,7 +593,7 @@ Public Class CALRAVEX_PDDW
                                         ' The rollback runs only while a transaction is open, so a
                                         ' second EndTransaction call cannot happen.
                                         If GlobalObject.SboCompany.InTransaction Then GlobalObject.SboCompany.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
-                                        GlobalObject.SboApplication.MessageBox("生成库存过账 失败！" & sMessage.ToString, 1, "Ok", "", "")
+                                        GlobalObject.SboApplication.MessageBox("生成库存过账 失败！" & sMessage, 1, "Ok", "", "")
                                         Exit Sub
                                     Else
                                         Dim strSqlUpd As String
@@ -608,7 +608,7 @@ Public Class CALRAVEX_PDDW
                                             sMessage = ""
                                             GlobalObject.SboCompany.GetLastError(nErr, sMessage)
                                             If GlobalObject.SboCompany.InTransaction Then GlobalObject.SboCompany.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
-                                            GlobalObject.SboApplication.MessageBox("生成库存过账 失败！" & sMessage.ToString, 1, "Ok", "", "")
+                                            GlobalObject.SboApplication.MessageBox("生成库存过账 失败！" & sMessage, 1, "Ok", "", "")
                                             Exit Sub
                                         Else
                                             Dim strSql1_1 As String
@@ -643,7 +643,7 @@ Public Class CALRAVEX_PDDW
                                         sMessage = ""
                                         GlobalObject.SboCompany.GetLastError(nErr, sMessage)
                                         If GlobalObject.SboCompany.InTransaction Then GlobalObject.SboCompany.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
-                                        GlobalObject.SboApplication.MessageBox("生成库存过账 失败！" & sMessage.ToString, 1, "Ok", "", "")
+                                        GlobalObject.SboApplication.MessageBox("生成库存过账 失败！" & sMessage, 1, "Ok", "", "")
                                         Exit Sub
                                     Else
 
@@ -676,7 +676,7 @@ Public Class CALRAVEX_PDDW
                                         sMessage = ""
                                         GlobalObject.SboCompany.GetLastError(nErr, sMessage)
                                         If GlobalObject.SboCompany.InTransaction Then GlobalObject.SboCompany.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
-                                        GlobalObject.SboApplication.MessageBox("生成库存过账 失败！" & sMessage.ToString, 1, "Ok", "", "")
+                                        GlobalObject.SboApplication.MessageBox("生成库存过账 失败！" & sMessage, 1, "Ok", "", "")
                                         Exit Sub
                                     Else
                                         Dim strSqlUpd As String

@@ -300,7 +300,7 @@ Public Class CALRAVEX_PPDW
                         sCheckSql = "select TOP 1 1 VisOrder,isnull(u_itemcode,'') u_itemcode from  [@SJ_PPDW1] where   DocEntry = '" + Trim(oForm.Items.Item("DocEntry").Specific.string).Replace("'", "''") + "' AND  ISNULL(U_LQty,0) <> ISNULL(U_TgdQty,0)+ISNULL(U_OutQty,0) "
                         oRows = Get_DataRow(sCheckSql, Connection, "")
                         If oRows.Length > 0 Then
-                            SboApplication.SetStatusBarMessage("行 - [" & Trim(oRows(0)(0)).ToString & "] 对应物料 - [" & Trim(oRows(0)(1).ToString()) & "] 的转良数量+其他处理数量<>不合格数，清确认分配的值！", SAPbouiCOM.BoMessageTime.bmt_Short, True)
+                            SboApplication.SetStatusBarMessage("行 - [" & Trim(oRows(0)(0)) & "] 对应物料 - [" & Trim(oRows(0)(1).ToString()) & "] 的转良数量+其他处理数量<>不合格数，清确认分配的值！", SAPbouiCOM.BoMessageTime.bmt_Short, True)
                             BubbleEvent = False
                             Return
                         End If
@@ -526,7 +526,7 @@ where t0.DocEntry = N'" + Trim(oForm.Items.Item("DocEntry").Specific.String).Rep
                                 If oStockTransfer.Add <> 0 Then
                                     SboCompany.GetLastError(lRetCodeTransfer, sErrTransfer)
                                     Dim strErr As String = ""
-                                    SboApplication.MessageBox("添加库存转储单\采购退货单 失败！" & sErrTransfer.ToString(), 1, "Ok", "", "")
+                                    SboApplication.MessageBox("添加库存转储单\采购退货单 失败！" & sErrTransfer, 1, "Ok", "", "")
                                     Exit Sub
                                 End If
                                 Dim StrSql As String = ""
@@ -545,7 +545,7 @@ where t0.DocEntry = N'" + Trim(oForm.Items.Item("DocEntry").Specific.String).Rep
                                 If oPurchaseReturn.Add <> 0 Then
                                     SboCompany.GetLastError(lRetCodeReturn, sErrReturn)
                                     Dim strErr As String = ""
-                                    SboApplication.MessageBox("添加库存转储单\采购退货单 失败！" & sErrReturn.ToString(), 1, "Ok", "", "")
+                                    SboApplication.MessageBox("添加库存转储单\采购退货单 失败！" & sErrReturn, 1, "Ok", "", "")
                                     Exit Sub
                                 End If
                                 Dim StrSql1 As String = ""
@@ -571,7 +571,7 @@ UPDATE [@SJ_PPDW] SET U_Status = 'Y' WHERE DocEntry = '" & Trim(oForm.Items.Item
                                 If oStockTransfer.Add <> 0 Then
                                     SboCompany.GetLastError(lRetCodeTransfer, sErrTransfer)
                                     Dim strErr As String = ""
-                                    SboApplication.MessageBox("添加库存转储单\采购退货单 失败！" & sErrTransfer.ToString(), 1, "Ok", "", "")
+                                    SboApplication.MessageBox("添加库存转储单\采购退货单 失败！" & sErrTransfer, 1, "Ok", "", "")
                                     Exit Sub
                                 Else
                                     Dim StrSql As String = ""
@@ -597,7 +597,7 @@ UPDATE [@SJ_PPDW] SET U_Status = 'Y' WHERE DocEntry = '" & Trim(oForm.Items.Item
                                 If oPurchaseReturn.Add <> 0 Then
                                     SboCompany.GetLastError(lRetCodeReturn, sErrReturn)
                                     Dim strErr As String = ""
-                                    SboApplication.MessageBox("添加库存转储单\采购退货单 失败！" & sErrReturn.ToString(), 1, "Ok", "", "")
+                                    SboApplication.MessageBox("添加库存转储单\采购退货单 失败！" & sErrReturn, 1, "Ok", "", "")
                                     Exit Sub
                                 Else
                                     Dim StrSql As String = ""

@@ -470,7 +470,7 @@ Public Class CALRAVEX_PROR
                                 Dim sMsg As String
                                 sMsg = ""
                                 SboCompany.GetLastError(iErr, sMsg)
-                                SboApplication.MessageBox("生产退料创建失败！ -  " + sMsg.ToString(), 1, "Ok", "", "")
+                                SboApplication.MessageBox("生产退料创建失败！ -  " + sMsg, 1, "Ok", "", "")
                             Else
                                 '获取新增的单据号，并更新在制品转储编号
                                 Dim iNewDoc As Integer = Nothing
@@ -626,7 +626,7 @@ Public Class CALRAVEX_PROR
                                 Dim sMsg As String
                                 sMsg = ""
                                 SboCompany.GetLastError(iErr, sMsg)
-                                SboApplication.MessageBox("生产收货创建失败！ -  " + sMsg.ToString(), 1, "Ok", "", "")
+                                SboApplication.MessageBox("生产收货创建失败！ -  " + sMsg, 1, "Ok", "", "")
                             Else
                                 '获取新增的单据号，并更新在制品转储编号
                                 Dim iNewDoc As Integer = 0

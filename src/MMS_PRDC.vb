@@ -989,7 +989,7 @@ Public Class MMS_PRDC
 
                                         SboCompany.GetLastError(errCom, errMsg)
                                         Dim mgs As String = ""
-                                        SboApplication.SetStatusBarMessage(errMsg.ToString, SAPbouiCOM.BoMessageTime.bmt_Short, True)
+                                        SboApplication.SetStatusBarMessage(errMsg, SAPbouiCOM.BoMessageTime.bmt_Short, True)
                                     Else
                                         Dim DocNum1 As Integer = 0
                                         ' GetNewObjectCode returns the key of the receipt just
