@@ -227,22 +227,22 @@ Public Class MMS_NSET
                                 ' attributes. If one is missing, .Value throws, the loop stops,
                                 ' and the permissions added so far remain.
                                 doc.LoadXml(Get_AuthFile("Authorization.xml", "MMS"))
-                                Dim pati = doc.SelectSingleNode("AddonConfig/@InitLot").InnerText    ' 获取属性值
+                                Dim InitLotValue = doc.SelectSingleNode("AddonConfig/@InitLot").InnerText    ' 获取属性值
                                 Dim AuthNodesList As XmlNodeList = doc.GetElementsByTagName("AuthorID") '获取节点集合
                                 PublicClass.PublicFun.SetCompany(True, GlobalObject.SboApplication, GlobalObject.SboCompany)
                                 For Each AuthNode As XmlNode In AuthNodesList
-                                    Dim SethAttrValue = AuthNode.InnerText
+                                    Dim PermissionIdValue = AuthNode.InnerText
                                     Dim Name = AuthNode.Attributes("desc")
                                     Dim NameValue = Name.Value
                                     Dim FormType = AuthNode.Attributes("FormType")
                                     Dim FormTypeValue = FormType.Value
                                     Dim FathID = AuthNode.Attributes("FatherID")
                                     Dim FathIDValue = FathID.Value
-                                    AddUserPermission(SethAttrValue, NameValue, FormTypeValue, FathIDValue, BoUPTOptions.bou_FullReadNone)
+                                    AddUserPermission(PermissionIdValue, NameValue, FormTypeValue, FathIDValue, BoUPTOptions.bou_FullReadNone)
                                     FathID.Value = FathIDValue
                                     FormType.Value = FormTypeValue
                                     Name.Value = NameValue
-                                    AuthNode.InnerText = SethAttrValue
+                                    AuthNode.InnerText = PermissionIdValue
                                 Next
                                 ' The DI company is disconnected and released after the update, so
                                 ' the next DI action must connect again.
@@ -432,9 +432,9 @@ Public Class MMS_NSET
     ''' <returns></returns>
     ''' <remarks></remarks>
     Private Shared Function Get_AuthFile(ByRef sFileName As String, ByVal sPrdName As String) As String
-        Dim temp0 As String = sPrdName & "." & sFileName
+        Dim sResName As String = sPrdName & "." & sFileName
         Dim stream As System.IO.Stream
-        stream = System.Reflection.Assembly.GetExecutingAssembly().GetManifestResourceStream(temp0)
+        stream = System.Reflection.Assembly.GetExecutingAssembly().GetManifestResourceStream(sResName)
         Dim reader As System.IO.StreamReader
         reader = New System.IO.StreamReader(stream, System.Text.Encoding.GetEncoding("GB2312"))
         Dim docFormXml As String
@@ -541,21 +541,21 @@ select @DocEntry = isnull(max(DocEntry),1) + 1 from  [@SJ_MMSNSET]
         Dim AuthNodesList As XmlNodeList
         doc = New XmlDocument()
         doc.LoadXml(Get_AuthFile("Authorization.xml", "MMS"))
-        Dim pati = doc.SelectSingleNode("AddonConfig/@InitLot").InnerText    ' 获取属性值
+        Dim InitLotValue = doc.SelectSingleNode("AddonConfig/@InitLot").InnerText    ' 获取属性值
         AuthNodesList = doc.GetElementsByTagName("AuthorID") '获取节点集合
         For Each AuthNode As XmlNode In AuthNodesList
-            Dim SethAttrValue = AuthNode.InnerText
+            Dim PermissionIdValue = AuthNode.InnerText
             Dim Name = AuthNode.Attributes("desc")
             Dim NameValue = Name.Value
             Dim FormType = AuthNode.Attributes("FormType")
             Dim FormTypeValue = FormType.Value
             Dim FathID = AuthNode.Attributes("FatherID")
             Dim FathIDValue = FathID.Value
-            AddUserPermission(SethAttrValue, NameValue, FormTypeValue, FathIDValue, BoUPTOptions.bou_FullReadNone)
+            AddUserPermission(PermissionIdValue, NameValue, FormTypeValue, FathIDValue, BoUPTOptions.bou_FullReadNone)
             FathID.Value = FathIDValue
             FormType.Value = FormTypeValue
             Name.Value = NameValue
-            AuthNode.InnerText = SethAttrValue
+            AuthNode.InnerText = PermissionIdValue
         Next
         GlobalObject.SboApplication.MessageBox("执行完毕!", 1, "Ok", "", "")
 
