@@ -161,20 +161,20 @@ order by t0.DocEntry,t1.LineId"
                         ElseIf (pVal.ItemUID = "Confirm") Then
                             oGrid = oForm.Items.Item("Grid").Specific
                             If (oGrid.DataTable.Rows.Count > 0) Then
-                                ' loop0 is the 1-based progress counter and loop0s is the number
+                                ' iProgress is the 1-based progress counter and iChecked is the number
                                 ' of checked rows. With 3 rows checked, the progress shows 1/3,
                                 ' 2/3, 3/3.
-                                Dim loop0 As Integer = 1
-                                Dim loop0s As Integer = 0
+                                Dim iProgress As Integer = 1
+                                Dim iChecked As Integer = 0
                                 For o As Integer = 0 To oGrid.DataTable.Rows.Count - 1
                                     If (Trim(oGrid.DataTable.GetValue("选择", o)) = "Y") Then
-                                        loop0s = loop0s + 1
+                                        iChecked = iChecked + 1
                                     End If
                                 Next
-                                If (loop0s > 0) Then
+                                If (iChecked > 0) Then
                                     If (PublicClass.PublicFun.Set_MsgBox(GlobalObject.SboApplication, GlobalObject.SBOLanguage, "是否确认前选中行的检验结果，并立即确认?", "Do you want to Create delivery?", "是", "否", "Yes", "No", ) = True) Then
                                         For o As Integer = 0 To oGrid.DataTable.Rows.Count - 1
-                                            GlobalObject.SboApplication.SetStatusBarMessage("正在反馈检验结果，单号 - [" & Trim(oGrid.DataTable.GetValue("送检单号", o)) & "] 物料 - [" & Trim(oGrid.DataTable.GetValue("物料描述", o)) & "], 进度[" & loop0.ToString() & "/" & loop0s.ToString() & "]... ...！")
+                                            GlobalObject.SboApplication.SetStatusBarMessage("正在反馈检验结果，单号 - [" & Trim(oGrid.DataTable.GetValue("送检单号", o)) & "] 物料 - [" & Trim(oGrid.DataTable.GetValue("物料描述", o)) & "], 进度[" & iProgress.ToString() & "/" & iChecked.ToString() & "]... ...！")
                                             If (Trim(oGrid.DataTable.GetValue("选择", o)) = "Y") Then
                                                 ' Lines that were already inspected are never
                                                 ' rewritten, but they still advance the progress
@@ -205,7 +205,7 @@ order by t0.DocEntry,t1.LineId"
 
                                                     End Try
                                                 End If
-                                                loop0 = loop0 + 1
+                                                iProgress = iProgress + 1
                                             Else
 
                                             End If
