@@ -673,8 +673,8 @@ Public Class CALRAVEX_PROR
                     End If
                     ' Revoking sets status 'R', which reopens the lines and allocations for
                     ' editing.
-                    Dim slave As String = " update [@SJ_PROR] set U_WddStatus = 'R' where DocEntry = '" & SqlStr(oForm.Items.Item("DocNum").Specific.string) & "'" & vbLf
-                    PublicFun.Get_DataRow(slave, GlobalObject.Connection, "")
+                    Dim sUpdateSql As String = " update [@SJ_PROR] set U_WddStatus = 'R' where DocEntry = '" & SqlStr(oForm.Items.Item("DocNum").Specific.string) & "'" & vbLf
+                    PublicFun.Get_DataRow(sUpdateSql, GlobalObject.Connection, "")
                     oForm.Items.Item("DocType").Enabled = False
                     oForm.Items.Item("Mat").Enabled = False
                     oForm.Items.Item("AppDoc").Visible = True

@@ -274,12 +274,12 @@ Public Class MMS_OPCH
     ''' </summary>
     Private Sub Set_FormData(oForm As SAPbouiCOM.Form)
 
-        Dim date0 As String = Get_NowDate(Connection)
-        Dim IUser0 As String = SboApplication.Company.UserName
+        Dim sDocDate As String = Get_NowDate(Connection)
+        Dim sUser As String = SboApplication.Company.UserName
         Dim otemp_Matrix As Matrix = oForm.Items.Item("Mat1").Specific
         oForm.Freeze(True)
-        Call Set_ItemValue_DBS("U_DocDate", oForm, date0, "@SJ_OPCH", "WL_XL")
-        Call Set_ItemValue_DBS("U_User", oForm, IUser0, "@SJ_OPCH", "WL_XL")
+        Call Set_ItemValue_DBS("U_DocDate", oForm, sDocDate, "@SJ_OPCH", "WL_XL")
+        Call Set_ItemValue_DBS("U_User", oForm, sUser, "@SJ_OPCH", "WL_XL")
         Call Menu_Add_MatrixRest("@SJ_OPCH1", "Mat1", oForm)
         oForm.Items.Item("App").Visible = False
 

@@ -238,11 +238,11 @@ Public Class MMS_PRIR
                         Form_ModuleHas.Add(pVal.FormUID, oForm.UniqueID)
                         Module_FormModuleHas.Add(oForm.UniqueID, pVal.FormUID)
                     ElseIf pVal.ItemUID = "LChkPDoc" And Not pVal.BeforeAction Then
-                        Dim SaSql As String
+                        Dim sSql As String
                         ' Single quotes are doubled so the typed request number cannot end the SQL
                         ' string literal.
-                        SaSql = " select TOP 1 DocEntry from [@SJ_INVC] where DocEntry = '" & Replace(oForm.Items.Item("ChkPDoc").Specific.string, "'", "''") & "'"
-                        RecordSet = PublicClass.PublicFun.RecordSet(SaSql, Connection, "")
+                        sSql = " select TOP 1 DocEntry from [@SJ_INVC] where DocEntry = '" & Replace(oForm.Items.Item("ChkPDoc").Specific.string, "'", "''") & "'"
+                        RecordSet = PublicClass.PublicFun.RecordSet(sSql, Connection, "")
                         ' The inspection request form opens only when a matching DocEntry exists.
                         ' Otherwise the click does nothing.
                         If RecordSet.Length > 0 Then
