@@ -6,19 +6,19 @@ Public Class CALRAVEX_PROM1
     Inherits BaseForm
     Public Shared WsType, TransType As String
     Public Overrides Sub ItemEvent(ByVal FormUID As String, ByRef pVal As SAPbouiCOM.ItemEvent, ByRef BubbleEvent As Boolean)
-        Dim FM As SAPbouiCOM.Form = SboApplication.Forms.Item(FormUID)
+        Dim oForm As SAPbouiCOM.Form = SboApplication.Forms.Item(FormUID)
         Try
             Select Case pVal.EventType
                 Case SAPbouiCOM.BoEventTypes.et_CHOOSE_FROM_LIST
                     If pVal.ItemUID = "OPCode" And pVal.BeforeAction = False Then
                         Try
-                            FM.Items.Item("OPCode").Specific.string = PublicClass.PublicFun.Get_CHOOSE_FROM_LIST_Value(FM, pVal, "Code", 0)
+                            oForm.Items.Item("OPCode").Specific.string = PublicClass.PublicFun.Get_CHOOSE_FROM_LIST_Value(oForm, pVal, "Code", 0)
                         Catch ex As Exception
                         End Try
 
                     End If
                 Case SAPbouiCOM.BoEventTypes.et_CLICK
-                    Dim F As SAPbouiCOM.Form
+                    Dim oBaseForm As SAPbouiCOM.Form
                     If pVal.ItemUID = "Select" And pVal.BeforeAction = False Then
                         Dim Mat As SAPbouiCOM.Matrix
                         Dim rowAdd As SAPbouiCOM.CheckBox
@@ -31,17 +31,16 @@ Public Class CALRAVEX_PROM1
                         Dim dbs_Detail, dbs_Head As SAPbouiCOM.DBDataSource
                         Dim htable As New Hashtable
                         Dim RowAddVal As Boolean = False
-                        ' F is the requisition form that opened this picker, found through the map
-                        ' from this form's UID; Fm and FM are the same variable because Visual
-                        ' Basic names are case-insensitive.
-                        F = SboApplication.Forms.Item(Module_FormModuleHas(pVal.FormUID))
-                        Mat = F.Items.Item("Mat").Specific
-                        dbs_Detail = F.DataSources.DBDataSources.Item("@SJ_PROM1")
-                        dbs_Head = F.DataSources.DBDataSources.Item("@SJ_PROM")
+                        ' oBaseForm is the requisition form that opened this picker, found through the map
+                        ' from this form's UID.
+                        oBaseForm = SboApplication.Forms.Item(Module_FormModuleHas(pVal.FormUID))
+                        Mat = oBaseForm.Items.Item("Mat").Specific
+                        dbs_Detail = oBaseForm.DataSources.DBDataSources.Item("@SJ_PROM1")
+                        dbs_Head = oBaseForm.DataSources.DBDataSources.Item("@SJ_PROM")
                         ' When RowAdd is checked, the picked lines are appended and checked for
                         ' duplicates; otherwise every existing detail row is cleared first.
-                        RowAddVal = Fm.Items.Item("RowAdd").Specific.Checked
-                        Grid = Fm.Items.Item("Grid").Specific
+                        RowAddVal = oForm.Items.Item("RowAdd").Specific.Checked
+                        Grid = oForm.Items.Item("Grid").Specific
                         rs = Grid.Rows.SelectedRows
                         If rs.Count > 0 Then
 
@@ -165,7 +164,7 @@ Public Class CALRAVEX_PROM1
                             End Try
                             ' Closing raises et_FORM_CLOSE, which drops this form's entries from
                             ' the module maps.
-                            Fm.Close()
+                            oForm.Close()
                         Else
                             If rs.Count = 0 Then
                                 SboApplication.SetStatusBarMessage("请选择数据!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
@@ -181,22 +180,22 @@ Public Class CALRAVEX_PROM1
                         Dim WorkOrderDr() As DataRow
                         Dim DoType As String
                         ' ProdEntry filters on the order DocEntry.
-                        DocNum = Trim(Fm.Items.Item("ProdEntry").Specific.String)
-                        ItemGG = Trim(Fm.Items.Item("ItemGG").Specific.String)
-                        ItemCode = Trim(Fm.Items.Item("ItemCode").Specific.String)
-                        OPName = Trim(Fm.Items.Item("OPName").Specific.String)
-                        ItemName = Trim(Fm.Items.Item("ItemName").Specific.String)
-                        OPCode = Trim(Fm.Items.Item("OPCode").Specific.String)
-                        PlFFDate = Trim(Fm.Items.Item("PlFFDate").Specific.String)
-                        PlFTDate = Trim(Fm.Items.Item("PlFTDate").Specific.string)
-                        DocUser = Trim(Fm.Items.Item("DocUser").Specific.Selected.Value)
+                        DocNum = Trim(oForm.Items.Item("ProdEntry").Specific.String)
+                        ItemGG = Trim(oForm.Items.Item("ItemGG").Specific.String)
+                        ItemCode = Trim(oForm.Items.Item("ItemCode").Specific.String)
+                        OPName = Trim(oForm.Items.Item("OPName").Specific.String)
+                        ItemName = Trim(oForm.Items.Item("ItemName").Specific.String)
+                        OPCode = Trim(oForm.Items.Item("OPCode").Specific.String)
+                        PlFFDate = Trim(oForm.Items.Item("PlFFDate").Specific.String)
+                        PlFTDate = Trim(oForm.Items.Item("PlFTDate").Specific.string)
+                        DocUser = Trim(oForm.Items.Item("DocUser").Specific.Selected.Value)
 
-                        F = SboApplication.Forms.Item(Module_FormModuleHas(pVal.FormUID))
+                        oBaseForm = SboApplication.Forms.Item(Module_FormModuleHas(pVal.FormUID))
                         ' DocType is read from the requisition form. "B" lists lines whose applied
                         ' quantity has reached planned quantity, with 建议数量 forced to 0. "A" lists
                         ' lines still below planned. Any other value adds no applied-quantity
                         ' filter.
-                        DoType = Trim(F.Items.Item("DocType").Specific.Selected.Value)
+                        DoType = Trim(oBaseForm.Items.Item("DocType").Specific.Selected.Value)
                         If DoType = "B" Then
                             TemName = " and  isnull(U_AppQty,0) >= t1.PlannedQty "
                         ElseIf DoType = "A" Then
@@ -291,14 +290,14 @@ Public Class CALRAVEX_PROM1
                         If WorkOrderDr.Length > 0 Then
                             ' Freezing stops redraws while the grid is rebound. It pairs with the
                             ' Freeze(False) below.
-                            Fm.Freeze(True)
+                            oForm.Freeze(True)
                             Dim Grid As SAPbouiCOM.Grid
-                            Grid = Fm.Items.Item("Grid").Specific
-                            Fm.DataSources.DataTables.Item("DataTable")
+                            Grid = oForm.Items.Item("Grid").Specific
+                            oForm.DataSources.DataTables.Item("DataTable")
                             ' Item(0) is filled but the table named "DataTable" is bound, so the
                             ' form's first data table must be that one.
-                            Fm.DataSources.DataTables.Item(0).ExecuteQuery(Sql)
-                            Grid.DataTable = Fm.DataSources.DataTables.Item("DataTable")
+                            oForm.DataSources.DataTables.Item(0).ExecuteQuery(Sql)
+                            Grid.DataTable = oForm.DataSources.DataTables.Item("DataTable")
                             For i As Integer = 0 To Grid.Columns.Count - 1 Step +1
                                 Grid.Columns.Item(i).TitleObject.Sortable = True
                             Next
@@ -309,15 +308,15 @@ Public Class CALRAVEX_PROM1
                             CObj(Grid.Columns.Item("物料编号")).LinkedObjectType = "4"
                             CObj(Grid.Columns.Item("仓库")).LinkedObjectType = "64"
                             CObj(Grid.Columns.Item("线边库")).LinkedObjectType = "64"
-                            Fm.Freeze(False)
+                            oForm.Freeze(False)
 
                         Else
                             ' The grid is cleared so results from an earlier search cannot be
                             ' picked after a search that found nothing.
                             SboApplication.SetStatusBarMessage("未找到数据!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
                             Dim grid As SAPbouiCOM.Grid
-                            grid = Fm.Items.Item("Grid").Specific
-                            grid.DataTable = Fm.DataSources.DataTables.Item("DataTable")
+                            grid = oForm.Items.Item("Grid").Specific
+                            grid.DataTable = oForm.DataSources.DataTables.Item("DataTable")
                             grid.DataTable.Clear()
                         End If
                     End If
