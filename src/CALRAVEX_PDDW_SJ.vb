@@ -26,14 +26,14 @@ Public Class CALRAVEX_PDDW_SJ
 
                         Dim oSelects As SAPbouiCOM.SelectedRows = oGrid.Rows.SelectedRows
 
-                        Dim oSql As String
+                        Dim sSql As String
                         Dim rowcount, j As Integer
                         Dim columnCount As Integer
                         Dim drs As DataRow()
                         Dim oForm1 As SAPbouiCOM.Form
                         Dim oMatrix As SAPbouiCOM.Matrix
                         Dim str As String = "("
-                        Dim pcbd As SAPbouiCOM.DBDataSource, pcb As SAPbouiCOM.DBDataSource
+                        Dim oDBDetail As SAPbouiCOM.DBDataSource, oDBHead As SAPbouiCOM.DBDataSource
                         Dim codeHasArray As New Hashtable
                         Dim MatrixId As String = ""
                         If oSelects.Count > 0 Then
@@ -55,7 +55,7 @@ Public Class CALRAVEX_PDDW_SJ
                                 ' grid, so a line that no longer qualifies is dropped. Rows come
                                 ' back ordered by DocEntry and VisOrder, not in the order they
                                 ' were clicked.
-                                oSql = "select	t0.DocNum as [生产送检单],  
+                                sSql = "select	t0.DocNum as [生产送检单],  
 		t1.VisOrder + 1 as [行次],      
 		isnull(t1.U_OWORNO,'') as [生产订单],     
 		isnull(t1.U_ItemCode,'') as [物料编码],    
@@ -80,7 +80,7 @@ where t0.U_Status <> 'C'
 	and ((t1.U_LQty >0 and isnull(U_FResult,'Y') = 'Y') or (isnull(U_FResult,'Y') = 'N' and isnull(U_InQty,0) = 0))    
     and cast(t1.DocEntry as nvarchar(20)) + '*' + cast(t1.LineId as nvarchar(20)) in " & str & "
 order by t0.DocEntry,t1.VisOrder "
-                                drs = PublicClass.PublicFun.Get_DataRow(oSql, GlobalObject.Connection)
+                                drs = PublicClass.PublicFun.Get_DataRow(sSql, GlobalObject.Connection)
                                 If drs.Length > 0 Then
                                     Try
                                         ' Module_FormModuleHas maps this form's UID to the UID of
@@ -89,33 +89,33 @@ order by t0.DocEntry,t1.VisOrder "
                                         oForm1 = GlobalObject.SboApplication.Forms.Item(Module_FormModuleHas.Item(pVal.FormUID))
                                         oForm1.Freeze(True)
                                         oMatrix = oForm1.Items.Item("Mat1").Specific
-                                        pcbd = oForm1.DataSources.DBDataSources.Item("@SJ_PDDW1")
-                                        pcb = oForm1.DataSources.DBDataSources.Item("@SJ_PDDW")
+                                        oDBDetail = oForm1.DataSources.DBDataSources.Item("@SJ_PDDW1")
+                                        oDBHead = oForm1.DataSources.DBDataSources.Item("@SJ_PDDW")
                                         ' Clearing both the matrix and @SJ_PDDW1 replaces any
                                         ' existing lines rather than appending to them.
                                         oMatrix.Clear()
-                                        pcbd.Clear()
+                                        oDBDetail.Clear()
 
                                         For i = 0 To drs.Length - 1
                                             ' Each record is inserted at index i before its fields
                                             ' are set at that same index.
-                                            pcbd.InsertRecord(i)
-                                            pcbd.SetValue("U_PchkDoc", i, Trim(drs(i).Item("内部编号")))
-                                            pcbd.SetValue("U_PchkLine", i, Trim(drs(i).Item("内部行编号")))
-                                            pcbd.SetValue("U_OWORNO", i, Trim(drs(i).Item("生产订单")))
-                                            pcbd.SetValue("U_ItemCode", i, Trim(drs(i).Item("物料编码")))
-                                            pcbd.SetValue("U_ItemName", i, Trim(drs(i).Item("物料描述")))
-                                            pcbd.SetValue("U_ChkQty", i, Trim(drs(i).Item("送检数量")))
-                                            pcbd.SetValue("U_LQty", i, Trim(drs(i).Item("不合格数量")))
-                                            pcbd.SetValue("U_ChkQty", i, Trim(drs(i).Item("不合格数量")))
-                                            pcbd.SetValue("U_BatchNo", i, Trim(drs(i).Item("批次编号")))
-                                            pcbd.SetValue("U_Warehouse", i, Trim(drs(i).Item("仓库")))
+                                            oDBDetail.InsertRecord(i)
+                                            oDBDetail.SetValue("U_PchkDoc", i, Trim(drs(i).Item("内部编号")))
+                                            oDBDetail.SetValue("U_PchkLine", i, Trim(drs(i).Item("内部行编号")))
+                                            oDBDetail.SetValue("U_OWORNO", i, Trim(drs(i).Item("生产订单")))
+                                            oDBDetail.SetValue("U_ItemCode", i, Trim(drs(i).Item("物料编码")))
+                                            oDBDetail.SetValue("U_ItemName", i, Trim(drs(i).Item("物料描述")))
+                                            oDBDetail.SetValue("U_ChkQty", i, Trim(drs(i).Item("送检数量")))
+                                            oDBDetail.SetValue("U_LQty", i, Trim(drs(i).Item("不合格数量")))
+                                            oDBDetail.SetValue("U_ChkQty", i, Trim(drs(i).Item("不合格数量")))
+                                            oDBDetail.SetValue("U_BatchNo", i, Trim(drs(i).Item("批次编号")))
+                                            oDBDetail.SetValue("U_Warehouse", i, Trim(drs(i).Item("仓库")))
                                             ' Lines of type C get the configured MRB and scrap
                                             ' warehouses. The warehouse in U_GWhsCode is the
                                             ' inspection line's own warehouse.
-                                            pcbd.SetValue("U_MWhsCode", i, Trim(drs(i).Item("MRB仓")))
-                                            pcbd.SetValue("U_GWhsCode", i, Trim(drs(i).Item("仓库")))
-                                            pcbd.SetValue("U_SWhsCode", i, Trim(drs(i).Item("报废仓")))
+                                            oDBDetail.SetValue("U_MWhsCode", i, Trim(drs(i).Item("MRB仓")))
+                                            oDBDetail.SetValue("U_GWhsCode", i, Trim(drs(i).Item("仓库")))
+                                            oDBDetail.SetValue("U_SWhsCode", i, Trim(drs(i).Item("报废仓")))
                                         Next
                                         oMatrix.LoadFromDataSource()
                                     Catch ex As Exception
@@ -134,7 +134,7 @@ order by t0.DocEntry,t1.VisOrder "
                                 ' This branch takes every type except C, while DataLoad's second
                                 ' query shows only type A. The fill below writes no batch, MRB,
                                 ' scrap or U_GWhsCode value.
-                                oSql = "select	t0.DocNum as [生产送检单],  
+                                sSql = "select	t0.DocNum as [生产送检单],  
 		t1.VisOrder + 1 as [行次],      
 		isnull(t1.U_OWORNO,'') as [生产订单],     
 		isnull(t1.U_ItemCode,'') as [物料编码],    
@@ -157,28 +157,28 @@ where t0.U_Status <> 'C'
 	and ((t1.U_LQty >0 and isnull(U_FResult,'Y') = 'Y') or (isnull(U_FResult,'Y') = 'N' and isnull(U_InQty,0) = 0))    
     and cast(t1.DocEntry as nvarchar(20)) + '*' + cast(t1.LineId as nvarchar(20)) in " & str & "
 order by t0.DocEntry,t1.VisOrder "
-                                drs = PublicClass.PublicFun.Get_DataRow(oSql, GlobalObject.Connection)
+                                drs = PublicClass.PublicFun.Get_DataRow(sSql, GlobalObject.Connection)
                                 If drs.Length > 0 Then
                                     Try
                                         oForm1 = GlobalObject.SboApplication.Forms.Item(Module_FormModuleHas.Item(pVal.FormUID))
                                         oForm1.Freeze(True)
                                         oMatrix = oForm1.Items.Item("Mat1").Specific
-                                        pcbd = oForm1.DataSources.DBDataSources.Item("@SJ_PDDW1")
-                                        pcb = oForm1.DataSources.DBDataSources.Item("@SJ_PDDW")
+                                        oDBDetail = oForm1.DataSources.DBDataSources.Item("@SJ_PDDW1")
+                                        oDBHead = oForm1.DataSources.DBDataSources.Item("@SJ_PDDW")
                                         oMatrix.Clear()
-                                        pcbd.Clear()
+                                        oDBDetail.Clear()
 
                                         For i = 0 To drs.Length - 1
-                                            pcbd.InsertRecord(i)
-                                            pcbd.SetValue("U_PchkDoc", i, Trim(drs(i).Item("内部编号")))
-                                            pcbd.SetValue("U_PchkLine", i, Trim(drs(i).Item("内部行编号")))
-                                            pcbd.SetValue("U_OWORNO", i, Trim(drs(i).Item("生产订单")))
-                                            pcbd.SetValue("U_ItemCode", i, Trim(drs(i).Item("物料编码")))
-                                            pcbd.SetValue("U_ItemName", i, Trim(drs(i).Item("物料描述")))
-                                            pcbd.SetValue("U_ChkQty", i, Trim(drs(i).Item("送检数量")))
-                                            pcbd.SetValue("U_LQty", i, Trim(drs(i).Item("不合格数量")))
-                                            pcbd.SetValue("U_ChkQty", i, Trim(drs(i).Item("不合格数量")))
-                                            pcbd.SetValue("U_Warehouse", i, Trim(drs(i).Item("仓库")))
+                                            oDBDetail.InsertRecord(i)
+                                            oDBDetail.SetValue("U_PchkDoc", i, Trim(drs(i).Item("内部编号")))
+                                            oDBDetail.SetValue("U_PchkLine", i, Trim(drs(i).Item("内部行编号")))
+                                            oDBDetail.SetValue("U_OWORNO", i, Trim(drs(i).Item("生产订单")))
+                                            oDBDetail.SetValue("U_ItemCode", i, Trim(drs(i).Item("物料编码")))
+                                            oDBDetail.SetValue("U_ItemName", i, Trim(drs(i).Item("物料描述")))
+                                            oDBDetail.SetValue("U_ChkQty", i, Trim(drs(i).Item("送检数量")))
+                                            oDBDetail.SetValue("U_LQty", i, Trim(drs(i).Item("不合格数量")))
+                                            oDBDetail.SetValue("U_ChkQty", i, Trim(drs(i).Item("不合格数量")))
+                                            oDBDetail.SetValue("U_Warehouse", i, Trim(drs(i).Item("仓库")))
                                         Next
                                         oMatrix.LoadFromDataSource()
                                     Catch ex As Exception
@@ -204,7 +204,7 @@ order by t0.DocEntry,t1.VisOrder "
 
                     If pVal.ItemUID = "DataLoad" And pVal.BeforeAction = False Then
                         Dim oGrid As SAPbouiCOM.Grid    'Grid初始化
-                        Dim oSql As String
+                        Dim sSql As String
                         Dim drs As DataRow()
                         Dim docFilter As String = "" '送检单条件
                         Dim condStr As String = ""
@@ -213,7 +213,7 @@ order by t0.DocEntry,t1.VisOrder "
                         ' literal. An empty box applies no document filter.
                         If sJDDoc <> "" Then docFilter = " and t0.docentry = '" & sJDDoc.Replace("'", "''") & "'"
                         If Trim(oForm.DataSources.UserDataSources.Item("Type").Value) = "C" Then
-                            oSql = "select	t0.DocNum as [送检单],  
+                            sSql = "select	t0.DocNum as [送检单],  
 		t1.VisOrder + 1 as [行次],      
 		t1.U_OWORNO as [生产订单],     
 		t1.U_ItemCode as [物料编码],    
@@ -235,7 +235,7 @@ where t0.U_Status <> 'C'
    " & docFilter & "
 order by t0.DocEntry,t1.VisOrder "
                         Else
-                            oSql = "select	t0.DocNum as [送检单],  
+                            sSql = "select	t0.DocNum as [送检单],  
 		t1.VisOrder + 1 as [行次],      
 		t1.U_OWORNO as [生产订单],     
 		t1.U_ItemCode as [物料编码],    
@@ -258,7 +258,7 @@ where t0.U_Status <> 'C'
 order by t0.DocEntry,t1.VisOrder "
                         End If
 
-                        drs = PublicClass.PublicFun.Get_DataRow(oSql, GlobalObject.Connection)
+                        drs = PublicClass.PublicFun.Get_DataRow(sSql, GlobalObject.Connection)
 
                         If drs.Length > 0 Then
                             oForm.Freeze(True) '添加行重画
@@ -266,7 +266,7 @@ order by t0.DocEntry,t1.VisOrder "
                             Dim oDt As SAPbouiCOM.DataTable = oForm.DataSources.DataTables.Item("DataTable")
                             ' drs only tells whether any rows exist. The grid is filled by running
                             ' the same query again through the form's DataTable.
-                            oForm.DataSources.DataTables.Item(0).ExecuteQuery(oSql)
+                            oForm.DataSources.DataTables.Item(0).ExecuteQuery(sSql)
                             oGrid.DataTable = oForm.DataSources.DataTables.Item("DataTable")
 
                             'Grid设置
