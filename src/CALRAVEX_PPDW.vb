@@ -638,10 +638,10 @@ UPDATE [@SJ_PPDW] SET U_Status = 'Y' WHERE DocEntry = '" & Trim(oForm.Items.Item
                         ' it is disabled again.
                         Try
                             oForm.Freeze(True)
-                            Dim oEntry As String = oForm.Items.Item("DocNum").Specific.string
+                            Dim sDocNum As String = oForm.Items.Item("DocNum").Specific.string
                             oForm.Mode = SAPbouiCOM.BoFormMode.fm_FIND_MODE
                             oForm.Items.Item("DocNum").Enabled = True
-                            oForm.Items.Item("DocNum").Specific.string = oEntry
+                            oForm.Items.Item("DocNum").Specific.string = sDocNum
                             oForm.Items.Item("WL_XL").Click(SAPbouiCOM.BoCellClickType.ct_Regular)
                             oForm.Items.Item("DocNum").Enabled = False
                             oForm.Items.Item("1").Click(SAPbouiCOM.BoCellClickType.ct_Regular)

@@ -243,35 +243,35 @@ Public Class HJU_LOCO
             Dim oMatrix As SAPbouiCOM.Matrix
             oMatrix = oForm.Items.Item("Mat").Specific
             oMatrix.FlushToDataSource()
-            Dim oRow As Integer
+            Dim iRow As Integer
             ' GetNextSelectedRow gives the first selected row, and anything below 1 means no row
             ' is selected.
-            oRow = oMatrix.GetNextSelectedRow
+            iRow = oMatrix.GetNextSelectedRow
 
-            If oRow > 0 Then
+            If iRow > 0 Then
                 Dim oDBS_H As SAPbouiCOM.DBDataSource
                 oDBS_H = oForm.DataSources.DBDataSources.Item("@SJ_LOCO1")
 
                 Try
                     oForm.Freeze(True)
                     '插入数据
-                    oDBS_H.InsertRecord(oRow)
+                    oDBS_H.InsertRecord(iRow)
                     '添加字段数据
-                    oDBS_H.SetValue("U_LomkCode", oRow, "")
-                    oDBS_H.SetValue("U_State", oRow, "")
-                    oDBS_H.SetValue("U_City", oRow, "")
-                    oDBS_H.SetValue("U_Country", oRow, "")
-                    oDBS_H.SetValue("U_SecType", oRow, "")
-                    oDBS_H.SetValue("U_RangeFrom", oRow, 0)
-                    oDBS_H.SetValue("U_RangeTo", oRow, 0)
-                    oDBS_H.SetValue("U_Price", oRow, 0)
-                    oDBS_H.SetValue("U_MinVote", oRow, 0)
+                    oDBS_H.SetValue("U_LomkCode", iRow, "")
+                    oDBS_H.SetValue("U_State", iRow, "")
+                    oDBS_H.SetValue("U_City", iRow, "")
+                    oDBS_H.SetValue("U_Country", iRow, "")
+                    oDBS_H.SetValue("U_SecType", iRow, "")
+                    oDBS_H.SetValue("U_RangeFrom", iRow, 0)
+                    oDBS_H.SetValue("U_RangeTo", iRow, 0)
+                    oDBS_H.SetValue("U_Price", iRow, 0)
+                    oDBS_H.SetValue("U_MinVote", iRow, 0)
                 Catch ex As Exception
 
                 Finally
                     oMatrix.LoadFromDataSource()
                     Try
-                        oMatrix.Columns.Item("LomkCode").Cells.Item(oRow + 1).Click(SAPbouiCOM.BoCellClickType.ct_Regular)
+                        oMatrix.Columns.Item("LomkCode").Cells.Item(iRow + 1).Click(SAPbouiCOM.BoCellClickType.ct_Regular)
                     Catch ex As Exception
 
                     End Try
