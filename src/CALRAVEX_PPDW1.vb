@@ -40,7 +40,7 @@ Namespace MMS
                     End If
                 Case SAPbouiCOM.BoEventTypes.et_CLICK
                     If pVal.ItemUID = "Select" And pVal.BeforeAction = False Then
-                        Dim strwtcrd As String = "("
+                        Dim strKeys As String = "("
                         Dim rows As SAPbouiCOM.SelectedRows
                         Dim str As String
                         Dim rs As DataRow()
@@ -65,9 +65,9 @@ Namespace MMS
                                     ' through GetDataTableRowIndex to reach the right DataTable
                                     ' row; the key is written as 'DocEntry*LineId' with quotes
                                     ' doubled.
-                                    strwtcrd = strwtcrd & "'" & Replace(CStr(grid.DataTable.GetValue("内部编号", grid.GetDataTableRowIndex(rows.Item(rowid, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))), "'", "''") & "*" & Replace(CStr(grid.DataTable.GetValue("内部行编号", grid.GetDataTableRowIndex(rows.Item(rowid, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))), "'", "''") & "',"
+                                    strKeys = strKeys & "'" & Replace(CStr(grid.DataTable.GetValue("内部编号", grid.GetDataTableRowIndex(rows.Item(rowid, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))), "'", "''") & "*" & Replace(CStr(grid.DataTable.GetValue("内部行编号", grid.GetDataTableRowIndex(rows.Item(rowid, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))), "'", "''") & "',"
                                 Next
-                                strwtcrd = strwtcrd + "'')"
+                                strKeys = strKeys + "'')"
                                 ' Re-reads the selected lines with the same status filter as the
                                 ' load query, so a line whose state changed since loading is
                                 ' dropped. Rejected quantity: if the final result is N and nothing
@@ -102,17 +102,17 @@ Namespace MMS
                         vbTab & "and t1.U_IsCheck = 'Y'  " & vbLf & _
                         vbTab & "and t1.U_IsCreate = 'Y'  " & vbLf & _
                         vbTab & "and ((t1.U_LQty >0 and isnull(U_FResult,'Y') = 'Y') or (isnull(U_FResult,'Y') = 'N' and isnull(U_InQty,0) = 0)) " & vbLf & _
-                        "    and cast(t1.DocEntry as nvarchar(20)) + '*' + cast(t1.LineId as nvarchar(20)) in " & strwtcrd & vbLf & _
+                        "    and cast(t1.DocEntry as nvarchar(20)) + '*' + cast(t1.LineId as nvarchar(20)) in " & strKeys & vbLf & _
                     "order by t0.DocEntry,t1.VisOrder "
                             Else
                                 For rowid = 0 To rows.Count - 1
-                                    strwtcrd = strwtcrd & "'" & Replace(CStr(grid.DataTable.GetValue("单号", grid.GetDataTableRowIndex(rows.Item(rowid, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))), "'", "''") & "',"
+                                    strKeys = strKeys & "'" & Replace(CStr(grid.DataTable.GetValue("单号", grid.GetDataTableRowIndex(rows.Item(rowid, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))), "'", "''") & "',"
                                 Next
-                                strwtcrd = strwtcrd + "'')"
+                                strKeys = strKeys + "'')"
                                 str = " select " & _
                                          "'WBO' 数据类型, Isnull(t1.PONUM,'') 采购单号, Isnull(t1.LineNum,'') 行号,Isnull(t1.ItemCode,'') 产品代码, Isnull(t1.ItemName,'') 名称型号," & _
                                          "Isnull(t1.SQty,0) 待送检数量,Isnull(t1.UM,'') 单位, " & _
-                                         "Isnull(t1.ID,'') 单号, Isnull(t1.shipId,'') 送货通知单,Isnull( t2.CardCode,'') 供应商代码, Isnull(t2.CardName,'') 供应商名称 from CRMRL..shiptzd t1 left join OPOR t2 on t1.PONUM = t2.DocEntry where t1.ID in   " & strwtcrd
+                                         "Isnull(t1.ID,'') 单号, Isnull(t1.shipId,'') 送货通知单,Isnull( t2.CardCode,'') 供应商代码, Isnull(t2.CardName,'') 供应商名称 from CRMRL..shiptzd t1 left join OPOR t2 on t1.PONUM = t2.DocEntry where t1.ID in   " & strKeys
                             End If
                             rs = PublicClass.PublicFun.Get_DataRow(str, GlobalObject.Connection, "")
                             Dim oFormChild As SAPbouiCOM.Form
@@ -128,7 +128,7 @@ Namespace MMS
                             ' the copy replaces existing lines and leaves none when the query
                             ' returns nothing.
                             mat1.Clear()
-                            Dim Wh As String = ""
+                            Dim strGroupSql As String = ""
                             Dim dbds_D As SAPbouiCOM.DBDataSource
                             Dim dbds_H As SAPbouiCOM.DBDataSource
                             dbds_D = oFormChild.DataSources.DBDataSources.Item("@SJ_PPDW1")
@@ -143,8 +143,8 @@ Namespace MMS
                                     dbds_H.SetValue("U_CardName", 0, Trim(oForm.DataSources.UserDataSources.Item("CardName").Value))
 
                                     If Trim(oForm.DataSources.UserDataSources.Item("CardCode").Value) <> "" Then
-                                        Wh = "SELECT GroupCode FROM OCRD  WHERE CardCode = '" & Replace(Trim(oForm.DataSources.UserDataSources.Item("CardCode").Value), "'", "''") & "' "
-                                        RecordSet = PublicClass.PublicFun.Get_DataRow(Wh, GlobalObject.Connection, "")
+                                        strGroupSql = "SELECT GroupCode FROM OCRD  WHERE CardCode = '" & Replace(Trim(oForm.DataSources.UserDataSources.Item("CardCode").Value), "'", "''") & "' "
+                                        RecordSet = PublicClass.PublicFun.Get_DataRow(strGroupSql, GlobalObject.Connection, "")
                                         If RecordSet.Length > 0 Then
                                             ' Only the first returned row is used for the group
                                             ' code.
