@@ -502,23 +502,23 @@ Public Class CALRAVEX_PROM
                     ' U_FPQty so the matrix shows it after the reload. Only rows with DocStatus
                     ' 'Y' count.
                     sql = "select DocEntry,LineId from [@SJ_PROM1]  where DocEntry ='" & DocNum & "'"
-                    Dim Grid As DataRow()
-                    Grid = Get_DataRow(sql, Connection, "")
+                    Dim LineKeys As DataRow()
+                    LineKeys = Get_DataRow(sql, Connection, "")
 
-                    If Grid.Length > 0 Then
+                    If LineKeys.Length > 0 Then
                         Dim sql_select As String
-                        Dim Dt As String
-                        Dim Lid As String
+                        Dim sDocEntry As String
+                        Dim sLineId As String
                         Dim Selects As DataRow()
                         Dim Qty As Integer
-                        For i As Integer = 0 To Grid.Length - 1
-                            Dt = Grid(i)("DocEntry")
-                            Lid = Grid(i)("LineId")
-                            sql_select = "select ISNULL(sum(Quantity),0) as Quantity from SJ_BatchSelect where DocEntry =" & Dt & " and LineId =" & Lid & " and DocType = 'SJ_PROM' and DocStatus='Y'"
+                        For i As Integer = 0 To LineKeys.Length - 1
+                            sDocEntry = LineKeys(i)("DocEntry")
+                            sLineId = LineKeys(i)("LineId")
+                            sql_select = "select ISNULL(sum(Quantity),0) as Quantity from SJ_BatchSelect where DocEntry =" & sDocEntry & " and LineId =" & sLineId & " and DocType = 'SJ_PROM' and DocStatus='Y'"
                             Selects = Get_DataRow(sql_select, Connection, "")
                             If Selects.Length > 0 Then
                                 Qty = Selects(0)("Quantity")
-                                sql_select = "update  [@SJ_PROM1] set U_FPQty=" & Qty & " where DocEntry ='" & Dt & "' and LineId ='" & Lid & "'"
+                                sql_select = "update  [@SJ_PROM1] set U_FPQty=" & Qty & " where DocEntry ='" & sDocEntry & "' and LineId ='" & sLineId & "'"
                                 Get_DataRow(sql_select, Connection, "")
                             End If
                         Next
