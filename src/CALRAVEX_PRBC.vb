@@ -193,8 +193,8 @@ order by t0.DocEntry,t1.LineId"
                                                 GlobalObject.SboApplication.SetStatusBarMessage("正在反馈检验结果，单号 - [" & Trim(grid.DataTable.GetValue("送检单号", RS)) & "] 物料 - [" & Trim(grid.DataTable.GetValue("物料描述", RS)) & "], 进度[" & J.ToString & "/" & JJ.ToString & "]... ...！", SAPbouiCOM.BoMessageTime.bmt_Short, False)
 
                                                 If Trim(grid.DataTable.GetValue("选择", RS)) = "Y" Then
-                                                    GlobalObject.Logger.Warn("日志信息1：" & CType(Trim(grid.DataTable.GetValue("质检员", RS)), String))
-                                                    GlobalObject.Logger.Warn("日志信息2：" & CType(Trim(grid.DataTable.GetValue("是否检验", RS)), String))
+                                                    GlobalObject.Logger.Warn("日志信息1：" & Trim(grid.DataTable.GetValue("质检员", RS)))
+                                                    GlobalObject.Logger.Warn("日志信息2：" & Trim(grid.DataTable.GetValue("是否检验", RS)))
                                                     ' Only lines whose hidden 是否检验 is still N are
                                                     ' written; checked lines already inspected are
                                                     ' skipped but still advance the J progress counter.
