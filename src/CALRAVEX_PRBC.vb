@@ -173,31 +173,31 @@ order by t0.DocEntry,t1.LineId"
                             ElseIf pVal.ItemUID = "Confirm" Then
                                 grid = oForm.Items.Item("Grid").Specific
                                 If grid.DataTable.Rows.Count > 0 Then
-                                    ' J is the 1-based position among ticked rows for the progress
-                                    ' message; JJ is the total number ticked.
-                                    Dim J As Integer = 1
-                                    Dim JJ As Integer = 0
+                                    ' iProgress is the 1-based position among ticked rows for the progress
+                                    ' message; iChecked is the total number ticked.
+                                    Dim iProgress As Integer = 1
+                                    Dim iChecked As Integer = 0
                                     For i = 0 To grid.DataTable.Rows.Count - 1
                                         If Trim(grid.DataTable.GetValue("选择", i)) = "Y" Then
-                                            JJ = JJ + 1
+                                            iChecked = iChecked + 1
                                         End If
                                     Next
 
-                                    If JJ > 0 Then
+                                    If iChecked > 0 Then
                                         If PublicClass.PublicFun.Set_MsgBox(GlobalObject.SboApplication, GlobalObject.SBOLanguage, "是否确认前选中行的检验结果，并立即确认?", "Do you want to Create delivery?", "是", "否", "Yes", "No") = True Then
                                             For RS = 0 To grid.DataTable.Rows.Count - 1
                                                 If GlobalObject.Logger.IsDebugEnabled = True Then
                                                     GlobalObject.Logger.Debug("日志信息: 反馈入库检验结果;改变行颜色成功;第" & CType(GlobalObject.CurrentRow, String) & "行;")
                                                 End If
 
-                                                GlobalObject.SboApplication.SetStatusBarMessage("正在反馈检验结果，单号 - [" & Trim(grid.DataTable.GetValue("送检单号", RS)) & "] 物料 - [" & Trim(grid.DataTable.GetValue("物料描述", RS)) & "], 进度[" & J.ToString & "/" & JJ.ToString & "]... ...！", SAPbouiCOM.BoMessageTime.bmt_Short, False)
+                                                GlobalObject.SboApplication.SetStatusBarMessage("正在反馈检验结果，单号 - [" & Trim(grid.DataTable.GetValue("送检单号", RS)) & "] 物料 - [" & Trim(grid.DataTable.GetValue("物料描述", RS)) & "], 进度[" & iProgress.ToString & "/" & iChecked.ToString & "]... ...！", SAPbouiCOM.BoMessageTime.bmt_Short, False)
 
                                                 If Trim(grid.DataTable.GetValue("选择", RS)) = "Y" Then
                                                     GlobalObject.Logger.Warn("日志信息1：" & Trim(grid.DataTable.GetValue("质检员", RS)))
                                                     GlobalObject.Logger.Warn("日志信息2：" & Trim(grid.DataTable.GetValue("是否检验", RS)))
                                                     ' Only lines whose hidden 是否检验 is still N are
                                                     ' written; checked lines already inspected are
-                                                    ' skipped but still advance the J progress counter.
+                                                    ' skipped but still advance the iProgress counter.
                                                     ' The date is stamped from the database server clock
                                                     ' as yyyyMMdd and the time as HHMM, so 14:05 becomes
                                                     ' '1405', the form the query shows as HH:MM. A
@@ -225,7 +225,7 @@ where DocEntry = '" & Replace(Trim(grid.DataTable.GetValue("送检单号", RS)),
                                                         End Try
                                                     End If
 
-                                                    J = J + 1
+                                                    iProgress = iProgress + 1
                                                 Else
                                                     Continue For
                                                 End If
