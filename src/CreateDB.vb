@@ -17,7 +17,6 @@ Partial Public Class CreateDB
         If CreateTable(sPrdName) = False Then
             bResult = False
         End If
-        bResult = bResult
         Return bResult
     End Function
 
