@@ -13,25 +13,25 @@ Public Class MPS_MEIS1
                         Dim oGrid As SAPbouiCOM.Grid
                         Dim oSelectRows As SAPbouiCOM.SelectedRows
                         Dim oDataRow() As System.Data.DataRow
-                        Dim strSearh As String
+                        Dim strSearch As String
                         Dim strProSearchlj As String = ""
-                        Dim strSearhlj As String = "("
-                        Dim strSearhItem As String = ""
+                        Dim strSearchlj As String = "("
+                        Dim strSearchItem As String = ""
                         oGrid = oForm.Items.Item("Grid").Specific
                         oSelectRows = oGrid.Rows.SelectedRows
                         If oSelectRows.Count > 0 Then
                             For iLop = 0 To oSelectRows.Count - 1
                                 ' Collects the DocEntry of each selected row, in selection order,
                                 ' as a quoted item. Each item ends with a comma.
-                                strSearhlj = strSearhlj & "'" & Trim(oGrid.DataTable.GetValue("内部编号", oGrid.GetDataTableRowIndex(oSelectRows.Item(iLop, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))) & "',"
+                                strSearchlj = strSearchlj & "'" & Trim(oGrid.DataTable.GetValue("内部编号", oGrid.GetDataTableRowIndex(oSelectRows.Item(iLop, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))) & "',"
                             Next
                             ' The closing '' consumes the trailing comma so the list is valid SQL.
                             ' For example, rows 12 and 15 give ('12','15','').
-                            strSearhlj = strSearhlj & "'')"
+                            strSearchlj = strSearchlj & "'')"
                             ' DocEntry is cast to nvarchar so it compares against the quoted
                             ' strings above. The column aliases must match the names read back
                             ' below.
-                            strSearh = "SELECT  ISNULL(T1.DocNum,'')" & vbTab & " 生产订单, " & vbLf &
+                            strSearch = "SELECT  ISNULL(T1.DocNum,'')" & vbTab & " 生产订单, " & vbLf &
                                 vbTab & vbTab & "ISNULL(T1.DocEntry,'')  内部编号, " & vbLf &
                                 vbTab & vbTab & "ISNULL(T1.ItemCode,'')  产品代码, " & vbLf &
                                 vbTab & vbTab & "ISNULL(T2.ItemName,'')  产品描述, " & vbLf &
@@ -42,10 +42,10 @@ Public Class MPS_MEIS1
                                 vbTab & vbTab & "ISNULL(T1.Comments,'')  备注  " & vbLf &
                                 "FROM OWOR T1  LEFT JOIN OITM T2 ON T1.ItemCode = T2.ItemCode  " & vbLf &
                                 " WHERE cast(t1.DocEntry as nvarchar(30)) " & vbLf &
-                                " in  " & vbLf & strSearhlj
+                                " in  " & vbLf & strSearchlj
                             ' An IN list does not fix row order, so lines may not follow the order
                             ' of selection.
-                            oDataRow = PublicClass.PublicFun.Get_DataRow(strSearh, GlobalObject.Connection, "")
+                            oDataRow = PublicClass.PublicFun.Get_DataRow(strSearch, GlobalObject.Connection, "")
                             Dim oMForm As SAPbouiCOM.Form
                             Dim oMatrix As SAPbouiCOM.Matrix
                             oMForm = GlobalObject.SboApplication.Forms.Item(GlobalObject.Module_FormModuleHas.Item(pVal.FormUID))

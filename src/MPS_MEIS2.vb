@@ -11,7 +11,7 @@ Public Class MPS_MEIS2
                     If pVal.ItemUID = "Select" And pVal.BeforeAction = False Then
                         Dim oGrid As SAPbouiCOM.Grid
                         Dim oSelectRows As SAPbouiCOM.SelectedRows
-                        Dim strSearh As String = ""
+                        Dim strSearch As String = ""
                         oGrid = oForm.Items.Item("Grid").Specific
                         oSelectRows = oGrid.Rows.SelectedRows
                         If oSelectRows.Count > 0 Then
@@ -40,11 +40,11 @@ Public Class MPS_MEIS2
                                     ' One query per selected row. Available is OnHand + OnOrder -
                                     ' IsCommited in the default warehouse, e.g. 100 + 20 - 30 =
                                     ' 90. With no matching OITW row, the ISNULLs give 0.
-                                    strSearh = " SELECT  TOP 1 ISNULL(T0.DfltWH,'') ,ISNULL(T1.OnHand,0)+ISNULL(T1.OnOrder,0)-ISNULL(T1.IsCommited,0)   " & vbLf &
+                                    strSearch = " SELECT  TOP 1 ISNULL(T0.DfltWH,'') ,ISNULL(T1.OnHand,0)+ISNULL(T1.OnOrder,0)-ISNULL(T1.IsCommited,0)   " & vbLf &
                                         " FROM OITM T0 LEFT JOIN OITW T1 ON T0.DfltWH = T1.WhsCode AND T0.ItemCode = T1.ItemCode " & vbLf &
                                         " WHERE T0.ItemCode = '" & Replace(Trim(oGrid.DataTable.GetValue("物料代码", oGrid.GetDataTableRowIndex(oSelectRows.Item(iLop, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))), "'", "''") & "' "
                                     Dim oDataRow() As System.Data.DataRow
-                                    oDataRow = PublicClass.PublicFun.Get_DataRow(strSearh, GlobalObject.Connection, "")
+                                    oDataRow = PublicClass.PublicFun.Get_DataRow(strSearch, GlobalObject.Connection, "")
                                     If oDataRow.Length > 0 Then
                                         ' Each field is set in its own Try, so a failure on the
                                         ' warehouse neither skips the quantity nor ends the loop.
