@@ -117,37 +117,37 @@ Public Class MPS_DSPH
                         If pVal.BeforeAction = False Then
                             Dim oDBDataSource As SAPbouiCOM.DBDataSource
                             oDBDataSource = oForm.DataSources.DBDataSources.Item("@SJ_MMSDSPH")
-                            Dim oformLnv As SAPbouiCOM.Form
-                            oformLnv = FormCreate(GlobalObject.SboApplication, System.Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream("MMS.施工单标准工时计算.xml"), GlobalObject.FormCount, MMS_INIT.sTitleKeyName)
+                            Dim oCalcForm As SAPbouiCOM.Form
+                            oCalcForm = FormCreate(GlobalObject.SboApplication, System.Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream("MMS.施工单标准工时计算.xml"), GlobalObject.FormCount, MMS_INIT.sTitleKeyName)
                             ' The pair is registered before the required-field check below. If
                             ' that check fails, the calculation form stays open with no optional
                             ' fields, and this order form stays blocked by the check at the top of
                             ' ItemEvent.
-                            GlobalObject.Form_ModuleHas.Add(pVal.FormUID, oformLnv.UniqueID)
+                            GlobalObject.Form_ModuleHas.Add(pVal.FormUID, oCalcForm.UniqueID)
                             ' The reverse entry maps the calculation form back to this order form.
-                            GlobalObject.Module_FormModuleHas.Add(oformLnv.UniqueID, pVal.FormUID)
+                            GlobalObject.Module_FormModuleHas.Add(oCalcForm.UniqueID, pVal.FormUID)
                             Dim sCode As String = ""
                             Try
-                                oformLnv.Freeze(True)
+                                oCalcForm.Freeze(True)
                                 ' Row 0 of the header data source is the order currently shown;
                                 ' its values prefill the calculation form.
-                                oformLnv.DataSources.UserDataSources.Item("TeamCode").Value = oDBDataSource.GetValue("U_Shift", 0)
-                                oformLnv.DataSources.UserDataSources.Item("TeamName").Value = oDBDataSource.GetValue("U_TeamName", 0)
-                                oformLnv.DataSources.UserDataSources.Item("ProCode").Value = oDBDataSource.GetValue("U_OPCode", 0)
-                                oformLnv.DataSources.UserDataSources.Item("ProName").Value = oDBDataSource.GetValue("U_OPName", 0)
-                                oformLnv.DataSources.UserDataSources.Item("OPOrder").Value = oDBDataSource.GetValue("U_OPOrder", 0)
-                                oformLnv.DataSources.UserDataSources.Item("ProDesc").Value = oDBDataSource.GetValue("U_OPDesc", 0)
-                                oformLnv.DataSources.UserDataSources.Item("NormTime").Value = oDBDataSource.GetValue("U_BaseTime", 0)
-                                oformLnv.DataSources.UserDataSources.Item("PlanTime").Value = oDBDataSource.GetValue("U_PTime", 0)
-                                oformLnv.DataSources.UserDataSources.Item("McCode").Value = oDBDataSource.GetValue("U_WCRes", 0)
-                                oformLnv.DataSources.UserDataSources.Item("McName").Value = oDBDataSource.GetValue("U_WCResName", 0)
-                                oformLnv.DataSources.UserDataSources.Item("Remark").Value = oDBDataSource.GetValue("U_Remark", 0)
+                                oCalcForm.DataSources.UserDataSources.Item("TeamCode").Value = oDBDataSource.GetValue("U_Shift", 0)
+                                oCalcForm.DataSources.UserDataSources.Item("TeamName").Value = oDBDataSource.GetValue("U_TeamName", 0)
+                                oCalcForm.DataSources.UserDataSources.Item("ProCode").Value = oDBDataSource.GetValue("U_OPCode", 0)
+                                oCalcForm.DataSources.UserDataSources.Item("ProName").Value = oDBDataSource.GetValue("U_OPName", 0)
+                                oCalcForm.DataSources.UserDataSources.Item("OPOrder").Value = oDBDataSource.GetValue("U_OPOrder", 0)
+                                oCalcForm.DataSources.UserDataSources.Item("ProDesc").Value = oDBDataSource.GetValue("U_OPDesc", 0)
+                                oCalcForm.DataSources.UserDataSources.Item("NormTime").Value = oDBDataSource.GetValue("U_BaseTime", 0)
+                                oCalcForm.DataSources.UserDataSources.Item("PlanTime").Value = oDBDataSource.GetValue("U_PTime", 0)
+                                oCalcForm.DataSources.UserDataSources.Item("McCode").Value = oDBDataSource.GetValue("U_WCRes", 0)
+                                oCalcForm.DataSources.UserDataSources.Item("McName").Value = oDBDataSource.GetValue("U_WCResName", 0)
+                                oCalcForm.DataSources.UserDataSources.Item("Remark").Value = oDBDataSource.GetValue("U_Remark", 0)
                                 ' BendNum starts at 1 and BendSide at A. Both are visible only for
                                 ' team ZE01.
-                                oformLnv.DataSources.UserDataSources.Item("BendNum").Value = 1
-                                oformLnv.DataSources.UserDataSources.Item("BendSide").Value = "A"
-                                oformLnv.DataSources.UserDataSources.Item("DODCode").Value = oDBDataSource.GetValue("U_DODCode", 0)
-                                oformLnv.DataSources.UserDataSources.Item("ItemArea").Value = oDBDataSource.GetValue("U_ItemArea", 0)
+                                oCalcForm.DataSources.UserDataSources.Item("BendNum").Value = 1
+                                oCalcForm.DataSources.UserDataSources.Item("BendSide").Value = "A"
+                                oCalcForm.DataSources.UserDataSources.Item("DODCode").Value = oDBDataSource.GetValue("U_DODCode", 0)
+                                oCalcForm.DataSources.UserDataSources.Item("ItemArea").Value = oDBDataSource.GetValue("U_ItemArea", 0)
                                 ' The item's acreage replaces the order's U_ItemArea whenever the
                                 ' item exists in OITM. ISNULL turns a missing acreage into 0, so
                                 ' an order area of 2.5 becomes 0 for an item without acreage. The
@@ -157,24 +157,24 @@ Public Class MPS_DSPH
 
                                 oDataRow = Get_DataRow(sf, GlobalObject.Connection, "")
                                 If oDataRow.Length > 0 Then
-                                    oformLnv.DataSources.UserDataSources.Item("ItemArea").Value = oDataRow(0)(0)
+                                    oCalcForm.DataSources.UserDataSources.Item("ItemArea").Value = oDataRow(0)(0)
                                 End If
-                                oformLnv.DataSources.UserDataSources.Item("IsFocus").Value = "N"
+                                oCalcForm.DataSources.UserDataSources.Item("IsFocus").Value = "N"
                                 Try
                                     ' OPTeam is looked up only when it is blank. It comes from the
                                     ' process master row whose Code is the order's process code. A
                                     ' failed lookup is swallowed and leaves OPTeam blank, which
                                     ' the check below then rejects.
-                                    If Trim(oformLnv.DataSources.UserDataSources.Item("OPTeam").Value) = "" Then
+                                    If Trim(oCalcForm.DataSources.UserDataSources.Item("OPTeam").Value) = "" Then
                                         sSql = " SELECT  isnull(T0.U_Shift,'') 班组代码,isnull(T0.U_TeamName,'') 班组名称,isnull(T0.U_OPTeam,'') 工艺参数   " & vbLf &
                                            " From [@SJ_MMSOPRE] T0  " & vbLf &
-                                           " WHERE Code = '" & Replace(Trim(oformLnv.DataSources.UserDataSources.Item("ProCode").Value), "'", "''") & "' "
+                                           " WHERE Code = '" & Replace(Trim(oCalcForm.DataSources.UserDataSources.Item("ProCode").Value), "'", "''") & "' "
 
                                         oDataRow = Get_DataRow(sSql, GlobalObject.Connection, "")
                                         ' Only the process-parameter column is used; the team
                                         ' columns of the same row are not copied.
                                         If oDataRow.Length > 0 Then
-                                            oformLnv.DataSources.UserDataSources.Item("OPTeam").Value = oDataRow(0).Item("工艺参数")
+                                            oCalcForm.DataSources.UserDataSources.Item("OPTeam").Value = oDataRow(0).Item("工艺参数")
                                         End If
                                     End If
 
@@ -184,14 +184,14 @@ Public Class MPS_DSPH
                                 ' Team code, process code and process parameters must all be
                                 ' non-blank for the team-specific fields to show. Any blank one
                                 ' hides every optional field and sets IsOpen to N.
-                                If Trim(oformLnv.DataSources.UserDataSources.Item("TeamCode").Value) <> "" And Trim(oformLnv.DataSources.UserDataSources.Item("ProCode").Value) <> "" And Trim(oformLnv.DataSources.UserDataSources.Item("OPTeam").Value) <> "" Then
+                                If Trim(oCalcForm.DataSources.UserDataSources.Item("TeamCode").Value) <> "" And Trim(oCalcForm.DataSources.UserDataSources.Item("ProCode").Value) <> "" And Trim(oCalcForm.DataSources.UserDataSources.Item("OPTeam").Value) <> "" Then
                                     oForm.Items.Item("WL_XL").Click(SAPbouiCOM.BoCellClickType.ct_Regular)
-                                    SetItemStatus(oformLnv, Trim(oformLnv.DataSources.UserDataSources.Item("TeamCode").Value), True)
-                                    oformLnv.DataSources.UserDataSources.Item("IsOpen").Value = "Y"
+                                    SetItemStatus(oCalcForm, Trim(oCalcForm.DataSources.UserDataSources.Item("TeamCode").Value), True)
+                                    oCalcForm.DataSources.UserDataSources.Item("IsOpen").Value = "Y"
                                 Else
                                     oForm.Items.Item("WL_XL").Click(SAPbouiCOM.BoCellClickType.ct_Regular)
-                                    SetItemStatus(oformLnv, Trim(oformLnv.DataSources.UserDataSources.Item("TeamCode").Value), False)
-                                    oformLnv.DataSources.UserDataSources.Item("IsOpen").Value = "N"
+                                    SetItemStatus(oCalcForm, Trim(oCalcForm.DataSources.UserDataSources.Item("TeamCode").Value), False)
+                                    oCalcForm.DataSources.UserDataSources.Item("IsOpen").Value = "N"
                                     ' Exit Sub leaves from inside the Try, so the Finally below
                                     ' still unfreezes the calculation form. That form stays open
                                     ' with its optional fields hidden.
@@ -201,7 +201,7 @@ Public Class MPS_DSPH
                                 End If
                             Catch ex As Exception
                             Finally
-                                oformLnv.Freeze(False)
+                                oCalcForm.Freeze(False)
                             End Try
                         End If
                     End If

@@ -26,15 +26,15 @@ Public Class MPS_LWOPA : Inherits BaseForm
                         Dim FAIHFDocLine As String = "("
                         oGrid = oForm.Items.Item("Grid").Specific
                         oSelectRows = oGrid.Rows.SelectedRows
-                        Dim oFromA As SAPbouiCOM.Form
+                        Dim oCallingForm As SAPbouiCOM.Form
                         ' The calling form is found through Module_FormModuleHas, keyed by this
                         ' picker's UID. A missing entry throws and ends in the status-bar message
                         ' from the outer Catch.
-                        oFromA = SboApplication.Forms.Item(Module_FormModuleHas.Item(pVal.FormUID))
+                        oCallingForm = SboApplication.Forms.Item(Module_FormModuleHas.Item(pVal.FormUID))
                         If oSelectRows.Count > 0 Then
                             ' DocType on the caller decides the query. A and C read scheduling
                             ' lines on production orders; B reads rework-handling lines.
-                            Dim DocType As String = Trim(oFromA.Items.Item("DocType").Specific.Selected.Value)
+                            Dim DocType As String = Trim(oCallingForm.Items.Item("DocType").Specific.Selected.Value)
                             '获取行数
                             For rows_Line = 0 To oSelectRows.Count - 1 '获取勾选行数
                                 OWORNOID = OWORNOID & "'" & oGrid.DataTable.GetValue("排单单号", oGrid.GetDataTableRowIndex(oSelectRows.Item(rows_Line, SAPbouiCOM.BoOrderType.ot_SelectionOrder))) & "*" & oGrid.DataTable.GetValue("排单行号", oGrid.GetDataTableRowIndex(oSelectRows.Item(rows_Line, SAPbouiCOM.BoOrderType.ot_SelectionOrder))) & "'" & ","    '勾选
@@ -156,14 +156,14 @@ Public Class MPS_LWOPA : Inherits BaseForm
                             Dim oDR() As DataRow '定义检查数据行
                             oDR = PublicFun.Get_DataRow(sql, Connection, "")
                             Dim OMat As SAPbouiCOM.Matrix
-                            OMat = oFromA.Items.Item("Mat1").Specific
+                            OMat = oCallingForm.Items.Item("Mat1").Specific
                             ' The caller's matrix is emptied first, so a pick replaces its lines
                             ' instead of appending. If the query returns nothing, the matrix is
                             ' left empty and the picker still closes.
                             OMat.Clear()
                             ' Freeze stops the caller from redrawing after every cell write. The
                             ' Finally below unfreezes it even when a write throws.
-                            oFromA.Freeze(True)
+                            oCallingForm.Freeze(True)
                             Try
                                 If oDR.Length > 0 Then
 
@@ -210,7 +210,7 @@ Public Class MPS_LWOPA : Inherits BaseForm
                             Catch ex As Exception
 
                             Finally
-                                oFromA.Freeze(False)
+                                oCallingForm.Freeze(False)
                             End Try
 
 
@@ -229,13 +229,13 @@ Public Class MPS_LWOPA : Inherits BaseForm
                         Dim sql As String = ""
                         Dim sqlCode As String = ""
                         Dim sqlDoc As String = ""
-                        Dim oFromA As SAPbouiCOM.Form
-                        oFromA = SboApplication.Forms.Item(Module_FormModuleHas.Item(pVal.FormUID))
+                        Dim oCallingForm As SAPbouiCOM.Form
+                        oCallingForm = SboApplication.Forms.Item(Module_FormModuleHas.Item(pVal.FormUID))
                         Dim oDR() As DataRow '定义检查数据行
                         Dim PO As String = Trim(oForm.Items.Item("PO").Specific.string)
                         Dim ItemCode As String = Trim(oForm.Items.Item("ItemCode").Specific.string)
                         Dim OWORNO As String = Trim(oForm.Items.Item("OWORNO").Specific.string)
-                        Dim DocType As String = Trim(oFromA.Items.Item("DocType").Specific.Selected.Value)
+                        Dim DocType As String = Trim(oCallingForm.Items.Item("DocType").Specific.Selected.Value)
                         Dim sqlWOR As String = ""
                         ' Each non-empty filter adds an AND clause with single quotes doubled, so
                         ' AB'C becomes 'AB''C' inside the literal. An empty field adds nothing.

@@ -466,21 +466,21 @@ Public Class MPS_MEIS
                         End If
                         oMat = oForm.Items.Item("Mat1").Specific
                         Dim RowCount As Integer = oMat.VisualRowCount
-                        Dim MatVmDQty As SAPbobsCOM.Documents
+                        Dim oGenEntry As SAPbobsCOM.Documents
 
                         For i As Integer = 1 To RowCount
                             If oMat.Columns.Item("NFeeQty").Cells.Item(i).Specific.string > 0 Then
                                 PublicClass.PublicFun.SetCompany(True, GlobalObject.SboApplication, GlobalObject.SboCompany)
-                                MatVmDQty = GlobalObject.SboCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oInventoryGenEntry)
-                                MatVmDQty.DocDate = Now
-                                MatVmDQty.Lines.BaseEntry = oMat.Columns.Item("ProDoc").Cells.Item(i).Specific.string
+                                oGenEntry = GlobalObject.SboCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oInventoryGenEntry)
+                                oGenEntry.DocDate = Now
+                                oGenEntry.Lines.BaseEntry = oMat.Columns.Item("ProDoc").Cells.Item(i).Specific.string
                                 Dim aSql As String = "select convert(nvarchar(10),getdate() ,112)"
                                 Dim oRecordDate() As System.Data.DataRow
                                 oRecordDate = PublicClass.PublicFun.Get_DataRow(aSql, GlobalObject.Connection, "")
-                                MatVmDQty.Lines.BatchNumbers.BatchNumber = Trim(oRecordDate(0)(0)) & "-" & Trim(oMat.Columns.Item("ProDoc").Cells.Item(i).Specific.string)
-                                MatVmDQty.Lines.BatchNumbers.Quantity = oMat.Columns.Item("NFeeQty").Cells.Item(i).Specific.string
-                                MatVmDQty.Lines.Quantity = oMat.Columns.Item("NFeeQty").Cells.Item(i).Specific.string
-                                If MatVmDQty.Add() <> 0 Then
+                                oGenEntry.Lines.BatchNumbers.BatchNumber = Trim(oRecordDate(0)(0)) & "-" & Trim(oMat.Columns.Item("ProDoc").Cells.Item(i).Specific.string)
+                                oGenEntry.Lines.BatchNumbers.Quantity = oMat.Columns.Item("NFeeQty").Cells.Item(i).Specific.string
+                                oGenEntry.Lines.Quantity = oMat.Columns.Item("NFeeQty").Cells.Item(i).Specific.string
+                                If oGenEntry.Add() <> 0 Then
                                     Dim etString As String = ""
                                     Dim errCode As Integer = 0
                                     GlobalObject.SboCompany.GetLastError(errCode, etString)

@@ -50,15 +50,15 @@ Public Class MPS_OUCK2
                         Dim oApp As SAPbobsCOM.IApplication
                         Dim oCmp As SAPbobsCOM.Company
 
-                        Dim oFormForm As SAPbouiCOM.Form
+                        Dim oParentForm As SAPbouiCOM.Form
                         Dim oFormMatrix As SAPbouiCOM.Matrix
                         Dim oFormDBDS As SAPbouiCOM.DBDataSource
 
                         ' The parent form is found through Module_FormModuleHas, keyed by this
                         ' dialog's UID.
-                        oFormForm = GlobalObject.SboApplication.Forms.Item(GlobalObject.Module_FormModuleHas(pVal.FormUID))
-                        oFormMatrix = oFormForm.Items.Item("Mat1").Specific
-                        oFormDBDS = oFormForm.DataSources.DBDataSources.Item("@SJ_MMSOUCK1")
+                        oParentForm = GlobalObject.SboApplication.Forms.Item(GlobalObject.Module_FormModuleHas(pVal.FormUID))
+                        oFormMatrix = oParentForm.Items.Item("Mat1").Specific
+                        oFormDBDS = oParentForm.DataSources.DBDataSources.Item("@SJ_MMSOUCK1")
 
                         Try
                             ' Matrix edits not yet flushed would be lost when LoadFromDataSource
@@ -162,8 +162,8 @@ Public Class MPS_OUCK2
                             ' An error here is not rethrown, so the outer status-bar message is
                             ' not shown. The form is put in OK mode, so the Finally block then
                             ' moves it to Update mode.
-                            If oFormForm.Mode <> SAPbouiCOM.BoFormMode.fm_OK_MODE Then
-                                oFormForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
+                            If oParentForm.Mode <> SAPbouiCOM.BoFormMode.fm_OK_MODE Then
+                                oParentForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
                             End If
                         Finally
                             ' Runs on success and on failure alike, so the matrix shows whatever
@@ -171,8 +171,8 @@ Public Class MPS_OUCK2
                             oFormMatrix.LoadFromDataSource()
                             ' Moving an OK-mode form to Update mode lets the user save the split.
                             ' A form in any other mode, such as Add, keeps its mode.
-                            If oFormForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE Then
-                                oFormForm.Mode = SAPbouiCOM.BoFormMode.fm_UPDATE_MODE
+                            If oParentForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE Then
+                                oParentForm.Mode = SAPbouiCOM.BoFormMode.fm_UPDATE_MODE
                             End If
 
                             ' A failed selection is ignored, so the dialog still closes.

@@ -298,7 +298,7 @@ Public Class MPS_OUDE
                         End If
                     ElseIf pVal.ItemUID = "FCreate" And pVal.BeforeAction = False AndAlso orform.Items.Item(pVal.ItemUID).Enabled = True Then
 
-                        Dim oBJ As SAPbobsCOM.Documents
+                        Dim oPurRequest As SAPbobsCOM.Documents
                         Dim iPRNo As Double = 0
                         Mat = orform.Items.Item("Mat").Specific
 
@@ -314,15 +314,15 @@ Public Class MPS_OUDE
 
                         ' One purchase request of service type is built with one line per matrix
                         ' row and added in a single call.
-                        oBJ = SboCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oPurchaseRequest)
-                        oBJ.BPL_IDAssignedToInvoice = CInt("1")
-                        oBJ.DocDate = CType(orform.Items.Item("DocDate").Specific, SAPbouiCOM.EditText).String '单据日期 - 过帐日期
-                        oBJ.TaxDate = CType(orform.Items.Item("DocDate").Specific, SAPbouiCOM.EditText).String '单据日期 - 凭证日期
-                        oBJ.DocDueDate = CType(orform.Items.Item("DocDueDate").Specific, SAPbouiCOM.EditText).String '单据日期 - 结束日期
-                        oBJ.RequriedDate = CType(orform.Items.Item("DocDueDate").Specific, SAPbouiCOM.EditText).String '单据日期 - 最迟需求到货日期
+                        oPurRequest = SboCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oPurchaseRequest)
+                        oPurRequest.BPL_IDAssignedToInvoice = CInt("1")
+                        oPurRequest.DocDate = CType(orform.Items.Item("DocDate").Specific, SAPbouiCOM.EditText).String '单据日期 - 过帐日期
+                        oPurRequest.TaxDate = CType(orform.Items.Item("DocDate").Specific, SAPbouiCOM.EditText).String '单据日期 - 凭证日期
+                        oPurRequest.DocDueDate = CType(orform.Items.Item("DocDueDate").Specific, SAPbouiCOM.EditText).String '单据日期 - 结束日期
+                        oPurRequest.RequriedDate = CType(orform.Items.Item("DocDueDate").Specific, SAPbouiCOM.EditText).String '单据日期 - 最迟需求到货日期
 
-                        oBJ.DocType = SAPbobsCOM.BoDocumentTypes.dDocument_Service '单据类型
-                        oBJ.Comments = "基于 委外订单编号: " & Trim(orform.Items.Item("DocNum").Specific.string)
+                        oPurRequest.DocType = SAPbobsCOM.BoDocumentTypes.dDocument_Service '单据类型
+                        oPurRequest.Comments = "基于 委外订单编号: " & Trim(orform.Items.Item("DocNum").Specific.string)
 
                         Dim OPRStr As String = "(''"
                         Dim IsPur As Boolean = False
@@ -330,38 +330,38 @@ Public Class MPS_OUDE
                             SboApplication.SetStatusBarMessage("正在采购申请第 " & i & " 行", SAPbouiCOM.BoMessageTime.bmt_Short, False)
 
                             OPRStr = OPRStr & ",'" & Trim(Mat.Columns.Item("LineId").Cells.Item(i).Specific.string) & "'"
-                            oBJ.Lines.ItemDescription = "物料编号：" & Trim(Mat.Columns.Item("ItemCode").Cells.Item(i).Specific.string) & " - 工序：" & Trim(Mat.Columns.Item("OPName").Cells.Item(i).Specific.string) & " 外协加工"
-                            oBJ.Lines.UserFields.Fields.Item("U_Price").Value = CDbl(Trim(Mat.Columns.Item("PriceBefDi").Cells.Item(i).Specific.string))
-                            oBJ.Lines.UserFields.Fields.Item("U_PriceAfVAT").Value = CDbl(Trim(Mat.Columns.Item("PriceBefDi").Cells.Item(i).Specific.string))
+                            oPurRequest.Lines.ItemDescription = "物料编号：" & Trim(Mat.Columns.Item("ItemCode").Cells.Item(i).Specific.string) & " - 工序：" & Trim(Mat.Columns.Item("OPName").Cells.Item(i).Specific.string) & " 外协加工"
+                            oPurRequest.Lines.UserFields.Fields.Item("U_Price").Value = CDbl(Trim(Mat.Columns.Item("PriceBefDi").Cells.Item(i).Specific.string))
+                            oPurRequest.Lines.UserFields.Fields.Item("U_PriceAfVAT").Value = CDbl(Trim(Mat.Columns.Item("PriceBefDi").Cells.Item(i).Specific.string))
                             ' Service-type lines carry no quantity, so both Price and LineTotal
                             ' take the row total. The unit price goes into U_Price and
                             ' U_PriceAfVAT.
-                            oBJ.Lines.Price = Trim(Mat.Columns.Item("LineTotal").Cells.Item(i).Specific.string)
-                            oBJ.Lines.LineTotal = Trim(Mat.Columns.Item("LineTotal").Cells.Item(i).Specific.string)
-                            oBJ.Lines.UserFields.Fields.Item("U_NOutQty").Value = Trim(Mat.Columns.Item("NOutQty").Cells.Item(i).Specific.string)
-                            oBJ.Lines.UserFields.Fields.Item("U_SGDoc").Value = Trim(Mat.Columns.Item("SGDoc").Cells.Item(i).Specific.string)
-                            oBJ.Lines.UserFields.Fields.Item("U_PrdOrder").Value = Trim(Mat.Columns.Item("WODoc").Cells.Item(i).Specific.string)
-                            oBJ.Lines.UserFields.Fields.Item("U_SalesDoc").Value = Trim(Mat.Columns.Item("SalesDoc").Cells.Item(i).Specific.string)
-                            oBJ.Lines.UserFields.Fields.Item("U_SalesLine").Value = Trim(Mat.Columns.Item("SalesLine").Cells.Item(i).Specific.string)
-                            oBJ.Lines.UserFields.Fields.Item("U_UItemCode").Value = Trim(Mat.Columns.Item("ItemCode").Cells.Item(i).Specific.string)
-                            oBJ.Lines.UserFields.Fields.Item("U_UItemName").Value = Trim(Mat.Columns.Item("ItemName").Cells.Item(i).Specific.string)
-                            oBJ.Lines.UserFields.Fields.Item("U_RTCode").Value = Trim(Mat.Columns.Item("RTCode").Cells.Item(i).Specific.string)
-                            oBJ.Lines.UserFields.Fields.Item("U_RTCode").Value = Trim(Mat.Columns.Item("RTName").Cells.Item(i).Specific.string)
-                            oBJ.Lines.UserFields.Fields.Item("U_OPCode").Value = Trim(Mat.Columns.Item("OPCode").Cells.Item(i).Specific.string)
-                            oBJ.Lines.UserFields.Fields.Item("U_OPName").Value = Trim(Mat.Columns.Item("OPName").Cells.Item(i).Specific.string)
-                            oBJ.Lines.UserFields.Fields.Item("U_SQty").Value = Trim(Mat.Columns.Item("SQty").Cells.Item(i).Specific.string)
-                            oBJ.Lines.UserFields.Fields.Item("U_BaseType").Value = "SJ_OUDE"
-                            oBJ.Lines.UserFields.Fields.Item("U_BaseEntry").Value = orform.Items.Item("DocNum").Specific.string
-                            oBJ.Lines.UserFields.Fields.Item("U_BaseNum").Value = orform.Items.Item("DocNum").Specific.string
-                            oBJ.Lines.UserFields.Fields.Item("U_BaseLine").Value = Trim(Mat.Columns.Item("LineId").Cells.Item(i).Specific.string)
-                            oBJ.Lines.RequiredDate = CType(orform.Items.Item("DocDueDate").Specific, SAPbouiCOM.EditText).String '交货日期
-                            oBJ.Lines.VatGroup = "J0" '税组
-                            oBJ.Lines.Add()
+                            oPurRequest.Lines.Price = Trim(Mat.Columns.Item("LineTotal").Cells.Item(i).Specific.string)
+                            oPurRequest.Lines.LineTotal = Trim(Mat.Columns.Item("LineTotal").Cells.Item(i).Specific.string)
+                            oPurRequest.Lines.UserFields.Fields.Item("U_NOutQty").Value = Trim(Mat.Columns.Item("NOutQty").Cells.Item(i).Specific.string)
+                            oPurRequest.Lines.UserFields.Fields.Item("U_SGDoc").Value = Trim(Mat.Columns.Item("SGDoc").Cells.Item(i).Specific.string)
+                            oPurRequest.Lines.UserFields.Fields.Item("U_PrdOrder").Value = Trim(Mat.Columns.Item("WODoc").Cells.Item(i).Specific.string)
+                            oPurRequest.Lines.UserFields.Fields.Item("U_SalesDoc").Value = Trim(Mat.Columns.Item("SalesDoc").Cells.Item(i).Specific.string)
+                            oPurRequest.Lines.UserFields.Fields.Item("U_SalesLine").Value = Trim(Mat.Columns.Item("SalesLine").Cells.Item(i).Specific.string)
+                            oPurRequest.Lines.UserFields.Fields.Item("U_UItemCode").Value = Trim(Mat.Columns.Item("ItemCode").Cells.Item(i).Specific.string)
+                            oPurRequest.Lines.UserFields.Fields.Item("U_UItemName").Value = Trim(Mat.Columns.Item("ItemName").Cells.Item(i).Specific.string)
+                            oPurRequest.Lines.UserFields.Fields.Item("U_RTCode").Value = Trim(Mat.Columns.Item("RTCode").Cells.Item(i).Specific.string)
+                            oPurRequest.Lines.UserFields.Fields.Item("U_RTCode").Value = Trim(Mat.Columns.Item("RTName").Cells.Item(i).Specific.string)
+                            oPurRequest.Lines.UserFields.Fields.Item("U_OPCode").Value = Trim(Mat.Columns.Item("OPCode").Cells.Item(i).Specific.string)
+                            oPurRequest.Lines.UserFields.Fields.Item("U_OPName").Value = Trim(Mat.Columns.Item("OPName").Cells.Item(i).Specific.string)
+                            oPurRequest.Lines.UserFields.Fields.Item("U_SQty").Value = Trim(Mat.Columns.Item("SQty").Cells.Item(i).Specific.string)
+                            oPurRequest.Lines.UserFields.Fields.Item("U_BaseType").Value = "SJ_OUDE"
+                            oPurRequest.Lines.UserFields.Fields.Item("U_BaseEntry").Value = orform.Items.Item("DocNum").Specific.string
+                            oPurRequest.Lines.UserFields.Fields.Item("U_BaseNum").Value = orform.Items.Item("DocNum").Specific.string
+                            oPurRequest.Lines.UserFields.Fields.Item("U_BaseLine").Value = Trim(Mat.Columns.Item("LineId").Cells.Item(i).Specific.string)
+                            oPurRequest.Lines.RequiredDate = CType(orform.Items.Item("DocDueDate").Specific, SAPbouiCOM.EditText).String '交货日期
+                            oPurRequest.Lines.VatGroup = "J0" '税组
+                            oPurRequest.Lines.Add()
 
                         Next
                         OPRStr = OPRStr & ")"
                         ' On failure the DI API error text is shown and no order lines are marked.
-                        If oBJ.Add() <> 0 Then
+                        If oPurRequest.Add() <> 0 Then
                             Dim iErrCode As Integer
                             Dim sError As String = ""
                             SboCompany.GetLastError(iErrCode, sError)

@@ -12,7 +12,7 @@ Namespace MMS
 
         Public Overrides Sub ItemEvent(ByVal FormUID As String, ByRef pVal As SAPbouiCOM.ItemEvent, ByRef BubbleEvent As Boolean)
             Dim oForm As SAPbouiCOM.Form
-            Dim ofromP As SAPbouiCOM.Form
+            Dim oParentForm As SAPbouiCOM.Form
             Dim oDR() As DataRow
 
             Dim SqlStr As String
@@ -129,8 +129,8 @@ Namespace MMS
                                 oForm.Freeze(True)
                                 ' The parent is found through this form's UID. Only row 0 of
                                 ' @SJ_MMSPRFB is written.
-                                ofromP = SboApplication.Forms.Item(Module_FormModuleHas.Item(pVal.FormUID))
-                                oDBDS = ofromP.DataSources.DBDataSources.Item("@SJ_MMSPRFB")
+                                oParentForm = SboApplication.Forms.Item(Module_FormModuleHas.Item(pVal.FormUID))
+                                oDBDS = oParentForm.DataSources.DBDataSources.Item("@SJ_MMSPRFB")
                                 '默认添加方式
                                 oDBDS.SetValue("U_DocType", 0, oDR(0)("单据类型"))
                                 oDBDS.SetValue("U_SGDoc", 0, oDR(0)("施工单号"))

@@ -22,10 +22,10 @@ Public Class MPS_QCLSL
                         If oRows.Count > 0 Then
                             ' Module_FormModuleHas maps this picker's UID to the UID of the
                             ' inspection form it fills.
-                            Dim oForme As SAPbouiCOM.Form = SboApplication.Forms.Item(Module_FormModuleHas(pVal.FormUID))
-                            Dim oMatrix As SAPbouiCOM.Matrix = oForme.Items.Item("Mat1").Specific
-                            Dim oDBDS_H As SAPbouiCOM.DBDataSource = oForme.DataSources.DBDataSources.Item("@SJ_MMSQCLS")
-                            Dim oDBDS_D As SAPbouiCOM.DBDataSource = oForme.DataSources.DBDataSources.Item("@SJ_MMSQCLS1")
+                            Dim oInspForm As SAPbouiCOM.Form = SboApplication.Forms.Item(Module_FormModuleHas(pVal.FormUID))
+                            Dim oMatrix As SAPbouiCOM.Matrix = oInspForm.Items.Item("Mat1").Specific
+                            Dim oDBDS_H As SAPbouiCOM.DBDataSource = oInspForm.DataSources.DBDataSources.Item("@SJ_MMSQCLS")
+                            Dim oDBDS_D As SAPbouiCOM.DBDataSource = oInspForm.DataSources.DBDataSources.Item("@SJ_MMSQCLS1")
                             ' Only the first row in selection order is used, even if several rows
                             ' are selected.
                             sDocEntry = Trim(oGrid.DataTable.GetValue("报工单号", oGrid.GetDataTableRowIndex(oRows.Item(0, SAPbouiCOM.BoOrderType.ot_SelectionOrder))))
@@ -64,7 +64,7 @@ Public Class MPS_QCLSL
                             Try
                                 ' The target form is frozen while many fields change so it does
                                 ' not redraw after each one; it is unfrozen in Finally.
-                                oForme.Freeze(True)
+                                oInspForm.Freeze(True)
                                 ' The detail rows are cleared first, so items from an earlier
                                 ' selection do not stay behind.
                                 oDBDS_D.Clear()
@@ -134,7 +134,7 @@ Public Class MPS_QCLSL
                                             ' Pushes the data source rows into the matrix; until
                                             ' this runs, the matrix keeps showing its old rows.
                                             oMatrix.LoadFromDataSource()
-                                            oForme.Items.Item("ImageTT").Specific.Picture = Trim(rowsArr1(0)("检图路径"))
+                                            oInspForm.Items.Item("ImageTT").Specific.Picture = Trim(rowsArr1(0)("检图路径"))
                                         Else
                                             oMatrix.Clear()
                                             oMatrix.AddRow()
@@ -153,19 +153,19 @@ Public Class MPS_QCLSL
                                 ' time (for example, 10 reported gives ChkQty 10).
                                 If rowsArr(0)("检验类型") = "D" Then
                                     oDBDS_H.SetValue("U_ChkQty", 0, 1)
-                                    oForme.Items.Item("QuaQty").Enabled = False
-                                    oForme.Items.Item("FaiQty").Enabled = False
-                                    oForme.Items.Item("ScrQty").Enabled = False
+                                    oInspForm.Items.Item("QuaQty").Enabled = False
+                                    oInspForm.Items.Item("FaiQty").Enabled = False
+                                    oInspForm.Items.Item("ScrQty").Enabled = False
                                 Else
                                     oDBDS_H.SetValue("U_ChkQty", 0, rowsArr(0)("本次报工数量"))
-                                    oForme.Items.Item("QuaQty").Enabled = True
-                                    oForme.Items.Item("FaiQty").Enabled = True
-                                    oForme.Items.Item("ScrQty").Enabled = True
+                                    oInspForm.Items.Item("QuaQty").Enabled = True
+                                    oInspForm.Items.Item("FaiQty").Enabled = True
+                                    oInspForm.Items.Item("ScrQty").Enabled = True
                                 End If
                                 ' The picker closes and the target form is unfrozen. Without
                                 ' Freeze(False), the target form would stay frozen.
                                 oForm.Close()
-                                oForme.Freeze(False)
+                                oInspForm.Freeze(False)
                             End Try
                         ElseIf oRows.Count = 0 Then
                             SboApplication.SetStatusBarMessage("请选择数据!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
@@ -177,7 +177,7 @@ Public Class MPS_QCLSL
                         Dim oGrid As SAPbouiCOM.Grid
                         Dim sFrDoc As String = Trim(oForm.Items.Item("ToFBAKDoc").Specific.string), sTSGDoc As String = Trim(oForm.DataSources.UserDataSources.Item("SGDoc").Value)
                         Dim rowsArr() As DataRow
-                        Dim oForme As SAPbouiCOM.Form = SboApplication.Forms.Item(Module_FormModuleHas(pVal.FormUID))
+                        Dim oInspForm As SAPbouiCOM.Form = SboApplication.Forms.Item(Module_FormModuleHas(pVal.FormUID))
                         Try
                             oForm.Freeze(True)
                             oGrid = oForm.Items.Item("Grid").Specific

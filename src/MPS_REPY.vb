@@ -327,7 +327,7 @@ Public Class MPS_REPY
                                 Exit Sub
                             Else
 
-                                Dim aaaa As String
+                                Dim sDocNumSql As String
                                 Dim sUPdSql As String = ""
                                 ' GetNewObjectCode returns the DocEntry of the receipt just added.
                                 ' Its DocNum is looked up next because the fee tables store the
@@ -337,8 +337,8 @@ Public Class MPS_REPY
                                 ' Every source receipt referenced by a valid row is set to status
                                 ' "I" once the purchase receipt exists.
                                 sUPdSql = "UPDATE [@SJ_MMSOURE] SET U_Status = 'I' WHERE DocEntry in " & sOURContByDoc & ""
-                                aaaa = "SELECT DocNum FROM OPDN WHERE DocEntry = '" & sPurDocEntry & "'"
-                                Dim DR() As DataRow = Get_DataRow(aaaa, Connection, "")
+                                sDocNumSql = "SELECT DocNum FROM OPDN WHERE DocEntry = '" & sPurDocEntry & "'"
+                                Dim DR() As DataRow = Get_DataRow(sDocNumSql, Connection, "")
                                 If SysData.Count = 1 Then
                                     ' The header gets the receipt number only when exactly one
                                     ' supplier receipt was made in this run.

@@ -1092,7 +1092,7 @@ Partial Public Class MPS_WOPA
                                     Dim dTemp As Date
                                     ' Whole days between the two dates; the 1st to the 11th gives
                                     ' 10.
-                                    Dim suplementDays As Integer = DateDiff(DateInterval.Day, dFromDate, dToDate)
+                                    Dim spanDays As Integer = DateDiff(DateInterval.Day, dFromDate, dToDate)
                                     ' The first pass covers only lines without a work ticket. ht
                                     ' counts those lines per order, ht5 sums their unit time per
                                     ' order, and ht3 starts each order's running day offset at 0.
@@ -1143,7 +1143,7 @@ Partial Public Class MPS_WOPA
                                         If Trim(oDBDataSourceLine2.GetValue("U_IsApp", i)) <> "Y" Then
                                             ' With a single-day range, or an order with only one
                                             ' open line, the line gets the full header range.
-                                            If suplementDays = 0 Then  '开始日期和结束日期是同一天
+                                            If spanDays = 0 Then  '开始日期和结束日期是同一天
                                                 ' The header values are copied as stored, already in
                                                 ' the data source's yyyyMMdd form.
                                                 oDBDataSourceLine2.SetValue("U_SDate", i, oDBDataSourceLine.GetValue("U_FromDate", 0))
@@ -1163,7 +1163,7 @@ Partial Public Class MPS_WOPA
                                                     ' Example: 10 × 1/3 adds 3.333333, so this line ends
                                                     ' on day 3 and the next line continues from
                                                     ' 3.333333.
-                                                    iTemp3 = CType(ht3.Item(Trim(oDBDataSourceLine2.GetValue("U_OWORNO", i))), Double) + Math.Floor(suplementDays * (CType(oDBDataSourceLine2.GetValue("U_UnitTime", i), Double) / ht5.Item(Trim(oDBDataSourceLine2.GetValue("U_OWORNO", i)))) * 1000000) / 1000000
+                                                    iTemp3 = CType(ht3.Item(Trim(oDBDataSourceLine2.GetValue("U_OWORNO", i))), Double) + Math.Floor(spanDays * (CType(oDBDataSourceLine2.GetValue("U_UnitTime", i), Double) / ht5.Item(Trim(oDBDataSourceLine2.GetValue("U_OWORNO", i)))) * 1000000) / 1000000
                                                     ht3.Remove(Trim(oDBDataSourceLine2.GetValue("U_OWORNO", i)))
                                                     ht3.Add(Trim(oDBDataSourceLine2.GetValue("U_OWORNO", i)), iTemp3)
                                                     ' The date is FromDate plus the whole days of the
@@ -1183,7 +1183,7 @@ Partial Public Class MPS_WOPA
                                                     If Not ht4.Item(Trim(oDBDataSourceLine2.GetValue("U_OWORNO", i))) = ht.Item(Trim(oDBDataSourceLine2.GetValue("U_OWORNO", i))) Then
                                                         dTemp = DateAdd(DateInterval.Day, Math.Floor(iTemp3), dFromDate)
                                                         oDBDataSourceLine2.SetValue("U_SDate", i, dTemp.ToString("yyyyMMdd"))
-                                                        iTemp3 = CType(ht3.Item(Trim(oDBDataSourceLine2.GetValue("U_OWORNO", i))), Double) + Math.Floor(suplementDays * (CType(oDBDataSourceLine2.GetValue("U_UnitTime", i), Double) / ht5.Item(Trim(oDBDataSourceLine2.GetValue("U_OWORNO", i)))) * 1000000) / 1000000
+                                                        iTemp3 = CType(ht3.Item(Trim(oDBDataSourceLine2.GetValue("U_OWORNO", i))), Double) + Math.Floor(spanDays * (CType(oDBDataSourceLine2.GetValue("U_UnitTime", i), Double) / ht5.Item(Trim(oDBDataSourceLine2.GetValue("U_OWORNO", i)))) * 1000000) / 1000000
                                                         dTemp = DateAdd(DateInterval.Day, Math.Floor(iTemp3), dFromDate)
                                                         oDBDataSourceLine2.SetValue("U_EDate", i, dTemp.ToString("yyyyMMdd"))
                                                         ht3.Remove(Trim(oDBDataSourceLine2.GetValue("U_OWORNO", i)))
@@ -1359,7 +1359,7 @@ Partial Public Class MPS_WOPA
                                                 ' both DocEntry and DocNum.
                                                 sQuery = " select isnull(max(DocEntry),1) + 1 from  [@SJ_MMSDSPH] "
                                                 GlobalObject.RecordSet = PublicFun.RecordSet(sQuery, GlobalObject.Connection, "")
-                                                Dim InStance As Integer = Trim(GlobalObject.RecordSet(0)(0))
+                                                Dim iNewEntry As Integer = Trim(GlobalObject.RecordSet(0)(0))
                                                 ' The ticket header columns are written directly.
                                                 ' Status is "O", not cancelled, and DataSource is
                                                 ' "I". Create and update times are HHmm, so 14:05
@@ -1380,7 +1380,7 @@ Partial Public Class MPS_WOPA
                                                          "           ,[U_FrDate],[U_FrTime],[U_ToDate],[U_ToTime],[U_BOMCode],[U_RepaDoc],[U_FAIHDoc]" & Chr(10) & "" & _
                                                          "           ,[U_FAIHLine],[U_DocStatus],[U_SalesDoc],[U_SalesLine]" & Chr(10) & "" & _
                                                          "           ,[U_PTime],[U_BaseQty],[U_AccMode],[U_AccRate],[U_BaseTime],[U_TType],[U_HowMany],[U_Subcont],[U_IsCheck],[U_IsFC],[U_ISXJ],[U_OWORHL])" & Chr(10) & "" & _
-                                                         " values('" & InStance & "','" & InStance & "',MONTH(GETDATE()),0,0,'N','N','SJ_MMSDSPH',NULL,'1', 'N','O',convert(nvarchar(10),getdate() ,112),    " & Chr(10) & "" & _
+                                                         " values('" & iNewEntry & "','" & iNewEntry & "',MONTH(GETDATE()),0,0,'N','N','SJ_MMSDSPH',NULL,'1', 'N','O',convert(nvarchar(10),getdate() ,112),    " & Chr(10) & "" & _
                                                          " replace(convert(varchar(5),getdate() ,108),':','' ),                                                                          " & Chr(10) & "" & _
                                                          " convert(nvarchar(10),getdate() ,112),replace(convert(varchar(5),getdate() ,108),':','' ),'I'," & Chr(10) & "" & _
                                                          " N'" & Replace(Trim(oDBDataSource1.GetValue("U_OWORNO", i)), "'", "''") & "',N'" & Replace(Trim(oDBDataSource1.GetValue("U_PO", i)), "'", "''") & "',N'" & Replace(Trim(oDBDataSource1.GetValue("U_DTL010", i)), "'", "''") & "'," & Chr(10) & "" & _
@@ -1416,7 +1416,7 @@ Partial Public Class MPS_WOPA
                                                 ' The numbering rows for object code SJ_DSPH are
                                                 ' moved to the number after this ticket, so
                                                 ' numbering continues past it.
-                                                sQuery = sQuery & " update nnm1 set nextnumber =  " & InStance & " + 1 where objectcode = 'SJ_DSPH'  update onnm set autokey = " & InStance & " + 1 where objectcode = 'SJ_DSPH'"
+                                                sQuery = sQuery & " update nnm1 set nextnumber =  " & iNewEntry & " + 1 where objectcode = 'SJ_DSPH'  update onnm set autokey = " & iNewEntry & " + 1 where objectcode = 'SJ_DSPH'"
                                                 ' The saved line is matched by DocEntry, taken from
                                                 ' the on-screen DocNum, together with its LineId.
                                                 Dim sQuery2 As String = " UpDate [@SJ_MMSWOPAT] Set U_IsApp = 'Y' Where DocEntry = '" & Replace(Trim(oForm.Items.Item("DocNum").Specific.string), "'", "''") & "' And LineId = '" & Replace(Trim(oDBDataSource1.GetValue("LineId", i)), "'", "''") & "' "
@@ -1428,7 +1428,7 @@ Partial Public Class MPS_WOPA
                                                 ' DEPTNO keeps the ticket number on the line. Cancel
                                                 ' later finds the tickets to close through this
                                                 ' U_DEPTNO value. The row is then made read-only.
-                                                oMatrix.SetCellWithoutValidation(i + 1, "DEPTNO", InStance)
+                                                oMatrix.SetCellWithoutValidation(i + 1, "DEPTNO", iNewEntry)
                                                 oMatrix.SetCellWithoutValidation(i + 1, "IsApp", "Y")
                                                 oMatrix.CommonSetting.SetRowEditable(i + 1, False)
                                             End If
