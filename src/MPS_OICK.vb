@@ -181,7 +181,7 @@ Public Class MPS_OICK
                                 WHEREDOCENTRY &= "'0')"
                                 ' Every receipt named in the lines is marked Y, even when only
                                 ' some of its lines are checked here.
-                                OURE_SQL &= " UpDate [@SJ_MMSOURE] SET U_Status = 'Y' WHERE DocEntry in " & CStr(WHEREDOCENTRY) & " "
+                                OURE_SQL &= " UpDate [@SJ_MMSOURE] SET U_Status = 'Y' WHERE DocEntry in " & WHEREDOCENTRY & " "
 
                                 ' The receipt and dispatch statements are run together as one
                                 ' batch.

@@ -37,7 +37,7 @@ Public Class MPS_OUDE2
                         oSelectRows = oGrid.Rows.SelectedRows
                         If oSelectRows.Count > 0 Then
                             For k = 0 To oSelectRows.Count - 1
-                                sql_Line = sql_Line & "'" & CStr(oGrid.DataTable.GetValue("委外收货单号", oGrid.GetDataTableRowIndex(oSelectRows.Item(k, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))).Replace("'", "''") & CStr("*") & CStr(oGrid.DataTable.GetValue("委外收货单行号", oGrid.GetDataTableRowIndex(oSelectRows.Item(k, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))).Replace("'", "''") & CStr("',")
+                                sql_Line = sql_Line & "'" & CStr(oGrid.DataTable.GetValue("委外收货单号", oGrid.GetDataTableRowIndex(oSelectRows.Item(k, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))).Replace("'", "''") & "*" & CStr(oGrid.DataTable.GetValue("委外收货单行号", oGrid.GetDataTableRowIndex(oSelectRows.Item(k, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))).Replace("'", "''") & "',"
                             Next
 
                             ' This closes the list after the trailing comma, e.g.

@@ -120,7 +120,7 @@ Public Class MPS_OURE1
                                         dt_Import.SetValue("U_ItemCode", dt_Import.Size - 1, CStr(dr(j).Item("物料代码")))
                                         dt_Import.SetValue("U_ItemName", dt_Import.Size - 1, CStr(dr(j).Item("物料描述")))
                                         dt_Import.SetValue("U_RTCode", dt_Import.Size - 1, CStr(dr(j).Item("工艺代码")))
-                                        dt_Import.SetValue("U_RTName", dt_Import.Size - 1, CStr(CStr(dr(j).Item("工艺描述"))))
+                                        dt_Import.SetValue("U_RTName", dt_Import.Size - 1, CStr(dr(j).Item("工艺描述")))
                                         dt_Import.SetValue("U_OPCode", dt_Import.Size - 1, CStr(dr(j).Item("工序代码")))
                                         dt_Import.SetValue("U_OPName", dt_Import.Size - 1, CStr(dr(j).Item("工序描述")))
                                         dt_Import.SetValue("U_SQty", dt_Import.Size - 1, CStr(dr(j).Item("加工数量")))

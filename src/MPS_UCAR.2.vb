@@ -965,7 +965,7 @@ Partial Public Class MPS_UCAR : Inherits BaseForm
                                                             isSuccess2 = True
                                                             SboCompany.GetNewObjectCode(DocNum)
                                                             U_SDOrder = "UPDATE [@SJ_MMSUCAR1] SET U_IsCreate = 'Y',U_SDOrder = '" & DocNum & "' WHERE cast(U_SoEntry as nvarchar(30)) + '*' + cast(U_SoLine as nvarchar(30)) IN " & uSoEntryString & " AND DocEntry = '" & Trim(oForm.Items.Item("DocEntry").Specific.String) & "'"
-                                                            SboApplication.SetStatusBarMessage(" 新的应收销售交货【" & DocNum.ToString() & "】创建成功！ ", SAPbouiCOM.BoMessageTime.bmt_Short, False)
+                                                            SboApplication.SetStatusBarMessage(" 新的应收销售交货【" & DocNum & "】创建成功！ ", SAPbouiCOM.BoMessageTime.bmt_Short, False)
                                                         Catch ex As Exception
                                                             SboCompany.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
                                                             SboApplication.MessageBox("客户-【" & Trim(rsrow2(n).Item("U_CardCode")) & "】对应的应收交货,创建失败!  ", 1, "Ok", "", "")
@@ -997,7 +997,7 @@ Partial Public Class MPS_UCAR : Inherits BaseForm
                                                             srr2.DoQuery(U_SDOrder)
                                                             U_SDOrder = ""
                                                             SboCompany.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_Commit)
-                                                            SboApplication.SetStatusBarMessage(" 库存转储单【 " & DocNum.ToString() & "】创建成功！ ", SAPbouiCOM.BoMessageTime.bmt_Short, False)
+                                                            SboApplication.SetStatusBarMessage(" 库存转储单【 " & DocNum & "】创建成功！ ", SAPbouiCOM.BoMessageTime.bmt_Short, False)
                                                         Catch ex As Exception
                                                             SboCompany.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
                                                             SboApplication.MessageBox("客户-【" & Trim(rsrow2(n).Item("U_CardCode")) & "】对应的转储,创建失败!  ", 1, "Ok", "", "")
