@@ -97,7 +97,7 @@ Public Class MPS_FAIH
                             FaiQty = oDBSource.GetValue("U_NFaiQty", 0) ''处理数量
 
                             Dim oDBSource1 As DBDataSource = oForm.DataSources.DBDataSources.Item("@SJ_MMSFAIH1")
-                            Dim DSPHKEy As String = Replace(Trim(oDBSource.GetValue("DocEntry", 0)), "'", "''")
+                            Dim DSPHKey As String = Replace(Trim(oDBSource.GetValue("DocEntry", 0)), "'", "''")
 
                             ' Every line is checked before any SQL is built, so a single bad line
                             ' stops approval with nothing written. The matrix cell gets focus at i
@@ -162,7 +162,7 @@ Public Class MPS_FAIH
 	                                                inner join [@SJ_MMSQCLS] t2 on t2.DocEntry = t1.U_QCLSDoc
 	                                                inner join [@SJ_MMSDSPH] t3 on t3.DocEntry = t0.U_SGDoc
 	                                                inner join [@SJ_MMSFBAK1] t4 on t4.DocEntry = t2.U_RWDoc and t4.LineId = t2.U_RWLineId
-                                                where t0.DocEntry = '" & DSPHKEy & "' 
+                                                where t0.DocEntry = '" & DSPHKey & "' 
 	                                                and t1.U_HandType = 'Z'
                                                 update nnm1 set nextnumber =  @DocEntry + 1 where objectcode = 'SJ_REFB'
                                                 update onnm set autokey = @DocEntry + 1 where objectcode = 'SJ_REFB'"
@@ -182,7 +182,7 @@ Public Class MPS_FAIH
 	                                            inner join [@SJ_MMSQCLS] t2 on t2.DocEntry = t1.U_QCLSDoc
 	                                            inner join [@SJ_MMSDSPH] t3 on t3.DocEntry = t0.U_SGDoc
 	                                            inner join [@SJ_MMSFBAK1] t4 on t4.DocEntry = t2.U_RWDoc and t4.LineId = t2.U_RWLineId
-                                            where t0.DocEntry = '" & DSPHKEy & "' 
+                                            where t0.DocEntry = '" & DSPHKey & "' 
 	                                            and t1.U_HandType = 'P'
 
                                             update t4 set t4.U_crQty2 = isnull(t4.U_crQty2,0) + " & CDbl(oDBSource1.GetValue("U_HandQty", i)) & ", t4.U_FaiQty = isnull(t4.U_FaiQty,0) - " & CDbl(oDBSource1.GetValue("U_HandQty", i)) & " 
@@ -191,7 +191,7 @@ Public Class MPS_FAIH
 	                                            inner join [@SJ_MMSQCLS] t2 on t2.DocEntry = t1.U_QCLSDoc
 	                                            inner join [@SJ_MMSDSPH] t3 on t3.DocEntry = t0.U_SGDoc
 	                                            inner join [@SJ_MMSPRFB] t4 on t4.U_ToFBAKDoc = t2.U_RWDoc  
-                                            where t0.DocEntry = '" & DSPHKEy & "'
+                                            where t0.DocEntry = '" & DSPHKey & "'
 	                                            and t1.U_HandType = 'P' "
                                     '********20160325 en ******************
 

@@ -222,7 +222,7 @@ Public Class MPS_MEIS
                             End If
 
                             If oMat.RowCount > 0 Then
-                                Dim DocuMent_No As String = ""
+                                Dim Document_No As String = ""
                                 Dim ItemCode As String = ""
                                 Dim ItemName As String = ""
 

@@ -220,13 +220,13 @@ Public Class MPS_OUCK
                         Dim SqlStr As String
                         Dim ITEMLINE As String = ""
                         Dim IS_TRUE As Boolean = False
-                        Dim odbds_Detaillma As SAPbouiCOM.DBDataSource
+                        Dim odbds_Detail As SAPbouiCOM.DBDataSource
                         Dim oInvGenEntry As SAPbobsCOM.Documents
                         Dim intRetCode As Integer
                         Dim strDocEntry As String
                         Dim oMatrix As SAPbouiCOM.Matrix
 
-                        odbds_Detaillma = oForm.DataSources.DBDataSources.Item("@SJ_MMSOUCK1")
+                        odbds_Detail = oForm.DataSources.DBDataSources.Item("@SJ_MMSOUCK1")
                         ' The DI company has to be connected before GetBusinessObject. After a
                         ' normal run it is disconnected and released at the end of this branch.
                         SetCompany(True, SboApplication, SboCompany)
@@ -236,16 +236,16 @@ Public Class MPS_OUCK
                         '  单头信息
                         oInvGenEntry.DocDate = oForm.Items.Item("DueDate").Specific.String
                         oMatrix = oForm.Items.Item("Mat1").Specific
-                        For n As Integer = 0 To odbds_Detaillma.Size - 1 Step 1
+                        For n As Integer = 0 To odbds_Detail.Size - 1 Step 1
                             ' U_OWORNO holds the production order's DocNum. BaseEntry needs the
                             ' order's DocEntry, so it is looked up here for each row.
-                            Dim SQLStr1 As String = " select DocEntry from OWOR where DocNum = '" & EscSql(Trim(odbds_Detaillma.GetValue("U_OWORNO", n))) & "' "
+                            Dim SQLStr1 As String = " select DocEntry from OWOR where DocNum = '" & EscSql(Trim(odbds_Detail.GetValue("U_OWORNO", n))) & "' "
                             RecordSet = Get_DataRow(SQLStr1, Connection, "")
                             ' A line is posted only if all of these hold: its production order is
                             ' found, it is chosen, it is not yet created, it is checked, and its
                             ' receipt qty is positive. Lines that fail any test are left untouched
                             ' and can be posted by a later run.
-                            If Trim(RecordSet(0).Item("DocEntry")) <> "" And Trim(odbds_Detaillma.GetValue("U_Choose", n)) = "Y" And Trim(odbds_Detaillma.GetValue("U_IsCreate", n)) <> "Y" And Trim(odbds_Detaillma.GetValue("U_IsCheck", n)) = "Y" And odbds_Detaillma.GetValue("U_OUFBQty", n) > 0 Then
+                            If Trim(RecordSet(0).Item("DocEntry")) <> "" And Trim(odbds_Detail.GetValue("U_Choose", n)) = "Y" And Trim(odbds_Detail.GetValue("U_IsCreate", n)) <> "Y" And Trim(odbds_Detail.GetValue("U_IsCheck", n)) = "Y" And odbds_Detail.GetValue("U_OUFBQty", n) > 0 Then
                                 SboApplication.SetStatusBarMessage("正在收货第 " & n + 1 & " 行", SAPbouiCOM.BoMessageTime.bmt_Short, False)
 
                                 '添加行
@@ -257,55 +257,55 @@ Public Class MPS_OUCK
                                 If OutsAcctCode <> "" Then
                                     oInvGenEntry.Lines.AccountCode = OutsAcctCode '委外收货 外协 会计科目
                                 End If
-                                oInvGenEntry.Lines.Quantity = odbds_Detaillma.GetValue("U_OUFBQty", n)
-                                oInvGenEntry.Lines.WarehouseCode = Trim(odbds_Detaillma.GetValue("U_WhsCode", n))
+                                oInvGenEntry.Lines.Quantity = odbds_Detail.GetValue("U_OUFBQty", n)
+                                oInvGenEntry.Lines.WarehouseCode = Trim(odbds_Detail.GetValue("U_WhsCode", n))
                                 ' These user fields point back to this inspection document and to
                                 ' the line's LineId.
                                 oInvGenEntry.Lines.UserFields.Fields.Item("U_BaseType").Value = "SJ_OUCK"
                                 oInvGenEntry.Lines.UserFields.Fields.Item("U_BaseEntry").Value = Trim(oForm.Items.Item("DocEntry").Specific.String)
                                 oInvGenEntry.Lines.UserFields.Fields.Item("U_BaseNum").Value = Trim(oForm.Items.Item("DocEntry").Specific.String)
-                                oInvGenEntry.Lines.UserFields.Fields.Item("U_BaseLine").Value = Trim(odbds_Detaillma.GetValue("LineId", n))
+                                oInvGenEntry.Lines.UserFields.Fields.Item("U_BaseLine").Value = Trim(odbds_Detail.GetValue("LineId", n))
 
                                 ' Batch-managed items need a batch row whose quantity equals the
                                 ' line quantity. The batch number and expiry date come from the
                                 ' item's settings.
-                                If Item_IsManBtchNum(Trim(IIf(IsDBNull(odbds_Detaillma.GetValue("U_ItemCode", n)), 0, odbds_Detaillma.GetValue("U_ItemCode", n)))) = True Then
+                                If Item_IsManBtchNum(Trim(IIf(IsDBNull(odbds_Detail.GetValue("U_ItemCode", n)), 0, odbds_Detail.GetValue("U_ItemCode", n)))) = True Then
                                     oInvGenEntry.Lines.BatchNumbers.SetCurrentLine(0)
-                                    oInvGenEntry.Lines.BatchNumbers.BatchNumber = Get_BathByItemCode(Trim(odbds_Detaillma.GetValue("U_ItemCode", n)), "", "")
+                                    oInvGenEntry.Lines.BatchNumbers.BatchNumber = Get_BathByItemCode(Trim(odbds_Detail.GetValue("U_ItemCode", n)), "", "")
                                     oInvGenEntry.Lines.BatchNumbers.AddmisionDate = Now
-                                    oInvGenEntry.Lines.BatchNumbers.ExpiryDate = Get_SuggestExpDateByItemBatch(Trim(odbds_Detaillma.GetValue("U_ItemCode", n)), Now, "")
-                                    oInvGenEntry.Lines.BatchNumbers.Quantity = CDbl(IIf(IsDBNull(odbds_Detaillma.GetValue("U_OUFBQty", n)), 0, odbds_Detaillma.GetValue("U_OUFBQty", n)))
+                                    oInvGenEntry.Lines.BatchNumbers.ExpiryDate = Get_SuggestExpDateByItemBatch(Trim(odbds_Detail.GetValue("U_ItemCode", n)), Now, "")
+                                    oInvGenEntry.Lines.BatchNumbers.Quantity = CDbl(IIf(IsDBNull(odbds_Detail.GetValue("U_OUFBQty", n)), 0, odbds_Detail.GetValue("U_OUFBQty", n)))
                                     oInvGenEntry.Lines.BatchNumbers.Add()
 
                                     ' Bin rows are written only for warehouses with bins enabled.
                                     ' The bin comes from the line's U_Location.
-                                    If If_WarehouseBinActivat(Trim(odbds_Detaillma.GetValue("U_WhsCode", n)), "") = True Then
+                                    If If_WarehouseBinActivat(Trim(odbds_Detail.GetValue("U_WhsCode", n)), "") = True Then
                                         oInvGenEntry.Lines.BinAllocations.SetCurrentLine(0)
                                         oInvGenEntry.Lines.BinAllocations.AllowNegativeQuantity = SAPbobsCOM.BoYesNoEnum.tNO
                                         ' The bin allocation refers to batch row 0 of this line.
                                         ' Only one batch and one bin row are ever written per
                                         ' line.
                                         oInvGenEntry.Lines.BinAllocations.SerialAndBatchNumbersBaseLine = 0
-                                        oInvGenEntry.Lines.BinAllocations.BinAbsEntry = Get_BinAbsEntryByLocation(Trim(odbds_Detaillma.GetValue("U_Location", n)), "")
-                                        oInvGenEntry.Lines.BinAllocations.Quantity = CDbl(IIf(IsDBNull(odbds_Detaillma.GetValue("U_OUFBQty", n)), 0, odbds_Detaillma.GetValue("U_OUFBQty", n)))
+                                        oInvGenEntry.Lines.BinAllocations.BinAbsEntry = Get_BinAbsEntryByLocation(Trim(odbds_Detail.GetValue("U_Location", n)), "")
+                                        oInvGenEntry.Lines.BinAllocations.Quantity = CDbl(IIf(IsDBNull(odbds_Detail.GetValue("U_OUFBQty", n)), 0, odbds_Detail.GetValue("U_OUFBQty", n)))
                                         oInvGenEntry.Lines.BinAllocations.Add()
                                     End If
                                 Else
-                                    If If_WarehouseBinActivat(Trim(odbds_Detaillma.GetValue("U_WhsCode", n)), "") = True Then
+                                    If If_WarehouseBinActivat(Trim(odbds_Detail.GetValue("U_WhsCode", n)), "") = True Then
                                         oInvGenEntry.Lines.BinAllocations.SetCurrentLine(0)
                                         oInvGenEntry.Lines.BinAllocations.AllowNegativeQuantity = SAPbobsCOM.BoYesNoEnum.tNO
                                         oInvGenEntry.Lines.BinAllocations.SerialAndBatchNumbersBaseLine = 0
-                                        oInvGenEntry.Lines.BinAllocations.BinAbsEntry = Get_BinAbsEntryByLocation(Trim(odbds_Detaillma.GetValue("U_Location", n)), "")
-                                        oInvGenEntry.Lines.BinAllocations.Quantity = CDbl(IIf(IsDBNull(odbds_Detaillma.GetValue("U_OUFBQty", n)), 0, odbds_Detaillma.GetValue("U_OUFBQty", n)))
+                                        oInvGenEntry.Lines.BinAllocations.BinAbsEntry = Get_BinAbsEntryByLocation(Trim(odbds_Detail.GetValue("U_Location", n)), "")
+                                        oInvGenEntry.Lines.BinAllocations.Quantity = CDbl(IIf(IsDBNull(odbds_Detail.GetValue("U_OUFBQty", n)), 0, odbds_Detail.GetValue("U_OUFBQty", n)))
                                         oInvGenEntry.Lines.BinAllocations.Add()
                                     End If
                                 End If
-                                ITEMLINE = ITEMLINE & Trim(odbds_Detaillma.GetValue("LineId", n)) & ","
+                                ITEMLINE = ITEMLINE & Trim(odbds_Detail.GetValue("LineId", n)) & ","
 
                                 oInvGenEntry.Lines.Add()
                                 IS_TRUE = True
-                            ElseIf Trim(RecordSet(0).Item("DocEntry")) <> "" And Trim(odbds_Detaillma.GetValue("U_Choose", n)) = "Y" And Trim(odbds_Detaillma.GetValue("U_IsCreate", n)) <> "Y" And Trim(odbds_Detaillma.GetValue("U_IsCheck", n)) = "Y" And odbds_Detaillma.GetValue("U_OUFBQty", n) = 0 Then
-                                ITEMLINE = ITEMLINE & Trim(odbds_Detaillma.GetValue("LineId", n)) & ","
+                            ElseIf Trim(RecordSet(0).Item("DocEntry")) <> "" And Trim(odbds_Detail.GetValue("U_Choose", n)) = "Y" And Trim(odbds_Detail.GetValue("U_IsCreate", n)) <> "Y" And Trim(odbds_Detail.GetValue("U_IsCheck", n)) = "Y" And odbds_Detail.GetValue("U_OUFBQty", n) = 0 Then
+                                ITEMLINE = ITEMLINE & Trim(odbds_Detail.GetValue("LineId", n)) & ","
                             End If
                         Next
                         ' Nothing is posted unless at least one checked, not yet received line was
@@ -748,16 +748,16 @@ Public Class MPS_OUCK
     Private Sub Menu_Cancel(ByRef pVal As SAPbouiCOM.MenuEvent, ByRef BubbleEvent As Boolean)
         Dim oForm As SAPbouiCOM.Form
         Dim odbds_Form As SAPbouiCOM.DBDataSource
-        Dim odbds_Detaill As SAPbouiCOM.DBDataSource
+        Dim odbds_Detail As SAPbouiCOM.DBDataSource
         Dim strSQL As String = ""
         Dim strSAYS As String = ""
         Dim STRSJ As String = ""
         Dim RecordBoolean() As System.Data.DataRow
         Dim oMatrix As SAPbouiCOM.Matrix
-        Dim boolCance As Boolean = False
+        Dim boolCancel As Boolean = False
         oForm = SboApplication.Forms.ActiveForm
         odbds_Form = oForm.DataSources.DBDataSources.Item("@SJ_MMSOUCK")
-        odbds_Detaill = oForm.DataSources.DBDataSources.Item("@SJ_MMSOUCK1")
+        odbds_Detail = oForm.DataSources.DBDataSources.Item("@SJ_MMSOUCK1")
         oMatrix = oForm.Items.Item("Mat1").Specific
         ' A user-triggered cancel never runs the system's own cancel. The status change is done by
         ' the SQL below.
