@@ -366,8 +366,8 @@ end "
                             Dim oDataRow As DataRow()
                             Dim oTest1 As String = ""
                             Dim oTest2 As String = ""
-                            Dim oTest3 As String = ""
-                            Dim oTest4 As String = ""
+                            Dim sLineIds As String = ""
+                            Dim sNewDocEntry As String = ""
                             Dim oTest5 As String = ""
                             Dim oTest6 As String = ""
                             Dim oFind, oFind2 As Boolean
@@ -497,14 +497,14 @@ end "
                                                 oDoc_PurchaseBack.Lines.BinAllocations.Add()
                                             End If
                                         End If
-                                        oTest3 = oTest3 & Trim(oDBD_DisBom.GetValue("LineId", iCount)) & ","
+                                        sLineIds = sLineIds & Trim(oDBD_DisBom.GetValue("LineId", iCount)) & ","
                                         oDoc_PurchaseBack.Lines.Add()
                                     End If
                                 Next
                                 oTest2 = "(" & oTest2 & "'')"
                                 ' The list always ends with an empty literal, so it is never
                                 ' empty. Included LineIds 3 and 5 give "(3,5,'')".
-                                oTest3 = "(" & oTest3 & "'')"
+                                sLineIds = "(" & sLineIds & "'')"
                                 If oDoc_PurchaseBack.Add <> 0 Then
                                     Dim errCode As Integer
                                     Dim errMsg As String = ""
@@ -513,21 +513,21 @@ end "
                                     SboApplication.MessageBox("生成采购收货失败！ - " & errMsg.ToString, 1, "Ok", "", "")
                                     Exit Sub
                                 Else
-                                    Dim oTest As String = ""
-                                    SboCompany.GetNewObjectCode(oTest4)
+                                    Dim sUpdateSql As String = ""
+                                    SboCompany.GetNewObjectCode(sNewDocEntry)
                                     ' GetNewObjectCode returns the key of the receipt just added.
                                     ' It is stored in U_DelDoc only on the lines that went into
                                     ' this receipt.
-                                    oTest = " update [@SJ_OURT1] set U_IsCreate = N'Y',U_DelDoc = '" & oTest4 & "' where   docentry = '" & Trim(oForm.Items.Item("DocEntry").Specific.string).Replace("'", "''") & "' and LineId in " & oTest3 & " "
-                                    oTest = oTest & "   IF EXISTS(SELECT TOP 1 1  FROM [@SJ_OURT1] WHERE DocEntry = '" & Trim(oForm.Items.Item("DocEntry").Specific.string).Replace("'", "''") & "' AND ISNULL(U_IsCreate,'N') <> N'N' )  
+                                    sUpdateSql = " update [@SJ_OURT1] set U_IsCreate = N'Y',U_DelDoc = '" & sNewDocEntry & "' where   docentry = '" & Trim(oForm.Items.Item("DocEntry").Specific.string).Replace("'", "''") & "' and LineId in " & sLineIds & " "
+                                    sUpdateSql = sUpdateSql & "   IF EXISTS(SELECT TOP 1 1  FROM [@SJ_OURT1] WHERE DocEntry = '" & Trim(oForm.Items.Item("DocEntry").Specific.string).Replace("'", "''") & "' AND ISNULL(U_IsCreate,'N') <> N'N' )  
 SELECT 'TRUE'  
 ELSE  
 SELECT 'FALSE' "
                                     ' The header becomes Y only when no line is left with IsCreate
                                     ' N. Null counts as N, so partly received documents stay open.
-                                    oTest = oTest & "IF NOT EXISTS(SELECT TOP 1 1  FROM [@SJ_OURT1] WHERE DocEntry = '" & Trim(oForm.Items.Item("DocEntry").Specific.string).Replace("'", "''") & "' AND ISNULL(U_IsCreate,'N') = N'N') 
+                                    sUpdateSql = sUpdateSql & "IF NOT EXISTS(SELECT TOP 1 1  FROM [@SJ_OURT1] WHERE DocEntry = '" & Trim(oForm.Items.Item("DocEntry").Specific.string).Replace("'", "''") & "' AND ISNULL(U_IsCreate,'N') = N'N') 
 UPDATE [@SJ_OURT] SET U_Status = 'Y' WHERE DocEntry = '" & Trim(oForm.Items.Item("DocEntry").Specific.string).Replace("'", "''") & "' "
-                                    objRS1.DoQuery(oTest)
+                                    objRS1.DoQuery(sUpdateSql)
                                     SboCompany.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_Commit)
                                     SboApplication.SetStatusBarMessage("添加采购收货 成功！", SAPbouiCOM.BoMessageTime.bmt_Short, False)
                                 End If

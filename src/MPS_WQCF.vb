@@ -53,7 +53,7 @@ Public Class MPS_WQCF
     Public Overrides Sub ItemEvent(ByVal FormUID As String, ByRef pVal As SAPbouiCOM.ItemEvent, ByRef BubbleEvent As Boolean)
         Dim sSQL As String = ""
         Dim oForm = SboApplication.Forms.Item(FormUID)
-        Dim oMatirx As SAPbouiCOM.Matrix
+        Dim oMatrix As SAPbouiCOM.Matrix
         Dim oGrid As SAPbouiCOM.Grid
         Dim oDBDataSource As SAPbouiCOM.DBDataSource
         Dim oDT_Temp As SAPbouiCOM.DataTable
@@ -127,7 +127,7 @@ Public Class MPS_WQCF
                     End Try
                 End If
             Case BoEventTypes.et_CLICK
-                oMatirx = oForm.Items.Item("Mat").Specific
+                oMatrix = oForm.Items.Item("Mat").Specific
                 '选择需要调整的单据
                 If pVal.BeforeAction = False AndAlso pVal.ItemUID = "CopyFrom" Then
                     ' Documents can only be copied into a sheet that is being added.
@@ -184,10 +184,10 @@ Public Class MPS_WQCF
                         End If
                     End If
                 ElseIf pVal.ItemUID = "Mat1" AndAlso pVal.BeforeAction = False Then
-                    oMatirx = oForm.Items.Item("Mat1").Specific
+                    oMatrix = oForm.Items.Item("Mat1").Specific
                     ' Row 0 is the header, and rows past VisualRowCount are empty space, so both
                     ' are ignored.
-                    If pVal.Row > 0 And pVal.Row <= oMatirx.VisualRowCount Then
+                    If pVal.Row > 0 And pVal.Row <= oMatrix.VisualRowCount Then
                         Item_Click_MatrixRow("Mat1", oForm, pVal.Row)
                     End If
                 ElseIf pVal.ItemUID = "Approve2" Then
@@ -297,7 +297,7 @@ Public Class MPS_WQCF
                                     oInvoice.DocDueDate = Now
                                     oInvoice.TaxDate = Now
                                     oInvoice.Comments = "基于 第三方应付 " & Trim(oForm.Items.Item("DocEntry").Specific.String) & "."
-                                    oMatirx = oForm.Items.Item("Mat").Specific
+                                    oMatrix = oForm.Items.Item("Mat").Specific
                                     oInvoice.Lines.ItemDescription = "第三方运费"
                                     ' The DocTotal text is converted to a number implicitly. An
                                     ' empty or non-numeric value throws, and the catch rolls the
@@ -465,11 +465,11 @@ Public Class MPS_WQCF
         Dim oForm As SAPbouiCOM.Form = SboApplication.Forms.ActiveForm
         If pVal.BeforeAction = False Then
             Dim SelectedRow As Integer
-            Dim oMatirx As SAPbouiCOM.Matrix
+            Dim oMatrix As SAPbouiCOM.Matrix
             Dim oDBDataSource As SAPbouiCOM.DBDataSource
-            oMatirx = oForm.Items.Item("Mat").Specific
-            oMatirx.FlushToDataSource()
-            SelectedRow = oMatirx.GetNextSelectedRow(0, BoOrderType.ot_SelectionOrder)
+            oMatrix = oForm.Items.Item("Mat").Specific
+            oMatrix.FlushToDataSource()
+            SelectedRow = oMatrix.GetNextSelectedRow(0, BoOrderType.ot_SelectionOrder)
             If SelectedRow > 0 Then
                 oDBDataSource = oForm.DataSources.DBDataSources.Item("@SJ_MMSWQCF1")
 
@@ -492,9 +492,9 @@ Public Class MPS_WQCF
                 Catch ex As Exception
 
                 Finally
-                    oMatirx.LoadFromDataSource()
+                    oMatrix.LoadFromDataSource()
                     Try
-                        oMatirx.Columns.Item("CardCode").Cells.Item(SelectedRow + 1).Click(BoCellClickType.ct_Regular, 0)
+                        oMatrix.Columns.Item("CardCode").Cells.Item(SelectedRow + 1).Click(BoCellClickType.ct_Regular, 0)
                     Catch ex As Exception
 
                     End Try
@@ -513,8 +513,8 @@ Public Class MPS_WQCF
     End Sub
     Private Sub Menu_DelRow(ByRef pVal As SAPbouiCOM.MenuEvent, ByRef BubbleEvent As Boolean)
         Dim oForm As SAPbouiCOM.Form = SboApplication.Forms.ActiveForm
-        Dim oMatirx As SAPbouiCOM.Matrix
-        oMatirx = oForm.Items.Item("Mat").Specific
+        Dim oMatrix As SAPbouiCOM.Matrix
+        oMatrix = oForm.Items.Item("Mat").Specific
 
         If pVal.BeforeAction = True Then
             If PublicClass.PublicFun.Set_MsgBox(SboApplication, SBOLanguage, "确认要删除该行?", "Do you want to delete this record?" _
@@ -538,13 +538,13 @@ Public Class MPS_WQCF
                 Try
                     Dim dblTotalFee As Double = 0
                     Dim iCount As Integer
-                    iCount = oMatirx.VisualRowCount
+                    iCount = oMatrix.VisualRowCount
                     ' DocTotal is rebuilt from the remaining DocFee cells, and blank cells are
                     ' skipped. Example: 100, blank and 50.5 give 150.5. A non-numeric cell makes
                     ' CDbl throw, and the catch leaves DocTotal as it was.
                     For i As Integer = 1 To iCount
-                        If Trim(oMatirx.Columns.Item("DocFee").Cells.Item(i).Specific.String) <> "" Then
-                            dblTotalFee = dblTotalFee + CDbl(oMatirx.Columns.Item("DocFee").Cells.Item(i).Specific.String)
+                        If Trim(oMatrix.Columns.Item("DocFee").Cells.Item(i).Specific.String) <> "" Then
+                            dblTotalFee = dblTotalFee + CDbl(oMatrix.Columns.Item("DocFee").Cells.Item(i).Specific.String)
                         End If
                     Next
                     oForm.Items.Item("DocTotal").Specific.String = dblTotalFee.ToString
@@ -590,9 +590,9 @@ Public Class MPS_WQCF
         Dim sSQL As String = ""
         Try
             oForm.Freeze(True)
-            Dim oMatirx As SAPbouiCOM.Matrix
-            oMatirx = oForm.Items.Item("Mat").Specific
-            oMatirx.Clear()
+            Dim oMatrix As SAPbouiCOM.Matrix
+            oMatrix = oForm.Items.Item("Mat").Specific
+            oMatrix.Clear()
             PublicClass.PublicFun.Set_ItemValue("User", oForm, sSysUserName, "WL_XL")
             PublicClass.PublicFun.Set_ItemValue("TaxDate", oForm, 0, "WL_XL")
             ' Only carriers whose U_Type is 'A' or 'B' are offered.
@@ -631,14 +631,14 @@ Public Class MPS_WQCF
     End Sub
     Private Function LastAPPItem(ByVal oForm As SAPbouiCOM.Form) As Boolean
         Dim oDBDataSource As SAPbouiCOM.DBDataSource
-        Dim oMatirx As SAPbouiCOM.Matrix
+        Dim oMatrix As SAPbouiCOM.Matrix
         Dim txtX As String = ""
 
         LastAPPItem = True
         oForm.Freeze(True)
-        oMatirx = oForm.Items.Item("Mat").Specific
+        oMatrix = oForm.Items.Item("Mat").Specific
         oDBDataSource = oForm.DataSources.DBDataSources.Add("@SJ_MMSTDIS1")
-        oMatirx.FlushToDataSource()
+        oMatrix.FlushToDataSource()
         Last_Approve(oForm.TypeEx, oForm.Items.Item("DocNum").Specific.string, sSysUserName _
                               , txtX, Connection)
 
