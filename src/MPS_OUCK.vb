@@ -330,7 +330,7 @@ Public Class MPS_OUCK
                                 Dim errMsg As String = ""
                                 SboCompany.GetLastError(errCode, errMsg)
                                 Dim CINVENTORYGENENT As String = ""
-                                SboApplication.SetStatusBarMessage(errMsg.ToString, SAPbouiCOM.BoMessageTime.bmt_Short, True)
+                                SboApplication.SetStatusBarMessage(errMsg, SAPbouiCOM.BoMessageTime.bmt_Short, True)
                             Else
                                 Dim iDocEntrys As Integer = 0
                                 SboCompany.GetNewObjectCode(iDocEntrys)

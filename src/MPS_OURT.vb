@@ -510,7 +510,7 @@ end "
                                     Dim errMsg As String = ""
                                     SboCompany.GetLastError(errCode, errMsg)
                                     Dim oTransAction As String = ""
-                                    SboApplication.MessageBox("生成采购收货失败！ - " & errMsg.ToString, 1, "Ok", "", "")
+                                    SboApplication.MessageBox("生成采购收货失败！ - " & errMsg, 1, "Ok", "", "")
                                     Exit Sub
                                 Else
                                     Dim sUpdateSql As String = ""

@@ -323,7 +323,7 @@ Public Class MPS_WQCF
                                         ' stored in U_PurInvo together with status "C", which the
                                         ' Create and cancel checks test.
                                         SboCompany.GetNewObjectCode(sMaxDocEntry)
-                                        sQuery = "UPDATE [@SJ_MMSTDIS] SET U_Status = 'C',U_PurInvo = '" & SqlValue(sMaxDocEntry.ToString) & "' WHERE DocEntry = '" & SqlValue(Trim(oForm.Items.Item("DocEntry").Specific.String)) & "'"
+                                        sQuery = "UPDATE [@SJ_MMSTDIS] SET U_Status = 'C',U_PurInvo = '" & SqlValue(sMaxDocEntry) & "' WHERE DocEntry = '" & SqlValue(Trim(oForm.Items.Item("DocEntry").Specific.String)) & "'"
                                         PublicClass.PublicFun.RecordSet(sQuery, Connection, "")
                                     End If
 
