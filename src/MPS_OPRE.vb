@@ -202,10 +202,10 @@ Public Class MPS_OPRE
             ElseIf pVal.ItemUID = "F2" Then
                 oForm.PaneLevel = 2
             ElseIf pVal.ItemUID = "LQCTemp" Then
-                Dim ab As String = Trim(oForm.Items.Item("QCTemp").Specific.string)
+                Dim sQCTemp As String = Trim(oForm.Items.Item("QCTemp").Specific.string)
                 ' Single quotes are doubled so the template code stays inside the SQL string
                 ' literal.
-                sql = " select DocEntry from [@SJ_MMSMMTS] where DocEntry = '" & ab.Replace("'", "''") & "'"
+                sql = " select DocEntry from [@SJ_MMSMMTS] where DocEntry = '" & sQCTemp.Replace("'", "''") & "'"
                 RecordSet = PublicFun.RecordSet(sql, Connection, "")
                 ' Nothing opens when no template with that DocEntry exists.
                 If RecordSet.Length > 0 Then

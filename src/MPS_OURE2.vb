@@ -21,7 +21,7 @@ Public Class MPS_OURE2
                         Dim objGrid As SAPbouiCOM.Grid = objForm.Items.Item("Grid").Specific
                         Dim objSelectRows As SAPbouiCOM.SelectedRows = objGrid.Rows.SelectedRows
                         Dim LastLine As String = "("
-                        Dim xx As String
+                        Dim sSql As String
                         If objSelectRows.Count > 0 Then
                             ' Columns are sortable, so grid positions can differ from data table
                             ' rows. GetDataTableRowIndex maps each selected row back to its data
@@ -35,7 +35,7 @@ Public Class MPS_OURE2
                             ' The empty literal closes the list after the trailing comma, e.g.
                             ' ('12*1','12*3','').
                             LastLine &= "'')"
-                            xx = " SELECT T2.DocEntry 委外单号,
+                            sSql = " SELECT T2.DocEntry 委外单号,
          T0.LineId 委外行号, 
          ISNULL(T2.U_OutType,'A')   委外类型, 
          CONVERT(varchar(12),ISNULL(T2.U_DocDueDate,''),112) 表头交货日期, 
@@ -70,7 +70,7 @@ Public Class MPS_OURE2
  FROM [@SJ_MMSOUDE1] T0 LEFT JOIN [@SJ_MMSDSPH] T1 ON T0.U_SGDoc = T1.DocEntry 
                       JOIN [@SJ_MMSOUDE] T2 ON T0.DocEntry = T2.DocEntry 
  WHERE  (CAST(T0.DocEntry AS Nvarchar(30))  + '*' + CAST(T0.lineID AS Nvarchar(30))) IN " & LastLine & ""
-                            Dim itemRows() As System.Data.DataRow = PublicClass.PublicFun.Get_DataRow(xx, GlobalObject.Connection, "")
+                            Dim itemRows() As System.Data.DataRow = PublicClass.PublicFun.Get_DataRow(sSql, GlobalObject.Connection, "")
                             Dim j As Integer = 0
                             ' The receipt form is found through Module_FormModuleHas, keyed by
                             ' this form's UID. The FORM_CLOSE handler removes that entry.
@@ -145,7 +145,7 @@ Public Class MPS_OURE2
 
                     ElseIf pVal.ItemUID = "DataLoad" And pVal.BeforeAction = False Then
                         Dim CondStr As String = ""
-                        Dim xx As String = ""
+                        Dim sSql As String = ""
                         Dim objGrid As SAPbouiCOM.Grid
                         Dim OutDocNo = Trim(objForm.Items.Item("OutDoc").Specific.string)
                         Dim CardCode = Trim(objForm.Items.Item("CardCode").Specific.string)
@@ -180,7 +180,7 @@ Public Class MPS_OURE2
                         End If
                         ' Only repair dispatches (type B) that are not closed and have lines with
                         ' received quantity below dispatched quantity are listed.
-                        xx = " SELECT DISTINCT T0.DocNum 委外发货编号, 
+                        sSql = " SELECT DISTINCT T0.DocNum 委外发货编号, 
 				 T1.U_SGDoc 施工单 , 
                  T1.U_ItemCode 物料代码, 
                  T1.U_ItemName 物料描述, 
@@ -198,14 +198,14 @@ Public Class MPS_OURE2
  WHERE ISNULL(T1.U_HInQty,0) - ISNULL(T1.U_NOutQty,0) < 0 and T0.U_OutType = 'B'  AND T0.U_Status <> 'C' " & CondStr & ""
                         ' This result is used only to test for rows. The grid reruns the same
                         ' query through its own data table.
-                        Dim ItemRows As DataRow() = PublicClass.PublicFun.Get_DataRow(xx, GlobalObject.Connection, "")
+                        Dim ItemRows As DataRow() = PublicClass.PublicFun.Get_DataRow(sSql, GlobalObject.Connection, "")
                         If ItemRows.Length > 0 Then
                             ' Freezing stops the form from redrawing while the data table and
                             ' columns are rebuilt.
                             objForm.Freeze(True)
                             objGrid = objForm.Items.Item("Grid").Specific
                             Dim o = objForm.DataSources.DataTables.Item("DataTable")
-                            objForm.DataSources.DataTables.Item(0).ExecuteQuery(xx)
+                            objForm.DataSources.DataTables.Item(0).ExecuteQuery(sSql)
                             objGrid.DataTable = objForm.DataSources.DataTables.Item("DataTable")
                             ' The DocEntry column stays in the data table even when hidden,
                             ' because the Select handler reads it from there.

@@ -60,23 +60,23 @@ from [@SJ_MMSDSPH] t0
 where 1=1 and isnull(t2.U_IsCancel,'') <> 'Y' 
  " & strWhere & "
 order by t2.DocEntry,t1.DocEntry,t0.DocEntry "
-                                    Dim oDataRowsOrderDataA() As DataRow
+                                    Dim oDataRows() As DataRow
                                     ' The query runs twice: once here only to test for an empty
                                     ' result, then again to fill the grid's DataTable.
-                                    oDataRowsOrderDataA = PublicClass.PublicFun.Get_DataRow(strSQL, GlobalObject.Connection, "")
+                                    oDataRows = PublicClass.PublicFun.Get_DataRow(strSQL, GlobalObject.Connection, "")
 
-                                    If oDataRowsOrderDataA.Length > 0 Then
+                                    If oDataRows.Length > 0 Then
                                         oGrid = oForm.Items.Item("Grid").Specific
                                         oGrid.DataTable = oForm.DataSources.DataTables.Item("DataTable")
                                         oGrid.DataTable.Clear()
                                         oForm.DataSources.DataTables.Item("DataTable").ExecuteQuery(strSQL)
                                         oGrid.Columns.Item("选择").Type = BoGridColumnType.gct_CheckBox
                                         oGrid.Columns.Item("物料编码").LinkedObjectType = "4"
-                                        Dim xx As Integer = oGrid.Columns.Count
+                                        Dim iColCount As Integer = oGrid.Columns.Count
                                         ' The loop starts at 1 so that column 0, the checkbox,
                                         ' stays editable. Every other column is read-only and
                                         ' sortable.
-                                        For i As Integer = 1 To xx - 1 Step 1
+                                        For i As Integer = 1 To iColCount - 1 Step 1
                                             oGrid.Columns.Item(i).Editable = False
                                             oGrid.Columns.Item(i).TitleObject.Sortable = True
                                         Next

@@ -9,7 +9,7 @@ Public Class MPS_UCAR_ST
         Dim thisForm As SAPbouiCOM.Form
         Dim sql As String = ""
         Dim oGrid As SAPbouiCOM.Grid
-        Dim RowsBoH As SAPbouiCOM.SelectedRows
+        Dim oSelRows As SAPbouiCOM.SelectedRows
 
         Dim ColBaseEntryArr As String = ""
         Dim ColCardCodeArr As String = ""
@@ -108,8 +108,8 @@ order by t2.DocEntry,t3.LineNum "
                         Dim i As Integer = 0
                         Dim oMatrix As SAPbouiCOM.Matrix
                         oGrid = TryCast(thisForm.Items.Item("Grid").Specific, SAPbouiCOM.Grid)
-                        RowsBoH = oGrid.Rows.SelectedRows
-                        If RowsBoH.Count > 0 Then
+                        oSelRows = oGrid.Rows.SelectedRows
+                        If oSelRows.Count > 0 Then
                             GlobalObject.SboApplication.SetStatusBarMessage(String.Format("{0}", "正在准备数据，请稍后!"), SAPbouiCOM.BoMessageTime.bmt_Short, False)
                             Dim oform As SAPbouiCOM.Form = GlobalObject.SboApplication.Forms.Item(GlobalObject.Module_FormModuleHas(pVal.FormUID))
                             oMatrix = oform.Items.Item("Mat1").Specific
@@ -135,13 +135,13 @@ order by t2.DocEntry,t3.LineNum "
                             ' selection before anything is written. GetDataTableRowIndex maps the
                             ' grid row to its DataTable row, which matters once the user has
                             ' sorted the grid.
-                            For i = 0 To RowsBoH.Count - 1
-                                If hasSo.ContainsKey(Trim(oGrid.DataTable.GetValue("基本代码", oGrid.GetDataTableRowIndex(RowsBoH.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))) & "*" & Trim(oGrid.DataTable.GetValue("基本行", oGrid.GetDataTableRowIndex(RowsBoH.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder))))) = True Then
-                                    GlobalObject.SboApplication.SetStatusBarMessage(String.Format("{0}", "请求单号 [" & Trim(oGrid.DataTable.GetValue("基本代码", oGrid.GetDataTableRowIndex(RowsBoH.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))) & "] 行 [" & Trim(oGrid.DataTable.GetValue("基本行", oGrid.GetDataTableRowIndex(RowsBoH.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))) & "]已经选择，不允许重复选择!"), SAPbouiCOM.BoMessageTime.bmt_Short, True)
+                            For i = 0 To oSelRows.Count - 1
+                                If hasSo.ContainsKey(Trim(oGrid.DataTable.GetValue("基本代码", oGrid.GetDataTableRowIndex(oSelRows.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))) & "*" & Trim(oGrid.DataTable.GetValue("基本行", oGrid.GetDataTableRowIndex(oSelRows.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder))))) = True Then
+                                    GlobalObject.SboApplication.SetStatusBarMessage(String.Format("{0}", "请求单号 [" & Trim(oGrid.DataTable.GetValue("基本代码", oGrid.GetDataTableRowIndex(oSelRows.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))) & "] 行 [" & Trim(oGrid.DataTable.GetValue("基本行", oGrid.GetDataTableRowIndex(oSelRows.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))) & "]已经选择，不允许重复选择!"), SAPbouiCOM.BoMessageTime.bmt_Short, True)
                                     BubbleEvent = False
                                     Exit Sub
                                 End If
-                                SelectIndex += "'" & Trim(oGrid.DataTable.GetValue("基本代码", oGrid.GetDataTableRowIndex(RowsBoH.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))) & "*" & Trim(oGrid.DataTable.GetValue("基本行", oGrid.GetDataTableRowIndex(RowsBoH.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))) & "',"
+                                SelectIndex += "'" & Trim(oGrid.DataTable.GetValue("基本代码", oGrid.GetDataTableRowIndex(oSelRows.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))) & "*" & Trim(oGrid.DataTable.GetValue("基本行", oGrid.GetDataTableRowIndex(oSelRows.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))) & "',"
                             Next
                             ' The closing '' makes the trailing comma valid, e.g. two lines give
                             ' ('5*1','5*2',''). Every real key contains '*', so '' matches
@@ -282,7 +282,7 @@ where isnull(t1.U_Qty,0) - isnull(t1.U_PickQty,0) >0
                             End If
                             thisForm.Close()
 
-                        ElseIf RowsBoH.Count = 0 Then
+                        ElseIf oSelRows.Count = 0 Then
 
                             GlobalObject.SboApplication.SetStatusBarMessage(String.Format("{0}", "请选择数据!"), SAPbouiCOM.BoMessageTime.bmt_Short, False)
 

@@ -838,82 +838,82 @@ Partial Public Class MPS_WOPA
                                     sQuery = "select * from [SJ_MMS_PP_100] t0 order by t0.U_OWORNO,t0.U_PrdEntry,t0.U_OPOrder,t0.U_OPCode "
                                     liner1 = PublicFun.Get_DataRow(sQuery, GlobalObject.Connection, "")
                                     If liner1.Length > 0 Then
-                                        ' New lines are appended after the Iz lines kept by the
+                                        ' New lines are appended after the iKeptCount lines kept by the
                                         ' reconciliation above.
-                                        Dim Iz As Integer = oDBDataSource.Size
+                                        Dim iKeptCount As Integer = oDBDataSource.Size
                                         For i As Integer = 0 To liner1.Length - 1
-                                            oDBDataSource.InsertRecord(Iz + i)
-                                            oDBDataSource.SetValue("VisOrder", Iz + i, i + 1)
+                                            oDBDataSource.InsertRecord(iKeptCount + i)
+                                            oDBDataSource.SetValue("VisOrder", iKeptCount + i, i + 1)
                                             ' Some column names differ between the working table
                                             ' and the line table. U_PrdEntry goes to U_PerDoc,
                                             ' U_RoutDesc to U_RTName, U_CardCodeS to U_CardCode,
                                             ' U_WCCode to U_WOCE, U_STime to U_UnitTime, and
                                             ' U_SQty to U_BaseQty. NULLs become empty strings.
-                                            oDBDataSource.SetValue("U_CardCodeC", Iz + i, IIf(IsDBNull(liner1(i)("U_CardCodeC")), "", liner1(i)("U_CardCodeC")))
-                                            oDBDataSource.SetValue("U_OWORNO", Iz + i, IIf(IsDBNull(liner1(i)("U_OWORNO")), "", liner1(i)("U_OWORNO")))
+                                            oDBDataSource.SetValue("U_CardCodeC", iKeptCount + i, IIf(IsDBNull(liner1(i)("U_CardCodeC")), "", liner1(i)("U_CardCodeC")))
+                                            oDBDataSource.SetValue("U_OWORNO", iKeptCount + i, IIf(IsDBNull(liner1(i)("U_OWORNO")), "", liner1(i)("U_OWORNO")))
                                             If Not IsDBNull(liner1(i)("StartDate")) Then
                                                 ' Dates go into the data source as yyyyMMdd strings.
-                                                oDBDataSource.SetValue("U_StartDate", Iz + i, CType(liner1(i)("StartDate"), Date).ToString("yyyyMMdd"))
+                                                oDBDataSource.SetValue("U_StartDate", iKeptCount + i, CType(liner1(i)("StartDate"), Date).ToString("yyyyMMdd"))
                                             End If
                                             If Not IsDBNull(liner1(i)("DueDate")) Then
-                                                oDBDataSource.SetValue("U_DueDate", Iz + i, CType(liner1(i)("DueDate"), Date).ToString("yyyyMMdd"))
+                                                oDBDataSource.SetValue("U_DueDate", iKeptCount + i, CType(liner1(i)("DueDate"), Date).ToString("yyyyMMdd"))
                                             End If
-                                            oDBDataSource.SetValue("U_PO", Iz + i, IIf(IsDBNull(liner1(i)("U_PO")), "", liner1(i)("U_PO")))
-                                            oDBDataSource.SetValue("U_DTL010", Iz + i, IIf(IsDBNull(liner1(i)("U_DTL010")), "", liner1(i)("U_DTL010")))
-                                            oDBDataSource.SetValue("U_PerDoc", Iz + i, IIf(IsDBNull(liner1(i)("U_PrdEntry")), "", liner1(i)("U_PrdEntry")))
-                                            oDBDataSource.SetValue("U_ItemCode", Iz + i, IIf(IsDBNull(liner1(i)("U_ItemCode")), "", liner1(i)("U_ItemCode")))
-                                            oDBDataSource.SetValue("U_ItemName", Iz + i, IIf(IsDBNull(liner1(i)("U_ItemName")), "", liner1(i)("U_ItemName")))
-                                            oDBDataSource.SetValue("U_Rout", Iz + i, IIf(IsDBNull(liner1(i)("U_Rout")), "", liner1(i)("U_Rout")))
-                                            oDBDataSource.SetValue("U_RTName", Iz + i, IIf(IsDBNull(liner1(i)("U_RoutDesc")), "", liner1(i)("U_RoutDesc")))
-                                            oDBDataSource.SetValue("U_OPCode", Iz + i, IIf(IsDBNull(liner1(i)("U_OPCode")), "", liner1(i)("U_OPCode")))
-                                            oDBDataSource.SetValue("U_OPName", Iz + i, IIf(IsDBNull(liner1(i)("U_OPName")), "", liner1(i)("U_OPName")))
-                                            oDBDataSource.SetValue("U_OPDesc", Iz + i, IIf(IsDBNull(liner1(i)("U_OPDesc")), "", liner1(i)("U_OPDesc")))
-                                            oDBDataSource.SetValue("U_TestCont", Iz + i, IIf(IsDBNull(liner1(i)("U_TestCont")), "", liner1(i)("U_TestCont")))
-                                            oDBDataSource.SetValue("U_OPOrder", Iz + i, IIf(IsDBNull(liner1(i)("U_OPOrder")), "", liner1(i)("U_OPOrder")))
-                                            oDBDataSource.SetValue("U_QTY", Iz + i, IIf(IsDBNull(liner1(i)("U_QTY")), "", liner1(i)("U_QTY")))
-                                            oDBDataSource.SetValue("U_BOM", Iz + i, IIf(IsDBNull(liner1(i)("U_BOM")), "", liner1(i)("U_BOM")))
-                                            oDBDataSource.SetValue("U_Shift", Iz + i, IIf(IsDBNull(liner1(i)("U_Shift")), "", liner1(i)("U_Shift")))
-                                            oDBDataSource.SetValue("U_TeamName", Iz + i, IIf(IsDBNull(liner1(i)("U_TeamName")), "", liner1(i)("U_TeamName")))
-                                            oDBDataSource.SetValue("U_CardCode", Iz + i, IIf(IsDBNull(liner1(i)("U_CardCodeS")), "", liner1(i)("U_CardCodeS")))
-                                            oDBDataSource.SetValue("U_CardName", Iz + i, IIf(IsDBNull(liner1(i)("U_CardNameS")), "", liner1(i)("U_CardNameS")))
-                                            oDBDataSource.SetValue("U_CheckDoc", Iz + i, IIf(IsDBNull(liner1(i)("U_CheckDoc")), "", liner1(i)("U_CheckDoc")))
-                                            oDBDataSource.SetValue("U_OPType", Iz + i, IIf(IsDBNull(liner1(i)("U_OPType")), "", liner1(i)("U_OPType")))
-                                            oDBDataSource.SetValue("U_NOPCode", Iz + i, IIf(IsDBNull(liner1(i)("U_NOPCode")), "", liner1(i)("U_NOPCode")))
-                                            oDBDataSource.SetValue("U_OPType2", Iz + i, IIf(IsDBNull(liner1(i)("U_OPType2")), "", liner1(i)("U_OPType2")))
-                                            oDBDataSource.SetValue("U_SubRemark", Iz + i, IIf(IsDBNull(liner1(i)("U_SubRemark")), "", liner1(i)("U_SubRemark")))
-                                            oDBDataSource.SetValue("U_WCRes", Iz + i, IIf(IsDBNull(liner1(i)("U_WCRes")), "", liner1(i)("U_WCRes")))
-                                            oDBDataSource.SetValue("U_WOCE", Iz + i, IIf(IsDBNull(liner1(i)("U_WCCode")), "", liner1(i)("U_WCCode")))
-                                            oDBDataSource.SetValue("U_DTL010", Iz + i, IIf(IsDBNull(liner1(i)("U_DTL010")), "", liner1(i)("U_DTL010")))
-                                            oDBDataSource.SetValue("U_DEPT", Iz + i, IIf(IsDBNull(liner1(i)("U_DEPT")), "", liner1(i)("U_DEPT")))
-                                            oDBDataSource.SetValue("U_DSPHDoc", Iz + i, IIf(IsDBNull(liner1(i)("U_DSPHDoc")), "", liner1(i)("U_DSPHDoc")))
-                                            oDBDataSource.SetValue("U_FAIHDoc", Iz + i, IIf(IsDBNull(liner1(i)("U_FAIHDoc")), "", liner1(i)("U_FAIHDoc")))
-                                            oDBDataSource.SetValue("U_FAIHLine", Iz + i, IIf(IsDBNull(liner1(i)("U_FAIHLine")), "", liner1(i)("U_FAIHLine")))
-                                            oDBDataSource.SetValue("U_SalesDoc", Iz + i, IIf(IsDBNull(liner1(i)("U_SalesDoc")), "", liner1(i)("U_SalesDoc")))
-                                            oDBDataSource.SetValue("U_SalesLine", Iz + i, IIf(IsDBNull(liner1(i)("U_SalesLine")), "", liner1(i)("U_SalesLine")))
-                                            oDBDataSource.SetValue("U_UnitTime", Iz + i, IIf(IsDBNull(liner1(i)("U_STime")), "", liner1(i)("U_STime")))
-                                            oDBDataSource.SetValue("U_PTime", Iz + i, IIf(IsDBNull(liner1(i)("U_PTime")), "", liner1(i)("U_PTime")))
-                                            oDBDataSource.SetValue("U_BaseQty", Iz + i, IIf(IsDBNull(liner1(i)("U_SQty")), "", liner1(i)("U_SQty")))
-                                            oDBDataSource.SetValue("U_AccMode", Iz + i, IIf(IsDBNull(liner1(i)("U_AccMode")), "", liner1(i)("U_AccMode")))
-                                            oDBDataSource.SetValue("U_TType", Iz + i, IIf(IsDBNull(liner1(i)("U_TType")), "", liner1(i)("U_TType")))
-                                            oDBDataSource.SetValue("U_AccRate", Iz + i, IIf(IsDBNull(liner1(i)("U_AccRate")), "", liner1(i)("U_AccRate")))
-                                            oDBDataSource.SetValue("U_HowMany", Iz + i, IIf(IsDBNull(liner1(i)("U_HowMany")), "", liner1(i)("U_HowMany")))
-                                            oDBDataSource.SetValue("U_IsCheck", Iz + i, IIf(IsDBNull(liner1(i)("U_IsCheck")), "", liner1(i)("U_IsCheck")))
-                                            oDBDataSource.SetValue("U_IsFC", Iz + i, IIf(IsDBNull(liner1(i)("U_IsFC")), "", liner1(i)("U_IsFC")))
-                                            oDBDataSource.SetValue("U_OWORHL", Iz + i, IIf(IsDBNull(liner1(i)("U_OWORHL")), "", liner1(i)("U_OWORHL")))
-                                            oDBDataSource.SetValue("U_Subcont", Iz + i, IIf(IsDBNull(liner1(i)("U_Subcont")), "", liner1(i)("U_Subcont")))
+                                            oDBDataSource.SetValue("U_PO", iKeptCount + i, IIf(IsDBNull(liner1(i)("U_PO")), "", liner1(i)("U_PO")))
+                                            oDBDataSource.SetValue("U_DTL010", iKeptCount + i, IIf(IsDBNull(liner1(i)("U_DTL010")), "", liner1(i)("U_DTL010")))
+                                            oDBDataSource.SetValue("U_PerDoc", iKeptCount + i, IIf(IsDBNull(liner1(i)("U_PrdEntry")), "", liner1(i)("U_PrdEntry")))
+                                            oDBDataSource.SetValue("U_ItemCode", iKeptCount + i, IIf(IsDBNull(liner1(i)("U_ItemCode")), "", liner1(i)("U_ItemCode")))
+                                            oDBDataSource.SetValue("U_ItemName", iKeptCount + i, IIf(IsDBNull(liner1(i)("U_ItemName")), "", liner1(i)("U_ItemName")))
+                                            oDBDataSource.SetValue("U_Rout", iKeptCount + i, IIf(IsDBNull(liner1(i)("U_Rout")), "", liner1(i)("U_Rout")))
+                                            oDBDataSource.SetValue("U_RTName", iKeptCount + i, IIf(IsDBNull(liner1(i)("U_RoutDesc")), "", liner1(i)("U_RoutDesc")))
+                                            oDBDataSource.SetValue("U_OPCode", iKeptCount + i, IIf(IsDBNull(liner1(i)("U_OPCode")), "", liner1(i)("U_OPCode")))
+                                            oDBDataSource.SetValue("U_OPName", iKeptCount + i, IIf(IsDBNull(liner1(i)("U_OPName")), "", liner1(i)("U_OPName")))
+                                            oDBDataSource.SetValue("U_OPDesc", iKeptCount + i, IIf(IsDBNull(liner1(i)("U_OPDesc")), "", liner1(i)("U_OPDesc")))
+                                            oDBDataSource.SetValue("U_TestCont", iKeptCount + i, IIf(IsDBNull(liner1(i)("U_TestCont")), "", liner1(i)("U_TestCont")))
+                                            oDBDataSource.SetValue("U_OPOrder", iKeptCount + i, IIf(IsDBNull(liner1(i)("U_OPOrder")), "", liner1(i)("U_OPOrder")))
+                                            oDBDataSource.SetValue("U_QTY", iKeptCount + i, IIf(IsDBNull(liner1(i)("U_QTY")), "", liner1(i)("U_QTY")))
+                                            oDBDataSource.SetValue("U_BOM", iKeptCount + i, IIf(IsDBNull(liner1(i)("U_BOM")), "", liner1(i)("U_BOM")))
+                                            oDBDataSource.SetValue("U_Shift", iKeptCount + i, IIf(IsDBNull(liner1(i)("U_Shift")), "", liner1(i)("U_Shift")))
+                                            oDBDataSource.SetValue("U_TeamName", iKeptCount + i, IIf(IsDBNull(liner1(i)("U_TeamName")), "", liner1(i)("U_TeamName")))
+                                            oDBDataSource.SetValue("U_CardCode", iKeptCount + i, IIf(IsDBNull(liner1(i)("U_CardCodeS")), "", liner1(i)("U_CardCodeS")))
+                                            oDBDataSource.SetValue("U_CardName", iKeptCount + i, IIf(IsDBNull(liner1(i)("U_CardNameS")), "", liner1(i)("U_CardNameS")))
+                                            oDBDataSource.SetValue("U_CheckDoc", iKeptCount + i, IIf(IsDBNull(liner1(i)("U_CheckDoc")), "", liner1(i)("U_CheckDoc")))
+                                            oDBDataSource.SetValue("U_OPType", iKeptCount + i, IIf(IsDBNull(liner1(i)("U_OPType")), "", liner1(i)("U_OPType")))
+                                            oDBDataSource.SetValue("U_NOPCode", iKeptCount + i, IIf(IsDBNull(liner1(i)("U_NOPCode")), "", liner1(i)("U_NOPCode")))
+                                            oDBDataSource.SetValue("U_OPType2", iKeptCount + i, IIf(IsDBNull(liner1(i)("U_OPType2")), "", liner1(i)("U_OPType2")))
+                                            oDBDataSource.SetValue("U_SubRemark", iKeptCount + i, IIf(IsDBNull(liner1(i)("U_SubRemark")), "", liner1(i)("U_SubRemark")))
+                                            oDBDataSource.SetValue("U_WCRes", iKeptCount + i, IIf(IsDBNull(liner1(i)("U_WCRes")), "", liner1(i)("U_WCRes")))
+                                            oDBDataSource.SetValue("U_WOCE", iKeptCount + i, IIf(IsDBNull(liner1(i)("U_WCCode")), "", liner1(i)("U_WCCode")))
+                                            oDBDataSource.SetValue("U_DTL010", iKeptCount + i, IIf(IsDBNull(liner1(i)("U_DTL010")), "", liner1(i)("U_DTL010")))
+                                            oDBDataSource.SetValue("U_DEPT", iKeptCount + i, IIf(IsDBNull(liner1(i)("U_DEPT")), "", liner1(i)("U_DEPT")))
+                                            oDBDataSource.SetValue("U_DSPHDoc", iKeptCount + i, IIf(IsDBNull(liner1(i)("U_DSPHDoc")), "", liner1(i)("U_DSPHDoc")))
+                                            oDBDataSource.SetValue("U_FAIHDoc", iKeptCount + i, IIf(IsDBNull(liner1(i)("U_FAIHDoc")), "", liner1(i)("U_FAIHDoc")))
+                                            oDBDataSource.SetValue("U_FAIHLine", iKeptCount + i, IIf(IsDBNull(liner1(i)("U_FAIHLine")), "", liner1(i)("U_FAIHLine")))
+                                            oDBDataSource.SetValue("U_SalesDoc", iKeptCount + i, IIf(IsDBNull(liner1(i)("U_SalesDoc")), "", liner1(i)("U_SalesDoc")))
+                                            oDBDataSource.SetValue("U_SalesLine", iKeptCount + i, IIf(IsDBNull(liner1(i)("U_SalesLine")), "", liner1(i)("U_SalesLine")))
+                                            oDBDataSource.SetValue("U_UnitTime", iKeptCount + i, IIf(IsDBNull(liner1(i)("U_STime")), "", liner1(i)("U_STime")))
+                                            oDBDataSource.SetValue("U_PTime", iKeptCount + i, IIf(IsDBNull(liner1(i)("U_PTime")), "", liner1(i)("U_PTime")))
+                                            oDBDataSource.SetValue("U_BaseQty", iKeptCount + i, IIf(IsDBNull(liner1(i)("U_SQty")), "", liner1(i)("U_SQty")))
+                                            oDBDataSource.SetValue("U_AccMode", iKeptCount + i, IIf(IsDBNull(liner1(i)("U_AccMode")), "", liner1(i)("U_AccMode")))
+                                            oDBDataSource.SetValue("U_TType", iKeptCount + i, IIf(IsDBNull(liner1(i)("U_TType")), "", liner1(i)("U_TType")))
+                                            oDBDataSource.SetValue("U_AccRate", iKeptCount + i, IIf(IsDBNull(liner1(i)("U_AccRate")), "", liner1(i)("U_AccRate")))
+                                            oDBDataSource.SetValue("U_HowMany", iKeptCount + i, IIf(IsDBNull(liner1(i)("U_HowMany")), "", liner1(i)("U_HowMany")))
+                                            oDBDataSource.SetValue("U_IsCheck", iKeptCount + i, IIf(IsDBNull(liner1(i)("U_IsCheck")), "", liner1(i)("U_IsCheck")))
+                                            oDBDataSource.SetValue("U_IsFC", iKeptCount + i, IIf(IsDBNull(liner1(i)("U_IsFC")), "", liner1(i)("U_IsFC")))
+                                            oDBDataSource.SetValue("U_OWORHL", iKeptCount + i, IIf(IsDBNull(liner1(i)("U_OWORHL")), "", liner1(i)("U_OWORHL")))
+                                            oDBDataSource.SetValue("U_Subcont", iKeptCount + i, IIf(IsDBNull(liner1(i)("U_Subcont")), "", liner1(i)("U_Subcont")))
                                             ' No DBNull check is needed, because the insert
                                             ' replaced a missing area with 0.
-                                            oDBDataSource.SetValue("U_ItemArea", Iz + i, CDbl(liner1(i)("U_ItemArea")))
-                                            oDBDataSource.SetValue("U_DODCode", Iz + i, IIf(IsDBNull(liner1(i)("U_DODCode")), "", liner1(i)("U_DODCode")))
+                                            oDBDataSource.SetValue("U_ItemArea", iKeptCount + i, CDbl(liner1(i)("U_ItemArea")))
+                                            oDBDataSource.SetValue("U_DODCode", iKeptCount + i, IIf(IsDBNull(liner1(i)("U_DODCode")), "", liner1(i)("U_DODCode")))
                                             ' This is where the NULL start of each order's first
                                             ' operation is replaced by the order's start date.
                                             If Not IsDBNull(liner1(i)("u_sDate")) Then
-                                                oDBDataSource.SetValue("U_SDate", Iz + i, CType(liner1(i)("u_sDate"), Date).ToString("yyyyMMdd"))
+                                                oDBDataSource.SetValue("U_SDate", iKeptCount + i, CType(liner1(i)("u_sDate"), Date).ToString("yyyyMMdd"))
                                             Else
-                                                oDBDataSource.SetValue("U_SDate", Iz + i, CType(liner1(i)("StartDate"), Date).ToString("yyyyMMdd"))
+                                                oDBDataSource.SetValue("U_SDate", iKeptCount + i, CType(liner1(i)("StartDate"), Date).ToString("yyyyMMdd"))
                                             End If
                                             If Not IsDBNull(liner1(i)("U_EDate")) Then
-                                                oDBDataSource.SetValue("U_EDate", Iz + i, CType(liner1(i)("U_EDate"), Date).ToString("yyyyMMdd"))
+                                                oDBDataSource.SetValue("U_EDate", iKeptCount + i, CType(liner1(i)("U_EDate"), Date).ToString("yyyyMMdd"))
                                             End If
                                         Next
                                     End If
