@@ -152,10 +152,10 @@ Public Class MPS_DSPH
                                 ' item exists in OITM. ISNULL turns a missing acreage into 0, so
                                 ' an order area of 2.5 becomes 0 for an item without acreage. The
                                 ' order value stays only when no OITM row matches the item code.
-                                Dim sf As String = "SELECT ISNULL(U_Acreage,0) From OITM WHERE ItemCode = '" & Replace(Trim(oDBDataSource.GetValue("U_ItemCode", 0)), "'", "''") & "'"
+                                Dim sAreaSql As String = "SELECT ISNULL(U_Acreage,0) From OITM WHERE ItemCode = '" & Replace(Trim(oDBDataSource.GetValue("U_ItemCode", 0)), "'", "''") & "'"
                                 Dim oDataRow As DataRow()
 
-                                oDataRow = Get_DataRow(sf, GlobalObject.Connection, "")
+                                oDataRow = Get_DataRow(sAreaSql, GlobalObject.Connection, "")
                                 If oDataRow.Length > 0 Then
                                     oCalcForm.DataSources.UserDataSources.Item("ItemArea").Value = oDataRow(0)(0)
                                 End If

@@ -96,7 +96,7 @@ Public Class MPS_MEIS1
                         Dim oMForm As SAPbouiCOM.Form
                         ' The order number is read from the edit text's displayed string. The
                         ' other filters come from user data sources.
-                        Dim Sbo_cod As String = Trim(oForm.Items.Item("ProDoc").Specific.string)
+                        Dim sProDoc As String = Trim(oForm.Items.Item("ProDoc").Specific.string)
                         Dim strCardCode As String = Trim(oForm.DataSources.UserDataSources.Item("CardCode").Value)
                         Dim strPostDateF As String = Trim(oForm.DataSources.UserDataSources.Item("PostDateF").Value)
                         Dim strPostDateT As String = Trim(oForm.DataSources.UserDataSources.Item("PostDateT").Value)
@@ -110,8 +110,8 @@ Public Class MPS_MEIS1
                             oGrid.DataTable.Clear()
                             ' Each filter is added only when its field is filled in. Single quotes
                             ' are doubled before the value goes into the SQL text.
-                            If Trim(Sbo_cod) <> "" Then
-                                strSearch = " and T1.DocNum = '" & Replace(Sbo_cod, "'", "''") & "' "
+                            If Trim(sProDoc) <> "" Then
+                                strSearch = " and T1.DocNum = '" & Replace(sProDoc, "'", "''") & "' "
                             End If
                             If Trim(strCardCode) <> "" Then
                                 strSearchfir = " and T1.CardCode = '" & Replace(strCardCode, "'", "''") & "' "

@@ -215,7 +215,7 @@ Namespace MMS
                     If pVal.ItemUID = "DataLoad" And pVal.BeforeAction = False Then
                         Dim Matrix As SAPbouiCOM.Grid
                         Dim matrixlist As DataRow()
-                        Dim scoder As String = ""
+                        Dim sCondition As String = ""
 
                         ' At least one filter is required, so the query never lists every open
                         ' line.
@@ -228,10 +228,10 @@ Namespace MMS
                         If Trim(oform.Items.Item("CardCode").Specific.String) <> "" Then
                             ' Single quotes are doubled. Each condition starts with AND so it can
                             ' follow the fixed WHERE conditions.
-                            scoder = "AND T0.U_CardCode = '" + Replace(Trim(oform.Items.Item("CardCode").Specific.String), "'", "''") + "'"
+                            sCondition = "AND T0.U_CardCode = '" + Replace(Trim(oform.Items.Item("CardCode").Specific.String), "'", "''") + "'"
                         End If
                         If Trim(oform.Items.Item("PDDoc").Specific.String) <> "" Then
-                            scoder &= "AND T0.DocEntry = '" + Replace(Trim(oform.Items.Item("PDDoc").Specific.String), "'", "''") + "'"
+                            sCondition &= "AND T0.DocEntry = '" + Replace(Trim(oform.Items.Item("PDDoc").Specific.String), "'", "''") + "'"
                         End If
 
                         sql = "select" + vbTab + "t0.DocNum as [外协送检单],  " + vbLf + _
@@ -252,7 +252,7 @@ Namespace MMS
                 vbTab + "and t1.U_IsCreate = 'Y'    " + vbLf + _
                 vbTab + "and isnull(t1.U_IsReturn,'N') = 'N'    " + vbLf + _
                 vbTab + "and ((t1.U_FaiQty >0 and isnull(U_FResult,'Y') = 'Y') or (isnull(U_FResult,'Y') = 'N' and isnull(U_OUFBQty,0) = 0))    " + vbLf + _
-                scoder + vbLf + _
+                sCondition + vbLf + _
                 "order by t0.DocEntry,t1.VisOrder "
                         ' This result only decides whether the list is empty. The grid is filled
                         ' by running the same SQL again through the DataTable.
