@@ -172,10 +172,10 @@ Public Class MPS_OICK1
                     PlFTDate = Trim(objForm.Items.Item("PlFTDate").Specific.string)
 
                     SQL_Str = ""
-                    Dim Form_Recipt As SAPbouiCOM.Form
-                    Form_Recipt = SboApplication.Forms.Item(Module_FormModuleHas(pVal.FormUID))
+                    Dim Form_Receipt As SAPbouiCOM.Form
+                    Form_Receipt = SboApplication.Forms.Item(Module_FormModuleHas(pVal.FormUID))
                     Dim ODS_OICK As SAPbouiCOM.DBDataSource
-                    ODS_OICK = Form_Recipt.DataSources.DBDataSources.Item("@SJ_MMSOICK")
+                    ODS_OICK = Form_Receipt.DataSources.DBDataSources.Item("@SJ_MMSOICK")
                     ' Only documents of the calling form's outsourcing type are offered.
                     OutType = Trim(ODS_OICK.GetValue("U_OutType", 0))
                     ' An entry of 0 is treated the same as an empty field, so no document filter

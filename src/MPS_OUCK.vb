@@ -491,13 +491,13 @@ Public Class MPS_OUCK
                                 Dim CheckQty As Double = CDbl(oMatrix.Columns.Item("CheckQty").Cells.Item(pVal.Row).Specific.string)
                                 Dim Vendor As String = Trim(oMatrix.Columns.Item("CardCode").Cells.Item(pVal.Row).Specific.string)
                                 Dim VendorName As String = Trim(oMatrix.Columns.Item("CardName").Cells.Item(pVal.Row).Specific.string)
-                                Dim OInspceDoc As String = Trim(oForm.Items.Item("DocEntry").Specific.string)
-                                Dim OInspcelLine As String = Trim(oMatrix.Columns.Item("LineId").Cells.Item(pVal.Row).Specific.string)
+                                Dim sInspDoc As String = Trim(oForm.Items.Item("DocEntry").Specific.string)
+                                Dim sInspLine As String = Trim(oMatrix.Columns.Item("LineId").Cells.Item(pVal.Row).Specific.string)
                                 Dim BatchNo As String = Trim(oMatrix.Columns.Item("BatchNo").Cells.Item(pVal.Row).Specific.String)
                                 ' Each document line has at most one inspection record, found by
                                 ' document entry and LineId. If one exists it is opened by its
                                 ' DocNum. Otherwise a new one is created and filled in.
-                                Dim strSQL As String = " select DocNum from [@SJ_OULG] where  U_ChkPDoc = '" & EscSql(OInspceDoc) & "' and  U_ChkPLine = '" & EscSql(OInspcelLine) & "' "
+                                Dim strSQL As String = " select DocNum from [@SJ_OULG] where  U_ChkPDoc = '" & EscSql(sInspDoc) & "' and  U_ChkPLine = '" & EscSql(sInspLine) & "' "
                                 Dim RSet1() As System.Data.DataRow
                                 RSet1 = Get_DataRow(strSQL, Connection, "")
                                 If RSet1.Length > 0 Then
@@ -609,8 +609,8 @@ Public Class MPS_OUCK
                                     odbds_Detail2.SetValue("U_ComQty", 0, CheckQty)
                                     odbds_Detail2.SetValue("U_PassRate", 0, 100)
                                     odbds_Detail2.SetValue("U_BatchNo", 0, BatchNo)
-                                    odbds_Detail2.SetValue("U_ChkPDoc", 0, OInspceDoc)
-                                    odbds_Detail2.SetValue("U_ChkPLine", 0, OInspcelLine)
+                                    odbds_Detail2.SetValue("U_ChkPDoc", 0, sInspDoc)
+                                    odbds_Detail2.SetValue("U_ChkPLine", 0, sInspLine)
                                     odbds_Detail2.SetValue("U_ChkDate", 0, Now.ToString("yyyyMMdd"))
                                     odbds_Detail2.SetValue("U_ChkTime", 0, H & M)
                                     Set_ItemValue_DBS("U_PrtDate", oForm, Get_NowDate(Connection), "@SJ_OULG", "WL_XL")

@@ -894,8 +894,8 @@ Public Class MPS_ROUT_SELDAREX
                             End If
                             If oMatrix.VisualRowCount > 0 Then
                                 oMatrix = oForm.Items.Item("Matrix1").Specific
-                                Dim RecorderCount As Integer = oMatrix.VisualRowCount
-                                For index = 1 To RecorderCount
+                                Dim iRowCount As Integer = oMatrix.VisualRowCount
+                                For index = 1 To iRowCount
                                     If Trim(oMatrix.Columns.Item("OPCode").Cells.Item(index).Specific.string) = "" Then
                                         SboApplication.SetStatusBarMessage("请维护工序信息!", SAPbouiCOM.BoMessageTime.bmt_Short, True)
                                         oMatrix.Columns.Item("OPCode").Cells.Item(index).Click(BoCellClickType.ct_Regular, 0)
