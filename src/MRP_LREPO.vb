@@ -143,12 +143,12 @@ Public Class MRP_LREPO
                     ElseIf pVal.ItemUID = "DataLoad" And pVal.BeforeAction = False Then
                         Dim oGrid As SAPbouiCOM.Grid
                         Dim sFilter As String = ""
-                        Dim sFiler As String = CStr(oFm.Items.Item("OWORNO").Specific.string)
+                        Dim sWODoc As String = CStr(oFm.Items.Item("OWORNO").Specific.string)
                         oGrid = oFm.Items.Item("Grid").Specific
                         ' With no production order entered, every matching subcontract row is
                         ' listed.
-                        If sFiler <> "" Then
-                            sFilter = sFilter & " And t1.U_WODoc = '" & Replace(sFiler, "'", "''") & "' "
+                        If sWODoc <> "" Then
+                            sFilter = sFilter & " And t1.U_WODoc = '" & Replace(sWODoc, "'", "''") & "' "
                         End If
 
                         Dim sSql As String = "select Distinct t1.U_SalesDoc  销售订单, 
