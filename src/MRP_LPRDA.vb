@@ -42,7 +42,7 @@ Public Class MRP_LPRDA
     Private Sub Item_Click(FormUID As String, ByRef pVal As SAPbouiCOM.ItemEvent, ByRef BubbleEvent As Boolean)
         Dim sHan As String
         Dim sSql As String
-        Dim sSyql As String
+        Dim sSelectedSql As String
         Dim dt_Temp As System.Data.DataSet
         Dim dt_Output As DataRow()
         Dim oForm As SAPbouiCOM.Form
@@ -75,7 +75,7 @@ Public Class MRP_LPRDA
 
                 ' Columns are read back by position in the copy loop, so their order in both
                 ' branches of the union must not change.
-                sSyql = "select t1.DocEntry 单据编号,t1.LineId 行号,t1.U_ORNO 销售订单号,t1.U_ORLN 行号," & vbLf &
+                sSelectedSql = "select t1.DocEntry 单据编号,t1.LineId 行号,t1.U_ORNO 销售订单号,t1.U_ORLN 行号," & vbLf &
                                         "t1.U_ItemCode 物料号,isnull(t1.U_ItemName,'') 物料描述,isnull(t1.U_DTL010,'') MODEL ," & vbLf &
                                         "isnull(t1.U_PO,'') as '客户P.O.',t1.U_QTY + isnull(t1.u_ypqty,0) 数量,t1.U_Version BOM版本号,CONVERT(varchar(12),t1.U_PFDate,112)" & vbLf &
                                         "计划完工日期,CONVERT(varchar(12),t1.U_DocDate,112) 订单过帐日期," & vbLf &
@@ -87,7 +87,7 @@ Public Class MRP_LPRDA
 
                 ' Planning lines come from headers with U_Status 'Y' only. When u_po is empty, the
                 ' order number becomes 'P' plus DocEntry, e.g. P45.
-                sSyql = sSyql + " union all " & vbLf &
+                sSelectedSql = sSelectedSql + " union all " & vbLf &
                                     "select t3.DocEntry 单据编号,t3.LineId 行号, case when isnull(u_po,'') = '' then  'P'+ cast(t3.DocEntry as nvarchar(10)) else u_po end 销售订单号," & vbLf &
                                     " t3.LineId 行号,t3.U_ItemCode 物料号,isnull(t3.U_ItemName,'') 物料描述,isnull(t3.U_DTL010,'') MODEL,isnull(t3.U_ORNO,'') as '客户P.O.'," & vbLf &
                                     "t3.U_QTY 数量,isnull(t3.u_version,'') BOM版本号,CONVERT(varchar(12),t3.U_PFDate,112) 计划完工日期,CONVERT(varchar(12),t2.U_Date,112) 订单过帐日期,'' 订单行交货日期," & vbLf &
@@ -96,7 +96,7 @@ Public Class MRP_LPRDA
                                     "'S*'+cast(t3.DocEntry as nvarchar(20)) + '*' + cast(t3.LineId as nvarchar(20)) in" + sTemp
 
 
-                dt_Output = Get_DataRow(sSyql, Connection, "")
+                dt_Output = Get_DataRow(sSelectedSql, Connection, "")
                 ' The parent form is found through the registry entry for this screen's UID.
                 Dim FatherForm As SAPbouiCOM.Form = SboApplication.Forms.Item(Module_FormModuleHas.Item(pVal.FormUID))
                 FatherForm.Freeze(True)
@@ -158,29 +158,29 @@ Public Class MRP_LPRDA
                 Set_StatusBarMessage(SboApplication, SBOLanguage, "请选择数据!", "", SAPbouiCOM.BoMessageTime.bmt_Short, False)
             End If
         ElseIf (pVal.ItemUID = "DataLoad") And pVal.BeforeAction = False Then
-            Dim sPlease As String
+            Dim sWhere As String
             Dim sCode As String
             Dim sFrDate As String
             Dim sToDate As String
             Dim oGrid As SAPbouiCOM.Grid
             ' Lines already flagged U_SJ_Lot 'Y' are always excluded. Every condition ends in
             ' "and", and the closing 1=1 completes the clause.
-            sPlease = " where ISNULL(U_SJ_Lot,'')<>'Y' and "
+            sWhere = " where ISNULL(U_SJ_Lot,'')<>'Y' and "
             sCode = oForm.Items.Item("ItemCode").Specific.string
             sFrDate = oForm.Items.Item("FrDate").Specific.string
             sToDate = oForm.Items.Item("ToDate").Specific.string
             If sCode <> "" Then
                 ' Doubling quotes keeps a user code containing an apostrophe from ending the
                 ' literal early.
-                sPlease += "  t0.U_User= '" & Replace(sCode, "'", "''") & "' and "
+                sWhere += "  t0.U_User= '" & Replace(sCode, "'", "''") & "' and "
             End If
             If sFrDate <> "" Then
-                sPlease += " t0.U_Date >= '" & Replace(sFrDate, "'", "''") & "' and "
+                sWhere += " t0.U_Date >= '" & Replace(sFrDate, "'", "''") & "' and "
             End If
             If sToDate <> "" Then
-                sPlease += " t0.U_Date <='" & Replace(sToDate, "'", "''") & "' and "
+                sWhere += " t0.U_Date <='" & Replace(sToDate, "'", "''") & "' and "
             End If
-            sPlease += " 1=1 "
+            sWhere += " 1=1 "
 
             ' Only lines of verified headers with u_porb 'P' and status other than 'B' are
             ' offered. 主编号, 单据编号 and 行号 are the key columns that Select reads back.
@@ -190,7 +190,7 @@ Public Class MRP_LPRDA
                      "t1.U_DocDate 订单过帐日期," & vbLf &
                      "t1.U_PFDate 计划完工日期,t1.U_CardCode 客户代码," & vbLf &
                      "t1.U_CardName 客户名称 from [@SJ_MMS200H] t0 left join [@SJ_MMS200L] t1" & vbLf &
-                     "on t0.DocEntry=t1.DocEntry left join OITM t3 on t1.U_ItemCode  = t3.ItemCode  " & sPlease + " and isnull(t0.u_verifier,'') <> ''" &
+                     "on t0.DocEntry=t1.DocEntry left join OITM t3 on t1.U_ItemCode  = t3.ItemCode  " & sWhere + " and isnull(t0.u_verifier,'') <> ''" &
                              " and isnull(t1.u_porb,'') = 'P' and t1.U_Status <> 'B' "
 
             ' Column names come from this first branch, so the second branch's aliases have no
@@ -200,7 +200,7 @@ Public Class MRP_LPRDA
              " case when isnull(u_po,'') = '' then  'P'+ cast(t3.DocEntry as nvarchar(10)) else u_po end 销售订单号,''行号,t3.U_ItemCode 物料号,t3.U_ItemName 物料描述,t4.U_ItemGG 规格型号,t3.U_DTL010  as '关键字(明细)' ,t3.U_ORNO" & vbLf &
              "as '" & sTitleKeyName & "',t3.U_QTY 数量,t3.U_Version BOM版本号,t0.U_Date 订单过帐日期," & vbLf &
              "t3.U_PFDate 订单行交货日期,'' 客户代码,'' 客户名称 from [@SJ_MMS300H] t0 left join [@SJ_MMS300L]" & vbLf &
-             "t3 on t0.DocEntry=t3.DocEntry left join OITM t4 on t3.U_ItemCode  = t4.ItemCode " + sPlease + "and t0.U_Status='Y'  and isnull(t3.u_porb,'') = 'P' "
+             "t3 on t0.DocEntry=t3.DocEntry left join OITM t4 on t3.U_ItemCode  = t4.ItemCode " + sWhere + "and t0.U_Status='Y'  and isnull(t3.u_porb,'') = 'P' "
 
             ' This run only tests whether any rows exist. The grid then runs the same SQL again
             ' through its own DataTable.
