@@ -33,16 +33,16 @@ Partial Public Class MRP_PRDA
 
         ' Freeze must be paired with Freeze(False) below, or the form stops redrawing.
         oForm.Freeze(True)
-        Dim MarixObj As SAPbouiCOM.Matrix
-        MarixObj = oForm.Items.Item("Mat1").Specific()
-        MarixObj.AutoResizeColumns()
+        Dim MatrixObj As SAPbouiCOM.Matrix
+        MatrixObj = oForm.Items.Item("Mat1").Specific()
+        MatrixObj.AutoResizeColumns()
         ' Starts Mat1 with one empty row for input.
-        MarixObj.AddRow(1)
+        MatrixObj.AddRow(1)
 
-        MarixObj = oForm.Items.Item("Mat2").Specific()
+        MatrixObj = oForm.Items.Item("Mat2").Specific()
 
-        MarixObj.Columns.Item("ItemCode").TitleObject.Sortable = True
-        MarixObj.Columns.Item("PO").TitleObject.Sortable = True
+        MatrixObj.Columns.Item("ItemCode").TitleObject.Sortable = True
+        MatrixObj.Columns.Item("PO").TitleObject.Sortable = True
 
         oForm.Items.Item("ChkWs").Enabled = True
 
