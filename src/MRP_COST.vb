@@ -23,21 +23,21 @@ Namespace MMS
                 Case SAPbouiCOM.BoEventTypes.et_CLICK
                     If pVal.ItemUID = "Next" And pVal.BeforeAction = False Then
                         oForm.PaneLevel = 2
-                        Dim htMassage As Hashtable
+                        Dim htMessage As Hashtable
 
-                        htMassage = New Hashtable
-                        htMassage.Add(1, "统计直接\间接人工成本")
-                        htMassage.Add(2, "按班组统计发出领用费用")
-                        htMassage.Add(3, "统计日记账其他费用")
-                        htMassage.Add(4, "统计生产反馈的总工时")
-                        htMassage.Add(5, "依据工序统计费用成本")
-                        htMassage.Add(6, "依据汇总的所有费用总计按照工时进行分摊")
-                        htMassage.Add(7, "统计当月发出原材料")
-                        htMassage.Add(8, "逐层统计发出半成品成本")
-                        htMassage.Add(9, "统计生产订单对应的异常订单成本")
-                        htMassage.Add(10, "成本重估")
+                        htMessage = New Hashtable
+                        htMessage.Add(1, "统计直接\间接人工成本")
+                        htMessage.Add(2, "按班组统计发出领用费用")
+                        htMessage.Add(3, "统计日记账其他费用")
+                        htMessage.Add(4, "统计生产反馈的总工时")
+                        htMessage.Add(5, "依据工序统计费用成本")
+                        htMessage.Add(6, "依据汇总的所有费用总计按照工时进行分摊")
+                        htMessage.Add(7, "统计当月发出原材料")
+                        htMessage.Add(8, "逐层统计发出半成品成本")
+                        htMessage.Add(9, "统计生产订单对应的异常订单成本")
+                        htMessage.Add(10, "成本重估")
 
-                        ' This must match the keys 1 to 10 in htMassage and the item IDs 101 to
+                        ' This must match the keys 1 to 10 in htMessage and the item IDs 101 to
                         ' 110. A higher count reads a missing key and a missing item.
                         Dim maxCnt As Integer = 10
                         Dim watch = Stopwatch.StartNew
@@ -47,7 +47,7 @@ Namespace MMS
                             System.Threading.Thread.Sleep(1000)
                             watch.Stop()
                             oForm.Items.Item(CStr(100 + cnt)).Visible = True
-                            oForm.Items.Item("StepDes").Specific.caption = htMassage(cnt)
+                            oForm.Items.Item("StepDes").Specific.caption = htMessage(cnt)
                         Next
 
                         System.Threading.Thread.Sleep(1000)
