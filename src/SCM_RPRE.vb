@@ -309,12 +309,12 @@ Public Class SCM_RPRE
 
                                 Dim otmplentry As String = "(''"
                                 Dim mbollnull As Boolean = False '行是否有效
-                                Dim HavaData As Boolean = False '是否有行可收货
+                                Dim HaveData As Boolean = False '是否有行可收货
                                 ' Only rows with an item code and a positive quantity become
                                 ' document lines.
                                 For oOline = 0 To oDBSource_Line.Size - 1
                                     If Trim(oDBSource_Line.GetValue("U_ItemCode", oOline)) <> "" And oDBSource_Line.GetValue("U_Qty", oOline) > 0 Then
-                                        HavaData = True
+                                        HaveData = True
                                         '交货单行
                                         SboApplication.SetStatusBarMessage("正在交货第 " & oOline + 1 & " 行", BoMessageTime.bmt_Short, False)
                                         oPurchaseOrderQ.Lines.ItemCode = Trim(oDBSource_Line.GetValue("U_ItemCode", oOline))
@@ -517,10 +517,10 @@ Public Class SCM_RPRE
 
                                 Dim otmplentry As String = "(''"
                                 Dim mbollnull As Boolean = False '行是否有效
-                                Dim HavaData As Boolean = False '是否有行可收货
+                                Dim HaveData As Boolean = False '是否有行可收货
                                 For oOline = 0 To oDBSource_Line.Size - 1
                                     If Trim(oDBSource_Line.GetValue("U_ItemCode", oOline)) <> "" And oDBSource_Line.GetValue("U_Qty", oOline) > 0 Then
-                                        HavaData = True
+                                        HaveData = True
                                         SboApplication.SetStatusBarMessage("正在收货第 " & oOline + 1 & " 行", BoMessageTime.bmt_Short, False)
                                         oPurchaseOrderQ.Lines.ItemCode = Trim(oDBSource_Line.GetValue("U_ItemCode", oOline))
                                         oPurchaseOrderQ.Lines.Quantity = IIf(IsDBNull(oDBSource_Line.GetValue("U_Qty", oOline)) = True, 0, oDBSource_Line.GetValue("U_Qty", oOline))
@@ -696,14 +696,14 @@ Public Class SCM_RPRE
 
                                 Dim otmplentry As String = "(''"
                                 Dim mbollnull As Boolean = False '行是否有效
-                                Dim HavaData As Boolean = False '是否有行可收货
+                                Dim HaveData As Boolean = False '是否有行可收货
                                 Dim oOline As Integer
                                 For oOline = 0 To oDBSource_Line.Size - 1
                                     ' Lines already marked U_IsCreate 'Y' are left out. So are
                                     ' rows without an item and rows with a quantity of zero or
                                     ' less.
                                     If Trim(oDBSource_Line.GetValue("U_ItemCode", oOline)) <> "" And Trim(oDBSource_Line.GetValue("U_IsCreate", oOline)) <> "Y" And oDBSource_Line.GetValue("U_Qty", oOline) > 0 Then
-                                        HavaData = True
+                                        HaveData = True
                                         SboApplication.SetStatusBarMessage("正在交货第 " & oOline + 1 & " 行", BoMessageTime.bmt_Short, False)
                                         oDeliveryNotes.Lines.ItemCode = Trim(oDBSource_Line.GetValue("U_ItemCode", oOline))
                                         oDeliveryNotes.Lines.Quantity = IIf(IsDBNull(oDBSource_Line.GetValue("U_Qty", oOline)) = True, 0, oDBSource_Line.GetValue("U_Qty", oOline))
