@@ -102,20 +102,20 @@ Public Class MRP_LPURE
                         ' the clause. Only request lines with open quantity and header status Y
                         ' are listed.
                         Dim strWhere As String = " where ISNULL(U_PQTY,0) < U_QTY  and  t1.u_status = 'Y' and "
-                        Dim carditem As String = objform.Items.Item("CardCode").Specific.string
-                        Dim fdateitem As String = objform.Items.Item("FrDate").Specific.string
-                        Dim oOrderDatetem As String = objform.Items.Item("ToDate").Specific.string
-                        If carditem <> "" Then
+                        Dim sCardCode As String = objform.Items.Item("CardCode").Specific.string
+                        Dim sFrDate As String = objform.Items.Item("FrDate").Specific.string
+                        Dim sToDate As String = objform.Items.Item("ToDate").Specific.string
+                        If sCardCode <> "" Then
                             ' Quotes are doubled so an apostrophe in the input stays part of the
                             ' literal.
-                            strWhere = strWhere + " t2.U_CardCode = '" & Replace(carditem, "'", "''") & "' and "
+                            strWhere = strWhere + " t2.U_CardCode = '" & Replace(sCardCode, "'", "''") & "' and "
                         End If
-                        If fdateitem <> "" Then
+                        If sFrDate <> "" Then
                             ' Dates are compared in the form the user typed them.
-                            strWhere = strWhere + " t1.U_DocDate >= '" & Replace(fdateitem, "'", "''") & "' and "
+                            strWhere = strWhere + " t1.U_DocDate >= '" & Replace(sFrDate, "'", "''") & "' and "
                         End If
-                        If oOrderDatetem <> "" Then
-                            strWhere = strWhere + " t1.U_DocDate <='" & Replace(oOrderDatetem, "'", "''") & "' and "
+                        If sToDate <> "" Then
+                            strWhere = strWhere + " t1.U_DocDate <='" & Replace(sToDate, "'", "''") & "' and "
                         End If
 
                         strWhere = strWhere & "  t2.U_PurType <> 'B' "
