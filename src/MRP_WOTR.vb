@@ -103,8 +103,8 @@ Public Class MRP_WOTR : Inherits BaseForm
                             ' 'IsWX' and 'Shift' are read now because oForm is reassigned to the
                             ' picker form below. After that, oForm no longer refers to this form.
                             Dim sIsWX As String = Trim(oForm.Items.Item("IsWX").Specific.Selected.value) '是否委外
-                            Dim stra As String = Trim(oForm.Items.Item("Shift").Specific.string) '班组
-                            If stra = "" Then
+                            Dim sShift As String = Trim(oForm.Items.Item("Shift").Specific.string) '班组
+                            If sShift = "" Then
                                 SboApplication.SetStatusBarMessage("请先选择转出班组!", SAPbouiCOM.BoMessageTime.bmt_Short, True)
                                 BubbleEvent = False
                                 Exit Sub
@@ -116,7 +116,7 @@ Public Class MRP_WOTR : Inherits BaseForm
                             Form_ModuleHas.Add(pVal.FormUID, oForm.UniqueID)
                             Module_FormModuleHas.Add(oForm.UniqueID, pVal.FormUID)
                             oForm.Items.Item("IsWX").Specific.String = sIsWX
-                            oForm.Items.Item("Shift").Specific.String = stra
+                            oForm.Items.Item("Shift").Specific.String = sShift
                         Else
                             If pVal.ItemUID = "Approve" Then
                                 If oForm.Mode <> SAPbouiCOM.BoFormMode.fm_OK_MODE Then
