@@ -258,7 +258,7 @@ Public Class MRP_ECNU
                         Dim temp_I As Integer
                         Dim temp_S As String
                         GlobalObject.SboCompany.GetLastError(temp_I, temp_S)
-                        GlobalObject.SboApplication.MessageBox(temp_S.ToString)
+                        GlobalObject.SboApplication.MessageBox(temp_S)
                     End If
                 End If
             End If
@@ -395,7 +395,7 @@ Public Class MRP_ECNU
                         Dim temp_I As Integer
                         Dim temp_S As String
                         GlobalObject.SboCompany.GetLastError(temp_I, temp_S)
-                        GlobalObject.SboApplication.MessageBox(temp_S.ToString)
+                        GlobalObject.SboApplication.MessageBox(temp_S)
                     End If
                 End If
             End If

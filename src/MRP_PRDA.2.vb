@@ -652,7 +652,7 @@ Partial Public Class MRP_PRDA
                                     Dim msg As String
                                     msg = ""
                                     SboCompany.GetLastError(iErr, msg)
-                                    SboApplication.MessageBox("第 " & c + 1 & "/" & mDBDa100H2.Size & " 单据批准出错：" & msg.ToString, 1, "确定", "", "")
+                                    SboApplication.MessageBox("第 " & c + 1 & "/" & mDBDa100H2.Size & " 单据批准出错：" & msg, 1, "确定", "", "")
                                     If SboCompany.Connected = True Then SboCompany.Disconnect()
                                     SboCompany = Nothing
                                     System.GC.Collect()
@@ -904,7 +904,7 @@ Partial Public Class MRP_PRDA
                                         msg = ""
                                         bMatch = False
                                         SboCompany.GetLastError(iErr, msg)
-                                        SboApplication.MessageBox("销售订单 " & Trim(mDBDa100H2.GetValue("U_PO", intRow)) & ", 行 " & Trim(mDBDa100H2.GetValue("U_ORLN", intRow)) & ", 产品 " & Trim(mDBDa100H2.GetValue("U_ItemCode", intRow)) & ", 错误:" & msg.ToString, 1, "确定", "", "")
+                                        SboApplication.MessageBox("销售订单 " & Trim(mDBDa100H2.GetValue("U_PO", intRow)) & ", 行 " & Trim(mDBDa100H2.GetValue("U_ORLN", intRow)) & ", 产品 " & Trim(mDBDa100H2.GetValue("U_ItemCode", intRow)) & ", 错误:" & msg, 1, "确定", "", "")
                                         If SboCompany.Connected = True Then SboCompany.Disconnect()
                                         SboCompany = Nothing
                                         System.GC.Collect()
@@ -930,7 +930,7 @@ Partial Public Class MRP_PRDA
                                         msg = ""
                                         bMatch = False
                                         SboCompany.GetLastError(iErr, msg)
-                                        SboApplication.MessageBox("销售订单 " & Trim(mDBDa100H2.GetValue("U_PO", intRow)) & ", 行 " & Trim(mDBDa100H2.GetValue("U_ORLN", intRow)) & ", 产品 " & Trim(mDBDa100H2.GetValue("U_ItemCode", intRow)) & ", 错误:" & msg.ToString, 1, "确定", "", "")
+                                        SboApplication.MessageBox("销售订单 " & Trim(mDBDa100H2.GetValue("U_PO", intRow)) & ", 行 " & Trim(mDBDa100H2.GetValue("U_ORLN", intRow)) & ", 产品 " & Trim(mDBDa100H2.GetValue("U_ItemCode", intRow)) & ", 错误:" & msg, 1, "确定", "", "")
                                         If SboCompany.Connected = True Then SboCompany.Disconnect()
                                         SboCompany = Nothing
                                         System.GC.Collect()

@@ -100,7 +100,7 @@ Public Class MRP_TWOR
                                     Dim errCode As Integer
                                     Dim errMsg As String = ""
                                     SboCompany.GetLastError(errCode, errMsg)
-                                    If SboApplication.MessageBox("销售订单 " & Trim(oGrid.DataTable.GetValue("销售订单", I)) & ", 行 " & Trim(oGrid.DataTable.GetValue("销售行", I)) & ", 产品 " & Trim(oGrid.DataTable.GetValue("物料编码", I)) & ", 错误:" & errMsg.ToString(), 1, "继续", "停止") = 2 Then
+                                    If SboApplication.MessageBox("销售订单 " & Trim(oGrid.DataTable.GetValue("销售订单", I)) & ", 行 " & Trim(oGrid.DataTable.GetValue("销售行", I)) & ", 产品 " & Trim(oGrid.DataTable.GetValue("物料编码", I)) & ", 错误:" & errMsg, 1, "继续", "停止") = 2 Then
                                         If SboCompany.Connected Then SboCompany.Disconnect()
                                         SboCompany = Nothing
                                         GC.Collect()

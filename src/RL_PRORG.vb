@@ -863,7 +863,7 @@ ELSE IF EXISTS(	SELECT TOP 1 1
                                         Dim errmsg As String = ""
                                         SboCompany.GetLastError(errcode, errmsg)
                                         Dim msg As String = ""
-                                        SboApplication.MessageBox("添加库存转储单\采购退货单 失败！" & errmsg.ToString, 1, "Ok", "", "")
+                                        SboApplication.MessageBox("添加库存转储单\采购退货单 失败！" & errmsg, 1, "Ok", "", "")
                                         Exit Sub
                                     Else
                                         Dim StrSql1 As String = ""
@@ -995,7 +995,7 @@ ELSE IF EXISTS(	SELECT TOP 1 1
                                         Dim errmsg As String = ""
                                         SboCompany.GetLastError(errcode, errmsg)
                                         Dim msg As String = ""
-                                        SboApplication.MessageBox("添加采购收货单 失败！" & errmsg.ToString, 1, "Ok", "", "")
+                                        SboApplication.MessageBox("添加采购收货单 失败！" & errmsg, 1, "Ok", "", "")
 
                                         Exit Sub
                                     Else
