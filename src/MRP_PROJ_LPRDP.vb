@@ -16,14 +16,14 @@ Public Class MRP_PROJ_LPRDP
                 Case SAPbouiCOM.BoEventTypes.et_CLICK
                     If pVal.ItemUID = "Select" And Not pVal.BeforeAction Then
                         Dim oGrid As SAPbouiCOM.Grid
-                        Dim st As String
+                        Dim sKeyList As String
                         Dim oSelectedRows As SAPbouiCOM.SelectedRows
                         Dim dr() As DataRow
                         Dim sSql As String
                         Dim j As Integer
                         Dim oForm_S As SAPbouiCOM.Form
                         Dim oMat As SAPbouiCOM.Matrix
-                        st = "("
+                        sKeyList = "("
 
                         oGrid = oForm.Items.Item("Grid").Specific
                         oSelectedRows = oGrid.Rows.SelectedRows
@@ -32,14 +32,14 @@ Public Class MRP_PROJ_LPRDP
                                 ' Each selected line becomes a 'DocEntry*LineNum' key.
                                 ' GetDataTableRowIndex is needed because sorting the grid reorders
                                 ' its rows relative to the data table.
-                                st = st + "'" + CStr(oGrid.DataTable.GetValue("采购订单", oGrid.GetDataTableRowIndex(oSelectedRows.Item(j, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))) + "*" + CStr(oGrid.DataTable.GetValue("采购行", oGrid.GetDataTableRowIndex(oSelectedRows.Item(j, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))) + "',"
+                                sKeyList = sKeyList + "'" + CStr(oGrid.DataTable.GetValue("采购订单", oGrid.GetDataTableRowIndex(oSelectedRows.Item(j, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))) + "*" + CStr(oGrid.DataTable.GetValue("采购行", oGrid.GetDataTableRowIndex(oSelectedRows.Item(j, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))) + "',"
 
                             Next
-                            st = st + "'')"
+                            sKeyList = sKeyList + "'')"
 
                             ' The keys are matched by building the same text from POR1. The rows
                             ' come back in query order, not in selection order.
-                            sSql = " select  convert(varchar,t1.DocDate,112)  采购订单日期,t0.DocEntry 采购订单, t0.LineNum 采购行 ,t0.ItemCode 物料代码 ,t0.Dscription 物料描述 ,t0.Quantity 数量,t0.PriceAfVAT 税后单价  ,t0.LineTotal 行总计 from POR1 t0 " + " left join OPOR t1 on t1.DocEntry = t0.DocEntry where cast(t0.DocEntry as nvarchar(20)) + '*' + cast(t0.LineNum as nvarchar(20)) in " + st
+                            sSql = " select  convert(varchar,t1.DocDate,112)  采购订单日期,t0.DocEntry 采购订单, t0.LineNum 采购行 ,t0.ItemCode 物料代码 ,t0.Dscription 物料描述 ,t0.Quantity 数量,t0.PriceAfVAT 税后单价  ,t0.LineTotal 行总计 from POR1 t0 " + " left join OPOR t1 on t1.DocEntry = t0.DocEntry where cast(t0.DocEntry as nvarchar(20)) + '*' + cast(t0.LineNum as nvarchar(20)) in " + sKeyList
                             dr = Get_DataRow(sSql, GlobalObject.Connection, "")
 
                             ' A missing pairing throws here, and the outer Catch reports the error
