@@ -19,7 +19,7 @@ Public Class MRP_LPRDP
                     End If
                 Case SAPbouiCOM.BoEventTypes.et_CLICK
                     If pVal.ItemUID = "Select" And Not pVal.BeforeAction Then
-                        Dim stringbuilder As String = "("
+                        Dim sKeyList As String = "("
                         Dim GridData As SAPbouiCOM.Grid = fMain.Items.Item("Grid").Specific
                         Dim oRows As SAPbouiCOM.SelectedRows = GridData.Rows.SelectedRows
                         If oRows.Count > 0 Then
@@ -28,19 +28,19 @@ Public Class MRP_LPRDP
                                 ' with cast(DocNum) + '*' + cast(LineNum). GetDataTableRowIndex
                                 ' maps a grid row back to its DataTable row, which keeps keys
                                 ' right after the grid is sorted.
-                                stringbuilder += "'" & GridData.DataTable.GetValue("销售订单", GridData.GetDataTableRowIndex(oRows.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder))) & "*" & _
+                                sKeyList += "'" & GridData.DataTable.GetValue("销售订单", GridData.GetDataTableRowIndex(oRows.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder))) & "*" & _
                                 GridData.DataTable.GetValue("销售行", GridData.GetDataTableRowIndex(oRows.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder))) & "',"
                             Next
                             ' The closing '' entry absorbs the trailing comma, so the IN list is
                             ' always well formed.
-                            stringbuilder += "'')"
+                            sKeyList += "'')"
                             ' Column order is load-bearing: the copy loop reads columns 0, 5 and 9
                             ' to 15 by position. A missing ShipDate becomes "19990101" through
                             ' CONVERT style 112. Quantity is the line quantity less U_SJ_Lot, and
                             ' procurement method 'M' is reported as 'P'.
-                            Dim sql As String = " select isnull(T0." & MMS_INIT.sSysFields & ",''), isnull(t0.DocNum,'') 销售订单号,isnull(t1.LineNum,'') 行号,isnull(t1.ItemCode,'') 物料号,isnull(t3.ItemName,'') 物料描述,isnull(t1." & MMS_INIT.sSysFields_Detail & ",'') 关键字明细," & vbLf & " isnull(t0.NumAtCard,'') as '客户参考编号',isnull(t1.Quantity,0)-isnull(t1.U_SJ_Lot,0) 数量,isnull(t1.u_boms,'') 选配设置, Case when Isnull(t1.U_PMCDate,'') = '' then CONVERT(varchar(12),t0.DocDueDate,112) else CONVERT(varchar(12),t1.U_PMCDate,112) end  计划完工日期,CONVERT(varchar(12),t0.DocDate,112) 订单过帐日期," & vbLf & " CONVERT(varchar(12),isnull(t1.ShipDate,'1999.01.01'),112) 订单行交货日期,t0.CardCode 客户代码,isnull(t0.CardName,'') 客户名称, t0.U_DocType,  isnull(t1.U_BOMV,''),case isnull(t3.PrcrmntMtd,'') when 'M' then 'P' else isnull(t3.PrcrmntMtd,'') end  补给方式,isnull(t1.U_YPQTY,0) 备用数量,isnull(t3.U_ItemGG,'') 规格型号 from ordr t0 inner" & vbLf & " join RDR1 t1 on t0.DocEntry=t1.DocEntry inner join OITM t3 on t1.ItemCode=t3.ItemCode  where" & vbLf & " t1.WhsCode in (select WhsCode  from OWHS where isnull(U_MRP,'') = 'Y') and  cast(t0.DocNum as nvarchar(20)) + '*' + cast(t1.LineNum as nvarchar(20)) in " & stringbuilder
+                            Dim sql As String = " select isnull(T0." & MMS_INIT.sSysFields & ",''), isnull(t0.DocNum,'') 销售订单号,isnull(t1.LineNum,'') 行号,isnull(t1.ItemCode,'') 物料号,isnull(t3.ItemName,'') 物料描述,isnull(t1." & MMS_INIT.sSysFields_Detail & ",'') 关键字明细," & vbLf & " isnull(t0.NumAtCard,'') as '客户参考编号',isnull(t1.Quantity,0)-isnull(t1.U_SJ_Lot,0) 数量,isnull(t1.u_boms,'') 选配设置, Case when Isnull(t1.U_PMCDate,'') = '' then CONVERT(varchar(12),t0.DocDueDate,112) else CONVERT(varchar(12),t1.U_PMCDate,112) end  计划完工日期,CONVERT(varchar(12),t0.DocDate,112) 订单过帐日期," & vbLf & " CONVERT(varchar(12),isnull(t1.ShipDate,'1999.01.01'),112) 订单行交货日期,t0.CardCode 客户代码,isnull(t0.CardName,'') 客户名称, t0.U_DocType,  isnull(t1.U_BOMV,''),case isnull(t3.PrcrmntMtd,'') when 'M' then 'P' else isnull(t3.PrcrmntMtd,'') end  补给方式,isnull(t1.U_YPQTY,0) 备用数量,isnull(t3.U_ItemGG,'') 规格型号 from ordr t0 inner" & vbLf & " join RDR1 t1 on t0.DocEntry=t1.DocEntry inner join OITM t3 on t1.ItemCode=t3.ItemCode  where" & vbLf & " t1.WhsCode in (select WhsCode  from OWHS where isnull(U_MRP,'') = 'Y') and  cast(t0.DocNum as nvarchar(20)) + '*' + cast(t1.LineNum as nvarchar(20)) in " & sKeyList
 
-                            Dim sABCrp As DataRow() = PublicClass.PublicFun.Get_DataRow(sql, GlobalObject.Connection, "")
+                            Dim drSelected As DataRow() = PublicClass.PublicFun.Get_DataRow(sql, GlobalObject.Connection, "")
                             ' The target planning form is found through the mapping from this
                             ' form's UID to the form that opened it.
                             Dim FrmCalc As SAPbouiCOM.Form = GlobalObject.SboApplication.Forms.Item(GlobalObject.Module_FormModuleHas(pVal.FormUID))
@@ -53,40 +53,40 @@ Public Class MRP_LPRDP
                             Dim oda As SAPbouiCOM.DBDataSource = FrmCalc.DataSources.DBDataSources.Item("@SJ_MMS200L")
                             oda.Clear()
                             Try
-                                If sABCrp.Length > 0 Then
-                                    For j = 0 To sABCrp.Length - 1
+                                If drSelected.Length > 0 Then
+                                    For j = 0 To drSelected.Length - 1
                                         oda.InsertRecord(j)
-                                        oda.SetValue("U_ORNO", j, Trim(sABCrp(j)("销售订单号")))
-                                        oda.SetValue("U_ORLN", j, Trim(sABCrp(j)("行号")))
-                                        oda.SetValue("U_ItemCode", j, sABCrp(j)("物料号"))
-                                        oda.SetValue("U_ItemName", j, sABCrp(j)("物料描述"))
-                                        oda.SetValue("U_ItemGG", j, sABCrp(j)("规格型号"))
-                                        oda.SetValue("U_PORB", j, sABCrp(j)("补给方式"))
-                                        oda.SetValue("U_DTL010", j, sABCrp(j)(5))
-                                        oda.SetValue("U_PO", j, sABCrp(j)(0))
-                                        oda.SetValue("U_Qty", j, sABCrp(j)("数量"))
-                                        oda.SetValue("U_YPQTY", j, sABCrp(j)("备用数量"))
-                                        oda.SetValue("U_BOMS", j, sABCrp(j)("选配设置"))
-                                        If sABCrp(j)(10) <> "19990101" Then
-                                            oda.SetValue("U_PlanShipDate", j, sABCrp(j)(11))
-                                            oda.SetValue("U_PFDate", j, sABCrp(j)(9))
+                                        oda.SetValue("U_ORNO", j, Trim(drSelected(j)("销售订单号")))
+                                        oda.SetValue("U_ORLN", j, Trim(drSelected(j)("行号")))
+                                        oda.SetValue("U_ItemCode", j, drSelected(j)("物料号"))
+                                        oda.SetValue("U_ItemName", j, drSelected(j)("物料描述"))
+                                        oda.SetValue("U_ItemGG", j, drSelected(j)("规格型号"))
+                                        oda.SetValue("U_PORB", j, drSelected(j)("补给方式"))
+                                        oda.SetValue("U_DTL010", j, drSelected(j)(5))
+                                        oda.SetValue("U_PO", j, drSelected(j)(0))
+                                        oda.SetValue("U_Qty", j, drSelected(j)("数量"))
+                                        oda.SetValue("U_YPQTY", j, drSelected(j)("备用数量"))
+                                        oda.SetValue("U_BOMS", j, drSelected(j)("选配设置"))
+                                        If drSelected(j)(10) <> "19990101" Then
+                                            oda.SetValue("U_PlanShipDate", j, drSelected(j)(11))
+                                            oda.SetValue("U_PFDate", j, drSelected(j)(9))
                                         End If
-                                        oda.SetValue("U_DocDate", j, sABCrp(j)(10))
-                                        oda.SetValue("U_CardCode", j, sABCrp(j)(12))
-                                        oda.SetValue("U_CardName", j, sABCrp(j)(13))
-                                        oda.SetValue("U_DocType", j, sABCrp(j)(14))
-                                        If (Trim(sABCrp(j)(15)) = "") Then
+                                        oda.SetValue("U_DocDate", j, drSelected(j)(10))
+                                        oda.SetValue("U_CardCode", j, drSelected(j)(12))
+                                        oda.SetValue("U_CardName", j, drSelected(j)(13))
+                                        oda.SetValue("U_DocType", j, drSelected(j)(14))
+                                        If (Trim(drSelected(j)(15)) = "") Then
                                             ' Fallback version: the active (u_status 'Y')
                                             ' non-empty BOM code for the item that sorts highest
                                             ' as a string. Quotes in the item code are doubled. If
                                             ' no row is found, U_Version is left unset.
-                                            sql = " select top 1 Isnull(u_bomcode,'') from [@SJ_MMSbomc] where u_prdcode = '" & Replace(Trim(sABCrp(j)(3)), "'", "''") & "' and u_status = 'Y' and Isnull(u_bomcode,'') <> '' order by u_bomcode desc  "
+                                            sql = " select top 1 Isnull(u_bomcode,'') from [@SJ_MMSbomc] where u_prdcode = '" & Replace(Trim(drSelected(j)(3)), "'", "''") & "' and u_status = 'Y' and Isnull(u_bomcode,'') <> '' order by u_bomcode desc  "
                                             Dim oList As DataRow() = PublicClass.PublicFun.RecordSet(sql, GlobalObject.Connection, "")
                                             If oList.Length = 1 Then
                                                 oda.SetValue("U_Version", j, Trim(oList(0)(0)))
                                             End If
                                         Else
-                                            oda.SetValue("U_Version", j, sABCrp(j)(15))
+                                            oda.SetValue("U_Version", j, drSelected(j)(15))
                                         End If
                                     Next
                                     matrix.LoadFromDataSource()
@@ -156,8 +156,8 @@ Public Class MRP_LPRDP
                         strsql = " select  t0.DocNum 销售订单,t1.LineNum 销售行,t1.ItemCode 物料编码,t3.ItemName 物料描述,t3.U_ItemGG 规格型号,isnull(t1.SubCatNum,'') 对应代码," & vbLf & " isnull(t0.NumAtCard,'') as '客户参考编号',t1.Quantity-isnull(t1.U_SJ_Lot,0) 数量,isnull(t1.U_YPQTY,0) 备用数量,t1.u_boms 选配设置,t0.DocDueDate 计划完工日期,t0.DocDate 订单过帐日期," & vbLf & " t1.ShipDate 订单行交货日期,t0.CardCode 客户编号,t0.CardName 客户名称,isnull(t1.U_CardSO,'') as '客户销售订单',isnull(t1.U_TP,'') as '终端客户名称', case when isnull(t0.U_DocType,'') = 'A' then N'紧急订单' else N'' end 单据类型," & vbLf & " t4.SlpName 销售员,isnull(T0." & MMS_INIT.sSysFields & ",'') " & MMS_INIT.sTitleKeyName & ",isnull(t1." & MMS_INIT.sSysFields_Detail & ",'') 关键字明细,t5.U_BOMCode BOM版本 from ordr t0 left" & vbLf & " join RDR1 t1 on t0.DocEntry=t1.DocEntry left join OITM t3 on t1.ItemCode=t3.ItemCode left join OSLP t4 on t1.SlpCode = t4.SlpCode   left join [@SJ_MMSBOMC] t5 on t1.ItemCode = t5.U_PrdCode   " & strWhere
                         ' This query only tests whether any rows exist. The same SQL runs again
                         ' below to fill the grid's DataTable.
-                        Dim sABCrptmp As DataRow() = PublicClass.PublicFun.Get_DataRow(strsql, GlobalObject.Connection, "")
-                        If Not sABCrptmp.Length = 0 Then
+                        Dim drCheck As DataRow() = PublicClass.PublicFun.Get_DataRow(strsql, GlobalObject.Connection, "")
+                        If Not drCheck.Length = 0 Then
                             fMain.Freeze(True)
                             Dim lvGrid As SAPbouiCOM.Grid = fMain.Items.Item("Grid").Specific
                             Dim dt As SAPbouiCOM.DataTable = fMain.DataSources.DataTables.Item("DataTable")
