@@ -26,9 +26,9 @@ Public Class MRP_SDLR_L1
                     If pVal.ItemUID = "Select" And pVal.BeforeAction = False Then
                         Dim intI As Integer
                         Dim oRows As SAPbouiCOM.SelectedRows
-                        Dim ADDstr As String
-                        Dim NBstr As String
-                        ADDstr = "("
+                        Dim sKeyList As String
+                        Dim sLineSql As String
+                        sKeyList = "("
                         oGrid = CType(oform.Items.Item("Grid").Specific, SAPbouiCOM.Grid)
                         oRows = oGrid.Rows.SelectedRows
                         If oRows.Count > 0 Then
@@ -37,12 +37,12 @@ Public Class MRP_SDLR_L1
                                 ' joined by "*", which is the same form the query below builds
                                 ' with cast(...)+'*'+cast(...). For example, rows (125,0) and
                                 ' (125,2) give ('125*0','125*2','').
-                                ADDstr = ADDstr & "'" & oGrid.DataTable.GetValue("内部编号", oGrid.GetDataTableRowIndex(oRows.Item(intI, SAPbouiCOM.BoOrderType.ot_SelectionOrder))) & "*" & oGrid.DataTable.GetValue("行", oGrid.GetDataTableRowIndex(oRows.Item(intI, SAPbouiCOM.BoOrderType.ot_SelectionOrder))) & "',"
+                                sKeyList = sKeyList & "'" & oGrid.DataTable.GetValue("内部编号", oGrid.GetDataTableRowIndex(oRows.Item(intI, SAPbouiCOM.BoOrderType.ot_SelectionOrder))) & "*" & oGrid.DataTable.GetValue("行", oGrid.GetDataTableRowIndex(oRows.Item(intI, SAPbouiCOM.BoOrderType.ot_SelectionOrder))) & "',"
                             Next
                             ' The closing '' absorbs the trailing comma from the loop. It can
                             ' match no line, because every real key contains "*".
-                            ADDstr = ADDstr & "'')"
-                            NBstr = "select	t0.DocNum as '销售订单', 
+                            sKeyList = sKeyList & "'')"
+                            sLineSql = "select	t0.DocNum as '销售订单', 
 		t1.DocEntry '内部编号', 
 		t1.LineNum '行',  
 		t1.ItemCode '物料代码', 
@@ -87,9 +87,9 @@ from ORDR t0
 where 1=1 and t0.DocStatus = N'O'     
 	and t0.CANCELED <> N'Y'     
 	and t1.LineStatus = N'O'    
-	and t1.Quantity + Isnull(t1.U_YPQty,0) > isnull(t1.U_DelReqQty,0)  and  cast(t0.DocEntry as nvarchar(20))+'*'+cast(t1.LineNum as nvarchar(20)) in " & ADDstr & "
+	and t1.Quantity + Isnull(t1.U_YPQty,0) > isnull(t1.U_DelReqQty,0)  and  cast(t0.DocEntry as nvarchar(20))+'*'+cast(t1.LineNum as nvarchar(20)) in " & sKeyList & "
  order by t0.DocEntry  "
-                            Dim sqlds() As DataRow = PublicClass.PublicFun.Get_DataRow(NBstr, GlobalObject.Connection, "")
+                            Dim sqlds() As DataRow = PublicClass.PublicFun.Get_DataRow(sLineSql, GlobalObject.Connection, "")
                             ' The calling form is looked up before this form closes, because the
                             ' close handler removes this form's entry from Module_FormModuleHas.
                             oform_Choose = GlobalObject.SboApplication.Forms.Item(GlobalObject.Module_FormModuleHas(pVal.FormUID))
@@ -193,13 +193,13 @@ where 1=1 and t0.DocStatus = N'O'
 
                         Dim sqlStr1 As String = ""
                         Dim sqlRow() As DataRow
-                        Dim Value0 As String = Trim(oform.Items.Item("DocEntry").Specific.string)
-                        Dim Value1 As String = Trim(oform.Items.Item("U_CardSO").Specific.string)
-                        Dim Value2 As String = Trim(oform.Items.Item("SubCatNum").Specific.string)
-                        Dim Value3 As String = Trim(oform.Items.Item("U_ItemGG").Specific.string)
-                        Dim Value4 As String = Trim(oform.Items.Item("U_TP").Specific.string)
-                        Dim Value5 As String = Trim(oform.Items.Item("FrDate").Specific.string)
-                        Dim Value6 As String = Trim(oform.Items.Item("ToDate").Specific.string)
+                        Dim sOrderNo As String = Trim(oform.Items.Item("DocEntry").Specific.string)
+                        Dim sCardSO As String = Trim(oform.Items.Item("U_CardSO").Specific.string)
+                        Dim sSubCatNum As String = Trim(oform.Items.Item("SubCatNum").Specific.string)
+                        Dim sItemGG As String = Trim(oform.Items.Item("U_ItemGG").Specific.string)
+                        Dim sTP As String = Trim(oform.Items.Item("U_TP").Specific.string)
+                        Dim sFrDate As String = Trim(oform.Items.Item("FrDate").Specific.string)
+                        Dim sToDate As String = Trim(oform.Items.Item("ToDate").Specific.string)
                         oform_Choose = GlobalObject.SboApplication.Forms.Item(GlobalObject.Module_FormModuleHas(pVal.FormUID))
                         ' Lines are always limited to the calling form's business partner. Without
                         ' one the event is cancelled and nothing is queried.
@@ -212,28 +212,28 @@ where 1=1 and t0.DocStatus = N'O'
                         End If
 
 
-                        If Value0 <> "" Then
+                        If sOrderNo <> "" Then
                             ' Single quotes are doubled before each typed value goes into the SQL
                             ' text. Text fields match anywhere through LIKE '%...%'.
-                            sqlStr1 = sqlStr1 & "  and t0.DocNum = N'" & Replace(Value0, "'", "''") & "' "
+                            sqlStr1 = sqlStr1 & "  and t0.DocNum = N'" & Replace(sOrderNo, "'", "''") & "' "
                         End If
-                        If Value1 <> "" Then
-                            sqlStr1 = sqlStr1 & "  and t1.U_CardSO like '%" & Replace(Value1, "'", "''") & "%' "
+                        If sCardSO <> "" Then
+                            sqlStr1 = sqlStr1 & "  and t1.U_CardSO like '%" & Replace(sCardSO, "'", "''") & "%' "
                         End If
-                        If Value2 <> "" Then
-                            sqlStr1 = sqlStr1 & "  and t1.SubCatNum like '%" & Replace(Value2, "'", "''") & "%' "
+                        If sSubCatNum <> "" Then
+                            sqlStr1 = sqlStr1 & "  and t1.SubCatNum like '%" & Replace(sSubCatNum, "'", "''") & "%' "
                         End If
-                        If Value3 <> "" Then
-                            sqlStr1 = sqlStr1 & "  and t1.U_ItemGG like '%" & Replace(Value3, "'", "''") & "%' "
+                        If sItemGG <> "" Then
+                            sqlStr1 = sqlStr1 & "  and t1.U_ItemGG like '%" & Replace(sItemGG, "'", "''") & "%' "
                         End If
-                        If Value4 <> "" Then
-                            sqlStr1 = sqlStr1 & "  and t1.U_TP like  '%" & Replace(Value4, "'", "''") & "%' "
+                        If sTP <> "" Then
+                            sqlStr1 = sqlStr1 & "  and t1.U_TP like  '%" & Replace(sTP, "'", "''") & "%' "
                         End If
-                        If Value5 <> "" Then
-                            sqlStr1 = sqlStr1 & " and t0.DocDueDate >= N'" & Replace(Value5, "'", "''") & "' "
+                        If sFrDate <> "" Then
+                            sqlStr1 = sqlStr1 & " and t0.DocDueDate >= N'" & Replace(sFrDate, "'", "''") & "' "
                         End If
-                        If Value6 <> "" Then
-                            sqlStr1 = sqlStr1 & " and t0.DocDueDate <= N'" & Replace(Value6, "'", "''") & "'  "
+                        If sToDate <> "" Then
+                            sqlStr1 = sqlStr1 & " and t0.DocDueDate <= N'" & Replace(sToDate, "'", "''") & "'  "
                         End If
                         sqlStr1 = sqlStr1 & " and t0.CardCode = N'" & Replace(CardCode, "'", "''") & "'  "
                         ' Here 数量 leaves out U_YPQty, unlike the query that loads the picked
