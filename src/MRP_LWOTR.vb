@@ -94,7 +94,7 @@ Public Class MRP_LWOTR
                         End If
                     ElseIf pVal.ItemUID = "DataLoad" And pVal.BeforeAction = False Then
                         Dim Grids As SAPbouiCOM.Grid
-                        Dim Dto As String = " "
+                        Dim sSql As String = " "
                         Dim RSs As DataRow()
                         Dim DocEntry, FrDate, ToDate, IsWX, Shift As String
                         DocEntry = oForm.Items.Item("DocEntry").Specific.string
@@ -103,33 +103,33 @@ Public Class MRP_LWOTR
                         IsWX = oForm.Items.Item("IsWX").Specific.String
                         Shift = oForm.Items.Item("Shift").Specific.String
                         ' A blank document number lists the whole shift. The filter is appended
-                        ' after the shift condition, and Dto's leading space keeps the two apart.
-                        If Not DocEntry = "" Then Dto = Dto & " and t0.DocNum = '" & Replace(DocEntry, "'", "''") & "'  "
+                        ' after the shift condition, and sSql's leading space keeps the two apart.
+                        If Not DocEntry = "" Then sSql = sSql & " and t0.DocNum = '" & Replace(DocEntry, "'", "''") & "'  "
                         ' Shift is always compared, so a blank shift matches only lines whose
                         ' shift code is an empty string. Lines with a null shift are never listed.
                         If IsWX = "Y" Then
-                            Dto = "select t0.DocNum 基本单据,t1.LineId 基本行号 ,t1.U_ItemCode 物料编码,t1.U_ItemName 物料描述,t1.U_GoodQty - isnull(t1.U_JQty,0) 数量," & vbLf &
+                            sSql = "select t0.DocNum 基本单据,t1.LineId 基本行号 ,t1.U_ItemCode 物料编码,t1.U_ItemName 物料描述,t1.U_GoodQty - isnull(t1.U_JQty,0) 数量," & vbLf &
                                 " t1.U_WODoc 生产订单,t1.U_SalesDoc 销售订单,t1.U_CardCode 客户代码,t1.U_SGDoc 施工单号,'Y' 是否委外,t2.U_Shift 班组代码,t2.U_TeamName 班组名称" & vbLf &
                                 " from [@SJ_MMSOURE] t0 left join [@SJ_MMSOURE1] t1 on t0.DocEntry = t1.DocEntry" & vbLf &
                                 " left join [@SJ_MMSDSPH] t2 on t1.U_SGDoc = t2.DocEntry" & vbLf &
-                                " where t1.U_GoodQty - isnull(t1.U_JQty,0)>0 and t2.U_Shift = '" & Replace(Shift, "'", "''") & "'" & Dto
+                                " where t1.U_GoodQty - isnull(t1.U_JQty,0)>0 and t2.U_Shift = '" & Replace(Shift, "'", "''") & "'" & sSql
                         ElseIf IsWX = "N" Then
-                            Dto = "select t0.DocNum 基本单据,t1.LineId 基本行号,t1.U_ItemCode 物料编码,t1.U_ItemName 物料描述,t1.U_QuaQty - isnull(t1.U_JQty,0) 数量," & vbLf &
+                            sSql = "select t0.DocNum 基本单据,t1.LineId 基本行号,t1.U_ItemCode 物料编码,t1.U_ItemName 物料描述,t1.U_QuaQty - isnull(t1.U_JQty,0) 数量," & vbLf &
                                 " t1.U_WODoc 生产订单,t1.U_SalesDoc 销售订单,t1.U_CardCodeC 客户代码,t1.U_SGDoc 施工单号,'N' 是否委外,t1.U_Shift 班组代码,t1.U_TeamName 班组名称" & vbLf &
                                 " from [@SJ_MMSFBAK] t0 " & vbLf &
                                 " left join [@SJ_MMSFBAK1] t1 on t0.DocEntry = t1.DocEntry" & vbLf &
-                                " where t1.U_QuaQty - isnull(t1.U_JQty,0)>0 and t1.U_Shift = '" & Replace(Shift, "'", "''") & "'" & Dto
+                                " where t1.U_QuaQty - isnull(t1.U_JQty,0)>0 and t1.U_Shift = '" & Replace(Shift, "'", "''") & "'" & sSql
                         End If
                         ' The query runs once to test for rows. The grid then runs the same SQL
                         ' itself.
-                        RSs = PublicClass.PublicFun.Get_DataRow(Dto, Connection, "")
+                        RSs = PublicClass.PublicFun.Get_DataRow(sSql, Connection, "")
                         If RSs.Length > 0 Then
                             oForm.Freeze(True)
                             Grids = oForm.Items.Item("Grid").Specific
                             Dim dtes As SAPbouiCOM.DataTable = oForm.DataSources.DataTables.Item("DataTable")
                             ' ExecuteQuery fills data table 0, but the grid is bound to
                             ' "DataTable" by name, so both must be the same table.
-                            oForm.DataSources.DataTables.Item(0).ExecuteQuery(Dto)
+                            oForm.DataSources.DataTables.Item(0).ExecuteQuery(sSql)
                             Grids.DataTable = oForm.DataSources.DataTables.Item("DataTable")
                             ' Links the production and sales order columns to object types 202 and
                             ' 17, so the values open those documents.
