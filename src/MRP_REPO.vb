@@ -245,9 +245,7 @@ Public Class MRP_REPO : Inherits BaseForm
                             strsqlUP1 = strsqlUP + "  UpDate [@SJ_MMSREPO] Set U_DocType = 'Y' Where  DocEntry = '" & SqlStr(oForm.Items.Item("DocEntry").Specific.string) & "'"
                             ' Order of execution: delete unchecked lines, mark the header as
                             ' ordered, then stamp the order keys on the remaining lines.
-                            Dim Strexe As String = strsqlUP1 + strsqlUP4 + strsqlUP2
-
-                            PublicClass.PublicFun.RecordSet(Strexe, Connection, "")
+                            PublicClass.PublicFun.RecordSet(strsqlUP1 + strsqlUP4 + strsqlUP2, Connection, "")
                             ' Updates the form's own data source so it shows "Y" without a reload.
                             oDBSource.SetValue("U_DocType", 0, "Y")
                             SboCompany.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_Commit)
