@@ -119,12 +119,12 @@ Public Class SJ_TOIGN1
                         ' type matches any substring, the number matches exactly, and both dates
                         ' are inclusive bounds.
                         Dim Doc As String = Trim(oForm.Items.Item("DocEntry").Specific.string)
-                        Dim InTyppe As String = Trim(oForm.Items.Item("InType").Specific.string)
+                        Dim InType As String = Trim(oForm.Items.Item("InType").Specific.string)
                         Dim FrDate As String = Trim(oForm.Items.Item("FrDate").Specific.string)
                         Dim ToDate As String = Trim(oForm.Items.Item("ToDate").Specific.string)
                         ThisForm = SboApplication.Forms.Item(Module_FormModuleHas(pVal.FormUID))
                         '查询语句
-                        If InTyppe <> "" Then str = str & "  and Isnull(t0.U_InType,'') like '%" & Replace(InTyppe, "'", "''") & "%'  "
+                        If InType <> "" Then str = str & "  and Isnull(t0.U_InType,'') like '%" & Replace(InType, "'", "''") & "%'  "
                         ' Filters on DocNum, while the grid's 收货申请单号 column shows DocEntry.
                         If Doc <> "" Then str = str & "  and t0.DocNum = N'" & Replace(Doc, "'", "''") & "'  "
                         If FrDate <> "" Then str = str & " and t0.U_DocDate >= N'" & Replace(FrDate, "'", "''") & "'  "
