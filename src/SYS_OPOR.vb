@@ -14,7 +14,7 @@ Public Class SYS_OPOR
     Public Overrides Sub ItemEvent(ByVal FormUID As String, ByRef pVal As SAPbouiCOM.ItemEvent, ByRef BubbleEvent As Boolean)
         Dim oForm As SAPbouiCOM.Form = SboApplication.Forms.Item(FormUID)
 
-        Dim FormTpye, MTX_Str, UpForm As String
+        Dim FormType, MTX_Str, UpForm As String
         Dim oMatrix As SAPbouiCOM.Matrix
         Dim oMTX_Str As String
         Dim Folder_Item As SAPbouiCOM.Item
