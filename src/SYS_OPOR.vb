@@ -70,7 +70,7 @@ Public Class SYS_OPOR
 
                         Dim sql As String = ""
                         Dim data() As System.Data.DataRow
-                        Dim DOcNo As String
+                        Dim sIsCreate As String
                         Dim oform1 As SAPbouiCOM.Form
 
                         oform1 = SboApplication.Forms.Item(FormUID)
@@ -87,10 +87,10 @@ Public Class SYS_OPOR
                         sql = " select isnull(U_IsCreate,'N')U_IsCreate from OPOR t0 where t0.DocNum='" & Replace(CStr(oform1.Items.Item("8").Specific.string()), "'", "''") & "'"
                         data = Get_DataRow(sql, Connection, "")
 
-                        DOcNo = data(0)(0)
+                        sIsCreate = data(0)(0)
                         ' Any flag other than 'N' blocks a second sync. The flag is set to 'Y'
                         ' only after the sales order has been added.
-                        If DOcNo <> "N" Then
+                        If sIsCreate <> "N" Then
                             SboApplication.SetStatusBarMessage("该订单已经同步过，请勿重复做同步!", SAPbouiCOM.BoMessageTime.bmt_Short, True)
                             Exit Sub
                         End If
