@@ -22,7 +22,7 @@ Public Class SYS_OPOR
         Dim userName As String
         Dim total As String
         Dim linetotal As String
-        Dim Fistinv As String
+        Dim sSettingSql As String
 
 
         Try
@@ -30,12 +30,12 @@ Public Class SYS_OPOR
                 Case SAPbouiCOM.BoEventTypes.et_FORM_LOAD
                     Dim sRc As SAPbobsCOM.Recordset
                     Dim formUid1 As String
-                    Fistinv = ""
+                    sSettingSql = ""
 
                     ' Returns a row only when some settings row has U_SpField5 = 'Y'. With no such
                     ' row the button is never added.
-                    Fistinv = "SELECT ISNULL(U_SpField5,'N') FROM [@SJ_MMSNSET] WHERE ISNULL(U_SpField5,'N') = 'Y'"
-                    RecordSet = Get_DataRow(Fistinv, Connection, "")
+                    sSettingSql = "SELECT ISNULL(U_SpField5,'N') FROM [@SJ_MMSNSET] WHERE ISNULL(U_SpField5,'N') = 'Y'"
+                    RecordSet = Get_DataRow(sSettingSql, Connection, "")
                     If RecordSet.Length > 0 Then
                         If Trim(RecordSet(0)(0)) = "Y" Then
                             ' The button is added after the form has loaded, because it takes its
