@@ -116,9 +116,9 @@ Public Class SJ_WHSC1 : Inherits BaseForm
                     ElseIf pVal.ItemUID = "DataLoad" And pVal.BeforeAction = False Then
                         Dim strWhere As String = ""
                         Dim strWHCode As String = oForm.Items.Item("WHCode").Specific.string
-                        Dim strItenCode As String = oForm.Items.Item("ItenCode").Specific.string
-                        Dim strItenName As String = oForm.Items.Item("ItenName").Specific.string
-                        Dim strItenGG As String = oForm.Items.Item("ItenGG").Specific.string
+                        Dim strItemCode As String = oForm.Items.Item("ItenCode").Specific.string
+                        Dim strItemName As String = oForm.Items.Item("ItenName").Specific.string
+                        Dim strItemGG As String = oForm.Items.Item("ItenGG").Specific.string
                         Dim strBatch As String = oForm.Items.Item("Batch").Specific.string
                         Dim strFrDate As String = oForm.Items.Item("FrDate").Specific.string
                         Dim strToDate As String = oForm.Items.Item("ToDate").Specific.string
@@ -127,14 +127,14 @@ Public Class SJ_WHSC1 : Inherits BaseForm
                         If Not strWHCode = "" Then
                             strWhere &= " and t7.WhsCode = '" & Replace(strWHCode, "'", "''") & "'  "
                         End If
-                        If Not strItenCode = "" Then
-                            strWhere &= " and t4.ItemCode like'%" & Replace(strItenCode, "'", "''") & "%'  "
+                        If Not strItemCode = "" Then
+                            strWhere &= " and t4.ItemCode like'%" & Replace(strItemCode, "'", "''") & "%'  "
                         End If
-                        If Not strItenName = "" Then
-                            strWhere &= " and t4.ItemName like'%" & Replace(strItenName, "'", "''") & "%'  "
+                        If Not strItemName = "" Then
+                            strWhere &= " and t4.ItemName like'%" & Replace(strItemName, "'", "''") & "%'  "
                         End If
-                        If Not strItenGG = "" Then
-                            strWhere &= " and t4.U_ItemGG like'%" & Replace(strItenGG, "'", "''") & "%'  "
+                        If Not strItemGG = "" Then
+                            strWhere &= " and t4.U_ItemGG like'%" & Replace(strItemGG, "'", "''") & "%'  "
                         End If
                         If Not strBatch = "" Then
                             strWhere &= " and t3.DistNumber like'%" & Replace(strBatch, "'", "''") & "%'  "
