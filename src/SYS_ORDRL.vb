@@ -251,13 +251,13 @@ Public Class SYS_ORDRL
                                     End If
                                 Next
 
-                                Dim sucess As Integer
+                                Dim errCode As Integer
 
                                 ' Add returns non-zero on failure. The error is read from
                                 ' SboCompany, the object the document was built on.
                                 If aNBPurchaseOrder.Add <> 0 Then
                                     Dim msg As String = ""
-                                    SboCompany.GetLastError(sucess, msg)
+                                    SboCompany.GetLastError(errCode, msg)
                                     GlobalObject.SboApplication.SetStatusBarMessage("同步内部采购订单失败!  " & msg, BoMessageTime.bmt_Short, True)
                                     Exit Sub
                                 Else
@@ -384,7 +384,7 @@ Public Class SYS_ORDRL
                                     Exit Sub
                                 End If
 
-                                Dim sucessSQL As Integer
+                                Dim errCodeSQL As Integer
 
                                 Dim msgSQL As String = ""
 
@@ -392,7 +392,7 @@ Public Class SYS_ORDRL
                                 ' Connect returns non-zero on failure, and the reason is read from
                                 ' the same CompanyNB object.
                                 If CompanyNB.Connect <> 0 Then
-                                    CompanyNB.GetLastError(sucessSQL, msgSQL)
+                                    CompanyNB.GetLastError(errCodeSQL, msgSQL)
                                     SboApplication.MessageBox("服务器连接失败失败：" & msgSQL)
                                     BubbleEvent = False
                                     Exit Sub
@@ -455,10 +455,10 @@ Public Class SYS_ORDRL
                                         NBSaleOrder.Lines.Add()
                                     End If
                                 Next
-                                Dim sucess As Integer
+                                Dim errCode As Integer
                                 If NBSaleOrder.Add <> 0 Then
                                     Dim msg As String = ""
-                                    CompanyNB.GetLastError(sucess, msg)
+                                    CompanyNB.GetLastError(errCode, msg)
                                     SboApplication.MessageBox("同步内部销售订单 失败：" & msg)
                                     Exit Sub
 
