@@ -129,8 +129,8 @@ Public Class SJ_ORDRL : Inherits BaseForm
         For i As Integer = 0 To oGrid.Rows.Count - 1 Step +1
 
             ' These two columns are converted to Integer for the over-allocation check.
-            Dim UnRequstQty As Integer = Trim(oGrid.DataTable.GetValue("未分配数量", i))
-            Dim Requstqty As Integer = Trim(oGrid.DataTable.GetValue("本次分配数量", i))
+            Dim UnRequestQty As Integer = Trim(oGrid.DataTable.GetValue("未分配数量", i))
+            Dim RequestQty As Integer = Trim(oGrid.DataTable.GetValue("本次分配数量", i))
 
             If Trim(oGrid.DataTable.GetValue("选择", i)) = "Y" And Trim(oGrid.DataTable.GetValue("本次要求交期", i)) = "" Then
                 Bcheck = False
@@ -147,7 +147,7 @@ Public Class SJ_ORDRL : Inherits BaseForm
             End If
             ' Allocating more than the remaining quantity is refused, so U_FPQty cannot pass the
             ' line quantity through this screen.
-            If Trim(oGrid.DataTable.GetValue("选择", i)) = "Y" And Requstqty > 0 And Requstqty > UnRequstQty Then
+            If Trim(oGrid.DataTable.GetValue("选择", i)) = "Y" And RequestQty > 0 And RequestQty > UnRequestQty Then
                 Bcheck = False
                 GlobalObject.SboApplication.SetStatusBarMessage("第" & i + 1 & "行的采购订单【" & Trim(oGrid.DataTable.GetValue("采购单号", i)) & "】-行【" & Trim(oGrid.DataTable.GetValue("行", i)) & "】本次分配数量大于未分配数量!", SAPbouiCOM.BoMessageTime.bmt_Medium, True)
                 Exit Sub
