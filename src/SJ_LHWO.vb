@@ -111,10 +111,10 @@ Public Class SJ_LHWO
                     Dim sqlstr As String = "SELECT top 1 t1.U_WODoc,t1.U_ItemCode,Isnull(t1.U_YPQty,0) U_YPQty " & vbLf &
                                             "FROM OWOR t0 inner join [@SJ_LHWO1] t1 on t0.DocEntry = t1.U_WODoc " & vbLf &
                                             "WHERE t1.DocEntry = " & SqlText(Trim(oForm.Items.Item("DocEntry").Specific.String)) & " and  isnull(t0.U_IsCF,'') = 'Y'  "
-                    Dim dtvaule As System.Data.DataRow() = PublicClass.PublicFun.Get_DataRow(sqlstr, GlobalObject.Connection)
+                    Dim dtValue As System.Data.DataRow() = PublicClass.PublicFun.Get_DataRow(sqlstr, GlobalObject.Connection)
                     ' If any order on this document is already split, nothing is split at all.
-                    If dtvaule.Length > 0 Then
-                        SboApplication.SetStatusBarMessage("订单编号 - [" & Trim(dtvaule(0)(0)) & "] 中已经拆分订单，请检查数据！", SAPbouiCOM.BoMessageTime.bmt_Short, True)
+                    If dtValue.Length > 0 Then
+                        SboApplication.SetStatusBarMessage("订单编号 - [" & Trim(dtValue(0)(0)) & "] 中已经拆分订单，请检查数据！", SAPbouiCOM.BoMessageTime.bmt_Short, True)
                         BubbleEvent = False
                         Exit Sub
                     End If
