@@ -17,7 +17,7 @@ Public Class SYS_LSALE
                     Dim odatatable As DataRow()
                     Dim owhere As String = "("
                     Dim oColumn As SAPbouiCOM.GridColumn
-                    Dim ometrix As SAPbouiCOM.Matrix
+                    Dim oMatrix As SAPbouiCOM.Matrix
 
 
                     Dim oGrid As SAPbouiCOM.Grid = oForm.Items.Item("Grid").Specific
@@ -41,8 +41,8 @@ Public Class SYS_LSALE
                         odatatable = PublicClass.PublicFun.Get_DataRow(sql, Connection, "")
                         Dim sFormUID = Module_FormModuleHas(pVal.FormUID)  '传进来的窗体UID
                         Dim nx_order As SAPbouiCOM.Form = SboApplication.Forms.Item(sFormUID)
-                        ometrix = nx_order.Items.Item("38").Specific
-                        ometrix.Clear()
+                        oMatrix = nx_order.Items.Item("38").Specific
+                        oMatrix.Clear()
                         oForm.Close()
 
                         nx_order.Freeze(True)
@@ -51,27 +51,27 @@ Public Class SYS_LSALE
 
                                 For i As Integer = 0 To odatatable.Length - 1
 
-                                    ometrix.AddRow(1, -1)
+                                    oMatrix.AddRow(1, -1)
                                     Try
 
-                                        ometrix.Columns.Item("1").Cells.Item(i + 1).Specific.string = odatatable(i)("物料编号")
+                                        oMatrix.Columns.Item("1").Cells.Item(i + 1).Specific.string = odatatable(i)("物料编号")
                                     Catch ex As Exception
 
                                     End Try
-                                    ometrix.Columns.Item("11").Cells.Item(i + 1).Specific.string = CDbl(odatatable(i)("下单数量"))
-                                    ometrix.Columns.Item("25").Cells.Item(i + 1).Specific.string = odatatable(i)("申请日期")
-                                    ometrix.Columns.Item("U_IsMRP").Cells.Item(i + 1).Specific.Select("A", BoSearchKey.psk_ByValue)
-                                    ometrix.Columns.Item("U_BaseEntry").Cells.Item(i + 1).Specific.string = odatatable(i)("申请单号")
-                                    ometrix.Columns.Item("U_BaseLine").Cells.Item(i + 1).Specific.string = odatatable(i)("申请行号")
-                                    ometrix.Columns.Item("U_BaseNum").Cells.Item(i + 1).Specific.string = odatatable(i)("申请单号")
-                                    ometrix.Columns.Item("U_BaseType").Cells.Item(i + 1).Specific.string() = "SJ_300"
+                                    oMatrix.Columns.Item("11").Cells.Item(i + 1).Specific.string = CDbl(odatatable(i)("下单数量"))
+                                    oMatrix.Columns.Item("25").Cells.Item(i + 1).Specific.string = odatatable(i)("申请日期")
+                                    oMatrix.Columns.Item("U_IsMRP").Cells.Item(i + 1).Specific.Select("A", BoSearchKey.psk_ByValue)
+                                    oMatrix.Columns.Item("U_BaseEntry").Cells.Item(i + 1).Specific.string = odatatable(i)("申请单号")
+                                    oMatrix.Columns.Item("U_BaseLine").Cells.Item(i + 1).Specific.string = odatatable(i)("申请行号")
+                                    oMatrix.Columns.Item("U_BaseNum").Cells.Item(i + 1).Specific.string = odatatable(i)("申请单号")
+                                    oMatrix.Columns.Item("U_BaseType").Cells.Item(i + 1).Specific.string() = "SJ_300"
 
                                 Next
 
                                 SboApplication.SetStatusBarMessage("数据加载成功!", BoMessageTime.bmt_Short, False)
                             End If
                         Catch ex As Exception
-                            ometrix.Clear()
+                            oMatrix.Clear()
                             SboApplication.SetStatusBarMessage("数据加载失败，请重新加载! 原因 - " & ex.Message & "", BoMessageTime.bmt_Short, True)
                         End Try
                         nx_order.Freeze(False)
