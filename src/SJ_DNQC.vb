@@ -388,9 +388,9 @@ ELSE IF EXISTS(	SELECT TOP 1 1
                             BubbleEvent = False
                             Exit Sub
                         Else
-                            Dim sCardcod As String = ""
+                            Dim sCardCode As String = ""
                             If oForm.Items.Item("CardCode").Specific.string <> "" Then
-                                sCardcod = oForm.Items.Item("CardCode").Specific.string
+                                sCardCode = oForm.Items.Item("CardCode").Specific.string
                             Else
                                 SboApplication.SetStatusBarMessage("请选择供应商!", , True)
                                 BubbleEvent = False
@@ -402,7 +402,7 @@ ELSE IF EXISTS(	SELECT TOP 1 1
                             Form_ModuleHas.Add(pVal.FormUID, frmFM.UniqueID)
                             Module_FormModuleHas.Add(frmFM.UniqueID, pVal.FormUID)
                             oForm = frmFM
-                            oForm.Items.Item("CardCode").Specific.string = sCardcod
+                            oForm.Items.Item("CardCode").Specific.string = sCardCode
                         End If
                     ElseIf pVal.ItemUID = "F1" Then
                         oForm.PaneLevel = 1
