@@ -1956,10 +1956,10 @@ ELSE IF EXISTS(	SELECT TOP 1 1
                             oForm.Freeze(True)
                             oMatrix = oForm.Items.Item("Mat1").Specific
                             Dim oDBS = oForm.DataSources.DBDataSources.Item("@SJ_CROP1")
-                            Dim MFinshCount As Double = 0.0
-                            MFinshCount = CDbl(oMatrix.Columns.Item("ActQty").Cells.Item(pVal.Row).Specific.String)
-                            oDBS.SetValue("U_ActQty", pVal.Row - 1, CStr(MFinshCount))
-                            oDBS.SetValue("U_TLQty", pVal.Row - 1, CStr(CDbl(oDBS.GetValue("U_Quantity", pVal.Row - 1)) - MFinshCount))
+                            Dim MFinishCount As Double = 0.0
+                            MFinishCount = CDbl(oMatrix.Columns.Item("ActQty").Cells.Item(pVal.Row).Specific.String)
+                            oDBS.SetValue("U_ActQty", pVal.Row - 1, CStr(MFinishCount))
+                            oDBS.SetValue("U_TLQty", pVal.Row - 1, CStr(CDbl(oDBS.GetValue("U_Quantity", pVal.Row - 1)) - MFinishCount))
                             oMatrix.LoadFromDataSource()
                             If oForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE Then
                                 oForm.Mode = SAPbouiCOM.BoFormMode.fm_UPDATE_MODE
