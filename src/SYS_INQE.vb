@@ -28,17 +28,17 @@ Public Class SYS_INQE
             Select Case pVal.EventType
                 Case SAPbouiCOM.BoEventTypes.et_FORM_LOAD
                     If pVal.BeforeAction = False Then
-                        Dim _aa As SAPbouiCOM.Item
-                        Dim _bb As SAPbouiCOM.Button
+                        Dim _item As SAPbouiCOM.Item
+                        Dim _button As SAPbouiCOM.Button
 
                         ' Placed 5 units right of item "2", with its top and height, 60 wider.
-                        _aa = sbo_form.Items.Add("Update", SAPbouiCOM.BoFormItemTypes.it_BUTTON)
-                        _aa.Top = sbo_form.Items.Item("2").Top
-                        _aa.Width = sbo_form.Items.Item("2").Width + 60
-                        _aa.Left = sbo_form.Items.Item("2").Left + sbo_form.Items.Item("2").Width + 5
-                        _aa.Height = sbo_form.Items.Item("2").Height
-                        _bb = _aa.Specific
-                        _bb.Caption = "提交采购策略"
+                        _item = sbo_form.Items.Add("Update", SAPbouiCOM.BoFormItemTypes.it_BUTTON)
+                        _item.Top = sbo_form.Items.Item("2").Top
+                        _item.Width = sbo_form.Items.Item("2").Width + 60
+                        _item.Left = sbo_form.Items.Item("2").Left + sbo_form.Items.Item("2").Width + 5
+                        _item.Height = sbo_form.Items.Item("2").Height
+                        _button = _item.Specific
+                        _button.Caption = "提交采购策略"
 
                     End If
                 Case SAPbouiCOM.BoEventTypes.et_CLICK ' 6 单击
