@@ -43,7 +43,7 @@ Public Class SYS_INQE
                     End If
                 Case SAPbouiCOM.BoEventTypes.et_CLICK ' 6 单击
                     If pVal.ItemUID = "Update" And pVal.BeforeAction = False Then
-                        Dim _cfLIst As String = ""
+                        Dim _sql As String = ""
                         Dim _Rows As DataRow()
                         ' Lines are read from PQT1 by DocEntry, so the document must be saved and
                         ' unchanged for the copy to match the screen.
@@ -57,8 +57,8 @@ Public Class SYS_INQE
                         Else
                             ' Later code reads columns by position (0 to 5), so this column order
                             ' must stay.
-                            _cfLIst = " select ItemCode,Dscription,Price,ShipDate,Currency,LineNum,DocEntry  from PQT1 where DocEntry = '" & SqlText(sbo_form.Items.Item("8").Specific.string) & "' "
-                            GlobalObject.RecordSet = PublicClass.PublicFun.RecordSet(_cfLIst, GlobalObject.Connection, "")
+                            _sql = " select ItemCode,Dscription,Price,ShipDate,Currency,LineNum,DocEntry  from PQT1 where DocEntry = '" & SqlText(sbo_form.Items.Item("8").Specific.string) & "' "
+                            GlobalObject.RecordSet = PublicClass.PublicFun.RecordSet(_sql, GlobalObject.Connection, "")
                             ' With no lines, it exits without any message.
                             If Not GlobalObject.RecordSet.Length > 0 Then
                                 Exit Sub
@@ -69,59 +69,59 @@ Public Class SYS_INQE
                             ' supplier.
                             For i = 0 To GlobalObject.RecordSet.Length - 1
                                 ' Only the first matching header (_Rows(0)) is used from here on.
-                                _cfLIst = " select DocEntry from [@SJ_MMSPURS] where U_ItemCode = '" & SqlText(GlobalObject.RecordSet(i)(0)) & "'"
-                                _Rows = PublicClass.PublicFun.RecordSet(_cfLIst, GlobalObject.Connection, "")
+                                _sql = " select DocEntry from [@SJ_MMSPURS] where U_ItemCode = '" & SqlText(GlobalObject.RecordSet(i)(0)) & "'"
+                                _Rows = PublicClass.PublicFun.RecordSet(_sql, GlobalObject.Connection, "")
                                 If Not _Rows.Length > 0 Then
                                     ' Header and first line go in one batch so both share
                                     ' @DocEntry.
-                                    _cfLIst = "declare @DocEntry as int  " & vbLf
+                                    _sql = "declare @DocEntry as int  " & vbLf
                                     ' New key is one past the highest existing DocEntry (max 57
                                     ' gives 58). An empty table yields 2.
-                                    _cfLIst = _cfLIst & "select @DocEntry = isnull(max(DocEntry),1) + 1 from  [@SJ_MMSPURS] " & vbLf
-                                    _cfLIst = _cfLIst & "INSERT INTO [@SJ_MMSPURS] " & vbLf
-                                    _cfLIst = _cfLIst & "           ([DocEntry],[DocNum],[Period],[Instance],[Series],[Handwrtten] " & vbLf
-                                    _cfLIst = _cfLIst & "           ,[Canceled],[Object],[LogInst],[UserSign],[Transfered],[Status] " & vbLf
-                                    _cfLIst = _cfLIst & "           ,[CreateDate],[CreateTime],[UpdateDate],[UpdateTime],[DataSource] " & vbLf
-                                    _cfLIst = _cfLIst & "           ,[U_ItemCode],[U_ItemName]) " & vbLf
+                                    _sql = _sql & "select @DocEntry = isnull(max(DocEntry),1) + 1 from  [@SJ_MMSPURS] " & vbLf
+                                    _sql = _sql & "INSERT INTO [@SJ_MMSPURS] " & vbLf
+                                    _sql = _sql & "           ([DocEntry],[DocNum],[Period],[Instance],[Series],[Handwrtten] " & vbLf
+                                    _sql = _sql & "           ,[Canceled],[Object],[LogInst],[UserSign],[Transfered],[Status] " & vbLf
+                                    _sql = _sql & "           ,[CreateDate],[CreateTime],[UpdateDate],[UpdateTime],[DataSource] " & vbLf
+                                    _sql = _sql & "           ,[U_ItemCode],[U_ItemName]) " & vbLf
                                     ' DocNum reuses DocEntry. Dates are stored as yyyymmdd (style
                                     ' 112), times as hhmm, e.g. 14:05 becomes 1405.
-                                    _cfLIst = _cfLIst & " values( @DocEntry, @DocEntry,MONTH(GETDATE()),0,0,'N','N','SJ_PURS',NULL,'1', 'N','O'," & _
+                                    _sql = _sql & " values( @DocEntry, @DocEntry,MONTH(GETDATE()),0,0,'N','N','SJ_PURS',NULL,'1', 'N','O'," & _
                                     "convert(nvarchar(10),getdate() ,112),    " & vbLf
-                                    _cfLIst = _cfLIst & " replace(convert(varchar(5),getdate() ,108),':','' )," & _
+                                    _sql = _sql & " replace(convert(varchar(5),getdate() ,108),':','' )," & _
                                     "                                                                          " & vbLf
-                                    _cfLIst = _cfLIst & " convert(nvarchar(10),getdate() ,112),replace(convert(varchar(5),getdate() ,108),':','' ),'I',"
-                                    _cfLIst = _cfLIst & vbLf & " '" & SqlText(GlobalObject.RecordSet(i)(0)) & "',N'" & SqlText(GlobalObject.RecordSet(i)(1)) & "' )"
-                                    _cfLIst = _cfLIst & "INSERT INTO [@SJ_MMSPURS1]([DocEntry],[LineId],[VisOrder],[Object] " & vbLf
-                                    _cfLIst = _cfLIst & "  ,[U_CardCode],[U_CardName],[U_Price],[U_Currency],[U_DocEntry],[U_LineID],[U_Date]) " & vbLf
-                                    _cfLIst = _cfLIst & " values(@DocEntry, 0,0, 'SJ_PURS','" & SqlText(sbo_form.Items.Item("4").Specific.string) & _
+                                    _sql = _sql & " convert(nvarchar(10),getdate() ,112),replace(convert(varchar(5),getdate() ,108),':','' ),'I',"
+                                    _sql = _sql & vbLf & " '" & SqlText(GlobalObject.RecordSet(i)(0)) & "',N'" & SqlText(GlobalObject.RecordSet(i)(1)) & "' )"
+                                    _sql = _sql & "INSERT INTO [@SJ_MMSPURS1]([DocEntry],[LineId],[VisOrder],[Object] " & vbLf
+                                    _sql = _sql & "  ,[U_CardCode],[U_CardName],[U_Price],[U_Currency],[U_DocEntry],[U_LineID],[U_Date]) " & vbLf
+                                    _sql = _sql & " values(@DocEntry, 0,0, 'SJ_PURS','" & SqlText(sbo_form.Items.Item("4").Specific.string) & _
                                     "',N'" & SqlText(sbo_form.Items.Item("54").Specific.string) & "'," & GlobalObject.RecordSet(i)("Price") & _
                                     ",'" & SqlText(GlobalObject.RecordSet(i)("Currency")) & "','" & GlobalObject.RecordSet(i)("DocEntry") & "','" & _
                                     GlobalObject.RecordSet(i)("LineNum") & "','" & GlobalObject.RecordSet(i)("ShipDate") & "') " & vbLf
 
                                     ' Moves the object's numbering past the key just used, so the
                                     ' next entry made elsewhere doesn't collide with it.
-                                    _cfLIst = _cfLIst & " update nnm1 set nextnumber =  @DocEntry + 1 where objectcode = 'SJ_PURS' " & _
+                                    _sql = _sql & " update nnm1 set nextnumber =  @DocEntry + 1 where objectcode = 'SJ_PURS' " & _
                                     " update onnm set autokey = @DocEntry + 1 where objectcode = 'SJ_PURS'"
-                                    PublicClass.PublicFun.RecordSet(_cfLIst, GlobalObject.Connection, "")
+                                    PublicClass.PublicFun.RecordSet(_sql, GlobalObject.Connection, "")
                                 ElseIf _Rows.Length > 0 Then
                                     ' Only this supplier's earlier lines for the item are removed;
                                     ' other suppliers' lines stay.
-                                    _cfLIst = " delete [@SJ_MMSPURS1] where DocEntry = '" & _Rows(0)(0) & "' and U_CardCode = '" & SqlText(sbo_form.Items.Item("4").Specific.string) & "' "
-                                    PublicClass.PublicFun.RecordSet(_cfLIst, GlobalObject.Connection, "")
+                                    _sql = " delete [@SJ_MMSPURS1] where DocEntry = '" & _Rows(0)(0) & "' and U_CardCode = '" & SqlText(sbo_form.Items.Item("4").Specific.string) & "' "
+                                    PublicClass.PublicFun.RecordSet(_sql, GlobalObject.Connection, "")
 
 
-                                    _cfLIst = "declare @LineNum as int  " & vbLf
+                                    _sql = "declare @LineNum as int  " & vbLf
                                     ' After the delete, the new LineId is one past the highest
                                     ' remaining (max 3 gives 4). With no lines left it is 2.
                                     ' VisOrder takes the same value.
-                                    _cfLIst = _cfLIst & "select @LineNum = isnull(max(LineId),1) + 1 from  [@SJ_MMSPURS1]  where DocEntry = '" & _Rows(0)(0) & "'  " & vbLf
-                                    _cfLIst = _cfLIst & "INSERT INTO [@SJ_MMSPURS1]([DocEntry],[LineId],[VisOrder],[Object] " & vbLf
-                                    _cfLIst = _cfLIst & "  ,[U_CardCode],[U_CardName],[U_Price],[U_Date],[U_Currency],U_DocEntry,U_LineID) " & vbLf
-                                    _cfLIst = _cfLIst & " values('" & _Rows(0)(0) & "', @LineNum,@LineNum, 'SJ_PURS','" & SqlText(sbo_form.Items.Item("4").Specific.string) & _
+                                    _sql = _sql & "select @LineNum = isnull(max(LineId),1) + 1 from  [@SJ_MMSPURS1]  where DocEntry = '" & _Rows(0)(0) & "'  " & vbLf
+                                    _sql = _sql & "INSERT INTO [@SJ_MMSPURS1]([DocEntry],[LineId],[VisOrder],[Object] " & vbLf
+                                    _sql = _sql & "  ,[U_CardCode],[U_CardName],[U_Price],[U_Date],[U_Currency],U_DocEntry,U_LineID) " & vbLf
+                                    _sql = _sql & " values('" & _Rows(0)(0) & "', @LineNum,@LineNum, 'SJ_PURS','" & SqlText(sbo_form.Items.Item("4").Specific.string) & _
                                          "',N'" & SqlText(sbo_form.Items.Item("54").Specific.string) & "','" & GlobalObject.RecordSet(i)(2) & "','" & _
                                          GlobalObject.RecordSet(i)(3) & "','" & SqlText(GlobalObject.RecordSet(i)(4)) & "','" & _
                                          SqlText(sbo_form.Items.Item("8").Specific.string) & "','" & GlobalObject.RecordSet(i)(5) & "') " & vbLf
-                                    PublicClass.PublicFun.RecordSet(_cfLIst, GlobalObject.Connection, "")
+                                    PublicClass.PublicFun.RecordSet(_sql, GlobalObject.Connection, "")
 
                                 End If
                             Next
