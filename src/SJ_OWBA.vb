@@ -34,7 +34,7 @@ Public Class SJ_OWBA
                     Dim oMatrix As Matrix = oForm.Items.Item("Mat1").Specific
                     If pVal.Before_Action = False Then
                         '鼠标移动
-                        Dim carti As Integer = oMatrix.VisualRowCount
+                        Dim iRowCount As Integer = oMatrix.VisualRowCount
 
                         ' A new row is added only when focus leaves a filled Batch cell in the
                         ' last visible row, so a blank row always follows the last filled one.
