@@ -231,8 +231,8 @@ Public Class SJ_BCPS
                         BubbleEvent = False
                         Exit Sub
                     End If
-                    Dim aDo As String
-                    aDo = oForm.Items.Item("DocNum").Specific.string
+                    Dim sDocNum As String
+                    sDocNum = oForm.Items.Item("DocNum").Specific.string
                     PublicClass.PublicFun.SetCompany(True, GlobalObject.SboApplication, GlobalObject.SboCompany)
 
                     ' Type A requests never post a receipt.
