@@ -90,22 +90,22 @@ Public Class SJ_ONQC1
                             End If
 
                             nArr = Get_DataRow(sqlstr, Connection, "")
-                            Dim oef As SAPbouiCOM.Form
+                            Dim oParentForm As SAPbouiCOM.Form
                             ' The target form is the opener recorded for this form's UID, so Mat1
                             ' and both data sources belong to that form, not to this picker.
-                            oef = SboApplication.Forms.Item(Module_FormModuleHas(pVal.FormUID))
-                            oef.Freeze(True)
+                            oParentForm = SboApplication.Forms.Item(Module_FormModuleHas(pVal.FormUID))
+                            oParentForm.Freeze(True)
                             Dim oMatrix As SAPbouiCOM.Matrix
                             Dim oDBDataSource1 As SAPbouiCOM.DBDataSource
                             Dim oDBDataSource2 As SAPbouiCOM.DBDataSource
                             Dim WhsCodes As String
-                            oMatrix = oef.Items.Item("Mat1").Specific
+                            oMatrix = oParentForm.Items.Item("Mat1").Specific
                             ' The existing lines are cleared, so the selected batches replace the
                             ' opener's lines instead of being added to them.
                             oMatrix.Clear()
                             WhsCodes = ""
-                            oDBDataSource1 = oef.DataSources.DBDataSources.Item("@SJ_ONQC1")
-                            oDBDataSource2 = oef.DataSources.DBDataSources.Item("@SJ_ONQC")
+                            oDBDataSource1 = oParentForm.DataSources.DBDataSources.Item("@SJ_ONQC1")
+                            oDBDataSource2 = oParentForm.DataSources.DBDataSources.Item("@SJ_ONQC")
                             oDBDataSource1.Clear()
                             Try
                                 If nArr.Length > 0 Then
@@ -131,11 +131,11 @@ Public Class SJ_ONQC1
                             Catch ex As Exception
                                 ' The form is unfrozen before the message box, so the dialog shows
                                 ' over a live form.
-                                oef.Freeze(False)
+                                oParentForm.Freeze(False)
                                 SboApplication.MessageBox(ex.Message)
                             End Try
 
-                            oef.Freeze(False)
+                            oParentForm.Freeze(False)
                             ' The picker closes even when nothing was copied or an error was
                             ' shown; the close handler below then removes its registry entries.
                             oform.Close()
