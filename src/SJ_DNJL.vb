@@ -212,7 +212,7 @@ Public Class SJ_DNJL
 
                                 Dim sql_whse As String = ""
                                 Dim sql_batch As String = ""
-                                Dim wv As String = ""
+                                Dim sql_insert As String = ""
                                 sql_whse = " select t0.U_TWarehouse from [@SJ_DNJL1] t0 where t0.DocEntry='" & SqlText(oform.Items.Item("ChkPDoc").Specific.string) & "' and t0.LineId='" & SqlText(oform.Items.Item("ChkPLine").Specific.string) & "'"
                                 Dim dataSQLwhse() As System.Data.DataRow
                                 dataSQLwhse = PublicClass.PublicFun.Get_DataRow(sql_whse, GlobalObject.Connection, "")
@@ -221,7 +221,7 @@ Public Class SJ_DNJL
                                 Dim dataSQLSysNum() As System.Data.DataRow
                                 dataSQLSysNum = PublicClass.PublicFun.Get_DataRow(sql_batch, GlobalObject.Connection, "")
 
-                                wv = wv & " Insert Into [SJ_BatchSelect]([DocEntry],[LineId],[ItemCode],[SysNumber],[DistNumber],[Quantity],[DocType],[DocStatus],[WhsCode])
+                                sql_insert = sql_insert & " Insert Into [SJ_BatchSelect]([DocEntry],[LineId],[ItemCode],[SysNumber],[DistNumber],[Quantity],[DocType],[DocStatus],[WhsCode])
                                             values('" & SqlText(oform.Items.Item("PurDoc").Specific.string) & "'
                                                   ,'" & SqlText(oform.Items.Item("PurLine").Specific.string) & "'
                                                   ,'" & SqlText(oform.Items.Item("ItemCode").Specific.string) & "'
@@ -230,7 +230,7 @@ Public Class SJ_DNJL
                                                   ,'" & CDbl(oform.Items.Item("GoodQty").Specific.string) + CDbl(oform.Items.Item("GoodQty2").Specific.string) & "'
                                                   ,'SJ_SDLR','Y','" & dataSQLwhse(0)(0) & "') " & Chr(10)
 
-                                PublicClass.PublicFun.Get_DataRow(wv, GlobalObject.Connection, "")
+                                PublicClass.PublicFun.Get_DataRow(sql_insert, GlobalObject.Connection, "")
 
                             End If
                         End If
