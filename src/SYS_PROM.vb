@@ -43,7 +43,7 @@ Public Class SYS_PROM
                             SboApplication.MessageBox("请打开用户自定义字段!", 1, "Ok", "", "")
                             Exit Sub
                         End If
-                        Dim Form_dqwd As SAPbouiCOM.Form = SboApplication.Forms.Item(pVal.FormUID)
+                        Dim oForm_Current As SAPbouiCOM.Form = SboApplication.Forms.Item(pVal.FormUID)
                         ' The resource name must match the embedded file name under the MMS
                         ' namespace.
                         Dim oForm_Add As SAPbouiCOM.Form = PublicFun.FormCreate(SboApplication, System.Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream("MMS.生产发料申请_清单.xml"), FormCount, "")
