@@ -18,15 +18,15 @@ Public Class SYS_LORDR
                         ' rows (12,0) and (12,3) it gives ('12*0','12*3',''). The closing '' takes
                         ' the comma after the last key.
                         m_strWhere = "("
-                        Dim grdtest As SAPbouiCOM.Grid
-                        grdtest = CType(oForm.Items.Item("Grid").Specific, SAPbouiCOM.Grid)
+                        Dim oGrid As SAPbouiCOM.Grid
+                        oGrid = CType(oForm.Items.Item("Grid").Specific, SAPbouiCOM.Grid)
                         Dim oSelected As SAPbouiCOM.SelectedRows
-                        oSelected = grdtest.Rows.SelectedRows
+                        oSelected = oGrid.Rows.SelectedRows
                         If oSelected.Count > 0 Then
                             For i As Integer = 0 To oSelected.Count - 1
                                 ' The grid is sortable, so the selected grid row is mapped to its
                                 ' DataTable row before reading values.
-                                m_strWhere = m_strWhere & "'" & grdtest.DataTable.GetValue("采购订单号", grdtest.GetDataTableRowIndex(oSelected.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder))) & "*" & grdtest.DataTable.GetValue("采购订单行号", grdtest.GetDataTableRowIndex(oSelected.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder))) & "',"
+                                m_strWhere = m_strWhere & "'" & oGrid.DataTable.GetValue("采购订单号", oGrid.GetDataTableRowIndex(oSelected.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder))) & "*" & oGrid.DataTable.GetValue("采购订单行号", oGrid.GetDataTableRowIndex(oSelected.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder))) & "',"
 
                             Next
                             m_strWhere = m_strWhere & "'')"
@@ -111,12 +111,12 @@ Public Class SYS_LORDR
                             SboApplication.SetStatusBarMessage("请选择数据!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
                             ' With nothing selected, the result grid is emptied too, and the lines
                             ' must be loaded again.
-                            grdtest = CType(oForm.Items.Item("Grid").Specific, SAPbouiCOM.Grid)
-                            grdtest.DataTable = oForm.DataSources.DataTables.Item("DataTable")
-                            grdtest.DataTable.Clear()
+                            oGrid = CType(oForm.Items.Item("Grid").Specific, SAPbouiCOM.Grid)
+                            oGrid.DataTable = oForm.DataSources.DataTables.Item("DataTable")
+                            oGrid.DataTable.Clear()
                         End If
                     ElseIf (pVal.ItemUID = "DataLoad") And (pVal.BeforeAction = False) Then
-                        Dim grdtest As SAPbouiCOM.Grid
+                        Dim oGrid As SAPbouiCOM.Grid
 
                         ' Each fragment starts with " and" so it can follow the fixed where
                         ' clause. An empty field adds no filter. Single quotes in input are
@@ -168,27 +168,27 @@ Public Class SYS_LORDR
 
                             oForm.Freeze(True)
 
-                            grdtest = CType(oForm.Items.Item("Grid").Specific, SAPbouiCOM.Grid)
+                            oGrid = CType(oForm.Items.Item("Grid").Specific, SAPbouiCOM.Grid)
                             Dim DT As SAPbouiCOM.DataTable
                             DT = oForm.DataSources.DataTables.Item("DataTable")
                             DT = oForm.DataSources.DataTables.Item(0)
                             DT.ExecuteQuery(m_strSQL)
-                            grdtest.DataTable = oForm.DataSources.DataTables.Item("DataTable")
-                            For i As Integer = 0 To grdtest.Columns.Count - 1
-                                grdtest.Columns.Item(i).TitleObject.Sortable = True
-                                grdtest.Columns.Item(i).Editable = False
+                            oGrid.DataTable = oForm.DataSources.DataTables.Item("DataTable")
+                            For i As Integer = 0 To oGrid.Columns.Count - 1
+                                oGrid.Columns.Item(i).TitleObject.Sortable = True
+                                oGrid.Columns.Item(i).Editable = False
                             Next
                             ' Link arrows open the item master ("4") and the purchase order
                             ' ("22").
-                            CObj(grdtest.Columns.Item("物料编号")).LinkedObjectType = "4"
-                            CObj(grdtest.Columns.Item("采购订单号")).LinkedObjectType = "22"
+                            CObj(oGrid.Columns.Item("物料编号")).LinkedObjectType = "4"
+                            CObj(oGrid.Columns.Item("采购订单号")).LinkedObjectType = "22"
                             oForm.Freeze(False)
 
                         Else
                             SboApplication.SetStatusBarMessage("当前无满足条件数据!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
-                            grdtest = CType(oForm.Items.Item("Grid").Specific, SAPbouiCOM.Grid)
-                            grdtest.DataTable = oForm.DataSources.DataTables.Item("DataTable")
-                            grdtest.DataTable.Clear()
+                            oGrid = CType(oForm.Items.Item("Grid").Specific, SAPbouiCOM.Grid)
+                            oGrid.DataTable = oForm.DataSources.DataTables.Item("DataTable")
+                            oGrid.DataTable.Clear()
                         End If
                     End If
                 Case SAPbouiCOM.BoEventTypes.et_FORM_CLOSE
