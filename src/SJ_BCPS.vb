@@ -337,7 +337,7 @@ Public Class SJ_BCPS
                                 Dim lErrCode As Integer
                                 Dim sErrMsg As String = ""
                                 GlobalObject.SboCompany.GetLastError(lErrCode, sErrMsg)
-                                GlobalObject.SboApplication.MessageBox("生产收货创建失败！ -  " + sErrMsg.ToString)
+                                GlobalObject.SboApplication.MessageBox("生产收货创建失败！ -  " + sErrMsg)
                             Else
                                 Dim SCDoc As Integer = 0
                                 GlobalObject.SboCompany.GetNewObjectCode(SCDoc)

@@ -771,7 +771,7 @@ ELSE IF EXISTS(	SELECT TOP 1 1
                                                     SboCompany.GetLastError(ErrCode, ErrMsg)
                                                     str = ""
                                                     If SboCompany.InTransaction Then SboCompany.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
-                                                    SboApplication.MessageBox("添加库存转储单\采购退货单 失败！" & ErrMsg.ToString, 1, "Ok", "", "")
+                                                    SboApplication.MessageBox("添加库存转储单\采购退货单 失败！" & ErrMsg, 1, "Ok", "", "")
                                                     Exit Sub
                                                 Else
                                                     Dim sQry1 As String = ""
@@ -929,7 +929,7 @@ ELSE IF EXISTS(	SELECT TOP 1 1
                                                     SboCompany.GetLastError(ErrCode, ErrMsg)
                                                     str = ""
                                                     If SboCompany.InTransaction Then SboCompany.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
-                                                    SboApplication.MessageBox("添加销售交货单 失败！" & ErrMsg.ToString, 1, "Ok", "", "")
+                                                    SboApplication.MessageBox("添加销售交货单 失败！" & ErrMsg, 1, "Ok", "", "")
                                                     Exit Sub
                                                 Else
                                                     Dim sQry1 As String = ""
