@@ -7,7 +7,7 @@ Public Class SJ_TOIGE1
     Public Overrides Sub ItemEvent(FormUID As String, ByRef pVal As SAPbouiCOM.ItemEvent, ByRef BubbleEvent As Boolean)
         Dim oForm As SAPbouiCOM.Form = GlobalObject.SboApplication.Forms.Item(FormUID)
         Dim oSourceForm As SAPbouiCOM.Form
-        Dim Omatrix As Matrix
+        Dim oMatrix As Matrix
         Dim userId As String = ""
         Dim oGrid As SAPbouiCOM.Grid
         Try
@@ -51,10 +51,10 @@ Public Class SJ_TOIGE1
                             ' form-close handler below, which removes this form's entry from
                             ' Module_FormModuleHas.
                             oSourceForm = GlobalObject.SboApplication.Forms.Item(GlobalObject.Module_FormModuleHas(pVal.FormUID))
-                            Omatrix = oSourceForm.Items.Item("13").Specific
+                            oMatrix = oSourceForm.Items.Item("13").Specific
                             ' Selecting replaces any existing lines rather than appending to them.
-                            Omatrix.Clear()
-                            ' From here on only oSourceForm and Omatrix are used. The status bar
+                            oMatrix.Clear()
+                            ' From here on only oSourceForm and oMatrix are used. The status bar
                             ' reports the outcome.
                             oForm.Close()
                             ' Every failure inside the inner Try is caught, so the Freeze(False)
@@ -63,12 +63,12 @@ Public Class SJ_TOIGE1
                             Try
                                 If Rs.Length > 0 Then
                                     For i = 0 To Rs.Length - 1
-                                        Omatrix.AddRow(1)
+                                        oMatrix.AddRow(1)
                                         GlobalObject.SboApplication.SetStatusBarMessage("正在加载数据[" & i.ToString() & "/" & Rs.Length.ToString() & "]，请稍后...!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
                                         Try
                                             ' If this cell fails, the error is ignored so the rest
                                             ' of the row is still filled.
-                                            Omatrix.Columns.Item("1").Cells().Item(i + 1).Specific.string = IIf(IsDBNull(Rs(i)("物料编号")), "", Rs(i)("物料编号"))
+                                            oMatrix.Columns.Item("1").Cells().Item(i + 1).Specific.string = IIf(IsDBNull(Rs(i)("物料编号")), "", Rs(i)("物料编号"))
                                         Catch ex As Exception
 
                                         End Try
@@ -77,21 +77,21 @@ Public Class SJ_TOIGE1
                                         Dim key As String = CType(Rs(i)("发货申请单号"), String) & "*" & CType(Rs(i)("行"), String)
                                         ' Matrix rows are 1-based while Rs is 0-based, hence i +
                                         ' 1.
-                                        Omatrix.Columns.Item("9").Cells().Item(i + 1).Specific.string = hshTab(key)
-                                        Omatrix.Columns.Item("10").Cells().Item(i + 1).Specific.string = IIf(IsDBNull(Rs(i)("未税单价")), "", Rs(i)("未税单价"))
+                                        oMatrix.Columns.Item("9").Cells().Item(i + 1).Specific.string = hshTab(key)
+                                        oMatrix.Columns.Item("10").Cells().Item(i + 1).Specific.string = IIf(IsDBNull(Rs(i)("未税单价")), "", Rs(i)("未税单价"))
                                         ' Line total is unit price times chosen quantity, for
                                         ' example 2.5 × 4 = 10. Both are strings multiplied
                                         ' late-bound. A null price yields "" here, the
                                         ' multiplication fails, and the catch below clears the
                                         ' matrix.
-                                        Omatrix.Columns.Item("14").Cells().Item(i + 1).Specific.string = IIf(IsDBNull(Rs(i)("未税单价")), "", Rs(i)("未税单价")) * hshTab(key)
-                                        Omatrix.Columns.Item("15").Cells().Item(i + 1).Specific.string = IIf(IsDBNull(Rs(i)("仓库")), "", Rs(i)("仓库"))
-                                        Omatrix.Columns.Item("U_ZD").Cells().Item(i + 1).Specific.string = IIf(IsDBNull(Rs(i)("供应商/客户代码")), "", Rs(i)("供应商/客户代码"))
+                                        oMatrix.Columns.Item("14").Cells().Item(i + 1).Specific.string = IIf(IsDBNull(Rs(i)("未税单价")), "", Rs(i)("未税单价")) * hshTab(key)
+                                        oMatrix.Columns.Item("15").Cells().Item(i + 1).Specific.string = IIf(IsDBNull(Rs(i)("仓库")), "", Rs(i)("仓库"))
+                                        oMatrix.Columns.Item("U_ZD").Cells().Item(i + 1).Specific.string = IIf(IsDBNull(Rs(i)("供应商/客户代码")), "", Rs(i)("供应商/客户代码"))
 
-                                        Omatrix.Columns.Item("U_TP").Cells().Item(i + 1).Specific.string = IIf(IsDBNull(Rs(i)("供应商/客户名称")), "", Rs(i)("供应商/客户名称"))
-                                        Omatrix.Columns.Item("U_BaseType").Cells().Item(i + 1).Specific.string = IIf(IsDBNull(Rs(i)("发货类型")), "", Rs(i)("发货类型"))
-                                        Omatrix.Columns.Item("U_BaseEntry").Cells().Item(i + 1).Specific.string = IIf(IsDBNull(Rs(i)("发货申请单号")), "", Rs(i)("发货申请单号"))
-                                        Omatrix.Columns.Item("U_BaseLine").Cells().Item(i + 1).Specific.string = IIf(IsDBNull(Rs(i)("行")), "", Rs(i)("行"))
+                                        oMatrix.Columns.Item("U_TP").Cells().Item(i + 1).Specific.string = IIf(IsDBNull(Rs(i)("供应商/客户名称")), "", Rs(i)("供应商/客户名称"))
+                                        oMatrix.Columns.Item("U_BaseType").Cells().Item(i + 1).Specific.string = IIf(IsDBNull(Rs(i)("发货类型")), "", Rs(i)("发货类型"))
+                                        oMatrix.Columns.Item("U_BaseEntry").Cells().Item(i + 1).Specific.string = IIf(IsDBNull(Rs(i)("发货申请单号")), "", Rs(i)("发货申请单号"))
+                                        oMatrix.Columns.Item("U_BaseLine").Cells().Item(i + 1).Specific.string = IIf(IsDBNull(Rs(i)("行")), "", Rs(i)("行"))
 
                                     Next
                                     GlobalObject.SboApplication.SetStatusBarMessage("数据加载成功!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
@@ -99,7 +99,7 @@ Public Class SJ_TOIGE1
                             Catch ex As Exception
                                 ' Any failure removes every row added so far, so a partial fill is
                                 ' never left behind.
-                                Omatrix.Clear()
+                                oMatrix.Clear()
                                 GlobalObject.SboApplication.SetStatusBarMessage("数据加载失败，请重新加载! 原因 - " & ex.Message & "", SAPbouiCOM.BoMessageTime.bmt_Short, True)
                             End Try
 
