@@ -180,10 +180,10 @@ Public Class SJ_OIGEL
 								 and isnull(t4.剩余数量,0)>0" & vbLf & sSql & ""
                         ' This first run only decides between loading the grid and showing the
                         ' no-data message. The grid then runs the same SQL again at 165.
-                        Dim puchO() As DataRow = PublicClass.PublicFun.Get_DataRow(sSql, GlobalObject.Connection, "")
+                        Dim oPurchaseRows() As DataRow = PublicClass.PublicFun.Get_DataRow(sSql, GlobalObject.Connection, "")
 
 
-                        If puchO.Length > 0 Then
+                        If oPurchaseRows.Length > 0 Then
                             oForm.Freeze(True)
                             Dim myGrid As SAPbouiCOM.Grid = oForm.Items.Item("Grid").Specific
                             Dim oDT As SAPbouiCOM.DataTable
