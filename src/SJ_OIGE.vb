@@ -33,7 +33,7 @@ Public Class SJ_OIGE : Inherits BaseForm
                     Dim UDbDataS As SAPbouiCOM.DBDataSource
                     Dim Grid As SAPbouiCOM.Grid
                     Dim DocNo As String
-                    Dim temp As String = ""
+                    Dim sSql As String = ""
                     IsSelectRow = pVal.Row
                     UDbDataS = oForm.DataSources.DBDataSources.Item("@SJ_OIGE")
 
@@ -55,7 +55,7 @@ Public Class SJ_OIGE : Inherits BaseForm
                     oForm.Items.Item("WhsCode").Specific.string = HWHsCode
                     oForm.Freeze(True)
 
-                    temp = "select t1.MnfDate 制造日期,t1.SysNumber 内部批次,t1.DistNumber 批次号
+                    sSql = "select t1.MnfDate 制造日期,t1.SysNumber 内部批次,t1.DistNumber 批次号
                                         , t1.ItemCode 物料代码,t3.U_ItemGG 物料规格 --,t1.U_TCardCode 锁定客户代码
                                         --,t1.U_TCardName 锁定客户,t1.U_WhsName 仓库名称,t1.U_SlpName 业务员
                                         ,t2.Quantity 数量
@@ -78,12 +78,12 @@ Public Class SJ_OIGE : Inherits BaseForm
                                     where t1.ItemCode = '" & SqlValue(KeyItemCode) & "' and t2.Quantity > 0  and t2.WhsCode = '" & SqlValue(HWHsCode) & "'
                                     order by t1.MnfDate, t1.SysNumber "
 
-                    Dim RecordSet As DataRow() = PublicFun.Get_DataRow(temp, Connection, "")
+                    Dim RecordSet As DataRow() = PublicFun.Get_DataRow(sSql, Connection, "")
                     If RecordSet.Length > 0 Then
                         oForm.Freeze(True)
                         Grid = oForm.Items.Item("Grid").Specific
                         oForm.DataSources.DataTables.Item("DataTable")
-                        oForm.DataSources.DataTables.Item(0).ExecuteQuery(temp)
+                        oForm.DataSources.DataTables.Item(0).ExecuteQuery(sSql)
                         Grid.DataTable = oForm.DataSources.DataTables.Item("DataTable")
                         CType(Grid.Columns.Item("物料代码"), Object).LinkedObjectType = "4"
                         For iCol As Integer = 0 To Grid.Columns.Count - 1
@@ -150,8 +150,8 @@ Public Class SJ_OIGE : Inherits BaseForm
                         oForm.Items.Item("Type").Enabled = False
                         oForm.Items.Item("Remark").Enabled = False
                         oForm.Items.Item("Mat1").Enabled = False
-                        Dim TemP As String = " update [@SJ_OIGE] set U_WddStatus = 'Y' where DocEntry = '" & SqlValue(oForm.Items.Item("DocEntry").Specific.string) & "'" & vbLf
-                        PublicFun.Get_DataRow(TemP, Connection, "")
+                        Dim sSql As String = " update [@SJ_OIGE] set U_WddStatus = 'Y' where DocEntry = '" & SqlValue(oForm.Items.Item("DocEntry").Specific.string) & "'" & vbLf
+                        PublicFun.Get_DataRow(sSql, Connection, "")
                         SboApplication.ActivateMenuItem("1304")
                         oForm.Freeze(False)
                         SboApplication.MessageBox("确认完毕!", 1, "确认", "", "")
@@ -162,23 +162,23 @@ Public Class SJ_OIGE : Inherits BaseForm
                             Exit Sub
                         End If
                         Dim UsName As String = SboApplication.Company.UserName
-                        Dim TemP As String = "select USER_CODE  from OUSR where USER_CODE = '" & SqlValue(UsName) & "' and Isnull(U_AppIG,'')  = 'Y'"
-                        RecordSet = PublicFun.Get_DataRow(TemP, Connection, "")
+                        Dim sSql As String = "select USER_CODE  from OUSR where USER_CODE = '" & SqlValue(UsName) & "' and Isnull(U_AppIG,'')  = 'Y'"
+                        RecordSet = PublicFun.Get_DataRow(sSql, Connection, "")
                         If RecordSet.Count = 0 Then
                             SboApplication.MessageBox("当前用户没有执行权限！", 1, "Ok", "", "")
                             Exit Sub
                         End If
 
-                        TemP = "select 1  from [@SJ_OIGE] where U_WddStatus = 'Y' and docentry = '" & SqlValue(Trim(oForm.Items.Item("DocEntry").Specific.string)) & "'"
-                        RecordSet = PublicFun.Get_DataRow(TemP, Connection, "")
+                        sSql = "select 1  from [@SJ_OIGE] where U_WddStatus = 'Y' and docentry = '" & SqlValue(Trim(oForm.Items.Item("DocEntry").Specific.string)) & "'"
+                        RecordSet = PublicFun.Get_DataRow(sSql, Connection, "")
                         If RecordSet.Count = 0 Then
                             SboApplication.MessageBox("仅在批准状态下才可以反审核单据！", 1, "Ok", "", "")
                             Exit Sub
                         End If
 
                         oForm.Items.Item("WL_XL").Click(SAPbouiCOM.BoCellClickType.ct_Regular)
-                        TemP = " update [@SJ_OIGE] set U_WddStatus = 'R' where DocEntry = '" & SqlValue(oForm.Items.Item("DocEntry").Specific.string) & "'" & vbLf
-                        PublicFun.Get_DataRow(TemP, Connection, "")
+                        sSql = " update [@SJ_OIGE] set U_WddStatus = 'R' where DocEntry = '" & SqlValue(oForm.Items.Item("DocEntry").Specific.string) & "'" & vbLf
+                        PublicFun.Get_DataRow(sSql, Connection, "")
                         SboApplication.ActivateMenuItem("1304")
                         oForm.Freeze(False)
                         SboApplication.MessageBox("反审核确认完毕!", 1, "确认", "", "")
@@ -280,8 +280,8 @@ Public Class SJ_OIGE : Inherits BaseForm
 
                         Dim UsName As String = SboApplication.Company.UserName
 
-                        Dim TEMP As String = "select USER_CODE  from OUSR where USER_CODE = '" & SqlValue(UsName) & "' and Isnull(U_InCreate,'')  = 'Y'"
-                        RecordSet = PublicFun.Get_DataRow(TEMP, Connection, "")
+                        Dim sSql As String = "select USER_CODE  from OUSR where USER_CODE = '" & SqlValue(UsName) & "' and Isnull(U_InCreate,'')  = 'Y'"
+                        RecordSet = PublicFun.Get_DataRow(sSql, Connection, "")
                         If RecordSet.Count = 0 Then
                             SboApplication.MessageBox("当前用户没有执行权限！", 1, "Ok", "", "")
                             Exit Sub
@@ -293,17 +293,17 @@ Public Class SJ_OIGE : Inherits BaseForm
                             Exit Sub
                         End If
 
-                        TEMP = "select 1 from [@SJ_OIGE] t0 left join [@SJ_OIGE1] t1 on t0.DocEntry=t1.DocEntry
+                        sSql = "select 1 from [@SJ_OIGE] t0 left join [@SJ_OIGE1] t1 on t0.DocEntry=t1.DocEntry
                                         left join OITM t2 on t1.U_ItemCode=t2.ItemCode 
                                         where t1.U_Qty<>t1.U_FPQty and t2.ManBtchNum = 'Y' and t0.DocEntry='" & SqlValue(Trim(oForm.Items.Item("DocEntry").Specific.String)) & "'"
-                        RecordSet = PublicFun.Get_DataRow(TEMP, Connection, "")
+                        RecordSet = PublicFun.Get_DataRow(sSql, Connection, "")
                         If RecordSet.Count > 0 Then
                             SboApplication.MessageBox("选择分配的批次数量，与发货数量一致才能发货", 1, "Ok", "", "")
                             Exit Sub
                         End If
 
-                        TEMP = " select 1 from [@SJ_OIGE] where isnull(U_ASN,'')<>'' and DocEntry='" & SqlValue(oForm.Items.Item("DocEntry").Specific.string) & "'"
-                        DocRows = PublicFun.Get_DataRow(TEMP, Connection, "")
+                        sSql = " select 1 from [@SJ_OIGE] where isnull(U_ASN,'')<>'' and DocEntry='" & SqlValue(oForm.Items.Item("DocEntry").Specific.string) & "'"
+                        DocRows = PublicFun.Get_DataRow(sSql, Connection, "")
                         If DocRows.Length > 0 Then
                             SboApplication.MessageBox("不能重复创建发货单！", 1, "Ok", "", "")
                             BubbleEvent = False
@@ -418,7 +418,7 @@ Public Class SJ_OIGE : Inherits BaseForm
                 If pVal.ItemUID = "Mat1" Then
                     If pVal.ColUID = "ItemCode" AndAlso pVal.BeforeAction = False Then
                         oMat = oForm.Items.Item(pVal.ItemUID).Specific
-                        Dim TEMP As String
+                        Dim sSql As String
                         Try
                             oMat.Columns.Item("ItemCode").Cells.Item(pVal.Row).Specific.string = PublicFun.Get_CHOOSE_FROM_LIST_Value(oForm, pVal, "ItemCode", 0)
                         Catch ex As Exception
@@ -445,8 +445,8 @@ Public Class SJ_OIGE : Inherits BaseForm
                         Catch ex As Exception
                         End Try
 
-                        TEMP = "select WhsName from OWHS where WhsCode= '" & SqlValue(oMat.Columns.Item("WhsCode").Cells.Item(pVal.Row).Specific.string) & "' "
-                        Dim GetWareHouse As DataRow() = PublicFun.Get_DataRow(TEMP, Connection, "")
+                        sSql = "select WhsName from OWHS where WhsCode= '" & SqlValue(oMat.Columns.Item("WhsCode").Cells.Item(pVal.Row).Specific.string) & "' "
+                        Dim GetWareHouse As DataRow() = PublicFun.Get_DataRow(sSql, Connection, "")
                         If GetWareHouse.Length > 0 Then
                             oMat.Columns.Item("WhsName").Cells.Item(pVal.Row).Specific.string = (GetWareHouse(0)("WhsName"))
                         End If
@@ -542,7 +542,7 @@ Public Class SJ_OIGE : Inherits BaseForm
                 PublicFun.Menu_Add_MatrixRow("@SJ_OIGE1", "Mat1", oForm, "ItemCode", "")
             ElseIf pVal.MenuUID = "1284" And pVal.BeforeAction Then
 
-                Dim TemP As String = ""
+                Dim sSql As String = ""
                 If Not pVal.InnerEvent Then
                     BubbleEvent = False
                 End If
@@ -562,10 +562,10 @@ Public Class SJ_OIGE : Inherits BaseForm
                         Exit Sub
                     End If
 
-                    TemP = "SELECT TOP 1 1 FROM [@SJ_OIGE]  WHERE DocEntry = '" & SqlValue(Trim(oForm.Items.Item("DocEntry").Specific.String)) & "' 
+                    sSql = "SELECT TOP 1 1 FROM [@SJ_OIGE]  WHERE DocEntry = '" & SqlValue(Trim(oForm.Items.Item("DocEntry").Specific.String)) & "' 
                                         AND ISNULL(U_ASN,'') <> '' "
 
-                    RecordSet = PublicFun.Get_DataRow(TemP, Connection, "")
+                    RecordSet = PublicFun.Get_DataRow(sSql, Connection, "")
                     If RecordSet.Length > 0 Then
                         SboApplication.SetStatusBarMessage("已创建单据，不允许取消！", SAPbouiCOM.BoMessageTime.bmt_Short, True)
                         BubbleEvent = False
@@ -577,15 +577,15 @@ Public Class SJ_OIGE : Inherits BaseForm
                             oForm.Freeze(True)
                             Dim Docnum As String = Trim(oForm.Items.Item("DocNum").Specific.String)
                             Dim DOCENTRY As String = Trim(oForm.Items.Item("DocEntry").Specific.String)
-                            TemP = "UPDATE [@SJ_OIGE]  SET U_WddStatus = 'C' WHERE DocEntry = '" & SqlValue(DOCENTRY) & "' 
+                            sSql = "UPDATE [@SJ_OIGE]  SET U_WddStatus = 'C' WHERE DocEntry = '" & SqlValue(DOCENTRY) & "' 
                                             update [SJ_MMSAPPSLogo] Set BaseStatus = N'已结算' 
                                             where ObjType = '" & SqlValue(oForm.TypeEx) & "' 
                                             And BaseEntry = '" & SqlValue(oForm.Items.Item("DocNum").Specific.string) & "' "
-                            PublicFun.RecordSet(TemP, Connection, "")
+                            PublicFun.RecordSet(sSql, Connection, "")
 
-                            TemP = "delete  [SJ_BatchSelect] 
+                            sSql = "delete  [SJ_BatchSelect] 
                                             where DocEntry = '" & SqlValue(DOCENTRY) & "' and DocType = 'SJ_OIGE'  "
-                            PublicFun.RecordSet(TemP, Connection, "")
+                            PublicFun.RecordSet(sSql, Connection, "")
 
                             SboApplication.SetStatusBarMessage("取消单据成功!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
 
