@@ -348,18 +348,18 @@ Public Class SJ_SCHL : Inherits BaseForm
                                 GlobalObject.SboApplication.MessageBox("创建失败!  " & errMsg, 1, "Ok", "", "")
                                 Exit Sub
                             Else
-                                Dim ddEntry As String = ""
+                                Dim sNewEntry As String = ""
                                 ' GetNewObjectCode reads the key of the last object added on this
                                 ' DI session, so it has to run before Disconnect below; after that
                                 ' the new issue's key is gone.
-                                GlobalObject.SboCompany.GetNewObjectCode(ddEntry)
+                                GlobalObject.SboCompany.GetNewObjectCode(sNewEntry)
                                 If GlobalObject.SboCompany.Connected = True Then
                                     GlobalObject.SboCompany.Disconnect()
                                     ' The status and the issue key are written by direct SQL after
                                     ' the DI session is closed, so this update is not part of the
                                     ' goods issue posting. Setting U_Status and U_DNnum together
                                     ' is what makes both guards above refuse a second posting.
-                                    sSQL = "update[@SJ_SCHL] set U_Status='Y',U_DNnum='" + ddEntry + "' where DocEntry= '" & Replace(Trim(oForm.Items.Item("DocEntry").specific.String), "'", "''") & "'"
+                                    sSQL = "update[@SJ_SCHL] set U_Status='Y',U_DNnum='" + sNewEntry + "' where DocEntry= '" & Replace(Trim(oForm.Items.Item("DocEntry").specific.String), "'", "''") & "'"
                                     Dim oRecordSet() As DataRow = PublicClass.PublicFun.Get_DataRow(sSQL, GlobalObject.Connection, "")
                                     GlobalObject.SboApplication.MessageBox("一键发料创建成功！", 1, "Ok", "", "")
                                     ' Menu 1304 is Refresh. It reloads the record so the form
