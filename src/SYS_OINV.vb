@@ -5,14 +5,14 @@ Namespace MMS
 ''' </summary>
 Public Class SYS_OINV
     Inherits BaseForm
-    Private Chosedcols As String
+    Private sClickedItemUID As String
     Public Overrides Sub ItemEvent(ByVal FormUID As String, ByRef pVal As SAPbouiCOM.ItemEvent, ByRef BubbleEvent As Boolean)
         Dim oForm As SAPbouiCOM.Form
         Dim sFormUID As String = FormUID
         oForm = SboApplication.Forms.Item(FormUID)
         Select Case pVal.EventType
             Case SAPbouiCOM.BoEventTypes.et_CLICK
-                Chosedcols = pVal.ItemUID
+                sClickedItemUID = pVal.ItemUID
             Case SAPbouiCOM.BoEventTypes.et_FORM_ACTIVATE
                 If pVal.BeforeAction = False Then
                     LastinvoiceFormUID = pVal.FormUID
