@@ -80,9 +80,9 @@ Public Class SYS_BOM
                     newoitem.FromPane = 0
                     newoitem.ToPane = 0
                     newoitem.Visible = True
-                    Dim oEdit As SAPbouiCOM.Button
-                    oEdit = DirectCast(newoitem.Specific, SAPbouiCOM.Button)
-                    oEdit.Caption = "标准工艺卡"
+                    Dim oButton As SAPbouiCOM.Button
+                    oButton = DirectCast(newoitem.Specific, SAPbouiCOM.Button)
+                    oButton.Caption = "标准工艺卡"
 
                     '计算损耗率按钮在标准工艺卡按钮右侧
                     newoitem = oForm.Items.Add("LRCount", SAPbouiCOM.BoFormItemTypes.it_BUTTON)
@@ -91,8 +91,8 @@ Public Class SYS_BOM
                     newoitem.Height = oitem.Height
                     newoitem.Width = oitem.Width
                     newoitem.Left = oitem.Left + oitem.Width + 5
-                    oEdit = DirectCast(newoitem.Specific, SAPbouiCOM.Button)
-                    oEdit.Caption = "计算损耗率"
+                    oButton = DirectCast(newoitem.Specific, SAPbouiCOM.Button)
+                    oButton.Caption = "计算损耗率"
                 End If
         End Select
     End Sub
