@@ -18,7 +18,7 @@ Public Class SYS_BOM
 
                         If Trim(oForm.Items.Item("4").Specific.String) <> "" Then
                             Try
-                                Dim omatrix As SAPbouiCOM.Matrix
+                                Dim oMatrix As SAPbouiCOM.Matrix
                                 ' Every click opens a new routing-card form from the embedded XML.
                                 ' It does not reuse an open one.
                                 oForm2 = PublicClass.PublicFun.FormCreate_AddFields(SboApplication, System.Reflection.Assembly.GetExecutingAssembly().GetManifestResourceStream("MMS.标准工艺卡.xml"), FormCount, Connection, "", MMS_INIT.sTitleKeyName)
@@ -42,8 +42,8 @@ Public Class SYS_BOM
                                     oForm2.Mode = SAPbouiCOM.BoFormMode.fm_ADD_MODE
                                     oForm2.Items.Item("ItemCode").Specific.string = Trim(oForm.Items.Item("4").Specific.String)
                                     oForm2.Items.Item("ItemCode").Click(SAPbouiCOM.BoCellClickType.ct_Regular)
-                                    omatrix = oForm2.Items.Item("Matrix1").Specific
-                                    With omatrix
+                                    oMatrix = oForm2.Items.Item("Matrix1").Specific
+                                    With oMatrix
                                         .Clear()
                                         .AddRow(1)
                                     End With
