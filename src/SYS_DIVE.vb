@@ -72,8 +72,8 @@ Public Class SYS_DIVE
                         ' The copy in SYS_PROM1 reads this form's UDF side form, so the list is
                         ' not opened without it.
                         If moForm.UDFFormUID = "" Then
-                            Dim sResults As Integer
-                            sResults = SboApplication.MessageBox("请打开用户自定义字段!", 1, "Ok", "", "")
+                            Dim iResult As Integer
+                            iResult = SboApplication.MessageBox("请打开用户自定义字段!", 1, "Ok", "", "")
                             Exit Sub
                         End If
                         Dim oForm As SAPbouiCOM.Form = SboApplication.Forms.Item(pVal.FormUID)
