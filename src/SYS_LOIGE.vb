@@ -51,9 +51,9 @@ Public Class SYS_LOIGE
                             ' Find the form that opened this picker before oForm.Close below,
                             ' because closing runs this form's et_FORM_CLOSE handler, which
                             ' removes the Module_FormModuleHas entry.
-                            Dim oformitem As SAPbouiCOM.Form = SboApplication.Forms.Item(Module_FormModuleHas(pVal.FormUID))
+                            Dim oParentForm As SAPbouiCOM.Form = SboApplication.Forms.Item(Module_FormModuleHas(pVal.FormUID))
 
-                            Dim oMatrix_Item As SAPbouiCOM.Matrix = oformitem.Items.Item("13").Specific
+                            Dim oMatrix_Item As SAPbouiCOM.Matrix = oParentForm.Items.Item("13").Specific
                             ' Existing lines are cleared, so a pick replaces the document lines
                             ' rather than adding to them.
                             oMatrix_Item.Clear()
@@ -63,7 +63,7 @@ Public Class SYS_LOIGE
 
                             ' The form is thawed after the inner Try, so a failed load also
                             ' reaches the unfreeze.
-                            oformitem.Freeze(True)
+                            oParentForm.Freeze(True)
 
                             Try
                                 If dr.Length > 0 Then
@@ -100,7 +100,7 @@ Public Class SYS_LOIGE
                             End Try
 
 
-                            oformitem.Freeze(False)
+                            oParentForm.Freeze(False)
                         Else
                             If oSelected.Count = 0 Then
                                 SboApplication.SetStatusBarMessage("请选择数据!", BoMessageTime.bmt_Short, False)
