@@ -14,7 +14,7 @@ Public Class SYS_LORPC
             Select Case pVal.EventType
                 Case BoEventTypes.et_CLICK
                     If pVal.ItemUID = "Select" And pVal.BeforeAction = False Then
-                        Dim sqr As String = "("
+                        Dim sKeyList As String = "("
                         Dim i As Integer, j As Integer
                         Dim Grid0 As Grid = oForm.Items.Item("Grid").Specific
                         Dim oRows As SelectedRows = Grid0.Rows.SelectedRows
@@ -22,11 +22,11 @@ Public Class SYS_LORPC
                             For i = 0 To oRows.Count - 1
                                 ' GetDataTableRowIndex maps the visible row back to its DataTable
                                 ' row, which stays correct after the user sorts columns.
-                                sqr &= "'" & Replace(CStr(Grid0.DataTable.GetValue("内部单号", Grid0.GetDataTableRowIndex(oRows.Item(i, BoOrderType.ot_SelectionOrder)))), "'", "''") &
+                                sKeyList &= "'" & Replace(CStr(Grid0.DataTable.GetValue("内部单号", Grid0.GetDataTableRowIndex(oRows.Item(i, BoOrderType.ot_SelectionOrder)))), "'", "''") &
                           "*" & Replace(CStr(Grid0.DataTable.GetValue("行", Grid0.GetDataTableRowIndex(oRows.Item(i, BoOrderType.ot_SelectionOrder)))), "'", "''") &
                           "',"
                             Next
-                            sqr += "'')"
+                            sKeyList += "'')"
                             ' OADM supplies the local currency. Line totals are in the invoice
                             ' currency: LineTotal when it is local, TotalFrgn otherwise. With no
                             ' ORDER BY, matrix row order need not follow the selection order.
@@ -37,7 +37,7 @@ Public Class SYS_LORPC
 	                                t3.SlpCode 采购员,t0.DocDate 过账日期,t0.TaxDate 单据日期,t0.DocDueDate 到期日,t0.Comments 备注,t0.DocEntry 内部单号
                                 from OPCH t0 left join PCH1 t1 on t0.DocEntry=t1.DocEntry
                                 left join OSLP t3 on t0.SlpCode=t3.SlpCode,OADM t2
-                                where t0.CANCELED='N' and t1.Price>0 and cast(t1.DocEntry as nvarchar(20)) + '*' + cast(t1.LineNum as nvarchar(20)) in " & sqr
+                                where t0.CANCELED='N' and t1.Price>0 and cast(t1.DocEntry as nvarchar(20)) + '*' + cast(t1.LineNum as nvarchar(20)) in " & sKeyList
                             Dim datarow() As DataRow = Get_DataRow(sql, Connection, "")
                             Dim Form0 As Form = SboApplication.Forms.Item(Module_FormModuleHas(pVal.FormUID))
                             Dim Matrix0 As Matrix = Form0.Items.Item("38").Specific
