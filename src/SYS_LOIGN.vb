@@ -57,16 +57,16 @@ Public Class SYS_LOIGN
                             Dim dr() As DataRow = PublicFun.Get_DataRow(sqlStr, Connection, "")
                             ' Read the opening form before oForm.Close, because the close handler
                             ' removes this mapping.
-                            Dim oformitem As SAPbouiCOM.Form = SboApplication.Forms.Item(Module_FormModuleHas(pVal.FormUID))
+                            Dim oParentForm As SAPbouiCOM.Form = SboApplication.Forms.Item(Module_FormModuleHas(pVal.FormUID))
 
-                            Dim oMatrix_Item As SAPbouiCOM.Matrix = oformitem.Items.Item("13").Specific
+                            Dim oMatrix_Item As SAPbouiCOM.Matrix = oParentForm.Items.Item("13").Specific
                             ' Existing lines are cleared, so a pick replaces them.
                             oMatrix_Item.Clear()
                             ' Closing drops both pairing entries, so the opening form stops
                             ' blocking its events.
                             oForm.Close()
 
-                            oformitem.Freeze(True)
+                            oParentForm.Freeze(True)
 
                             Try
                                 If dr.Length > 0 Then
@@ -102,7 +102,7 @@ Public Class SYS_LOIGN
                             End Try
 
 
-                            oformitem.Freeze(False)
+                            oParentForm.Freeze(False)
                         Else
                             If oSelected.Count = 0 Then
                                 SboApplication.SetStatusBarMessage("请选择数据!", BoMessageTime.bmt_Short, False)
