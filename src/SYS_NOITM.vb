@@ -94,14 +94,14 @@ Public Class SYS_NOITM : Inherits BaseForm
 
                             oCompany.LicenseServer = Sr1(i).Item("U_LicenseS")
                             oCompany.DbServerType = SAPbobsCOM.BoDataServerTypes.dst_MSSQL2016
-                            Dim iRec As Integer, sdDocEntry As String = ""
+                            Dim iErrCode As Integer, sErrMsg As String = ""
                             Dim ColCode As String = ""
 
                             ' A connection failure ends the whole run. Items already added to
                             ' earlier targets stay, and U_ISTB is not set.
                             If oCompany.Connect <> 0 Then
-                                oCompany.GetLastError(iRec, sdDocEntry)
-                                SboApplication.MessageBox("服务器连接失败失败：" & sdDocEntry)
+                                oCompany.GetLastError(iErrCode, sErrMsg)
+                                SboApplication.MessageBox("服务器连接失败失败：" & sErrMsg)
                                 BubbleEvent = False
                                 Exit Sub
                             End If
@@ -179,8 +179,8 @@ Public Class SYS_NOITM : Inherits BaseForm
                                         ' handled earlier keep their new item, and U_ISTB stays
                                         ' unset.
                                         If oItemMaster.Add <> 0 Then
-                                            oCompany.GetLastError(iRec, sdDocEntry)
-                                            SboApplication.MessageBox("同步失败：" & sdDocEntry)
+                                            oCompany.GetLastError(iErrCode, sErrMsg)
+                                            SboApplication.MessageBox("同步失败：" & sErrMsg)
                                             BubbleEvent = False
                                             Exit Sub
                                         End If
