@@ -65,7 +65,7 @@ vbLf & "	and  t0.DocDueDate <=  '" & CDate(TDocDate).ToString("yyyy-MM-dd") & "'
 
                 ElseIf pVal.ItemUID = "Select" AndAlso pVal.BeforeAction = False Then
                     Dim oSelectedRows As SAPbouiCOM.SelectedRows
-                    Dim RowValue As String
+                    Dim sLinesSQL As String
                     Dim Row_value As String = ""
                     Dim Title_Form As SAPbouiCOM.Form
                     Dim Matrix_1 As SAPbouiCOM.Matrix
@@ -99,7 +99,7 @@ vbLf & "	and  t0.DocDueDate <=  '" & CDate(TDocDate).ToString("yyyy-MM-dd") & "'
                         ' The trailing empty entry absorbs the last comma. For example, selecting
                         ' 12 and 15 gives ('12','15','').
                         str_Insql &= "'')"
-                        RowValue = "select t0.DocEntry as [源分支基本单号], " &
+                        sLinesSQL = "select t0.DocEntry as [源分支基本单号], " &
 vbLf & "	t1.LineNum as [源分支基本行], " &
 vbLf & "	t0.BPLId as [源分支编号], " &
 vbLf & "	'15' as [源分支基本类型], " &
@@ -113,7 +113,7 @@ vbLf & "	and t0.DocEntry in " & str_Insql & " "
 
                         Try
 
-                            rset = PublicClass.PublicFun.Get_DataRow(RowValue, GlobalObject.Connection, "")
+                            rset = PublicClass.PublicFun.Get_DataRow(sLinesSQL, GlobalObject.Connection, "")
                             If rset.Length > 0 Then
                                 ' Existing lines are discarded. Row i+1 receives result i, and a
                                 ' write that fails resets the matrix in the catch below.
