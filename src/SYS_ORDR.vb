@@ -54,14 +54,14 @@ Public Class SYS_ORDR
                             Exit Sub
                         End If
 
-                        Dim m_strMainBpl As String
+                        Dim m_strMainBplSql As String
                         ' The branch combo value goes through CInt, so it must be a numeric BPLId.
-                        m_strMainBpl = " select MainBPL from OBPL t0 where t0.BPLId=" & CInt(oForm.Items.Item("2001").Specific.selected.value) & ""
-                        RecordSet = PublicClass.PublicFun.Get_DataRow(m_strMainBpl, Connection, "")
-                        Dim m_strUseMMS As String
-                        m_strUseMMS = RecordSet(0).Item(0)
+                        m_strMainBplSql = " select MainBPL from OBPL t0 where t0.BPLId=" & CInt(oForm.Items.Item("2001").Specific.selected.value) & ""
+                        RecordSet = PublicClass.PublicFun.Get_DataRow(m_strMainBplSql, Connection, "")
+                        Dim m_strMainBpl As String
+                        m_strMainBpl = RecordSet(0).Item(0)
                         ' A branch whose MainBPL is 'N' is refused.
-                        If m_strUseMMS = "N" Then
+                        If m_strMainBpl = "N" Then
                             SboApplication.SetStatusBarMessage("请重新选择分支!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
                             BubbleEvent = False
                             Exit Sub
