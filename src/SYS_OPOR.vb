@@ -41,20 +41,20 @@ Public Class SYS_OPOR
                             ' The button is added after the form has loaded, because it takes its
                             ' position from the form's existing item "2".
                             If pVal.BeforeAction = False Then
-                                Dim log As SAPbouiCOM.Item
-                                Dim lcalc1 As SAPbouiCOM.Button
+                                Dim oItem As SAPbouiCOM.Item
+                                Dim oButton As SAPbouiCOM.Button
 
-                                log = oForm.Items.Add("Trans", SAPbouiCOM.BoFormItemTypes.it_BUTTON)
-                                log.Top = oForm.Items.Item("2").Top
-                                log.Width = oForm.Items.Item("2").Width + 20
+                                oItem = oForm.Items.Add("Trans", SAPbouiCOM.BoFormItemTypes.it_BUTTON)
+                                oItem.Top = oForm.Items.Item("2").Top
+                                oItem.Width = oForm.Items.Item("2").Width + 20
                                 ' The button sits 5 to the right of item "2" and is 20 wider. For
                                 ' example, if item "2" has Left 70 and Width 65, the button gets
                                 ' Left 140 and Width 85.
-                                log.Left = oForm.Items.Item("2").Left + oForm.Items.Item("2").Width + 5
-                                log.Height = oForm.Items.Item("2").Height
-                                log.Visible = True
-                                lcalc1 = log.Specific
-                                lcalc1.Caption = "同步销售订单"
+                                oItem.Left = oForm.Items.Item("2").Left + oForm.Items.Item("2").Width + 5
+                                oItem.Height = oForm.Items.Item("2").Height
+                                oItem.Visible = True
+                                oButton = oItem.Specific
+                                oButton.Caption = "同步销售订单"
 
                             End If
 
