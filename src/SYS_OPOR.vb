@@ -184,10 +184,10 @@ Public Class SYS_OPOR
                                 ' This is the key of the new sales order, stored on the purchase
                                 ' order as U_SalDoc.
                                 SboCompany.GetNewObjectCode(doc)
-                                Dim sRC1 As String
-                                sRC1 = " update [OPOR] set u_iscreate = N'Y',U_SalDoc = '" & Replace(doc, "'", "''") & "' where   DocNum = '" & Replace(Trim(oForm.Items.Item("8").Specific.string()), "'", "''") & "'  "
+                                Dim sUpdateSql As String
+                                sUpdateSql = " update [OPOR] set u_iscreate = N'Y',U_SalDoc = '" & Replace(doc, "'", "''") & "' where   DocNum = '" & Replace(Trim(oForm.Items.Item("8").Specific.string()), "'", "''") & "'  "
 
-                                PublicFun.RecordSet(sRC1, Connection, "")
+                                PublicFun.RecordSet(sUpdateSql, Connection, "")
 
                                 SboApplication.SetStatusBarMessage("同步销售订单 成功！", SAPbouiCOM.BoMessageTime.bmt_Short, False)
                                 oForm.Freeze(True)
