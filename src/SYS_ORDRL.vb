@@ -42,7 +42,7 @@ Public Class SYS_ORDRL
         Dim oButton1 As SAPbouiCOM.Button
         Dim CompanyNB As SAPbobsCOM.Company
         Dim Rate() As System.Data.DataRow
-        Dim dsGrade As SAPbouiCOM.DBDataSource
+        Dim dsHeader As SAPbouiCOM.DBDataSource
         Dim NB_Rate As String
         Dim aSJSqls As String
         Dim aSJCode() As System.Data.DataRow
@@ -102,17 +102,17 @@ Public Class SYS_ORDRL
                     CompanyNB = New SAPbobsCOM.Company()
                     sql = ""
                     NB_Rate = ""
-                    dsGrade = oForm.DataSources.DBDataSources.Item("ORDR")
+                    dsHeader = oForm.DataSources.DBDataSources.Item("ORDR")
                     sql = "select isnull(t0.Rate,0)Rate
                                             from ORTT t0 
-                                            where t0.Currency='" + Replace(Trim(dsGrade.GetValue("DocCur", 0)), "'", "''") + "' 
-                                            and t0.RateDate='" + Replace(Trim(dsGrade.GetValue("DocDate", 0)), "'", "''") + "'"
+                                            where t0.Currency='" + Replace(Trim(dsHeader.GetValue("DocCur", 0)), "'", "''") + "' 
+                                            and t0.RateDate='" + Replace(Trim(dsHeader.GetValue("DocDate", 0)), "'", "''") + "'"
 
                     Rate = PublicClass.PublicFun.Get_DataRow(sql, Connection, "")
                     If Rate.Length > 0 Then
                         NB_Rate = Rate(0).Item(0)
                     Else
-                        If Trim(dsGrade.GetValue("DocCur", 0)) = "RMB" Then
+                        If Trim(dsHeader.GetValue("DocCur", 0)) = "RMB" Then
                             NB_Rate = 1
                         Else
                             GlobalObject.SboApplication.SetStatusBarMessage("外币汇率未维护！", BoMessageTime.bmt_Short, True)
@@ -137,12 +137,12 @@ Public Class SYS_ORDRL
 
                         ' U_SCardCode is the supplier that becomes the card code of the new
                         ' purchase order.
-                        If Trim(dsGrade.GetValue("U_SCardCode", 0)) = "" Then
+                        If Trim(dsHeader.GetValue("U_SCardCode", 0)) = "" Then
                             GlobalObject.SboApplication.SetStatusBarMessage("请选择内部交易供应商！", BoMessageTime.bmt_Short, True)
                             Exit Sub
                         End If
 
-                        If Trim(dsGrade.GetValue("U_VatGroup", 0)) = "" Then
+                        If Trim(dsHeader.GetValue("U_VatGroup", 0)) = "" Then
                             GlobalObject.SboApplication.SetStatusBarMessage("请选择内部交易采购税率！", BoMessageTime.bmt_Short, True)
                             Exit Sub
                         End If
@@ -166,7 +166,7 @@ Public Class SYS_ORDRL
 
                         ' A non-empty U_PurDoc means a purchase order was already created for this
                         ' order. This is the only guard against copying the same order twice.
-                        If Trim(dsGrade.GetValue("U_PurDoc", 0)) <> "" Then
+                        If Trim(dsHeader.GetValue("U_PurDoc", 0)) <> "" Then
                             SboApplication.MessageBox("该销售订单已同步采购订单或不属于内部交易单据，操作取消！")
                         Else
                             GlobalObject.SboApplication.SetStatusBarMessage("开始同步内部采购订单...！", BoMessageTime.bmt_Short, False)
@@ -181,24 +181,24 @@ Public Class SYS_ORDRL
                                 Dim aNBPurchaseOrder As SAPbobsCOM.Documents
                                 aNBPurchaseOrder = SboCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oPurchaseOrders)
 
-                                dsGrade = oForm.DataSources.DBDataSources.Item("ORDR")
+                                dsHeader = oForm.DataSources.DBDataSources.Item("ORDR")
                                 Dim dsLine As SAPbouiCOM.DBDataSource = oForm.DataSources.DBDataSources.Item("RDR1")
 
-                                aNBPurchaseOrder.CardCode = Trim(dsGrade.GetValue("U_SCardCode", 0))
+                                aNBPurchaseOrder.CardCode = Trim(dsHeader.GetValue("U_SCardCode", 0))
                                 ' CDate parses the displayed text with the current culture. A date
                                 ' format that culture cannot read throws, and the exception is
                                 ' caught and shown in the status bar.
                                 aNBPurchaseOrder.DocDate = CDate(oForm.Items.Item("10").Specific.string)
                                 aNBPurchaseOrder.TaxDate = CDate(oForm.Items.Item("46").Specific.string)
                                 aNBPurchaseOrder.DocDueDate = CDate(oForm.Items.Item("12").Specific.string)
-                                aNBPurchaseOrder.NumAtCard = Trim(dsGrade.GetValue("NumAtCard", 0))
+                                aNBPurchaseOrder.NumAtCard = Trim(dsHeader.GetValue("NumAtCard", 0))
                                 ' The new document is always in RMB. The source currency is kept
                                 ' only in U_DocCur.
                                 aNBPurchaseOrder.DocCurrency = "RMB"
-                                aNBPurchaseOrder.UserFields.Fields.Item("U_DocCur").Value = Trim(dsGrade.GetValue("DocCur", 0))
-                                aNBPurchaseOrder.UserFields.Fields.Item("U_Disc").Value = Trim(dsGrade.GetValue("U_Disc", 0))
-                                aNBPurchaseOrder.UserFields.Fields.Item("U_CCardCode").Value = Trim(dsGrade.GetValue("CardCode", 0))
-                                aNBPurchaseOrder.UserFields.Fields.Item("U_CCardName").Value = Trim(dsGrade.GetValue("CardName", 0))
+                                aNBPurchaseOrder.UserFields.Fields.Item("U_DocCur").Value = Trim(dsHeader.GetValue("DocCur", 0))
+                                aNBPurchaseOrder.UserFields.Fields.Item("U_Disc").Value = Trim(dsHeader.GetValue("U_Disc", 0))
+                                aNBPurchaseOrder.UserFields.Fields.Item("U_CCardCode").Value = Trim(dsHeader.GetValue("CardCode", 0))
+                                aNBPurchaseOrder.UserFields.Fields.Item("U_CCardName").Value = Trim(dsHeader.GetValue("CardName", 0))
 
                                 aNBPurchaseOrder.UserFields.Fields.Item("U_IsNB").Value = "Y"
 
@@ -224,14 +224,14 @@ Public Class SYS_ORDRL
                                         ' price fields checked for zero above. The order's own
                                         ' selling prices go only into U_ActPrice and U_ActHPrice.
                                         aNBPurchaseOrder.Lines.Price = Trim(dsLine.GetValue("U_NBPrice", i))
-                                        aNBPurchaseOrder.Lines.VatGroup = Trim(dsGrade.GetValue("U_VatGroup", 0))
+                                        aNBPurchaseOrder.Lines.VatGroup = Trim(dsHeader.GetValue("U_VatGroup", 0))
                                         aNBPurchaseOrder.Lines.PriceAfterVAT = Trim(dsLine.GetValue("U_NBHPrice", i))
                                         aNBPurchaseOrder.Lines.UserFields.Fields.Item("U_ActPrice").Value = Trim(dsLine.GetValue("Price", i))
                                         aNBPurchaseOrder.Lines.UserFields.Fields.Item("U_ActHPrice").Value = Trim(dsLine.GetValue("PriceAfVAT", i))
                                         aNBPurchaseOrder.Lines.UserFields.Fields.Item("U_ItemGG").Value = Trim(dsLine.GetValue("U_ItemGG", i))
 
-                                        aNBPurchaseOrder.Lines.UserFields.Fields.Item("U_ZD").Value = Trim(dsGrade.GetValue("CardCode", 0))
-                                        aNBPurchaseOrder.Lines.UserFields.Fields.Item("U_TP").Value = Trim(dsGrade.GetValue("CardName", 0))
+                                        aNBPurchaseOrder.Lines.UserFields.Fields.Item("U_ZD").Value = Trim(dsHeader.GetValue("CardCode", 0))
+                                        aNBPurchaseOrder.Lines.UserFields.Fields.Item("U_TP").Value = Trim(dsHeader.GetValue("CardName", 0))
                                         aNBPurchaseOrder.Lines.UserFields.Fields.Item("U_CardPO").Value = Trim(dsLine.GetValue("U_CardPO", i))    '客方PO
                                         aNBPurchaseOrder.Lines.UserFields.Fields.Item("U_CardSO").Value = Trim(dsLine.GetValue("U_CardSO", i))
                                         aNBPurchaseOrder.Lines.UserFields.Fields.Item("U_Remark").Value = Trim(dsLine.GetValue("U_Remark", i))    '备注
@@ -301,7 +301,7 @@ Public Class SYS_ORDRL
 
                     ElseIf pVal.ItemUID = "CopySal" And pVal.BeforeAction = False Then
 
-                        dsGrade = oForm.DataSources.DBDataSources.Item("ORDR")
+                        dsHeader = oForm.DataSources.DBDataSources.Item("ORDR")
                         Dim dsLine As SAPbouiCOM.DBDataSource = oForm.DataSources.DBDataSources.Item("RDR1")
 
                         If oForm.Mode <> SAPbouiCOM.BoFormMode.fm_OK_MODE Then
@@ -315,12 +315,12 @@ Public Class SYS_ORDRL
                             Exit Sub
                         End If
 
-                        If Trim(dsGrade.GetValue("U_CCardCode", 0)) = "" Then
+                        If Trim(dsHeader.GetValue("U_CCardCode", 0)) = "" Then
                             GlobalObject.SboApplication.SetStatusBarMessage("请选择内部交易客户！", BoMessageTime.bmt_Short, True)
                             Exit Sub
                         End If
 
-                        If Trim(dsGrade.GetValue("U_VatGroup2", 0)) = "" Then
+                        If Trim(dsHeader.GetValue("U_VatGroup2", 0)) = "" Then
                             GlobalObject.SboApplication.SetStatusBarMessage("请选择内部交易销售税率！", BoMessageTime.bmt_Short, True)
                             Exit Sub
                         End If
@@ -337,7 +337,7 @@ Public Class SYS_ORDRL
                         End If
                         ' A non-empty U_SalDoc means a sales order was already created for this
                         ' order. It is the only guard against a second copy.
-                        If Trim(dsGrade.GetValue("U_SalDoc", 0)) <> "" Then
+                        If Trim(dsHeader.GetValue("U_SalDoc", 0)) <> "" Then
                             SboApplication.MessageBox("该销售订单已同步销售订单或不属于内部交易单据，操作取消！")
                         Else
                             GlobalObject.SboApplication.SetStatusBarMessage("开始同步内部销售订单...！", BoMessageTime.bmt_Short, False)
@@ -348,7 +348,7 @@ Public Class SYS_ORDRL
                                 ' row whose U_UserName equals the logged-in user is used. With top
                                 ' 1 and no ORDER BY, which row comes back among several matches is
                                 ' not defined.
-                                If Trim(dsGrade.GetValue("U_IsGY", 0)) = "Y" Then     '使用公用账号
+                                If Trim(dsHeader.GetValue("U_IsGY", 0)) = "Y" Then     '使用公用账号
                                     sql = "  select top 1 Name,U_DbUser,U_DbPwd,U_UserName,U_Password,U_Server,U_CompanyDB,U_LicenseS 
                                           from [@SJ_CONF]  where U_IsGY='Y' "
 
@@ -403,20 +403,20 @@ Public Class SYS_ORDRL
                                 ' The sales order is built on CompanyNB, the connection opened
                                 ' from @SJ_CONF, unlike the purchase branch.
                                 NBSaleOrder = CompanyNB.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oOrders)
-                                NBSaleOrder.CardCode = Trim(dsGrade.GetValue("U_CCardCode", 0))
+                                NBSaleOrder.CardCode = Trim(dsHeader.GetValue("U_CCardCode", 0))
                                 NBSaleOrder.DocDate = CDate(oForm.Items.Item("10").Specific.string)
                                 NBSaleOrder.TaxDate = CDate(oForm.Items.Item("46").Specific.string)
                                 NBSaleOrder.DocDueDate = CDate(oForm.Items.Item("12").Specific.string)
-                                NBSaleOrder.NumAtCard = Trim(dsGrade.GetValue("NumAtCard", 0))
+                                NBSaleOrder.NumAtCard = Trim(dsHeader.GetValue("NumAtCard", 0))
                                 NBSaleOrder.DocCurrency = "RMB"
-                                NBSaleOrder.UserFields.Fields.Item("U_DocCur").Value = Trim(dsGrade.GetValue("DocCur", 0))
-                                NBSaleOrder.UserFields.Fields.Item("U_Disc").Value = Trim(dsGrade.GetValue("U_Disc", 0))
-                                NBSaleOrder.UserFields.Fields.Item("U_CCardCode").Value = Trim(dsGrade.GetValue("CardCode", 0))
-                                NBSaleOrder.UserFields.Fields.Item("U_CCardName").Value = Trim(dsGrade.GetValue("CardName", 0))
+                                NBSaleOrder.UserFields.Fields.Item("U_DocCur").Value = Trim(dsHeader.GetValue("DocCur", 0))
+                                NBSaleOrder.UserFields.Fields.Item("U_Disc").Value = Trim(dsHeader.GetValue("U_Disc", 0))
+                                NBSaleOrder.UserFields.Fields.Item("U_CCardCode").Value = Trim(dsHeader.GetValue("CardCode", 0))
+                                NBSaleOrder.UserFields.Fields.Item("U_CCardName").Value = Trim(dsHeader.GetValue("CardName", 0))
                                 ' The sales order also carries the supplier fields, so both the
                                 ' external customer and the intermediate supplier travel with it.
-                                NBSaleOrder.UserFields.Fields.Item("U_SCardCode").Value = Trim(dsGrade.GetValue("U_SCardCode", 0))
-                                NBSaleOrder.UserFields.Fields.Item("U_SCardName").Value = Trim(dsGrade.GetValue("U_SCardName", 0))
+                                NBSaleOrder.UserFields.Fields.Item("U_SCardCode").Value = Trim(dsHeader.GetValue("U_SCardCode", 0))
+                                NBSaleOrder.UserFields.Fields.Item("U_SCardName").Value = Trim(dsHeader.GetValue("U_SCardName", 0))
                                 NBSaleOrder.UserFields.Fields.Item("U_IsNB").Value = "Y"
 
                                 NBSaleOrder.UserFields.Fields.Item("U_SalDoc").Value = oForm.Items.Item("8").Specific.string
@@ -434,14 +434,14 @@ Public Class SYS_ORDRL
                                         NBSaleOrder.Lines.ItemCode = Trim(dsLine.GetValue("ItemCode", i))
                                         NBSaleOrder.Lines.Quantity = IIf(IsDBNull(dsLine.GetValue("Quantity", i)), 0, dsLine.GetValue("Quantity", i))
                                         NBSaleOrder.Lines.Price = Trim(dsLine.GetValue("U_NBPrice", i))
-                                        NBSaleOrder.Lines.VatGroup = Trim(dsGrade.GetValue("U_VatGroup2", 0))
+                                        NBSaleOrder.Lines.VatGroup = Trim(dsHeader.GetValue("U_VatGroup2", 0))
                                         NBSaleOrder.Lines.PriceAfterVAT = Trim(dsLine.GetValue("U_NBHPrice", i))
                                         NBSaleOrder.Lines.UserFields.Fields.Item("U_ActPrice").Value = Trim(dsLine.GetValue("Price", i))
                                         NBSaleOrder.Lines.UserFields.Fields.Item("U_ActHPrice").Value = Trim(dsLine.GetValue("PriceAfVAT", i))
                                         NBSaleOrder.Lines.UserFields.Fields.Item("U_ItemGG").Value = Trim(dsLine.GetValue("U_ItemGG", i))
 
-                                        NBSaleOrder.Lines.UserFields.Fields.Item("U_ZD").Value = Trim(dsGrade.GetValue("CardCode", 0))
-                                        NBSaleOrder.Lines.UserFields.Fields.Item("U_TP").Value = Trim(dsGrade.GetValue("CardName", 0))
+                                        NBSaleOrder.Lines.UserFields.Fields.Item("U_ZD").Value = Trim(dsHeader.GetValue("CardCode", 0))
+                                        NBSaleOrder.Lines.UserFields.Fields.Item("U_TP").Value = Trim(dsHeader.GetValue("CardName", 0))
                                         NBSaleOrder.Lines.UserFields.Fields.Item("U_CardPO").Value = Trim(dsLine.GetValue("U_CardPO", i))
                                         NBSaleOrder.Lines.UserFields.Fields.Item("U_CardSO").Value = Trim(dsLine.GetValue("U_CardSO", i))
                                         NBSaleOrder.Lines.UserFields.Fields.Item("U_Remark").Value = Trim(dsLine.GetValue("U_Remark", i))
