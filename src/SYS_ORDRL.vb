@@ -271,8 +271,8 @@ Public Class SYS_ORDRL
                                     SboCompany.GetNewObjectCode(msg1)
                                     Dim Rates() As System.Data.DataRow
 
-                                    Dim msg2 As String = ""
-                                    SboCompany.GetNewObjectCode(msg2)
+                                    Dim sNewEntry As String = ""
+                                    SboCompany.GetNewObjectCode(sNewEntry)
 
                                     SboCompany.Disconnect()
 
@@ -281,7 +281,7 @@ Public Class SYS_ORDRL
                                     ' U_PurDoc above relies on this value to refuse a second copy.
                                     ' If this update does not land, the button can create a
                                     ' duplicate purchase order.
-                                    sqlrate = "update ORDR set U_PurDoc='" & Replace(msg2, "'", "''") & "' where DocNum= '" & Replace(Trim(oForm.Items.Item("8").Specific.String), "'", "''") & "'"
+                                    sqlrate = "update ORDR set U_PurDoc='" & Replace(sNewEntry, "'", "''") & "' where DocNum= '" & Replace(Trim(oForm.Items.Item("8").Specific.String), "'", "''") & "'"
                                     Rates = PublicClass.PublicFun.Get_DataRow(sqlrate, Connection, "")
 
                                     ' The form is frozen while it is switched to update mode and
@@ -470,14 +470,14 @@ Public Class SYS_ORDRL
                                     CompanyNB.GetNewObjectCode(msg1)
                                     Dim Rates() As System.Data.DataRow
 
-                                    Dim msg2 As String = ""
-                                    CompanyNB.GetNewObjectCode(msg2)
+                                    Dim sNewEntry As String = ""
+                                    CompanyNB.GetNewObjectCode(sNewEntry)
                                     CompanyNB.Disconnect()
 
                                     ' Stores the new sales order key on the source order, matched
                                     ' by DocNum. A later click is then refused by the U_SalDoc
                                     ' check.
-                                    sql1 = "update ORDR set U_SalDoc='" & Replace(msg2, "'", "''") & "' where DocNum= '" & Replace(Trim(oForm.Items.Item("8").Specific.String), "'", "''") & "'"
+                                    sql1 = "update ORDR set U_SalDoc='" & Replace(sNewEntry, "'", "''") & "' where DocNum= '" & Replace(Trim(oForm.Items.Item("8").Specific.String), "'", "''") & "'"
                                     Rates = PublicClass.PublicFun.Get_DataRow(sql1, Connection, "")
 
                                     oForm.Freeze(True)
