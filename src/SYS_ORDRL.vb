@@ -261,7 +261,7 @@ Public Class SYS_ORDRL
                                     GlobalObject.SboApplication.SetStatusBarMessage("同步内部采购订单失败!  " & msg, BoMessageTime.bmt_Short, True)
                                     Exit Sub
                                 Else
-                                    Dim sqlrate As String = ""
+                                    Dim sqlUpdate As String = ""
                                     Dim msg1 As String = ""
 
                                     ' GetNewObjectCode returns the key of the object just added,
@@ -281,8 +281,8 @@ Public Class SYS_ORDRL
                                     ' U_PurDoc above relies on this value to refuse a second copy.
                                     ' If this update does not land, the button can create a
                                     ' duplicate purchase order.
-                                    sqlrate = "update ORDR set U_PurDoc='" & Replace(sNewEntry, "'", "''") & "' where DocNum= '" & Replace(Trim(oForm.Items.Item("8").Specific.String), "'", "''") & "'"
-                                    Rates = PublicClass.PublicFun.Get_DataRow(sqlrate, Connection, "")
+                                    sqlUpdate = "update ORDR set U_PurDoc='" & Replace(sNewEntry, "'", "''") & "' where DocNum= '" & Replace(Trim(oForm.Items.Item("8").Specific.String), "'", "''") & "'"
+                                    Rates = PublicClass.PublicFun.Get_DataRow(sqlUpdate, Connection, "")
 
                                     ' The form is frozen while it is switched to update mode and
                                     ' item 1 is pressed, so redraws are not shown.
