@@ -32,7 +32,7 @@ Public Class SYS_OWTR1
                         ' this picker's UID.
                         Dim UDFForm As Form = SboApplication.Forms.Item(Module_FormModuleHas(pVal.FormUID))
                         Dim Matrix0 As Matrix = UDFForm.Items.Item("23").Specific
-                        Dim sql As String = ""
+                        Dim sReqDoc As String = ""
                         Dim trgtFrm As Form = SboApplication.Forms.Item(UDFForm.UDFFormUID)
                         If oRows.Count = 0 Then
                             SboApplication.SetStatusBarMessage("请选择明细数据!")
@@ -49,7 +49,7 @@ Public Class SYS_OWTR1
                             If oRows.Count > 0 Then
                                 ' Only the first selected request is used; any further selected
                                 ' rows are ignored.
-                                sql = Trim(Grid0.DataTable.GetValue("申请单号", Grid0.GetDataTableRowIndex(oRows.Item(0, BoOrderType.ot_SelectionOrder))))
+                                sReqDoc = Trim(Grid0.DataTable.GetValue("申请单号", Grid0.GetDataTableRowIndex(oRows.Item(0, BoOrderType.ot_SelectionOrder))))
                                 ' Remaining quantity is U_Quantity - U_ZCQty; for example, 10
                                 ' requested with 4 already moved gives 6. Lines with nothing left
                                 ' are excluded, and VisOrder keeps matrix rows in request line
@@ -67,7 +67,7 @@ Public Class SYS_OWTR1
 from [@SJ_PROM1] t1   
    inner join [@SJ_PROM] t0 on t0.docentry = t1.docentry
   inner join owor t2 on t2.docentry = t1.U_ProDocNo
-where t1.DocEntry = '" & Replace(sql, "'", "''") & "' and isnull(t1.U_Quantity,0) - isnull(t1.U_ZCQty,0) > 0 
+where t1.DocEntry = '" & Replace(sReqDoc, "'", "''") & "' and isnull(t1.U_Quantity,0) - isnull(t1.U_ZCQty,0) > 0 
  order by t0.docentry,t1.VisOrder "
                                 Dim datarow() As DataRow = Get_DataRow(rs, Connection, "")
                                 If datarow.Length > 0 Then
