@@ -54,7 +54,7 @@ Public Class SYS_OWTR1
                                 ' requested with 4 already moved gives 6. Lines with nothing left
                                 ' are excluded, and VisOrder keeps matrix rows in request line
                                 ' order.
-                                Dim rs As String = "select	t1.U_ProDocNo, 
+                                Dim sLinesSql As String = "select	t1.U_ProDocNo, 
 		isnull(t1.U_ProLine,'') U_ProLine, 
 		isnull(t1.U_ItemCode,'') U_ItemCode, 
 		isnull(t1.U_ItemName,'') U_ItemName , 
@@ -69,7 +69,7 @@ from [@SJ_PROM1] t1
   inner join owor t2 on t2.docentry = t1.U_ProDocNo
 where t1.DocEntry = '" & Replace(sReqDoc, "'", "''") & "' and isnull(t1.U_Quantity,0) - isnull(t1.U_ZCQty,0) > 0 
  order by t0.docentry,t1.VisOrder "
-                                Dim datarow() As DataRow = Get_DataRow(rs, Connection, "")
+                                Dim datarow() As DataRow = Get_DataRow(sLinesSql, Connection, "")
                                 If datarow.Length > 0 Then
                                     ' i is the 1-based matrix row and i - 1 the DataRow index, so
                                     ' each request line always lands on the same matrix row.
