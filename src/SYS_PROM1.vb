@@ -130,11 +130,11 @@ order by t1.U_ItemCode,t0.docentry,t1.VisOrder"
                         ' Starts as the optional filter appended after the status condition, then
                         ' is reused for the full query.
                         sSQL = " "
-                        Dim oLastDocNo As String = moForm.Items.Item("DocEntry").Specific.string
-                        If oLastDocNo <> "" Then
+                        Dim sDocEntry As String = moForm.Items.Item("DocEntry").Specific.string
+                        If sDocEntry <> "" Then
                             ' Filters on the production order typed into item DocEntry. Quotes are
                             ' doubled for the SQL literal.
-                            sSQL = sSQL + " and t1.U_ProDocNo = '" & Replace(oLastDocNo, "'", "''") & "'  "
+                            sSQL = sSQL + " and t1.U_ProDocNo = '" & Replace(sDocEntry, "'", "''") & "'  "
                         End If
                         ' Only requests with status 'R' are listed. DISTINCT collapses the
                         ' one-row-per-line join to one row per request. t2 joins each request's
