@@ -49,8 +49,8 @@ Public Class SYS_PUAP
 
                             ' The extra '-2' row is the "all buyers" choice and is also the
                             ' default value.
-                            Dim sSql_Comobox As String = "select t0.SlpCode,t0.SlpName from OSLP t0 where t0.U_IsBuyer = 'Y' union all select '-2','所有'"
-                            PublicFun.Set_ComboxValue(sSql_Comobox, oForm, "SlpCode", Connection, "-2")
+                            Dim sSql_Combobox As String = "select t0.SlpCode,t0.SlpName from OSLP t0 where t0.U_IsBuyer = 'Y' union all select '-2','所有'"
+                            PublicFun.Set_ComboxValue(sSql_Combobox, oForm, "SlpCode", Connection, "-2")
                         End If
                     End If
             End Select
