@@ -36,8 +36,8 @@ Public Class SYS_RBTH
                         End Try
 
                         oAutoS.Visible = True
-                        Dim But1 As SAPbouiCOM.Button = oAutoS.Specific
-                        But1.Caption = "全部自动创建"
+                        Dim oButton As SAPbouiCOM.Button = oAutoS.Specific
+                        oButton.Caption = "全部自动创建"
                     End If
                 Case SAPbouiCOM.BoEventTypes.et_CLICK
                     If pVal.BeforeAction = False Then
