@@ -288,11 +288,11 @@ Public Class SYS_SALE
                         Dim result As Integer = SboApplication.MessageBox("是否自动将当前项目更新到其他行？", 1, "是", "否", "取消")
                         If result = 1 Then
                             oMatrix = oForm.Items.Item("38").Specific
-                            Dim sDim As String = oMatrix.Columns.Item(pVal.ColUID).Cells.Item(pVal.Row).Specific.string
+                            Dim sProject As String = oMatrix.Columns.Item(pVal.ColUID).Cells.Item(pVal.Row).Specific.string
                             Dim intVisualRowCount As Integer = oMatrix.VisualRowCount
                             For i As Integer = 1 To intVisualRowCount
                                 If oMatrix.Columns.Item("1").Cells.Item(i).Specific.string <> "" Then
-                                    oMatrix.Columns.Item(pVal.ColUID).Cells.Item(i).Specific.string = sDim
+                                    oMatrix.Columns.Item(pVal.ColUID).Cells.Item(i).Specific.string = sProject
                                 End If
                             Next
                         End If
