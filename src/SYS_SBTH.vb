@@ -24,22 +24,22 @@ Public Class SYS_SBTH
                     If Not pVal.BeforeAction Then
                         ' The button is not added when item 7 reads 批次差异.
                         If Trim(oForm.Items.Item("7").Specific.Caption) <> "批次差异" Then
-                            Dim buttonitem As SAPbouiCOM.Item
+                            Dim oItem As SAPbouiCOM.Item
                             ' The new button takes item 16's place and size. Item 16 is moved to
                             ' left 2000, off the visible area, so code can still click it. A
                             ' failed move is ignored.
-                            buttonitem = oForm.Items.Add("AutoS", SAPbouiCOM.BoFormItemTypes.it_BUTTON)
-                            buttonitem.Top = oForm.Items.Item("16").Top
-                            buttonitem.Width = oForm.Items.Item("16").Width
-                            buttonitem.Left = oForm.Items.Item("16").Left
-                            buttonitem.Height = oForm.Items.Item("16").Height
+                            oItem = oForm.Items.Add("AutoS", SAPbouiCOM.BoFormItemTypes.it_BUTTON)
+                            oItem.Top = oForm.Items.Item("16").Top
+                            oItem.Width = oForm.Items.Item("16").Width
+                            oItem.Left = oForm.Items.Item("16").Left
+                            oItem.Height = oForm.Items.Item("16").Height
                             Try
                                 oForm.Items.Item("16").Left = 2000
                             Catch ex As Exception
                             End Try
-                            Dim oItem As SAPbouiCOM.Button
-                            oItem = buttonitem.Specific
-                            oItem.Caption = "全部自动选择"
+                            Dim oButton As SAPbouiCOM.Button
+                            oButton = oItem.Specific
+                            oButton.Caption = "全部自动选择"
                         End If
                     End If
                 Case SAPbouiCOM.BoEventTypes.et_CLICK
