@@ -27,11 +27,11 @@ Public Class SYS_TOIGN1
                             ' The closing '' makes the trailing comma valid SQL, for example
                             ' ('120*3','121*1',''). It matches no real key.
                             strOut = strOut & "'')"
-                            Dim strss As String
+                            Dim strLinesSql As String
                             ' The selected lines are read again, so a line that is no longer type
                             ' 'B' or has no open quantity is left out. Rows come back in DocEntry,
                             ' LineId order, not in the order they were selected.
-                            strss = "select	t1.U_ItemCode 物料编号, 
+                            strLinesSql = "select	t1.U_ItemCode 物料编号, 
 		                                t1.U_ItemName 物料描述, 
 		                                isnull(t1.U_Quantity,0) - isnull(t1.U_NCmpltQty,0) as 数量 , 
 		                                isnull(t1.U_WhsCode,'') as 仓库 , 
@@ -43,7 +43,7 @@ Public Class SYS_TOIGN1
                                    inner join [@SJ_PROR] t0 on t0.docentry = t1.docentry
                                 where t0.U_DocType='B' and isnull(t1.U_Quantity,0) - isnull(t1.U_NCmpltQty,0) > 0  
                                 and " & "" & " cast(t0.DocEntry as nvarchar(20))+'*'+cast(t1.LineId as nvarchar(20)) in" & strOut & "  order by t0.DocEntry,t1.LineId  "
-                            Dim arrRes As DataRow() = PublicClass.PublicFun.Get_DataRow(strss, Connection, "")
+                            Dim arrRes As DataRow() = PublicClass.PublicFun.Get_DataRow(strLinesSql, Connection, "")
                             ' The target form is looked up before objform.Close(), because the
                             ' FORM_CLOSE handler removes this form's entry from
                             ' Module_FormModuleHas.
