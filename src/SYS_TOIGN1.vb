@@ -6,7 +6,7 @@ Public Class SYS_TOIGN1
     Inherits BaseForm
     Public Overrides Sub ItemEvent(ByVal FormUID As String, ByRef pVal As SAPbouiCOM.ItemEvent, ByRef BubbleEvent As Boolean)
         Dim strSql As String = ""
-        Dim objform, otform As SAPbouiCOM.Form
+        Dim objform, oParentForm As SAPbouiCOM.Form
         Dim oMatrix As SAPbouiCOM.Matrix
         Dim Grid0 As SAPbouiCOM.Grid
         objform = SboApplication.Forms.Item(FormUID)
@@ -47,16 +47,16 @@ Public Class SYS_TOIGN1
                             ' The target form is looked up before objform.Close(), because the
                             ' FORM_CLOSE handler removes this form's entry from
                             ' Module_FormModuleHas.
-                            otform = SboApplication.Forms.Item(Module_FormModuleHas(pVal.FormUID))
+                            oParentForm = SboApplication.Forms.Item(Module_FormModuleHas(pVal.FormUID))
 
-                            oMatrix = otform.Items.Item("13").Specific
+                            oMatrix = oParentForm.Items.Item("13").Specific
                             ' Existing rows are cleared first, so the new row i always sits at
                             ' matrix row i + 1.
                             oMatrix.Clear()
                             ' The grid is read before this point because objform cannot be used
                             ' once it is closed.
                             objform.Close()
-                            otform.Freeze(True)
+                            oParentForm.Freeze(True)
                             Try
                                 If arrRes.Length > 0 Then
 
@@ -92,7 +92,7 @@ Public Class SYS_TOIGN1
                             End Try
                             ' This runs after the inner Try, so the target form is unfrozen even
                             ' when loading fails.
-                            otform.Freeze(False)
+                            oParentForm.Freeze(False)
                         ElseIf GridSe0.Count = 0 Then
                             SboApplication.SetStatusBarMessage("请选择数据!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
                             Exit Sub
@@ -105,7 +105,7 @@ Public Class SYS_TOIGN1
                         Dim FrDate As String = Trim(objform.Items.Item("FrDate").Specific.string)
                         Dim ToDate As String = Trim(objform.Items.Item("ToDate").Specific.string)
 
-                        otform = SboApplication.Forms.Item(Module_FormModuleHas(pVal.FormUID))
+                        oParentForm = SboApplication.Forms.Item(Module_FormModuleHas(pVal.FormUID))
                         If InType <> "" Then
                             ' InType is matched as a substring. Quotes are doubled, but % and _
                             ' typed by the user still act as LIKE wildcards.
