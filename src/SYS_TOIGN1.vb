@@ -17,16 +17,16 @@ Public Class SYS_TOIGN1
                         '生产退料选择
                         Dim CodeHas As New Hashtable
                         Dim ToCodeHas As New Hashtable
-                        Dim strOut As String = "("
+                        Dim strKeyList As String = "("
                         Grid0 = objform.Items.Item("Grid").Specific
                         Dim GridSe0 As SAPbouiCOM.SelectedRows = Grid0.Rows.SelectedRows
                         If GridSe0.Count > 0 Then
                             For i As Integer = 0 To GridSe0.Count - 1
-                                strOut = strOut & "'" & Grid0.DataTable.GetValue("生产退料申请单号", Grid0.GetDataTableRowIndex(GridSe0.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder))) & "*" & Grid0.DataTable.GetValue("行号", Grid0.GetDataTableRowIndex(GridSe0.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder))) & "',"
+                                strKeyList = strKeyList & "'" & Grid0.DataTable.GetValue("生产退料申请单号", Grid0.GetDataTableRowIndex(GridSe0.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder))) & "*" & Grid0.DataTable.GetValue("行号", Grid0.GetDataTableRowIndex(GridSe0.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder))) & "',"
                             Next
                             ' The closing '' makes the trailing comma valid SQL, for example
                             ' ('120*3','121*1',''). It matches no real key.
-                            strOut = strOut & "'')"
+                            strKeyList = strKeyList & "'')"
                             Dim strLinesSql As String
                             ' The selected lines are read again, so a line that is no longer type
                             ' 'B' or has no open quantity is left out. Rows come back in DocEntry,
@@ -42,7 +42,7 @@ Public Class SYS_TOIGN1
                                 from [@SJ_PROR1] t1   
                                    inner join [@SJ_PROR] t0 on t0.docentry = t1.docentry
                                 where t0.U_DocType='B' and isnull(t1.U_Quantity,0) - isnull(t1.U_NCmpltQty,0) > 0  
-                                and " & "" & " cast(t0.DocEntry as nvarchar(20))+'*'+cast(t1.LineId as nvarchar(20)) in" & strOut & "  order by t0.DocEntry,t1.LineId  "
+                                and " & "" & " cast(t0.DocEntry as nvarchar(20))+'*'+cast(t1.LineId as nvarchar(20)) in" & strKeyList & "  order by t0.DocEntry,t1.LineId  "
                             Dim arrRes As DataRow() = PublicClass.PublicFun.Get_DataRow(strLinesSql, Connection, "")
                             ' The target form is looked up before objform.Close(), because the
                             ' FORM_CLOSE handler removes this form's entry from
