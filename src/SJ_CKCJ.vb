@@ -63,7 +63,7 @@ Public Class SJ_CKCJ
                                 Dim oBatchNumInfo As SAPbobsCOM.BatchNumberDetail
                                 SboApplication.SetStatusBarMessage("开始更新重检日期，请稍等……!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
                                 Dim Mat As SAPbouiCOM.Matrix = formX.Items.Item("Mat1").Specific
-                                Dim AbsEntry As String = ""
+                                Dim sLineIds As String = ""
                                 ' Each ticked row writes its batch at once, before any status is
                                 ' stored. A row counts only when it is ticked and has a proposed
                                 ' date; others are skipped.
@@ -79,14 +79,14 @@ Public Class SJ_CKCJ
                                         ' Collects LineId values, each quoted and followed by a
                                         ' comma. For example, rows with LineId 2 and 5 give
                                         ' '2','5',.
-                                        AbsEntry = AbsEntry & "'" & Trim(Mat.Columns.Item("LineId").Cells.Item(i).Specific.String).Replace("'", "''") & "',"
+                                        sLineIds = sLineIds & "'" & Trim(Mat.Columns.Item("LineId").Cells.Item(i).Specific.String).Replace("'", "''") & "',"
                                     End If
                                 Next
                                 Dim sql As String = ""
                                 Try
                                     ' Empty means no row was ticked with a proposed date. No batch
                                     ' was touched, and the document keeps its status.
-                                    If AbsEntry = "" Then
+                                    If sLineIds = "" Then
                                         SboApplication.SetStatusBarMessage("请选中一行有效数据!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
                                         BubbleEvent = False
                                         Exit Sub
@@ -94,7 +94,7 @@ Public Class SJ_CKCJ
 
                                     ' The closing '' absorbs the trailing comma so the IN list
                                     ' stays valid, for example IN ('2','5','').
-                                    sql = " update [@SJ_CKCJ1] set u_status = 'Y' where docentry = '" & Trim(formX.Items.Item("DocEntry").Specific.String).Replace("'", "''") & "' and LineId in   (" & AbsEntry & "'')"
+                                    sql = " update [@SJ_CKCJ1] set u_status = 'Y' where docentry = '" & Trim(formX.Items.Item("DocEntry").Specific.String).Replace("'", "''") & "' and LineId in   (" & sLineIds & "'')"
                                     PublicFun.RecordSet(sql, Connection, "")
                                     ' The header is marked approved however many lines were
                                     ' chosen. From then on this button and saving through item "1"
