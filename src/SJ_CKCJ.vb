@@ -254,7 +254,7 @@ Public Class SJ_CKCJ_L1
                         ogrid = formX.Items.Item("Grid").Specific
 
                         Dim Rows As SAPbouiCOM.SelectedRows = ogrid.Rows.SelectedRows
-                        Dim sql_CostomeCode As String
+                        Dim sql_Batch As String
                         If Rows.Count > 0 Then
                             For i = 0 To Rows.Count - 1
                                 ' Each key is ItemCode*DistNumber, for example 'A100*B7'. This
@@ -267,7 +267,7 @@ Public Class SJ_CKCJ_L1
                             ItemCodeDetail = ItemCodeDetail & "'')"
                             ' Rows are re-read from OBTN rather than taken from the grid. A batch
                             ' whose expiry moved past today since loading drops out.
-                            sql_CostomeCode = "select	t0.AbsEntry as [AbsEntry], " & vbLf & _
+                            sql_Batch = "select	t0.AbsEntry as [AbsEntry], " & vbLf & _
                                                     "		t0.ItemCode as [物料编码], " & vbLf & _
                                                     "		t0.ItemName as [物料描述], " & vbLf & _
                                                     "		t0.DistNumber as [批次编号], " & vbLf & _
@@ -280,7 +280,7 @@ Public Class SJ_CKCJ_L1
                                                     " where t0.ExpDate <= GETDATE() " & vbLf & _
                                                     " and  cast(t0.ItemCode as nvarchar(20))+'*'+cast(t0.DistNumber as nvarchar(20)) in " & ItemCodeDetail & vbLf & _
                                                     " order by t0.ItemCode,t0.DistNumber  "
-                            MyDr = Get_DataRow(sql_CostomeCode, Connection, "")
+                            MyDr = Get_DataRow(sql_Batch, Connection, "")
                             ' The data form must be looked up before the loader closes, because
                             ' closing removes this mapping.
                             DataForm = SboApplication.Forms.Item(Module_FormModuleHas(pVal.FormUID))
