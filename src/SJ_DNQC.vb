@@ -27,8 +27,8 @@ Public Class SJ_DNQC : Inherits BaseForm
                     End If
                 End If
                 If oMatrix.VisualRowCount > 0 Then
-                    Dim tmp As Integer = oMatrix.VisualRowCount
-                    For i As Integer = 1 To tmp
+                    Dim iRowCount As Integer = oMatrix.VisualRowCount
+                    For i As Integer = 1 To iRowCount
                         ' Matrix rows count from 1 while data source records count from 0, hence i
                         ' - 1. Lines already turned into documents become read-only. Other lines
                         ' get cells 1, 10, 14 and 15 editable.
@@ -1047,8 +1047,8 @@ ELSE IF EXISTS(	SELECT TOP 1 1
                                 End If
                             End If
                             If oMatrix.VisualRowCount > 0 Then
-                                Dim tmp As Integer = oMatrix.VisualRowCount
-                                For i As Integer = 1 To tmp
+                                Dim iRowCount As Integer = oMatrix.VisualRowCount
+                                For i As Integer = 1 To iRowCount
                                     If Trim(oDataSource.GetValue("U_IsCreate", i - 1)) = "Y" Then
                                         oMatrix.CommonSetting.SetRowEditable(i, False)
                                     Else
