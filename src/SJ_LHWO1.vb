@@ -14,7 +14,7 @@ Public Class SJ_LHWO1
             Select Case pVal.EventType
                 Case SAPbouiCOM.BoEventTypes.et_CLICK
                     If pVal.ItemUID = "Select" And pVal.BeforeAction = False Then
-                        Dim tmpoForm As SAPbouiCOM.Form
+                        Dim oParentForm As SAPbouiCOM.Form
                         Dim grid As SAPbouiCOM.Grid
                         Dim oRow As SAPbouiCOM.SelectedRows
                         Dim oDataRows() As DataRow
@@ -28,10 +28,10 @@ Public Class SJ_LHWO1
                         Dim DBDs_Main As SAPbouiCOM.DBDataSource
                         ' Module_FormModuleHas maps this picker's UID to the UID of the scheduling
                         ' form that receives the rows.
-                        tmpoForm = SboApplication.Forms.Item(Module_FormModuleHas(pVal.FormUID))
-                        oMat = tmpoForm.Items.Item("Mat1").Specific
-                        DBDs_New = tmpoForm.DataSources.DBDataSources.Item("@SJ_LHWO1")
-                        DBDs_Main = tmpoForm.DataSources.DBDataSources.Item("@SJ_LHWO")
+                        oParentForm = SboApplication.Forms.Item(Module_FormModuleHas(pVal.FormUID))
+                        oMat = oParentForm.Items.Item("Mat1").Specific
+                        DBDs_New = oParentForm.DataSources.DBDataSources.Item("@SJ_LHWO1")
+                        DBDs_Main = oParentForm.DataSources.DBDataSources.Item("@SJ_LHWO")
                         ' Checked means append to the existing matrix rows; unchecked means
                         ' replace them.
                         IsAdd = oForm.Items.Item("RowAdd").Specific.Checked
@@ -155,8 +155,8 @@ Public Class SJ_LHWO1
                         PlFFDate = Trim(oForm.Items.Item("PlFFDate").Specific.String)
                         PlFTDate = Trim(oForm.Items.Item("PlFTDate").Specific.string)
 
-                        Dim tmpoForm As SAPbouiCOM.Form
-                        tmpoForm = SboApplication.Forms.Item(Module_FormModuleHas(pVal.FormUID))
+                        Dim oParentForm As SAPbouiCOM.Form
+                        oParentForm = SboApplication.Forms.Item(Module_FormModuleHas(pVal.FormUID))
 
                         If PrdDoc <> "" Then
                             WhereSql = WhereSql & " and t1.DocEntry = '" & Replace(PrdDoc, "'", "''") & "'"
