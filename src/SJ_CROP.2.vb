@@ -74,12 +74,12 @@ Partial Public Class SJ_CROP
                                                     Dim MCRItemName As String = ""
                                                     Dim MQtyCode As Double = 0.0
                                                     Dim MemoCode As String = ""
-                                                    Dim LineCIdCode As String = ""
+                                                    Dim sLineId As String = ""
                                                     MCRItemCode = Trim(oMatrix_Temp.Columns.Item("MatCode").Cells.Item(pVal.Row).Specific.string)
                                                     MCRItemName = Trim(oMatrix_Temp.Columns.Item("MatName").Cells.Item(pVal.Row).Specific.string)
                                                     MQtyCode = CDbl(oMatrix_Temp.Columns.Item("Count").Cells.Item(pVal.Row).Specific.string)
                                                     MemoCode = Trim(oForm.Items.Item("DocNum").Specific.string)
-                                                    LineCIdCode = Trim(oMatrix_Temp.Columns.Item("LineId").Cells.Item(pVal.Row).Specific.string)
+                                                    sLineId = Trim(oMatrix_Temp.Columns.Item("LineId").Cells.Item(pVal.Row).Specific.string)
 
                                                     Dim SelectDistNumber As String = ""
                                                     Dim SelectInToDate As String = ""
@@ -102,7 +102,7 @@ Partial Public Class SJ_CROP
                                                         SelectInToDate = RecordSet_Temp_DistNumber(0).Item(1)
                                                     End If
 
-                                                    sSQL = " select DocNum from [@SJ_CRBA] where U_ChkPDoc = '" & MemoCode & "' and U_ChkPLine = '" & LineCIdCode & "' "
+                                                    sSQL = " select DocNum from [@SJ_CRBA] where U_ChkPDoc = '" & MemoCode & "' and U_ChkPLine = '" & sLineId & "' "
                                                     Dim RecordSet_Temp As System.Data.DataRow() = PublicFun.Get_DataRow(sSQL, GlobalObject.Connection, "")
 
                                                     If RecordSet_Temp.Length > 0 Then
@@ -132,7 +132,7 @@ Partial Public Class SJ_CROP
                                                         odbdsHeader.SetValue("U_ItemCode", 0, MCRItemCode)
                                                         odbdsHeader.SetValue("U_ItemName", 0, MCRItemName)
                                                         odbdsHeader.SetValue("U_ChkPDoc", 0, MemoCode)
-                                                        odbdsHeader.SetValue("U_ChkPLine", 0, LineCIdCode)
+                                                        odbdsHeader.SetValue("U_ChkPLine", 0, sLineId)
                                                         odbdsHeader.SetValue("U_Qty", 0, MQtyCode)
 
                                                         NowDate = Get_NowDate(GlobalObject.Connection)
@@ -364,7 +364,7 @@ ELSE IF EXISTS(	SELECT TOP 1 1
                             Dim WareCode As String = oMatrix_Temp.Columns.Item("WareCode").Cells.Item(pVal.Row).Specific.string
 
                             Dim MemoCode As String = oForm.Items.Item("DocNum").Specific.string
-                            Dim LineCIdCode As String = odbds_CRLC.GetValue("LineId", pVal.Row - 1)
+                            Dim sLineId As String = odbds_CRLC.GetValue("LineId", pVal.Row - 1)
                             GlobalObject.IsSelectRow = pVal.Row
                             Dim oForm_Pro As SAPbouiCOM.Form
                             Dim FormCount_Pro As Integer = GlobalObject.FormCount
@@ -379,7 +379,7 @@ ELSE IF EXISTS(	SELECT TOP 1 1
                             oForm.Items.Item("ItemCode").Specific.string = CropCode
                             oForm.Items.Item("Quantity").Specific.string = SeriesCode
                             oForm.Items.Item("DocEntry").Specific.string = MemoCode
-                            oForm.Items.Item("LineId").Specific.string = LineCIdCode
+                            oForm.Items.Item("LineId").Specific.string = sLineId
                             oForm.Items.Item("WhsCode").Specific.string = WareCode
                             oForm.Freeze(True)
                             sSQL = "select t1.InDate 入库日期,t1.SysNumber 内部批次,t1.DistNumber 批次号
@@ -398,7 +398,7 @@ ELSE IF EXISTS(	SELECT TOP 1 1
 								left join (
                                             select ItemCode, SysNumber,Quantity from SJ_BatchSelect 
                                             where DocEntry = '" & MemoCode & "' 
-                                            and LineId = '" & LineCIdCode & "' and Isnull(DocStatus,'N') = 'Y' and DocType = 'SJ_CROP'
+                                            and LineId = '" & sLineId & "' and Isnull(DocStatus,'N') = 'Y' and DocType = 'SJ_CROP'
                                         ) t5 on t1.ItemCode = t5.ItemCode and t1.SysNumber = t5.SysNumber       
                                 left join OWHS t6 on t2.WhsCode = t6.WhsCode                                   
                             where t1.ItemCode = '" & CropCode & "' and t2.Quantity > 0  and t2.WhsCode = '" & WareCode & "'
@@ -462,7 +462,7 @@ ELSE IF EXISTS(	SELECT TOP 1 1
                             Dim WareCode As String = oMatrix_Temp.Columns.Item("TWhsCode").Cells.Item(pVal.Row).Specific.string
 
                             Dim MemoCode As String = oForm.Items.Item("DocNum").Specific.string
-                            Dim LineCIdCode As String = odbdsLines.GetValue("LineId", pVal.Row - 1)
+                            Dim sLineId As String = odbdsLines.GetValue("LineId", pVal.Row - 1)
                             GlobalObject.IsSelectRow = pVal.Row
                             Dim oForm_Pro As SAPbouiCOM.Form
                             Dim FormCount_Pro As Integer = GlobalObject.FormCount
@@ -477,7 +477,7 @@ ELSE IF EXISTS(	SELECT TOP 1 1
                             oForm.Items.Item("ItemCode").Specific.string = CropCode
                             oForm.Items.Item("Quantity").Specific.string = SeriesCode
                             oForm.Items.Item("DocEntry").Specific.string = MemoCode
-                            oForm.Items.Item("LineId").Specific.string = LineCIdCode
+                            oForm.Items.Item("LineId").Specific.string = sLineId
                             oForm.Items.Item("WhsCode").Specific.string = WareCode
                             oForm.Freeze(True)
                             sSQL = "select t1.InDate 入库日期,t1.SysNumber 内部批次,t1.DistNumber 批次号, t1.ItemCode 物料代码,t3.U_ItemXH 物料型号,
@@ -491,7 +491,7 @@ ELSE IF EXISTS(	SELECT TOP 1 1
                                     where DocEntry =  '" & MemoCode & "' 
                                     and LineId = 1 and Isnull(DocStatus,'N') = 'Y' and DocType = 'SJ_CROP' and BaseType='母件出库'
                                     ) t5 on t1.ItemCode = t5.ItemCode and t1.SysNumber = t5.SysNumber 
-                                where t0.DocType='SJ_CROP' and t0.BaseType='母件转储' and t0.DocEntry = '" & MemoCode & "'  and t0.LineId='" & LineCIdCode & "'
+                                where t0.DocType='SJ_CROP' and t0.BaseType='母件转储' and t0.DocEntry = '" & MemoCode & "'  and t0.LineId='" & sLineId & "'
                                 and t0.ItemCode = '" & CropCode & "' and t0.WhsCode = '" & oMatrix_Temp.Columns.Item("WareCode").Cells.Item(pVal.Row).Specific.string & "'
                                 order by t1.InDate, t1.SysNumber "
                             Dim BatchSelectRecordSet_Temp As System.Data.DataRow() = PublicFun.Get_DataRow(sSQL, GlobalObject.Connection, "")
