@@ -73,12 +73,12 @@ Partial Public Class SJ_CROP
                                                     Dim MCRItemCode As String = ""
                                                     Dim MCRItemName As String = ""
                                                     Dim MQtyCode As Double = 0.0
-                                                    Dim MemoCode As String = ""
+                                                    Dim sDocNum As String = ""
                                                     Dim sLineId As String = ""
                                                     MCRItemCode = Trim(oMatrix_Temp.Columns.Item("MatCode").Cells.Item(pVal.Row).Specific.string)
                                                     MCRItemName = Trim(oMatrix_Temp.Columns.Item("MatName").Cells.Item(pVal.Row).Specific.string)
                                                     MQtyCode = CDbl(oMatrix_Temp.Columns.Item("Count").Cells.Item(pVal.Row).Specific.string)
-                                                    MemoCode = Trim(oForm.Items.Item("DocNum").Specific.string)
+                                                    sDocNum = Trim(oForm.Items.Item("DocNum").Specific.string)
                                                     sLineId = Trim(oMatrix_Temp.Columns.Item("LineId").Cells.Item(pVal.Row).Specific.string)
 
                                                     Dim SelectDistNumber As String = ""
@@ -102,7 +102,7 @@ Partial Public Class SJ_CROP
                                                         SelectInToDate = RecordSet_Temp_DistNumber(0).Item(1)
                                                     End If
 
-                                                    sSQL = " select DocNum from [@SJ_CRBA] where U_ChkPDoc = '" & MemoCode & "' and U_ChkPLine = '" & sLineId & "' "
+                                                    sSQL = " select DocNum from [@SJ_CRBA] where U_ChkPDoc = '" & sDocNum & "' and U_ChkPLine = '" & sLineId & "' "
                                                     Dim RecordSet_Temp As System.Data.DataRow() = PublicFun.Get_DataRow(sSQL, GlobalObject.Connection, "")
 
                                                     If RecordSet_Temp.Length > 0 Then
@@ -131,7 +131,7 @@ Partial Public Class SJ_CROP
                                                         odbds_CRITR = oForm.DataSources.DBDataSources.Item("@SJ_CRBA1")
                                                         odbdsHeader.SetValue("U_ItemCode", 0, MCRItemCode)
                                                         odbdsHeader.SetValue("U_ItemName", 0, MCRItemName)
-                                                        odbdsHeader.SetValue("U_ChkPDoc", 0, MemoCode)
+                                                        odbdsHeader.SetValue("U_ChkPDoc", 0, sDocNum)
                                                         odbdsHeader.SetValue("U_ChkPLine", 0, sLineId)
                                                         odbdsHeader.SetValue("U_Qty", 0, MQtyCode)
 
@@ -172,9 +172,9 @@ Partial Public Class SJ_CROP
                         Dim MItemCode As String = Trim(oMatrix_Temp.Columns.Item("MatCode").Cells.Item(pVal.Row).Specific.string)
                         Dim MItemName As String = Trim(oMatrix_Temp.Columns.Item("MatName").Cells.Item(pVal.Row).Specific.string)
                         Dim MQty As Double = CDbl(oMatrix_Temp.Columns.Item("Count").Cells.Item(pVal.Row).Specific.string)
-                        Dim MemoCode As String = Trim(oForm.Items.Item("DocNum").Specific.string)
+                        Dim sDocNum As String = Trim(oForm.Items.Item("DocNum").Specific.string)
                         Dim LineId As String = Trim(oMatrix_Temp.Columns.Item("LineId").Cells.Item(pVal.Row).Specific.string)
-                        sSQL = " select DocNum from [@SJ_CRIR] where  U_ChkPDoc = '" & MemoCode & "' and  U_ChkPLine = '" & LineId & "' "
+                        sSQL = " select DocNum from [@SJ_CRIR] where  U_ChkPDoc = '" & sDocNum & "' and  U_ChkPLine = '" & LineId & "' "
                         Dim RecordSet_Temp As System.Data.DataRow() = PublicFun.Get_DataRow(sSQL, GlobalObject.Connection, "")
 
                         If RecordSet_Temp.Length > 0 Then
@@ -261,7 +261,7 @@ end "
 
                             odbds_CRIR.SetValue("U_ComQty", 0, MQty)
                             odbds_CRIR.SetValue("U_PassRate", 0, 100)
-                            odbds_CRIR.SetValue("U_ChkPDoc", 0, MemoCode)
+                            odbds_CRIR.SetValue("U_ChkPDoc", 0, sDocNum)
                             odbds_CRIR.SetValue("U_ChkPLine", 0, LineId)
 
                             NowDate = Get_NowDate(GlobalObject.Connection)
@@ -363,7 +363,7 @@ ELSE IF EXISTS(	SELECT TOP 1 1
                             Dim SeriesCode As String = oMatrix_Temp.Columns.Item("Quantity").Cells.Item(pVal.Row).Specific.string
                             Dim WareCode As String = oMatrix_Temp.Columns.Item("WareCode").Cells.Item(pVal.Row).Specific.string
 
-                            Dim MemoCode As String = oForm.Items.Item("DocNum").Specific.string
+                            Dim sDocNum As String = oForm.Items.Item("DocNum").Specific.string
                             Dim sLineId As String = odbds_CRLC.GetValue("LineId", pVal.Row - 1)
                             GlobalObject.IsSelectRow = pVal.Row
                             Dim oForm_Pro As SAPbouiCOM.Form
@@ -378,7 +378,7 @@ ELSE IF EXISTS(	SELECT TOP 1 1
                             oGrid_Sampe = oForm.Items.Item("Grid").Specific
                             oForm.Items.Item("ItemCode").Specific.string = CropCode
                             oForm.Items.Item("Quantity").Specific.string = SeriesCode
-                            oForm.Items.Item("DocEntry").Specific.string = MemoCode
+                            oForm.Items.Item("DocEntry").Specific.string = sDocNum
                             oForm.Items.Item("LineId").Specific.string = sLineId
                             oForm.Items.Item("WhsCode").Specific.string = WareCode
                             oForm.Freeze(True)
@@ -397,7 +397,7 @@ ELSE IF EXISTS(	SELECT TOP 1 1
                                         ) t4 on t1.ItemCode = t4.ItemCode and t1.SysNumber = t4.SysNumber  
 								left join (
                                             select ItemCode, SysNumber,Quantity from SJ_BatchSelect 
-                                            where DocEntry = '" & MemoCode & "' 
+                                            where DocEntry = '" & sDocNum & "' 
                                             and LineId = '" & sLineId & "' and Isnull(DocStatus,'N') = 'Y' and DocType = 'SJ_CROP'
                                         ) t5 on t1.ItemCode = t5.ItemCode and t1.SysNumber = t5.SysNumber       
                                 left join OWHS t6 on t2.WhsCode = t6.WhsCode                                   
@@ -461,7 +461,7 @@ ELSE IF EXISTS(	SELECT TOP 1 1
                             Dim SeriesCode As String = oMatrix_Temp.Columns.Item("ActQty").Cells.Item(pVal.Row).Specific.string
                             Dim WareCode As String = oMatrix_Temp.Columns.Item("TWhsCode").Cells.Item(pVal.Row).Specific.string
 
-                            Dim MemoCode As String = oForm.Items.Item("DocNum").Specific.string
+                            Dim sDocNum As String = oForm.Items.Item("DocNum").Specific.string
                             Dim sLineId As String = odbdsLines.GetValue("LineId", pVal.Row - 1)
                             GlobalObject.IsSelectRow = pVal.Row
                             Dim oForm_Pro As SAPbouiCOM.Form
@@ -476,7 +476,7 @@ ELSE IF EXISTS(	SELECT TOP 1 1
                             oGrid_Sampe = oForm.Items.Item("Grid").Specific
                             oForm.Items.Item("ItemCode").Specific.string = CropCode
                             oForm.Items.Item("Quantity").Specific.string = SeriesCode
-                            oForm.Items.Item("DocEntry").Specific.string = MemoCode
+                            oForm.Items.Item("DocEntry").Specific.string = sDocNum
                             oForm.Items.Item("LineId").Specific.string = sLineId
                             oForm.Items.Item("WhsCode").Specific.string = WareCode
                             oForm.Freeze(True)
@@ -488,10 +488,10 @@ ELSE IF EXISTS(	SELECT TOP 1 1
 								left join OWHS t4 on t0.WhsCode=t4.WhsCode
                                 left join (
                                     select ItemCode, SysNumber,Quantity from SJ_BatchSelect 
-                                    where DocEntry =  '" & MemoCode & "' 
+                                    where DocEntry =  '" & sDocNum & "' 
                                     and LineId = 1 and Isnull(DocStatus,'N') = 'Y' and DocType = 'SJ_CROP' and BaseType='母件出库'
                                     ) t5 on t1.ItemCode = t5.ItemCode and t1.SysNumber = t5.SysNumber 
-                                where t0.DocType='SJ_CROP' and t0.BaseType='母件转储' and t0.DocEntry = '" & MemoCode & "'  and t0.LineId='" & sLineId & "'
+                                where t0.DocType='SJ_CROP' and t0.BaseType='母件转储' and t0.DocEntry = '" & sDocNum & "'  and t0.LineId='" & sLineId & "'
                                 and t0.ItemCode = '" & CropCode & "' and t0.WhsCode = '" & oMatrix_Temp.Columns.Item("WareCode").Cells.Item(pVal.Row).Specific.string & "'
                                 order by t1.InDate, t1.SysNumber "
                             Dim BatchSelectRecordSet_Temp As System.Data.DataRow() = PublicFun.Get_DataRow(sSQL, GlobalObject.Connection, "")
