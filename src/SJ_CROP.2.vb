@@ -1031,9 +1031,9 @@ ELSE IF EXISTS(	SELECT TOP 1 1
                             Next
                             Dim lRetCode As Integer
                             If oDocument.Add <> 0 Then
-                                Dim nErr As String = ""
-                                GlobalObject.SboCompany.GetLastError(lRetCode, nErr)
-                                GlobalObject.SboApplication.MessageBox("创建失败!  " & nErr, 1, "Ok", "", "")
+                                Dim sErrMsg As String = ""
+                                GlobalObject.SboCompany.GetLastError(lRetCode, sErrMsg)
+                                GlobalObject.SboApplication.MessageBox("创建失败!  " & sErrMsg, 1, "Ok", "", "")
                                 Exit Sub
                             Else
                                 Dim sCardCode As String = ""
@@ -1155,9 +1155,9 @@ ELSE IF EXISTS(	SELECT TOP 1 1
                         Next
                         Dim lRetCode As Integer
                         If oInventoryGenExit.Add <> 0 Then
-                            Dim nErr As String = ""
-                            GlobalObject.SboCompany.GetLastError(lRetCode, nErr)
-                            GlobalObject.SboApplication.MessageBox("创建失败!  " & nErr, 1, "Ok", "", "")
+                            Dim sErrMsg As String = ""
+                            GlobalObject.SboCompany.GetLastError(lRetCode, sErrMsg)
+                            GlobalObject.SboApplication.MessageBox("创建失败!  " & sErrMsg, 1, "Ok", "", "")
                             Exit Sub
                         Else
                             Dim sCardCode2 As String = ""
@@ -1249,9 +1249,9 @@ ELSE IF EXISTS(	SELECT TOP 1 1
                             Next
                             Dim lRetCode As Integer
                             If oDocument.Add <> 0 Then
-                                Dim nErr As String = ""
-                                GlobalObject.SboCompany.GetLastError(lRetCode, nErr)
-                                GlobalObject.SboApplication.MessageBox("创建失败!  " & nErr, 1, "Ok", "", "")
+                                Dim sErrMsg As String = ""
+                                GlobalObject.SboCompany.GetLastError(lRetCode, sErrMsg)
+                                GlobalObject.SboApplication.MessageBox("创建失败!  " & sErrMsg, 1, "Ok", "", "")
                                 Exit Sub
                             Else
                                 Dim sCardCode As String = ""
@@ -1389,9 +1389,9 @@ ELSE IF EXISTS(	SELECT TOP 1 1
                         Next
                         Dim lRetCode As Integer
                         If oInventoryGenEntry.Add <> 0 Then
-                            Dim nErr As String = ""
-                            GlobalObject.SboCompany.GetLastError(lRetCode, nErr)
-                            GlobalObject.SboApplication.MessageBox("创建失败!  " & nErr, 1, "Ok", "", "")
+                            Dim sErrMsg As String = ""
+                            GlobalObject.SboCompany.GetLastError(lRetCode, sErrMsg)
+                            GlobalObject.SboApplication.MessageBox("创建失败!  " & sErrMsg, 1, "Ok", "", "")
                             Exit Sub
                         Else
                             Dim sCardCode2 As String = ""
@@ -1468,9 +1468,9 @@ ELSE IF EXISTS(	SELECT TOP 1 1
                             Dim lRetCode As Integer
 
                             If oDocument.Add <> 0 Then
-                                Dim nErr As String = ""
-                                GlobalObject.SboCompany.GetLastError(lRetCode, nErr)
-                                GlobalObject.SboApplication.MessageBox("创建失败!  " & nErr, 1, "Ok", "", "")
+                                Dim sErrMsg As String = ""
+                                GlobalObject.SboCompany.GetLastError(lRetCode, sErrMsg)
+                                GlobalObject.SboApplication.MessageBox("创建失败!  " & sErrMsg, 1, "Ok", "", "")
                                 Exit Sub
                             Else
                                 Dim sCardCode As String = ""
