@@ -71,7 +71,7 @@ Public Class SJ_DNQC1
                         Dim oRecords() As DataRow
                         Dim SqlStr As String, i As Integer
                         Dim oDBDataSource As SAPbouiCOM.DBDataSource
-                        Dim oDBDataSource_方 As SAPbouiCOM.DBDataSource, LineStr As String
+                        Dim oDBDataSource_Head As SAPbouiCOM.DBDataSource, LineStr As String
                         Dim uForm As SAPbouiCOM.Form
                         Dim oMatrix As SAPbouiCOM.Matrix
                         Dim oColumn As SAPbouiCOM.Column
@@ -155,7 +155,7 @@ Public Class SJ_DNQC1
                             Dim SqlCardCodeStr As String = ""
 
                             oDBDataSource = uForm.DataSources.DBDataSources.Item("@SJ_DNQC1")
-                            oDBDataSource_方 = uForm.DataSources.DBDataSources.Item("@SJ_DNQC")
+                            oDBDataSource_Head = uForm.DataSources.DBDataSources.Item("@SJ_DNQC")
                             oDBDataSource.Clear() ' 清空数据源
 
                             Try
@@ -169,7 +169,7 @@ Public Class SJ_DNQC1
                                         SqlCardCodeStr = "SELECT GroupCode FROM OCRD  WHERE CardCode = '" & Replace(Trim(oForm.DataSources.UserDataSources.Item("CardCode").Value), "'", "''") & "' "
                                         RecordSet = PublicClass.PublicFun.Get_DataRow(SqlCardCodeStr, Connection, "")
                                         If RecordSet.Length > 0 Then
-                                            oDBDataSource_方.SetValue("U_CadsGroup", 0, Trim(RecordSet(0)(0)))
+                                            oDBDataSource_Head.SetValue("U_CadsGroup", 0, Trim(RecordSet(0)(0)))
                                         End If
                                     End If
 
