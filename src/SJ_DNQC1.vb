@@ -72,7 +72,7 @@ Public Class SJ_DNQC1
                         Dim SqlStr As String, i As Integer
                         Dim oDBDataSource As SAPbouiCOM.DBDataSource
                         Dim oDBDataSource_Head As SAPbouiCOM.DBDataSource, LineStr As String
-                        Dim uForm As SAPbouiCOM.Form
+                        Dim oParentForm As SAPbouiCOM.Form
                         Dim oMatrix As SAPbouiCOM.Matrix
                         Dim oColumn As SAPbouiCOM.Column
                         Dim CodeStr As String = "("
@@ -143,9 +143,9 @@ Public Class SJ_DNQC1
                             ' The target is the form registered against this form's UID in
                             ' Module_FormModuleHas. If no entry exists, this throws and the outer
                             ' handler reports it.
-                            uForm = SboApplication.Forms.Item(Module_FormModuleHas(pVal.FormUID))
-                            uForm.Freeze(True)
-                            oMatrix = uForm.Items.Item("Mat1").Specific
+                            oParentForm = SboApplication.Forms.Item(Module_FormModuleHas(pVal.FormUID))
+                            oParentForm.Freeze(True)
+                            oMatrix = oParentForm.Items.Item("Mat1").Specific
                             ' The matrix and the line data source are both cleared, so a selection
                             ' replaces any lines already on the target form instead of adding to
                             ' them.
@@ -154,8 +154,8 @@ Public Class SJ_DNQC1
                             Dim oCardCodeRecord() As DataRow
                             Dim SqlCardCodeStr As String = ""
 
-                            oDBDataSource = uForm.DataSources.DBDataSources.Item("@SJ_DNQC1")
-                            oDBDataSource_Head = uForm.DataSources.DBDataSources.Item("@SJ_DNQC")
+                            oDBDataSource = oParentForm.DataSources.DBDataSources.Item("@SJ_DNQC1")
+                            oDBDataSource_Head = oParentForm.DataSources.DBDataSources.Item("@SJ_DNQC")
                             oDBDataSource.Clear() ' 清空数据源
 
                             Try
@@ -207,11 +207,11 @@ Public Class SJ_DNQC1
 
                                 End If
                             Catch ex As Exception
-                                uForm.Freeze(False)
+                                oParentForm.Freeze(False)
                                 SboApplication.MessageBox(ex.Message)
                             End Try
 
-                            uForm.Freeze(False)
+                            oParentForm.Freeze(False)
 
                             ' The pick form closes once the copy has been attempted.
                             oForm.Close()
