@@ -27,14 +27,14 @@ Public Class SJ_LREPL
                             strXH = Left(strXH, Len(strXH) - 1) & ")"
                             strDoc = Left(strDoc, Len(strDoc) - 1) & ")"
 
-                            Dim oConnection As SAPbouiCOM.Form
+                            Dim oParentForm As SAPbouiCOM.Form
                             ' Module_FormModuleHas maps this form's UID to the UID of the calling
                             ' document form. The et_FORM_CLOSE branch removes that entry.
-                            oConnection = GlobalObject.SboApplication.Forms.Item(GlobalObject.Module_FormModuleHas(pVal.FormUID))
-                            oConnection.Freeze(True)
+                            oParentForm = GlobalObject.SboApplication.Forms.Item(GlobalObject.Module_FormModuleHas(pVal.FormUID))
+                            oParentForm.Freeze(True)
 
                             Dim oMatrix As SAPbouiCOM.Matrix
-                            oMatrix = oConnection.Items.Item("Mat1").Specific
+                            oMatrix = oParentForm.Items.Item("Mat1").Specific
                             ' The matrix and its data source are cleared first, so picking again
                             ' replaces the document's lines instead of appending to them.
                             oMatrix.Clear()
@@ -64,7 +64,7 @@ Public Class SJ_LREPL
                             oRow = PublicClass.PublicFun.Get_DataRow(strSQL, GlobalObject.Connection, "")
 
                             Dim oDBSource As SAPbouiCOM.DBDataSource
-                            oDBSource = oConnection.DataSources.DBDataSources.Item("@SJ_REPL1")
+                            oDBSource = oParentForm.DataSources.DBDataSources.Item("@SJ_REPL1")
                             oDBSource.Clear()
 
                             Dim DocTotal As Double = 0
@@ -112,13 +112,13 @@ Public Class SJ_LREPL
                                     DocTotal = DocTotal + oRow(i).Item("LineTotal")
                                     DocTotalAT = DocTotalAT + oRow(i).Item("DocTotalAT")
                                 Next
-                                oConnection.Items.Item("DocTotal").Specific.string = DocTotal
-                                oConnection.Items.Item("TotalAT").Specific.string = DocTotalAT
+                                oParentForm.Items.Item("DocTotal").Specific.string = DocTotal
+                                oParentForm.Items.Item("TotalAT").Specific.string = DocTotalAT
                             End If
                             ' The matrix only shows the new records after it reloads from the data
                             ' source.
                             oMatrix.LoadFromDataSource()
-                            oConnection.Freeze(False)
+                            oParentForm.Freeze(False)
                             ' Closing raises et_FORM_CLOSE, which drops this form's entries from
                             ' the link maps.
                             oForm.Close()
