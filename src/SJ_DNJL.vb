@@ -184,11 +184,11 @@ Public Class SJ_DNJL
                         GlobalObject.Form_ModuleHas.Add(pVal.FormUID, oform.UniqueID)
                         GlobalObject.Module_FormModuleHas.Add(oform.UniqueID, pVal.FormUID)
                     ElseIf pVal.ItemUID = "LChkPDoc" And pVal.BeforeAction = False Then
-                        Dim strRecordSet As String
+                        Dim strSql As String
                         ' SqlText doubles single quotes, so the entered document number stays
                         ' inside the string literal.
-                        strRecordSet = " select TOP 1 DocEntry from [@SJ_PURC] where DocEntry = '" & SqlText(oform.Items.Item("ChkPDoc").Specific.string) & "'"
-                        GlobalObject.RecordSet = PublicClass.PublicFun.RecordSet(strRecordSet, GlobalObject.Connection, "")
+                        strSql = " select TOP 1 DocEntry from [@SJ_PURC] where DocEntry = '" & SqlText(oform.Items.Item("ChkPDoc").Specific.string) & "'"
+                        GlobalObject.RecordSet = PublicClass.PublicFun.RecordSet(strSql, GlobalObject.Connection, "")
 
                         ' The linked inspection document is opened only when the query finds it.
                         ' Otherwise the click does nothing.
