@@ -733,13 +733,13 @@ Public Class SJ_PRAT
     Public Sub FormDataEvent(ByRef BusinessObjectInfo As SAPbouiCOM.BusinessObjectInfo, ByRef BubbleEvent As Boolean)
 
         Dim oForm As SAPbouiCOM.Form
-        Dim oDBDatasource As SAPbouiCOM.DBDataSource
+        Dim oDBDataSource As SAPbouiCOM.DBDataSource
         Dim oMatrix As SAPbouiCOM.Matrix
 
         If BusinessObjectInfo.BeforeAction = False Then
 
             oForm = GlobalObject.SboApplication.Forms.Item(BusinessObjectInfo.FormUID)
-            oDBDatasource = oForm.DataSources.DBDataSources.Item("@SJ_MMSPRAT")
+            oDBDataSource = oForm.DataSources.DBDataSources.Item("@SJ_MMSPRAT")
             Try
                 oForm.Freeze(True)
                 oForm.Items.Item("WL_XL").Click(SAPbouiCOM.BoCellClickType.ct_Regular)

@@ -357,9 +357,9 @@ Public Class SJ_QCPS
                             End If
                         End If
                         Dim oDBDataSource As SAPbouiCOM.DBDataSource
-                        Dim oDBdataSource1 As SAPbouiCOM.DBDataSource
+                        Dim oDBDataSource1 As SAPbouiCOM.DBDataSource
                         oDBDataSource = oForm.DataSources.DBDataSources.Item("@SJ_QCPS")
-                        oDBdataSource1 = oForm.DataSources.DBDataSources.Item("@SJ_QCPS1")
+                        oDBDataSource1 = oForm.DataSources.DBDataSources.Item("@SJ_QCPS1")
                         SetCompany(True, SboApplication, SBOCompany)
                         Dim StockTransfer As SAPbobsCOM.StockTransfer = SBOCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oStockTransfer)
                         Dim oInvoice As SAPbobsCOM.Documents = SBOCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oPurchaseReturns)
@@ -392,50 +392,50 @@ Public Class SJ_QCPS
                             ' The loop runs over data-source rows from offset 0. Rows with a blank
                             ' item code are skipped. The U_IsCreate and U_IsReturn flags keep
                             ' already-posted lines out of each document.
-                            For i As Integer = 0 To oDBdataSource1.Size - 1
-                                If Trim(oDBdataSource1.GetValue("U_ItemCode", i)) <> "" Then
+                            For i As Integer = 0 To oDBDataSource1.Size - 1
+                                If Trim(oDBDataSource1.GetValue("U_ItemCode", i)) <> "" Then
                                     If IsTgd Then
-                                        If Trim(oDBdataSource1.GetValue("U_IsCreate", i)) <> "Y" Then
+                                        If Trim(oDBDataSource1.GetValue("U_IsCreate", i)) <> "Y" Then
                                             ' One review line can yield two transfer lines, both
                                             ' from U_MWhsCode. TgdQty goes to U_GWhsCode. When
                                             ' OResult is 'A', OutQty goes to U_SWhsCode. Example:
                                             ' LQty 10, TgdQty 6, OutQty 4 with 'A' gives a 6-unit
                                             ' line and a 4-unit line.
-                                            If CDbl(oDBdataSource1.GetValue("U_TgdQty", i)) > 0 OrElse (Trim(oDBdataSource1.GetValue("U_OResult", i)) = "A" AndAlso CDbl(oDBdataSource1.GetValue("U_OutQty", i)) > 0) Then
+                                            If CDbl(oDBDataSource1.GetValue("U_TgdQty", i)) > 0 OrElse (Trim(oDBDataSource1.GetValue("U_OResult", i)) = "A" AndAlso CDbl(oDBDataSource1.GetValue("U_OutQty", i)) > 0) Then
                                                 SboApplication.SetStatusBarMessage("正在转储第 " & i + 1 & " 行", SAPbouiCOM.BoMessageTime.bmt_Short, False)
-                                                If CDbl(oDBdataSource1.GetValue("U_TgdQty", i)) > 0 Then
-                                                    StockTransfer.Lines.ItemCode = Trim(oDBdataSource1.GetValue("U_ItemCode", i))
-                                                    StockTransfer.Lines.Quantity = CDbl(oDBdataSource1.GetValue("U_TgdQty", i))
-                                                    StockTransfer.Lines.FromWarehouseCode = Trim(oDBdataSource1.GetValue("U_MWhsCode", i))
-                                                    StockTransfer.Lines.WarehouseCode = Trim(oDBdataSource1.GetValue("U_GWhsCode", i))
+                                                If CDbl(oDBDataSource1.GetValue("U_TgdQty", i)) > 0 Then
+                                                    StockTransfer.Lines.ItemCode = Trim(oDBDataSource1.GetValue("U_ItemCode", i))
+                                                    StockTransfer.Lines.Quantity = CDbl(oDBDataSource1.GetValue("U_TgdQty", i))
+                                                    StockTransfer.Lines.FromWarehouseCode = Trim(oDBDataSource1.GetValue("U_MWhsCode", i))
+                                                    StockTransfer.Lines.WarehouseCode = Trim(oDBDataSource1.GetValue("U_GWhsCode", i))
                                                     ' Batch-managed items carry one batch, U_BatchNo,
                                                     ' for the whole quantity of the line.
-                                                    If Item_IsManBtchNum(Trim(IIf(IsDBNull(oDBdataSource1.GetValue("U_ItemCode", i)), 0, oDBdataSource1.GetValue("U_ItemCode", i)))) Then
+                                                    If Item_IsManBtchNum(Trim(IIf(IsDBNull(oDBDataSource1.GetValue("U_ItemCode", i)), 0, oDBDataSource1.GetValue("U_ItemCode", i)))) Then
                                                         StockTransfer.Lines.BatchNumbers.SetCurrentLine(0)
-                                                        StockTransfer.Lines.BatchNumbers.BatchNumber = Trim(oDBdataSource1.GetValue("U_BatchNo", i))
-                                                        StockTransfer.Lines.BatchNumbers.Quantity = CDbl(IIf(IsDBNull(oDBdataSource1.GetValue("U_TgdQty", i)), 0, oDBdataSource1.GetValue("U_TgdQty", i)))
+                                                        StockTransfer.Lines.BatchNumbers.BatchNumber = Trim(oDBDataSource1.GetValue("U_BatchNo", i))
+                                                        StockTransfer.Lines.BatchNumbers.Quantity = CDbl(IIf(IsDBNull(oDBDataSource1.GetValue("U_TgdQty", i)), 0, oDBDataSource1.GetValue("U_TgdQty", i)))
                                                         StockTransfer.Lines.BatchNumbers.Add()
                                                         ' A bin is allocated only on the receiving side, and
                                                         ' only when U_GWhsCode uses bins. The bin comes from
                                                         ' U_TLocation. SerialAndBatchNumbersBaseLine 0 ties
                                                         ' the allocation to the single batch row set above.
-                                                        If If_WarehouseBinActivat(Trim(oDBdataSource1.GetValue("U_GWhsCode", i))) Then
+                                                        If If_WarehouseBinActivat(Trim(oDBDataSource1.GetValue("U_GWhsCode", i))) Then
                                                             StockTransfer.Lines.BinAllocations.SetCurrentLine(0)
                                                             StockTransfer.Lines.BinAllocations.BinActionType = SAPbobsCOM.BinActionTypeEnum.batToWarehouse
                                                             StockTransfer.Lines.BinAllocations.AllowNegativeQuantity = SAPbobsCOM.BoYesNoEnum.tNO
                                                             StockTransfer.Lines.BinAllocations.SerialAndBatchNumbersBaseLine = 0
-                                                            StockTransfer.Lines.BinAllocations.BinAbsEntry = Get_BinAbsEntryByLocation(Trim(oDBdataSource1.GetValue("U_TLocation", i)))
-                                                            StockTransfer.Lines.BinAllocations.Quantity = CDbl(IIf(IsDBNull(oDBdataSource1.GetValue("U_TgdQty", i)), 0, oDBdataSource1.GetValue("U_TgdQty", i)))
+                                                            StockTransfer.Lines.BinAllocations.BinAbsEntry = Get_BinAbsEntryByLocation(Trim(oDBDataSource1.GetValue("U_TLocation", i)))
+                                                            StockTransfer.Lines.BinAllocations.Quantity = CDbl(IIf(IsDBNull(oDBDataSource1.GetValue("U_TgdQty", i)), 0, oDBDataSource1.GetValue("U_TgdQty", i)))
                                                             StockTransfer.Lines.BinAllocations.Add()
                                                         End If
                                                     Else
-                                                        If If_WarehouseBinActivat(Trim(oDBdataSource1.GetValue("U_GWhsCode", i))) Then
+                                                        If If_WarehouseBinActivat(Trim(oDBDataSource1.GetValue("U_GWhsCode", i))) Then
                                                             StockTransfer.Lines.BinAllocations.SetCurrentLine(0)
                                                             StockTransfer.Lines.BinAllocations.BinActionType = SAPbobsCOM.BinActionTypeEnum.batToWarehouse
                                                             StockTransfer.Lines.BinAllocations.AllowNegativeQuantity = SAPbobsCOM.BoYesNoEnum.tNO
                                                             StockTransfer.Lines.BinAllocations.SerialAndBatchNumbersBaseLine = 0
-                                                            StockTransfer.Lines.BinAllocations.BinAbsEntry = Get_BinAbsEntryByLocation(Trim(oDBdataSource1.GetValue("U_TLocation", i)))
-                                                            StockTransfer.Lines.BinAllocations.Quantity = CDbl(IIf(IsDBNull(oDBdataSource1.GetValue("U_TgdQty", i)), 0, oDBdataSource1.GetValue("U_TgdQty", i)))
+                                                            StockTransfer.Lines.BinAllocations.BinAbsEntry = Get_BinAbsEntryByLocation(Trim(oDBDataSource1.GetValue("U_TLocation", i)))
+                                                            StockTransfer.Lines.BinAllocations.Quantity = CDbl(IIf(IsDBNull(oDBDataSource1.GetValue("U_TgdQty", i)), 0, oDBDataSource1.GetValue("U_TgdQty", i)))
                                                             StockTransfer.Lines.BinAllocations.Add()
                                                         End If
                                                     End If
@@ -444,52 +444,52 @@ Public Class SJ_QCPS
                                                     StockTransfer.Lines.Add()
                                                 End If
                                                 '目的在于 发生不合格，需要转储创建转储单，不需要退货的行依然能转储创建转储单，相反也可以
-                                                If Trim(oDBdataSource1.GetValue("U_OResult", i)) = "A" AndAlso CDbl(oDBdataSource1.GetValue("U_OutQty", i)) > 0 Then
-                                                    StockTransfer.Lines.ItemCode = Trim(oDBdataSource1.GetValue("U_ItemCode", i))
-                                                    StockTransfer.Lines.Quantity = CDbl(oDBdataSource1.GetValue("U_OutQty", i))
-                                                    StockTransfer.Lines.FromWarehouseCode = Trim(oDBdataSource1.GetValue("U_MWhsCode", i))
-                                                    StockTransfer.Lines.WarehouseCode = Trim(oDBdataSource1.GetValue("U_SWhsCode", i))
-                                                    If Item_IsManBtchNum(Trim(IIf(IsDBNull(oDBdataSource1.GetValue("U_ItemCode", i)), 0, oDBdataSource1.GetValue("U_ItemCode", i)))) Then
-                                                        StockTransfer.Lines.BatchNumbers.BatchNumber = Trim(oDBdataSource1.GetValue("U_BatchNo", i))
-                                                        StockTransfer.Lines.BatchNumbers.Quantity = CDbl(oDBdataSource1.GetValue("U_OutQty", i))
+                                                If Trim(oDBDataSource1.GetValue("U_OResult", i)) = "A" AndAlso CDbl(oDBDataSource1.GetValue("U_OutQty", i)) > 0 Then
+                                                    StockTransfer.Lines.ItemCode = Trim(oDBDataSource1.GetValue("U_ItemCode", i))
+                                                    StockTransfer.Lines.Quantity = CDbl(oDBDataSource1.GetValue("U_OutQty", i))
+                                                    StockTransfer.Lines.FromWarehouseCode = Trim(oDBDataSource1.GetValue("U_MWhsCode", i))
+                                                    StockTransfer.Lines.WarehouseCode = Trim(oDBDataSource1.GetValue("U_SWhsCode", i))
+                                                    If Item_IsManBtchNum(Trim(IIf(IsDBNull(oDBDataSource1.GetValue("U_ItemCode", i)), 0, oDBDataSource1.GetValue("U_ItemCode", i)))) Then
+                                                        StockTransfer.Lines.BatchNumbers.BatchNumber = Trim(oDBDataSource1.GetValue("U_BatchNo", i))
+                                                        StockTransfer.Lines.BatchNumbers.Quantity = CDbl(oDBDataSource1.GetValue("U_OutQty", i))
                                                     End If
                                                     StockTransfer.Lines.Add()
                                                 End If
                                                 ' LineId is collected once per review line, even
                                                 ' when that line added two transfer lines.
-                                                sTgdLineId = sTgdLineId & Trim(oDBdataSource1.GetValue("LineId", i)) & ","
+                                                sTgdLineId = sTgdLineId & Trim(oDBDataSource1.GetValue("LineId", i)) & ","
                                             End If
 
                                         End If
                                     End If
                                     If IsTH Then
-                                        If Trim(oDBdataSource1.GetValue("U_IsReturn", i)) <> "Y" Then
-                                            If Trim(oDBdataSource1.GetValue("U_OResult", i)) = "B" AndAlso CDbl(oDBdataSource1.GetValue("U_OutQty", i)) > 0 Then
+                                        If Trim(oDBDataSource1.GetValue("U_IsReturn", i)) <> "Y" Then
+                                            If Trim(oDBDataSource1.GetValue("U_OResult", i)) = "B" AndAlso CDbl(oDBDataSource1.GetValue("U_OutQty", i)) > 0 Then
                                                 SboApplication.SetStatusBarMessage("正在退货第 " & i + 1 & " 行", SAPbouiCOM.BoMessageTime.bmt_Short, False)
-                                                oInvoice.Lines.ItemCode = Trim(oDBdataSource1.GetValue("U_ItemCode", i))
-                                                oInvoice.Lines.Quantity = CDbl(oDBdataSource1.GetValue("U_OutQty", i))
+                                                oInvoice.Lines.ItemCode = Trim(oDBDataSource1.GetValue("U_ItemCode", i))
+                                                oInvoice.Lines.Quantity = CDbl(oDBDataSource1.GetValue("U_OutQty", i))
                                                 ' Unless MMS_INIT.NoSourceForPR is set, each return
                                                 ' line is based on the goods receipt PO line given
                                                 ' by U_PurDoc and U_PurLine.
                                                 If Not MMS_INIT.NoSourceForPR Then
-                                                    oInvoice.Lines.BaseEntry = Trim(oDBdataSource1.GetValue("U_PurDoc", i))
-                                                    oInvoice.Lines.BaseLine = Trim(oDBdataSource1.GetValue("U_PurLine", i))
+                                                    oInvoice.Lines.BaseEntry = Trim(oDBDataSource1.GetValue("U_PurDoc", i))
+                                                    oInvoice.Lines.BaseLine = Trim(oDBDataSource1.GetValue("U_PurLine", i))
                                                     oInvoice.Lines.BaseType = SAPbobsCOM.BoObjectTypes.oPurchaseDeliveryNotes
                                                 End If
                                                 ' Returns leave from U_MWhsCode, the same warehouse
                                                 ' the transfers take stock from.
-                                                oInvoice.Lines.WarehouseCode = Trim(oDBdataSource1.GetValue("U_MWhsCode", i))
-                                                If Item_IsManBtchNum(Trim(IIf(IsDBNull(oDBdataSource1.GetValue("U_ItemCode", i)), 0, oDBdataSource1.GetValue("U_ItemCode", i)))) Then
-                                                    oInvoice.Lines.BatchNumbers.BatchNumber = Trim(oDBdataSource1.GetValue("U_BatchNo", i))
-                                                    oInvoice.Lines.BatchNumbers.Quantity = CDbl(oDBdataSource1.GetValue("U_OutQty", i))
+                                                oInvoice.Lines.WarehouseCode = Trim(oDBDataSource1.GetValue("U_MWhsCode", i))
+                                                If Item_IsManBtchNum(Trim(IIf(IsDBNull(oDBDataSource1.GetValue("U_ItemCode", i)), 0, oDBDataSource1.GetValue("U_ItemCode", i)))) Then
+                                                    oInvoice.Lines.BatchNumbers.BatchNumber = Trim(oDBDataSource1.GetValue("U_BatchNo", i))
+                                                    oInvoice.Lines.BatchNumbers.Quantity = CDbl(oDBDataSource1.GetValue("U_OutQty", i))
                                                 End If
                                                 ' These user fields point the return line back to
                                                 ' this review document and line.
                                                 oInvoice.Lines.UserFields.Fields.Item("U_BaseType").Value = "SJ_QCPS"
                                                 oInvoice.Lines.UserFields.Fields.Item("U_BaseEntry").Value = Trim(oDBDataSource.GetValue("DocEntry", 0))
                                                 oInvoice.Lines.UserFields.Fields.Item("U_BaseNum").Value = Trim(oDBDataSource.GetValue("DocNum", 0))
-                                                oInvoice.Lines.UserFields.Fields.Item("U_BaseLine").Value = Trim(oDBdataSource1.GetValue("LineId", i))
-                                                RTLineId = RTLineId & Trim(oDBdataSource1.GetValue("LineId", i)) & ","
+                                                oInvoice.Lines.UserFields.Fields.Item("U_BaseLine").Value = Trim(oDBDataSource1.GetValue("LineId", i))
+                                                RTLineId = RTLineId & Trim(oDBDataSource1.GetValue("LineId", i)) & ","
                                                 oInvoice.Lines.Add()
                                             End If
                                         End If
