@@ -28,7 +28,7 @@ Public Class SJ_OIGE : Inherits BaseForm
                         Exit Sub
                     End If
                     Dim KeyItemCode As String
-                    Dim KeyStrNo As String
+                    Dim KeyQty As String
                     Dim HWHsCode As String
                     Dim UDbDataS As SAPbouiCOM.DBDataSource
                     Dim Grid As SAPbouiCOM.Grid
@@ -39,7 +39,7 @@ Public Class SJ_OIGE : Inherits BaseForm
 
                     oMat = oForm.Items.Item("Mat1").Specific
                     KeyItemCode = oMat.Columns.Item("ItemCode").Cells.Item(pVal.Row).Specific.string
-                    KeyStrNo = oMat.Columns.Item("Qty").Cells.Item(pVal.Row).Specific.string
+                    KeyQty = oMat.Columns.Item("Qty").Cells.Item(pVal.Row).Specific.string
                     HWHsCode = oMat.Columns.Item("WhsCode").Cells.Item(pVal.Row).Specific.string
                     DocNo = oForm.Items.Item("DocEntry").Specific.string
                     FormlineID = oMat.Columns.Item("LineId").Cells.Item(pVal.Row).Specific.string
@@ -49,7 +49,7 @@ Public Class SJ_OIGE : Inherits BaseForm
                     Module_FormModuleHas.Add(oForm.UniqueID, pVal.FormUID)
                     Grid = oForm.Items.Item("Grid").Specific
                     oForm.Items.Item("ItemCode").Specific.string = KeyItemCode
-                    oForm.Items.Item("Quantity").Specific.string = KeyStrNo
+                    oForm.Items.Item("Quantity").Specific.string = KeyQty
                     oForm.Items.Item("DocEntry").Specific.string = DocNo
                     oForm.Items.Item("LineId").Specific.string = FormlineID
                     oForm.Items.Item("WhsCode").Specific.string = HWHsCode
