@@ -29,9 +29,9 @@ Public Class SJ_OIGEL
                             strCGList = Left(strCGList, Len(strCGList) - 1) & ")"
                             ' The calling form is looked up through this form's UID. The picker
                             ' must have been registered there before it opened.
-                            Dim GLForm As SAPbouiCOM.Form = SboApplication.Forms.Item(Module_FormModuleHas(pVal.FormUID))
-                            GLForm.Freeze(True)
-                            Dim oMat As SAPbouiCOM.Matrix = GLForm.Items.Item("Mat1").Specific
+                            Dim oParentForm As SAPbouiCOM.Form = SboApplication.Forms.Item(Module_FormModuleHas(pVal.FormUID))
+                            oParentForm.Freeze(True)
+                            Dim oMat As SAPbouiCOM.Matrix = oParentForm.Items.Item("Mat1").Specific
                             oMat.Clear()
                             Dim sSql As String
 
@@ -59,7 +59,7 @@ Public Class SJ_OIGEL
 										WHERE  t1.Quantity > isnull(t1.U_DelReqQty,0)   and cast(T8.DHDocEntry as nvarchar(20))+'*'+ cast(T8.DHLineId as nvarchar(20)) IN" & strDocList & ""
 
                             Dim drBB() As DataRow = PublicClass.PublicFun.Get_DataRow(sSql, GlobalObject.Connection, "")
-                            Dim dbOINV As SAPbouiCOM.DBDataSource = GLForm.DataSources.DBDataSources.Item("@SJ_REPL1")
+                            Dim dbOINV As SAPbouiCOM.DBDataSource = oParentForm.DataSources.DBDataSources.Item("@SJ_REPL1")
                             ' Clearing both the matrix and the data source replaces the calling
                             ' form's lines instead of appending to them. Record i is inserted at
                             ' index i.
@@ -114,13 +114,13 @@ Public Class SJ_OIGEL
                                 ' Totals are written only when the query returned rows. With no
                                 ' rows, the calling form keeps its earlier DocTotal and TotalAT
                                 ' while its lines are cleared.
-                                GLForm.Items.Item("DocTotal").Specific.string = itotalLine
-                                GLForm.Items.Item("TotalAT").Specific.string = itotalATLine
+                                oParentForm.Items.Item("DocTotal").Specific.string = itotalLine
+                                oParentForm.Items.Item("TotalAT").Specific.string = itotalATLine
                             End If
 
                             oMat.LoadFromDataSource()
 
-                            GLForm.Freeze(False)
+                            oParentForm.Freeze(False)
                             ' Closing here raises this form's FORM_CLOSE event, which unregisters
                             ' it.
                             oForm.Close()
