@@ -58,7 +58,7 @@ Public Class SJ_OIGEL
                                         where tt1.U_Qty>0) T8 on T8.采购单号=t1.DocEntry and t1.LineNum=T8.采购行号
 										WHERE  t1.Quantity > isnull(t1.U_DelReqQty,0)   and cast(T8.DHDocEntry as nvarchar(20))+'*'+ cast(T8.DHLineId as nvarchar(20)) IN" & strDocList & ""
 
-                            Dim drBB() As DataRow = PublicClass.PublicFun.Get_DataRow(sSql, GlobalObject.Connection, "")
+                            Dim drLines() As DataRow = PublicClass.PublicFun.Get_DataRow(sSql, GlobalObject.Connection, "")
                             Dim dbOINV As SAPbouiCOM.DBDataSource = oParentForm.DataSources.DBDataSources.Item("@SJ_REPL1")
                             ' Clearing both the matrix and the data source replaces the calling
                             ' form's lines instead of appending to them. Record i is inserted at
@@ -69,46 +69,46 @@ Public Class SJ_OIGEL
                             itotalLine = 0
                             itotalATLine = 0
 
-                            If drBB.Length > 0 Then
+                            If drLines.Length > 0 Then
 
-                                For i = 0 To drBB.Length - 1
+                                For i = 0 To drLines.Length - 1
                                     dbOINV.InsertRecord(i)
-                                    dbOINV.SetValue("U_ItemCode", i, Trim(drBB(i)("ItemCode")))
-                                    dbOINV.SetValue("U_ItemName", i, Trim(drBB(i)("Dscription")))
-                                    dbOINV.SetValue("U_Qty", i, Trim(drBB(i)("剩余数量")))
-                                    dbOINV.SetValue("U_Price", i, Trim(drBB(i)("Price")))
-                                    dbOINV.SetValue("U_LineTotal", i, Trim(drBB(i)("LineTotal")))
-                                    dbOINV.SetValue("U_PriceAfVAT", i, Trim(drBB(i)("PriceAfVAT")))
-                                    dbOINV.SetValue("U_DocTotalAT", i, Trim(drBB(i)("DocTotalAT")))
-                                    dbOINV.SetValue("U_VatGroup", i, Trim(drBB(i)("VatGroup")))
-                                    dbOINV.SetValue("U_Rate", i, Trim(drBB(i)("Rate")))
-                                    dbOINV.SetValue("U_DocDate", i, Trim(drBB(i)("ShipDate")))
-                                    dbOINV.SetValue("U_CPX", i, Trim(drBB(i)("U_CPX")))
-                                    dbOINV.SetValue("U_ItemGG", i, Trim(drBB(i)("U_ItemGG")))
-                                    dbOINV.SetValue("U_ItemXH", i, Trim(drBB(i)("U_ItemXH")))
-                                    dbOINV.SetValue("U_PCS", i, Trim(drBB(i)("U_PCS")))
+                                    dbOINV.SetValue("U_ItemCode", i, Trim(drLines(i)("ItemCode")))
+                                    dbOINV.SetValue("U_ItemName", i, Trim(drLines(i)("Dscription")))
+                                    dbOINV.SetValue("U_Qty", i, Trim(drLines(i)("剩余数量")))
+                                    dbOINV.SetValue("U_Price", i, Trim(drLines(i)("Price")))
+                                    dbOINV.SetValue("U_LineTotal", i, Trim(drLines(i)("LineTotal")))
+                                    dbOINV.SetValue("U_PriceAfVAT", i, Trim(drLines(i)("PriceAfVAT")))
+                                    dbOINV.SetValue("U_DocTotalAT", i, Trim(drLines(i)("DocTotalAT")))
+                                    dbOINV.SetValue("U_VatGroup", i, Trim(drLines(i)("VatGroup")))
+                                    dbOINV.SetValue("U_Rate", i, Trim(drLines(i)("Rate")))
+                                    dbOINV.SetValue("U_DocDate", i, Trim(drLines(i)("ShipDate")))
+                                    dbOINV.SetValue("U_CPX", i, Trim(drLines(i)("U_CPX")))
+                                    dbOINV.SetValue("U_ItemGG", i, Trim(drLines(i)("U_ItemGG")))
+                                    dbOINV.SetValue("U_ItemXH", i, Trim(drLines(i)("U_ItemXH")))
+                                    dbOINV.SetValue("U_PCS", i, Trim(drLines(i)("U_PCS")))
                                     ' U_ZD is stored in U_KHBH and U_TP in U_KHMC.
-                                    dbOINV.SetValue("U_KHBH", i, Trim(drBB(i)("U_ZD")))
-                                    dbOINV.SetValue("U_KHMC", i, Trim(drBB(i)("U_TP")))
-                                    dbOINV.SetValue("U_ItemPP", i, Trim(drBB(i)("U_ItmsGrpCod")))
-                                    dbOINV.SetValue("U_ItemXH", i, Trim(drBB(i)("U_ItemXH")))
-                                    dbOINV.SetValue("U_ItemGG", i, Trim(drBB(i)("U_ItemGG")))
-                                    dbOINV.SetValue("U_WhsCode", i, Trim(drBB(i)("WhsCode")))
-                                    dbOINV.SetValue("U_WhsName", i, Trim(drBB(i)("WhsName")))
+                                    dbOINV.SetValue("U_KHBH", i, Trim(drLines(i)("U_ZD")))
+                                    dbOINV.SetValue("U_KHMC", i, Trim(drLines(i)("U_TP")))
+                                    dbOINV.SetValue("U_ItemPP", i, Trim(drLines(i)("U_ItmsGrpCod")))
+                                    dbOINV.SetValue("U_ItemXH", i, Trim(drLines(i)("U_ItemXH")))
+                                    dbOINV.SetValue("U_ItemGG", i, Trim(drLines(i)("U_ItemGG")))
+                                    dbOINV.SetValue("U_WhsCode", i, Trim(drLines(i)("WhsCode")))
+                                    dbOINV.SetValue("U_WhsName", i, Trim(drLines(i)("WhsName")))
                                     ' The unit is always "PCS", whatever the item's purchasing
                                     ' unit is.
                                     dbOINV.SetValue("U_UNIT", i, "PCS")
-                                    dbOINV.SetValue("U_BaseEntry", i, Trim(drBB(i)("DocEntry")))
-                                    dbOINV.SetValue("U_BaseNum", i, Trim(drBB(i)("DocNum")))
-                                    dbOINV.SetValue("U_BaseLine", i, Trim(drBB(i)("LineNum")))
-                                    dbOINV.SetValue("U_BaseType", i, Trim(drBB(i)("ObjType")))
+                                    dbOINV.SetValue("U_BaseEntry", i, Trim(drLines(i)("DocEntry")))
+                                    dbOINV.SetValue("U_BaseNum", i, Trim(drLines(i)("DocNum")))
+                                    dbOINV.SetValue("U_BaseLine", i, Trim(drLines(i)("LineNum")))
+                                    dbOINV.SetValue("U_BaseType", i, Trim(drLines(i)("ObjType")))
 
-                                    dbOINV.SetValue("U_DHEntry", i, Trim(drBB(i)("DHDocEntry")))
-                                    dbOINV.SetValue("U_DHLine", i, Trim(drBB(i)("DHLineId")))
-                                    dbOINV.SetValue("U_ShipDate", i, Trim(drBB(i)("到货日期")))
+                                    dbOINV.SetValue("U_DHEntry", i, Trim(drLines(i)("DHDocEntry")))
+                                    dbOINV.SetValue("U_DHLine", i, Trim(drLines(i)("DHLineId")))
+                                    dbOINV.SetValue("U_ShipDate", i, Trim(drLines(i)("到货日期")))
 
-                                    itotalLine = itotalLine + drBB(i)("LineTotal")
-                                    itotalATLine = itotalATLine + drBB(i)("DocTotalAT")
+                                    itotalLine = itotalLine + drLines(i)("LineTotal")
+                                    itotalATLine = itotalATLine + drLines(i)("DocTotalAT")
                                 Next
 
                                 ' Totals are written only when the query returned rows. With no
