@@ -59,11 +59,11 @@ Public Class SJ_OIGEL
 										WHERE  t1.Quantity > isnull(t1.U_DelReqQty,0)   and cast(T8.DHDocEntry as nvarchar(20))+'*'+ cast(T8.DHLineId as nvarchar(20)) IN" & strDocList & ""
 
                             Dim drLines() As DataRow = PublicClass.PublicFun.Get_DataRow(sSql, GlobalObject.Connection, "")
-                            Dim dbOINV As SAPbouiCOM.DBDataSource = oParentForm.DataSources.DBDataSources.Item("@SJ_REPL1")
+                            Dim dbRepl1 As SAPbouiCOM.DBDataSource = oParentForm.DataSources.DBDataSources.Item("@SJ_REPL1")
                             ' Clearing both the matrix and the data source replaces the calling
                             ' form's lines instead of appending to them. Record i is inserted at
                             ' index i.
-                            dbOINV.Clear()
+                            dbRepl1.Clear()
                             Dim itotalLine As Double
                             Dim itotalATLine As Double
                             itotalLine = 0
@@ -72,40 +72,40 @@ Public Class SJ_OIGEL
                             If drLines.Length > 0 Then
 
                                 For i = 0 To drLines.Length - 1
-                                    dbOINV.InsertRecord(i)
-                                    dbOINV.SetValue("U_ItemCode", i, Trim(drLines(i)("ItemCode")))
-                                    dbOINV.SetValue("U_ItemName", i, Trim(drLines(i)("Dscription")))
-                                    dbOINV.SetValue("U_Qty", i, Trim(drLines(i)("剩余数量")))
-                                    dbOINV.SetValue("U_Price", i, Trim(drLines(i)("Price")))
-                                    dbOINV.SetValue("U_LineTotal", i, Trim(drLines(i)("LineTotal")))
-                                    dbOINV.SetValue("U_PriceAfVAT", i, Trim(drLines(i)("PriceAfVAT")))
-                                    dbOINV.SetValue("U_DocTotalAT", i, Trim(drLines(i)("DocTotalAT")))
-                                    dbOINV.SetValue("U_VatGroup", i, Trim(drLines(i)("VatGroup")))
-                                    dbOINV.SetValue("U_Rate", i, Trim(drLines(i)("Rate")))
-                                    dbOINV.SetValue("U_DocDate", i, Trim(drLines(i)("ShipDate")))
-                                    dbOINV.SetValue("U_CPX", i, Trim(drLines(i)("U_CPX")))
-                                    dbOINV.SetValue("U_ItemGG", i, Trim(drLines(i)("U_ItemGG")))
-                                    dbOINV.SetValue("U_ItemXH", i, Trim(drLines(i)("U_ItemXH")))
-                                    dbOINV.SetValue("U_PCS", i, Trim(drLines(i)("U_PCS")))
+                                    dbRepl1.InsertRecord(i)
+                                    dbRepl1.SetValue("U_ItemCode", i, Trim(drLines(i)("ItemCode")))
+                                    dbRepl1.SetValue("U_ItemName", i, Trim(drLines(i)("Dscription")))
+                                    dbRepl1.SetValue("U_Qty", i, Trim(drLines(i)("剩余数量")))
+                                    dbRepl1.SetValue("U_Price", i, Trim(drLines(i)("Price")))
+                                    dbRepl1.SetValue("U_LineTotal", i, Trim(drLines(i)("LineTotal")))
+                                    dbRepl1.SetValue("U_PriceAfVAT", i, Trim(drLines(i)("PriceAfVAT")))
+                                    dbRepl1.SetValue("U_DocTotalAT", i, Trim(drLines(i)("DocTotalAT")))
+                                    dbRepl1.SetValue("U_VatGroup", i, Trim(drLines(i)("VatGroup")))
+                                    dbRepl1.SetValue("U_Rate", i, Trim(drLines(i)("Rate")))
+                                    dbRepl1.SetValue("U_DocDate", i, Trim(drLines(i)("ShipDate")))
+                                    dbRepl1.SetValue("U_CPX", i, Trim(drLines(i)("U_CPX")))
+                                    dbRepl1.SetValue("U_ItemGG", i, Trim(drLines(i)("U_ItemGG")))
+                                    dbRepl1.SetValue("U_ItemXH", i, Trim(drLines(i)("U_ItemXH")))
+                                    dbRepl1.SetValue("U_PCS", i, Trim(drLines(i)("U_PCS")))
                                     ' U_ZD is stored in U_KHBH and U_TP in U_KHMC.
-                                    dbOINV.SetValue("U_KHBH", i, Trim(drLines(i)("U_ZD")))
-                                    dbOINV.SetValue("U_KHMC", i, Trim(drLines(i)("U_TP")))
-                                    dbOINV.SetValue("U_ItemPP", i, Trim(drLines(i)("U_ItmsGrpCod")))
-                                    dbOINV.SetValue("U_ItemXH", i, Trim(drLines(i)("U_ItemXH")))
-                                    dbOINV.SetValue("U_ItemGG", i, Trim(drLines(i)("U_ItemGG")))
-                                    dbOINV.SetValue("U_WhsCode", i, Trim(drLines(i)("WhsCode")))
-                                    dbOINV.SetValue("U_WhsName", i, Trim(drLines(i)("WhsName")))
+                                    dbRepl1.SetValue("U_KHBH", i, Trim(drLines(i)("U_ZD")))
+                                    dbRepl1.SetValue("U_KHMC", i, Trim(drLines(i)("U_TP")))
+                                    dbRepl1.SetValue("U_ItemPP", i, Trim(drLines(i)("U_ItmsGrpCod")))
+                                    dbRepl1.SetValue("U_ItemXH", i, Trim(drLines(i)("U_ItemXH")))
+                                    dbRepl1.SetValue("U_ItemGG", i, Trim(drLines(i)("U_ItemGG")))
+                                    dbRepl1.SetValue("U_WhsCode", i, Trim(drLines(i)("WhsCode")))
+                                    dbRepl1.SetValue("U_WhsName", i, Trim(drLines(i)("WhsName")))
                                     ' The unit is always "PCS", whatever the item's purchasing
                                     ' unit is.
-                                    dbOINV.SetValue("U_UNIT", i, "PCS")
-                                    dbOINV.SetValue("U_BaseEntry", i, Trim(drLines(i)("DocEntry")))
-                                    dbOINV.SetValue("U_BaseNum", i, Trim(drLines(i)("DocNum")))
-                                    dbOINV.SetValue("U_BaseLine", i, Trim(drLines(i)("LineNum")))
-                                    dbOINV.SetValue("U_BaseType", i, Trim(drLines(i)("ObjType")))
+                                    dbRepl1.SetValue("U_UNIT", i, "PCS")
+                                    dbRepl1.SetValue("U_BaseEntry", i, Trim(drLines(i)("DocEntry")))
+                                    dbRepl1.SetValue("U_BaseNum", i, Trim(drLines(i)("DocNum")))
+                                    dbRepl1.SetValue("U_BaseLine", i, Trim(drLines(i)("LineNum")))
+                                    dbRepl1.SetValue("U_BaseType", i, Trim(drLines(i)("ObjType")))
 
-                                    dbOINV.SetValue("U_DHEntry", i, Trim(drLines(i)("DHDocEntry")))
-                                    dbOINV.SetValue("U_DHLine", i, Trim(drLines(i)("DHLineId")))
-                                    dbOINV.SetValue("U_ShipDate", i, Trim(drLines(i)("到货日期")))
+                                    dbRepl1.SetValue("U_DHEntry", i, Trim(drLines(i)("DHDocEntry")))
+                                    dbRepl1.SetValue("U_DHLine", i, Trim(drLines(i)("DHLineId")))
+                                    dbRepl1.SetValue("U_ShipDate", i, Trim(drLines(i)("到货日期")))
 
                                     itotalLine = itotalLine + drLines(i)("LineTotal")
                                     itotalATLine = itotalATLine + drLines(i)("DocTotalAT")
