@@ -12,7 +12,7 @@ Public Class SJ_OINC
         Dim dat As Date
         Dim oDBDataSource As SAPbouiCOM.DBDataSource
         Dim sqlstr As String = ""
-        Dim DistNumberstr As String = ""
+        Dim sBatchSql As String = ""
         Dim DRows() As DataRow
         Dim Remark As String = ""
         oForm = GlobalObject.SboApplication.Forms.Item(FormUID)
@@ -418,11 +418,11 @@ Public Class SJ_OINC
 
                             ' DocEntry and LineId are inserted as unquoted numbers through CDbl.
                             ' ItemCode is quoted and escaped.
-                            DistNumberstr = "select DistNumber as 批次编号,Quantity as 批次数量 from  SJ_BatchSelect 
+                            sBatchSql = "select DistNumber as 批次编号,Quantity as 批次数量 from  SJ_BatchSelect 
                                     where  DocType='SJ_OINC' and DocEntry=" & CDbl(DRows(Index).Item("收货申请单号")) & " 
                                     and LineId=" & CDbl(DRows(Index).Item("收货申请行号")) & " 
                                     and ItemCode='" & QuoteSql(DRows(Index).Item("物料编号")) & "'  "
-                            DRows_2 = PublicClass.PublicFun.Get_DataRow(DistNumberstr, GlobalObject.Connection, "")
+                            DRows_2 = PublicClass.PublicFun.Get_DataRow(sBatchSql, GlobalObject.Connection, "")
                             ' Batches come only from SJ_BatchSelect. A line with no rows there is
                             ' added without batch data.
                             If DRows_2.Length > 0 Then
