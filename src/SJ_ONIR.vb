@@ -166,23 +166,23 @@ Public Class SJ_ONIR
                     ' This form is a child opened from another form. The parent is refreshed
                     ' before the pairing is dropped.
                     If Module_FormModuleHas.ContainsKey(pVal.FormUID) Then
-                        Dim fForm = GlobalObject.SboApplication.Forms.Item(Module_FormModuleHas(pVal.FormUID))
-                        Dim Mat1 As SAPbouiCOM.Matrix = fForm.Items.Item("Mat1").Specific
-                        Dim sDocNum As String = Trim(fForm.Items.Item("DocNum").Specific.String)
+                        Dim oParentForm = GlobalObject.SboApplication.Forms.Item(Module_FormModuleHas(pVal.FormUID))
+                        Dim Mat1 As SAPbouiCOM.Matrix = oParentForm.Items.Item("Mat1").Specific
+                        Dim sDocNum As String = Trim(oParentForm.Items.Item("DocNum").Specific.String)
                         ' Must come before the next line, since the parent's key is read through
                         ' the entry that line removes.
                         Form_ModuleHas.Remove(Module_FormModuleHas(pVal.FormUID).ToString)
                         Module_FormModuleHas.Remove(pVal.FormUID)
                         Try
-                            fForm.Freeze(True)
-                            fForm.Refresh()
+                            oParentForm.Freeze(True)
+                            oParentForm.Refresh()
                             If sDocNum <> "" Then
-                                fForm.Mode = SAPbouiCOM.BoFormMode.fm_FIND_MODE
+                                oParentForm.Mode = SAPbouiCOM.BoFormMode.fm_FIND_MODE
                                 ' DocNum is enabled so find mode accepts the value. Pressing "1"
                                 ' then runs the search and reloads the parent.
-                                fForm.Items.Item("DocNum").Enabled = True
-                                fForm.Items.Item("DocNum").Specific.String = sDocNum
-                                fForm.Items.Item("1").Click(SAPbouiCOM.BoCellClickType.ct_Regular)
+                                oParentForm.Items.Item("DocNum").Enabled = True
+                                oParentForm.Items.Item("DocNum").Specific.String = sDocNum
+                                oParentForm.Items.Item("1").Click(SAPbouiCOM.BoCellClickType.ct_Regular)
                                 If sPvalRow <> "" Then
                                     Mat1.SelectRow(sPvalRow, True, True)
                                 End If
@@ -190,7 +190,7 @@ Public Class SJ_ONIR
                         Catch ex As Exception
 
                         Finally
-                            fForm.Freeze(False)
+                            oParentForm.Freeze(False)
                         End Try
                     End If
                 End If
