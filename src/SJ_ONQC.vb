@@ -147,11 +147,11 @@ Public Class SJ_ONQC
 
                                 End Try
 
-                                Dim oNowDate, oUserName As String
-                                oNowDate = PublicClass.PublicFun.Get_NowDate(Connection)
-                                oUserName = SboApplication.Company.UserName
-                                PublicClass.PublicFun.Set_ItemValue_DBS("U_PrtDate", oForm, oNowDate, "@SJ_ONIR", "WL_XL")
-                                PublicClass.PublicFun.Set_ItemValue_DBS("U_DocUser", oForm, oUserName, "@SJ_ONIR", "WL_XL")
+                                Dim sNowDate, sUserName As String
+                                sNowDate = PublicClass.PublicFun.Get_NowDate(Connection)
+                                sUserName = SboApplication.Company.UserName
+                                PublicClass.PublicFun.Set_ItemValue_DBS("U_PrtDate", oForm, sNowDate, "@SJ_ONIR", "WL_XL")
+                                PublicClass.PublicFun.Set_ItemValue_DBS("U_DocUser", oForm, sUserName, "@SJ_ONIR", "WL_XL")
                                 Dim hh, mi As String
                                 hh = ""
                                 mi = ""
