@@ -233,29 +233,29 @@ order by t0.DocEntry,t1.VisOrder "
                         If oRecordSet.Length > 0 Then
                             Try
                                 oForm.Freeze(True)
-                                Dim oMatrix As SAPbouiCOM.Grid
-                                oMatrix = CType(oForm.Items.Item("Grid").Specific, SAPbouiCOM.Grid)
+                                Dim oGrid As SAPbouiCOM.Grid
+                                oGrid = CType(oForm.Items.Item("Grid").Specific, SAPbouiCOM.Grid)
                                 Dim DataTable As SAPbouiCOM.DataTable
                                 DataTable = oForm.DataSources.DataTables.Item("DataTable")
                                 ' The query runs on the first data table, but the grid is bound by
                                 ' the name "DataTable", so both must be the same table.
                                 oForm.DataSources.DataTables.Item(0).ExecuteQuery(strSql)
-                                oMatrix.DataTable = oForm.DataSources.DataTables.Item("DataTable")
-                                For i As Integer = 0 To oMatrix.Columns.Count - 1
-                                    oMatrix.Columns.Item(i).Editable = False
+                                oGrid.DataTable = oForm.DataSources.DataTables.Item("DataTable")
+                                For i As Integer = 0 To oGrid.Columns.Count - 1
+                                    oGrid.Columns.Item(i).Editable = False
                                     'set column order by user
-                                    oMatrix.Columns.Item(i).TitleObject.Sortable = True
+                                    oGrid.Columns.Item(i).TitleObject.Sortable = True
                                 Next
                                 ' These columns stay in the data table, because the Select handler
                                 ' reads them to build line keys.
-                                oMatrix.Columns.Item("内部编号").Visible = False
-                                oMatrix.Columns.Item("内部行编号").Visible = False
+                                oGrid.Columns.Item("内部编号").Visible = False
+                                oGrid.Columns.Item("内部行编号").Visible = False
 
                                 ' SAP Business One object types: 22 is purchase order, 4 is item,
                                 ' 64 is warehouse. They turn the cells into link arrows.
-                                oMatrix.Columns.Item("采购订单").LinkedObjectType = "22"
-                                oMatrix.Columns.Item("物料编码").LinkedObjectType = "4"
-                                oMatrix.Columns.Item("仓库").LinkedObjectType = "64"
+                                oGrid.Columns.Item("采购订单").LinkedObjectType = "22"
+                                oGrid.Columns.Item("物料编码").LinkedObjectType = "4"
+                                oGrid.Columns.Item("仓库").LinkedObjectType = "64"
                             Catch ex As Exception
 
                             Finally
@@ -263,12 +263,12 @@ order by t0.DocEntry,t1.VisOrder "
                             End Try
                         Else
                             SboApplication.SetStatusBarMessage("当前无满足条件数据!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
-                            Dim oMatrix As SAPbouiCOM.Grid
-                            oMatrix = CType(oForm.Items.Item("Grid").Specific, SAPbouiCOM.Grid)
+                            Dim oGrid As SAPbouiCOM.Grid
+                            oGrid = CType(oForm.Items.Item("Grid").Specific, SAPbouiCOM.Grid)
                             ' Rebinding and clearing empties the grid, so rows from an earlier
                             ' load cannot be picked.
-                            oMatrix.DataTable = oForm.DataSources.DataTables.Item("DataTable")
-                            oMatrix.DataTable.Clear()
+                            oGrid.DataTable = oForm.DataSources.DataTables.Item("DataTable")
+                            oGrid.DataTable.Clear()
                         End If
                     End If
                 Case SAPbouiCOM.BoEventTypes.et_FORM_CLOSE
