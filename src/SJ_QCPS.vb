@@ -512,7 +512,7 @@ Public Class SJ_QCPS
                                     ' The rollback is called only while a transaction is still
                                     ' open.
                                     If SBOCompany.InTransaction Then SBOCompany.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
-                                    Dim oMessage As String = ""
+                                    Dim sMessage As String = ""
                                     SboApplication.MessageBox("添加库存转储单\采购退货单 失败！" & errMsg3.ToString, 1, "Ok", "", "")
                                     Exit Sub
                                 Else
@@ -528,7 +528,7 @@ Public Class SJ_QCPS
                                     If oInvoice.Add() Then
                                         SBOCompany.GetLastError(errCode2, errMsg2)
                                         If SBOCompany.InTransaction Then SBOCompany.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
-                                        Dim oMessage As String = ""
+                                        Dim sMessage As String = ""
                                         SboApplication.MessageBox("添加库存转储单\采购退货单 失败！" & errMsg2.ToString, 1, "Ok", "", "")
                                         Exit Sub
                                     Else
@@ -557,7 +557,7 @@ Public Class SJ_QCPS
                                     Dim errMsg3 As String = ""
                                     SBOCompany.GetLastError(errCode3, errMsg3)
                                     If SBOCompany.InTransaction Then SBOCompany.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
-                                    Dim oMessage As String = ""
+                                    Dim sMessage As String = ""
                                     SboApplication.MessageBox("添加库存转储单\采购退货单 失败！" & errMsg3.ToString, 1, "Ok", "", "")
                                     Exit Sub
                                 Else
@@ -582,7 +582,7 @@ Public Class SJ_QCPS
                                     Dim errMsg3 As String = ""
                                     SBOCompany.GetLastError(errCode3, errMsg3)
                                     If SBOCompany.InTransaction Then SBOCompany.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
-                                    Dim oMessage As String = ""
+                                    Dim sMessage As String = ""
                                     SboApplication.MessageBox("添加库存转储单\采购退货单 失败！" & errMsg3.ToString, 1, "Ok", "", "")
                                     Exit Sub
                                 Else
