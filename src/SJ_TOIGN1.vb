@@ -26,7 +26,7 @@ Public Class SJ_TOIGN1
                         Dim dicQty As New Hashtable
                         Dim dicWhsCode As New Hashtable
                         '筛选出勾选的数据
-                        Dim T As String = "("
+                        Dim sKeyList As String = "("
 
                         oForm = SboApplication.Forms.Item(FormUID)
                         oGrid = oForm.Items.Item("Grid").Specific
@@ -34,14 +34,14 @@ Public Class SJ_TOIGN1
                             For i As Integer = 0 To oGrid.Rows.SelectedRows.Count - 1
                                 ' SQL builds the same "DocEntry*LineId" string from DocEntry and
                                 ' LineId, so both formats must stay in step.
-                                T = T & "'" & oGrid.DataTable.GetValue("收货申请单号", oGrid.GetDataTableRowIndex(oGrid.Rows.SelectedRows.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder))) & "*" & oGrid.DataTable.GetValue("行", oGrid.GetDataTableRowIndex(oGrid.Rows.SelectedRows.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder))) & "',"
+                                sKeyList = sKeyList & "'" & oGrid.DataTable.GetValue("收货申请单号", oGrid.GetDataTableRowIndex(oGrid.Rows.SelectedRows.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder))) & "*" & oGrid.DataTable.GetValue("行", oGrid.GetDataTableRowIndex(oGrid.Rows.SelectedRows.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder))) & "',"
                                 dicQty.Add(oGrid.DataTable.GetValue("收货申请单号", oGrid.GetDataTableRowIndex(oGrid.Rows.SelectedRows.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder))) & "*" & oGrid.DataTable.GetValue("行", oGrid.GetDataTableRowIndex(oGrid.Rows.SelectedRows.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder))), oGrid.DataTable.GetValue("剩余收货申请数量", oGrid.GetDataTableRowIndex(oGrid.Rows.SelectedRows.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder))))
                                 dicWhsCode.Add(oGrid.DataTable.GetValue("收货申请单号", oGrid.GetDataTableRowIndex(oGrid.Rows.SelectedRows.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder))) & "*" & oGrid.DataTable.GetValue("行", oGrid.GetDataTableRowIndex(oGrid.Rows.SelectedRows.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder))), oGrid.DataTable.GetValue("收货物料编号", oGrid.GetDataTableRowIndex(oGrid.Rows.SelectedRows.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder))))
 
                             Next
                             ' Every key ends with a comma, so the closing '' keeps the list valid,
                             ' e.g. ('105*3','105*4','').
-                            T = T & "'')"
+                            sKeyList = sKeyList & "'')"
                             ' Re-reads only the chosen lines. The U_Qty > U_InQty filter drops
                             ' lines fully received since the grid was loaded, so fewer rows than
                             ' selections can come back. The ORDER BY sets the matrix order.
@@ -52,7 +52,7 @@ Public Class SJ_TOIGN1
                                     left join OITM t2 on t1.U_ItemCode=t2.ItemCode
                                     left join OWHS t3 on t1.U_WhsCode=t3.WhsCode
                                     where t1.U_Qty> isnull(t1.U_InQty,0) 
-                                    and  cast(t0.DocEntry as nvarchar(20))+'*'+cast(t1.LineId as nvarchar(20)) in " & T & "
+                                    and  cast(t0.DocEntry as nvarchar(20))+'*'+cast(t1.LineId as nvarchar(20)) in " & sKeyList & "
  order by t0.DocEntry,t1.LineId  "
                             Dim Row As DataRow() = PublicClass.PublicFun.Get_DataRow(sqlstr, Connection, "")
                             ' The parent must be looked up before oForm.Close, because closing
