@@ -124,7 +124,7 @@ Public Class SJ_ORDRL : Inherits BaseForm
         Dim UserName As String = GlobalObject.SboApplication.Company.UserName
 
         Dim oGrid As SAPbouiCOM.Grid
-        Dim Bcheck As Boolean = True
+        Dim bCheck As Boolean = True
         oGrid = oForm.Items.Item("Grid").Specific
         For i As Integer = 0 To oGrid.Rows.Count - 1 Step +1
 
@@ -133,7 +133,7 @@ Public Class SJ_ORDRL : Inherits BaseForm
             Dim RequestQty As Integer = Trim(oGrid.DataTable.GetValue("本次分配数量", i))
 
             If Trim(oGrid.DataTable.GetValue("选择", i)) = "Y" And Trim(oGrid.DataTable.GetValue("本次要求交期", i)) = "" Then
-                Bcheck = False
+                bCheck = False
                 GlobalObject.SboApplication.SetStatusBarMessage("第" & i + 1 & "行的采购订单【" & Trim(oGrid.DataTable.GetValue("采购单号", i)) & "】-行【" & Trim(oGrid.DataTable.GetValue("行", i)) & "】请填写本次要求交期!", SAPbouiCOM.BoMessageTime.bmt_Medium, True)
                 ' Exit Sub returns without refreshing the grid. Rows already written earlier in
                 ' this loop stay saved.
@@ -141,14 +141,14 @@ Public Class SJ_ORDRL : Inherits BaseForm
             End If
             ' A selected row needs a quantity that is neither blank nor zero.
             If Trim(oGrid.DataTable.GetValue("选择", i)) = "Y" And (Trim(oGrid.DataTable.GetValue("本次分配数量", i)) = "" Or oGrid.DataTable.GetValue("本次分配数量", i) = 0) Then
-                Bcheck = False
+                bCheck = False
                 GlobalObject.SboApplication.SetStatusBarMessage("第" & i + 1 & "行的采购订单【" & Trim(oGrid.DataTable.GetValue("采购单号", i)) & "】-行【" & Trim(oGrid.DataTable.GetValue("行", i)) & "】请填写本次分配数量!", SAPbouiCOM.BoMessageTime.bmt_Medium, True)
                 Exit Sub
             End If
             ' Allocating more than the remaining quantity is refused, so U_FPQty cannot pass the
             ' line quantity through this screen.
             If Trim(oGrid.DataTable.GetValue("选择", i)) = "Y" And RequestQty > 0 And RequestQty > UnRequestQty Then
-                Bcheck = False
+                bCheck = False
                 GlobalObject.SboApplication.SetStatusBarMessage("第" & i + 1 & "行的采购订单【" & Trim(oGrid.DataTable.GetValue("采购单号", i)) & "】-行【" & Trim(oGrid.DataTable.GetValue("行", i)) & "】本次分配数量大于未分配数量!", SAPbouiCOM.BoMessageTime.bmt_Medium, True)
                 Exit Sub
             End If
@@ -261,7 +261,7 @@ Public Class SJ_ORDRL : Inherits BaseForm
                 PublicClass.PublicFun.Get_DataRow(strsql, GlobalObject.Connection, "")
             End If
         Next
-        If Bcheck Then
+        If bCheck Then
             GlobalObject.SboApplication.MessageBox("交期确认完毕!", 1, "Ok", "", "")
         End If
 
