@@ -66,11 +66,11 @@ Public Class CROP_TBatch
                             End If
                         Next
 
-                        Dim Items As SAPbouiCOM.Form
-                        Items = SboApplication.Forms.Item(Module_FormModuleHas.Item(pVal.FormUID))
+                        Dim oParentForm As SAPbouiCOM.Form
+                        oParentForm = SboApplication.Forms.Item(Module_FormModuleHas.Item(pVal.FormUID))
                         Dim FPmat As SAPbouiCOM.Matrix
 
-                        FPmat = Items.Items.Item("Mat1").Specific
+                        FPmat = oParentForm.Items.Item("Mat1").Specific
 
                         '获得裁切出库的数量
                         Dim CutNum As Double
@@ -103,11 +103,11 @@ Public Class CROP_TBatch
                         ' The popup closes first, then the parent is saved through its "1" button
                         ' in update mode.
                         oForm.Close()
-                        Items.Freeze(True)
-                        Items.Mode = BoFormMode.fm_UPDATE_MODE
+                        oParentForm.Freeze(True)
+                        oParentForm.Mode = BoFormMode.fm_UPDATE_MODE
 
-                        Items.Items.Item("1").Click(BoCellClickType.ct_Regular)
-                        Items.Freeze(False)
+                        oParentForm.Items.Item("1").Click(BoCellClickType.ct_Regular)
+                        oParentForm.Freeze(False)
                     End If
                 Case BoEventTypes.et_FORM_CLOSE
                     '释放窗体ID数组
