@@ -19,12 +19,12 @@ Public Class CROP_TBatch
                 Case BoEventTypes.et_DOUBLE_CLICK
                     If pVal.ItemUID = "Grid" And pVal.BeforeAction = False Then
                         If pVal.ColUID = "分配数量" And pVal.Row <> -1 Then
-                            Dim oMtx As Grid
-                            oMtx = oForm.Items.Item("Grid").Specific
+                            Dim oGrid As Grid
+                            oGrid = oForm.Items.Item("Grid").Specific
                             ' Proposes everything this row can hold: what is still free plus what
                             ' this document already holds. For example, 30 free plus 20 held gives
                             ' 50.
-                            oMtx.DataTable.SetValue("分配数量", oMtx.GetDataTableRowIndex(pVal.Row), oMtx.DataTable.GetValue("可分配数量", oMtx.GetDataTableRowIndex(pVal.Row)) + CDbl(oMtx.DataTable.GetValue("已分配数量(本单)", oMtx.GetDataTableRowIndex(pVal.Row))))
+                            oGrid.DataTable.SetValue("分配数量", oGrid.GetDataTableRowIndex(pVal.Row), oGrid.DataTable.GetValue("可分配数量", oGrid.GetDataTableRowIndex(pVal.Row)) + CDbl(oGrid.DataTable.GetValue("已分配数量(本单)", oGrid.GetDataTableRowIndex(pVal.Row))))
                         End If
                     End If
                 Case BoEventTypes.et_CLICK
@@ -34,33 +34,33 @@ Public Class CROP_TBatch
                         Dim allsl As Double
                         allsl = 0
                         Dim ss As String
-                        Dim oMtx As Grid
-                        oMtx = oForm.Items.Item("Grid").Specific
+                        Dim oGrid As Grid
+                        oGrid = oForm.Items.Item("Grid").Specific
                         Dim i As Integer
 
                         ' Statements are only collected here. They run after every row and the
                         ' total have passed their checks.
-                        For i = 0 To oMtx.Rows.Count - 1
+                        For i = 0 To oGrid.Rows.Count - 1
                             ' Rows with zero or a negative quantity are left out of the saved
                             ' selection.
-                            If oMtx.DataTable.GetValue("分配数量", oMtx.GetDataTableRowIndex(i)) > 0 Then '大于0的行
+                            If oGrid.DataTable.GetValue("分配数量", oGrid.GetDataTableRowIndex(i)) > 0 Then '大于0的行
                                 ' Only the increase over this document's own earlier allocation
                                 ' has to fit in 可分配数量. For example, with 分配数量 50, 已分配数量(本单) 20 and
                                 ' 可分配数量 30, the increase is 30 and passes.
-                                If CDbl(oMtx.DataTable.GetValue("分配数量", oMtx.GetDataTableRowIndex(i))) - CDbl(oMtx.DataTable.GetValue("已分配数量(本单)", oMtx.GetDataTableRowIndex(i))) <= Math.Round(CDbl(oMtx.DataTable.GetValue("可分配数量", oMtx.GetDataTableRowIndex(i))), 2) Then '位于可分配数量内
+                                If CDbl(oGrid.DataTable.GetValue("分配数量", oGrid.GetDataTableRowIndex(i))) - CDbl(oGrid.DataTable.GetValue("已分配数量(本单)", oGrid.GetDataTableRowIndex(i))) <= Math.Round(CDbl(oGrid.DataTable.GetValue("可分配数量", oGrid.GetDataTableRowIndex(i))), 2) Then '位于可分配数量内
                                     ms = ms & " Insert Into [SJ_BatchSelect]([DocEntry],[LineId],[ItemCode],[SysNumber],[DistNumber],[Quantity],[DocType],[DocStatus],[WhsCode],BaseType)
                                             values('" & SqlText(oForm.Items.Item("DocEntry").Specific.string) & "'
                                                   ,'" & SqlText(oForm.Items.Item("LineId").Specific.string) & "'
                                                   ,'" & SqlText(oForm.Items.Item("ItemCode").Specific.string) & "'
-                                                  ,'" & SqlText(oMtx.DataTable.GetValue("内部批次", oMtx.GetDataTableRowIndex(i))) & "'
-                                                  ,'" & SqlText(oMtx.DataTable.GetValue("批次号", oMtx.GetDataTableRowIndex(i))) & "'
-                                                  ,'" & Math.Round(CDbl(oMtx.DataTable.GetValue("分配数量", oMtx.GetDataTableRowIndex(i))), 2) & "'
+                                                  ,'" & SqlText(oGrid.DataTable.GetValue("内部批次", oGrid.GetDataTableRowIndex(i))) & "'
+                                                  ,'" & SqlText(oGrid.DataTable.GetValue("批次号", oGrid.GetDataTableRowIndex(i))) & "'
+                                                  ,'" & Math.Round(CDbl(oGrid.DataTable.GetValue("分配数量", oGrid.GetDataTableRowIndex(i))), 2) & "'
                                                   ,'SJ_CROP','Y','" & SqlText(oForm.Items.Item("WhsCode").Specific.string) & "','母件出库') " & Chr(10)
-                                    allsl += CDbl(oMtx.DataTable.GetValue("分配数量", oMtx.GetDataTableRowIndex(i)))
+                                    allsl += CDbl(oGrid.DataTable.GetValue("分配数量", oGrid.GetDataTableRowIndex(i)))
                                 Else
                                     ' The first row over its limit stops everything before any
                                     ' delete or insert runs, so nothing is saved.
-                                    SboApplication.MessageBox("批次号【" & oMtx.DataTable.GetValue("批次号", oMtx.GetDataTableRowIndex(i)) & "】 - 超出可分配数量")
+                                    SboApplication.MessageBox("批次号【" & oGrid.DataTable.GetValue("批次号", oGrid.GetDataTableRowIndex(i)) & "】 - 超出可分配数量")
                                     Exit Sub
                                 End If
                             End If
