@@ -29,11 +29,11 @@ Public Class CROP_TBatch
                     End If
                 Case BoEventTypes.et_CLICK
                     If pVal.ItemUID = "Select" And pVal.BeforeAction = False Then
-                        Dim ms As String
-                        ms = ""
+                        Dim sInsertSql As String
+                        sInsertSql = ""
                         Dim allsl As Double
                         allsl = 0
-                        Dim ss As String
+                        Dim sDeleteSql As String
                         Dim oGrid As Grid
                         oGrid = oForm.Items.Item("Grid").Specific
                         Dim i As Integer
@@ -48,7 +48,7 @@ Public Class CROP_TBatch
                                 ' has to fit in 可分配数量. For example, with 分配数量 50, 已分配数量(本单) 20 and
                                 ' 可分配数量 30, the increase is 30 and passes.
                                 If CDbl(oGrid.DataTable.GetValue("分配数量", oGrid.GetDataTableRowIndex(i))) - CDbl(oGrid.DataTable.GetValue("已分配数量(本单)", oGrid.GetDataTableRowIndex(i))) <= Math.Round(CDbl(oGrid.DataTable.GetValue("可分配数量", oGrid.GetDataTableRowIndex(i))), 2) Then '位于可分配数量内
-                                    ms = ms & " Insert Into [SJ_BatchSelect]([DocEntry],[LineId],[ItemCode],[SysNumber],[DistNumber],[Quantity],[DocType],[DocStatus],[WhsCode],BaseType)
+                                    sInsertSql = sInsertSql & " Insert Into [SJ_BatchSelect]([DocEntry],[LineId],[ItemCode],[SysNumber],[DistNumber],[Quantity],[DocType],[DocStatus],[WhsCode],BaseType)
                                             values('" & SqlText(oForm.Items.Item("DocEntry").Specific.string) & "'
                                                   ,'" & SqlText(oForm.Items.Item("LineId").Specific.string) & "'
                                                   ,'" & SqlText(oForm.Items.Item("ItemCode").Specific.string) & "'
@@ -92,13 +92,13 @@ Public Class CROP_TBatch
                         End If
 
                         '删除不同单据重复的数据
-                        ss = " delete [SJ_BatchSelect] where DocType='SJ_CROP' and DocEntry = '" & SqlText(oForm.Items.Item("DocEntry").Specific.string) & "' 
+                        sDeleteSql = " delete [SJ_BatchSelect] where DocType='SJ_CROP' and DocEntry = '" & SqlText(oForm.Items.Item("DocEntry").Specific.string) & "' 
                                                 and LineId =  '" & SqlText(oForm.Items.Item("LineId").Specific.string) & "'  and BaseType='母件出库' "
                         ' Delete comes before insert, so confirming again replaces this line's
                         ' earlier rows instead of adding to them. If no row is positive, the
                         ' earlier rows are still removed.
-                        Get_DataRow(ss, Connection, "")
-                        Get_DataRow(ms, Connection, "")
+                        Get_DataRow(sDeleteSql, Connection, "")
+                        Get_DataRow(sInsertSql, Connection, "")
 
                         ' The popup closes first, then the parent is saved through its "1" button
                         ' in update mode.
