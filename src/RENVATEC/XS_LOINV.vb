@@ -20,7 +20,7 @@ Public Class XS_LOINV
                     If pVal.ItemUID = "Select" And pVal.BeforeAction = False Then
                         Dim moGrid As SAPbouiCOM.Grid
                         Dim moSelectRow As SAPbouiCOM.SelectedRows
-                        Dim ithgeer As Integer
+                        Dim i As Integer
                         Dim conStr1 As String = "("
                         Dim conStr2 As String = "("
                         Dim oform1 As SAPbouiCOM.Form
@@ -31,17 +31,17 @@ Public Class XS_LOINV
                         moGrid = oform.Items.Item("Grid").Specific
                         moSelectRow = moGrid.Rows.SelectedRows
                         If moSelectRow.Count > 0 Then
-                            For ithgeer = 0 To moSelectRow.Count - 1
-                                conStr1 = conStr1 & "'" & moGrid.DataTable.GetValue("交货单号", moGrid.GetDataTableRowIndex(moSelectRow.Item(ithgeer, SAPbouiCOM.BoOrderType.ot_SelectionOrder))) & "*" & moGrid.DataTable.GetValue("交货/退货行号", moGrid.GetDataTableRowIndex(moSelectRow.Item(ithgeer, SAPbouiCOM.BoOrderType.ot_SelectionOrder))) & "',"
+                            For i = 0 To moSelectRow.Count - 1
+                                conStr1 = conStr1 & "'" & moGrid.DataTable.GetValue("交货单号", moGrid.GetDataTableRowIndex(moSelectRow.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder))) & "*" & moGrid.DataTable.GetValue("交货/退货行号", moGrid.GetDataTableRowIndex(moSelectRow.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder))) & "',"
                             Next
                             ' The closing '' item makes the trailing comma valid SQL, so the IN
                             ' list stays well-formed.
                             conStr1 = conStr1 + "'')"
 
-                            For ithgeer = 0 To moSelectRow.Count - 1
+                            For i = 0 To moSelectRow.Count - 1
                                 ' This is the same list for returns, keyed on 退货单号. For the
                                 ' example above it gives ('*0','7*1','').
-                                conStr2 = conStr2 & "'" & moGrid.DataTable.GetValue("退货单号", moGrid.GetDataTableRowIndex(moSelectRow.Item(ithgeer, SAPbouiCOM.BoOrderType.ot_SelectionOrder))) & "*" & moGrid.DataTable.GetValue("交货/退货行号", moGrid.GetDataTableRowIndex(moSelectRow.Item(ithgeer, SAPbouiCOM.BoOrderType.ot_SelectionOrder))) & "',"
+                                conStr2 = conStr2 & "'" & moGrid.DataTable.GetValue("退货单号", moGrid.GetDataTableRowIndex(moSelectRow.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder))) & "*" & moGrid.DataTable.GetValue("交货/退货行号", moGrid.GetDataTableRowIndex(moSelectRow.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder))) & "',"
                             Next
                             conStr2 = conStr2 + "'')"
 
@@ -93,39 +93,39 @@ Public Class XS_LOINV
                             ' still runs and the parent form is redrawn.
                             Try
                                 If dr.Length > 0 Then
-                                    For ithgeer = 0 To dr.Length - 1
+                                    For i = 0 To dr.Length - 1
                                         omatrs.AddRow()
                                         Try
                                             ' Setting String runs the cell's validation, unlike
                                             ' SetCellWithoutValidation. A failure there is ignored
                                             ' so the rest of the row is still filled. Matrix rows
-                                            ' are 1-based, hence ithgeer + 1.
-                                            omatrs.Columns.Item("ItemCode").Cells.Item(ithgeer + 1).Specific.String = dr(ithgeer)("物料代码")
+                                            ' are 1-based, hence i + 1.
+                                            omatrs.Columns.Item("ItemCode").Cells.Item(i + 1).Specific.String = dr(i)("物料代码")
                                         Catch ex As Exception
 
                                         End Try
 
-                                        omatrs.SetCellWithoutValidation(ithgeer + 1, "ItemName", dr(ithgeer)("物料描述"))
-                                        omatrs.SetCellWithoutValidation(ithgeer + 1, "Quantity", dr(ithgeer)("数量"))
-                                        omatrs.SetCellWithoutValidation(ithgeer + 1, "Price", dr(ithgeer)("含税单价"))
-                                        omatrs.SetCellWithoutValidation(ithgeer + 1, "Total", dr(ithgeer)("行总计"))
-                                        omatrs.SetCellWithoutValidation(ithgeer + 1, "PayTotal", dr(ithgeer)("对账金额"))
-                                        omatrs.SetCellWithoutValidation(ithgeer + 1, "Currency", dr(ithgeer)("币种"))
-                                        omatrs.SetCellWithoutValidation(ithgeer + 1, "InvDoc", dr(ithgeer)("发票/贷项单号"))
-                                        omatrs.SetCellWithoutValidation(ithgeer + 1, "SBODoc", dr(ithgeer)("发票内部单号"))
-                                        omatrs.SetCellWithoutValidation(ithgeer + 1, "DXDoc", dr(ithgeer)("贷项内部单号"))
+                                        omatrs.SetCellWithoutValidation(i + 1, "ItemName", dr(i)("物料描述"))
+                                        omatrs.SetCellWithoutValidation(i + 1, "Quantity", dr(i)("数量"))
+                                        omatrs.SetCellWithoutValidation(i + 1, "Price", dr(i)("含税单价"))
+                                        omatrs.SetCellWithoutValidation(i + 1, "Total", dr(i)("行总计"))
+                                        omatrs.SetCellWithoutValidation(i + 1, "PayTotal", dr(i)("对账金额"))
+                                        omatrs.SetCellWithoutValidation(i + 1, "Currency", dr(i)("币种"))
+                                        omatrs.SetCellWithoutValidation(i + 1, "InvDoc", dr(i)("发票/贷项单号"))
+                                        omatrs.SetCellWithoutValidation(i + 1, "SBODoc", dr(i)("发票内部单号"))
+                                        omatrs.SetCellWithoutValidation(i + 1, "DXDoc", dr(i)("贷项内部单号"))
 
-                                        omatrs.SetCellWithoutValidation(ithgeer + 1, "SBOLine", dr(ithgeer)("发票/贷项行号"))
-                                        omatrs.SetCellWithoutValidation(ithgeer + 1, "SalDoc", dr(ithgeer)("交货/退货单号"))
-                                        omatrs.SetCellWithoutValidation(ithgeer + 1, "SalNum", dr(ithgeer)("交货内部单号"))
-                                        omatrs.SetCellWithoutValidation(ithgeer + 1, "THDoc", dr(ithgeer)("退货内部单号"))
-                                        omatrs.SetCellWithoutValidation(ithgeer + 1, "SalLine", dr(ithgeer)("交货/退货行号"))
+                                        omatrs.SetCellWithoutValidation(i + 1, "SBOLine", dr(i)("发票/贷项行号"))
+                                        omatrs.SetCellWithoutValidation(i + 1, "SalDoc", dr(i)("交货/退货单号"))
+                                        omatrs.SetCellWithoutValidation(i + 1, "SalNum", dr(i)("交货内部单号"))
+                                        omatrs.SetCellWithoutValidation(i + 1, "THDoc", dr(i)("退货内部单号"))
+                                        omatrs.SetCellWithoutValidation(i + 1, "SalLine", dr(i)("交货/退货行号"))
 
                                         ' Return rows are also read from 交货日期, because a UNION ALL
                                         ' takes its column names from the first select.
-                                        omatrs.SetCellWithoutValidation(ithgeer + 1, "PurDate", dr(ithgeer)("交货日期"))
-                                        omatrs.SetCellWithoutValidation(ithgeer + 1, "SlpName", dr(ithgeer)("业务员"))
-                                        omatrs.SetCellWithoutValidation(ithgeer + 1, "NumAtCard", dr(ithgeer)("通知单号"))
+                                        omatrs.SetCellWithoutValidation(i + 1, "PurDate", dr(i)("交货日期"))
+                                        omatrs.SetCellWithoutValidation(i + 1, "SlpName", dr(i)("业务员"))
+                                        omatrs.SetCellWithoutValidation(i + 1, "NumAtCard", dr(i)("通知单号"))
 
                                     Next
                                     omatrs.AutoResizeColumns()
