@@ -23,7 +23,7 @@ Public Class XS_LOINV
                         Dim i As Integer
                         Dim conStr1 As String = "("
                         Dim conStr2 As String = "("
-                        Dim oform1 As SAPbouiCOM.Form
+                        Dim oParentForm As SAPbouiCOM.Form
                         Dim omatrs As SAPbouiCOM.Matrix
                         Dim Inco As String = ""
                         Dim DXDoc As String = ""
@@ -78,9 +78,9 @@ Public Class XS_LOINV
 
                             ' The parent UID must be read before the Close below, because the
                             ' close handler removes this form's entry from Module_FormModuleHas.
-                            oform1 = SboApplication.Forms.Item(Module_FormModuleHas(pVal.FormUID))
-                            oform1.Freeze(True)
-                            omatrs = oform1.Items.Item("Mat1").Specific
+                            oParentForm = SboApplication.Forms.Item(Module_FormModuleHas(pVal.FormUID))
+                            oParentForm.Freeze(True)
+                            omatrs = oParentForm.Items.Item("Mat1").Specific
                             ' The copied lines replace whatever the parent matrix held rather than
                             ' being appended.
                             omatrs.Clear()
@@ -135,7 +135,7 @@ Public Class XS_LOINV
 
                             End Try
 
-                            oform1.Freeze(False)
+                            oParentForm.Freeze(False)
 
                         ElseIf moSelectRow.Count = 0 Then
                             SboApplication.SetStatusBarMessage("请选择数据!", BoMessageTime.bmt_Short, False)
