@@ -24,7 +24,7 @@ Public Class XS_LOINV
                         Dim conStr1 As String = "("
                         Dim conStr2 As String = "("
                         Dim oParentForm As SAPbouiCOM.Form
-                        Dim omatrs As SAPbouiCOM.Matrix
+                        Dim oMatrix As SAPbouiCOM.Matrix
                         Dim Inco As String = ""
                         Dim DXDoc As String = ""
 
@@ -80,10 +80,10 @@ Public Class XS_LOINV
                             ' close handler removes this form's entry from Module_FormModuleHas.
                             oParentForm = SboApplication.Forms.Item(Module_FormModuleHas(pVal.FormUID))
                             oParentForm.Freeze(True)
-                            omatrs = oParentForm.Items.Item("Mat1").Specific
+                            oMatrix = oParentForm.Items.Item("Mat1").Specific
                             ' The copied lines replace whatever the parent matrix held rather than
                             ' being appended.
-                            omatrs.Clear()
+                            oMatrix.Clear()
 
                             ' Closing raises et_FORM_CLOSE here, which drops the parent mapping,
                             ' so nothing after this line may look up pVal.FormUID again.
@@ -94,41 +94,41 @@ Public Class XS_LOINV
                             Try
                                 If dr.Length > 0 Then
                                     For i = 0 To dr.Length - 1
-                                        omatrs.AddRow()
+                                        oMatrix.AddRow()
                                         Try
                                             ' Setting String runs the cell's validation, unlike
                                             ' SetCellWithoutValidation. A failure there is ignored
                                             ' so the rest of the row is still filled. Matrix rows
                                             ' are 1-based, hence i + 1.
-                                            omatrs.Columns.Item("ItemCode").Cells.Item(i + 1).Specific.String = dr(i)("物料代码")
+                                            oMatrix.Columns.Item("ItemCode").Cells.Item(i + 1).Specific.String = dr(i)("物料代码")
                                         Catch ex As Exception
 
                                         End Try
 
-                                        omatrs.SetCellWithoutValidation(i + 1, "ItemName", dr(i)("物料描述"))
-                                        omatrs.SetCellWithoutValidation(i + 1, "Quantity", dr(i)("数量"))
-                                        omatrs.SetCellWithoutValidation(i + 1, "Price", dr(i)("含税单价"))
-                                        omatrs.SetCellWithoutValidation(i + 1, "Total", dr(i)("行总计"))
-                                        omatrs.SetCellWithoutValidation(i + 1, "PayTotal", dr(i)("对账金额"))
-                                        omatrs.SetCellWithoutValidation(i + 1, "Currency", dr(i)("币种"))
-                                        omatrs.SetCellWithoutValidation(i + 1, "InvDoc", dr(i)("发票/贷项单号"))
-                                        omatrs.SetCellWithoutValidation(i + 1, "SBODoc", dr(i)("发票内部单号"))
-                                        omatrs.SetCellWithoutValidation(i + 1, "DXDoc", dr(i)("贷项内部单号"))
+                                        oMatrix.SetCellWithoutValidation(i + 1, "ItemName", dr(i)("物料描述"))
+                                        oMatrix.SetCellWithoutValidation(i + 1, "Quantity", dr(i)("数量"))
+                                        oMatrix.SetCellWithoutValidation(i + 1, "Price", dr(i)("含税单价"))
+                                        oMatrix.SetCellWithoutValidation(i + 1, "Total", dr(i)("行总计"))
+                                        oMatrix.SetCellWithoutValidation(i + 1, "PayTotal", dr(i)("对账金额"))
+                                        oMatrix.SetCellWithoutValidation(i + 1, "Currency", dr(i)("币种"))
+                                        oMatrix.SetCellWithoutValidation(i + 1, "InvDoc", dr(i)("发票/贷项单号"))
+                                        oMatrix.SetCellWithoutValidation(i + 1, "SBODoc", dr(i)("发票内部单号"))
+                                        oMatrix.SetCellWithoutValidation(i + 1, "DXDoc", dr(i)("贷项内部单号"))
 
-                                        omatrs.SetCellWithoutValidation(i + 1, "SBOLine", dr(i)("发票/贷项行号"))
-                                        omatrs.SetCellWithoutValidation(i + 1, "SalDoc", dr(i)("交货/退货单号"))
-                                        omatrs.SetCellWithoutValidation(i + 1, "SalNum", dr(i)("交货内部单号"))
-                                        omatrs.SetCellWithoutValidation(i + 1, "THDoc", dr(i)("退货内部单号"))
-                                        omatrs.SetCellWithoutValidation(i + 1, "SalLine", dr(i)("交货/退货行号"))
+                                        oMatrix.SetCellWithoutValidation(i + 1, "SBOLine", dr(i)("发票/贷项行号"))
+                                        oMatrix.SetCellWithoutValidation(i + 1, "SalDoc", dr(i)("交货/退货单号"))
+                                        oMatrix.SetCellWithoutValidation(i + 1, "SalNum", dr(i)("交货内部单号"))
+                                        oMatrix.SetCellWithoutValidation(i + 1, "THDoc", dr(i)("退货内部单号"))
+                                        oMatrix.SetCellWithoutValidation(i + 1, "SalLine", dr(i)("交货/退货行号"))
 
                                         ' Return rows are also read from 交货日期, because a UNION ALL
                                         ' takes its column names from the first select.
-                                        omatrs.SetCellWithoutValidation(i + 1, "PurDate", dr(i)("交货日期"))
-                                        omatrs.SetCellWithoutValidation(i + 1, "SlpName", dr(i)("业务员"))
-                                        omatrs.SetCellWithoutValidation(i + 1, "NumAtCard", dr(i)("通知单号"))
+                                        oMatrix.SetCellWithoutValidation(i + 1, "PurDate", dr(i)("交货日期"))
+                                        oMatrix.SetCellWithoutValidation(i + 1, "SlpName", dr(i)("业务员"))
+                                        oMatrix.SetCellWithoutValidation(i + 1, "NumAtCard", dr(i)("通知单号"))
 
                                     Next
-                                    omatrs.AutoResizeColumns()
+                                    oMatrix.AutoResizeColumns()
                                 End If
 
                             Catch ex As Exception
