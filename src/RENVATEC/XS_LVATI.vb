@@ -96,18 +96,18 @@ Public Class XS_LVATI
                             vbLf & " and isnull(t10.U_IsApply,'')<>'一次申请' and t1.DocEntry in" & str1
                             Dim oRows As Data.DataRow()
                             oRows = PublicFun.Get_DataRow(sql, Connection, "")
-                            Dim oform1 As SAPbouiCOM.Form
+                            Dim oParentForm As SAPbouiCOM.Form
                             ' The parent invoice-request form is found through
                             ' Module_FormModuleHas. Closing this form below runs the FORM_CLOSE
                             ' branch, which removes that entry, so this lookup must come before
                             ' oForm.Close().
-                            oform1 = SboApplication.Forms.Item(Module_FormModuleHas(pVal.FormUID))
+                            oParentForm = SboApplication.Forms.Item(Module_FormModuleHas(pVal.FormUID))
                             ' Freeze stops redrawing while rows are added. The inner Try keeps a
                             ' failing row from skipping Freeze(False).
-                            oform1.Freeze(True)
+                            oParentForm.Freeze(True)
 
                             Dim ooMatrix As Matrix
-                            ooMatrix = oform1.Items.Item("Mat1").Specific
+                            ooMatrix = oParentForm.Items.Item("Mat1").Specific
                             ' The selection replaces any lines the invoice request already held.
                             ooMatrix.Clear()
                             oForm.Close()
@@ -158,7 +158,7 @@ Public Class XS_LVATI
                             Catch ex As Exception
                                 SboApplication.SetStatusBarMessage("数据加载失败!" & ex.Message, BoMessageTime.bmt_Short, False)
                             End Try
-                            oform1.Freeze(False)
+                            oParentForm.Freeze(False)
                         ElseIf ords.Count = 0 Then
                             SboApplication.SetStatusBarMessage("请选择数据!", BoMessageTime.bmt_Short, False)
                         End If
