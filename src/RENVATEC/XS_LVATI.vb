@@ -106,10 +106,10 @@ Public Class XS_LVATI
                             ' failing row from skipping Freeze(False).
                             oParentForm.Freeze(True)
 
-                            Dim ooMatrix As Matrix
-                            ooMatrix = oParentForm.Items.Item("Mat1").Specific
+                            Dim oMatrix As Matrix
+                            oMatrix = oParentForm.Items.Item("Mat1").Specific
                             ' The selection replaces any lines the invoice request already held.
-                            ooMatrix.Clear()
+                            oMatrix.Clear()
                             oForm.Close()
                             Try
                                 If oRows.Length > 0 Then
@@ -119,7 +119,7 @@ Public Class XS_LVATI
                                         ' This appends one row at the end. Since the matrix was
                                         ' cleared and matrix rows start at 1, the new row is i +
                                         ' 1.
-                                        ooMatrix.AddRow(1, -1)
+                                        oMatrix.AddRow(1, -1)
 
                                         Try
                                             ' ItemCode is written through the cell's string, while
@@ -127,31 +127,31 @@ Public Class XS_LVATI
                                             ' parent form's own handling of that column runs. An
                                             ' error there is ignored so the line still gets its
                                             ' other values.
-                                            ooMatrix.Columns.Item("ItemCode").Cells.Item(i + 1).Specific.string = oRows(i)("物料代码")
+                                            oMatrix.Columns.Item("ItemCode").Cells.Item(i + 1).Specific.string = oRows(i)("物料代码")
                                         Catch ex As Exception
 
                                         End Try
 
 
-                                        ooMatrix.SetCellWithoutValidation(i + 1, "PurDate", oRows(i)("交货日期"))
-                                        ooMatrix.SetCellWithoutValidation(i + 1, "SlpName", oRows(i)("业务员"))
+                                        oMatrix.SetCellWithoutValidation(i + 1, "PurDate", oRows(i)("交货日期"))
+                                        oMatrix.SetCellWithoutValidation(i + 1, "SlpName", oRows(i)("业务员"))
 
-                                        ooMatrix.SetCellWithoutValidation(i + 1, "SalNum", oRows(i)("出货内部单号"))
-                                        ooMatrix.SetCellWithoutValidation(i + 1, "THDoc", oRows(i)("退货内部单号"))
-                                        ooMatrix.SetCellWithoutValidation(i + 1, "SalDoc", oRows(i)("出/退货单号"))
-                                        ooMatrix.SetCellWithoutValidation(i + 1, "SalLine", oRows(i)("出/退货行号"))
-                                        ooMatrix.SetCellWithoutValidation(i + 1, "Dscription", oRows(i)("规格型号"))
-                                        ooMatrix.SetCellWithoutValidation(i + 1, "Quantity", oRows(i)("出货数量(PCS)"))
-                                        ooMatrix.SetCellWithoutValidation(i + 1, "Price", oRows(i)("出货单价(RMB)"))
-                                        ooMatrix.SetCellWithoutValidation(i + 1, "Total", oRows(i)("出货总额"))
-                                        ooMatrix.SetCellWithoutValidation(i + 1, "XSNum", oRows(i)("订单内部单号"))
-                                        ooMatrix.SetCellWithoutValidation(i + 1, "XSDoc", oRows(i)("销售订单"))
-                                        ooMatrix.SetCellWithoutValidation(i + 1, "XSLine", oRows(i)("销售订单行号"))
-                                        ooMatrix.SetCellWithoutValidation(i + 1, "XSQuty", oRows(i)("订单数量"))
-                                        ooMatrix.SetCellWithoutValidation(i + 1, "SBODoc", oRows(i)("发票/凭证单号"))
-                                        ooMatrix.SetCellWithoutValidation(i + 1, "SBONum", oRows(i)("发票内部单号"))
-                                        ooMatrix.SetCellWithoutValidation(i + 1, "DXDoc", oRows(i)("凭证内部单号"))
-                                        ooMatrix.SetCellWithoutValidation(i + 1, "SBOLine", oRows(i)("发票/凭证行号"))
+                                        oMatrix.SetCellWithoutValidation(i + 1, "SalNum", oRows(i)("出货内部单号"))
+                                        oMatrix.SetCellWithoutValidation(i + 1, "THDoc", oRows(i)("退货内部单号"))
+                                        oMatrix.SetCellWithoutValidation(i + 1, "SalDoc", oRows(i)("出/退货单号"))
+                                        oMatrix.SetCellWithoutValidation(i + 1, "SalLine", oRows(i)("出/退货行号"))
+                                        oMatrix.SetCellWithoutValidation(i + 1, "Dscription", oRows(i)("规格型号"))
+                                        oMatrix.SetCellWithoutValidation(i + 1, "Quantity", oRows(i)("出货数量(PCS)"))
+                                        oMatrix.SetCellWithoutValidation(i + 1, "Price", oRows(i)("出货单价(RMB)"))
+                                        oMatrix.SetCellWithoutValidation(i + 1, "Total", oRows(i)("出货总额"))
+                                        oMatrix.SetCellWithoutValidation(i + 1, "XSNum", oRows(i)("订单内部单号"))
+                                        oMatrix.SetCellWithoutValidation(i + 1, "XSDoc", oRows(i)("销售订单"))
+                                        oMatrix.SetCellWithoutValidation(i + 1, "XSLine", oRows(i)("销售订单行号"))
+                                        oMatrix.SetCellWithoutValidation(i + 1, "XSQuty", oRows(i)("订单数量"))
+                                        oMatrix.SetCellWithoutValidation(i + 1, "SBODoc", oRows(i)("发票/凭证单号"))
+                                        oMatrix.SetCellWithoutValidation(i + 1, "SBONum", oRows(i)("发票内部单号"))
+                                        oMatrix.SetCellWithoutValidation(i + 1, "DXDoc", oRows(i)("凭证内部单号"))
+                                        oMatrix.SetCellWithoutValidation(i + 1, "SBOLine", oRows(i)("发票/凭证行号"))
                                     Next
                                 End If
 
