@@ -60,10 +60,10 @@ Public Class SYS_INV6
             Case SAPbouiCOM.BoEventTypes.et_CLICK
                 If pVal.BeforeAction = False Then
                     If pVal.ItemUID = "DataLoad" Then
-                        ' oForm_ is the document form linked to this instalment form, and oForm__
+                        ' oDocForm is the document form linked to this instalment form, and oUdfForm
                         ' is its user-field form, which holds the U_ percentage fields.
-                        Dim oForm_ = SboApplication.Forms.Item(SYS_Module_FormModuleHas(pVal.FormUID))
-                        Dim oForm__ As SAPbouiCOM.Form = SboApplication.Forms.Item(oForm_.UDFFormUID)
+                        Dim oDocForm = SboApplication.Forms.Item(SYS_Module_FormModuleHas(pVal.FormUID))
+                        Dim oUdfForm As SAPbouiCOM.Form = SboApplication.Forms.Item(oDocForm.UDFFormUID)
                         oMat = oForm.Items.Item("3").Specific
 
                         Dim Invoice As Double = 0
@@ -76,28 +76,28 @@ Public Class SYS_INV6
                         Dim Back As Double = 0
                         Try
                             '定金/预付款
-                            Advance = IIf(Trim(oForm__.Items.Item("U_AdvDelPro").Specific.String) = "", 0, oForm__.Items.Item("U_AdvDelPro").Specific.String)
+                            Advance = IIf(Trim(oUdfForm.Items.Item("U_AdvDelPro").Specific.String) = "", 0, oUdfForm.Items.Item("U_AdvDelPro").Specific.String)
 
                             '尾款
-                            Back = IIf(Trim(oForm__.Items.Item("U_BefDelPro").Specific.String) = "", 0, oForm__.Items.Item("U_BefDelPro").Specific.String)
+                            Back = IIf(Trim(oUdfForm.Items.Item("U_BefDelPro").Specific.String) = "", 0, oUdfForm.Items.Item("U_BefDelPro").Specific.String)
 
                             '发票到货后半个月付款天数
-                            Invoice = IIf(Trim(oForm__.Items.Item("U_RecDays").Specific.String) = "", 0, oForm__.Items.Item("U_RecDays").Specific.String)
+                            Invoice = IIf(Trim(oUdfForm.Items.Item("U_RecDays").Specific.String) = "", 0, oUdfForm.Items.Item("U_RecDays").Specific.String)
 
                             '发票到货后半个月付款信用期付款比例
-                            Qty1 = IIf(Trim(oForm__.Items.Item("U_RecDayPro").Specific.String) = "", 0, oForm__.Items.Item("U_RecDayPro").Specific.String)
+                            Qty1 = IIf(Trim(oUdfForm.Items.Item("U_RecDayPro").Specific.String) = "", 0, oUdfForm.Items.Item("U_RecDayPro").Specific.String)
 
                             '设备安装后信用期
-                            Qty2 = IIf(Trim(oForm__.Items.Item("U_InsDays").Specific.String) = "", 0, oForm__.Items.Item("U_InsDays").Specific.String)
+                            Qty2 = IIf(Trim(oUdfForm.Items.Item("U_InsDays").Specific.String) = "", 0, oUdfForm.Items.Item("U_InsDays").Specific.String)
 
                             '设备安装后信用期付款比例
-                            Qty3 = IIf(Trim(oForm__.Items.Item("U_InsDayPro").Specific.String) = "", 0, oForm__.Items.Item("U_InsDayPro").Specific.String)
+                            Qty3 = IIf(Trim(oUdfForm.Items.Item("U_InsDayPro").Specific.String) = "", 0, oUdfForm.Items.Item("U_InsDayPro").Specific.String)
 
                             '质保金付款信用期
-                            Qty4 = IIf(Trim(oForm__.Items.Item("U_WarDays").Specific.String) = "", 0, oForm__.Items.Item("U_WarDays").Specific.String)
+                            Qty4 = IIf(Trim(oUdfForm.Items.Item("U_WarDays").Specific.String) = "", 0, oUdfForm.Items.Item("U_WarDays").Specific.String)
 
                             '质保金付款信用期付款比例
-                            Qty5 = IIf(Trim(oForm__.Items.Item("U_WarDayPro").Specific.String) = "", 0, oForm__.Items.Item("U_WarDayPro").Specific.String)
+                            Qty5 = IIf(Trim(oUdfForm.Items.Item("U_WarDayPro").Specific.String) = "", 0, oUdfForm.Items.Item("U_WarDayPro").Specific.String)
 
                             ' There is one instalment for each stage with a positive percentage
                             ' (Qty1, Qty3, Qty5), with a minimum of 1.
@@ -121,7 +121,7 @@ Public Class SYS_INV6
                             Dim PayTerms As Double = 0
                             ' The last three characters of item "29" are dropped and the rest is
                             ' read as a number. Text shorter than three characters throws.
-                            PayTerms = Left(Trim(oForm_.Items.Item("29").Specific.String), Len(Trim(oForm_.Items.Item("29").Specific.String)) - 3)
+                            PayTerms = Left(Trim(oDocForm.Items.Item("29").Specific.String), Len(Trim(oDocForm.Items.Item("29").Specific.String)) - 3)
 
                             Dim PerLast As Double = 0
                             ' This scales the item "29" amount up to the whole, using the stages'
