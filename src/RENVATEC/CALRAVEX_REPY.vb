@@ -290,7 +290,7 @@ Public Class CALRAVEX_REPY
 
                                     '储存行ID
                                     Dim sLineID As String = "(''"
-                                    Dim sCheck As Boolean = False
+                                    Dim bCheck As Boolean = False
 
                                     For i As Integer = 1 To oMForm.RowCount
                                         If Trim(oMForm.Columns.Item("LineTotal").Cells.Item(i).Specific.string) > 0 Then
@@ -341,7 +341,7 @@ Public Class CALRAVEX_REPY
                                                     PurchaseDeliveryObject.Lines.Add()
 
                                                     '第一个循环的 check 虽然通过了，但是第二个循环可能没有通过，这种情况需要判断
-                                                    sCheck = True
+                                                    bCheck = True
                                                 End If
                                             End If
                                         End If
