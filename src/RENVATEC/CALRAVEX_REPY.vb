@@ -424,14 +424,13 @@ Public Class CALRAVEX_REPY
                             GlobalObject.SboApplication.MessageBox("操作完毕!", 1, "Ok", "", "")
 
                             ' The document is reloaded by its DocNum so the screen shows the new
-                            ' line flags and status. The variable is named sDocentry but holds
-                            ' DocNum.
-                            Dim sDocentry As String = oForm.Items.Item("DocNum").Specific.string
+                            ' line flags and status.
+                            Dim sDocNum As String = oForm.Items.Item("DocNum").Specific.string
 
                             oForm.Freeze(True)
                             oForm.Mode = SAPbouiCOM.BoFormMode.fm_FIND_MODE
                             oForm.Items.Item("DocNum").Enabled = True
-                            oForm.Items.Item("DocNum").Specific.string = sDocentry
+                            oForm.Items.Item("DocNum").Specific.string = sDocNum
                             ' Focus is moved to WL_XL before DocNum is disabled, since the UI API
                             ' will not disable the item that has focus. Clicking "1" in find mode
                             ' then runs the search.
