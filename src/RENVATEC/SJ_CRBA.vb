@@ -158,25 +158,25 @@ Public Class SJ_CRBA
 
     Public Sub MenuEvent_FormCreate(ByRef pVal As SAPbouiCOM.MenuEvent, ByRef BubbleEvent As Boolean, ByVal docFormXml As String, ByVal bModule As Boolean)
         Dim doc As XmlDocument = New XmlDocument()
-        Dim FORM As SAPbouiCOM.Form
+        Dim oForm As SAPbouiCOM.Form
         If pVal.BeforeAction = True Then
             ' Superusers and users whose right is "F" get defaults and an add-mode form. Everyone
             ' else starts in OK mode with a reduced mode set.
-            FORM = FormCreate(SboApplication, Assembly.GetExecutingAssembly().GetManifestResourceStream(docFormXml), FormCount, "")
+            oForm = FormCreate(SboApplication, Assembly.GetExecutingAssembly().GetManifestResourceStream(docFormXml), FormCount, "")
             '创建窗体
             If Not Check_IsSuperUser(SboApplication.Company.UserName, Connection) Then
                 If Get_FormRight("SJ_CRBA", SboApplication.Company.UserName, Connection) = "F" Then
-                    FORM.SupportedModes = -1
-                    Set_FormData(FORM)
+                    oForm.SupportedModes = -1
+                    Set_FormData(oForm)
                 Else
-                    FORM.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
-                    FORM.SupportedModes = 8
-                    FORM.SupportedModes += 4
+                    oForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
+                    oForm.SupportedModes = 8
+                    oForm.SupportedModes += 4
                 End If
             Else
-                Set_FormData(FORM)
+                Set_FormData(oForm)
             End If
-            FORM.Visible = True
+            oForm.Visible = True
         End If
     End Sub
 
