@@ -193,15 +193,15 @@ Public Class SJ_CRBA
     Private Sub Set_FormData(ByVal oForm As Form)
         Dim oMat As Matrix
         oMat = oForm.Items.Item("Mat1").Specific
-        Dim oDate, Ouser, sSql As String
-        oDate = Get_NowDate(Connection)
-        Ouser = SboApplication.Company.UserName
+        Dim sDate, sUser, sSql As String
+        sDate = Get_NowDate(Connection)
+        sUser = SboApplication.Company.UserName
         Dim sItem As String
         sItem = ""
         oForm.Freeze(True)
         oForm.Mode = BoFormMode.fm_ADD_MODE
-        Set_ItemValue_DBS("U_Date", oForm, oDate, "@SJ_CRBA", "WL_XL")
-        Set_ItemValue_DBS("U_User", oForm, Ouser, "@SJ_CRBA", "WL_XL")
+        Set_ItemValue_DBS("U_Date", oForm, sDate, "@SJ_CRBA", "WL_XL")
+        Set_ItemValue_DBS("U_User", oForm, sUser, "@SJ_CRBA", "WL_XL")
 
         Menu_Add_MatrixRest("@SJ_CRBA1", "Mat1", oForm)
 
