@@ -148,14 +148,14 @@ Public Class SJ_OPBA
     End Sub
 
     Public Overrides Sub MenuEvent(ByRef pVal As SAPbouiCOM.MenuEvent, ByRef BubbleEvent As Boolean)
-        Dim oFORM As SAPbouiCOM.Form
-        oFORM = SboApplication.Forms.ActiveForm
-        Dim oMat1 As SAPbouiCOM.Matrix = oFORM.Items.Item("Mat1").Specific
+        Dim oForm As SAPbouiCOM.Form
+        oForm = SboApplication.Forms.ActiveForm
+        Dim oMat1 As SAPbouiCOM.Matrix = oForm.Items.Item("Mat1").Specific
         Dim odbds_Mat1 As SAPbouiCOM.DBDataSource
 
         If pVal.MenuUID = "1292" Then '--添加行
-            oFORM = SboApplication.Forms.ActiveForm
-            Call PublicFun.Menu_Add_MatrixRow("@SJ_OPBA1", "Mat1", oFORM, "Batch", "")
+            oForm = SboApplication.Forms.ActiveForm
+            Call PublicFun.Menu_Add_MatrixRow("@SJ_OPBA1", "Mat1", oForm, "Batch", "")
         End If
 
     End Sub
