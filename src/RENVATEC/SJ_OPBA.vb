@@ -199,11 +199,11 @@ Public Class SJ_OPBA
     Private Sub Set_FormData(oForm As SAPbouiCOM.Form)
         Dim oMatrix As SAPbouiCOM.Matrix
         Dim errText As String = ""
-        Dim dNowDate As String
+        Dim sNowDate As String
         Dim userName As String
         oMatrix = oForm.Items.Item("Mat1").Specific
 
-        dNowDate = PublicFun.Get_NowDate(Connection)
+        sNowDate = PublicFun.Get_NowDate(Connection)
         userName = SboApplication.Company.UserName
 
         oForm.Freeze(True)
@@ -211,7 +211,7 @@ Public Class SJ_OPBA
         ' The form is switched to add mode before the header date, the user and the first matrix
         ' row are written.
         oForm.Mode = SAPbouiCOM.BoFormMode.fm_ADD_MODE
-        Call PublicFun.Set_ItemValue_DBS("U_Date", oForm, dNowDate, "@SJ_OPBA", "WL_XL")
+        Call PublicFun.Set_ItemValue_DBS("U_Date", oForm, sNowDate, "@SJ_OPBA", "WL_XL")
 
         Call PublicFun.Set_ItemValue_DBS("U_User", oForm, userName, "@SJ_OPBA", "WL_XL")
         Call PublicFun.Menu_Add_MatrixRest("@SJ_OPBA1", "Mat1", oForm)
