@@ -23,7 +23,7 @@ Public Class SJ_OPBA
                 Case SAPbouiCOM.BoEventTypes.et_LOST_FOCUS   '---LOST_FOCUS事件
                     oMat1 = mForm.Items.Item("Mat1").Specific
                     If pVal.Before_Action = False Then
-                        Dim oRowCount As Integer = oMat1.VisualRowCount '取得行數
+                        Dim iRowCount As Integer = oMat1.VisualRowCount '取得行數
                         ' A new row is added only when focus leaves a filled Batch cell on the
                         ' last row. This keeps a blank row at the end for typing.
                         If pVal.ColUID = "Batch" And pVal.ItemUID = "Mat1" And pVal.Row = oMat1.VisualRowCount Then
