@@ -231,12 +231,12 @@ Public Class RL_PRORG1
 
                             RecordSet1 = PublicClass.PublicFun.Get_DataRow(strSql, Connection, "")
 
-                            Dim oForm1 As SAPbouiCOM.Form
+                            Dim oParentForm As SAPbouiCOM.Form
                             ' The target inspection form is found through the chooser's own UID in
                             ' Module_FormModuleHas. That entry is removed when this form closes.
-                            oForm1 = SboApplication.Forms.Item(Module_FormModuleHas(pVal.FormUID))
-                            oForm1.Freeze(True)
-                            Dim oMatrix As SAPbouiCOM.Matrix = oForm1.Items.Item("Mat1").Specific
+                            oParentForm = SboApplication.Forms.Item(Module_FormModuleHas(pVal.FormUID))
+                            oParentForm.Freeze(True)
+                            Dim oMatrix As SAPbouiCOM.Matrix = oParentForm.Items.Item("Mat1").Specific
                             ' Existing lines on the target form are replaced, not appended. Both
                             ' the matrix and @SJ_PURC1 are cleared, so InsertRecord(i) from 0
                             ' lines up with RecordSet1(i).
@@ -245,8 +245,8 @@ Public Class RL_PRORG1
 
                             Dim LoadSql As String = ""
 
-                            Dim oDBDS_PRM1 As SAPbouiCOM.DBDataSource = oForm1.DataSources.DBDataSources.Item("@SJ_PURC1")
-                            Dim oDBDS_PRM As SAPbouiCOM.DBDataSource = oForm1.DataSources.DBDataSources.Item("@SJ_PURC")
+                            Dim oDBDS_PRM1 As SAPbouiCOM.DBDataSource = oParentForm.DataSources.DBDataSources.Item("@SJ_PURC1")
+                            Dim oDBDS_PRM As SAPbouiCOM.DBDataSource = oParentForm.DataSources.DBDataSources.Item("@SJ_PURC")
 
                             ' Nothing is written to the header or the lines when the re-query
                             ' returns no rows. The matrix stays empty and the chooser still
@@ -339,11 +339,11 @@ Public Class RL_PRORG1
                                 ' The target form must be unfrozen on the error path too.
                                 ' Otherwise it stays frozen after the message, and the chooser
                                 ' stays open.
-                                oForm1.Freeze(False)
+                                oParentForm.Freeze(False)
                                 SboApplication.MessageBox(ex.Message, 1, "Ok", "", "")
                                 Exit Sub
                             End Try
-                            oForm1.Freeze(False)
+                            oParentForm.Freeze(False)
                             ' The chooser closes only after the lines are loaded without error.
                             ' Closing triggers the cleanup in et_FORM_CLOSE.
                             oForm.Close()
