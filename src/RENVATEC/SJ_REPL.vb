@@ -246,21 +246,21 @@ Public Class SJ_REPL : Inherits BaseForm
                             RecordSet = PublicClass.PublicFun.Get_DataRow(BatchSql, Connection, "")
                             oMatrix = oForm.Items.Item("Mat1").Specific
                             If RecordSet.Length > 0 Then
-                                Dim ScanLine As Integer = RecordSet(0).Item("Num")
+                                Dim BatchSeq As Integer = RecordSet(0).Item("Num")
                                 For i1 = 1 To oMatrix.VisualRowCount
                                     ' Adding 1000 keeps the counter at four digits, so Right(…, 3)
                                     ' yields a zero-padded suffix. Past 999 the suffix wraps to
                                     ' 000.
-                                    ScanLine = ScanLine + 1
-                                    oMatrix.Columns.Item("BATCH").Cells.Item(i1).Specific.string = RecordSet(0).Item("Batch") + Right(ScanLine, 3)
+                                    BatchSeq = BatchSeq + 1
+                                    oMatrix.Columns.Item("BATCH").Cells.Item(i1).Specific.string = RecordSet(0).Item("Batch") + Right(BatchSeq, 3)
                                 Next
                             ElseIf RecordSet.Length = 0 Then
-                                Dim ScanLine As Integer = 1000
+                                Dim BatchSeq As Integer = 1000
                                 For i1 = 1 To oMatrix.VisualRowCount
-                                    ScanLine = ScanLine + 1
+                                    BatchSeq = BatchSeq + 1
                                     BatchSql = "select  convert(nvarchar(10),getdate() ,112) BATCH"
                                     RecordSet = PublicClass.PublicFun.Get_DataRow(BatchSql, Connection, "")
-                                    oMatrix.Columns.Item("BATCH").Cells.Item(i1).Specific.string = RecordSet(0).Item("Batch") + Right(ScanLine, 3)
+                                    oMatrix.Columns.Item("BATCH").Cells.Item(i1).Specific.string = RecordSet(0).Item("Batch") + Right(BatchSeq, 3)
                                 Next
                             End If
                             ' For a saved plan, the new batch numbers are saved at once by
