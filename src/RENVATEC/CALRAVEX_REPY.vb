@@ -27,50 +27,50 @@ Public Class CALRAVEX_REPY
         Try
             Select Case pVal.EventType
                 Case SAPbouiCOM.BoEventTypes.et_CHOOSE_FROM_LIST
-                    Dim oMForm As SAPbouiCOM.Matrix = CType(oForm.Items.Item("Mat").Specific, SAPbouiCOM.Matrix)
+                    Dim oMatrix As SAPbouiCOM.Matrix = CType(oForm.Items.Item("Mat").Specific, SAPbouiCOM.Matrix)
                     If pVal.BeforeAction = False Then
                         If pVal.ItemUID = "Mat" And pVal.ColUID = "DetePro" Then
                             Try
                                 ' Each choose-list field is copied in its own Try, so one missing
                                 ' column or value does not stop the rest from being filled.
-                                oMForm.Columns.Item("DetePro").Cells.Item(pVal.Row).Specific.string = PublicClass.PublicFun.Get_CHOOSE_FROM_LIST_Value(oForm, pVal, "Code", 0)
+                                oMatrix.Columns.Item("DetePro").Cells.Item(pVal.Row).Specific.string = PublicClass.PublicFun.Get_CHOOSE_FROM_LIST_Value(oForm, pVal, "Code", 0)
                             Catch ex As Exception
                             End Try
 
                             Try
-                                oMForm.Columns.Item("DeteDesc").Cells.Item(pVal.Row).Specific.string = PublicClass.PublicFun.Get_CHOOSE_FROM_LIST_Value(oForm, pVal, "Name", 0)
+                                oMatrix.Columns.Item("DeteDesc").Cells.Item(pVal.Row).Specific.string = PublicClass.PublicFun.Get_CHOOSE_FROM_LIST_Value(oForm, pVal, "Name", 0)
                             Catch ex As Exception
                             End Try
 
                             Try
-                                oMForm.Columns.Item("DeteType").Cells.Item(pVal.Row).Specific.Select(PublicClass.PublicFun.Get_CHOOSE_FROM_LIST_Value(oForm, pVal, "U_DeteType", 0), SAPbouiCOM.BoSearchKey.psk_ByValue)
+                                oMatrix.Columns.Item("DeteType").Cells.Item(pVal.Row).Specific.Select(PublicClass.PublicFun.Get_CHOOSE_FROM_LIST_Value(oForm, pVal, "U_DeteType", 0), SAPbouiCOM.BoSearchKey.psk_ByValue)
                             Catch ex As Exception
                             End Try
 
                             Try
-                                oMForm.Columns.Item("DeteTool").Cells.Item(pVal.Row).Specific.string = PublicClass.PublicFun.Get_CHOOSE_FROM_LIST_Value(oForm, pVal, "U_DeteTool", 0)
+                                oMatrix.Columns.Item("DeteTool").Cells.Item(pVal.Row).Specific.string = PublicClass.PublicFun.Get_CHOOSE_FROM_LIST_Value(oForm, pVal, "U_DeteTool", 0)
                             Catch ex As Exception
                             End Try
 
                             Try
-                                oMForm.Columns.Item("PassCaps").Cells.Item(pVal.Row).Specific.string = PublicClass.PublicFun.Get_CHOOSE_FROM_LIST_Value(oForm, pVal, "U_PassCaps", 0)
+                                oMatrix.Columns.Item("PassCaps").Cells.Item(pVal.Row).Specific.string = PublicClass.PublicFun.Get_CHOOSE_FROM_LIST_Value(oForm, pVal, "U_PassCaps", 0)
                             Catch ex As Exception
                             End Try
 
                             Try
-                                oMForm.Columns.Item("PassLow").Cells.Item(pVal.Row).Specific.string = PublicClass.PublicFun.Get_CHOOSE_FROM_LIST_Value(oForm, pVal, "U_PassLow", 0)
+                                oMatrix.Columns.Item("PassLow").Cells.Item(pVal.Row).Specific.string = PublicClass.PublicFun.Get_CHOOSE_FROM_LIST_Value(oForm, pVal, "U_PassLow", 0)
                             Catch ex As Exception
                             End Try
 
                             Try
-                                oMForm.Columns.Item("DeteLevl").Cells.Item(pVal.Row).Specific.string = PublicClass.PublicFun.Get_CHOOSE_FROM_LIST_Value(oForm, pVal, "U_DeteLevl", 0)
+                                oMatrix.Columns.Item("DeteLevl").Cells.Item(pVal.Row).Specific.string = PublicClass.PublicFun.Get_CHOOSE_FROM_LIST_Value(oForm, pVal, "U_DeteLevl", 0)
                             Catch ex As Exception
                             End Try
 
                             Try
                                 ' The detection date comes from the database's current date, not
                                 ' the client clock.
-                                oMForm.Columns.Item("DeteDate").Cells.Item(pVal.Row).Specific.string = PublicClass.PublicFun.Get_NowDate(GlobalObject.Connection)
+                                oMatrix.Columns.Item("DeteDate").Cells.Item(pVal.Row).Specific.string = PublicClass.PublicFun.Get_NowDate(GlobalObject.Connection)
                             Catch ex As Exception
                             End Try
                         ElseIf pVal.ItemUID = "CardCode" Then
@@ -169,7 +169,7 @@ Public Class CALRAVEX_REPY
                         Dim sCardCodeHasH As New Hashtable
                         Dim sPurchaseNumHasH As New Hashtable
 
-                        Dim oMForm As SAPbouiCOM.Matrix = CType(oForm.Items.Item("Mat").Specific, SAPbouiCOM.Matrix)
+                        Dim oMatrix As SAPbouiCOM.Matrix = CType(oForm.Items.Item("Mat").Specific, SAPbouiCOM.Matrix)
                         Dim oMainDBSource As SAPbouiCOM.DBDataSource = oForm.DataSources.DBDataSources.Item("@SJ_MMSOUDP")
                         Dim oChildDBSource As SAPbouiCOM.DBDataSource = oForm.DataSources.DBDataSources.Item("@SJ_MMSOUDP1")
 
@@ -226,10 +226,10 @@ Public Class CALRAVEX_REPY
                             '采购订单必须有单头！+++
                             '以下循环的判断作用仅仅是不允许金额总计为 0，且需要选中费用类型！+++
                             '--------------------------------------------------
-                            For i As Integer = 1 To oMForm.RowCount
+                            For i As Integer = 1 To oMatrix.RowCount
                                 '金额总计小于等于0 则不允许生成采购订单
                                 '注意判断类型！！！
-                                If oMForm.Columns.Item("GoodQty").Cells.Item(i).Specific.string * oMForm.Columns.Item("PriceBefDi").Cells.Item(i).Specific.string > 0 Then
+                                If oMatrix.Columns.Item("GoodQty").Cells.Item(i).Specific.string * oMatrix.Columns.Item("PriceBefDi").Cells.Item(i).Specific.string > 0 Then
                                     If Trim(oForm.Items.Item("CardCode").Specific.string) <> "" Then
                                         If sCardCodeHasH.ContainsKey(Trim(oForm.Items.Item("CardCode").Specific.string)) = False Then
                                             sCardCodeHasH.Add(Trim(oForm.Items.Item("CardCode").Specific.string), Trim(oForm.Items.Item("CardCode").Specific.string))
@@ -237,24 +237,24 @@ Public Class CALRAVEX_REPY
                                     End If
 
                                     '采购订单！
-                                    If Trim(oMForm.Columns.Item("OWORNO").Cells.Item(i).Specific.string) <> "" Then
-                                        If sPurchaseNumHasH.ContainsKey(oMForm.Columns.Item("OWORNO").Cells.Item(i).Specific.string) = False Then
-                                            sPurchaseNumHasH.Add(oMForm.Columns.Item("OWORNO").Cells.Item(i).Specific.string, oMForm.Columns.Item("OWORNO").Cells.Item(i).Specific.string)
-                                            sPurchaseNum += "'" & Trim(oMForm.Columns.Item("OWORNO").Cells.Item(i).Specific.string) & "',"
+                                    If Trim(oMatrix.Columns.Item("OWORNO").Cells.Item(i).Specific.string) <> "" Then
+                                        If sPurchaseNumHasH.ContainsKey(oMatrix.Columns.Item("OWORNO").Cells.Item(i).Specific.string) = False Then
+                                            sPurchaseNumHasH.Add(oMatrix.Columns.Item("OWORNO").Cells.Item(i).Specific.string, oMatrix.Columns.Item("OWORNO").Cells.Item(i).Specific.string)
+                                            sPurchaseNum += "'" & Trim(oMatrix.Columns.Item("OWORNO").Cells.Item(i).Specific.string) & "',"
                                         End If
                                     End If
                                 Else
                                     '金额总计小于等于0 则不允许生成采购订单
-                                    GlobalObject.SboApplication.SetStatusBarMessage("订单单号【" & oMForm.Columns.Item("OWORNO").Cells.Item(i).Specific.string & "】行总计不能为0！", SAPbouiCOM.BoMessageTime.bmt_Short, True)
+                                    GlobalObject.SboApplication.SetStatusBarMessage("订单单号【" & oMatrix.Columns.Item("OWORNO").Cells.Item(i).Specific.string & "】行总计不能为0！", SAPbouiCOM.BoMessageTime.bmt_Short, True)
                                     BubbleEvent = False
                                     Exit Sub
                                 End If
 
                                 ' CtlAccount is filled only from the CostType lookup. Clicking the
                                 ' CostType cell puts the user where the account gets derived.
-                                If Trim(oMForm.Columns.Item("CtlAccount").Cells.Item(i).Specific.string) = "" Then
+                                If Trim(oMatrix.Columns.Item("CtlAccount").Cells.Item(i).Specific.string) = "" Then
                                     GlobalObject.SboApplication.SetStatusBarMessage("请选择对应的费用类型，系统会自动获取对应科目!", SAPbouiCOM.BoMessageTime.bmt_Short, True)
-                                    oMForm.Columns.Item("CostType").Cells.Item(i).Click(SAPbouiCOM.BoCellClickType.ct_Regular, 0)
+                                    oMatrix.Columns.Item("CostType").Cells.Item(i).Click(SAPbouiCOM.BoCellClickType.ct_Regular, 0)
                                     BubbleEvent = False
                                     Exit Sub
                                 End If
@@ -292,8 +292,8 @@ Public Class CALRAVEX_REPY
                                     Dim sLineID As String = "(''"
                                     Dim bCheck As Boolean = False
 
-                                    For i As Integer = 1 To oMForm.RowCount
-                                        If Trim(oMForm.Columns.Item("LineTotal").Cells.Item(i).Specific.string) > 0 Then
+                                    For i As Integer = 1 To oMatrix.RowCount
+                                        If Trim(oMatrix.Columns.Item("LineTotal").Cells.Item(i).Specific.string) > 0 Then
                                             ' Lines already flagged Y are skipped, so running
                                             ' Create again on a partly created document posts only
                                             ' the remaining lines. The data source index is i - 1
@@ -310,23 +310,23 @@ Public Class CALRAVEX_REPY
                                                     ' LineTotal cell. The LineId goes into the IN list,
                                                     ' which starts with '' so it stays valid SQL:
                                                     ' ('','1','4').
-                                                    sLineID += ",'" & Replace(Trim(oMForm.Columns.Item("LineId").Cells.Item(i).Specific.string), "'", "''") & "'"
+                                                    sLineID += ",'" & Replace(Trim(oMatrix.Columns.Item("LineId").Cells.Item(i).Specific.string), "'", "''") & "'"
 
                                                     'ItemDescription会随着ItemCode的写入，而改变值，但是可以更改！！！
                                                     'CostType是不可更改的一个属性！
-                                                    PurchaseDeliveryObject.Lines.ItemDescription = Left(Trim(oMForm.Columns.Item("ItemName").Cells.Item(i).Specific.string) & Trim(oMForm.Columns.Item("CostType").Cells.Item(i).Specific.string), 100)
+                                                    PurchaseDeliveryObject.Lines.ItemDescription = Left(Trim(oMatrix.Columns.Item("ItemName").Cells.Item(i).Specific.string) & Trim(oMatrix.Columns.Item("CostType").Cells.Item(i).Specific.string), 100)
                                                     '20160718暂时技术需求修改修改行总计的逻辑
-                                                    PurchaseDeliveryObject.Lines.LineTotal = oMForm.Columns.Item("OUFBQty").Cells.Item(i).Specific.string * oMForm.Columns.Item("PriceBefDi").Cells.Item(i).Specific.string
+                                                    PurchaseDeliveryObject.Lines.LineTotal = oMatrix.Columns.Item("OUFBQty").Cells.Item(i).Specific.string * oMatrix.Columns.Item("PriceBefDi").Cells.Item(i).Specific.string
                                                     '增加科目-20161102
-                                                    PurchaseDeliveryObject.Lines.AccountCode = Trim(oMForm.Columns.Item("CtlAccount").Cells.Item(i).Specific.string)
+                                                    PurchaseDeliveryObject.Lines.AccountCode = Trim(oMatrix.Columns.Item("CtlAccount").Cells.Item(i).Specific.string)
                                                     ' Every line gets the header tax code.
                                                     PurchaseDeliveryObject.Lines.VatGroup = Trim(oForm.Items.Item("TaxCode").Specific.string) '加上税码2016-11-04
-                                                    PurchaseDeliveryObject.Lines.UserFields.Fields.Item("U_SItemCode").Value = Trim(oMForm.Columns.Item("ItemCode").Cells.Item(i).Specific.string)
-                                                    PurchaseDeliveryObject.Lines.UserFields.Fields.Item("U_SItemName").Value = Trim(oMForm.Columns.Item("ItemName").Cells.Item(i).Specific.string)
-                                                    PurchaseDeliveryObject.Lines.UserFields.Fields.Item("U_SQty").Value = oMForm.Columns.Item("GoodQty").Cells.Item(i).Specific.string
-                                                    PurchaseDeliveryObject.Lines.UserFields.Fields.Item("U_SPrice").Value = oMForm.Columns.Item("PriceBefDi").Cells.Item(i).Specific.string
-                                                    PurchaseDeliveryObject.Lines.UserFields.Fields.Item("U_CostType").Value = Trim(oMForm.Columns.Item("CostType").Cells.Item(i).Specific.string)
-                                                    PurchaseDeliveryObject.Lines.UserFields.Fields.Item("U_OWORNO").Value = Trim(oMForm.Columns.Item("OWORNO").Cells.Item(i).Specific.string)
+                                                    PurchaseDeliveryObject.Lines.UserFields.Fields.Item("U_SItemCode").Value = Trim(oMatrix.Columns.Item("ItemCode").Cells.Item(i).Specific.string)
+                                                    PurchaseDeliveryObject.Lines.UserFields.Fields.Item("U_SItemName").Value = Trim(oMatrix.Columns.Item("ItemName").Cells.Item(i).Specific.string)
+                                                    PurchaseDeliveryObject.Lines.UserFields.Fields.Item("U_SQty").Value = oMatrix.Columns.Item("GoodQty").Cells.Item(i).Specific.string
+                                                    PurchaseDeliveryObject.Lines.UserFields.Fields.Item("U_SPrice").Value = oMatrix.Columns.Item("PriceBefDi").Cells.Item(i).Specific.string
+                                                    PurchaseDeliveryObject.Lines.UserFields.Fields.Item("U_CostType").Value = Trim(oMatrix.Columns.Item("CostType").Cells.Item(i).Specific.string)
+                                                    PurchaseDeliveryObject.Lines.UserFields.Fields.Item("U_OWORNO").Value = Trim(oMatrix.Columns.Item("OWORNO").Cells.Item(i).Specific.string)
 
                                                     '添加基于数据！
                                                     PurchaseDeliveryObject.Lines.UserFields.Fields.Item("U_BaseType").Value = "SJ_OUDP"
@@ -334,7 +334,7 @@ Public Class CALRAVEX_REPY
                                                     ' this settlement document and its LineId.
                                                     PurchaseDeliveryObject.Lines.UserFields.Fields.Item("U_BaseEntry").Value = Trim(oForm.Items.Item("DocEntry").Specific.string)
                                                     PurchaseDeliveryObject.Lines.UserFields.Fields.Item("U_BaseNum").Value = Trim(oForm.Items.Item("DocNum").Specific.string)
-                                                    PurchaseDeliveryObject.Lines.UserFields.Fields.Item("U_BaseLine").Value = Trim(oMForm.Columns.Item("LineId").Cells.Item(i).Specific.string)
+                                                    PurchaseDeliveryObject.Lines.UserFields.Fields.Item("U_BaseLine").Value = Trim(oMatrix.Columns.Item("LineId").Cells.Item(i).Specific.string)
 
                                                     ' The fields set above belong to the current line.
                                                     ' Lines.Add then appends the next blank line.
@@ -452,7 +452,7 @@ Public Class CALRAVEX_REPY
                         Dim sPurchaseNum As String = ""
 
                         Dim oMainDBSource As SAPbouiCOM.DBDataSource = oForm.DataSources.DBDataSources.Item("@SJ_MMSOUDP")
-                        Dim oMForm As SAPbouiCOM.Matrix = CType(oForm.Items.Item("Mat").Specific, SAPbouiCOM.Matrix)
+                        Dim oMatrix As SAPbouiCOM.Matrix = CType(oForm.Items.Item("Mat").Specific, SAPbouiCOM.Matrix)
                         If pVal.BeforeAction = True Then
                             OnlyStr = ""
                             sPurchaseNum = "("
@@ -489,8 +489,8 @@ Public Class CALRAVEX_REPY
                                 PublicClass.PublicFun.Menu_Del_MatErrRow("Mat", "@SJ_MMSOUDP1", oForm, "U_OWORNO", "", "", "")
 
                                 '不允许添加空数据
-                                If oMForm.VisualRowCount = 1 Then
-                                    If oMForm.Columns.Item("OWORNO").Cells.Item(1).Specific.string = "" Then
+                                If oMatrix.VisualRowCount = 1 Then
+                                    If oMatrix.Columns.Item("OWORNO").Cells.Item(1).Specific.string = "" Then
                                         GlobalObject.SboApplication.SetStatusBarMessage("不允许添加空数据!", SAPbouiCOM.BoMessageTime.bmt_Short, True)
                                         BubbleEvent = False
                                         Exit Sub
@@ -499,12 +499,12 @@ Public Class CALRAVEX_REPY
 
                                 ' Same account rule as Create: every row needs a CtlAccount before
                                 ' the document can be added.
-                                For i As Integer = 1 To oMForm.VisualRowCount
-                                    GlobalObject.SboApplication.SetStatusBarMessage("正在验证行数据规范，请稍后... [" & i.ToString & "/" & oMForm.VisualRowCount.ToString & "]!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
+                                For i As Integer = 1 To oMatrix.VisualRowCount
+                                    GlobalObject.SboApplication.SetStatusBarMessage("正在验证行数据规范，请稍后... [" & i.ToString & "/" & oMatrix.VisualRowCount.ToString & "]!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
 
-                                    If Trim(oMForm.Columns.Item("CtlAccount").Cells.Item(i).Specific.string) = "" Then
+                                    If Trim(oMatrix.Columns.Item("CtlAccount").Cells.Item(i).Specific.string) = "" Then
                                         GlobalObject.SboApplication.SetStatusBarMessage("请选择对应的费用类型，系统会自动获取对应科目!", SAPbouiCOM.BoMessageTime.bmt_Short, True)
-                                        oMForm.Columns.Item("CostType").Cells.Item(i).Click(SAPbouiCOM.BoCellClickType.ct_Regular, 0)
+                                        oMatrix.Columns.Item("CostType").Cells.Item(i).Click(SAPbouiCOM.BoCellClickType.ct_Regular, 0)
                                         BubbleEvent = False
                                         Exit Sub
                                     End If
@@ -600,10 +600,10 @@ Public Class CALRAVEX_REPY
 
 
                 Case SAPbouiCOM.BoEventTypes.et_VALIDATE
-                    Dim oMForm As SAPbouiCOM.Matrix = oForm.Items.Item("Mat").Specific
+                    Dim oMatrix As SAPbouiCOM.Matrix = oForm.Items.Item("Mat").Specific
                     ' The matrix is flushed on every VALIDATE, so data source reads below see the
                     ' cell just edited.
-                    oMForm.FlushToDataSource()
+                    oMatrix.FlushToDataSource()
                     If pVal.ItemUID = "Mat" Then
                         Dim oChildDBSource As SAPbouiCOM.DBDataSource = oForm.DataSources.DBDataSources.Item("@SJ_MMSOUDP1")
                         If pVal.BeforeAction = False Then
@@ -613,30 +613,30 @@ Public Class CALRAVEX_REPY
                                 ' first column, U_AccCrd, goes into CtlAccount. With no match
                                 ' CtlAccount is left as it was, and save and Create then refuse
                                 ' the row if it is empty.
-                                Dim sSql_GetAcc As String = "SELECT TOP 1  ISNULL(U_AccCrd,'') 借方总账科目,ISNULL(U_ACCDBT,'') 贷方总账科目 FROM [@SJ_MMSFEET] WHERE Name = '" & Replace(Trim(oMForm.Columns.Item("CostType").Cells.Item(pVal.Row).Specific.string), "'", "''") & "'"
+                                Dim sSql_GetAcc As String = "SELECT TOP 1  ISNULL(U_AccCrd,'') 借方总账科目,ISNULL(U_ACCDBT,'') 贷方总账科目 FROM [@SJ_MMSFEET] WHERE Name = '" & Replace(Trim(oMatrix.Columns.Item("CostType").Cells.Item(pVal.Row).Specific.string), "'", "''") & "'"
                                 Dim oDataRow_GetAcc As DataRow() = PublicClass.PublicFun.Get_DataRow(sSql_GetAcc, GlobalObject.Connection, "")
                                 If oDataRow_GetAcc.Length > 0 Then
-                                    oMForm.Columns.Item("CtlAccount").Cells.Item(pVal.Row).Specific.string = oDataRow_GetAcc(0).Item(0)
+                                    oMatrix.Columns.Item("CtlAccount").Cells.Item(pVal.Row).Specific.string = oDataRow_GetAcc(0).Item(0)
                                 End If
                             ElseIf pVal.ColUID = "PriceBefDi" And pVal.ItemChanged = True Then
                                 ' Here LineTotal = OUFBQty × PriceBefDi, for example 8 × 3 = 24,
                                 ' followed by the same DocTotal sum.
-                                oMForm.SetCellWithoutValidation(pVal.Row, "LineTotal", oMForm.Columns.Item("OUFBQty").Cells.Item(pVal.Row).Specific.string * oMForm.Columns.Item("PriceBefDi").Cells.Item(pVal.Row).Specific.string)
+                                oMatrix.SetCellWithoutValidation(pVal.Row, "LineTotal", oMatrix.Columns.Item("OUFBQty").Cells.Item(pVal.Row).Specific.string * oMatrix.Columns.Item("PriceBefDi").Cells.Item(pVal.Row).Specific.string)
 
                                 '汇总金额
                                 Dim TotalPrice As Double = 0
-                                For i As Integer = 1 To oMForm.VisualRowCount
-                                    TotalPrice += CDbl(oMForm.Columns.Item("LineTotal").Cells.Item(i).Specific.string)
+                                For i As Integer = 1 To oMatrix.VisualRowCount
+                                    TotalPrice += CDbl(oMatrix.Columns.Item("LineTotal").Cells.Item(i).Specific.string)
                                 Next
                                 oForm.Items.Item("DocTotal").Specific.String = TotalPrice
                             ElseIf pVal.ColUID = "NOutQty" And pVal.ItemChanged = True Then
                                 ' An NOutQty edit recomputes LineTotal from OUFBQty, not NOutQty.
-                                oMForm.SetCellWithoutValidation(pVal.Row, "LineTotal", oMForm.Columns.Item("OUFBQty").Cells.Item(pVal.Row).Specific.string * oMForm.Columns.Item("PriceBefDi").Cells.Item(pVal.Row).Specific.string)
+                                oMatrix.SetCellWithoutValidation(pVal.Row, "LineTotal", oMatrix.Columns.Item("OUFBQty").Cells.Item(pVal.Row).Specific.string * oMatrix.Columns.Item("PriceBefDi").Cells.Item(pVal.Row).Specific.string)
 
                                 '汇总金额
                                 Dim TotalPrice As Double = 0
-                                For i As Integer = 1 To oMForm.VisualRowCount
-                                    TotalPrice += CDbl(oMForm.Columns.Item("LineTotal").Cells.Item(i).Specific.string)
+                                For i As Integer = 1 To oMatrix.VisualRowCount
+                                    TotalPrice += CDbl(oMatrix.Columns.Item("LineTotal").Cells.Item(i).Specific.string)
                                 Next
                                 oForm.Items.Item("DocTotal").Specific.String = TotalPrice
                             ElseIf (pVal.ColUID = "Acreage" Or pVal.ColUID = "Weight") And pVal.ItemChanged = True Then
@@ -658,13 +658,13 @@ Public Class CALRAVEX_REPY
 
                                         End Try
 
-                                        oMForm.LoadFromDataSource()
-                                        oMForm.SetCellWithoutValidation(pVal.Row, "LineTotal", oMForm.Columns.Item("NOutQty").Cells.Item(pVal.Row).Specific.string * oMForm.Columns.Item("PriceBefDi").Cells.Item(pVal.Row).Specific.string)
+                                        oMatrix.LoadFromDataSource()
+                                        oMatrix.SetCellWithoutValidation(pVal.Row, "LineTotal", oMatrix.Columns.Item("NOutQty").Cells.Item(pVal.Row).Specific.string * oMatrix.Columns.Item("PriceBefDi").Cells.Item(pVal.Row).Specific.string)
 
                                         '汇总金额
                                         Dim TotalPrice As Double = 0
-                                        For i As Integer = 1 To oMForm.VisualRowCount
-                                            TotalPrice += CDbl(oMForm.Columns.Item("LineTotal").Cells.Item(i).Specific.string)
+                                        For i As Integer = 1 To oMatrix.VisualRowCount
+                                            TotalPrice += CDbl(oMatrix.Columns.Item("LineTotal").Cells.Item(i).Specific.string)
                                         Next
                                         oForm.Items.Item("DocTotal").Specific.String = TotalPrice
                                     Catch ex As Exception
