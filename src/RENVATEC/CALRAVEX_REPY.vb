@@ -536,20 +536,20 @@ Public Class CALRAVEX_REPY
 
                 Case SAPbouiCOM.BoEventTypes.et_COMBO_SELECT
                     Dim oChildDBSource As SAPbouiCOM.DBDataSource = oForm.DataSources.DBDataSources.Item("@SJ_MMSOUDP1")
-                    Dim oChildMForm As SAPbouiCOM.Matrix = oForm.Items.Item("Mat").Specific
+                    Dim oChildMatrix As SAPbouiCOM.Matrix = oForm.Items.Item("Mat").Specific
                     ' Changing OutType discards every matrix line, unsaved edits included.
                     If pVal.ItemUID = "OutType" And pVal.BeforeAction = False Then
                         '委外类型
                         Try
                             oForm.Freeze(True)
                             oChildDBSource.Clear()
-                            oChildMForm.LoadFromDataSource()
+                            oChildMatrix.LoadFromDataSource()
                         Catch ex As Exception
                         Finally
                             oForm.Freeze(False)
                         End Try
                     ElseIf pVal.ItemUID = "Mat" And pVal.BeforeAction = False Then
-                        oChildMForm.FlushToDataSource()
+                        oChildMatrix.FlushToDataSource()
 
                         ' The price is fetched only when SetWay actually changed and is not blank.
                         ' FlushToDataSource above makes the data source hold the value just
@@ -581,13 +581,13 @@ Public Class CALRAVEX_REPY
                                 ' then set without validation, so no VALIDATE event runs for it.
                                 ' On this path LineTotal = NOutQty × PriceBefDi, for example 10 ×
                                 ' 2.5 = 25.
-                                oChildMForm.LoadFromDataSource()
-                                oChildMForm.SetCellWithoutValidation(pVal.Row, "LineTotal", oChildMForm.Columns.Item("NOutQty").Cells.Item(pVal.Row).Specific.string * oChildMForm.Columns.Item("PriceBefDi").Cells.Item(pVal.Row).Specific.string)
+                                oChildMatrix.LoadFromDataSource()
+                                oChildMatrix.SetCellWithoutValidation(pVal.Row, "LineTotal", oChildMatrix.Columns.Item("NOutQty").Cells.Item(pVal.Row).Specific.string * oChildMatrix.Columns.Item("PriceBefDi").Cells.Item(pVal.Row).Specific.string)
 
                                 '汇总金额
                                 Dim TotalPrice As Double = 0
-                                For i As Integer = 1 To oChildMForm.VisualRowCount
-                                    TotalPrice += CDbl(oChildMForm.Columns.Item("LineTotal").Cells.Item(i).Specific.string)
+                                For i As Integer = 1 To oChildMatrix.VisualRowCount
+                                    TotalPrice += CDbl(oChildMatrix.Columns.Item("LineTotal").Cells.Item(i).Specific.string)
                                 Next
                                 oForm.Items.Item("DocTotal").Specific.String = TotalPrice
                             Catch ex As Exception
