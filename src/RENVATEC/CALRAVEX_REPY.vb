@@ -154,10 +154,10 @@ Public Class CALRAVEX_REPY
 
                         ' The list form is built from XML embedded in the assembly. The resource
                         ' name must match exactly.
-                        Dim sform As SAPbouiCOM.Form = PublicClass.PublicFun.FormCreate(GlobalObject.SboApplication, Assembly.GetExecutingAssembly.GetManifestResourceStream("RENVATEC.外协结算单_清单.xml"), GlobalObject.FormCount, "")
+                        Dim oListForm As SAPbouiCOM.Form = PublicClass.PublicFun.FormCreate(GlobalObject.SboApplication, Assembly.GetExecutingAssembly.GetManifestResourceStream("RENVATEC.外协结算单_清单.xml"), GlobalObject.FormCount, "")
                         ' oForm now points to the new list form, so the supplier code is written
                         ' into the list form's own data source.
-                        oForm = sform
+                        oForm = oListForm
                         ' Both maps are filled, parent to child and child to parent. The check at
                         ' the top of this handler uses the first.
                         GlobalObject.Form_ModuleHas.Add(pVal.FormUID, oForm.UniqueID)
