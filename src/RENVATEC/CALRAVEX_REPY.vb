@@ -166,8 +166,8 @@ Public Class CALRAVEX_REPY
                     ElseIf pVal.ItemUID = "Create" And pVal.BeforeAction = False Then
                         Dim sCreateNum As String = ""
                         Dim sPurchaseNum As String = "("
-                        Dim sCardCodeHasH As New Hashtable
-                        Dim sPurchaseNumHasH As New Hashtable
+                        Dim oCardCodeHash As New Hashtable
+                        Dim oPurchaseNumHash As New Hashtable
 
                         Dim oMatrix As SAPbouiCOM.Matrix = CType(oForm.Items.Item("Mat").Specific, SAPbouiCOM.Matrix)
                         Dim oMainDBSource As SAPbouiCOM.DBDataSource = oForm.DataSources.DBDataSources.Item("@SJ_MMSOUDP")
@@ -231,15 +231,15 @@ Public Class CALRAVEX_REPY
                                 '注意判断类型！！！
                                 If oMatrix.Columns.Item("GoodQty").Cells.Item(i).Specific.string * oMatrix.Columns.Item("PriceBefDi").Cells.Item(i).Specific.string > 0 Then
                                     If Trim(oForm.Items.Item("CardCode").Specific.string) <> "" Then
-                                        If sCardCodeHasH.ContainsKey(Trim(oForm.Items.Item("CardCode").Specific.string)) = False Then
-                                            sCardCodeHasH.Add(Trim(oForm.Items.Item("CardCode").Specific.string), Trim(oForm.Items.Item("CardCode").Specific.string))
+                                        If oCardCodeHash.ContainsKey(Trim(oForm.Items.Item("CardCode").Specific.string)) = False Then
+                                            oCardCodeHash.Add(Trim(oForm.Items.Item("CardCode").Specific.string), Trim(oForm.Items.Item("CardCode").Specific.string))
                                         End If
                                     End If
 
                                     '采购订单！
                                     If Trim(oMatrix.Columns.Item("OWORNO").Cells.Item(i).Specific.string) <> "" Then
-                                        If sPurchaseNumHasH.ContainsKey(oMatrix.Columns.Item("OWORNO").Cells.Item(i).Specific.string) = False Then
-                                            sPurchaseNumHasH.Add(oMatrix.Columns.Item("OWORNO").Cells.Item(i).Specific.string, oMatrix.Columns.Item("OWORNO").Cells.Item(i).Specific.string)
+                                        If oPurchaseNumHash.ContainsKey(oMatrix.Columns.Item("OWORNO").Cells.Item(i).Specific.string) = False Then
+                                            oPurchaseNumHash.Add(oMatrix.Columns.Item("OWORNO").Cells.Item(i).Specific.string, oMatrix.Columns.Item("OWORNO").Cells.Item(i).Specific.string)
                                             sPurchaseNum += "'" & Trim(oMatrix.Columns.Item("OWORNO").Cells.Item(i).Specific.string) & "',"
                                         End If
                                     End If
@@ -263,11 +263,11 @@ Public Class CALRAVEX_REPY
                             '--------------------------------------------------
                             PublicClass.PublicFun.SetCompany(True, GlobalObject.SboApplication, GlobalObject.SboCompany)
 
-                            ' sCardCodeHasH only ever holds the header supplier, so this loop runs
+                            ' oCardCodeHash only ever holds the header supplier, so this loop runs
                             ' once and produces one goods-receipt document. Each pass has its own
                             ' transaction covering both the document Add and the SQL that marks
                             ' the lines, so the two commit or roll back together.
-                            For Each oneitem As DictionaryEntry In sCardCodeHasH
+                            For Each oneitem As DictionaryEntry In oCardCodeHash
                                 Dim item As DictionaryEntry = oneitem
                                 Try
                                     GlobalObject.SboCompany.StartTransaction()
@@ -375,9 +375,9 @@ Public Class CALRAVEX_REPY
                                         oRset_Num.DoQuery(sSql_Num)
                                         ' The header reference is written only when there is a
                                         ' single supplier. Here that is always the case.
-                                        If sCardCodeHasH.Count = 1 And oRset_Num.RecordCount > 0 Then
+                                        If oCardCodeHash.Count = 1 And oRset_Num.RecordCount > 0 Then
                                             sSQL = " update [@SJ_MMSOUDP] set U_PurFBDoc = '" & Trim(oRset_Num.Fields.Item(0).Value) & "' where DocEntry = '" & Replace(Trim(oForm.Items.Item("DocEntry").Specific.string), "'", "''") & "' "
-                                        ElseIf sCardCodeHasH.Count = 1 And oRset_Num.RecordCount = 0 Then
+                                        ElseIf oCardCodeHash.Count = 1 And oRset_Num.RecordCount = 0 Then
                                             sSQL = " update [@SJ_MMSOUDP] set U_PurFBDoc = '" & Trim(sCreateNum) & "' where DocEntry = '" & Replace(Trim(oForm.Items.Item("DocEntry").Specific.string), "'", "''") & "' "
                                         End If
                                         '备注：如果单头的供应商代码有两个选择基于创建的话，更新这个基于创建的数字段会败了！！！
@@ -448,7 +448,7 @@ Public Class CALRAVEX_REPY
                         '添加模式下
                         Dim sOrign As String = ""
                         Dim sSql_Save As String = ""
-                        Dim sCardCodeHasH As New Hashtable
+                        Dim oCardCodeHash As New Hashtable
                         Dim sPurchaseNum As String = ""
 
                         Dim oMainDBSource As SAPbouiCOM.DBDataSource = oForm.DataSources.DBDataSources.Item("@SJ_MMSOUDP")
