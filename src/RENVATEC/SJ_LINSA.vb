@@ -6,7 +6,7 @@ Public Class SJ_LINSA
         Dim SAPForm As SAPbouiCOM.Form
         Dim RForm As SAPbouiCOM.Form
         Dim ObjMatrix As SAPbouiCOM.Matrix
-        Dim objdates As SAPbouiCOM.DBDataSource
+        Dim ObjDBSource As SAPbouiCOM.DBDataSource
         Dim Grid As SAPbouiCOM.Grid
 
         Dim WHERE As String = ""
@@ -57,32 +57,32 @@ Public Class SJ_LINSA
                             RForm = GlobalObject.SboApplication.Forms.Item(GlobalObject.Module_FormModuleHas(pVal.FormUID))
                             ObjMatrix = RForm.Items.Item("Mat1").Specific
                             ObjMatrix.Clear()
-                            objdates = RForm.DataSources.DBDataSources.Item("@SJ_INTSA1")
+                            ObjDBSource = RForm.DataSources.DBDataSources.Item("@SJ_INTSA1")
                             ' Existing lines are cleared, so the selection replaces rather than
                             ' appends; InsertRecord(i) then adds rows in result order.
-                            objdates.Clear()
+                            ObjDBSource.Clear()
                             If RDR.Length > 0 Then
                                 For i = 0 To RDR.Length - 1
-                                    objdates.InsertRecord(i)
-                                    objdates.SetValue("U_ItemCode", i, Strings.Trim(RDR(i)("ItemCode")))
-                                    objdates.SetValue("U_BatchNum", i, Strings.Trim(RDR(i)("DistNumber")))
-                                    objdates.SetValue("U_BatchQty", i, Strings.Trim(RDR(i)("Quantity")))
+                                    ObjDBSource.InsertRecord(i)
+                                    ObjDBSource.SetValue("U_ItemCode", i, Strings.Trim(RDR(i)("ItemCode")))
+                                    ObjDBSource.SetValue("U_BatchNum", i, Strings.Trim(RDR(i)("DistNumber")))
+                                    ObjDBSource.SetValue("U_BatchQty", i, Strings.Trim(RDR(i)("Quantity")))
                                     ' Source and target warehouse both start as the batch's
                                     ' current warehouse.
-                                    objdates.SetValue("U_WhsCodeOut", i, Strings.Trim(RDR(i)("WhsCode")))
-                                    objdates.SetValue("U_WhsCodeIn", i, Strings.Trim(RDR(i)("WhsCode")))
-                                    objdates.SetValue("U_CardCode", i, Strings.Trim(RDR(i)("CardCode")))
-                                    objdates.SetValue("U_CardName", i, Strings.Trim(RDR(i)("CardName")))
+                                    ObjDBSource.SetValue("U_WhsCodeOut", i, Strings.Trim(RDR(i)("WhsCode")))
+                                    ObjDBSource.SetValue("U_WhsCodeIn", i, Strings.Trim(RDR(i)("WhsCode")))
+                                    ObjDBSource.SetValue("U_CardCode", i, Strings.Trim(RDR(i)("CardCode")))
+                                    ObjDBSource.SetValue("U_CardName", i, Strings.Trim(RDR(i)("CardName")))
 
                                     ' The new batch number starts blank and the new quantity
                                     ' starts at the full batch quantity, not the uncommitted part.
                                     ' The new salesperson and customer default to the current
                                     ' ones.
-                                    objdates.SetValue("U_NBatchNum", i, "")
-                                    objdates.SetValue("U_NBatchQty", i, Strings.Trim(RDR(i)("Quantity")))
-                                    objdates.SetValue("U_NSales", i, Strings.Trim(RDR(i)("Sales")))
-                                    objdates.SetValue("U_NCardCode", i, Strings.Trim(RDR(i)("CardCode")))
-                                    objdates.SetValue("U_NCardName", i, Strings.Trim(RDR(i)("CardName")))
+                                    ObjDBSource.SetValue("U_NBatchNum", i, "")
+                                    ObjDBSource.SetValue("U_NBatchQty", i, Strings.Trim(RDR(i)("Quantity")))
+                                    ObjDBSource.SetValue("U_NSales", i, Strings.Trim(RDR(i)("Sales")))
+                                    ObjDBSource.SetValue("U_NCardCode", i, Strings.Trim(RDR(i)("CardCode")))
+                                    ObjDBSource.SetValue("U_NCardName", i, Strings.Trim(RDR(i)("CardName")))
 
                                 Next
                             End If
