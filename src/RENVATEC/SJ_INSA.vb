@@ -10,7 +10,7 @@ Namespace RENVATEC
             Dim oForm As SAPbouiCOM.Form = SboApplication.Forms.Item(FormUID)
             Dim oMatrix As SAPbouiCOM.Matrix = oForm.Items.Item("Mat1").Specific
             Dim Boolean_1 As Boolean
-            Dim str1, str2, str3, str4, str5, Code As String
+            Dim str1, str2, str3, sNewDocEntry, str5, Code As String
             Dim str As String
             Dim rs As SAPbobsCOM.Recordset
             Dim ErrCod As Integer
@@ -84,7 +84,7 @@ Namespace RENVATEC
                             str1 = ""
                             str2 = ""
                             str3 = ""
-                            str4 = ""
+                            sNewDocEntry = ""
                             str5 = ""
                             ' Batch transfer needs a saved document in OK mode. Its DocEntry is
                             ' copied into every line's base fields and into both document
@@ -160,13 +160,13 @@ Namespace RENVATEC
                                             SboApplication.MessageBox("创建失败!  " & Descr, 1, "Ok", "", "")
                                             Exit Sub
                                         Else
-                                            ' str4 is reused for both new document numbers. It is
+                                            ' sNewDocEntry is reused for both new document numbers. It is
                                             ' written to the form straight away, before the
                                             ' receipt overwrites it.
-                                            SboCompany.GetNewObjectCode(str4)
+                                            SboCompany.GetNewObjectCode(sNewDocEntry)
 
                                             '转储到提示
-                                            oForm.Items.Item("OutWHNO").Specific.string = str4
+                                            oForm.Items.Item("OutWHNO").Specific.string = sNewDocEntry
                                         End If
                                     End If
 
@@ -242,10 +242,10 @@ Namespace RENVATEC
                                             SboApplication.MessageBox("创建失败!  " & Descr1, 1, "Ok", "", "")
                                             Exit Sub
                                         Else
-                                            SboCompany.GetNewObjectCode(str4)
+                                            SboCompany.GetNewObjectCode(sNewDocEntry)
 
                                             '转储到提示
-                                            oForm.Items.Item("IntWHNO").Specific.string = str4
+                                            oForm.Items.Item("IntWHNO").Specific.string = sNewDocEntry
                                         End If
                                     End If
 
