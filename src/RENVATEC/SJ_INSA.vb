@@ -10,7 +10,7 @@ Namespace RENVATEC
             Dim oForm As SAPbouiCOM.Form = SboApplication.Forms.Item(FormUID)
             Dim oMatrix As SAPbouiCOM.Matrix = oForm.Items.Item("Mat1").Specific
             Dim Boolean_1 As Boolean
-            Dim str1, str2, str3, sNewDocEntry, str5, Code As String
+            Dim sStockPriceSql, str2, str3, sNewDocEntry, str5, Code As String
             Dim str As String
             Dim rs As SAPbobsCOM.Recordset
             Dim ErrCod As Integer
@@ -81,7 +81,7 @@ Namespace RENVATEC
                         If pVal.ItemUID = "TrBatch" Then
                             Code = ""
                             Boolean_1 = False
-                            str1 = ""
+                            sStockPriceSql = ""
                             str2 = ""
                             str3 = ""
                             sNewDocEntry = ""
@@ -204,11 +204,11 @@ Namespace RENVATEC
                                                 ' give a LineTotal of 60. This only works because
                                                 ' the issue is added first and its number is written
                                                 ' to OutWHNO.
-                                                str1 = "select StockPrice*Quantity StockPrice from IGE1 
+                                                sStockPriceSql = "select StockPrice*Quantity StockPrice from IGE1 
                                         where DocEntry = '" & Replace(oForm.Items.Item("OutWHNO").Specific.string, "'", "''") & "' and ItemCode = '" & Replace(Trim(oDBSource.GetValue("U_ItemCode", ji)), "'", "''") & "' 
                                            and U_DNLine = '" & Replace(oDBSource.GetValue("LineID", ji), "'", "''") & "'"
 
-                                                rs.DoQuery(str1)
+                                                rs.DoQuery(sStockPriceSql)
 
                                                 ' The U_DN and U_Base fields repeat the issue's
                                                 ' values line for line, so the receipt line can be
