@@ -26,8 +26,8 @@ Public Class XS_LVATI
                         Dim oGrid As Grid
                         Dim ords As SAPbouiCOM.SelectedRows
                         Dim i As Integer
-                        Dim str As String = "("
-                        Dim str1 As String = "("
+                        Dim sDeliveryKeys As String = "("
+                        Dim sReturnKeys As String = "("
                         Dim sql As String
                         Dim XSDoc As String = ""
                         Dim PurDoc As String = ""
@@ -39,7 +39,7 @@ Public Class XS_LVATI
                                 ' GetDataTableRowIndex maps the grid row to its DataTable row,
                                 ' which differ once the grid is sorted. Rows come in the order the
                                 ' user selected them.
-                                str = str & "'" & oGrid.DataTable.GetValue("出货单号", oGrid.GetDataTableRowIndex(ords.Item(i, BoOrderType.ot_SelectionOrder))) & "',"
+                                sDeliveryKeys = sDeliveryKeys & "'" & oGrid.DataTable.GetValue("出货单号", oGrid.GetDataTableRowIndex(ords.Item(i, BoOrderType.ot_SelectionOrder))) & "',"
                                 XSDoc = oGrid.DataTable.GetValue("出货单号", oGrid.GetDataTableRowIndex(ords.Item(i, BoOrderType.ot_SelectionOrder)))
                                 PurDoc = oGrid.DataTable.GetValue("外部编号", oGrid.GetDataTableRowIndex(ords.Item(i, BoOrderType.ot_SelectionOrder)))
 
@@ -48,15 +48,15 @@ Public Class XS_LVATI
                             ' stays valid. For example, deliveries 12 and 15 give ('12','15','').
                             ' Selected returns also add '' entries here, because their 出货单号 is
                             ' empty.
-                            str = str & "'')"
+                            sDeliveryKeys = sDeliveryKeys & "'')"
                             For i = 0 To ords.Count - 1
-                                str1 = str1 & "'" & oGrid.DataTable.GetValue("退货单号", oGrid.GetDataTableRowIndex(ords.Item(i, BoOrderType.ot_SelectionOrder))) & "',"
+                                sReturnKeys = sReturnKeys & "'" & oGrid.DataTable.GetValue("退货单号", oGrid.GetDataTableRowIndex(ords.Item(i, BoOrderType.ot_SelectionOrder))) & "',"
                                 XSDoc = oGrid.DataTable.GetValue("退货单号", oGrid.GetDataTableRowIndex(ords.Item(i, BoOrderType.ot_SelectionOrder)))
                                 PurDoc = oGrid.DataTable.GetValue("外部编号", oGrid.GetDataTableRowIndex(ords.Item(i, BoOrderType.ot_SelectionOrder)))
                             Next
                             ' The same closing is applied to the return list, where selected
                             ' deliveries add '' entries.
-                            str1 = str1 & "'')"
+                            sReturnKeys = sReturnKeys & "'')"
                             ' The two halves are joined by UNION ALL. The first takes delivery
                             ' lines with their A/R invoice lines; the second takes return lines
                             ' with the credit note lines based on them (BaseType 16). The column
@@ -78,7 +78,7 @@ Public Class XS_LVATI
                             vbLf & " left join rdr1 t4 on t3.docentry = t4.docentry and t1.baseline = t4.linenum " &
                             vbLf & " where isnull(t10.U_PayTotal,0)<>0  and t10.VatGroup <> 'X0' " &
                             vbLf & " and  case when t11.DocCur = 'RMB' then  t10.GTotal - Isnull(t10.U_KPTotal,0) else  t10.GTotalFC - Isnull(t10.U_KPTotal,0) end > 0  " &
-                            vbLf & " and isnull(t10.U_IsApply,'')<>'一次申请' and t1.DocEntry in" & str & " union all  " &
+                            vbLf & " and isnull(t10.U_IsApply,'')<>'一次申请' and t1.DocEntry in" & sDeliveryKeys & " union all  " &
                             vbLf & "SELECT '' 出货内部单号,t0.DocEntry 退货内部单号,t0.DocNum '出/退货单号',t1.LineNum '出/退货行号',convert(nvarchar(10),t0.DocDate,112) 交货日期,t2.SlpName 业务员," &
                             vbLf & "t10.ItemCode 物料代码,t10.Dscription 规格型号,-t10.Quantity-isnull(t10.U_KPQty,0) '出货数量(PCS)',t10.PriceAfVAT '出货单价(RMB)'," &
                             vbLf & "(-t10.Quantity-isnull(t10.U_KPQty,0))*t10.PriceAfVAT '出货总额',isnull(t5.docnum,0) 销售订单,isnull(t5.docentry,0) 订单内部单号,isnull(t4.linenum,0) 销售订单行号,isnull(t6.quantity,0) 订单数量," &
@@ -93,7 +93,7 @@ Public Class XS_LVATI
                             " left join rdr1 t6 on t5.docentry = t6.docentry and t4.baseline = t6.linenum " &
                             vbLf & " where isnull(t10.U_PayTotal,0)<>0  and t10.VatGroup <> 'X0' " &
                             vbLf & " and  case when t11.DocCur = 'RMB' then  t10.GTotal - Isnull(t10.U_KPTotal,0) else  t10.GTotalFC - Isnull(t10.U_KPTotal,0) end > 0  " &
-                            vbLf & " and isnull(t10.U_IsApply,'')<>'一次申请' and t1.DocEntry in" & str1
+                            vbLf & " and isnull(t10.U_IsApply,'')<>'一次申请' and t1.DocEntry in" & sReturnKeys
                             Dim oRows As Data.DataRow()
                             oRows = PublicFun.Get_DataRow(sql, Connection, "")
                             Dim oParentForm As SAPbouiCOM.Form
