@@ -245,7 +245,7 @@ Public Class CALRAVEX_PDDW
 
                             ' Any chosen line that is not yet inspected blocks the whole confirm.
                             ' The user must finish inspecting it or unchoose it first.
-                            strSQL = "select TOP 1 1 VisOrder,isnull(u_itemcode,'') u_itemcode from  [@SJ_PDDW1] where   DocEntry = '" & SqlText(Trim(oForm.Items.Item("DocEntry").Specific.string)) & "' AND  ISNULL(U_IsCheck,'N') <> 'Y' AND ISNULL(U_Choose,'N') = 'Y' "
+                            strSQL = "select TOP 1 VisOrder+1 VisOrder,isnull(u_itemcode,'') u_itemcode from  [@SJ_PDDW1] where   DocEntry = '" & SqlText(Trim(oForm.Items.Item("DocEntry").Specific.string)) & "' AND  ISNULL(U_IsCheck,'N') <> 'Y' AND ISNULL(U_Choose,'N') = 'Y' ORDER BY VisOrder "
                             oRows = Get_DataRow(strSQL, GlobalObject.Connection, "")
                             If oRows.Length > 0 Then
                                 GlobalObject.SboApplication.SetStatusBarMessage("行 - [" & Trim(oRows(0)(0)) & "] 对应物料 - [" & Trim(oRows(0)(1)) & "] 还未检验完成，请先检验完成或取消选中此行物料再执行此操作，操作终止！", SAPbouiCOM.BoMessageTime.bmt_Short, True)
@@ -294,7 +294,7 @@ Public Class CALRAVEX_PDDW
                                             "						t1.LineNum, " & vbLf &
                                             "						SUM(t1.Quantity) Quantity " & vbLf &
                                             "				from POR1 t1 " & vbLf &
-                                            "				where t1.DocEntry = '" & SqlText(Trim(oForm.Items.Item("DocEntry").Specific.String)) & "' " & vbLf &
+                                            "				where t1.DocEntry in (select U_PurDoc from [@SJ_PDDW1] where DocEntry = '" & SqlText(Trim(oForm.Items.Item("DocEntry").Specific.String)) & "') " & vbLf &
                                             "				group by  t1.DocEntry,t1.LineNum " & vbLf &
                                             "				) t1 on t0.U_PurDoc = t1.DocEntry and t0.U_PurLine = t1.LineNum " & vbLf &
                                             "where t1.Quantity < t0.ChkQty "
@@ -417,7 +417,7 @@ Public Class CALRAVEX_PDDW
                                 Exit Sub
                             End If
                             '检测选中行是否已适配数量
-                            strSQL = "select TOP 1 1 VisOrder,isnull(u_itemcode,'') u_itemcode from  [@SJ_PDDW1] where   DocEntry = '" & SqlText(Trim(oForm.Items.Item("DocEntry").Specific.string)) & "' AND  ISNULL(U_LQty,0) <> ISNULL(U_TgdQty,0)+ISNULL(U_OutQty,0) "
+                            strSQL = "select TOP 1 VisOrder+1 VisOrder,isnull(u_itemcode,'') u_itemcode from  [@SJ_PDDW1] where   DocEntry = '" & SqlText(Trim(oForm.Items.Item("DocEntry").Specific.string)) & "' AND  ISNULL(U_LQty,0) <> ISNULL(U_TgdQty,0)+ISNULL(U_OutQty,0) ORDER BY VisOrder "
                             oRows = Get_DataRow(strSQL, GlobalObject.Connection, "")
                             If oRows.Length > 0 Then
                                 GlobalObject.SboApplication.SetStatusBarMessage("行 - [" & Trim(oRows(0)(0)) & "] 对应物料 - [" & Trim(oRows(0)(1)) & "] 的转良数量+其他处理数量<>不合格数，清确认分配的值！", SAPbouiCOM.BoMessageTime.bmt_Short, True)
@@ -703,15 +703,15 @@ Public Class CALRAVEX_PDDW
                                 GlobalObject.SboCompany.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
                                 GlobalObject.SboApplication.MessageBox("生成库存过账 失败！" & ex.Message, 1, "Ok", "", "")
                                 Exit Sub
+                            Finally
+                                ' The DI connection is dropped after each posting, and the next Create
+                                ' reconnects through SetCompany.
+                                If GlobalObject.SboCompany.Connected = True Then
+                                    GlobalObject.SboCompany.Disconnect()
+                                End If
+                                GlobalObject.SboCompany = Nothing
+                                System.GC.Collect()
                             End Try
-
-                            ' The DI connection is dropped after each posting, and the next Create
-                            ' reconnects through SetCompany.
-                            If GlobalObject.SboCompany.Connected = True Then
-                                GlobalObject.SboCompany.Disconnect()
-                            End If
-                            GlobalObject.SboCompany = Nothing
-                            System.GC.Collect()
 
                             ' This reloads the document as Confirm does, so the newly posted rows
                             ' get locked.
@@ -856,9 +856,9 @@ Public Class CALRAVEX_PDDW
             oForm = GlobalObject.SboApplication.Forms.ActiveForm
             Call Menu_Add_MatrixRow("", "Mat1", oForm, "DetePro", "")
         ElseIf pVal.MenuUID = "1293" Then
-            ' After the row is removed, pressing 1 saves the deletion straight away.
+            ' Outside Add mode, after the row is removed, pressing 1 saves the deletion straight away.
             If pVal.BeforeAction = False Then '删除行
-                oForm.Items.Item("1").Click(SAPbouiCOM.BoCellClickType.ct_Regular)
+                If oForm.Mode <> SAPbouiCOM.BoFormMode.fm_ADD_MODE Then oForm.Items.Item("1").Click(SAPbouiCOM.BoCellClickType.ct_Regular)
             ElseIf pVal.BeforeAction = True Then
                 If Set_MsgBox(GlobalObject.SboApplication, GlobalObject.SBOLanguage, "确认要删除该行?", "Do you want to delete this record?", "是", "否", "Yes", "No") = True Then
                     ' Outside Add mode the form is forced into Update mode, so the later press on
