@@ -84,7 +84,7 @@ Public Class CALRAVEX_PIBC
                             If oForm.Items.Item("ShowAll").Specific.Checked = False Then
                                 ' With ShowAll unticked, only lines still marked as uninspected
                                 ' are listed.
-                                Filters = Filters & " and t1.U_IsCheck = 'N'"
+                                Filters = Filters & " and isnull(t1.U_IsCheck,'N') = 'N'"
                             End If
 
                             Try
@@ -245,7 +245,7 @@ order by t0.DocEntry,t1.LineId"
                     End If
             End Select
         Catch ex As Exception
-
+            MMS.GlobalObject.SboApplication.SetStatusBarMessage(ex.Message, SAPbouiCOM.BoMessageTime.bmt_Short, True)
         End Try
     End Sub
     Public Overrides Sub MenuEvent(ByRef pVal As SAPbouiCOM.MenuEvent, ByRef BubbleEvent As Boolean)
