@@ -57,9 +57,10 @@ Namespace MMS
                         grid = oForm.Items.Item("Grid").Specific
                         rows = grid.Rows.SelectedRows
                         If rows.Count > 0 Then
-                            ' Type S keys selections by inspection line. Other types key by 单号 and
-                            ' query delivery notices instead.
-                            If oForm.DataSources.UserDataSources.Item("Type").Value = "S" Then
+                            ' Type S, or any grid without a 单号 column, keys selections by
+                            ' inspection line. Otherwise selections key by 单号 and query delivery
+                            ' notices instead.
+                            If oForm.DataSources.UserDataSources.Item("Type").Value = "S" OrElse Not GridHasColumn(grid, "单号") Then
                                 For rowid = 0 To rows.Count - 1
                                     ' Grid columns are sortable, so the selection index goes
                                     ' through GetDataTableRowIndex to reach the right DataTable
@@ -293,6 +294,13 @@ Namespace MMS
             SboApplication.SetStatusBarMessage(ex.ToString, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
         End Try
     End Sub
+
+    Private Function GridHasColumn(ByVal grid As SAPbouiCOM.Grid, ByVal colName As String) As Boolean
+        For i As Integer = 0 To grid.DataTable.Columns.Count - 1
+            If grid.DataTable.Columns.Item(i).Name = colName Then Return True
+        Next
+        Return False
+    End Function
 
     Public Overrides Sub MenuEvent(ByRef pVal As SAPbouiCOM.MenuEvent, ByRef BubbleEvent As Boolean)
     End Sub
