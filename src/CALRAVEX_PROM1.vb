@@ -89,7 +89,7 @@ Public Class CALRAVEX_PROM1
                             ' back ordered by order and line, not in selection order. 建议数量 is
                             ' planned minus already applied quantity, rounded up when U_IsINT is
                             ' 'A': planned 10 and applied 7.5 give 2.5, or 3.
-                            strSQL = "select t0.SupplCode 流程单号,t0.DocEntry as [订单编号], " & vbLf & _
+                            strSQL = "select isnull(t0.SupplCode,'') 流程单号,t0.DocEntry as [订单编号], " & vbLf & _
                                         "		t1.LineNum  as [行号], " & vbLf & _
                                         "		isnull(t1.U_OP,'') as [工序], " & vbLf & _
                                         "		isnull(t1.U_OPName,'') as [工序描述], " & vbLf & _
