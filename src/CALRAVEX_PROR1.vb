@@ -89,7 +89,7 @@ Public Class CALRAVEX_PROR1
 from OWOR t0 
 	inner join WOR1 t1 on t0.DocEntry = t1.DocEntry  
 	inner join OITM t2 on t2.ItemCode = t1.ItemCode 
-	left join OWHS t10 on t1.wareHouse=t10.WhsCode  
+	left join OWHS t10 on t2.U_PrdWhsCode=t10.WhsCode  
 	left join OWHS t11 on t2.DfltWH  = t11.WhsCode   
 where (t0.Type = 'P' OR t0.Type = 'S' )  and t2.InvntItem = 'Y'  and t0.Status  ='R' and T1.IssueType = 'M' 
                                     and (CAST(T0.DocEntry AS Nvarchar(30))  + '*' + CAST(t1.LineNum  AS Nvarchar(30))) IN" & DocEntryStr & ""
@@ -121,8 +121,8 @@ where (t0.Type = 'P' OR t0.Type = 'S' )  and t2.InvntItem = 'Y'  and t0.Status  
                                             End If
                                             oTempRec2.SetValue("U_ProDocNo", oTempRec2.Size - 1, selectpoItem(i)("订单编号"))
                                             oTempRec2.SetValue("U_ProLine", oTempRec2.Size - 1, selectpoItem(i)("行号"))
-                                            oTempRec2.SetValue("U_WhsCode", oTempRec2.Size - 1, selectpoItem(i)("从仓库"))
-                                            oTempRec2.SetValue("U_WhsName", oTempRec2.Size - 1, selectpoItem(i)("从仓库名称"))
+                                            oTempRec2.SetValue("U_WhsCode", oTempRec2.Size - 1, selectpoItem(i)("从仓库").ToString())
+                                            oTempRec2.SetValue("U_WhsName", oTempRec2.Size - 1, selectpoItem(i)("从仓库名称").ToString())
                                             ' "A" copies the issued quantity and "B" copies the
                                             ' applied quantity. Other types leave U_Quantity
                                             ' unset.
@@ -134,8 +134,8 @@ where (t0.Type = 'P' OR t0.Type = 'S' )  and t2.InvntItem = 'Y'  and t0.Status  
                                             oTempRec2.SetValue("U_ItemCode", oTempRec2.Size - 1, selectpoItem(i)("物料编码"))
                                             oTempRec2.SetValue("U_ItemName", oTempRec2.Size - 1, selectpoItem(i)("物料描述"))
                                             oTempRec2.SetValue("U_ItemGG", oTempRec2.Size - 1, selectpoItem(i)("规格型号"))
-                                            oTempRec2.SetValue("U_TWhsCode", oTempRec2.Size - 1, selectpoItem(i)("到仓库"))
-                                            oTempRec2.SetValue("U_TWhsName", oTempRec2.Size - 1, selectpoItem(i)("到仓库名称"))
+                                            oTempRec2.SetValue("U_TWhsCode", oTempRec2.Size - 1, selectpoItem(i)("到仓库").ToString())
+                                            oTempRec2.SetValue("U_TWhsName", oTempRec2.Size - 1, selectpoItem(i)("到仓库名称").ToString())
                                         Next
 
                                         ' Renumbers every record, including kept ones, so appended
