@@ -72,6 +72,8 @@ Public Class CALRAVEX_XQGX
                                 SboApplication.SetStatusBarMessage("开始更新效期，请稍等……!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
                                 oMat = oForm.Items.Item("Mat1").Specific
                                 SQLstr = ""
+                                Try
+                                SboCompany.StartTransaction()
                                 ' Matrix rows are 1-based, so the loop runs from 1 to
                                 ' VisualRowCount.
                                 For i = 1 To oMat.VisualRowCount Step 1
@@ -83,16 +85,15 @@ Public Class CALRAVEX_XQGX
                                         oBatchNumParam.DocEntry = CInt(Trim(oMat.Columns.Item("AbsEntry").Cells.Item(i).Specific.String))
                                         oBatNum = oBatchNumService.Get(oBatchNumParam)
                                         oBatNum.ExpirationDate = oMat.Columns.Item("PExpDate").Cells.Item(i).Specific.String
-                                        ' Each batch is saved at once, one row at a time, outside
-                                        ' the Try. If a later row throws, the earlier batches stay
-                                        ' updated and no status flags are set.
+                                        ' Each batch is saved one row at a time inside a company
+                                        ' transaction, committed only after the status flags are
+                                        ' set.
                                         oBatchNumService.Update(oBatNum)
                                         ' This collects quoted LineIds for the IN list, each
                                         ' followed by a comma.
                                         SQLstr = SQLstr & "'" & Trim(oMat.Columns.Item("LineId").Cells.Item(i).Specific.String).Replace("'", "''") & "',"
                                     End If
                                 Next
-                                Try
                                     ' If no row qualified, nothing was written and no status
                                     ' changes.
                                     If SQLstr = "" Then
@@ -107,9 +108,14 @@ Public Class CALRAVEX_XQGX
                                     ' document.
                                     SQLstr = "update [@SJ_XQGX] set u_status = 'Y' WHERE docentry  = '" & Trim(oForm.Items.Item("DocEntry").Specific.String).Replace("'", "''") & "'"
                                     PublicFun.RecordSet(SQLstr, Connection, "")
+                                    SboCompany.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_Commit)
                                     SboApplication.SetStatusBarMessage("更新成功!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
                                 Catch ex As Exception
                                     SboApplication.SetStatusBarMessage("Err - " & ex.Message, SAPbouiCOM.BoMessageTime.bmt_Short, True)
+                                Finally
+                                    If SboCompany.InTransaction Then
+                                        SboCompany.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
+                                    End If
                                 End Try
                             Case Else
                         End Select
