@@ -221,7 +221,7 @@ Public Class CHE_SPEB
     Private Sub Menu_AddRow(ByRef pVal As SAPbouiCOM.MenuEvent)
         If pVal.BeforeAction = False Then
             Dim oForm As SAPbouiCOM.Form = SboApplication.Forms.ActiveForm
-            Menu_Add_MatrixRow("@SJ_MMSBOMC1", "Matrix", oForm, "ItemCode", "")
+            Menu_Add_MatrixRow(sTableName, sMat, oForm, sMatCol, "")
         End If
     End Sub
 
