@@ -387,7 +387,7 @@ Partial Public Class CreateDB
 		'98.02
 		sQueryString = PublicClass.DBPubFun.AddQuery(GlobalObject.SboApplication, GlobalObject.SboCompany, _
                                                         id, "98.02.客户账期到期/临期", _
-                                                        "SELECT	T0.CardCode as [客户编码], " & vbLf & _
+                                                        "SELECT	DISTINCT T0.CardCode as [客户编码], " & vbLf & _
                                                   "		t0.CardName as [客户名称], " & vbLf & _
                                                   "		T0.DocNum as [发票编号],  " & vbLf & _
                                                   "		T2.DueDate as [到期日], " & vbLf & _
@@ -406,7 +406,7 @@ Partial Public Class CreateDB
 		'98.03
 		sQueryString = PublicClass.DBPubFun.AddQuery(GlobalObject.SboApplication, GlobalObject.SboCompany, _
                                                         id, "98.03.供应商账期到期/临期", _
-                                                        "SELECT	T0.CardCode as [客户编码], " & vbLf & _
+                                                        "SELECT	DISTINCT T0.CardCode as [客户编码], " & vbLf & _
                                                   "		t0.CardName as [客户名称], " & vbLf & _
                                                   "		T0.DocNum as [发票编号],  " & vbLf & _
                                                   "		T2.DueDate as [到期日], " & vbLf & _
@@ -414,7 +414,7 @@ Partial Public Class CreateDB
                                                   "FROM OPCH T0 INNER JOIN PCH1 T1 ON T0.DocEntry = T1.DocEntry " & vbLf & _
                                                   "	INNER JOIN PCH6 T2 ON T0.DocEntry = T2.DocEntry " & vbLf & _
                                                   "WHERE T2.InsTotal - T2.Paid > 0  " & vbLf & _
-                                                  "	AND datediff( day, T2.DueDate, GETDATE() ) <= 7  " & vbLf & _
+                                                  "	AND datediff( day, T2.DueDate, GETDATE() ) >= -7  " & vbLf & _
                                                   "	AND T0.DocStatus = 'O' " & vbLf & _
                                                   "	AND T2.InsTotal IS NOT NULL " & vbLf & _
                                                   "	AND T2.Paid IS NOT NULL ")
