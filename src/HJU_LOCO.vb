@@ -90,14 +90,14 @@ Public Class HJU_LOCO
                                             oDBS_H.RemoveRecord(i)
                                         Else
                                             oDBS_H.SetValue("VisOrder", i, i + 1)
+                                            oDBS_H.SetValue("LineId", i, "")
                                             i = i + 1
                                         End If
-                                        oDBS_H.SetValue("LineId", i, "")
                                     End While
                                 Else
                                     If oDBS_H.Size = 1 Then
-                                        oDBS_H.SetValue("VisOrder", 1, 1)
-                                        oDBS_H.SetValue("LineId", 1, "")
+                                        oDBS_H.SetValue("VisOrder", 0, 1)
+                                        oDBS_H.SetValue("LineId", 0, "")
                                     End If
                                 End If
 
@@ -132,11 +132,11 @@ Public Class HJU_LOCO
                 End If
             Case SAPbouiCOM.BoEventTypes.et_VALIDATE
                 If pVal.BeforeAction = False Then
-                    If pVal.ItemUID = "" Then
+                    If pVal.ItemUID = "Mat" Then
                         Dim oMatrix As SAPbouiCOM.Matrix
                         oMatrix = oForm.Items.Item("Mat").Specific
                         If pVal.ColUID = "LomkCode" And pVal.ItemChanged = True Then
-                            If oMatrix.VisualRowCount > 0 Then
+                            If pVal.Row = oMatrix.VisualRowCount Then
                                 oMatrix.AddRow(1)
                             End If
                         End If
