@@ -103,17 +103,18 @@ Public Class HJU_LOKD
                                             oDBSource.RemoveRecord(i)
                                         Else
                                             oDBSource.SetValue("VisOrder", i, i + 1)
+                                            oDBSource.SetValue("LineId", i, "")
                                             i = i + 1
                                         End If
                                     Else
                                         oDBSource.SetValue("VisOrder", i, i + 1)
+                                        oDBSource.SetValue("LineId", i, "")
                                         i = i + 1
                                     End If
-                                    oDBSource.SetValue("LineId", i, "")
                                 Loop
                             ElseIf oDBSource.Size = 1 Then
-                                oDBSource.SetValue("VisOrder", 1, 1)
-                                oDBSource.SetValue("LineId", 1, "")
+                                oDBSource.SetValue("VisOrder", 0, 1)
+                                oDBSource.SetValue("LineId", 0, "")
                             End If
                             oMatrix.LoadFromDataSource()
                         End If
