@@ -126,12 +126,13 @@ Public Class MMS_INIT
         CASE ISNULL(U_SpField6,'FALSE')  WHEN 'N' THEN 'FALSE' WHEN 'Y' THEN 'TRUE' ELSE 'FALSE' END [预留控制六], 
         CASE ISNULL(U_SpField7,'FALSE')  WHEN 'N' THEN 'FALSE' WHEN 'Y' THEN 'TRUE' ELSE 'FALSE' END [预留控制七], 
         CASE ISNULL(U_SpField8,'FALSE')  WHEN 'N' THEN 'FALSE' WHEN 'Y' THEN 'TRUE' ELSE 'FALSE' END [预留控制八], 
-        CASE ISNULL(U_SpField8,'FALSE')  WHEN 'N' THEN 'FALSE' WHEN 'Y' THEN 'TRUE' ELSE 'FALSE' END [预留控制九]  
+        CASE ISNULL(U_SpField9,'FALSE')  WHEN 'N' THEN 'FALSE' WHEN 'Y' THEN 'TRUE' ELSE 'FALSE' END [预留控制九]  
  From [@SJ_MMSNSET] where DocEntry = 1 "
             ' Settings live in the single row with DocEntry = 1. If that row is missing, every
             ' flag and code below keeps its earlier value.
             GlobalObject.RecordSet = PublicClass.PublicFun.RecordSet(query, GlobalObject.Connection, "")
             If GlobalObject.RecordSet.Length > 0 Then
+                ChkDB = (Trim(GlobalObject.RecordSet(0)("启动MMS执行数据检查")) = "Y")
                 sSysFields = Trim(GlobalObject.RecordSet(0)("单据关键字标题"))
                 sMgsTime = Trim(GlobalObject.RecordSet(0)("系统通知间隔时间"))
                 '版本检查定时器按系统通知间隔（分钟）运行
@@ -165,6 +166,11 @@ Public Class MMS_INIT
                 OneSendAutoClose = GlobalObject.RecordSet(0)("发料申请一次过账即自动结算")
                 OneReturnAutoClose = GlobalObject.RecordSet(0)("退料申请一次过账即自动结算")
                 NoSourceForPR = GlobalObject.RecordSet(0)("采购不良处理不基于收货创建退货")
+                SpField5 = GlobalObject.RecordSet(0)("预留控制五")
+                SpField6 = GlobalObject.RecordSet(0)("预留控制六")
+                SpField7 = GlobalObject.RecordSet(0)("预留控制七")
+                SpField8 = GlobalObject.RecordSet(0)("预留控制八")
+                SpField9 = GlobalObject.RecordSet(0)("预留控制九")
 
                 ' With custom modules on, menus 4369 to 4371 are disabled. With them off, the MRP_
                 ' menus are disabled only if they exist, because Menus.Item fails on a missing ID.
