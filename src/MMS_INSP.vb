@@ -30,15 +30,15 @@ Public Class MMS_INSP
         ' The aliases are the grid column UIDs; Lock and the event handlers read cells by these
         ' names, so renaming one here breaks them. Margin is (price − cost) / price, e.g. price 10
         ' and cost 8 give 0.2. Cost is NULL when the batch warehouse matches neither pattern,
-        ' which makes margin NULL too. A zero U_Price makes the margin divide by zero in SQL
-        ' Server. DISTINCT collapses only identical rows, so a line drawn from batches with
+        ' which makes margin NULL too. A zero U_Price also leaves the margin NULL.
+        ' DISTINCT collapses only identical rows, so a line drawn from batches with
         ' different costs still shows once per batch.
         StrSql = "select distinct ''选择,t0.U_DocDate 申请日期,t2.U_NAME 申请人,case when t0.U_SQCS ='A' then '一次申请' else '二次申请' end 申请次数,t0.U_Remarks 申请备注,t0.U_EndDate 客户要求到票日期," & vbLf &
             "t0.U_CardCode 客户代码,t0.U_CardName 客户名称,t1.U_PurDate 交货日期,t1.U_SlpName 业务员,t1.U_SalNum 交货内部单号,t1.U_THDoc 退货内部单号,t1.U_SalDoc '出/退货单号'," & vbLf &
             "U_SalLine '出/退货行号',t1.U_Itemcode 物料代码,t1.U_ItemName 货物名称,t1.U_Dscription 规格型号,t1.U_JPM 假品名,t1.U_Quantity 数量,t1.U_Price 出货单价,t1.U_Total 出货总额,isnull(t1.U_Comments,'') 客服备注," & vbLf &
              "t1.U_XSDOC 销售订单,t1.U_XSNum 订单内部单号,t1.U_XSLine 销售订单行号,t1.U_XSQuty 订单数量,t0.DocNum 申请单号,t1.LineId 申请单行号,t5.U_Currency 进货币别," & vbLf &
             "cast(t5.U_VatGroup as varchar(4))+ '%' 进货税率,case when t5.U_WhsCode like '%HC%' then t5.U_PurPrice when t5.U_WhsCode like '%QY%' then t5.U_PurPrice*t5.U_Rate*1.16*1.003 end 成本," & vbLf &
-            "(t1.U_Price-(case when t5.U_WhsCode like '%HC%' then t5.U_PurPrice when t5.U_WhsCode like '%QY%' then t5.U_PurPrice*t5.U_Rate*1.16*1.003 end))/t1.U_Price 毛利率," & vbLf &
+            "(t1.U_Price-(case when t5.U_WhsCode like '%HC%' then t5.U_PurPrice when t5.U_WhsCode like '%QY%' then t5.U_PurPrice*t5.U_Rate*1.16*1.003 end))/nullif(t1.U_Price,0) 毛利率," & vbLf &
             "isnull(t1.U_InvDoc,'') 进项发票号码,ISNULL(t1.U_Remarks,'')采购备注,ISNULL(t1.U_IsApproval,'') 审批状态" & vbLf &
             "from  [@SJ_VATI] t0 left join [@SJ_VATI1] t1 on t0.DocEntry = t1.DocEntry  left join OUSR t2 on t0.U_User = t2.USER_CODE " & vbLf &
             "inner join DLN1 t6 on t1.U_SalNum = t6.DocEntry and t1.U_SalLine = t6.LineNum " & vbLf &
@@ -112,27 +112,27 @@ Public Class MMS_INSP
         For i As Integer = 0 To oGrid.Rows.Count - 1
             If Trim(oGrid.DataTable.GetValue("选择", i)) = "Y" Then
                 strSql = " update [@SJ_VATI1] set U_IsApproval = '" & Replace(Trim(oGrid.DataTable.GetValue("审批状态", i)), "'", "''") & "'" & vbLf &
-                    "where DocEntry = '" & Replace(Trim(oGrid.DataTable.GetValue("申请单号", i)), "'", "''") & "' and  LineId ='" & Replace(Trim(oGrid.DataTable.GetValue("申请单行号", i)), "'", "''") & "'" & vbLf
+                    "where DocEntry = (select DocEntry from [@SJ_VATI] where DocNum = '" & Replace(Trim(oGrid.DataTable.GetValue("申请单号", i)), "'", "''") & "') and  LineId ='" & Replace(Trim(oGrid.DataTable.GetValue("申请单行号", i)), "'", "''") & "'" & vbLf
                 Get_DataRow(strSql, Connection, "")
 
                 strSql = "update [@SJ_VATI1] set U_Cost = '" & Replace(Trim(oGrid.DataTable.GetValue("成本", i)), "'", "''") & "'" & vbLf &
-                    "where DocEntry = '" & Replace(Trim(oGrid.DataTable.GetValue("申请单号", i)), "'", "''") & "' and  LineId ='" & Replace(Trim(oGrid.DataTable.GetValue("申请单行号", i)), "'", "''") & "'" & vbLf
+                    "where DocEntry = (select DocEntry from [@SJ_VATI] where DocNum = '" & Replace(Trim(oGrid.DataTable.GetValue("申请单号", i)), "'", "''") & "') and  LineId ='" & Replace(Trim(oGrid.DataTable.GetValue("申请单行号", i)), "'", "''") & "'" & vbLf
                 Get_DataRow(strSql, Connection, "")
 
                 strSql = "update [@SJ_VATI1] set U_VatGroup = '" & Replace(Trim(oGrid.DataTable.GetValue("进货税率", i)), "'", "''") & "'" & vbLf &
-                    "where DocEntry = '" & Replace(Trim(oGrid.DataTable.GetValue("申请单号", i)), "'", "''") & "' and  LineId ='" & Replace(Trim(oGrid.DataTable.GetValue("申请单行号", i)), "'", "''") & "'" & vbLf
+                    "where DocEntry = (select DocEntry from [@SJ_VATI] where DocNum = '" & Replace(Trim(oGrid.DataTable.GetValue("申请单号", i)), "'", "''") & "') and  LineId ='" & Replace(Trim(oGrid.DataTable.GetValue("申请单行号", i)), "'", "''") & "'" & vbLf
                 Get_DataRow(strSql, Connection, "")
 
                 strSql = "update [@SJ_VATI1] set U_Rate = '" & Replace(Trim(oGrid.DataTable.GetValue("毛利率", i)), "'", "''") & "'" & vbLf &
-                    "where DocEntry = '" & Replace(Trim(oGrid.DataTable.GetValue("申请单号", i)), "'", "''") & "' and  LineId ='" & Replace(Trim(oGrid.DataTable.GetValue("申请单行号", i)), "'", "''") & "'" & vbLf
+                    "where DocEntry = (select DocEntry from [@SJ_VATI] where DocNum = '" & Replace(Trim(oGrid.DataTable.GetValue("申请单号", i)), "'", "''") & "') and  LineId ='" & Replace(Trim(oGrid.DataTable.GetValue("申请单行号", i)), "'", "''") & "'" & vbLf
                 Get_DataRow(strSql, Connection, "")
 
                 strSql = "update [@SJ_VATI1] set U_InvDoc = '" & Replace(Trim(oGrid.DataTable.GetValue("进项发票号码", i)), "'", "''") & "'" & vbLf &
-                    "where DocEntry = '" & Replace(Trim(oGrid.DataTable.GetValue("申请单号", i)), "'", "''") & "' and  LineId ='" & Replace(Trim(oGrid.DataTable.GetValue("申请单行号", i)), "'", "''") & "'" & vbLf
+                    "where DocEntry = (select DocEntry from [@SJ_VATI] where DocNum = '" & Replace(Trim(oGrid.DataTable.GetValue("申请单号", i)), "'", "''") & "') and  LineId ='" & Replace(Trim(oGrid.DataTable.GetValue("申请单行号", i)), "'", "''") & "'" & vbLf
                 Get_DataRow(strSql, Connection, "")
 
                 strSql = "update [@SJ_VATI1] set U_Remarks = '" & Replace(Trim(oGrid.DataTable.GetValue("采购备注", i)), "'", "''") & "'" & vbLf &
-                    "where DocEntry = '" & Replace(Trim(oGrid.DataTable.GetValue("申请单号", i)), "'", "''") & "' and  LineId ='" & Replace(Trim(oGrid.DataTable.GetValue("申请单行号", i)), "'", "''") & "'" & vbLf
+                    "where DocEntry = (select DocEntry from [@SJ_VATI] where DocNum = '" & Replace(Trim(oGrid.DataTable.GetValue("申请单号", i)), "'", "''") & "') and  LineId ='" & Replace(Trim(oGrid.DataTable.GetValue("申请单行号", i)), "'", "''") & "'" & vbLf
                 Get_DataRow(strSql, Connection, "")
             End If
         Next
