@@ -52,6 +52,8 @@ Public Class MMS_LMHS
                         Next
                         ' Get_DataRow only executes the batch here, and its result is ignored.
                         PublicClass.PublicFun.Get_DataRow(sSQL1, GlobalObject.Connection, "")
+                        ' The grid is emptied once written, so it must be reloaded before another write.
+                        oGrid.DataTable.Clear()
                         GlobalObject.SboApplication.MessageBox("写入完毕！", 1, "Ok", "", "")
                     End If
 
