@@ -64,11 +64,11 @@ Public Class MMS_LOPCH
                             ' the matrix is filled, so keep the two in step.
                             sSql = "select  convert(nvarchar(10),t1.DocDate ,112)  收货日期, t2.ItemCode 物料代码, t2.Dscription 物料描述,t2.Quantity 数量,t2.Currency 币种,t2.PriceAfVat 含税单价,
  case when t1.DocCur = (select MainCurncy  from OADM) then t2.[GTotal] else t2.[GTotalFC] end 行总计,t1.DocNum '收货/退货单号',t1.DocEntry 收货内部单号,''退货内部单号,t2.LineNum '收货/退货行号',t5.SlpName 业务员, 
- case when t1.DocCur = (select MainCurncy  from OADM) then t2.[GTotal] - t2.[U_PayTotal]  else t2.[GTotal] - t2.[U_PayTotal] end 对账金额 ,Isnull(t3.DocNum,'') '发票/贷项单号',Isnull(t3.DocEntry,'')  发票内部单号,''贷项内部单号,Isnull(t3.LineNum,'') '发票/贷项行号' 
+ case when t1.DocCur = (select MainCurncy  from OADM) then t2.[GTotal] - t2.[U_PayTotal]  else t2.[GTotalFC] - t2.[U_PayTotal] end 对账金额 ,Isnull(t3.DocNum,'') '发票/贷项单号',Isnull(t3.DocEntry,'')  发票内部单号,''贷项内部单号,Isnull(t3.LineNum,'') '发票/贷项行号' 
  from OPDN t1 left join PDN1 t2 on t1.DocEntry = t2.DocEntry left join oslp t5 on t1.SlpCode=t5.SlpCode 
 left join (select distinct t1.DocEntry,t1.DocNum , t2.LineNum ,t2.BaseEntry, t2.BaseLine  from OPCH t1 left join PCH1 t2 on t1.DocEntry = t2.DocEntry where t2.BaseType = '15') t3 
                                           on t3.BaseEntry = t2.DocEntry and t3.BaseLine = t2.LineNum
-                                where  case when t1.DocCur = (select MainCurncy  from OADM) then t2.[GTotal] - t2.[U_PayTotal]  else t2.[GTotal] - t2.[U_PayTotal] end   > 0 And 
+                                where  case when t1.DocCur = (select MainCurncy  from OADM) then t2.[GTotal] - t2.[U_PayTotal]  else t2.[GTotalFC] - t2.[U_PayTotal] end   > 0 And 
                                 cast(t1.DocEntry as nvarchar(20))+'*'+cast(t2.LineNum as nvarchar(20)) in" & col_ID & "   union all
                                 select  convert(nvarchar(10),t1.DocDate ,112)  退货日期, t2.ItemCode 物料代码, t2.Dscription 物料描述,t2.Quantity 数量,t2.Currency 币种,t2.PriceAfVat 含税单价,
 -case when t1.DocCur = (select MainCurncy  from OADM) then t2.[GTotal] else t2.[GTotalFC] end 行总计,t1.DocNum '收货/退货单号', '' 收货内部单号,t1.DocEntry 退货内部单号,t2.LineNum '收货/退货行号',t5.SlpName 业务员, 
@@ -197,7 +197,7 @@ left join (select distinct t1.DocEntry,t1.DocNum , t2.LineNum ,t2.BaseEntry, t2.
                             ' Sets the link arrow on each document column, so each one opens its
                             ' own document type from the DocEntry in the cell.
                             CObj(oGrid.Columns.Item("收货单号")).LinkedObjectType = "20"
-                            CObj(oGrid.Columns.Item("退货单号")).LinkedObjectType = "19"
+                            CObj(oGrid.Columns.Item("退货单号")).LinkedObjectType = "21"
                             oForm.Freeze(False)
                         Else
                             GlobalObject.SboApplication.SetStatusBarMessage("当前无满足条件数据!", BoMessageTime.bmt_Short, False)
