@@ -52,7 +52,7 @@ Public Class MMS_LOWTR
                             aSql = "select distinct  t0.DocEntry 订单编号,t1.U_ProtCode 代码,t1.U_ProtName 描述,isnull(t1.U_Quantity,0)-isnull(t1.U_ComQty,0) 数量,t1.U_WareCode 仓库,t2.DecreasAc  科目代码 ,t1.DocEntry 单号,t1.LineId 行号,t0.Object 类型,t0.U_WCardCode 外协商编码,t0.U_WCardName 外协商名称" + vbLf _
              + "from [@SJ_SFXD] t0 left join [@SJ_SFXD1] t1 On t0.DocEntry=t1.DocEntry left join OWHS t2 On t1.U_WareCode=t2.WhsCode" + vbLf _
              + "where t0.U_Status='N' and t0.U_OmType='B'" _
-             + " and cast(t0.DocNum as nvarchar(10))+'*'+ cast(t1.LineId as nvarchar(10)) in " + strLines
+             + " and cast(t0.DocEntry as nvarchar(10))+'*'+ cast(t1.LineId as nvarchar(10)) in " + strLines
 
                             odtH = PublicClass.PublicFun.Get_DataRow(aSql, Connection, "")
                             ' The parent must be found before the picker closes, because the close
