@@ -54,7 +54,7 @@ Public Class MMS_MHS
 
                     ' The row's hours become the target that the split must match in MMS_LPROJ.
                     ' For example, "7.5" becomes 7.5.
-                    Dim _Qty = CType(oMatrix.Columns.Item("ManHour").Cells.Item(pVal.Row).Specific.string, Double)
+                    Dim _Qty = CType(IIf(oMatrix.Columns.Item("ManHour").Cells.Item(pVal.Row).Specific.string = "", "0", oMatrix.Columns.Item("ManHour").Cells.Item(pVal.Row).Specific.string), Double)
                     Dim _EmpCode As String = oMatrix.Columns.Item("EmpCode").Cells.Item(pVal.Row).Specific.string
                     Dim _IDate As Date = oForm.Items.Item("UserDate").Specific.string
 
@@ -206,7 +206,7 @@ Public Class MMS_MHS
                                 oMatrix.Columns.Item("EmpName").Cells.Item(pVal.Row).Specific.string = dt_Temp(0).Item("lastName") + dt_Temp(0).Item("middleName") + dt_Temp(0).Item("firstName")
                             End If
                         Catch ex As Exception
-
+                            SboApplication.SetStatusBarMessage(ex.Message, BoMessageTime.bmt_Short)
                         End Try
 
                     End If
