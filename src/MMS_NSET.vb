@@ -8,6 +8,12 @@ Public Class MMS_NSET
     Dim sTable As String = ""
     Dim sCol As String = ""
     Public Shared sCardCode As String
+    Private Shared bDIBusy As Boolean = False
+
+    Private Shared Function Check_DIBusy() As Boolean
+        If bDIBusy Then GlobalObject.SboApplication.SetStatusBarMessage("后台正在更新表结构，请稍后再试", SAPbouiCOM.BoMessageTime.bmt_Short, True)
+        Return bDIBusy
+    End Function
 
     Public Overrides Sub ItemEvent(ByVal FormUID As String, ByRef pVal As SAPbouiCOM.ItemEvent, ByRef BubbleEvent As Boolean)
         Dim oForm As SAPbouiCOM.Form
@@ -63,13 +69,14 @@ Public Class MMS_NSET
                         ' Each action that uses the DI company connects it first, because the
                         ' permission and table updates disconnect it and set it to Nothing when
                         ' they finish.
+                        If Check_DIBusy() Then Exit Sub
                         PublicClass.PublicFun.SetCompany(True, GlobalObject.SboApplication, GlobalObject.SboCompany)
                         Dim sstr As String
                         ' Only the three currency texts listed are mapped to codes. Any other
                         ' value gives a NULL currency, which is then passed to DocCurrency.
                         sstr = "select distinct  单据编号,客户代码, 日期 ,case when 币别 = '人民币' then 'RMB' 
                                 when 币别= '美元' then 'USD' when 币别= 'HKD' then 'HKD' end 币别 ,汇率  from 销售出库 
-                                where Isnull(单据编号,'') <> '' and Isnull(单据编号,'')  not in (select U_ODocEntry  from ODLN ) "
+                                where Isnull(单据编号,'') <> '' and Isnull(单据编号,'')  not in (select U_ODocEntry  from ODLN where U_ODocEntry is not null) "
                         Dim Recordset1, Recordset2 As DataRow()
                         Recordset1 = PublicClass.PublicFun.RecordSet(sstr, GlobalObject.Connection, "")
                         If Recordset1.Length > 0 Then
@@ -220,6 +227,7 @@ Public Class MMS_NSET
                                 BubbleEvent = False
                                 Exit Sub
                             End If
+                            If Check_DIBusy() Then Exit Sub
                             If GlobalObject.SboApplication.MessageBox("您当前的操作是【更新操作权限】,是否继续?", 2, "继续", "取消") = 1 Then
                                 Dim doc As XmlDocument
                                 doc = New XmlDocument()
@@ -304,6 +312,7 @@ Public Class MMS_NSET
                             Else
                                 ' 1 starts the incremental update, 2 the full update, and any
                                 ' other answer cancels.
+                                If Check_DIBusy() Then Exit Sub
                                 Select Case GlobalObject.SboApplication.MessageBox("请选择您需要执行的操作！", 3, "增量更新", "全局更新", "取消")
                                     Case 1
                                         ' The update runs on its own STA thread so this click
@@ -311,10 +320,12 @@ Public Class MMS_NSET
                                         ' objects are used on that thread.
                                         Dim m_thread As New System.Threading.Thread(AddressOf IncrementalUpdate_Tables)
                                         m_thread.SetApartmentState(Threading.ApartmentState.STA)
+                                        bDIBusy = True
                                         m_thread.Start()
                                     Case 2
                                         Dim m_thread As New System.Threading.Thread(AddressOf Update_Tables)
                                         m_thread.SetApartmentState(Threading.ApartmentState.STA)
+                                        bDIBusy = True
                                         m_thread.Start()
                                     Case Else
                                         BubbleEvent = False
@@ -333,7 +344,7 @@ Public Class MMS_NSET
                         ElseIf pVal.BeforeAction = False Then
                             oForm.PaneLevel = 1
                         End If
-                    ElseIf pVal.ItemUID = "F2" And pVal.BeforeAction = False Then
+                    ElseIf pVal.ItemUID = "F2" Then
                         If pVal.BeforeAction = True Then
                             oForm.Items.Item("WL_XL").Click(SAPbouiCOM.BoCellClickType.ct_Regular)
                         ElseIf pVal.BeforeAction = False Then
@@ -388,6 +399,7 @@ Public Class MMS_NSET
         Catch ex As Exception
             ' Any error not caught inside a handler ends up here and is shown on the status bar.
             ' BubbleEvent is left unchanged.
+            If GlobalObject.SboCompany IsNot Nothing AndAlso GlobalObject.SboCompany.InTransaction Then GlobalObject.SboCompany.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
             GlobalObject.SboApplication.SetStatusBarMessage(ex.ToString(), BoMessageTime.bmt_Medium, True)
         End Try
     End Sub
@@ -460,6 +472,7 @@ Public Class MMS_NSET
             Try
                 Dim RecordSetArr As DataRow()
                 oForm = PublicClass.PublicFun.FormCreate(GlobalObject.SboApplication, System.Reflection.Assembly.GetExecutingAssembly().GetManifestResourceStream(docFormXml), GlobalObject.FormCount, MMS_INIT.sTitleKeyName)
+                Dim sStr As String
                 ' For non-superusers, a right of "F" allows every form mode. Any other right opens
                 ' the form in OK mode with supported modes limited to 8.
                 If PublicClass.PublicFun.Check_IsSuperUser(GlobalObject.SboApplication.Company.UserName, GlobalObject.Connection) = False Then  '非超级用户时
@@ -472,7 +485,6 @@ Public Class MMS_NSET
                 Else
                     ' This branch is for superusers. It makes sure the single settings row,
                     ' DocEntry 1, exists before the form looks it up.
-                    Dim sStr As String
                     sStr = "Select ISNULL(DocNum,0) From  [@SJ_MMSNSET] WHERE DocEntry = 1 "
                     GlobalObject.RecordSet = PublicClass.PublicFun.RecordSet(sStr, GlobalObject.Connection, "")
                     If GlobalObject.RecordSet.Length <= 0 Then
@@ -488,6 +500,7 @@ select @DocEntry = isnull(max(DocEntry),1) + 1 from  [@SJ_MMSNSET]
  update nnm1 set nextnumber =  @DocEntry  where objectcode = 'SJ_NSET'  update onnm set autokey = @DocEntry  where objectcode = 'SJ_NSET'"
                         PublicClass.PublicFun.RecordSet(sStr, GlobalObject.Connection, "")
                     End If
+                End If
                     sStr = "select t0.ItmsGrpCod,t0.ItmsGrpNam from OITB t0" & vbTab & "order by t0.ItmsGrpNam"
                     RecordSetArr = PublicClass.PublicFun.Get_DataRow(sStr, GlobalObject.Connection, "")
                     If RecordSetArr.Length > 0 Then
@@ -512,7 +525,6 @@ select @DocEntry = isnull(max(DocEntry),1) + 1 from  [@SJ_MMSNSET]
                     oForm.Items.Item("DocNum").Visible = False
                     oForm.Items.Item("F1").Click(SAPbouiCOM.BoCellClickType.ct_Regular)
                     oForm.Visible = True
-                End If
 
             Catch ex As Exception
                 GlobalObject.SboApplication.SetStatusBarMessage("ex - " & ex.Message, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
@@ -524,6 +536,7 @@ select @DocEntry = isnull(max(DocEntry),1) + 1 from  [@SJ_MMSNSET]
     ''' </summary>
     ''' <remarks></remarks>
     Private Sub Update_Tables()
+        Try
         PublicClass.PublicFun.SetCompany(True, GlobalObject.SboApplication, GlobalObject.SboCompany)
 
         Dim sStr As String = ""
@@ -564,18 +577,25 @@ select @DocEntry = isnull(max(DocEntry),1) + 1 from  [@SJ_MMSNSET]
         End If
         GlobalObject.SboCompany = Nothing
         GC.Collect()
+        Finally
+            bDIBusy = False
+        End Try
     End Sub
     ''' <summary>
     ''' 增量更新
     ''' </summary>
     ''' <remarks></remarks>
     Private Sub IncrementalUpdate_Tables()
+        Try
         PublicClass.PublicFun.SetCompany(True, GlobalObject.SboApplication, GlobalObject.SboCompany)
         CreateDB.Incremental_Table("MMS")
         GlobalObject.SboApplication.MessageBox("【增量更新】执行完毕!", 1, "Ok", "", "")
         If GlobalObject.SboCompany.Connected = True Then GlobalObject.SboCompany.Disconnect()
         GlobalObject.SboCompany = Nothing
         GC.Collect()
+        Finally
+            bDIBusy = False
+        End Try
     End Sub
 
 End Class
