@@ -29,6 +29,7 @@ Public Class MMS_OPCH
                         If pVal.ItemUID = "Mat1" And pVal.ColUID = "PayTotal" And pVal.ItemChanged Then
                             Dim otemp_Matrix As Matrix = otemp_forms.Items.Item("Mat1").Specific
                             otemp_forms.Freeze(True)
+                            Try
                             Dim dbTotal As Double = 0, dbPayTotal As Double = 0
                             For k As Integer = 1 To otemp_Matrix.RowCount
                                 If otemp_Matrix.Columns.Item("Select").Cells.Item(k).Specific.Checked = True Then
@@ -41,7 +42,9 @@ Public Class MMS_OPCH
                             Next
                             otemp_forms.Items.Item("PaySum").Specific.string = dbTotal
                             otemp_forms.Items.Item("TotalSum").Specific.string = dbPayTotal
-                            otemp_forms.Freeze(False)
+                            Finally
+                                otemp_forms.Freeze(False)
+                            End Try
                         End If
                     End If
 
@@ -107,7 +110,7 @@ Public Class MMS_OPCH
                                 BubbleEvent = False
                                 Exit Sub
                             Else
-                                Dim odbdsHeader As SAPbouiCOM.DBDataSource = otemp_forms.DataSources.DBDataSources.Add("@SJ_OPCH")
+                                Dim odbdsHeader As SAPbouiCOM.DBDataSource = otemp_forms.DataSources.DBDataSources.Item("@SJ_OPCH")
                                 If Trim(odbdsHeader.GetValue("U_Status", 0)) = "R" Then
                                     SboApplication.SetStatusBarMessage("对账单已批准,无法执行此操作!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
                                     BubbleEvent = False
@@ -163,7 +166,7 @@ Public Class MMS_OPCH
                                     otemp_forms.Items.Item("Cancel").Visible = False
                                     otemp_forms.Items.Item("Copy").Visible = False
 
-                                    strSQL = " update [@SJ_OPCH] set U_Status = 'R' where DocEntry = '" & Replace(CStr(otemp_forms.Items.Item("DocNum").Specific.string), "'", "''") & "'" & vbLf
+                                    strSQL = " update [@SJ_OPCH] set U_Status = 'R' where DocNum = '" & Replace(CStr(otemp_forms.Items.Item("DocNum").Specific.string), "'", "''") & "'" & vbLf
                                     Call Get_DataRow(strSQL, Connection, "")
                                     SboApplication.ActivateMenuItem("1304")
                                     otemp_forms.Freeze(False)
