@@ -15,10 +15,11 @@ Public Class MMS_OULG
         oForm = GlobalObject.SboApplication.Forms.Item(FormUID)
         ' Form_ModuleHas maps a parent form to the child form it opened. While a child is open,
         ' the parent's events are cancelled and the child is brought to the front. The Select
-        ' below still runs for this event.
+        ' below does not run for this event.
         If GlobalObject.Form_ModuleHas.ContainsKey(pVal.FormUID) Then
             BubbleEvent = False
             GlobalObject.SboApplication.Forms.Item(GlobalObject.Form_ModuleHas(pVal.FormUID).ToString).Select()
+            Exit Sub
         End If
         Try
 
