@@ -539,6 +539,7 @@ Public Class MMS_PRDC
                                 Call Matrix.LoadFromDataSource()
 
                                 oForm.Freeze(False)
+                                oForm.Visible = True
                             End If
                         End If
                     End If
@@ -582,7 +583,7 @@ Public Class MMS_PRDC
                                         "	                                t0.U_SQty 抽检数量,t0.U_GoodQty 合格数,t0.U_GoodQty2 让步合格,t0.U_LQty 不合格数,t0.U_ComQty 收货数量,t0.U_PassRate 合格率,t0.U_ChkDate 检验日期," & vbCrLf & _
                                         "	                                t0.U_ChkTime 检验时间,t0.U_FResult 检验结论,t0.U_BResult 备注" & vbCrLf & _
                                         "                                from [@SJ_PRIR] t0 left join OITM t3 on t0.U_ItemCode=t3.ItemCode" & vbCrLf & _
-                                        "                                where t0.U_ChkPDoc='" & Replace(oForm.Items.Item("DocNum").Specific.string, "'", "''") & "'" & vbCrLf & _
+                                        "                                where t0.U_ChkPDoc='" & Replace(oForm.Items.Item("DocEntry").Specific.string, "'", "''") & "'" & vbCrLf & _
                                         "                                order by t0.U_ChkPLine,t0.U_ItemCode,t0.DocNum" & vbLf
 
                         ' This query runs once only to see whether there are rows. With none, the
@@ -635,7 +636,7 @@ Public Class MMS_PRDC
                                         "                                from SJ_BatchSelect t1 left join [@SJ_INVC1] t2 on t1.DocEntry =t2.DocEntry and t1.LineId = t2.LineId " & vbCrLf & _
                                         "                                left join OWHS t3 on t3.WhsCode =t2.U_Warehouse " & vbCrLf & _
                                         "								left join OITM t4 on t1.ItemCode=t4.ItemCode " & vbCrLf & _
-                                        "                                where t1.DocType='SJ_INVC' and t2.DocEntry='" & Replace(oForm.Items.Item("DocNum").Specific.string, "'", "''") & "'" & vbCrLf & _
+                                        "                                where t1.DocType='SJ_INVC' and t2.DocEntry='" & Replace(oForm.Items.Item("DocEntry").Specific.string, "'", "''") & "'" & vbCrLf & _
                                         "                                order by t2.LineId,t2.U_ItemCode,t1.DistNumber " & vbLf
 
                         TMatrix_Rec = Get_DataRow(searchSql, Connection, "")
@@ -810,6 +811,7 @@ Public Class MMS_PRDC
                                 ' A DI API connection is opened here. Both outcomes of the add
                                 ' fall through to the disconnect below.
                                 Call SetCompany(True, SboApplication, SboCompany)
+                                Try
                                 oRt = SboCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oInventoryGenEntry)
 
                                 ' The receipt is posted on PrtDate, which the check above
@@ -827,12 +829,14 @@ Public Class MMS_PRDC
                                     searchSql = " select DocEntry from OWOR where DocNum = '" & _
                                                 Replace(Trim(DBS_Line.GetValue("U_OWORNO", i)), "'", "''") & "' "
                                     RecordSet = Get_DataRow(searchSql, Connection, "")
-                                    If Trim(RecordSet(0)("DocEntry")) <> "" Then
-                                        ' Only lines that are selected, marked for inspection and
-                                        ' not yet received are posted. When U_CheckO is N that is
-                                        ' enough; otherwise U_IsCheckO must also be Y.
+                                    If RecordSet.Length > 0 AndAlso Trim(RecordSet(0)("DocEntry")) <> "" Then
+                                        ' Only lines that are selected, marked for inspection,
+                                        ' passed (U_Check Y) and not yet received are posted. When
+                                        ' U_CheckO is N that is enough; otherwise U_IsCheckO must
+                                        ' also be Y.
                                         If Trim(DBS_Line.GetValue("U_Choose", i)) = "Y" _
                                             AndAlso Trim(DBS_Line.GetValue("U_IsCheck", i)) = "Y" _
+                                            AndAlso Trim(DBS_Line.GetValue("U_Check", i)) = "Y" _
                                                 AndAlso Trim(DBS_Line.GetValue("U_IsCreate", i)) <> "Y" _
                                                 AndAlso ((Trim(DBS_Line.GetValue("U_CheckO", i)) <> "N" _
                                                             And Trim(DBS_Line.GetValue("U_IsCheckO", i)) = "Y") _
@@ -1029,10 +1033,12 @@ Public Class MMS_PRDC
                                     PublicClass.PublicFun.RecordSet(searchSql, Connection, "")
                                     Call SboApplication.MessageBox("生产收货完成！", 1, "Ok", "", "")
                                 End If
+                                Finally
                                 If SboCompany.Connected Then SboCompany.Disconnect()
                                 SboCompany = Nothing
 
                                 System.GC.Collect()
+                                End Try
                                 ' The form is reloaded by document number so that the flags
                                 ' written straight to the tables show up. DocNum is enabled just
                                 ' long enough to be filled in find mode, and focus moves to WL_XL
