@@ -57,7 +57,7 @@ Public Class MMS_PRDC_PU
                                     ' user.
                                     For hh = 0 To oRows.Count - 1 Step 1
                                         oDBDataSource1.InsertRecord(hh)
-                                        oDBDataSource1.SetValue("U_OWORNO", hh, Trim(oGrid.DataTable.GetValue("旭宝工单", oGrid.GetDataTableRowIndex(oRows.Item(hh, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))))
+                                        oDBDataSource1.SetValue("U_OWORNO", hh, Trim(oGrid.DataTable.GetValue("生产订单", oGrid.GetDataTableRowIndex(oRows.Item(hh, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))))
                                         oDBDataSource1.SetValue("U_ItemCode", hh, Trim(oGrid.DataTable.GetValue("物料代码", oGrid.GetDataTableRowIndex(oRows.Item(hh, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))))
                                         oDBDataSource1.SetValue("U_ItemName", hh, Trim(oGrid.DataTable.GetValue("物料描述", oGrid.GetDataTableRowIndex(oRows.Item(hh, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))))
                                         oDBDataSource1.SetValue("U_Check", hh, Trim(oGrid.DataTable.GetValue("需检验", oGrid.GetDataTableRowIndex(oRows.Item(hh, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))))
@@ -71,12 +71,6 @@ Public Class MMS_PRDC_PU
                                         oDBDataSource1.SetValue("U_BatchNo", hh, PublicClass.PublicFun.Get_BathByItemCode(Trim(oGrid.DataTable.GetValue("物料代码", oGrid.GetDataTableRowIndex(oRows.Item(hh, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))), "", ""))
                                         oDBDataSource1.SetValue("U_Warehouse", hh, Trim(oGrid.DataTable.GetValue("仓库编号", oGrid.GetDataTableRowIndex(oRows.Item(hh, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))))
                                         oDBDataSource1.SetValue("U_Location", hh, PublicClass.PublicFun.Get_LastBinLocation(Trim(oGrid.DataTable.GetValue("仓库编号", oGrid.GetDataTableRowIndex(oRows.Item(hh, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))), Trim(oGrid.DataTable.GetValue("物料代码", oGrid.GetDataTableRowIndex(oRows.Item(hh, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))), ""))
-                                        ' CDbl throws on an empty or non-numeric cell, which sends
-                                        ' control to the catch below.
-                                        oDBDataSource1.SetValue("U_IssDoc", hh, CDbl(oGrid.DataTable.GetValue("发货单号", oGrid.GetDataTableRowIndex(oRows.Item(hh, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))))
-                                        oDBDataSource1.SetValue("U_IssLine", hh, CDbl(oGrid.DataTable.GetValue("发货行号", oGrid.GetDataTableRowIndex(oRows.Item(hh, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))))
-                                        oDBDataSource1.SetValue("U_XBDoc", hh, CDbl(oGrid.DataTable.GetValue("旭宝工单", oGrid.GetDataTableRowIndex(oRows.Item(hh, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))))
-                                        oDBDataSource1.SetValue("U_YJTDoc", hh, CDbl(oGrid.DataTable.GetValue("盈嘉泰工单", oGrid.GetDataTableRowIndex(oRows.Item(hh, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))))
 
                                     Next
                                     oMat1.LoadFromDataSource()
@@ -88,6 +82,8 @@ Public Class MMS_PRDC_PU
                                     End Try
                                 Catch ex As Exception
                                     oAfterForm.Freeze(False)
+                                    SboApplication.SetStatusBarMessage(ex.ToString, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
+                                    Exit Sub
                                 End Try
 
                                 oAfterForm.PaneLevel = 1
@@ -99,6 +95,7 @@ Public Class MMS_PRDC_PU
 
                             Catch ex As Exception
                                 oAfterForm.Freeze(False)
+                                SboApplication.SetStatusBarMessage(ex.ToString, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
                             End Try
                         ElseIf oRows.Count = 0 Then
                             SboApplication.SetStatusBarMessage("请选择数据!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
@@ -156,7 +153,7 @@ Public Class MMS_PRDC_PU
                             oGrid.Columns.Item("需外检").Visible = False
                             ' The link arrows open the production order (object 202) and the item
                             ' master (object 4).
-                            CObj(oGrid.Columns.Item("旭宝工单")).LinkedObjectType = "202"
+                            CObj(oGrid.Columns.Item("生产订单")).LinkedObjectType = "202"
                             CObj(oGrid.Columns.Item("物料代码")).LinkedObjectType = "4"
                             oForm.Freeze(False)
                         Else
