@@ -158,6 +158,8 @@ Public Class MMS_PRDC_ZZ : Inherits BaseForm
                                 ' entries from the form mappings.
                                 oForm.Close()
                             Catch ex As Exception
+                                If objMatrix IsNot Nothing Then objMatrix.LoadFromDataSource()
+                                SboApplication.SetStatusBarMessage("选择失败 ex - " & ex.Message, , True)
                             Finally
                                 objForm.Freeze(False)
                             End Try
