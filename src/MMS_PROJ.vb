@@ -64,16 +64,17 @@ Public Class MMS_PROJ
                     oGrid = oForm.Items.Item("Grid").Specific
 
                     ' UserWorkTime has no project name, so the name is copied from this form as a
-                    ' literal column. Both date bounds are inclusive and use the cells' text, not
-                    ' the parsed StartDate and EndDate.
+                    ' literal column. Both date bounds are inclusive and use the cells' stored
+                    ' values (yyyyMMdd), not the parsed StartDate and EndDate.
                     sSql = "  select t1.ID 唯一标识, t1.project 项目编号 ,'" & Replace(oForm_RM.Items.Item("ProjName").Specific.string, "'", "''") & "' 项目名称
                                     ,t1.usercode 人员代码,t1.username 人员名称, t1.TimeByDP 分配数量,
                                t1.dueDate  研发日期
                             from UserWorkTime t1
                             where usercode = '" & Replace(UserCode, "'", "''") & "'  and project = '" & Replace(ProjCode, "'", "''") & "' 
-                            and dueDate <=  '" & Replace(oMat.Columns.Item("EndDate").Cells.Item(pVal.Row).Specific.string, "'", "''") & "' 
-                            and dueDate >=  '" & Replace(oMat.Columns.Item("StartDate").Cells.Item(pVal.Row).Specific.string, "'", "''") & "' "
+                            and dueDate <=  '" & Replace(oMat.Columns.Item("EndDate").Cells.Item(pVal.Row).Specific.Value, "'", "''") & "' 
+                            and dueDate >=  '" & Replace(oMat.Columns.Item("StartDate").Cells.Item(pVal.Row).Specific.Value, "'", "''") & "' "
                     oForm.Freeze(True)
+                    Try
                     oForm.DataSources.DataTables.Item("DataTable")
                     ' Item(0) and Item("DataTable") must refer to the same table, so the form
                     ' XML's first data table has to be the one named DataTable.
@@ -91,7 +92,9 @@ Public Class MMS_PROJ
                     oGrid.Columns.Item("分配数量").Editable = True
                     oGrid.Columns.Item("分配数量").ColumnSetting.SumType = SAPbouiCOM.BoColumnSumType.bst_Auto
 
-                    oForm.Freeze(False)
+                    Finally
+                        oForm.Freeze(False)
+                    End Try
 
                 End If
             Case SAPbouiCOM.BoEventTypes.et_VALIDATE
