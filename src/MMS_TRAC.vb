@@ -55,7 +55,7 @@ Public Class MMS_TRAC
                             GlobalObject.RecordSet = PublicClass.PublicFun.RecordSet(sSQL, GlobalObject.Connection, "")
                             ' The OriginNum of the production order becomes the sales order number
                             ' used by every query below. If no row comes back, the exception lands
-                            ' in the empty Catch and no tab is refreshed.
+                            ' in the Catch, which shows it on the status bar, and no tab is refreshed.
                             sSJ_Order_DocEntry = GlobalObject.RecordSet(0)(0)
                         End If
 
@@ -71,6 +71,7 @@ Public Class MMS_TRAC
             End If
 
         Catch ex As Exception
+            GlobalObject.SboApplication.SetStatusBarMessage(ex.Message, SAPbouiCOM.BoMessageTime.bmt_Short, True)
         End Try
 
     End Sub
