@@ -81,13 +81,15 @@ Public Class MMS_YFFP
                                 ' Every other row is left unmarked and unfilled.
                                 If oMatrix.Columns.Item("45").Cells.Item(i).Specific.string = "18" Or oMatrix.Columns.Item("45").Cells.Item(i).Specific.String = "19" Then
                                     ' Same two-part query as above, narrowed to the document
-                                    ' number in column "1" of this row.
+                                    ' number in column "1" of this row and to the half whose
+                                    ' table matches the row's type in column "45".
                                     SqlStr = "select t1.U_CardCode 客户代码,t3.DocNum 发票编号, " & vbLf &
                                         "	sum(t2.U_PayTotal) - case when T3.[DocCur] = 'RMB' then T3.[PaidToDate] when T3.[DocCur] <>'RMB' then T3.[PaidFC] end 可付款金额,t2.U_Currency 币种,t1.U_Comments 备注" & vbLf &
                                         "from [@SJ_OPCH] t1 left join [@SJ_OPCH1] t2 on t1.DocEntry = t2.DocEntry " & vbLf &
                                         "	left join OPCH t3 on t2.U_SBODoc=t3.DocEntry " & vbLf &
                                         "where t1.U_Status  = 'R' and t2.U_Select = 'Y' and t1.U_CardCode = '" & Replace(CardCode, "'", "''") & "'  " & vbLf &
                                         " and t3.DocNum = '" & Replace(CStr(oMatrix.Columns.Item("1").Cells.Item(i).Specific.string), "'", "''") & "'  " & vbLf &
+                                        " and '" & Replace(CStr(oMatrix.Columns.Item("45").Cells.Item(i).Specific.string), "'", "''") & "' = '18' " & vbLf &
                                         "group by t1.U_CardCode,t1.U_CardName,t3.DocNum,T3.[DocCur],T3.[PaidToDate],T3.[PaidFC],t2.U_Currency,t1.U_Comments " & vbLf &
                                         "having  sum(t2.U_PayTotal) - case when T3.[DocCur] = 'RMB' then T3.[PaidToDate] when T3.[DocCur] <>'RMB' then T3.[PaidFC] end > 0 " & vbLf &
                                         "union all" & vbLf &
@@ -97,13 +99,13 @@ Public Class MMS_YFFP
                                         "	left join ORPC t3 on t2.U_THDoc=t3.DocEntry " & vbLf &
                                         "where t1.U_Status  = 'R' and t2.U_Select = 'Y' and t1.U_CardCode = '" & Replace(CardCode, "'", "''") & "'  " & vbLf &
                                          " and t3.DocNum = '" & Replace(CStr(oMatrix.Columns.Item("1").Cells.Item(i).Specific.string), "'", "''") & "'  " & vbLf &
+                                         " and '" & Replace(CStr(oMatrix.Columns.Item("45").Cells.Item(i).Specific.string), "'", "''") & "' = '19' " & vbLf &
                                         "group by t1.U_CardCode,t1.U_CardName,t3.DocNum,T3.[DocCur],T3.[PaidToDate],T3.[PaidFC],t2.U_Currency,t1.U_Comments " & vbLf &
                                         "having  sum(t2.U_PayTotal) - case when T3.[DocCur] = 'RMB' then T3.[PaidToDate] when T3.[DocCur] <>'RMB' then T3.[PaidFC] end < 0 " & vbLf
                                     oData = PublicClass.PublicFun.Get_DataRow(SqlStr, GlobalObject.Connection, "")
 
                                     ' A row is filled only when exactly one result comes back. No
-                                    ' match, or several matches (such as one DocNum found in both
-                                    ' halves), leaves the row untouched.
+                                    ' match, or several matches, leaves the row untouched.
                                     If oData.Length = 1 Then
                                         ' The row is marked through column "10000127" first, then
                                         ' the payable amount is written into column "24".
