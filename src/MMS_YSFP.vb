@@ -82,6 +82,7 @@ Public Class MMS_YSFP
                                 ' other rows are skipped.
                                 If oMatrix.Columns.Item("45").Cells.Item(i).Specific.string = "13" Or oMatrix.Columns.Item("45").Cells.Item(i).Specific.string = "14" Then
                                     Dim sDocNumSql As String = Replace(CStr(oMatrix.Columns.Item("1").Cells.Item(i).Specific.string), "'", "''")
+                                    Dim sRowType As String = oMatrix.Columns.Item("45").Cells.Item(i).Specific.string
                                     sqlstr = " select t1.客户代码,t0.DocNum 发票编号,t1.到账金额-(case when T0.[DocCur] = 'RMB' then T0.[PaidToDate] when T0.[DocCur] <>'RMB' then T0.[PaidFC] end) 可收款金额,t1.币种 " & vbCrLf _
                                          & " from OINV t0 left join  " & vbCrLf _
                                          & " (select  t1.U_CardCode 客户代码,t2.U_InvDoc,sum(t2.U_ActPay) 到账金额,t2.U_Currency 币种 " & vbCrLf _
@@ -89,7 +90,7 @@ Public Class MMS_YSFP
                                          & "where t1.U_Status  = 'R' and t2.U_Select = 'Y' and t1.U_CardCode = '" & sBpCodeSql & "' " & vbCrLf _
                                          & "group by t1.U_CardCode,t2.U_InvDoc,t2.U_Currency) t1 on t0.DocNum = t1.U_InvDoc " & vbCrLf _
                                          & "where (t1.到账金额-(case when T0.[DocCur] = 'RMB' then T0.[PaidToDate] when T0.[DocCur] <>'RMB' then T0.[PaidFC] end))>0 " & vbCrLf _
-                                         & " and t0.DocNum = '" & sDocNumSql & "' " & vbCrLf _
+                                         & " and t0.DocNum = '" & sDocNumSql & "' and '" & sRowType & "' = '13' " & vbCrLf _
                                          & " union all" & vbCrLf _
                                          & "select t1.客户代码,t0.DocNum 发票编号,t1.到账金额-(case when T0.[DocCur] = 'RMB' then T0.[PaidToDate] when T0.[DocCur] <>'RMB' then T0.[PaidFC] end) 可收款金额,t1.币种 " & vbCrLf _
                                          & "from ORIN t0 left join  " & vbCrLf _
@@ -98,12 +99,11 @@ Public Class MMS_YSFP
                                          & "where t1.U_Status  = 'R' and t2.U_Select = 'Y' and t1.U_CardCode = '" & sBpCodeSql & "' " & vbCrLf _
                                          & "group by t1.U_CardCode,t2.U_InvDoc,t2.U_Currency) t1 on t0.DocNum = t1.U_InvDoc" & vbCrLf _
                                          & "where (t1.到账金额-(case when T0.[DocCur] = 'RMB' then T0.[PaidToDate] when T0.[DocCur] <>'RMB' then T0.[PaidFC] end))<0" & vbCrLf _
-                                         & " and t0.DocNum = '" & sDocNumSql & "' " & vbCrLf
+                                         & " and t0.DocNum = '" & sDocNumSql & "' and '" & sRowType & "' = '14' " & vbCrLf
                                     dataRows = PublicClass.PublicFun.Get_DataRow(sqlstr, GlobalObject.Connection)
                                     ' A row is filled only when exactly one record matches. No
                                     ' match, or several matches for the same document number (two
-                                    ' currencies, or an invoice and a credit note sharing the
-                                    ' number), leaves the row untouched.
+                                    ' currencies), leaves the row untouched.
                                     If dataRows.Length = 1 Then
                                         ' The click ticks the row first, and the collectable
                                         ' amount is written into column 24 after it.
