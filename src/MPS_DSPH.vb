@@ -385,7 +385,7 @@ Public Class MPS_DSPH
                                 )t1 on t0.U_WODoc=t1.U_ProDocNo and t0.U_OPCode=t1.U_OP
                                 left join OITM t2 on t1.U_ItemCode=t2.ItemCode 
                                 left join WOR1 t3 on t0.U_WODoc=t3.DocEntry and t1.U_ItemCode=t3.ItemCode and t1.U_OP=t3.U_OP
-                                where t0.DocEntry='" & Replace(oForm.Items.Item("DocNum").Specific.string, "'", "''") & "'  "
+                                where t0.DocEntry='" & Replace(Trim(oForm.Items.Item("DocEntry").Specific.string), "'", "''") & "'  "
                     Dim oDataRow As DataRow()
                     oDataRow = Get_DataRow(sSql, GlobalObject.Connection, "")
                     If oDataRow.Length > 0 Then
