@@ -75,7 +75,7 @@ Public Class MPS_FAIH
                             Dim NextSQL_Fee As String = ""
                             Dim StrSQL As String = ""
 
-                            Dim oDBSource As DBDataSource = oForm.DataSources.DBDataSources.Add("@SJ_MMSFAIH")
+                            Dim oDBSource As DBDataSource = oForm.DataSources.DBDataSources.Item("@SJ_MMSFAIH")
 
                             ' Approval is refused once U_Status is Y. The statements below add to
                             ' and subtract from the stored quantities, so running them a second
@@ -137,7 +137,7 @@ Public Class MPS_FAIH
                                     ' demands OK mode. CNFeeQty and CFaiQty are the stored value
                                     ' less HandQty: NFeeQty 10 with HandQty 3 gives 7. CreateTime
                                     ' is HHmm, so 14:05 is stored as 1405.
-                                    NextSQL_Fee = "declare @DocEntry as nvarchar(30)
+                                    NextSQL_Fee += "
 
                                                 set @DocEntry = (select isnull(MAX(isnull(t0.DocEntry,0)),0) + 1 from [@SJ_MMSREFB] t0)
 
@@ -163,7 +163,7 @@ Public Class MPS_FAIH
 	                                                inner join [@SJ_MMSDSPH] t3 on t3.DocEntry = t0.U_SGDoc
 	                                                inner join [@SJ_MMSFBAK1] t4 on t4.DocEntry = t2.U_RWDoc and t4.LineId = t2.U_RWLineId
                                                 where t0.DocEntry = '" & DSPHKey & "' 
-	                                                and t1.U_HandType = 'Z'
+	                                                and t1.U_HandType = 'Z' and t1.LineId = " & CInt(Trim(oDBSource1.GetValue("LineId", i))) & "
                                                 update nnm1 set nextnumber =  @DocEntry + 1 where objectcode = 'SJ_REFB'
                                                 update onnm set autokey = @DocEntry + 1 where objectcode = 'SJ_REFB'"
 
@@ -183,7 +183,7 @@ Public Class MPS_FAIH
 	                                            inner join [@SJ_MMSDSPH] t3 on t3.DocEntry = t0.U_SGDoc
 	                                            inner join [@SJ_MMSFBAK1] t4 on t4.DocEntry = t2.U_RWDoc and t4.LineId = t2.U_RWLineId
                                             where t0.DocEntry = '" & DSPHKey & "' 
-	                                            and t1.U_HandType = 'P'
+	                                            and t1.U_HandType = 'P' and t1.LineId = " & CInt(Trim(oDBSource1.GetValue("LineId", i))) & "
 
                                             update t4 set t4.U_crQty2 = isnull(t4.U_crQty2,0) + " & CDbl(oDBSource1.GetValue("U_HandQty", i)) & ", t4.U_FaiQty = isnull(t4.U_FaiQty,0) - " & CDbl(oDBSource1.GetValue("U_HandQty", i)) & " 
                                             from [@SJ_MMSFAIH] t0
@@ -192,7 +192,7 @@ Public Class MPS_FAIH
 	                                            inner join [@SJ_MMSDSPH] t3 on t3.DocEntry = t0.U_SGDoc
 	                                            inner join [@SJ_MMSPRFB] t4 on t4.U_ToFBAKDoc = t2.U_RWDoc  
                                             where t0.DocEntry = '" & DSPHKey & "'
-	                                            and t1.U_HandType = 'P' "
+	                                            and t1.U_HandType = 'P' and t1.LineId = " & CInt(Trim(oDBSource1.GetValue("LineId", i))) & " "
                                     '********20160325 en ******************
 
                                 End If
@@ -208,13 +208,14 @@ Public Class MPS_FAIH
                             ' All statements go to the server as one batch in a single call, with
                             ' vbLf between them. The type-specific statements come first, then the
                             ' feedback insert.
-                            StrSQL = NextSQL & vbLf & vbCr & NextSQL_Fee
+                            StrSQL = "set xact_abort on" & vbLf & "begin tran" & vbLf & "declare @DocEntry as nvarchar(30)" & vbLf & NextSQL & vbLf & vbCr & NextSQL_Fee & vbLf & " Update [@SJ_MMSFAIH] set U_Status = 'Y' WHERE DocEntry = '" & DSPHKEy & "'" & vbLf & "commit tran" & vbLf & "set xact_abort off"
                             If StrSQL <> "" Then PublicClass.PublicFun.RecordSet(StrSQL, Connection, "")
 
 
-                            ' By this point the SQL has already been sent. Setting U_Status and
-                            ' pressing 1 in update mode saves Y through the form, and that saved Y
-                            ' is what the check above tests on the next attempt.
+                            ' By this point the SQL has already been sent and has stored Y together
+                            ' with the quantities. Setting U_Status and pressing 1 in update mode
+                            ' keeps the form in step, and the stored Y is what the check above
+                            ' tests on the next attempt.
                             oDBSource.SetValue("U_Status", 0, "Y")
 
                             oForm.Mode = BoFormMode.fm_UPDATE_MODE
@@ -383,6 +384,7 @@ Public Class MPS_FAIH
                                 oMatrix.SetCellWithoutValidation(pVal.Row, "OPCode", "")
                                 oMatrix.SetCellWithoutValidation(pVal.Row, "OPName", "")
                                 oMatrix.SetCellWithoutValidation(pVal.Row, "Memo", "")
+                                oMatrix.FlushToDataSource()
                                 If Trim(oDBSource.GetValue("U_HandType", pVal.Row - 1)) = "P" OrElse FirsttestFeedback = False Then
                                     ' The dispatch order supplies the inputs to SJ_MMS_SumTime,
                                     ' and preparation time is fixed at 0.
@@ -539,7 +541,7 @@ where t0.DocEntry = '" & Replace(Trim(oForm.Items.Item("SGDoc").Specific.String)
             oMatrix.AddRow(1, -1)
             oMatrix.FlushToDataSource()
         Else
-            If Not oDBSource.GetValue(sKeyCode, oDBSource.Size - 1) = "" Then
+            If Not (Trim(oDBSource.GetValue(sKeyCode, oDBSource.Size - 1)) = "" OrElse Val(oDBSource.GetValue(sKeyCode, oDBSource.Size - 1)) = sKeyValue) Then
                 oDBSource.InsertRecord(oDBSource.Size)
             End If
         End If
@@ -601,6 +603,7 @@ where t0.DocEntry = '" & Replace(Trim(oForm.Items.Item("SGDoc").Specific.String)
         Dim objStream As System.IO.StreamReader
         objStream = New System.IO.StreamReader(FileStream)
         xmlStr = objStream.ReadToEnd()
+        objStream.Close()
         xmlDoc.LoadXml(xmlStr)
         ' FormCount is added to the form UID so several copies can be open at once. FormCount is
         ' ByRef, so the caller's counter moves on as well.
