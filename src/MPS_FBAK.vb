@@ -20,8 +20,8 @@ Public Class MPS_FBAK
     Public Sub FormDataEvent(ByRef BusinessObjectInfo As SAPbouiCOM.BusinessObjectInfo, ByRef BubbleEvent As Boolean)
         Dim objForm As SAPbouiCOM.Form = GlobalObject.SboApplication.Forms.Item(BusinessObjectInfo.FormUID)
         Dim oMat As SAPbouiCOM.Matrix
-        Dim oDtTemp As SAPbouiCOM.DBDataSource = objForm.DataSources.DBDataSources.Add("@SJ_MMSFBAK")
-        Dim oDtTemp1 As SAPbouiCOM.DBDataSource = objForm.DataSources.DBDataSources.Add("@SJ_MMSFBAK1")
+        Dim oDtTemp As SAPbouiCOM.DBDataSource = objForm.DataSources.DBDataSources.Item("@SJ_MMSFBAK")
+        Dim oDtTemp1 As SAPbouiCOM.DBDataSource = objForm.DataSources.DBDataSources.Item("@SJ_MMSFBAK1")
         Try
 
             ' A saved report (Status Y) makes the whole matrix read-only.
@@ -195,6 +195,7 @@ Public Class MPS_FBAK
                                         Next
                                     End If
 
+                                    oMat.FlushToDataSource()
                                     ' Quantity checks use the data source, 0-based, up to its
                                     ' Size, and compare against the stored totals of @SJ_MMSDSPH.
                                     ' Each row is checked against those stored totals alone. Two
@@ -474,8 +475,8 @@ Public Class MPS_FBAK
                 Case SAPbouiCOM.BoEventTypes.et_ITEM_PRESSED
                     ' Runs only after the framework reports a successful add. If the add fails,
                     ' ActionSuccess is false and the stock updates in OnlyStr are never sent.
-                    ' Errors here are swallowed, so the document can exist while the progress
-                    ' update did not apply.
+                    ' Errors here are shown in the status bar. The document can still exist while
+                    ' the progress update did not apply.
                     If pVal.ItemUID = "1" And pVal.BeforeAction = False And pVal.ActionSuccess And objForm.Mode = SAPbouiCOM.BoFormMode.fm_ADD_MODE Then
                         Try
                             If OnlyStr <> "" Then
@@ -487,6 +488,7 @@ Public Class MPS_FBAK
                             Set_FormData(objForm)
                             GlobalObject.SboApplication.MessageBox("报工完毕，请打印小票,否则无法检验和计算工时！！！")
                         Catch ex As Exception
+                            GlobalObject.SboApplication.SetStatusBarMessage(ex.ToString, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
 
                         End Try
                     End If
@@ -956,6 +958,7 @@ Optional ByVal sItemUID As String = "DocEntry" _
 
         oStreamReader = New System.IO.StreamReader(FileStream)
         oText = oStreamReader.ReadToEnd()
+        oStreamReader.Close()
         oXMLDoc.LoadXml(oText)
 
         '修改UID
