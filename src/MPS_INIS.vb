@@ -74,7 +74,7 @@ Public Class MPS_INIS
 
                             ' The combined entry 文字/数值 is rejected; a specific parameter type must
                             ' be chosen before saving.
-                            If Trim(oForm.Items.Item("FieldType").Specific.selected.value) = "文字/数值" Then
+                            If oForm.Items.Item("FieldType").Specific.selected Is Nothing OrElse Trim(oForm.Items.Item("FieldType").Specific.selected.value) = "文字/数值" Then
                                 SboApplication.SetStatusBarMessage("请选择对应参数类型！", SAPbouiCOM.BoMessageTime.bmt_Short, True)
                                 BubbleEvent = False
                                 Exit Sub
