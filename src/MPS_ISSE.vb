@@ -359,7 +359,7 @@ Public Class MPS_ISSE
                                 Exit Sub
                             End If
                         End Try
-                        If IsDBNull(ln) Or ln = oMatrix.VisualRowCount Then
+                        If IsDBNull(ln) Then
                             ln = 0
                         End If
                         ' Left from the first entry column stays where it is.
@@ -388,7 +388,7 @@ Public Class MPS_ISSE
                         End Try
 
                         If IsDBNull(ln) Or ln = 1 Then
-                            ln = oMatrix.VisualRowCount
+                            ln = oMatrix.VisualRowCount + 1
                         End If
                         If oMatrix.GetCellFocus.ColumnIndex = 4 Then
                             oMatrix.Columns.Item("ActUseQty").Cells.Item(ln - 1).Click(BoCellClickType.ct_Regular, 0)
@@ -413,7 +413,7 @@ Public Class MPS_ISSE
                                 Exit Sub
                             End If
                         End Try
-                        If IsDBNull(ln) Or ln = oMatrix.VisualRowCount Then
+                        If IsDBNull(ln) Then
                             ln = 0
                         End If
                         If oMatrix.GetCellFocus.ColumnIndex = 4 Then
@@ -475,24 +475,24 @@ Public Class MPS_ISSE
                 Dim oDBDataSource As SAPbouiCOM.DBDataSource
                 oMatrix = objForm.Items.Item("Mat1").Specific
                 oMatrix.FlushToDataSource()
-                oDBDataSource = objForm.DataSources.DBDataSources.Item("@SJ_MMSMEIS1")
+                oDBDataSource = objForm.DataSources.DBDataSources.Item("@SJ_MMSISSE1")
                 Dim i As Integer
                 i = 0
-                ' Blank rows (no U_ProDoc) are removed, except the last one. The VisOrder of the
+                ' Blank rows (no U_ItemCode) are removed, except the last one. The VisOrder of the
                 ' remaining rows is renumbered from 1 so the matrix shows them in sequence.
                 If oDBDataSource.Size > 1 Then
                     ' i only advances when a row is kept, because removing a record shifts the
                     ' next row into position i.
                     Do While i < oDBDataSource.Size
-                        If i <> oDBDataSource.Size - 1 AndAlso Trim(oDBDataSource.GetValue("U_ProDoc", i)) = "" Then
+                        If i <> oDBDataSource.Size - 1 AndAlso Trim(oDBDataSource.GetValue("U_ItemCode", i)) = "" Then
                             oDBDataSource.RemoveRecord(i)
                         Else
                             oDBDataSource.SetValue("VisOrder", i, i + 1)
                             i = i + 1
                         End If
                     Loop
-                Else
-                    oDBDataSource.SetValue("VisOrder", i - 1, i)
+                ElseIf oDBDataSource.Size = 1 Then
+                    oDBDataSource.SetValue("VisOrder", i, i + 1)
                 End If
                 oMatrix.LoadFromDataSource()
             Catch ex As Exception
