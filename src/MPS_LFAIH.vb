@@ -128,8 +128,8 @@ Public Class MPS_LFAIH : Inherits BaseForm
                                     oData.SetValue("U_PTime", 0, oRow(0)("准备时间"))
                                     oData.SetValue("U_BaseTime", 0, oRow(0)("单件标准工时"))
                                     oData.SetValue("U_OPOrder", 0, oRow(0)("报工工序"))
-                                    oData.SetValue("U_OPType", 0, oRow(0)("工序位置"))
-                                    oData.SetValue("U_OPType2", 0, oRow(0)("工序类型"))
+                                    oData.SetValue("U_OPType", 0, oRow(0)("工序类型"))
+                                    oData.SetValue("U_OPType2", 0, oRow(0)("工序位置"))
                                     oData.SetValue("U_NextOP", 0, oRow(0)("下道转入工序"))
                                     oData.SetValue("U_SDate", 0, oRow(0)("生产开始日期"))
                                     oData.SetValue("U_STime", 0, oRow(0)("生产开始时间"))
@@ -154,7 +154,7 @@ Public Class MPS_LFAIH : Inherits BaseForm
                                 oMatrix.LoadFromDataSource()
                                 oMatrix.AutoResizeColumns()
                             Catch ex As Exception
-
+                                GlobalObject.SboApplication.SetStatusBarMessage(ex.ToString, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
                             Finally
                                 oForm1.Freeze(False)
                             End Try
