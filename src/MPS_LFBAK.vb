@@ -127,6 +127,7 @@ Public Class MPS_LFBAK
                                     Next
                                 End If
                             Catch ex As Exception
+                                SboApplication.SetStatusBarMessage(ex.ToString, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
                             Finally
                                 ' This runs even if copying a row fails. The dialog closes, and
                                 ' the matrix shows whatever records were inserted before the
@@ -177,8 +178,8 @@ Public Class MPS_LFBAK
                                 If sOWORNO <> "" Then
                                     sWos = " and t1.U_WODoc = '" & Replace(sOWORNO, "'", "''") & "' "
                                 ElseIf sPlDoc <> "" Then
-                                    sTable = "INNER JOIN [@SJ_MMSPRLO1] T2 ON T1.DocEntry = T2.U_SGDoc"
-                                    sPr = "AND T2.U_SGDoc = '" & Replace(sPlDoc, "'", "''") & "'"
+                                    sTable = "INNER JOIN [@SJ_MMSPRLO1] T2 ON T1.DocEntry = T2.U_SGDoc "
+                                    sPr = "AND T2.Code = '" & Replace(sPlDoc, "'", "''") & "'"
                                 End If
                             End If
 
@@ -213,6 +214,7 @@ vbNewLine & sPr
                                 SboApplication.SetStatusBarMessage("当前条件未找到数据!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
                             End If
                         Catch ex As Exception
+                            SboApplication.SetStatusBarMessage(ex.ToString, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
                         Finally
                             oForm.Freeze(False)
                         End Try
