@@ -37,7 +37,9 @@ Public Class MPS_LWOPA : Inherits BaseForm
                             Dim DocType As String = Trim(oCallingForm.Items.Item("DocType").Specific.Selected.Value)
                             '获取行数
                             For rows_Line = 0 To oSelectRows.Count - 1 '获取勾选行数
-                                OWORNOID = OWORNOID & "'" & oGrid.DataTable.GetValue("排单单号", oGrid.GetDataTableRowIndex(oSelectRows.Item(rows_Line, SAPbouiCOM.BoOrderType.ot_SelectionOrder))) & "*" & oGrid.DataTable.GetValue("排单行号", oGrid.GetDataTableRowIndex(oSelectRows.Item(rows_Line, SAPbouiCOM.BoOrderType.ot_SelectionOrder))) & "'" & ","    '勾选
+                                If DocType <> "B" Then
+                                    OWORNOID = OWORNOID & "'" & oGrid.DataTable.GetValue("排单单号", oGrid.GetDataTableRowIndex(oSelectRows.Item(rows_Line, SAPbouiCOM.BoOrderType.ot_SelectionOrder))) & "*" & oGrid.DataTable.GetValue("排单行号", oGrid.GetDataTableRowIndex(oSelectRows.Item(rows_Line, SAPbouiCOM.BoOrderType.ot_SelectionOrder))) & "'" & ","    '勾选
+                                End If
                                 If DocType = "B" Then
                                     FAIHFDocLine = FAIHFDocLine & "'" & oGrid.DataTable.GetValue("不良品处理单号", oGrid.GetDataTableRowIndex(oSelectRows.Item(rows_Line, SAPbouiCOM.BoOrderType.ot_SelectionOrder))) & "*" & oGrid.DataTable.GetValue("不良品处理行号", oGrid.GetDataTableRowIndex(oSelectRows.Item(rows_Line, SAPbouiCOM.BoOrderType.ot_SelectionOrder))) & "'" & ","    '勾选
                                 End If
@@ -147,7 +149,7 @@ Public Class MPS_LWOPA : Inherits BaseForm
                                                  " 				WHERE T1.U_HandType = 'Z'  " & vbLf &
                                                  " 					  AND T1.U_HandType IS NOT NULL  " & vbLf &
                                                  " 					  AND ISNULL(U_Doc,'') = ''  " & vbLf &
-                                                 " 					  AND (CAST(T0.DocNum AS Nvarchar(30))  + '*' + CAST(T1.lineID AS Nvarchar(30))) IN  " & FAIHFDocLine & " order by T0.U_WODoc "
+                                                 " 					  AND (CAST(T0.DocEntry AS Nvarchar(30))  + '*' + CAST(T1.lineID AS Nvarchar(30))) IN  " & FAIHFDocLine & " order by T0.U_WODoc "
 
                             End If
                             ' One matrix line is written per returned row, in the query's ORDER BY
@@ -180,7 +182,7 @@ Public Class MPS_LWOPA : Inherits BaseForm
                                         ' MMS_INIT.sTitleKeyName, the same name spliced into each
                                         ' query's SELECT list.
                                         OMat.SetCellWithoutValidation(rows + 1, "PO", Trim(oDR(rows)(MMS_INIT.sTitleKeyName)))
-                                        OMat.SetCellWithoutValidation(rows + 1, "DTL010", Trim(oDR(rows)("规格型号")))
+                                        OMat.SetCellWithoutValidation(rows + 1, "DTL010", Trim(oDR(rows)("关键字明细")))
                                         ' ISNULL in the query turns a missing 生产数量 into 0, so CDbl
                                         ' never meets DBNull. The number goes back to text using
                                         ' the current culture, so 12.5 may appear as "12,5" on a
@@ -194,8 +196,10 @@ Public Class MPS_LWOPA : Inherits BaseForm
                                         OMat.SetCellWithoutValidation(rows + 1, "FinDate", IIf(IsDBNull(oDR(rows)("完成日期")), "NULL", oDR(rows)("完成日期")))
                                         OMat.SetCellWithoutValidation(rows + 1, "SalesDoc", Trim(oDR(rows)("销售订单编号")))
                                         OMat.SetCellWithoutValidation(rows + 1, "SalesLine", Trim(oDR(rows)("销售订单行号")))
-                                        OMat.SetCellWithoutValidation(rows + 1, "CardCode", Trim(oDR(rows)("客户代码")))
-                                        OMat.SetCellWithoutValidation(rows + 1, "PrdEntry", Trim(oDR(rows)("流程单号")))
+                                        If DocType <> "B" Then
+                                            OMat.SetCellWithoutValidation(rows + 1, "CardCode", Trim(oDR(rows)("客户代码")))
+                                            OMat.SetCellWithoutValidation(rows + 1, "PrdEntry", Trim(oDR(rows)("流程单号")))
+                                        End If
                                         ' Only rework lines carry the 返修施工单, 不良品处理单号 and 不良品处理行号
                                         ' cells.
                                         If DocType = "B" Then
@@ -208,7 +212,7 @@ Public Class MPS_LWOPA : Inherits BaseForm
 
                                 End If
                             Catch ex As Exception
-
+                                Throw
                             Finally
                                 oCallingForm.Freeze(False)
                             End Try
@@ -430,13 +434,13 @@ Public Class MPS_LWOPA : Inherits BaseForm
 
                         Dim sType As String
                         Try
-                            sType = PublicFun.Open_ItemLinkedButton(SboApplication, Trim(oGrid.Columns.Item(pVal.ColUID).LinkedObjectType), Trim(oGrid.DataTable.GetValue(pVal.ColUID, pVal.Row)), BubbleEvent, FormCount, Connection)
+                            sType = PublicFun.Open_ItemLinkedButton(SboApplication, Trim(oGrid.Columns.Item(pVal.ColUID).LinkedObjectType), Trim(oGrid.DataTable.GetValue(pVal.ColUID, oGrid.GetDataTableRowIndex(pVal.Row))), BubbleEvent, FormCount, Connection)
                             ' FormCount advances only when the helper returns "U".
                             If sType = "U" Then
                                 FormCount += 1
                             End If
                         Catch ex As Exception
-
+                            SboApplication.SetStatusBarMessage(ex.Message, SAPbouiCOM.BoMessageTime.bmt_Short, True)
                         End Try
                     End If
             End Select
