@@ -116,22 +116,22 @@ Public Class MPS_MEIS1
                             If Trim(strCardCode) <> "" Then
                                 strSearchfir = " and T1.CardCode = '" & Replace(strCardCode, "'", "''") & "' "
                             End If
-                            ' Both date bounds are strict, so an order dated exactly on a From or
-                            ' To date is not listed. CDate throws on text it cannot parse, and the
-                            ' inner Catch then leaves the grid empty.
+                            ' Both date bounds are inclusive, so an order dated exactly on a From or
+                            ' To date is listed. CDate throws on text it cannot parse, and the
+                            ' inner Catch then shows the error and leaves the grid empty.
                             If Trim(strPostDateF) <> "" And Trim(strPostDateT) <> "" Then
-                                strSearchfir = strSearchfir & " and T1.PostDate > '" & CDate(strPostDateF) & "' and T1.PostDate < '" & CDate(strPostDateT) & "' "
+                                strSearchfir = strSearchfir & " and T1.PostDate >= '" & CDate(strPostDateF) & "' and T1.PostDate <= '" & CDate(strPostDateT) & "' "
                             ElseIf Trim(strPostDateF) <> "" And Trim(strPostDateT) = "" Then
-                                strSearchfir = strSearchfir & " and T1.PostDate > '" & CDate(strPostDateF) & "' "
+                                strSearchfir = strSearchfir & " and T1.PostDate >= '" & CDate(strPostDateF) & "' "
                             ElseIf Trim(strPostDateF) = "" And Trim(strPostDateT) <> "" Then
-                                strSearchfir = strSearchfir & "  and T1.PostDate < '" & CDate(strPostDateT) & "' "
+                                strSearchfir = strSearchfir & "  and T1.PostDate <= '" & CDate(strPostDateT) & "' "
                             End If
                             If Trim(strDueDateF) <> "" And Trim(strDueDateT) <> "" Then
-                                strSearchspc = " and T1.DueDate > '" & CDate(strDueDateF) & "' and T1.DueDate < '" & CDate(strDueDateT) & "' "
+                                strSearchspc = " and T1.DueDate >= '" & CDate(strDueDateF) & "' and T1.DueDate <= '" & CDate(strDueDateT) & "' "
                             ElseIf Trim(strDueDateF) <> "" And Trim(strDueDateT) = "" Then
-                                strSearchspc = " and T1.DueDate > '" & CDate(strDueDateF) & "' "
+                                strSearchspc = " and T1.DueDate >= '" & CDate(strDueDateF) & "' "
                             ElseIf Trim(strDueDateF) = "" And Trim(strDueDateT) <> "" Then
-                                strSearchspc = "  and T1.DueDate < '" & CDate(strDueDateT) & "' "
+                                strSearchspc = "  and T1.DueDate <= '" & CDate(strDueDateT) & "' "
                             End If
                             ' The right side is built before assignment, so the order-number
                             ' filter held in strSearch is still included in the new query.
@@ -162,6 +162,7 @@ Public Class MPS_MEIS1
                                 GlobalObject.SboApplication.SetStatusBarMessage("当前条件未找到数据!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
                             End If
                         Catch ex As Exception
+                            GlobalObject.SboApplication.SetStatusBarMessage(ex.ToString, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
                         Finally
                             oForm.Freeze(False)
                         End Try
