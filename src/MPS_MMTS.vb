@@ -10,10 +10,11 @@ Public Class MPS_MMTS
     Public Overrides Sub ItemEvent(ByVal FormUID As String, ByRef pVal As SAPbouiCOM.ItemEvent, ByRef BubbleEvent As Boolean)
         Dim oForm As SAPbouiCOM.Form = GlobalObject.SboApplication.Forms.Item(FormUID)
         ' When this form is mapped to another form, the event is cancelled and focus moves to that
-        ' form. The rest of the handler still runs.
+        ' form. The rest of the handler is skipped.
         If GlobalObject.Form_ModuleHas.ContainsKey(pVal.FormUID) Then
             BubbleEvent = False
             GlobalObject.SboApplication.Forms.Item(GlobalObject.Form_ModuleHas(pVal.FormUID).ToString).Select()
+            Exit Sub
         End If
         Try
             Select Case pVal.EventType
@@ -344,8 +345,8 @@ Public Class MPS_MMTS
         oCond = Nothing
 
         ' Picks routing codes with U_OPType D or E whose U_OPName is not yet used as a process in
-        ' any template. TOP 1 limits this to at most one condition.
-        sqlstr = " select TOP 1 Code From [@SJ_MMSROUT] " & vbLf &
+        ' any template. Each code becomes one condition, and the conditions are joined by OR.
+        sqlstr = " select Code From [@SJ_MMSROUT] " & vbLf &
                  " Where ( U_OPType = 'D' " & vbLf &
                  " OR U_OPType = 'E')  " & vbLf &
                  " And U_OPName  " & vbLf &
@@ -364,7 +365,7 @@ Public Class MPS_MMTS
                 oCond.Alias = "Code"
                 oCond.Operation = SAPbouiCOM.BoConditionOperation.co_EQUAL
                 oCond.CondVal = oRecordSet(i).Item("Code")
-                oCond.Relationship = SAPbouiCOM.BoConditionRelationship.cr_AND
+                oCond.Relationship = SAPbouiCOM.BoConditionRelationship.cr_OR
             Next
         Else
             ' With no matching row, a single condition on an empty code is set rather than leaving
@@ -375,7 +376,7 @@ Public Class MPS_MMTS
             oCond.CondVal = ""
             oCond.Relationship = SAPbouiCOM.BoConditionRelationship.cr_AND
         End If
-        ' The last condition ends the chain, so its AND link is cleared. Only CFL_CraftCode
+        ' The last condition ends the chain, so its link is cleared. Only CFL_CraftCode
         ' receives these conditions.
         oCond.Relationship = SAPbouiCOM.BoConditionRelationship.cr_NONE
         oCFL = oForm.ChooseFromLists.Item("CFL_CraftCode")
@@ -468,6 +469,8 @@ Public Class MPS_MMTS
 
         Finally
             oForm.Freeze(False)
+            fd.Dispose()
+            newForm.Dispose()
         End Try
     End Sub
 
