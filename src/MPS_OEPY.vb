@@ -407,6 +407,7 @@ Public Class MPS_OEPY
                         ' object is disconnected if connected, then released.
                         Call PublicClass.PublicFun.SetCompany(True, GlobalObject.SboApplication, GlobalObject.SboCompany)
 
+                        Try
                         For Each d As DictionaryEntry In List_Cardcode
                             oPurReDoc = GlobalObject.SboCompany.GetBusinessObject(BoObjectTypes.oPurchaseReturns)
                             oPurReDoc.CardCode = Trim(d.Value)
@@ -498,11 +499,13 @@ Public Class MPS_OEPY
                             End If
                         Next
 
+                        Finally
                         If GlobalObject.SboCompany.Connected Then
                             GlobalObject.SboCompany.Disconnect()
                         End If
                         GlobalObject.SboCompany = Nothing
                         GC.Collect()
+                        End Try
 
                         GlobalObject.SboApplication.MessageBox("操作完毕!", 1, "Ok", "", "")
                         ' Reloads the saved document by searching its DocNum in find mode, so
@@ -651,7 +654,7 @@ Public Class MPS_OEPY
                     If pVal.ItemUID = "Mat" Then
                         If pVal.ColUID = "SGDoc" And pVal.BeforeAction = False Then
                             ' Opens the linked form only when the query returns a record.
-                            sSQL = " select DocNum from [@SJ_MMSDSPH] where DocEntry = '" & Replace(oMatrix.Columns.Item("SGDoc").Cells.Item(pVal.Row).Specific.string, "'", "''") & "'"
+                            sSQL = " select DocEntry from [@SJ_MMSDSPH] where DocEntry = '" & Replace(oMatrix.Columns.Item("SGDoc").Cells.Item(pVal.Row).Specific.string, "'", "''") & "'"
 
                             GlobalObject.RecordSet = PublicClass.PublicFun.RecordSet(sSQL, GlobalObject.Connection, "")
                             If GlobalObject.RecordSet.Length > 0 Then
@@ -684,7 +687,7 @@ Public Class MPS_OEPY
                             End If
                             Set_FormData(oForm)
                         Catch ex As Exception
-
+                            GlobalObject.SboApplication.SetStatusBarMessage(ex.ToString, BoMessageTime.bmt_Medium, True)
                         End Try
                     End If
                 Case BoEventTypes.et_FORM_CLOSE
@@ -738,7 +741,7 @@ Public Class MPS_OEPY
         ElseIf pVal.MenuUID = "1281" And pVal.BeforeAction = False Then
             oForm.EnableMenu("1282", True) '--添加
             oForm.EnableMenu("1281", False) '--查找
-        ElseIf pVal.MenuUID = "1293" And pVal.BeforeAction = False Then
+        ElseIf pVal.MenuUID = "1293" And pVal.BeforeAction = True Then
             try
                 If pVal.InnerEvent = False Then
                     BubbleEvent = False
