@@ -167,10 +167,10 @@ Public Class MPS_OEPY1
 
                                 End If
                             Catch ex As Exception
-
+                                Throw
                             End Try
-                            ' The dialog closes whether or not the copy above finished, because
-                            ' errors inside it are caught and dropped.
+                            ' The dialog closes only when the copy above finished. Errors inside it
+                            ' are passed on to the outer handler, which reports them.
                             oForm.Close()
 
                         ElseIf oRows.Count = 0 Then
@@ -200,9 +200,9 @@ Public Class MPS_OEPY1
                             strWhere = strWhere & " and  T0.DocEntry = '" & Replace(sDoc, "'", "''") & "'  "
                         End If
                         ' This filter is added only when the calling document header already has a
-                        ' supplier. The value matched comes from this dialog's CardCode field.
+                        ' supplier. The value matched is that header supplier.
                         If sFCardCode <> "" Then
-                            strWhere = strWhere & " and  T0.U_CardCode = '" & Replace(sCard, "'", "''") & "' "
+                            strWhere = strWhere & " and  T0.U_CardCode = '" & Replace(sFCardCode, "'", "''") & "' "
                         End If
                         If sDateF <> "" AndAlso sDateT = "" Then
                             ' CONVERT style 112 yields yyyyMMdd, so comparing it with the same
