@@ -32,6 +32,7 @@ Public Class MPS_OICK
         If GlobalObject.Form_ModuleHas.ContainsKey(pVal.FormUID) Then
             BubbleEvent = False
             GlobalObject.SboApplication.Forms.Item(GlobalObject.Form_ModuleHas(pVal.FormUID).ToString).Select()
+            Exit Sub
         End If
 
         Try
@@ -257,7 +258,7 @@ Public Class MPS_OICK
                 Case SAPbouiCOM.BoEventTypes.et_ITEM_PRESSED
 
                     ' The batch runs only after the add has succeeded, so a rejected add never
-                    ' changes the totals; errors here are swallowed.
+                    ' changes the totals; errors here are shown in the status bar.
                     If pVal.ItemUID = "1" And pVal.BeforeAction = False And pVal.ActionSuccess = True And Form.Mode = BoFormMode.fm_ADD_MODE Then
                         Try
                             If OnlyStr <> "" Then
@@ -267,7 +268,7 @@ Public Class MPS_OICK
                             ' Resets date and user for the next new document.
                             Set_FormData(Form)
                         Catch ex As Exception
-
+                            GlobalObject.SboApplication.SetStatusBarMessage(ex.ToString, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
                         End Try
                     End If
 
@@ -295,6 +296,7 @@ Public Class MPS_OICK
             End Select
         Catch ex As Exception
             GlobalObject.SboApplication.SetStatusBarMessage(ex.ToString, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
+            If pVal.BeforeAction = True Then BubbleEvent = False
         End Try
     End Sub
 
