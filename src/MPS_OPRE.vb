@@ -10,7 +10,7 @@ Public Class MPS_OPRE
         Dim oForm As SAPbouiCOM.Form = SboApplication.Forms.ActiveForm
         ' The active form must contain Matrix1, since it is read before any menu is checked.
         Dim oMatrix As SAPbouiCOM.Matrix = oForm.Items.Item("Matrix1").Specific
-        If pVal.MenuUID = "1292" And pVal.BeforeAction = False Then
+        If pVal.MenuUID = "1292" And pVal.BeforeAction = False And oMatrix.VisualRowCount > 0 Then
             oForm = SboApplication.Forms.ActiveForm
             Menu_AddRow(pVal)
         ElseIf pVal.MenuUID = "1293" Then '删除行
@@ -224,8 +224,9 @@ Public Class MPS_OPRE
         Dim oXMLDoc As New System.Xml.XmlDocument
         Dim FormUID As String
         Dim fXml As String
-        Dim fl As New System.IO.StreamReader(FileStream)
-        fXml = fl.ReadToEnd()
+        Using fl As New System.IO.StreamReader(FileStream)
+            fXml = fl.ReadToEnd()
+        End Using
 
         oXMLDoc.LoadXml(fXml)
         ' The FormCount suffix keeps each opened template form unique; a uid of X with FormCount 3
