@@ -63,7 +63,7 @@ ORDER BY t2.ItemCode"
                                 End If
 
                             Catch ex As Exception
-
+                                Throw
                             End Try
                             oForm.Close()
                         ElseIf rowOrder.Count = 0 Then
