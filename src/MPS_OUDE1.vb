@@ -187,9 +187,10 @@ Public Class MPS_OUDE1
                                     oDBDSHead.SetValue("U_Remark", 0, "基于 施工单.")
                                 End If
                             Catch ex As Exception
+                                SboApplication.SetStatusBarMessage(ex.ToString, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
                             End Try
-                            ' The picker closes even when the load or fill failed, because the
-                            ' inner Try discards the exception.
+                            ' The picker closes even when the load or fill failed, after the
+                            ' inner Try has shown the error on the status bar.
                             oForm.Close()
                         ElseIf oSelRows.Count = 0 Then
                             SboApplication.SetStatusBarMessage("请选择数据!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
