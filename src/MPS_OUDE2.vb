@@ -141,9 +141,9 @@ Public Class MPS_OUDE2
                                         While z < oDBDataSource_Jz1.Size
                                             ' RemoveRecord shifts the later records down, so z
                                             ' only advances when a record is kept. Every record
-                                            ' except the last is removed if U_SGDoc is blank. The
-                                            ' last one is always kept and counted.
-                                            If z <> oDBDataSource_Jz1.Size - 1 AndAlso Trim(oDBDataSource_Jz1.GetValue("U_SGDoc", z)) = "" Then
+                                            ' except the last is removed if U_SGDoc and U_OutReDoc
+                                            ' are both blank. The last one is always kept and counted.
+                                            If z <> oDBDataSource_Jz1.Size - 1 AndAlso Trim(oDBDataSource_Jz1.GetValue("U_SGDoc", z)) = "" AndAlso Trim(oDBDataSource_Jz1.GetValue("U_OutReDoc", z)) = "" Then
                                                 oDBDataSource_Jz1.RemoveRecord(z)
                                             Else
                                                 ' This renumbers the lines from 1 so the matrix
@@ -167,11 +167,11 @@ Public Class MPS_OUDE2
                                     oDBDataSource_Jz2.SetValue("U_Remark", 0, "基于 委外收货 " & Trim(oDataRow(0).Item("委外收货单号")) & ".")
                                 End If
                             Catch ex As Exception
-
+                                SboApplication.SetStatusBarMessage(ex.ToString, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
                             End Try
 
                             ' The picker closes whether or not the copy above raised an error;
-                            ' such an error shows no message.
+                            ' such an error is shown in the status bar.
                             oForm.Close()
 
                         ElseIf oSelectRows.Count = 0 Then
