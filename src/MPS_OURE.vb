@@ -418,7 +418,7 @@ Public Class MPS_OURE : Inherits BaseForm
                     If pVal.ItemUID = "Mat" Then
                         If pVal.ColUID = "SGDoc" And pVal.BeforeAction = False Then
                             '根据本行所选择施工单载入施工单窗体
-                            If oMatrix.Columns.Item("SGDoc").Cells.Item(1).Specific.string <> "" Then
+                            If oMatrix.Columns.Item("SGDoc").Cells.Item(pVal.Row).Specific.string <> "" Then
                                 Dim oNewForm As SAPbouiCOM.Form
                                 oNewForm = PublicClass.FormCreate_Mgs(SboApplication, System.Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream("MMS.生产施工单.xml"), oMatrix.Columns.Item("SGDoc").Cells.Item(pVal.Row).Specific.string, FormCount, "", "DocNum")
                                 oForm = oNewForm
@@ -427,7 +427,7 @@ Public Class MPS_OURE : Inherits BaseForm
                             End If
                         ElseIf pVal.ColUID = "OutDoc" And pVal.BeforeAction = False Then
                             '根据本行所选择委外发货单载入委外发货窗体
-                            If oMatrix.Columns.Item("OutDoc").Cells.Item(1).Specific.string <> "" Then
+                            If oMatrix.Columns.Item("OutDoc").Cells.Item(pVal.Row).Specific.string <> "" Then
                                 Dim oNewForm As SAPbouiCOM.Form
                                 oNewForm = PublicClass.FormCreate_Mgs(SboApplication, System.Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream("MMS.委外发货.xml"), oMatrix.Columns.Item("OutDoc").Cells.Item(pVal.Row).Specific.string, FormCount, "", "DocNum")
                                 oForm = oNewForm
@@ -477,9 +477,13 @@ Public Class MPS_OURE : Inherits BaseForm
                     End If
             End Select
         Catch ex As Exception
-            ' Any exception in the handler is shown on the status bar; BubbleEvent is left as it
-            ' was.
+            ' Any exception in the handler is shown on the status bar; an error while validating
+            ' an add also stops the add and discards the collected statements.
             SboApplication.SetStatusBarMessage(ex.ToString, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
+            If pVal.EventType = BoEventTypes.et_CLICK AndAlso pVal.ItemUID = "1" AndAlso pVal.BeforeAction = True Then
+                BubbleEvent = False
+                OnlyStr = ""
+            End If
         End Try
 
     End Sub
@@ -530,7 +534,7 @@ Public Class MPS_OURE : Inherits BaseForm
                         End If
                     End While
                 Else
-                    oDT.SetValue("VisOrder", j - 1, j)
+                    oDT.SetValue("VisOrder", j, j + 1)
                 End If
                 oMatrix.LoadFromDataSource()
             Catch ex As Exception
@@ -618,7 +622,7 @@ Public Class MPS_OURE : Inherits BaseForm
                 If Trim(oMatrix.Columns.Item("SGDoc").Cells.Item(i).Specific.string) <> "" Then  '施工单不为空 
                     '整理要更新的语句
                     If Trim(oDTHead.GetValue("U_OutType", 0)) = "B" Then  '返修发货单
-                        sMsgSql += " UpDate [@SJ_MMSDSPH] SET U_RepaWkQty = ISNULL(U_RepaWkQty,0) + " & CDbl(oMatrix.Columns.Item("NInQty").Cells.Item(i).Specific.string) & ",U_WIPQty = ISNULL(U_WIPQty,0) + " & CDbl(oMatrix.Columns.Item("NInQty").Cells.Item(i).Specific.string) & " WHERE DocEntry = '" & SqlStr(Trim(oMatrix.Columns.Item("SGDoc").Cells.Item(i).Specific.string)) & "'"
+                        sMsgSql += " UpDate [@SJ_MMSDSPH] SET U_RepaWkQty = ISNULL(U_RepaWkQty,0) - " & CDbl(oMatrix.Columns.Item("NInQty").Cells.Item(i).Specific.string) & ",U_WIPQty = ISNULL(U_WIPQty,0) + " & CDbl(oMatrix.Columns.Item("NInQty").Cells.Item(i).Specific.string) & " WHERE DocEntry = '" & SqlStr(Trim(oMatrix.Columns.Item("SGDoc").Cells.Item(i).Specific.string)) & "'"
                     Else
                         sMsgSql += " UpDate [@SJ_MMSDSPH] SET U_FeeQty = ISNULL(U_FeeQty,0) - " & CDbl(oMatrix.Columns.Item("NInQty").Cells.Item(i).Specific.string) & ",U_WIPQty = ISNULL(U_WIPQty,0) + " & CDbl(oMatrix.Columns.Item("NInQty").Cells.Item(i).Specific.string) & " WHERE DocEntry = '" & SqlStr(Trim(oMatrix.Columns.Item("SGDoc").Cells.Item(i).Specific.string)) & "'"
                     End If
@@ -642,6 +646,7 @@ Public Class MPS_OURE : Inherits BaseForm
                     oForm.Items.Item("1").Click(SAPbouiCOM.BoCellClickType.ct_Regular) '查找
                     SboApplication.SetStatusBarMessage("单据取消成功!", BoMessageTime.bmt_Short, False)
                 Catch ex As Exception
+                    SboApplication.SetStatusBarMessage(ex.Message, BoMessageTime.bmt_Short, True)
                 Finally
                     oForm.Freeze(False)
                 End Try
@@ -662,6 +667,7 @@ Public Class MPS_OURE : Inherits BaseForm
                         oForm.Items.Item("1").Click(SAPbouiCOM.BoCellClickType.ct_Regular) '查找
                         SboApplication.SetStatusBarMessage("单据取消成功!", BoMessageTime.bmt_Short, False)
                     Catch ex As Exception
+                        SboApplication.SetStatusBarMessage(ex.Message, BoMessageTime.bmt_Short, True)
                     Finally
                         oForm.Freeze(False)
                     End Try
