@@ -39,7 +39,7 @@ Public Class MPS_OURE1
                             ' The trailing '' closes the IN list after the last comma. It matches
                             ' no key, so it adds no rows.
                             filter &= "'')"
-                            strSQL = " SELECT T2.DocEntry 委外单号,
+                            strSQL = " SELECT DISTINCT T2.DocEntry 委外单号,
          T2.LineId 委外行号, 
           ISNULL(T3.U_OutType,'A')   委外类型, 
          CONVERT(varchar(12),ISNULL(T3.U_DocDueDate,''),112) 表头交货日期, 
@@ -51,7 +51,6 @@ Public Class MPS_OURE1
          ISNULL(T2.U_BaseTime ,0) 标准单件工时, 
          ISNULL(T2.U_AffiType ,'') 表面处理方式, 
          ISNULL(T1.Price,0) 单价, 
-         ISNULL(T1.LineTotal,0) 总计, 
          ISNULL(T2.U_WODoc,'') 生产订单, 
          ISNULL(T2.U_SalesDoc,'') 销售订单, 
          ISNULL(T2.U_SalesLine,'') 销售订单行, 
@@ -189,7 +188,7 @@ Public Class MPS_OURE1
 
                                 End If
                             Catch ex As Exception
-
+                                GlobalObject.SboApplication.SetStatusBarMessage(ex.ToString, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
                             End Try
 
 
@@ -209,9 +208,9 @@ Public Class MPS_OURE1
                         Dim FTDate As String = Trim(oForm.Items.Item("PlFTDate").Specific.string)
 
                         ' A document number of 0 is treated the same as an empty field.
-                        If OutDoc <> "" AndAlso OutDoc <> 0 Then
+                        If OutDoc <> "" AndAlso OutDoc <> "0" Then
 
-                            filter &= " and  T2.DocEntry = '" & OutDoc.Replace("'", "''") & "'  "
+                            filter &= " and  CAST(T2.DocEntry AS Nvarchar(30)) = '" & OutDoc.Replace("'", "''") & "'  "
 
                         End If
 
