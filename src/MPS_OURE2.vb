@@ -135,7 +135,7 @@ Public Class MPS_OURE2
                                     dbSource1.SetValue("U_Remark", 0, "基于 委外发货单(返修).")
                                 End If
                             Catch ex As Exception
-
+                                GlobalObject.SboApplication.SetStatusBarMessage(ex.ToString(), SAPbouiCOM.BoMessageTime.bmt_Medium, True)
                             End Try
                             ' This form closes whether or not any lines were copied.
                             objForm.Close()
@@ -163,7 +163,7 @@ Public Class MPS_OURE2
                             CondStr = CondStr & " and  T0.DocEntry = '" & Replace(OutDocNo, "'", "''") & "'  "
                         End If
                         If ReCardCode <> "" Then
-                            CondStr = CondStr & " and  T0.U_CardCode = '" & Replace(CardCode, "'", "''") & "' "
+                            CondStr = CondStr & " and  T0.U_CardCode = '" & Replace(ReCardCode, "'", "''") & "' "
                         End If
                         If OutType <> "" Then
                             CondStr = CondStr & " and  T0.U_OutType = '" & Replace(OutType, "'", "''") & "'  "
