@@ -92,7 +92,7 @@ order by t2.DocEntry,t1.DocEntry,t0.DocEntry "
                                     End If
 
                                 Catch ex As Exception
-
+                                    GlobalObject.SboApplication.SetStatusBarMessage(ex.Message, SAPbouiCOM.BoMessageTime.bmt_Short, True)
                                 Finally
                                     ' This runs even after the Exit Sub for an empty result, so
                                     ' the form is never left frozen.
@@ -158,7 +158,7 @@ order by t2.DocEntry,t1.DocEntry,t0.DocEntry "
 
             End Select
         Catch ex As Exception
-
+            GlobalObject.SboApplication.SetStatusBarMessage(ex.Message, SAPbouiCOM.BoMessageTime.bmt_Short, True)
         End Try
     End Sub
 
