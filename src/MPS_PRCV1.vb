@@ -110,7 +110,7 @@ Public Class MPS_PRCV1
                                     oMatrix.LoadFromDataSource()
                                 End If
                             Catch ex As Exception
-
+                                Throw
                             End Try
 
                             ' Closing raises et_FORM_CLOSE, which drops this dialog's entries from
