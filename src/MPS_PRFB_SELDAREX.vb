@@ -644,6 +644,7 @@ Public Class MPS_PRFB_SELDAREX
 
                         Catch ex As Exception
                             SboApplication.MessageBox("报工失败！", 1, "Ok")
+                            BubbleEvent = False
 
                         End Try
 
@@ -854,7 +855,7 @@ Public Class MPS_PRFB_SELDAREX
                     Else
                         sSql = " SELECT DocEntry 
  From [@SJ_MMSDSPH]  
- WHERE ISNULL(U_DocStatus,'A') = 'A' AND (ISNULL(U_SQty,0) - ISNULL(U_FeeQty,0) > 0) OR  (ISNULL(U_RepaQty,0) - ISNULL(U_RepaWkQty,0) > 0) "
+ WHERE ISNULL(U_DocStatus,'A') = 'A' AND ((ISNULL(U_SQty,0) - ISNULL(U_FeeQty,0) > 0) OR  (ISNULL(U_RepaQty,0) - ISNULL(U_RepaWkQty,0) > 0)) "
 
                         Dim ods() As DataRow = Get_DataRow(sSql, Connection, "")
                         If ods.Length > 0 Then
@@ -1004,7 +1005,8 @@ Public Class MPS_PRFB_SELDAREX
             End If
 
         Catch ex As Exception
-
+            SboApplication.SetStatusBarMessage(ex.Message, BoMessageTime.bmt_Short, True)
+            BubbleEvent = False
         End Try
 
     End Sub
@@ -1017,6 +1019,7 @@ Public Class MPS_PRFB_SELDAREX
         Dim xText As String
         Dim SBSRead As New StreamReader(FileStream)
         xText = SBSRead.ReadToEnd()
+        SBSRead.Close()
         xPath.LoadXml(xText)
         ' A FormCount suffix gives each opened form a unique UID, and the counter is advanced
         ' through ByRef. Example: uid X with count 7 becomes X_7 and the count becomes 8.
