@@ -189,8 +189,8 @@ Public Class MPS_QCLS
                                     BubbleEvent = False
                                     Exit Sub
                                 End If
-                                Dim sSQL1 As String = "SELECT ISNULL(U_SQty,0) - ISNULL(U_FeeQty) FROM [@SJ_MMSDSPH] WHERE DocNum = '" & SqlText(Trim(oForm.Items.Item("JobDoc").Specific.String)) & "'"
-                                Dim orow2 As DataRow() = PublicFun.Get_DataRow(sSQL, Connection, "")
+                                Dim sSQL1 As String = "SELECT ISNULL(U_SQty,0) - ISNULL(U_FeeQty,0) FROM [@SJ_MMSDSPH] WHERE DocNum = '" & SqlText(Trim(oForm.Items.Item("JobDoc").Specific.String)) & "'"
+                                Dim orow2 As DataRow() = PublicFun.Get_DataRow(sSQL1, Connection, "")
                                 If orow2.Length > 0 Then
                                     If orow2(0).Item(0) < CDbl(oForm.Items.Item("NFeeQty").Specific.String) Then
                                         SboApplication.SetStatusBarMessage("当前单据检验数量超出【" & Trim(orow2(0).Item(0)) & "】，停止操作!", SAPbouiCOM.BoMessageTime.bmt_Short, True)
@@ -328,7 +328,7 @@ Public Class MPS_QCLS
                                                    "          U_QuaQty =  ISNULL(U_QuaQty,0) +  " & QuaQty & " ,  " & vbCrLf & _
                                                    "          U_FaiQty =  ISNULL(U_FaiQty,0) + " & FaiQty & " ," & vbCrLf & _
                                                    "          U_ScrQty =   ISNULL(U_ScrQty,0) + " & ScrQty & ", " & vbCrLf & _
-                                                   "          U_AccCost =  ((ISNULL(U_STime,0) * (ISNULL(U_QuaQty,0) + " & QuaQty & ") + ISNULL(U_PTime,0) )*(" & CDec(RecordSet(0)("费率")) & "/86400)) " & vbCrLf & _
+                                                   "          U_AccCost =  ((ISNULL(U_STime,0) * (ISNULL(U_QuaQty,0) + " & QuaQty & ") + ISNULL(U_PTime,0) )*(" & CDec(RecordSet(0)("费率")) & "/86400.0)) " & vbCrLf & _
                                                    "  where DocEntry = '" & SqlText(Trim(oForm.Items.Item("RWDoc").Specific.string)) & "' and LineID = '" & SqlText(Trim(oForm.Items.Item("RWLineId").Specific.String)) & "'"
                                         ElseIf Trim(RecordSet(0)("时间单位")) = "B" Then
                                             Sql = "  UpDate  [@SJ_MMSFBAK1] Set  U_CheckQty =   ISNULL(U_CheckQty,0) + " & ChkQty1 & "," & vbCrLf & _
@@ -336,7 +336,7 @@ Public Class MPS_QCLS
                                                    "          U_QuaQty =   ISNULL(U_QuaQty,0) + " & QuaQty & " ,  " & vbCrLf & _
                                                    "          U_FaiQty =  ISNULL(U_FaiQty,0) + " & FaiQty & " ," & vbCrLf & _
                                                    "          U_ScrQty =   ISNULL(U_ScrQty,0) + " & ScrQty & ", " & vbCrLf & _
-                                                   "          U_AccCost =  ((ISNULL(U_STime,0) * (ISNULL(U_QuaQty,0) + " & QuaQty & ") + ISNULL(U_PTime,0) )*(" & CDec(RecordSet(0)("费率")) & "/3600)) " & vbCrLf & _
+                                                   "          U_AccCost =  ((ISNULL(U_STime,0) * (ISNULL(U_QuaQty,0) + " & QuaQty & ") + ISNULL(U_PTime,0) )*(" & CDec(RecordSet(0)("费率")) & "/3600.0)) " & vbCrLf & _
                                                    "  where DocEntry = '" & SqlText(Trim(oForm.Items.Item("RWDoc").Specific.string)) & "' and LineID = '" & SqlText(Trim(oForm.Items.Item("RWLineId").Specific.String)) & "'"
                                         ElseIf Trim(RecordSet(0)("时间单位")) = "C" Then
                                             Sql = "  UpDate  [@SJ_MMSFBAK1] Set  U_CheckQty =   ISNULL(U_CheckQty,0) + " & ChkQty1 & "," & vbCrLf & _
@@ -344,7 +344,7 @@ Public Class MPS_QCLS
                                                    "          U_QuaQty =   ISNULL(U_QuaQty,0) + " & QuaQty & " ,  " & vbCrLf & _
                                                    "          U_FaiQty =  ISNULL(U_FaiQty,0) + " & FaiQty & " ," & vbCrLf & _
                                                    "          U_ScrQty =   ISNULL(U_ScrQty,0) + " & ScrQty & ", " & vbCrLf & _
-                                                   "          U_AccCost =  ((ISNULL(U_STime,0) * (ISNULL(U_QuaQty,0) + " & QuaQty & ") + ISNULL(U_PTime,0) )*(" & CDec(RecordSet(0)("费率")) & "/60)) " & vbCrLf & _
+                                                   "          U_AccCost =  ((ISNULL(U_STime,0) * (ISNULL(U_QuaQty,0) + " & QuaQty & ") + ISNULL(U_PTime,0) )*(" & CDec(RecordSet(0)("费率")) & "/60.0)) " & vbCrLf & _
                                                    "  where DocEntry = '" & SqlText(Trim(oForm.Items.Item("RWDoc").Specific.string)) & "' and LineID = '" & SqlText(Trim(oForm.Items.Item("RWLineId").Specific.String)) & "'"
                                         ElseIf Trim(RecordSet(0)("时间单位")) = "D" Then
 
@@ -540,7 +540,6 @@ Public Class MPS_QCLS
                                             orow1 = PublicFun.Get_DataRow(Sql, Connection, "")
                                             If orow1.Length > 0 Then
                                                 odbds_Head.SetValue("U_ImageName", 0, Trim(orow1(0)("检图名称"))) '检图名称
-                                                odbds_Head.SetValue("U_OPName", 0, Trim(orow1(0)("检图路径"))) '检图路径
                                                 For i As Integer = 0 To orow1.Length - 1
                                                     ' odbds_Det was cleared above, so each template line
                                                     ' is inserted at its own index in template order.
@@ -648,9 +647,10 @@ Public Class MPS_QCLS
                         ElseIf Trim(oForm.Items.Item("RWDoc").Specific.String) <> "" And Trim(oForm.Items.Item("RWLineId").Specific.String) <> "" Then
                             ' This query is the same as the one above, restricted to one LineId.
                             ' It also fetches DODCode and ItemArea, which the proc receives, and
-                            ' it does not check the report status.
+                            ' it checks the report status as above.
                             sSQL = " SELECT ISNULL(T1.DocEntry,'') 报工单号, " & vbCrLf & _
                                    vbTab & "   ISNULL(T1.U_PLDoc,'') 排版单号, " & vbCrLf & _
+                                   vbTab & "   ISNULL(T1.U_Status,'') 单据状态, " & vbCrLf & _
                                    vbTab & "   ISNULL(T0.LineId,'') 报工行号, " & vbCrLf & _
                                    "       ISNULL(T0.U_SGDoc,'') 施工单号, " & vbCrLf & _
                                    "       ISNULL(T0.U_DocType,'') 施工单类型, " & vbCrLf & _
@@ -678,6 +678,11 @@ Public Class MPS_QCLS
 
                             orow = PublicFun.Get_DataRow(sSQL, Connection, "")
                             If orow.Length > 0 Then
+                                If Trim(orow(0)("单据状态")) <> "Y" Then
+                                    SboApplication.SetStatusBarMessage("当前报工单未确认,请在报工模块确认后再进行质检操作!", SAPbouiCOM.BoMessageTime.bmt_Short, True)
+                                    BubbleEvent = False
+                                    Exit Sub
+                                End If
 
                                 Try
                                     oForm.Freeze(True)
@@ -728,7 +733,6 @@ Public Class MPS_QCLS
                                         orow1 = PublicFun.Get_DataRow(Sql, Connection, "")
                                         If orow1.Length > 0 Then
                                             odbds_Head.SetValue("U_ImageName", 0, Trim(orow1(0)("检图名称"))) '检图名称
-                                            odbds_Head.SetValue("U_OPName", 0, Trim(orow1(0)("检图路径"))) '检图路径
                                             For i As Integer = 0 To orow1.Length - 1
                                                 odbds_Det.InsertRecord(i)
                                                 odbds_Det.SetValue("U_CheckPoint", i, CStr(orow1(i)("检验点")))
@@ -932,7 +936,7 @@ Public Class MPS_QCLS
                     End If
                 Case SAPbouiCOM.BoEventTypes.et_ITEM_PRESSED
                     ' This branch runs after the add has succeeded. The batch built before the add
-                    ' is executed here. Any exception is swallowed, so if the batch fails the
+                    ' is executed here. Any exception is shown on the status bar; if the batch fails the
                     ' inspection stays saved while the report line, task and job order keep their
                     ' old values. Set_FormData then restamps date, user and time for the next
                     ' entry.
@@ -945,7 +949,7 @@ Public Class MPS_QCLS
                                 End If
                                 Set_FormData(oForm)
                             Catch ex As Exception
-
+                                SboApplication.SetStatusBarMessage("源单更新失败：" & ex.Message, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
                             End Try
                         End If
                     End If
