@@ -232,7 +232,7 @@ Public Class MPS_REFB
                             End If
                         End If
                         Catch ex As Exception
-
+                            SboApplication.SetStatusBarMessage(ex.Message, SAPbouiCOM.BoMessageTime.bmt_Short, True)
                         Finally
                             oForm.Freeze(False)
                         End Try
@@ -324,7 +324,7 @@ Public Class MPS_REFB
                             DBSource.SetValue("U_CAccCost", 0, CDbl(0))
                         End If
                         Catch ex As Exception
-
+                            SboApplication.SetStatusBarMessage(ex.Message, SAPbouiCOM.BoMessageTime.bmt_Short, True)
                         Finally
                             oForm.Freeze(False)
                         End Try
@@ -415,7 +415,7 @@ Public Class MPS_REFB
                         End If
                     End If
                 Catch ex As Exception
-
+                    SboApplication.SetStatusBarMessage(ex.Message, SAPbouiCOM.BoMessageTime.bmt_Short, True)
                 Finally
                     oForm.Freeze(False)
                 End Try
@@ -435,6 +435,8 @@ Public Class MPS_REFB
                     ' Qualified is derived the other way, e.g. 10 checked and 3 failed give 7.
                     DBSource.SetValue("U_CQuaQty", 0, CDbl(CDbl(oForm.Items.Item("CCheckQty").Specific.String) - CDbl(oForm.Items.Item("CFaiQty").Specific.String)))
                     DBSource.SetValue("U_CScrQty", 0, CDbl(0))
+                    DBSource.SetValue("U_CNSumTime", 0, CDbl(0))
+                    DBSource.SetValue("U_CAccCost", 0, CDbl(0))
                     ' Hours and cost are recalculated only while some qualified quantity remains.
                     If (CDbl(oForm.Items.Item("CCheckQty").Specific.String) - CDbl(oForm.Items.Item("CFaiQty").Specific.String)) > 0 Then
                         DBSource.SetValue("U_CScrQty", 0, CDbl(0))
@@ -504,7 +506,7 @@ Public Class MPS_REFB
                         End If
                     End If
                 Catch ex As Exception
-
+                    SboApplication.SetStatusBarMessage(ex.Message, SAPbouiCOM.BoMessageTime.bmt_Short, True)
                 Finally
                     oForm.Freeze(False)
                 End Try
@@ -862,8 +864,9 @@ WHERE Code = '" & SqlText(Trim(BackSql_Rec(0)("排版程式号"))) & "' AND Line
         Dim UniqueId As String
         Dim xmlDoc As New Xml.XmlDocument()
         Dim sXml As String
-        Dim sr As New System.IO.StreamReader(FileStream)
-        sXml = sr.ReadToEnd() '将文件流读到字符串中
+        Using sr As New System.IO.StreamReader(FileStream)
+            sXml = sr.ReadToEnd() '将文件流读到字符串中
+        End Using
         xmlDoc.LoadXml(sXml)
         UniqueId = xmlDoc.SelectSingleNode("Application/forms/action/form/@uid").InnerText & "_" & FormCount
         xmlDoc.SelectSingleNode("Application/forms/action/form/@uid").InnerText = UniqueId
