@@ -524,9 +524,9 @@ Public Class MPS_REPY
                                 oMat.LoadFromDataSource()
 
                                 ' SetCellWithoutValidation writes the total without raising
-                                ' VALIDATE for LineTotal again. Here the total uses NOutQty, while
-                                ' the VALIDATE branches and the posted lines use GoodQty.
-                                oMat.SetCellWithoutValidation(pVal.Row, "LineTotal", CDbl(oMat.Columns.Item("NOutQty").Cells.Item(pVal.Row).Specific.string) * CDbl(oMat.Columns.Item("PriceBefDi").Cells.Item(pVal.Row).Specific.string))
+                                ' VALIDATE for LineTotal again. Here the total uses GoodQty, as
+                                ' the VALIDATE branches and the posted lines do.
+                                oMat.SetCellWithoutValidation(pVal.Row, "LineTotal", CDbl(oMat.Columns.Item("GoodQty").Cells.Item(pVal.Row).Specific.string) * CDbl(oMat.Columns.Item("PriceBefDi").Cells.Item(pVal.Row).Specific.string))
 
                                 Dim dDocTotal As Double = 0
                                 Dim oMatRowCount As Integer = oMat.VisualRowCount
