@@ -126,11 +126,11 @@ Public Class MPS_REPY1 : Inherits BaseForm
                                         dbds_CMLine.SetValue("U_SalesLine", dbds_CMLine.Size - 1, oDataRow(RowCount).Item("销售订单行"))
                                         dbds_CMLine.SetValue("U_OWORNO", dbds_CMLine.Size - 1, oDataRow(RowCount).Item("生产订单"))
                                         dbds_CMLine.SetValue("U_SGDoc", dbds_CMLine.Size - 1, oDataRow(RowCount).Item("施工单"))
-                                        ' The document total uses this receipt's quantity times
-                                        ' the price, while the line total uses the good quantity.
-                                        ' At price 2, receipt quantity 50 and good quantity 47,
-                                        ' the header gets 100 and the line gets 94.
-                                        AllTotal += CDbl(oDataRow(RowCount).Item("本次收货数量")) * CDbl(oDataRow(RowCount).Item("单价"))
+                                        ' The document total uses the good quantity times the
+                                        ' price, the same as the line total.
+                                        ' At price 2 and good quantity 47, the header and the
+                                        ' line both get 94.
+                                        AllTotal += CDbl(oDataRow(RowCount).Item("合格数量")) * CDbl(oDataRow(RowCount).Item("单价"))
                                     Next
                                     ' VisOrder is renumbered 1 to Size so the matrix order follows
                                     ' the insert order.
@@ -144,10 +144,10 @@ Public Class MPS_REPY1 : Inherits BaseForm
 
                                 End If
                             Catch ex As Exception
-
+                                Throw
                             End Try
-                            ' The dialog closes whether or not any row came back or the fill
-                            ' raised an error.
+                            ' The dialog closes whether or not any row came back. An error in
+                            ' the fill is shown by the outer handler and the dialog stays open.
                             oForm.Close()
                         ElseIf oRows.Count = 0 Then
                             SboApplication.SetStatusBarMessage("请选择数据!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
