@@ -65,9 +65,8 @@ Namespace MMS
                                         End If
 
                                     ElseIf Trim(oForm.DataSources.UserDataSources.Item("TeamCode").Value) = "ZB01" Then
-                                        ' PITTime is tested as blank text here, so a stored zero
-                                        ' passes for ZB01, while ZL01 tests it against 0.
-                                        If Trim(oForm.DataSources.UserDataSources.Item("McCode").Value) = "" Or Trim(oForm.DataSources.UserDataSources.Item("PITTime").Value) = "" Or Trim(oForm.DataSources.UserDataSources.Item("ToolNum").Value) = "" Then
+                                        ' PITTime is tested against 0 here, as it is for ZL01.
+                                        If Trim(oForm.DataSources.UserDataSources.Item("McCode").Value) = "" Or oForm.DataSources.UserDataSources.Item("PITTime").Value = 0 Or Trim(oForm.DataSources.UserDataSources.Item("ToolNum").Value) = "" Then
                                             SboApplication.SetStatusBarMessage("字段 - 机台代码、理论运行时间、刀具数 不能为空!", SAPbouiCOM.BoMessageTime.bmt_Short, True)
                                             BubbleEvent = False
                                         End If
@@ -400,7 +399,7 @@ Namespace MMS
                         ' This runs when the editor closes, when it is still registered as a child
                         ' of the routing form. The parent's Matrix1 is reloaded so it shows the
                         ' row values written here.
-                        If Module_FormModuleHas.ContainsKey(pVal.FormUID) Then
+                        If BubbleEvent AndAlso Module_FormModuleHas.ContainsKey(pVal.FormUID) Then
                             oForm = SboApplication.Forms.Item(Module_FormModuleHas(pVal.FormUID))
                             Dim oMatrix As SAPbouiCOM.Matrix
                             oMatrix = oForm.Items.Item("Matrix1").Specific
@@ -561,6 +560,7 @@ Namespace MMS
 
                 oForm.DataSources.UserDataSources.Item("DODCode").Value = oFatherSubDBDataSource.GetValue("U_DODCode", oPreNum)
                 oForm.DataSources.UserDataSources.Item("Specoef").Value = oFatherSubDBDataSource.GetValue("U_Specoef", oPreNum)
+                oForm.DataSources.UserDataSources.Item("ItemArea").Value = oFatherSubDBDataSource.GetValue("U_ItemArea", oPreNum)
                 oForm.DataSources.UserDataSources.Item("UpMold").Value = oFatherSubDBDataSource.GetValue("U_UpMold", oPreNum)
                 oForm.DataSources.UserDataSources.Item("LowMold").Value = oFatherSubDBDataSource.GetValue("U_LowMold", oPreNum)
 
@@ -708,6 +708,7 @@ Namespace MMS
                 oForm.DataSources.UserDataSources.Item("ByBitNum").Value = oFatherSubDBDataSource.GetValue("U_ByBitNum", oPreNum)
 
                 oForm.DataSources.UserDataSources.Item("Specoef").Value = oFatherSubDBDataSource.GetValue("U_Specoef", oPreNum)
+                oForm.DataSources.UserDataSources.Item("ItemArea").Value = oFatherSubDBDataSource.GetValue("U_ItemArea", oPreNum)
                 oForm.DataSources.UserDataSources.Item("UpMold").Value = oFatherSubDBDataSource.GetValue("U_UpMold", oPreNum)
                 oForm.DataSources.UserDataSources.Item("LowMold").Value = oFatherSubDBDataSource.GetValue("U_LowMold", oPreNum)
                 oForm.DataSources.UserDataSources.Item("DODCode").Value = oFatherSubDBDataSource.GetValue("U_DODCode", oPreNum)
