@@ -242,7 +242,7 @@ Public Class MPS_ROUT_SELDAREX
                     Catch ex As Exception
 
                     Finally
-                        For index = 1 To oRoutMatrix.VisualRowCount
+                        For index = 1 To oProDataSource.Size
                             ' This renumbering sits in Finally, so it runs even when nothing was
                             ' inserted or the insert threw. OPOrder becomes 100 + 10 × position:
                             ' rows 1, 2, 3 get 110, 120, 130, replacing any order typed by hand.
@@ -1124,9 +1124,9 @@ Public Class MPS_ROUT_SELDAREX
                                             oClickForm.DataSources.UserDataSources.Item("TeamName").Value = proDR(0).Item("班组名称")
                                             oClickForm.DataSources.UserDataSources.Item("OPTeam").Value = proDR(0).Item("工艺参数")
 
-                                            oProDataSource.SetValue("U_Shift", pVal.Row - 1, proDR(0).Item("班组代码"))
-                                            oProDataSource.SetValue("U_TeamName", pVal.Row - 1, proDR(0).Item("班组名称"))
-                                            oProDataSource.SetValue("U_OPTeam", pVal.Row - 1, proDR(0).Item("工艺参数"))
+                                            oProDataSource.SetValue("U_Shift", 0, proDR(0).Item("班组代码"))
+                                            oProDataSource.SetValue("U_TeamName", 0, proDR(0).Item("班组名称"))
+                                            oProDataSource.SetValue("U_OPTeam", 0, proDR(0).Item("工艺参数"))
                                         End If
                                     End If
                                 Catch ex As Exception
