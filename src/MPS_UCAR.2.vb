@@ -497,6 +497,7 @@ Partial Public Class MPS_UCAR : Inherits BaseForm
                                                                       "AND ISNULL(U_CardCode,'') = '" & Trim(rsrow2(n).Item("U_CardCode")) & "'  " & Chr(10) & _
                                                                       "AND ISNULL(U_ItemCode,'') = '" & Trim(rsrow6(m).Item("U_ItemCode")) & "'  " & Chr(10) & _
                                                                       "AND ISNULL(U_SoEntry,'') = '" & Trim(rsrow6(m).Item("U_SoEntry")) & "'  " & Chr(10) & _
+                                                                      "AND ISNULL(U_SoLine,'') = '" & Trim(rsrow6(m).Item("U_SoLine")) & "'  " & Chr(10) & _
                                                                       "GROUP BY U_ItemCode,U_SoEntry,U_SoLine ORDER BY U_ItemCode "
                                                             rsrow7 = Get_DataRow(StrSQL2, Connection, "")
 
@@ -683,6 +684,7 @@ Partial Public Class MPS_UCAR : Inherits BaseForm
                                                         Dim errmsg As String = ""
                                                         isSuccess2 = False
                                                         SboCompany.GetLastError(errCode, errmsg)
+                                                        SboCompany.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
                                                         SboApplication.MessageBox("客户-[" & Trim(rsrow2(n).Item("U_CardCode")) & "]对应的销售订单[" & Trim(rsrow2(n).Item("U_SoEntry")) & "]在本公司的应收交货,创建失败！ " & errmsg, 1, "Ok", "", "")
                                                         BubbleEvent = False
                                                         Return
@@ -705,6 +707,7 @@ Partial Public Class MPS_UCAR : Inherits BaseForm
                                                         Dim errMsg5 As String = ""
                                                         isSuccess2 = False
                                                         SboCompany.GetLastError(Retcode5, errMsg5)
+                                                        SboCompany.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
                                                         SboApplication.MessageBox("客户-[" & Trim(rsrow2(n).Item("U_CardCode")) & "]对应销售订单[" & Trim(rsrow2(n).Item("U_SoEntry")) & "]的库存转储,创建失败!  " & errMsg5, 1, "Ok", "", "")
 
                                                         BubbleEvent = False
@@ -957,6 +960,7 @@ Partial Public Class MPS_UCAR : Inherits BaseForm
                                                         Dim errmsg As String = ""
                                                         isSuccess2 = False
                                                         SboCompany.GetLastError(errCode, errmsg)
+                                                        SboCompany.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
                                                         SboApplication.MessageBox("客户-【" & Trim(rsrow2(n).Item("U_CardCode")) & "】对应的应收交货,创建失败!  " & errmsg, 1, "Ok", "", "")
                                                         BubbleEvent = False
                                                         Return
@@ -986,6 +990,7 @@ Partial Public Class MPS_UCAR : Inherits BaseForm
                                                         Dim errMsg5 As String = ""
                                                         isSuccess2 = False
                                                         SboCompany.GetLastError(Retcode5, errMsg5)
+                                                        SboCompany.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
                                                         SboApplication.MessageBox("客户-【" & Trim(rsrow2(n).Item("U_CardCode")) & "】对应的转储,创建失败!  " & errMsg5, 1, "Ok", "", "")
                                                         BubbleEvent = False
                                                         Return
@@ -1636,9 +1641,9 @@ Partial Public Class MPS_UCAR : Inherits BaseForm
                                         oMatrix2.SetCellWithoutValidation(oMatrix2.VisualRowCount, "Twelve", "")
                                         oMatrix2.SetCellWithoutValidation(oMatrix2.VisualRowCount, "Remark", "")
                                         For k = 1 To oMatrix2.RowCount
-                                            oMatrix2.Columns.Item("VisOrder").Cells.Item(oMatrix2.RowCount).Specific.String = k
-                                            If Trim(oMatrix2.Columns.Item("CarNO").Cells.Item(oMatrix2.RowCount).Specific.String) = "" Then
-                                                oMatrix2.Columns.Item("LineId").Cells.Item(oMatrix2.RowCount).Specific.String = ""
+                                            oMatrix2.Columns.Item("VisOrder").Cells.Item(k).Specific.String = k
+                                            If Trim(oMatrix2.Columns.Item("CarNO").Cells.Item(k).Specific.String) = "" Then
+                                                oMatrix2.Columns.Item("LineId").Cells.Item(k).Specific.String = ""
                                             End If
                                         Next
                                         oMatrix2.FlushToDataSource()
