@@ -174,8 +174,8 @@ Partial Public Class MPS_UCAR : Inherits BaseForm
             End If
 
             If oMat1.VisualRowCount > 0 Then
-                oMat1.Clear()
                 oMat1.ClearRowData(1)
+                oMat1.Clear()
             End If
 
             oForm.Items.Item("TrnspCode").Specific.ExpandType = SAPbouiCOM.BoExpandType.et_DescriptionOnly
