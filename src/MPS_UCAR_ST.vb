@@ -232,7 +232,7 @@ where isnull(t1.U_Qty,0) - isnull(t1.U_PickQty,0) >0
                                                     ' note.
                                                     If Trim(dbMat.GetValue("U_ShipTo", j)) <> "" Then
                                                         If hasWhs.ContainsKey(Trim(dbMat.GetValue("U_ShipTo", j))) = False Then
-                                                            hasSo.Add(Trim(dbMat.GetValue("U_ShipTo", j)), 1)
+                                                            hasWhs.Add(Trim(dbMat.GetValue("U_ShipTo", j)), 1)
                                                             Note += Trim(dbMat.GetValue("U_ShipTo", j)) & "；" & vbLf & vbCr
                                                         End If
                                                     End If
