@@ -303,7 +303,8 @@ WHERE 1 = 1 ", sItemCode, sOPCode, sTeamCode, sWcRes)
 
                             Next
                         Catch ex As Exception
-
+                            SboApplication.SetStatusBarMessage(ex.ToString(), SAPbouiCOM.BoMessageTime.bmt_Medium, True)
+                            Return
                         Finally
                             ' Always unfreezes, even on an error. An error that escapes the
                             ' per-row handling ends the loop, and rows already computed keep their
@@ -341,9 +342,9 @@ WHERE 1 = 1 ", sItemCode, sOPCode, sTeamCode, sWcRes)
                                     ' One ticked row with zero new standard time stops the whole
                                     ' save before any SQL runs, so nothing is written. Fix that
                                     ' row, then click again.
-                                    If CDbl(oMatrix.DataTable.GetValue("新标准工时", i)) = 0 Then
+                                    If CDbl(oMatrix.DataTable.GetValue("新标准工时", oMatrix.GetDataTableRowIndex(i))) = 0 Then
                                         ' Focus index 40 follows the query's column order.
-                                        SboApplication.SetStatusBarMessage("第 " & CDbl(oMatrix.DataTable.GetValue("#", i)) & " 行单件工时为0，请检查!", SAPbouiCOM.BoMessageTime.bmt_Short, True)
+                                        SboApplication.SetStatusBarMessage("第 " & CDbl(oMatrix.DataTable.GetValue("#", oMatrix.GetDataTableRowIndex(i))) & " 行单件工时为0，请检查!", SAPbouiCOM.BoMessageTime.bmt_Short, True)
                                         oMatrix.Rows.SelectedRows.Add(i)
                                         oMatrix.SetCellFocus(i, 40)
                                         BubbleEvent = False
@@ -353,7 +354,7 @@ WHERE 1 = 1 ", sItemCode, sOPCode, sTeamCode, sWcRes)
                                         ' the loop. sSql starts empty for each click event, so the
                                         ' batch holds only these UPDATEs. Each row is matched by
                                         ' routing Code plus LineId.
-                                        sSql = String.Concat(sSql, " UPDATE [@SJ_MMSROUT]  " & vbLf & " SET U_STime = ", CStr(CDbl(oMatrix.DataTable.GetValue("新标准工时", i))), ", " & vbLf & "     U_PTime = ", CStr(CDbl(oMatrix.DataTable.GetValue("新准备工时", i))), ", " & vbLf & "     U_WorkTime = ", CStr(CDbl(oMatrix.DataTable.GetValue("新操作时间", i))), ", " & vbLf & "     U_SGLUTime = ", CStr(CDbl(oMatrix.DataTable.GetValue("新上下料时间", i))), " " & vbLf & " WHERE Code = '", Trim(Trim(oMatrix.DataTable.GetValue("工艺代码", i))).Replace("'", "''"), "' AND LineId = '", Trim(Trim(oMatrix.DataTable.GetValue("LineId", i))).Replace("'", "''"), "' ")
+                                        sSql = String.Concat(sSql, " UPDATE [@SJ_MMSROUT]  " & vbLf & " SET U_STime = ", CStr(CDbl(oMatrix.DataTable.GetValue("新标准工时", oMatrix.GetDataTableRowIndex(i)))), ", " & vbLf & "     U_PTime = ", CStr(CDbl(oMatrix.DataTable.GetValue("新准备工时", oMatrix.GetDataTableRowIndex(i)))), ", " & vbLf & "     U_WorkTime = ", CStr(CDbl(oMatrix.DataTable.GetValue("新操作时间", oMatrix.GetDataTableRowIndex(i)))), ", " & vbLf & "     U_SGLUTime = ", CStr(CDbl(oMatrix.DataTable.GetValue("新上下料时间", oMatrix.GetDataTableRowIndex(i)))), " " & vbLf & " WHERE Code = '", Trim(Trim(oMatrix.DataTable.GetValue("工艺代码", oMatrix.GetDataTableRowIndex(i)))).Replace("'", "''"), "' AND LineId = '", Trim(Trim(oMatrix.DataTable.GetValue("LineId", oMatrix.GetDataTableRowIndex(i)))).Replace("'", "''"), "' ")
                                     End If
 
                                 End If
