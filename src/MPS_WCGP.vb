@@ -18,7 +18,7 @@ Public Class MPS_WCGP
             Menu_Find(pVal)
         ElseIf pVal.MenuUID = "1290" Or pVal.MenuUID = "1288" Or pVal.MenuUID = "1289" Or pVal.MenuUID = "1291" Then '-- Move  
             Menu_Navigate(pVal)
-        ElseIf pVal.MenuUID = "1292" Then '-- Add Row
+        ElseIf pVal.MenuUID = "1292" And Not pVal.BeforeAction Then '-- Add Row
             ' A matrix with no visible rows is reset before a row is appended to it.
             If oMat1.VisualRowCount = 0 Then PublicFun.Menu_Add_MatrixRest("@SJ_MMSWCGP1", "Mat1", oForm) '2014-9-15
             If oMat2.VisualRowCount = 0 Then PublicFun.Menu_Add_MatrixRest("@SJ_MMSWCGP2", "Mat2", oForm)
@@ -55,7 +55,7 @@ Public Class MPS_WCGP
                     ' A new blank checklist row is added only when focus leaves the content cell
                     ' of the last visible row.
                     If pVal.ColUID = "BYContent" And pVal.ItemUID = "Mat2" And pVal.Row = oMat2.VisualRowCount Then
-                        If oMat2.Columns.Item("BYContent").Cells.Item(1).Specific.string <> "" Then
+                        If oMat2.Columns.Item("BYContent").Cells.Item(pVal.Row).Specific.string <> "" Then
                             PublicFun.Menu_Add_MatrixRow("@SJ_MMSWCGP2", "Mat2", oForm, "BYContent", "")
                         End If
                     End If
