@@ -14,7 +14,7 @@ Partial Public Class MPS_WOPA
                 If pVal.BeforeAction = False Then
                     oForm.EnableMenu("1282", True)
                     oForm.EnableMenu("1281", True)
-                    oDBSource = oForm.DataSources.DBDataSources.Add("@SJ_MMSWOPAH")
+                    oDBSource = oForm.DataSources.DBDataSources.Item("@SJ_MMSWOPAH")
                     Try
                         oForm.Freeze(True)
                         ' After moving to another record, a header status of "Y" locks the items
@@ -23,7 +23,7 @@ Partial Public Class MPS_WOPA
                             SetItemStatus(False, oForm)
                         End If
                     Catch ex As Exception
-
+                        GlobalObject.SboApplication.SetStatusBarMessage(ex.ToString, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
                     Finally
                         oForm.Freeze(False)
                     End Try
@@ -284,6 +284,7 @@ Partial Public Class MPS_WOPA
                             oForm.Mode = SAPbouiCOM.BoFormMode.fm_UPDATE_MODE
                         End If
                     Catch ex As Exception
+                        Throw
                     Finally
                         oForm.Freeze(False)
                     End Try
