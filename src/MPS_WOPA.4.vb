@@ -7,7 +7,7 @@ Partial Public Class MPS_WOPA
         oForm.Freeze(True)
         Dim sSql As String
         Dim oMat2 As SAPbouiCOM.Matrix = oForm.Items.Item("Mat2").Specific
-        Dim oDBDataSource_ As SAPbouiCOM.DBDataSource = oForm.DataSources.DBDataSources.Add("@SJ_MMSWOPAT")
+        Dim oDBDataSource_ As SAPbouiCOM.DBDataSource = oForm.DataSources.DBDataSources.Item("@SJ_MMSWOPAT")
 
         Try
             ' Moves focus off the grids first, because the UI API will not disable an item that
