@@ -40,10 +40,10 @@ Partial Public Class MPS_WOPA
         oForm = GlobalObject.SboApplication.Forms.ActiveForm
 
         Try
-            ' Errors are swallowed, leaving LayoutKey unset.
+            ' On error the print is cancelled, since LayoutKey cannot be set.
             BOInfo.LayoutKey = oForm.Items.Item("DocNum").Specific.string
         Catch ex As Exception
-
+            BubbleEvent = False
         End Try
     End Sub
 
