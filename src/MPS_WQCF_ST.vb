@@ -197,6 +197,7 @@ Public Class MPS_WQCF_ST : Inherits BaseForm
 
 								Try
 									oDBSFrom1.SetValue("U_DocTotal", 0, CJTotal)
+									FromID = oDBSFrom1.GetValue("U_Remark", 0)
 									oDBSFrom1.SetValue("U_Remark", 0, FromID)
 								Catch ex As Exception
 								End Try
