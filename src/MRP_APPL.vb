@@ -13,7 +13,7 @@ Public Class MRP_APPL
         ' Only plans with status 'P' are listed. The left join keeps a plan that has no lines,
         ' with empty line columns. The column aliases double as grid column IDs used below, so
         ' renaming an alias breaks the link and double-click code.
-        strSQL = "select t1.DocEntry 主计划单号,t2.U_ORNO 销售订单,t2.U_ItemCode 物料代码,t2.U_ItemName 物料描述,t2.U_ItemGG 物料规格," _
+        strSQL = "select t1.DocNum 主计划单号,t2.U_ORNO 销售订单,t2.U_ItemCode 物料代码,t2.U_ItemName 物料描述,t2.U_ItemGG 物料规格," _
             & " t2.U_BOMS 版本,t2.U_QTY 计划数量,t2.U_YPQty 样品数量" & vbCrLf _
            & "                from [@SJ_MMS200H] t1 left join [@SJ_MMS200L] t2 on t1.DocEntry = t2.DocEntry " & vbCrLf _
            & "                where t1.U_Status in ('P') " & vbLf
