@@ -137,7 +137,7 @@ Public Class MRP_BOMC
                             ' version.
                             If oForm.DataSources.UserDataSources.Item("Opt1").Value = 1 Then
                                 '升级  顶层
-                                If oForm.DataSources.UserDataSources.Item("Chk2").Value = "N" Then
+                                If oForm.DataSources.UserDataSources.Item("Chk2").Value <> "Y" Then
                                     InsertBOM(oForm, sTopItemCode, sTopOldVer, sTopItemCode_New, sTopNewVer)
                                 ElseIf oForm.DataSources.UserDataSources.Item("Chk2").Value = "Y" Then
                                     InsertBOM(oForm, sTopItemCode, sTopOldVer, sTopItemCode_New, sTopNewVer)
@@ -169,7 +169,7 @@ Public Class MRP_BOMC
                                         End If
                                     Next
                                 End If
-                                If oForm.DataSources.UserDataSources.Item("Chk2").Value = "N" Then
+                                If oForm.DataSources.UserDataSources.Item("Chk2").Value <> "Y" Then
 
                                     InsertBOM(oForm, sTopItemCode, sTopOldVer, sTopItemCode_New, sTopNewVer)
                                     ' Sub-assemblies keep their own item code and are copied from
@@ -206,7 +206,7 @@ Public Class MRP_BOMC
                                 Exit Sub
                             End If
                             ' Only the first matching bill's DocEntry is used for the update.
-                            sSql = " select docnum from [@sj_mmsbomc] where u_prdcode = '" + SqlText(sMaterialInFType) + "' and u_bomcode = '" + SqlText(sMaterialVer) + "'  "
+                            sSql = " select docentry from [@sj_mmsbomc] where u_prdcode = '" + SqlText(sMaterialInFType) + "' and u_bomcode = '" + SqlText(sMaterialVer) + "'  "
                             GlobalObject.RecordSet = PublicFun.RecordSet(sSql, GlobalObject.Connection, "")
 
                             If GlobalObject.RecordSet.Length = 0 Then
