@@ -18,6 +18,7 @@ Public Class MRP_BOMS
         If MMS.GlobalObject.Form_ModuleHas.ContainsKey(pVal.FormUID) Then
             BubbleEvent = False
             MMS.GlobalObject.SboApplication.Forms.Item(MMS.GlobalObject.Form_ModuleHas.Item(pVal.FormUID).ToString()).Select()
+            Exit Sub
         End If
         Try
             Select Case pVal.EventType
@@ -167,6 +168,8 @@ Public Class MRP_BOMS
                                     sUpFather = sUpFather + "'" + SqlText(MMS.GlobalObject.RecordSet(i)(1)) + "',"
                                 Next
                                 sUpFather = sUpFather + "'')"
+                            Else
+                                sUpFather = "('')"
                             End If
                             ' This delete runs at once. It removes the selections for this Lot
                             ' whose father is no longer returned by the 'F' call, and it has
@@ -299,7 +302,7 @@ Public Class MRP_BOMS
                                                 oMat.Columns.Item("BOMS").Cells.Item(MMS.GlobalObject.IsSelectRow).Specific.string = "未选配"
                                                 oUDform.Mode = SAPbouiCOM.BoFormMode.fm_UPDATE_MODE
                                                 oUDform.Items.Item("1").Click(SAPbouiCOM.BoCellClickType.ct_Regular)
-                                                oMat.Columns.Item("U_BOMS").Cells.Item(MMS.GlobalObject.IsSelectRow).Click(SAPbouiCOM.BoCellClickType.ct_Regular)
+                                                oMat.Columns.Item("BOMS").Cells.Item(MMS.GlobalObject.IsSelectRow).Click(SAPbouiCOM.BoCellClickType.ct_Regular)
                                             End If
                                             ' For caller type 2011001010 the sales order line in
                                             ' RDR1 is also updated directly, using the order
@@ -326,7 +329,7 @@ Public Class MRP_BOMS
                                         oMat.Columns.Item("BOMS").Cells.Item(MMS.GlobalObject.IsSelectRow).Specific.string = "无选配清单"
                                         oUDform.Mode = SAPbouiCOM.BoFormMode.fm_UPDATE_MODE
                                         oUDform.Items.Item("1").Click(SAPbouiCOM.BoCellClickType.ct_Regular)
-                                        oMat.Columns.Item("U_BOMS").Cells.Item(MMS.GlobalObject.IsSelectRow).Click(SAPbouiCOM.BoCellClickType.ct_Regular)
+                                        oMat.Columns.Item("BOMS").Cells.Item(MMS.GlobalObject.IsSelectRow).Click(SAPbouiCOM.BoCellClickType.ct_Regular)
                                     End If
                                     If oUDform.TypeEx = "2011001010" Then
                                         Dim sPSql As String = ""
@@ -346,7 +349,7 @@ Public Class MRP_BOMS
                                     oMat.Columns.Item("BOMS").Cells.Item(MMS.GlobalObject.IsSelectRow).Specific.string = "已选配完整"
                                     oUDform.Mode = SAPbouiCOM.BoFormMode.fm_UPDATE_MODE
                                     oUDform.Items.Item("1").Click(SAPbouiCOM.BoCellClickType.ct_Regular)
-                                    oMat.Columns.Item("U_BOMS").Cells.Item(MMS.GlobalObject.IsSelectRow).Click(SAPbouiCOM.BoCellClickType.ct_Regular)
+                                    oMat.Columns.Item("BOMS").Cells.Item(MMS.GlobalObject.IsSelectRow).Click(SAPbouiCOM.BoCellClickType.ct_Regular)
                                 End If
                                 If oUDform.TypeEx = "2011001010" Then
                                     Dim sPSql As String = ""
