@@ -132,6 +132,9 @@ Public Class MRP_BOMV
                     If pVal.ItemUID = "Approve2" Then
                         '最终审批
                         Call LastAPPItem(Fm, "@SJ_MMSBOMC1")
+                        sSQL = " select Code from OITT where Code = '" & SqlText(Fm.Items.Item("PrdCode").Specific.string) & "' "
+                        RecordSet = PublicFun.RecordSet(sSQL, Connection, "")
+                        If RecordSet.Length = 0 Then Exit Sub
                         Call PublicFun.App_LastAPPItem(SboApplication, Fm, "@SJ_MMSBOMC", Connection)
                         Call App_ItemStatus(False, Fm)
                         Fm.Items.Item("Cancel").Visible = True
@@ -246,7 +249,7 @@ Public Class MRP_BOMV
     ''' Creates the OITT product tree through the DI API, only if no tree exists yet for PrdCode.
     ''' The tree gets quantity 1 and the first component line of this document. When Add returns 0,
     ''' this user's pending (待确认) log row for the document is set to 已结算. On a nonzero RetCode the
-    ''' log row stays 待确认 and no message is shown. If a tree already exists, only the log row is
+    ''' log row stays 待确认 and the DI API error is shown. If a tree already exists, only the log row is
     ''' updated.
     ''' </summary>
     Private Sub LastAPPItem(ByVal oForm As SAPbouiCOM.Form, ByVal sTableName As String)
@@ -275,6 +278,10 @@ Public Class MRP_BOMV
                 If RetCode = 0 Then
                     sSQL = " update [SJ_MMSAPPSLOGO] set BaseStatus = N'已结算' where ObjType = '" & SqlText(oForm.TypeEx) & "' and BaseEntry =  '" & SqlText(oForm.Items.Item("DocNum").Specific.string) & "' and AppUser = N'" & SqlText(sSysUserName) & "' and BaseStatus = N'待确认' "
                     Call PublicFun.RecordSet(sSQL, Connection, "")
+                Else
+                    Dim iErrCode As Integer, sErrMsg As String = ""
+                    SboCompany.GetLastError(iErrCode, sErrMsg)
+                    SboApplication.SetStatusBarMessage(sErrMsg)
                 End If
 
             End If
@@ -392,7 +399,7 @@ Public Class MRP_BOMV
                         If SboApplication.MessageBox("当前已有明细数据，是否要重新刷新？", 1, "确定", "取消") = 2 Then
                             dbSource = Fm.DataSources.DBDataSources.Item("@SJ_MMSBOMC")
                             dbSource.SetValue("U_PrdName", 0, PublicFun.Get_ItemName(Fm.Items.Item("PrdCode").Specific.string, Connection))
-                            dbSource.SetValue("U_Qty", 0, sArr(0)(6))
+                            dbSource.SetValue("U_Qty", 0, If(sArr.Length > 0, sArr(0)(6), 1))
                             dbSource = Fm.DataSources.DBDataSources.Item("@SJ_MMSBOMC1")
                             oMatrix.FlushToDataSource()
                             For n As Integer = 0 To dbSource.Size - 1 Step 1
@@ -600,7 +607,7 @@ Public Class MRP_BOMV
                         End Try
 
                         Try
-                            oMatrix.Columns.Item("OPName").Cells.Item(pVal.Row).Specific.string = PublicFun.Get_CHOOSE_FROM_LIST_Value(Fm, pVal, "CardCode", 0)
+                            oMatrix.Columns.Item("OPName").Cells.Item(pVal.Row).Specific.string = PublicFun.Get_CHOOSE_FROM_LIST_Value(Fm, pVal, "Name", 0)
                         Catch ex As Exception
 
                         End Try
@@ -615,12 +622,12 @@ Public Class MRP_BOMV
             Else
                 '事件发生之前
                 If pVal.ItemUID = "Matrix" Then
-                    ' Builds CFL_OP conditions from the routing whose U_ItemCode and U_BOMVer
+                    ' Builds CFL_8 conditions from the routing whose U_ItemCode and U_BOMVer
                     ' match the header. PrdCode and BOMCode decide which operations can be chosen.
                     If pVal.ColUID = "OP" Then
 
                         Dim pCFL As ChooseFromList
-                        pCFL = Fm.ChooseFromLists.Item("CFL_OP")
+                        pCFL = Fm.ChooseFromLists.Item("CFL_8")
 
                         Dim sYesCon As SAPbouiCOM.Condition = Nothing
 
@@ -635,12 +642,12 @@ Public Class MRP_BOMV
                                 sYesCon = oCons.Add()
                                 sYesCon.Alias = "Code"
                                 sYesCon.Operation = SAPbouiCOM.BoConditionOperation.co_EQUAL
-                                sYesCon.CondVal = MArr(i)("Code")
-                                sYesCon.Relationship = SAPbouiCOM.BoConditionRelationship.cr_AND
+                                sYesCon.CondVal = MArr(i)(0)
+                                sYesCon.Relationship = SAPbouiCOM.BoConditionRelationship.cr_OR
                             Next
                             sYesCon.Relationship = SAPbouiCOM.BoConditionRelationship.cr_NONE
                         End If
-                        pCFL = Fm.ChooseFromLists.Item("CFL_OP")
+                        pCFL = Fm.ChooseFromLists.Item("CFL_8")
                         pCFL.SetConditions(oCons)
                     End If
 
@@ -722,6 +729,7 @@ Public Class MRP_BOMV
         Else
             Call App_ItemStatus(False, oForm)
         End If
+        oForm.Freeze(False)
     End Sub
 
     Public Sub FormDataEvent(ByRef BusinessObjectInfo As SAPbouiCOM.BusinessObjectInfo, ByRef BubbleEvent As Boolean)
