@@ -106,7 +106,7 @@ Public Class MRP_ECNC : Inherits BaseForm
                                         Exit Sub
                                     End If
                                 Catch ex As Exception
-
+                                    SboApplication.SetStatusBarMessage(ex.ToString, BoMessageTime.bmt_Medium, True)
                                 Finally
                                     oForm.Freeze(False)
                                 End Try
@@ -521,7 +521,7 @@ Public Class MRP_ECNC : Inherits BaseForm
                     SboApplication.ActivateMenuItem(1304)
                     SboApplication.SetStatusBarMessage("单据取消成功!", BoMessageTime.bmt_Short, False)
                 Catch ex As Exception
-
+                    SboApplication.SetStatusBarMessage(ex.ToString, BoMessageTime.bmt_Medium, True)
                 Finally
                     oForm.Freeze(False)
                 End Try
@@ -543,7 +543,7 @@ Public Class MRP_ECNC : Inherits BaseForm
     Private Function LastAPPItem(ByVal oForm As Form) As Boolean
         Dim sSql As String = "",
             sUpdateStr As String = ""
-        ' Set before the Try, so any step that throws still leaves this at True.
+        ' Set before the Try; any step that throws sets this to False.
         LastAPPItem = True
 
         '2、设置US消息提醒
@@ -567,7 +567,8 @@ Public Class MRP_ECNC : Inherits BaseForm
             Call PublicClass.PublicFun.RecordSet(sSql, Connection, "")
             Return LastAPPItem
         Catch ex As Exception
-
+            LastAPPItem = False
+            SboApplication.SetStatusBarMessage(ex.ToString, BoMessageTime.bmt_Medium, True)
         Finally
             oForm.Freeze(False)
         End Try
