@@ -100,7 +100,7 @@ Public Class MRP_ECNU
             tbm = tbm & " and  U_PrdCode like '" & SqlQuote(cpdm) & "' "
         End If
         If ecn <> "" Then
-            tbm = tbm & " and  DocEntry = '" & SqlQuote(ecn) & "' "
+            tbm = tbm & " and  t1.DocEntry = '" & SqlQuote(ecn) & "' "
         End If
 
         s = "  select ' ' 选择,t1.DocEntry [ECN变更单号],t2.U_ItemCode  [变更产品代码], " & vbLf & _
@@ -158,6 +158,7 @@ Public Class MRP_ECNU
         ' This opens the DI company connection used by the business objects below. The connection
         ' is closed at the end of the method.
         PublicClass.PublicFun.SetCompany(True, GlobalObject.SboApplication, GlobalObject.SboCompany)
+        Try
 
         For i As Integer = 0 To objGrid.Rows.Count - 1
             If Trim(objGrid.DataTable.GetValue("选择", i)) = "Y" Then
@@ -216,9 +217,10 @@ Public Class MRP_ECNU
                                        " and t2.DocEntry =  '" & SqlQuote(Trim(objGrid.DataTable.GetValue("ECN变更单号", i))) & "' order by LineId "
                     tmpDr = PublicClass.PublicFun.Get_DataRow(strSQL, GlobalObject.Connection, "")
                     For x = 0 To tmpDr.Length - 1
-                        ' A new line is appended only when more than one line exists. Otherwise
+                        ' A new line is appended unless the only line is still empty. Otherwise
                         ' the current line is written over.
-                        If oProduction.Lines.Count > 1 Then
+                        If oProduction.Lines.Count = 1 Then oProduction.Lines.SetCurrentLine(0)
+                        If oProduction.Lines.Count > 1 OrElse oProduction.Lines.ItemNo <> "" Then
                             oProduction.Lines.Add()
                         End If
                         oProduction.Lines.ItemNo = tmpDr(x)(0)
@@ -227,7 +229,7 @@ Public Class MRP_ECNU
                         oProduction.Lines.UserFields.Fields.Item("U_BItemCode").Value = IIf(IsDBNull(tmpDr(x)(3)), "", tmpDr(x)(3)) '母件编号
                         oProduction.Lines.UserFields.Fields.Item("U_BCardCode").Value = IIf(IsDBNull(tmpDr(x)(4)), "", tmpDr(x)(4)) '母件编号对应客户
                         oProduction.Lines.UserFields.Fields.Item("U_LossRate").Value = CDbl(IIf(IsDBNull(tmpDr(x)(5)), 0, tmpDr(x)(5))) '损耗率
-                        oProduction.Lines.UserFields.Fields.Item("U_LeadTime").Value = CDbl(IIf(IsDBNull(tmpDr(x)(6)), "", tmpDr(x)(6))) '前置期(提前入库期)
+                        oProduction.Lines.UserFields.Fields.Item("U_LeadTime").Value = CDbl(IIf(IsDBNull(tmpDr(x)(6)), 0, tmpDr(x)(6))) '前置期(提前入库期)
                         oProduction.Lines.UserFields.Fields.Item("U_Site").Value = IIf(IsDBNull(tmpDr(x)(8)), "", tmpDr(x)(8)) '库位
                         oProduction.Lines.UserFields.Fields.Item("U_XItem").Value = IIf(IsDBNull(tmpDr(x)(9)), "", tmpDr(x)(9)) '计划员
                         oProduction.Lines.UserFields.Fields.Item("U_LOT").Value = "Y"
@@ -295,7 +297,12 @@ Public Class MRP_ECNU
                                 oProduction.Lines.PlannedQuantity = Math.Ceiling(DrWarehouse(0)("PlannedQty"))
                             End If
                         Next
-                        oProduction.Update()
+                        If oProduction.Update() <> 0 Then
+                            Dim temp_I As Integer
+                            Dim temp_S As String
+                            GlobalObject.SboCompany.GetLastError(temp_I, temp_S)
+                            GlobalObject.SboApplication.MessageBox(temp_S.ToString)
+                        End If
                     End If
                 End If
             Next
@@ -304,11 +311,13 @@ Public Class MRP_ECNU
         '-----
         GlobalObject.SboApplication.MessageBox("更新操作成功!")
 
+        Finally
         If GlobalObject.SboCompany.Connected Then
             GlobalObject.SboCompany.Disconnect()
         End If
         GlobalObject.SboCompany = Nothing
         GC.Collect()
+        End Try
         ' The search runs again so that orders already handled leave the grid.
         oForm.Items.Item("Search").Click()
 
@@ -384,7 +393,7 @@ Public Class MRP_ECNU
                         oRs.DoQuery(strSQL)
                         ''更新工单ECN变更的情况
                         strSQL = " update  owor set u_ecnc = 'Y',u_ecndoc = '" & SqlQuote(bomno) & "' " & vbLf & _
-                            " where ItemCode = '" & SqlQuote(cpdm) & "' and Status in ('R','P') and DocEntry not in " & vbLf & _
+                            " where ItemCode = '" & SqlQuote(cpdm) & "' and Status in ('R','P') and DocNum not in " & vbLf & _
                             " (select distinct Isnull(baseref,'') from IGE1 t1 left join OIGE t2 on t1.DocEntry = t2.DocEntry  where t2.DocDate >= '2017.10.01' ) and PostDate >=  '2017.10.01' " & vbLf
                         oRs.DoQuery(strSQL)
                         '更新ECN BOM的change 状态
