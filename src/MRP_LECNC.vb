@@ -77,9 +77,12 @@ Public Class MRP_LECNC
                                             mtx.AutoResizeColumns()
                                         End If
                                     Catch ex As Exception
-                                        ' On a failure, rows inserted before the error stay in the
-                                        ' data source, and the matrix is not reloaded.
+                                        ' On a failure, the lines inserted before the error are
+                                        ' cleared again and the error is passed on.
+                                        mtx.Clear()
+                                        mtx.FlushToDataSource()
                                         Form.Freeze(False)
+                                        Throw
                                     End Try
                                 End If
                             ElseIf Trim(oForm.Items.Item("SelectCr").Specific.string) = "W" Then
@@ -152,7 +155,10 @@ Public Class MRP_LECNC
                                             mtx.AutoResizeColumns()
                                         End If
                                     Catch ex As Exception
+                                        mtx.Clear()
+                                        mtx.FlushToDataSource()
                                         Form.Freeze(False)
+                                        Throw
                                     End Try
                                 End If
                             End If
