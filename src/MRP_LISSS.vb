@@ -27,8 +27,10 @@ Public Class MRP_LISSS
                         Dim iRow As Integer
 
                         ' The document's existing lines are replaced, not appended to.
-                        oMatrix_C.Clear()
-                        oMatrix_C.AddRow(1)
+                        If oRows.Count > 0 Then
+                            oMatrix_C.Clear()
+                            oMatrix_C.AddRow(1)
+                        End If
 
                         ' Freeze stops redraw during the cell writes. Finally always unfreezes,
                         ' even when a write throws.
@@ -54,6 +56,7 @@ Public Class MRP_LISSS
                                 GlobalObject.SboApplication.SetStatusBarMessage("请选择数据!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
                             End If
                         Catch ex As Exception
+                            GlobalObject.SboApplication.SetStatusBarMessage(ex.ToString(), SAPbouiCOM.BoMessageTime.bmt_Medium, True)
                         Finally
                             oForm_return.Freeze(False)
                         End Try
