@@ -111,7 +111,10 @@ Public Class MRP_LOINV
                                  " t1.LineTotal 结算金额,t1.U_RecQty 完工结算数, t1.U_Price 结算单价, t1.U_YJTDoc 盈嘉泰工单,t1.U_XBDoc 旭宝工单,t1.DocEntry 结算单号,t1.LineNum 结算单行号 " & vbLf &
                                  "from " & Trim(Sjgl_Table(0).Item("Name")) & "..INV1 t1 left join " & Trim(Sjgl_Table(0).Item("Name")) & "..OITM t2 on t1.ItemCode = t2.ItemCode  " & vbLf &
                                  "left join " & Trim(Sjgl_Table(0).Item("Name")) & "..OINV t3 on t1.DocEntry = t3.DocEntry  " & vbLf &
-                                 "where Isnull(t1.U_IsPay,'') <> 'Y' and t3.CardCode = 'CN9999' and t3.DocDate >= '2017.08.01' "
+                                 "where Isnull(t1.U_IsPay,'') <> 'Y' "
+                        If Trim(CardCode) <> "" Then sql = sql & " and t3.CardCode = '" & Replace(Trim(CardCode), "'", "''") & "' "
+                        If Trim(DocDateFrom) <> "" Then sql = sql & " and t3.DocDate >= '" & Replace(Trim(DocDateFrom), "'", "''") & "' "
+                        If Trim(DocDateTo) <> "" Then sql = sql & " and t3.DocDate <= '" & Replace(Trim(DocDateTo), "'", "''") & "' "
 
                         ' This result is used only to test for rows. The grid then runs the same
                         ' SQL itself through ExecuteQuery.
