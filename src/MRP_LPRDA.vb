@@ -12,7 +12,7 @@ Public Class MRP_LPRDA
 #Region "ItemEvent"
 
     ''' <summary>
-    ''' Any exception raised by a handler is caught here and discarded.
+    ''' Any exception raised by a handler is caught here, the screen is unfrozen and the error is shown.
     ''' </summary>
     Public Overrides Sub ItemEvent(FormUID As String, ByRef pVal As SAPbouiCOM.ItemEvent, ByRef BubbleEvent As Boolean)
         Dim sPath As String
@@ -35,6 +35,8 @@ Public Class MRP_LPRDA
                     Item_FORM_CLOSE(FormUID, pVal, BubbleEvent)
             End Select
         Catch ex As Exception
+            oForm.Freeze(False)
+            SboApplication.SetStatusBarMessage(ex.Message, SAPbouiCOM.BoMessageTime.bmt_Short, True)
         Finally
         End Try
     End Sub
@@ -144,9 +146,11 @@ Public Class MRP_LPRDA
                     End If
 
                 Catch ex As Exception
-                    ' Errors during the copy are swallowed. The parent is unfrozen and this screen
-                    ' still closes.
+                    ' Errors during the copy are passed on. The parent's matrix is reloaded and
+                    ' unfrozen, and this screen stays open.
+                    oMatrix.LoadFromDataSource()
                     FatherForm.Freeze(False)
+                    Throw
                 Finally
 
                 End Try
