@@ -46,7 +46,7 @@ Public Class MRP_LPREC : Inherits BaseForm
                             ' For example, 8 passed and 3 received gives 5. DocEntry is cast to
                             ' nvarchar because the IN list holds quoted strings.
                             DataName = " select t1.U_SalesDoc  销售订单,ISNULL(t1.U_WODoc,'')  [生产订单],ISNULL(t1.DocEntry,'')  施工单号, " & vbLf & _
-                                         " ISNULL(t1.U_ORNO,'')  " & MMS_INIT.sTitleKeyName & ",t1.U_ORNO  关键字明细,ISNULL(t1.U_ItemCode,'') 物料代码, " & vbLf & _
+                                         " ISNULL(t1.U_ORNO,'')  " & MMS_INIT.sTitleKeyName & ",t1.U_DTL010  关键字明细,ISNULL(t1.U_ItemCode,'') 物料代码, " & vbLf & _
                                          " ISNULL(t1.U_ItemName,'') 物料描述, ISNULL(t1.U_DocType,'') 单据类型,  " & vbLf & _
                                          " ISNULL(t1.U_SQty,0) - ISNULL(t1.U_FeeQty,0) 剩余报工数量 , " & vbLf & _
                                          " ISNULL(t1.U_RTCode,'') 工艺代码,ISNULL(t1.U_RTName,'') 工艺名称, " & vbLf & _
@@ -131,7 +131,7 @@ Public Class MRP_LPREC : Inherits BaseForm
                                                          "where t1.DocEntry = '" & Replace(rsDR(iArray).Item("生产订单").ToString(), "'", "''") & "' "
                                         Else
                                             sWDataName = " select Isnull(t1.Warehouse,'') WhsCode,t2.WhsName from OWOR t1 " & _
-                                                         "left join OWHS t2 on t1.U_Warehouse = t2.WhsCode " & _
+                                                         "left join OWHS t2 on t1.Warehouse = t2.WhsCode " & _
                                                          "where t1.DocEntry = '" & Replace(rsDR(iArray).Item("生产订单").ToString(), "'", "''") & "' "
                                         End If
                                         ' One lookup runs per line. If no work order matches, the
@@ -147,7 +147,7 @@ Public Class MRP_LPREC : Inherits BaseForm
                                 End If
 
                             Catch ex As Exception
-
+                                SboApplication.SetStatusBarMessage(ex.ToString, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
                             Finally
                                 ' The picker closes even when filling fails. LoadFromDataSource
                                 ' shows the new rows, and FlushToDataSource then writes the matrix
@@ -178,9 +178,9 @@ Public Class MRP_LPREC : Inherits BaseForm
                             cGrid.DataTable.Clear()
 
                             If sOWONo <> "" Then
-                                DataName = " and t1.U_WODoc = '" & sOWONo & "' "
+                                UName = " and t1.U_WODoc = '" & Replace(sOWONo, "'", "''") & "' "
                             ElseIf sCHType <> "" Then
-                                sCHType = "and t1.DocEntry = '" & sCHType & "' "
+                                UName = " and t1.DocEntry = '" & Replace(sCHType, "'", "''") & "' "
                             End If
                             ' Only tickets at position 'E' with a receivable quantity above zero
                             ' are listed. The CASE expression matches the one used for 可入库数量 in
@@ -190,7 +190,7 @@ Public Class MRP_LPREC : Inherits BaseForm
                                          " CASE ISNULL(U_IsCheck,'N') WHEN 'Y' THEN ISNULL(t1.U_QuaQty,0) - ISNULL(t1.U_HstQty,0) WHEN 'N' THEN ISNULL(t1.U_FeeQty,0) - ISNULL(t1.U_HstQty,0) END 可入库数量, " & vbLf & _
                                          " t1.U_ORNO  [" & MMS_INIT.sTitleKeyName & "] ,t1.U_DTL010  [关键字(明细)] " & vbLf & _
                                          " from [@SJ_MMSDSPH] t1 where U_OPType2 = 'E' " & vbLf & _
-                                         " and  CASE ISNULL(U_IsCheck,'N') WHEN 'Y' THEN ISNULL(t1.U_QuaQty,0) - ISNULL(t1.U_HstQty,0) WHEN 'N' THEN ISNULL(t1.U_FeeQty,0) - ISNULL(t1.U_HstQty,0) END > 0 "
+                                         " and  CASE ISNULL(U_IsCheck,'N') WHEN 'Y' THEN ISNULL(t1.U_QuaQty,0) - ISNULL(t1.U_HstQty,0) WHEN 'N' THEN ISNULL(t1.U_FeeQty,0) - ISNULL(t1.U_HstQty,0) END > 0 " & UName
 
 
                             ' The query first runs as a plain fetch to test whether any rows
@@ -211,7 +211,7 @@ Public Class MRP_LPREC : Inherits BaseForm
                                 SboApplication.SetStatusBarMessage("当前条件未找到数据!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
                             End If
                         Catch ex As Exception
-
+                            SboApplication.SetStatusBarMessage(ex.ToString, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
                         Finally
                             oForm.Freeze(False)
                         End Try
