@@ -125,7 +125,8 @@ Public Class MRP_LREPO
                                     Next
                                 End If
                             Catch ex As Exception
-
+                                oMatrix.LoadFromDataSource()
+                                Throw
                             Finally
                                 ' Unfreezing in Finally keeps the parent form from staying frozen
                                 ' if a row fails.
@@ -192,6 +193,7 @@ Public Class MRP_LREPO
                                 oGrid.Columns.Item("施工单").LinkedObjectType = "SJ_DSPH"
                             Catch ex As Exception
 
+                                Throw
                             Finally
                                 oFm.Freeze(False)
                             End Try
