@@ -33,10 +33,12 @@ Public Class MRP_LTRAN3
                         Dim Grid1 As SAPbouiCOM.Grid = oForm.Items.Item("Grid").Specific
                         Dim dr1s As SAPbouiCOM.SelectedRows = Grid1.Rows.SelectedRows
 
-                        ' The matrix is cleared before the selection is checked. Pressing Select
-                        ' with nothing selected still leaves one empty row and closes this form.
-                        SourceFormGrid.Clear()
-                        SourceFormGrid.AddRow()
+                        ' The matrix is cleared only when rows are selected. Pressing Select
+                        ' with nothing selected leaves the matrix as it is and keeps this form open.
+                        If dr1s.Count > 0 Then
+                            SourceFormGrid.Clear()
+                            SourceFormGrid.AddRow()
+                        End If
 
 
                         Try
@@ -148,13 +150,13 @@ Public Class MRP_LTRAN3
                                 GlobalObject.SboApplication.SetStatusBarMessage("请选择数据!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
                             End If
                         Catch ex As Exception
-
+                            Throw
                         Finally
                             SourceForm.Freeze(False)
                         End Try
                         SourceForm.Items.Item("22").Specific.string = str
                         ' Closing raises et_FORM_CLOSE, which removes this form's registration.
-                        oForm.Close()
+                        If dr1s.Count > 0 Then oForm.Close()
                     ElseIf pVal.ItemUID = "Rep" And pVal.BeforeAction = False Then
                         ' Rep acts only for Type B; for A and C the click does nothing.
                         If oForm.DataSources.UserDataSources.Item("Type").Value = "B" Then '采购入库
@@ -191,7 +193,7 @@ Public Class MRP_LTRAN3
                             ' disappear.
                             oForm.Items.Item("DataLoad").Click(SAPbouiCOM.BoCellClickType.ct_Regular)
 
-                            GlobalObject.SboApplication.SetStatusBarMessage("修复完毕! 剩余可转储行数： " & Grid1.Rows.Count - 1, SAPbouiCOM.BoMessageTime.bmt_Short, False)
+                            GlobalObject.SboApplication.SetStatusBarMessage("修复完毕! 剩余可转储行数： " & Grid1.Rows.Count, SAPbouiCOM.BoMessageTime.bmt_Short, False)
 
 
                         End If
@@ -276,7 +278,7 @@ Public Class MRP_LTRAN3
                                 grd.Columns.Item(0).LinkedObjectType = "20"
                                 grd.Columns.Item(2).LinkedObjectType = "2"
                                 grd.Columns.Item(4).LinkedObjectType = "4"
-                                grd.Columns.Item(9).LinkedObjectType = "64"
+                                grd.Columns.Item(10).LinkedObjectType = "64"
 
                             Else
                                 GlobalObject.SboApplication.SetStatusBarMessage("当前无需委外入库数量!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
@@ -312,8 +314,8 @@ Public Class MRP_LTRAN3
 
                                 grd.Columns.Item(3).LinkedObjectType = "202"
                                 grd.Columns.Item(2).LinkedObjectType = "17"
-                                grd.Columns.Item(9).LinkedObjectType = "64"
-                                grd.Columns.Item(6).LinkedObjectType = "4"
+                                grd.Columns.Item(8).LinkedObjectType = "64"
+                                grd.Columns.Item(5).LinkedObjectType = "4"
                             Else
                                 GlobalObject.SboApplication.SetStatusBarMessage("当前无满足条件数据!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
                                 grd = oForm.Items.Item("Grid").Specific
