@@ -40,13 +40,13 @@ Public Class MRP_LWOTR
                                     " t1.U_WODoc 生产订单,t1.U_SalesDoc 销售订单,t1.U_CardCode 客户代码,t1.U_SGDoc 施工单号,'Y' 是否委外,'外协'单据类型,t2.U_Shift 班组代码,t2.U_TeamName 班组名称" & vbLf &
                                     " from [@SJ_MMSOURE] t0 left join [@SJ_MMSOURE1] t1 on t0.DocEntry = t1.DocEntry" & vbLf &
                                     " left join [@SJ_MMSDSPH] t2 on t1.U_SGDoc = t2.DocEntry " & vbLf &
-                                    "where t1.U_GoodQty - isnull(t1.U_JQty,0)>0 and t0.DocEntry in " & BaseDoc
+                                    "where t1.U_GoodQty - isnull(t1.U_JQty,0)>0 and t0.DocNum in " & BaseDoc
                             ElseIf IsWx = "N" Then
                                 sql = "select t0.DocNum 基本单据,t1.LineId 基本行号,t1.U_ItemCode 物料编码,t1.U_ItemName 物料描述,t1.U_QuaQty - isnull(t1.U_JQty,0) 计划数量,'' 加工商代码,'' 加工商名称," & vbLf &
                                     " t1.U_WODoc 生产订单,t1.U_SalesDoc 销售订单,t1.U_CardCodeC 客户代码,t1.U_SGDoc 施工单号,'N' 是否委外,'自制'单据类型,t1.U_Shift 班组代码,t1.U_TeamName 班组名称" & vbLf &
                                     " from [@SJ_MMSFBAK] t0 " & vbLf &
                                     " left join [@SJ_MMSFBAK1] t1 on t0.DocEntry = t1.DocEntry" & vbLf &
-                                    " where t1.U_QuaQty - isnull(t1.U_JQty,0)>0 and t0.DocEntry in " & BaseDoc
+                                    " where t1.U_QuaQty - isnull(t1.U_JQty,0)>0 and t0.DocNum in " & BaseDoc
                             End If
                             ' Re-queries by document, so every open line of each selected document
                             ' is copied, not only the highlighted rows.
