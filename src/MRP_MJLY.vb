@@ -67,7 +67,7 @@ Public Class MRP_MJLY
                         If oDataTable.Rows.Count > 0 Then
                             For i = 0 To oDataTable.Rows.Count - 1
                                 Try
-                                    oDBDataSource.InsertRecord(i)
+                                    oDBDataSource.InsertRecord(pVal.Row - 1 + i)
                                     ' Each picked item fills data-source row pVal.Row - 1 + i. For
                                     ' example, picking 3 items from matrix row 2 fills rows 1, 2
                                     ' and 3.
@@ -104,7 +104,7 @@ Public Class MRP_MJLY
                         If pVal.ItemUID = "Confirm" And pVal.BeforeAction = False Then
                             Dim oDatasource As SAPbouiCOM.DBDataSource
 
-                            oDatasource = oForm.DataSources.DBDataSources.Add("@SJ_MMSMJLY")
+                            oDatasource = oForm.DataSources.DBDataSources.Item("@SJ_MMSMJLY")
                             ' The header status is set to Y before the save. The mode must be
                             ' update so that clicking button 1 performs an update, and the fields
                             ' are locked only after that.
