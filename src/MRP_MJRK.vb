@@ -27,6 +27,7 @@ Public Class MRP_MJRK
                                 SysInit.LinkForm_Create.LinkForm_Create(oMatrix.Columns.Item(pVal.ColUID).ExtendedObject.LinkedObjectType, oMatrix.Columns.Item(pVal.ColUID).Cells.Item(pVal.Row).Specific.string, FormCount, SboApplication, Connection)
                                 FormCount = FormCount + 1
                             Catch ex As Exception
+                                SboApplication.SetStatusBarMessage(ex.Message, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
                             End Try
                         Finally
                             oForm.Freeze(False)
@@ -50,7 +51,7 @@ Public Class MRP_MJRK
                                     ' one-based row plus i. For example, clicking row 3 puts the
                                     ' second pick in record 3. A failing pick is skipped so the
                                     ' rest still load.
-                                    oDBDS_1.InsertRecord(i)
+                                    oDBDS_1.InsertRecord(pVal.Row - 1 + i)
                                     oDBDS_1.SetValue("U_ItemCode", pVal.Row - 1 + i, PublicFun.Get_CHOOSE_FROM_LIST_Value(oForm, pVal, "Code", i))
                                     oDBDS_1.SetValue("U_ItemName", pVal.Row - 1 + i, PublicFun.Get_CHOOSE_FROM_LIST_Value(oForm, pVal, "Name", i))
                                     ' Picked items start with quantity 1.
@@ -84,7 +85,7 @@ Public Class MRP_MJRK
                         End If
                         ' Approval writes U_Status "Y" to header record 0. It switches to update
                         ' mode so the click on button 1 saves it, then locks the lines.
-                        Dim oDBDataSource As SAPbouiCOM.DBDataSource = oForm.DataSources.DBDataSources.Add("@SJ_MMSMJRK")
+                        Dim oDBDataSource As SAPbouiCOM.DBDataSource = oForm.DataSources.DBDataSources.Item("@SJ_MMSMJRK")
                         oDBDataSource.SetValue("U_Status", 0, "Y")
                         oForm.Mode = SAPbouiCOM.BoFormMode.fm_UPDATE_MODE
                         oForm.Items.Item("1").Click(SAPbouiCOM.BoCellClickType.ct_Regular)
@@ -142,9 +143,11 @@ Public Class MRP_MJRK
                 PublicFun.Menu_Add_MatrixRow("@SJ_MMSMJRK1", "Mat1", oForm, "ItemCode", "")
             ElseIf pVal.MenuUID = "1293" Then
                 If Not pVal.BeforeAction Then
-                    ' After the row is removed, button 1 is clicked at once, which commits the
-                    ' change.
-                    oForm.Items.Item("1").Click(SAPbouiCOM.BoCellClickType.ct_Regular)
+                    ' Outside add mode, after the row is removed, button 1 is clicked at once,
+                    ' which commits the change.
+                    If oForm.Mode <> SAPbouiCOM.BoFormMode.fm_ADD_MODE Then
+                        oForm.Items.Item("1").Click(SAPbouiCOM.BoCellClickType.ct_Regular)
+                    End If
                 ElseIf pVal.BeforeAction Then
                     ' Before deletion: No cancels the delete. Outside add mode the form is set to
                     ' update so the removal is saved.
