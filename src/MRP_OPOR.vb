@@ -17,6 +17,7 @@ Public Class MRP_OPOR
         If Form_ModuleHas.ContainsKey(pVal.FormUID) Then
             BubbleEvent = False
             SboApplication.Forms.Item(Form_ModuleHas.Item(pVal.FormUID).ToString).Select()
+            Exit Sub
         End If
 
         Dim FormUID1, Query, Message, sql1, ItemCode, ItemType As String
