@@ -119,7 +119,7 @@ Public Class MRP_POIF
                                 "		T1.U_WODoc 生产订单  " & Chr(10) &
                                 " FROM [@SJ_MMSFBAK] T0 INNER JOIN [@SJ_MMSFBAK1] T1 ON T0.DocEntry = T1.DocEntry  " & Chr(10) &
                                 " WHERE  U_SalesDoc = @SDoc and U_SalesLine = @SLine  " & Chr(10) &
-                                " group by  T1.U_PTime,T1.U_OpOrder,T1.U_WODoc   " & Chr(10) &
+                                " group by  T1.U_OpOrder,T1.U_WODoc   " & Chr(10) &
                                 " ) t2  " & Chr(10) &
                                 " on t1.U_OWORNO = t2.生产订单 and t1.U_OpOrder = t2.工序序号  " & Chr(10) &
                                 " order by t1.U_OWORNO,t1.U_OpOrder  "
@@ -200,9 +200,9 @@ Public Class MRP_POIF
                             oForm.Freeze(True)
                             Dim oGrid As Grid
                             oGrid = oForm.Items.Item("Grid1").Specific
-                            oForm.DataSources.DataTables.Item("UDataTable")
-                            oForm.DataSources.DataTables.Item(0).ExecuteQuery(sSQL)
-                            oGrid.DataTable = oForm.DataSources.DataTables.Item("UDataTable")
+                            oForm.DataSources.DataTables.Item("UDataTable1")
+                            oForm.DataSources.DataTables.Item("UDataTable1").ExecuteQuery(sSQL)
+                            oGrid.DataTable = oForm.DataSources.DataTables.Item("UDataTable1")
                             ' Every column is read-only.
                             For K = 0 To oGrid.Columns.Count - 1 Step 1
                                 oGrid.Columns.Item(K).Editable = False
@@ -211,9 +211,9 @@ Public Class MRP_POIF
                         Else
                             GlobalObject.SboApplication.SetStatusBarMessage("无满足当前条件数据!", BoMessageTime.bmt_Short, False)
                             Dim oGrid As Grid
-                            oGrid = oForm.Items.Item("Grid").Specific
-                            oForm.DataSources.DataTables.Item("UDataTable")
-                            oGrid.DataTable = oForm.DataSources.DataTables.Item("UDataTable")
+                            oGrid = oForm.Items.Item("Grid1").Specific
+                            oForm.DataSources.DataTables.Item("UDataTable1")
+                            oGrid.DataTable = oForm.DataSources.DataTables.Item("UDataTable1")
                             oGrid.DataTable.Clear()
                         End If
 
