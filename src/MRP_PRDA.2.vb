@@ -529,6 +529,8 @@ Partial Public Class MRP_PRDA
                               "on t1.COMP = t4.U_PrdCode and t1.BOM = t4.U_BOMCode left join OWOR t5 ON t1.COMP = t5.ItemCode and t1.PO = t5.U_NumAtCard   " & vbCrLf & _
                               "and t1.ROLine = t5.U_ORLN  where t5.DocEntry is not null) and  t1.Status in ('P','R') "
                         Oitems = PublicFun.Get_DataRow(sStr, Connection, "")
+                    Else
+                        Oitems = New DataRow() {}
                     End If
 
                     If Oitems.Length > 0 Then
@@ -610,6 +612,7 @@ Partial Public Class MRP_PRDA
                         SboApplication.SetStatusBarMessage("批量批准结束!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
                     End If
                 Catch er As Exception
+                    PublicFun.Set_StatusBarMessage(SboApplication, SBOLanguage, er.ToString, "", SAPbouiCOM.BoMessageTime.bmt_Short, False)
                 Finally
                     mForm.Freeze(False)
                 End Try
@@ -676,6 +679,7 @@ Partial Public Class MRP_PRDA
                         SboApplication.SetStatusBarMessage("请在已结算状态下执行此操作!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
                     End If
                 Catch ex As Exception
+                    PublicFun.Set_StatusBarMessage(SboApplication, SBOLanguage, ex.ToString, "", SAPbouiCOM.BoMessageTime.bmt_Short, False)
                 Finally
                     mForm.Freeze(False)
                 End Try
@@ -942,6 +946,12 @@ Partial Public Class MRP_PRDA
                             mProductionOrders = SboCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oProductionOrders)
                             If mProductionOrders.GetByKey(Trim(mDBDa100H2.GetValue("U_OWORNO", intRow))) Then
                                 If mProductionOrders.Cancel() <> 0 Then
+                                    Dim iErr As Integer
+                                    Dim msg As String
+                                    msg = ""
+                                    SboCompany.GetLastError(iErr, msg)
+                                    If SboCompany.InTransaction Then SboCompany.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
+                                    SboApplication.MessageBox("生产订单 " & Trim(mDBDa100H2.GetValue("U_OWORNO", intRow)) & " 取消错误:" & msg.ToString, 1, "确定", "", "")
                                     If SboCompany.Connected = True Then SboCompany.Disconnect()
                                     SboCompany = Nothing
                                     System.GC.Collect()
@@ -999,7 +1009,13 @@ Partial Public Class MRP_PRDA
                                             mProductionOrders.Lines.PlannedQuantity = Math.Ceiling(Rset1(i2)(1))
                                         End If
                                     Next
-                                    mProductionOrders.Update()
+                                    If mProductionOrders.Update() <> 0 Then
+                                        Dim iErr As Integer
+                                        Dim msg As String
+                                        msg = ""
+                                        SboCompany.GetLastError(iErr, msg)
+                                        SboApplication.MessageBox("生产订单 " & Rset(i)(0) & " 调整损耗率错误:" & msg.ToString, 1, "确定", "", "")
+                                    End If
                                 End If
                             Next
                             PublicFun.Set_StatusBarMessage(SboApplication, SBOLanguage, "调整结束!", "", SAPbouiCOM.BoMessageTime.bmt_Short, False)
@@ -1164,7 +1180,7 @@ Partial Public Class MRP_PRDA
                                                 "	U_Approve = 'Y',U_LeadTime =  " & mDBDa1004.GetValue("U_LeadTime", iRow) & ",U_ReType = '" & SqlText(Trim(mDBDa1004.GetValue("U_ReType", iRow))) & "',   " & vbCrLf & _
                                                 "	U_ORLN =  '" & SqlText(Trim(Trim(mDBDa1004.GetValue("U_ORLN", iRow)))) & "' ,U_CardCode = '" & SqlText(Trim(mDBDa1004.GetValue("U_CardCode", iRow))) & "',U_Status = 'P',    " & vbCrLf & _
                                                 "	U_FatherCode =  '" & SqlText(Trim(Trim(mDBDa1004.GetValue("U_FItemCode", iRow)))) & "', U_OriginNum =  '" & SqlText(OUTBatch) & "',U_Project = '" & SqlText(sBatch) & "',U_SType = 'B', U_PostDate = CONVERT(varchar(12),getdate(),112)  where DocEntry = '" & SqlText(Trim(mDBDa1004.GetValue("U_OWORNO", iRow))) & "'" & vbCrLf & _
-                                                " Delete [@SJ_MMSWOR1] where DocEntry =  '" & iFJEntry & "' "
+                                                " Delete [@SJ_MMSWOR1] where DocEntry =  '" & SqlText(Trim(mDBDa1004.GetValue("U_OWORNO", iRow))) & "' "
                                 End If
 
                                 m_Str = "if exists(select U_CType  from [@SJ_MMSBOMC] where U_PrdCode = '" & SqlText(Trim(mDBDa1004.GetValue("U_ItemCode", iRow))) & "' and  U_BOMCode = '" & SqlText(Trim(mDBDa1004.GetValue("U_BOM", iRow))) & "'  and U_CType <> 'A')" & vbCrLf & _
@@ -1265,6 +1281,11 @@ Partial Public Class MRP_PRDA
                                             PO_DatEntry.Lines.UserFields.Fields.Item("U_OUTLot").Value = Trim(mDBDa1004.GetValue("U_MPSNO", iRow)) & "*" & Trim(mDBDa1004.GetValue("U_MPSLN", iRow)) & "*" & Trim(mDBDa1004.GetValue("U_FItemCode", iRow)) & "*" & Trim(mDBDa1004.GetValue("U_ItemCode", iRow))
                                             PO_DatEntry.Lines.UserFields.Fields.Item("U_FreeWhs").Value = "N"
                                             If PO_DatEntry.Add <> 0 Then
+                                                Dim iErr As Integer
+                                                Dim msg As String
+                                                msg = ""
+                                                SboCompany.GetLastError(iErr, msg)
+                                                SboApplication.MessageBox("销售订单 " & Trim(mDBDa1004.GetValue("U_PO", iRow)) & ", 行 " & Trim(mDBDa1004.GetValue("U_ORLN", iRow)) & ", 产品 " & Trim(mDBDa1004.GetValue("U_ItemCode", iRow)) & ", 采购订单错误:" & msg.ToString, 1, "确定", "", "")
                                             End If
 
                                         Next
@@ -1336,8 +1357,8 @@ Partial Public Class MRP_PRDA
 
                 Catch ex As Exception
                     PublicFun.Set_StatusBarMessage(SboApplication, SBOLanguage, ex.ToString, "", SAPbouiCOM.BoMessageTime.bmt_Short, False)
-                    SboCompany.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
-                    If SboCompany.Connected = True Then SboCompany.Disconnect()
+                    If SboCompany IsNot Nothing AndAlso SboCompany.InTransaction Then SboCompany.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
+                    If SboCompany IsNot Nothing AndAlso SboCompany.Connected = True Then SboCompany.Disconnect()
                     SboCompany = Nothing
                     System.GC.Collect()
                 End Try
@@ -1359,7 +1380,9 @@ Partial Public Class MRP_PRDA
                     sWhere = sWhere & "'')"
                     m_Str = "update [@SJ_MMSOWOR] set U_Status='R' where DocEntry in " & sWhere
                     PublicFun.RecordSet(m_Str, Connection, "")
-                Catch
+                Catch ex As Exception
+                    PublicFun.Set_StatusBarMessage(SboApplication, SBOLanguage, ex.ToString, "", SAPbouiCOM.BoMessageTime.bmt_Short, False)
+                    Exit Sub
                 Finally
                     mForm.Freeze(False)
                 End Try
