@@ -161,6 +161,7 @@ Partial Public Class MRP_PRDA
             oForm.Items.Item("WL_XL").Click(BoCellClickType.ct_Regular)
             oForm.Items.Item("ChkWs").Enabled = bBoolean
         Catch ex As Exception
+            Throw
         Finally
             oForm.Freeze(False)
         End Try
