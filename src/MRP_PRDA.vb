@@ -144,7 +144,7 @@ Partial Public Class MRP_PRDA
             Dim oMat As SAPbouiCOM.Matrix
             oMat = oForm.Items.Item("Mat2").Specific
             ' Only acts after the double-click and only when the selected ReType is "O".
-            If pVal.ColUID = "ReType" And pVal.BeforeAction = False And oMat.Columns.Item("ReType").Cells.Item(pVal.Row).Specific.selected.value = "O" Then
+            If pVal.ColUID = "ReType" AndAlso pVal.BeforeAction = False AndAlso oMat.Columns.Item("ReType").Cells.Item(pVal.Row).Specific.selected IsNot Nothing AndAlso oMat.Columns.Item("ReType").Cells.Item(pVal.Row).Specific.selected.value = "O" Then
                 Dim sSQLStr As String
 
                 ' Takes the first BOM line whose item has QryGroup64 = 'Y' as the processing-fee
