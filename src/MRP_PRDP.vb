@@ -38,6 +38,7 @@ Public Class MRP_PRDP : Inherits BaseForm
         Dim oStreamReader As StreamReader
         oStreamReader = New StreamReader(FileStream)
         sXML = oStreamReader.ReadToEnd
+        oStreamReader.Close()
         oXmlDoc.LoadXml(sXML)
         ' Appends the counter to the uid from the XML so each open form gets its own ID; uid MRP
         ' with FormCount 3 gives MRP_3. FormCount is ByRef and advanced for the next form.
@@ -107,7 +108,7 @@ Public Class MRP_PRDP : Inherits BaseForm
                             ' U_SJ_Lot of its order line. Only rows still in status A and not
                             ' flagged Y qualify, and each moves to status B, so a second cancel
                             ' skips it.
-                            sSQL = sSQL & " update rdr1 set U_SJ_Lot = U_SJ_Lot - " & CDbl(oDBDS.GetValue("U_Qty", i)) & " " & vbLf & " where DocEntry = '" & Sql_Str(Trim(oDBDS.GetValue("U_ORNO", i))) & "' " & " and LineNum = '" & Sql_Str(Trim(oDBDS.GetValue("U_ORLN", i))) & "' "
+                            sSQL = sSQL & " update rdr1 set U_SJ_Lot = U_SJ_Lot - " & CDbl(oDBDS.GetValue("U_Qty", i)) & " " & vbLf & " where DocEntry = '" & Sql_Str(Get_DocEntryByDocNum("ORDR", Trim(oDBDS.GetValue("U_ORNO", i)), Connection)) & "' " & " and LineNum = '" & Sql_Str(Trim(oDBDS.GetValue("U_ORLN", i))) & "' "
                             oDBDS.SetValue("U_Status", i, "B")
                         End If
                     Next
@@ -189,7 +190,10 @@ Public Class MRP_PRDP : Inherits BaseForm
                                 Exit Sub
                             End If
                         Next
-                        oDBDS.SetValue("U_Status", 0, "A")
+                        For i As Integer = 0 To oDBDS.Size - 1
+                            oDBDS.SetValue("U_Status", i, "A")
+                        Next
+                        oMatrix.LoadFromDataSource()
                         ' Selecting a value the combo does not hold raises; the error is ignored
                         ' so the approval goes on.
                         Try
@@ -212,6 +216,7 @@ Public Class MRP_PRDP : Inherits BaseForm
                         oform.Items.Item("Remark").Enabled = False
                         oform.Items.Item("Mat1").Enabled = False
                     Catch ex As Exception
+                        SboApplication.SetStatusBarMessage(ex.ToString, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
                         Exit Sub
                     Finally
                         oform.Freeze(False)
@@ -253,6 +258,9 @@ Public Class MRP_PRDP : Inherits BaseForm
                             sUpdateStr = sUpdateStr & "update RDR1 set U_SJ_Lot=isnull(U_SJ_Lot,0)+'" & Sql_Str(Trim(oDBDS.GetValue("U_QTY", i))) & "' where DocEntry = '" & Get_DocEntryByDocNum("ORDR", Trim(oDBDS.GetValue("U_ORNO", i)), Connection) & "' and LineNum='" & Sql_Str(Trim(oDBDS.GetValue("U_ORLN", i))) & "'" & vbLf
                         Next
                     Catch ex As Exception
+                        sUpdateStr = ""
+                        BubbleEvent = False
+                        SboApplication.SetStatusBarMessage(ex.ToString, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
                     Finally
                         oform.Freeze(False)
                     End Try
@@ -276,8 +284,12 @@ Public Class MRP_PRDP : Inherits BaseForm
                             Dim sItemCode As String = oMat.Columns.Item("ItemCode").Cells.Item(pVal.Row).Specific.string
                             Dim sItemName As String = oMat.Columns.Item("ItemName").Cells.Item(pVal.Row).Specific.string
                             Dim sBOMVer As String = oMat.Columns.Item("BOMVer").Cells.Item(pVal.Row).Specific.string
-                            Dim sSQL As String = "select cast(t1.DocEntry as nvarchar(20))+'*'+cast(t1.LineNum as nvarchar(20)) from rdr1 t1 left join ordr t2 on t1.docentry = t2.docentry    where t2.docentry = '" & Sql_Str(oMat.Columns.Item("ORNO").Cells.Item(pVal.Row).Specific.string) & "' and t1.LineNum = '" & Sql_Str(oMat.Columns.Item("ORLN").Cells.Item(pVal.Row).Specific.string) & "'  "
+                            Dim sSQL As String = "select cast(t1.DocEntry as nvarchar(20))+'*'+cast(t1.LineNum as nvarchar(20)) from rdr1 t1 left join ordr t2 on t1.docentry = t2.docentry    where t2.docnum = '" & Sql_Str(oMat.Columns.Item("ORNO").Cells.Item(pVal.Row).Specific.string) & "' and t1.LineNum = '" & Sql_Str(oMat.Columns.Item("ORLN").Cells.Item(pVal.Row).Specific.string) & "'  "
                             GlobalObject.RecordSet = PublicClass.PublicFun.RecordSet(sSQL, Connection, "")
+                            If GlobalObject.RecordSet.Length = 0 Then
+                                SboApplication.SetStatusBarMessage("未找到对应的销售订单行!", SAPbouiCOM.BoMessageTime.bmt_Short, True)
+                                Exit Sub
+                            End If
                             Dim sLineNum As String = GlobalObject.RecordSet(0)(0)
                             ' Remembers which plan row the option form belongs to.
                             IsSelectRow = pVal.Row
@@ -339,6 +351,7 @@ Public Class MRP_PRDP : Inherits BaseForm
                             SysInit.LinkForm_Create.LinkForm_Create(oMatrix.Columns.Item(pVal.ColUID).ExtendedObject.LinkedObjectType, oMatrix.Columns.Item(pVal.ColUID).Cells.Item(pVal.Row).Specific.string, FormCount, SboApplication, Connection)
                             FormCount += 1
                         Catch ex As Exception
+                            SboApplication.SetStatusBarMessage(ex.ToString, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
                         Finally
                             oform.Freeze(False)
                         End Try
