@@ -93,7 +93,7 @@ Public Class MRP_PREC
                             dQty = 0
                             sPODoc = ""
                             sSQL = ""
-                            oDBSource = oForm.DataSources.DBDataSources.Add("@SJ_MMSPREC")
+                            oDBSource = oForm.DataSources.DBDataSources.Item("@SJ_MMSPREC")
                             '状态
                             If Trim(oDBSource.GetValue("U_Status", 0)) = "Y" Then
                                 SboApplication.SetStatusBarMessage("单据已收货,停止操作!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
@@ -166,7 +166,7 @@ Public Class MRP_PREC
                             dQty = 0
                             sPODoc = ""
                             sSQL = ""
-                            oDBSource = oForm.DataSources.DBDataSources.Add("@SJ_MMSPREC")
+                            oDBSource = oForm.DataSources.DBDataSources.Item("@SJ_MMSPREC")
                             '状态
                             If Trim(oDBSource.GetValue("U_Status", 0)) = "Y" Then
                                 SboApplication.SetStatusBarMessage("单据已收货,停止操作!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
@@ -231,6 +231,7 @@ Public Class MRP_PREC
                                             sErr = ""
                                             SboCompany.GetLastError(lRetCode, sErr)
                                             SboApplication.SetStatusBarMessage("创建失败!  " & sErr, SAPbouiCOM.BoMessageTime.bmt_Short, True)
+                                            SboCompany.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
                                             Exit Sub
                                         End If
                                     End If
@@ -243,6 +244,7 @@ Public Class MRP_PREC
                                 sErr = ""
                                 SboCompany.GetLastError(lRetCode, sErr)
                                 SboApplication.SetStatusBarMessage("创建失败!  " & sErr, SAPbouiCOM.BoMessageTime.bmt_Short, True)
+                                SboCompany.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
                                 Exit Sub
                             End If
 
