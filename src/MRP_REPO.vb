@@ -175,7 +175,7 @@ Public Class MRP_REPO : Inherits BaseForm
                             SboCompany.StartTransaction()
                             For Each de As DictionaryEntry In dResult
                                 Dim oDBSource1 As SAPbouiCOM.DBDataSource
-                                oDBSource1 = oForm.DataSources.DBDataSources.Add("@SJ_MMSREPO1")
+                                oDBSource1 = oForm.DataSources.DBDataSources.Item("@SJ_MMSREPO1")
                                 oPODocument = SboCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oPurchaseOrders)
                                 oPODocument.CardCode = Trim(de.Value)
                                 ' Header dates are set to the current date, and each line's
@@ -329,6 +329,7 @@ Public Class MRP_REPO : Inherits BaseForm
 
             End Select
         Catch ex As Exception
+            If SboCompany IsNot Nothing AndAlso SboCompany.InTransaction Then SboCompany.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
             SboApplication.SetStatusBarMessage(ex.ToString(), SAPbouiCOM.BoMessageTime.bmt_Medium, True)
         End Try
     End Sub
@@ -378,7 +379,7 @@ Public Class MRP_REPO : Inherits BaseForm
                     Set_FormData(oForm)
                 Else
                     oForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
-                    oForm.SupportedModes = SAPbouiCOM.BoFormMode.fm_OK_MODE + SAPbouiCOM.BoFormMode.fm_UPDATE_MODE
+                    oForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_Ok + SAPbouiCOM.BoAutoFormMode.afm_Update
                 End If
             Else
                 Set_FormData(oForm)
@@ -421,8 +422,9 @@ Public Class MRP_REPO : Inherits BaseForm
         Dim sNewUid As String
         Dim oXmlDoc As New Xml.XmlDocument
         Dim Const_formStr_ As String
-        Dim oStreamReader As New System.IO.StreamReader(FileStream)
-        Const_formStr_ = oStreamReader.ReadToEnd
+        Using oStreamReader As New System.IO.StreamReader(FileStream)
+            Const_formStr_ = oStreamReader.ReadToEnd
+        End Using
         oXmlDoc.LoadXml(Const_formStr_)
 
         sNewUid = oXmlDoc.SelectSingleNode("Application/forms/action/form/@uid").InnerText & "_" & FormCount
