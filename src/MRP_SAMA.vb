@@ -36,8 +36,8 @@ Public Class MRP_SAMA
                                 BubbleEvent = False
                                 Exit Sub
                             End If
-                            ' Any exception raised by these checks is caught below and ignored.
-                            ' BubbleEvent then keeps its incoming value, so the save is not
+                            ' Any exception raised by these checks is caught below. The error is
+                            ' shown and BubbleEvent is set to False, so the save is
                             ' cancelled.
                             Try
                                 Dim dbData As SAPbouiCOM.DBDataSource
@@ -46,7 +46,7 @@ Public Class MRP_SAMA
                                 Dim dt As DataRow()
 
                                 oMatrix = oForm.Items.Item("Mat1").Specific
-                                dbData = oForm.DataSources.DBDataSources.Add("@SJ_MMS300L")
+                                dbData = oForm.DataSources.DBDataSources.Item("@SJ_MMS300L")
                                 ' Copies what was typed in the matrix into the data source.
                                 ' Without it, GetValue would read the values as last loaded rather
                                 ' than the ones being saved.
@@ -72,7 +72,7 @@ Public Class MRP_SAMA
                                             Exit Sub
                                         End If
                                     End If
-                                    If Trim(dbData.GetValue("U_QTY", i)) = 0 Or Trim(dbData.GetValue("U_QTY", i)) = "" Then
+                                    If Trim(dbData.GetValue("U_QTY", i)) = "" OrElse Trim(dbData.GetValue("U_QTY", i)) = 0 Then
                                         SboApplication.SetStatusBarMessage("第" & i + 1 & "行 领用数量不能为0!", SAPbouiCOM.BoMessageTime.bmt_Short, True)
                                         BubbleEvent = False
                                         Exit Sub
@@ -85,7 +85,8 @@ Public Class MRP_SAMA
 
                                 Next
                             Catch ex As Exception
-
+                                SboApplication.SetStatusBarMessage(ex.ToString, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
+                                BubbleEvent = False
                             End Try
                         End If
                     Else
@@ -165,11 +166,12 @@ Public Class MRP_SAMA
                                 BomVer = oMatrix.Columns.Item("Version").Cells.Item(pVal.Row).Specific.string
                                 Dim dt As System.Data.DataRow()
                                 Dim oGrid As SAPbouiCOM.Grid
-                                ' Builds the key "DocEntry*LineID", for example 15*3, for lines of
-                                ' this document with this item code. Only the first returned row
-                                ' is used. If there is no row, the index throws and the outer
-                                ' handler shows the error.
-                                sSql = "select cast(t1.DocEntry as nvarchar(20))+'*'+cast(t1.LineID as nvarchar(20)) from [@SJ_MMS300L] t1 left join [@SJ_MMS300H] t2 on t1.docentry = t2.docentry    where t2.docnum = '" & SqlText(oForm.Items.Item("DocNum").Specific.string) & "' and t1.U_ItemCode = '" & SqlText(ItemCode) & "'  "
+                                ' Builds the key "DocEntry*LineID", for example 15*3, for the
+                                ' clicked line of this document with this item code. Only the first
+                                ' returned row is used. If there is no row, the index throws and
+                                ' the outer handler shows the error.
+                                Dim sLineId As String = Trim(oForm.DataSources.DBDataSources.Item("@SJ_MMS300L").GetValue("LineId", pVal.Row - 1))
+                                sSql = "select cast(t1.DocEntry as nvarchar(20))+'*'+cast(t1.LineID as nvarchar(20)) from [@SJ_MMS300L] t1 left join [@SJ_MMS300H] t2 on t1.docentry = t2.docentry    where t2.docnum = '" & SqlText(oForm.Items.Item("DocNum").Specific.string) & "' and t1.U_ItemCode = '" & SqlText(ItemCode) & "' and t1.LineID = '" & SqlText(sLineId) & "'  "
                                 GlobalObject.RecordSet = PublicClass.PublicFun.RecordSet(sSql, Connection)
                                 iEntry = GlobalObject.RecordSet(0)(0)
                                 ' Remembers which matrix row the picker was opened for.
