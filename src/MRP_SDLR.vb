@@ -290,7 +290,7 @@ Public Class MRP_SDLR : Inherits BaseForm
                                         ' Delivery is blocked while any line's U_Qty differs from
                                         ' its allocated batch total. Example: 50 requested and 45
                                         ' allocated gives 5. This sum reads every SJ_BatchSelect
-                                        ' row of the DocEntry, whatever its DocType or DocStatus.
+                                        ' SJ_SDLR row of the DocEntry, whatever its DocStatus.
                                         strSqlJH = "
                                                 select t1.LineId 行号,t1.U_ItemCode 物料代码,t1.U_Qty 交货数量,Isnull(t2.Quantity,0) 已分配数量,t1.U_Qty - Isnull(t2.Quantity,0) 分配差异数量
                                                 from
@@ -301,7 +301,7 @@ Public Class MRP_SDLR : Inherits BaseForm
                                                 left join 
 	                                                (select t1.DocEntry,t1.LineId,t1.ItemCode,Sum(t1.Quantity)  Quantity
 	                                                from SJ_BatchSelect t1
-	                                                where DocEntry = '" & SqlText(oForm.Items.Item("DocNum").Specific.string) & "'  
+	                                                where DocType='SJ_SDLR' and DocEntry = '" & SqlText(oForm.Items.Item("DocNum").Specific.string) & "'  
 	                                                group by t1.DocEntry,t1.LineId,t1.ItemCode) t2
                                                 on t1.DocEntry = t2.DocEntry and t1.LineId = t2.LineId and t1.U_ItemCode = t2.ItemCode
                                                 where t1.U_Qty - Isnull(t2.Quantity,0) <> 0"
