@@ -103,8 +103,8 @@ where 1=1 and t0.DocStatus = N'O'
                             ' module map entries for this form.
                             oform.Close()
                             oform_Choose.Freeze(True)
-                            ' Any error while filling a row ends the loop silently. Rows already
-                            ' added stay, and the unfreeze and status message below still run.
+                            ' Any error while filling a row ends the loop. Rows already added
+                            ' stay, the form is unfrozen and the error is shown as an error.
                             Try
                                 If sqlds.Length > 0 Then
                                     For i = 0 To sqlds.Length - 1
@@ -180,6 +180,8 @@ where 1=1 and t0.DocStatus = N'O'
                                     Next
                                 End If
                             Catch ex As Exception
+                                oform_Choose.Freeze(False)
+                                Throw
                             End Try
 
                             oform_Choose.Freeze(False)
