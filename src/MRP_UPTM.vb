@@ -22,7 +22,7 @@ Public Class MRP_UPTM
                                 Dim sMaterialCode As String = oGrid.DataTable.GetValue("物料代码", i)
                                 Dim sMaterialDesc As String = oGrid.DataTable.GetValue("物料描述", i)
                                 ' If this form has no entry in Module_FormModuleHas, Item throws
-                                ' and the empty Catch ends the event without a message.
+                                ' and the Catch ends the event with a status bar message.
                                 Dim oForm2 As SAPbouiCOM.Form = SboApplication.Forms.Item(Module_FormModuleHas(pVal.FormUID))
                                 oGrid = oForm2.Items.Item("Grid2").Specific
                                 ' 选择 "Y" marks the parent row as having a replacement. Delete
@@ -31,6 +31,7 @@ Public Class MRP_UPTM
                                 oGrid.DataTable.SetValue("描述", MRP_BOMS.iSRow, sMaterialDesc)
                                 oGrid.DataTable.SetValue("选择", MRP_BOMS.iSRow, "Y")
                                 oform.Close()
+                                Exit For
                             End If
                         Next
                     ElseIf pVal.ItemUID = "Delete" And pVal.BeforeAction = False Then
@@ -67,6 +68,7 @@ Public Class MRP_UPTM
                     End If
             End Select
         Catch ex As Exception
+            SboApplication.SetStatusBarMessage(ex.Message, SAPbouiCOM.BoMessageTime.bmt_Short, True)
         End Try
     End Sub
 
