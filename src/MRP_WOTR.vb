@@ -125,7 +125,7 @@ Public Class MRP_WOTR : Inherits BaseForm
                                     Exit Sub
                                 End If
                                 Dim oDBS_Head As SAPbouiCOM.DBDataSource
-                                oDBS_Head = oForm.DataSources.DBDataSources.Add("@SJ_MMSWOTR")
+                                oDBS_Head = oForm.DataSources.DBDataSources.Item("@SJ_MMSWOTR")
                                 ' Only a document still pending can be confirmed. 'A' means
                                 ' confirmed, 'C' cancelled and 'R' rejected.
                                 If Trim(oDBS_Head.GetValue("U_Status", 0)) = "A" Then
@@ -339,6 +339,7 @@ Public Class MRP_WOTR : Inherits BaseForm
                     oForm.Mode = SAPbouiCOM.BoFormMode.fm_UPDATE_MODE
                     oForm.Items.Item("1").Click(SAPbouiCOM.BoCellClickType.ct_Regular)
                 End If
+                BubbleEvent = False
             ElseIf pVal.MenuUID = "1281" And pVal.BeforeAction = False Then
                 oForm.EnableMenu("1282", True)
                 oForm.EnableMenu("1281", False)
@@ -348,7 +349,9 @@ Public Class MRP_WOTR : Inherits BaseForm
                 PublicClass.PublicFun.Menu_Add_MatrixRow("@SJ_MMSWOTR1", "Mat1", oForm, "ItemCode", "")
             ElseIf pVal.MenuUID = "1293" Then
                 If pVal.BeforeAction = False Then
-                    oForm.Items.Item("1").Click(SAPbouiCOM.BoCellClickType.ct_Regular)
+                    If oForm.Mode <> SAPbouiCOM.BoFormMode.fm_ADD_MODE Then
+                        oForm.Items.Item("1").Click(SAPbouiCOM.BoCellClickType.ct_Regular)
+                    End If
                 ElseIf pVal.BeforeAction = True Then
                     If PublicClass.PublicFun.Set_MsgBox(SboApplication, SBOLanguage, "确认要删除该行?", "Do you want to delete this record?", "是", "否", "Yes", "No") = True Then
                         If oForm.Mode <> SAPbouiCOM.BoFormMode.fm_ADD_MODE Then
