@@ -51,7 +51,7 @@ Public Class CALRAVEX_XQGX_L1
                                 " from  OBTN t0  " & vbLf & _
                                 " inner join OITM t1 on t0.ItemCode = t1.ItemCode  " & vbLf & _
                                 " where t0.ExpDate <= GETDATE() " & vbLf & _
-                                " and  cast(t0.ItemCode as nvarchar(20))+'*'+cast(t0.DistNumber as nvarchar(20)) in " & IDOC & vbLf & _
+                                " and  cast(t0.ItemCode as nvarchar(max))+'*'+cast(t0.DistNumber as nvarchar(max)) in " & IDOC & vbLf & _
                                 " order by t0.ItemCode,t0.DistNumber  "
 
                             Dim RDR As DataRow() = PublicClass.PublicFun.Get_DataRow(SSql, GlobalObject.Connection, "")
@@ -111,10 +111,10 @@ Public Class CALRAVEX_XQGX_L1
                             Sqlstr = Sqlstr + "  and t0.ItemCode like '%" + Replace(ItemCode, "'", "''") + "%' "
                         End If
                         If FrDate <> "" Then
-                            Sqlstr = Sqlstr + " and t0.DocDueDate >= N'" + Replace(FrDate, "'", "''") + "' "
+                            Sqlstr = Sqlstr + " and t0.ExpDate >= N'" + Replace(FrDate, "'", "''") + "' "
                         End If
                         If ToDate <> "" Then
-                            Sqlstr = Sqlstr + " and t0.DocDueDate <= N'" + Replace(ToDate, "'", "''") + "'  "
+                            Sqlstr = Sqlstr + " and t0.ExpDate <= N'" + Replace(ToDate, "'", "''") + "'  "
                         End If
                         ' The filter text built above is spliced into the WHERE clause here. The
                         ' aliases become the grid column titles that the Select handler reads.
