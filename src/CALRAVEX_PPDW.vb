@@ -297,7 +297,7 @@ Public Class CALRAVEX_PPDW
 
                         ' Repeats the row balance rule against the saved lines. Any line where
                         ' LQty differs from TgdQty + OutQty stops the posting.
-                        sCheckSql = "select TOP 1 1 VisOrder,isnull(u_itemcode,'') u_itemcode from  [@SJ_PPDW1] where   DocEntry = '" + Trim(oForm.Items.Item("DocEntry").Specific.string).Replace("'", "''") + "' AND  ISNULL(U_LQty,0) <> ISNULL(U_TgdQty,0)+ISNULL(U_OutQty,0) "
+                        sCheckSql = "select TOP 1 VisOrder+1 VisOrder,isnull(u_itemcode,'') u_itemcode from  [@SJ_PPDW1] where   DocEntry = '" + Trim(oForm.Items.Item("DocEntry").Specific.string).Replace("'", "''") + "' AND  ISNULL(U_LQty,0) <> ISNULL(U_TgdQty,0)+ISNULL(U_OutQty,0) ORDER BY VisOrder "
                         oRows = Get_DataRow(sCheckSql, Connection, "")
                         If oRows.Length > 0 Then
                             SboApplication.SetStatusBarMessage("行 - [" & Trim(oRows(0)(0)) & "] 对应物料 - [" & Trim(oRows(0)(1).ToString()) & "] 的转良数量+其他处理数量<>不合格数，清确认分配的值！", SAPbouiCOM.BoMessageTime.bmt_Short, True)
