@@ -622,14 +622,15 @@ UPDATE [@SJ_PPDW] SET U_Status = 'Y' WHERE DocEntry = '" & Trim(oForm.Items.Item
                             SboCompany.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
                             SboApplication.MessageBox("添加库存转储单\采购退货单 失败！" & ex.Message, 1, "Ok", "", "")
                             Exit Sub
+                        Finally
+                            ' Drops the DI connection after every posting attempt, failed or
+                            ' not.
+                            If SboCompany.Connected Then
+                                SboCompany.Disconnect()
+                            End If
+                            SboCompany = Nothing
+                            GC.Collect()
                         End Try
-                        ' Drops the DI connection after every posting attempt that reaches this
-                        ' point.
-                        If SboCompany.Connected Then
-                            SboCompany.Disconnect()
-                        End If
-                        SboCompany = Nothing
-                        GC.Collect()
 
 
                         ' Reloads the document by DocNum through find mode, so the new flags and
