@@ -771,8 +771,8 @@ UPDATE [@SJ_PPDW] SET U_Status = 'Y' WHERE DocEntry = '" & Trim(oForm.Items.Item
             Menu_Add_MatrixRow("", "Mat1", oForm, "DetePro", "")
         ElseIf pVal.MenuUID = "1293" Then
             If pVal.BeforeAction = False Then
-                ' Presses 1 straight after the row is deleted.
-                oForm.Items.Item("1").Click(SAPbouiCOM.BoCellClickType.ct_Regular)
+                ' Outside add mode, presses 1 straight after the row is deleted.
+                If oForm.Mode <> SAPbouiCOM.BoFormMode.fm_ADD_MODE Then oForm.Items.Item("1").Click(SAPbouiCOM.BoCellClickType.ct_Regular)
             ElseIf pVal.BeforeAction = True Then
                 ' On Yes, a form that is not in add mode goes into update mode so the deletion is
                 ' saved. On No, the deletion is cancelled.
