@@ -149,11 +149,11 @@ Public Class HJU_LOKD
 
             Case SAPbouiCOM.BoEventTypes.et_VALIDATE                '数值改变事件
                 If pVal.BeforeAction = False Then
-                    If pVal.ItemUID = "" Then
+                    If pVal.ItemUID = "Mat" Then
                         Dim oMat As Matrix
                         oMat = oForm.Items.Item("Mat").Specific
                         If pVal.ColUID = "LomkCode" And pVal.ItemChanged = True Then
-                            If oMat.VisualRowCount > 0 Then
+                            If pVal.Row = oMat.VisualRowCount Then
                                 oMat.AddRow(1, -1)
                             End If
                         End If
