@@ -392,8 +392,8 @@ Public Class CALRAVEX_BPPR
                                     End If
                                 Loop
                             ElseIf oDBDataSource.Size = 1 Then
-                                oDBDataSource.SetValue("VisOrder", 1, 1)
-                                oDBDataSource.SetValue("LineId", 1, "")
+                                oDBDataSource.SetValue("VisOrder", 0, 1)
+                                oDBDataSource.SetValue("LineId", 0, "")
                             End If
                             oMatrix.LoadFromDataSource()
                         End If
