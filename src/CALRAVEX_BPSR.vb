@@ -362,8 +362,8 @@ where t0.ExpDate <= GETDATE() "
                                 End If
                             End While
                         ElseIf oDBDataSource.Size = 1 Then
-                            oDBDataSource.SetValue("VisOrder", 1, 1)
-                            oDBDataSource.SetValue("LineId", 1, "")
+                            oDBDataSource.SetValue("VisOrder", 0, 1)
+                            oDBDataSource.SetValue("LineId", 0, "")
                         End If
                         oMatrix.LoadFromDataSource()
 
