@@ -73,7 +73,7 @@ Namespace MMS
                                 End If
                                 '显示全部
                                 If Not oForm.Items.Item("ShowAll").Specific.Checked Then
-                                    WhereString += " and t1.U_IsCheck = 'N'"
+                                    WhereString += " and isnull(t1.U_IsCheck,'N') = 'N'"
                                 End If
                                 '仓库
                                 If Trim(oForm.Items.Item("WhsCode").Specific.String) <> "" Then
@@ -255,7 +255,7 @@ where DocEntry = '" & Replace(Trim(grid.DataTable.GetValue("送检单号", RS)),
                 End Select
 
             Catch ex As Exception
-
+                GlobalObject.SboApplication.SetStatusBarMessage(ex.Message, SAPbouiCOM.BoMessageTime.bmt_Short, True)
             End Try
         End Sub
 
