@@ -65,7 +65,7 @@ Public Class CALRAVEX_OUBC
                             ' The print date is converted with style 112 to eight-digit yyyyMMdd
                             ' text, so comparing text sorts the same as comparing dates. Both
                             ' bounds are inclusive, and either one can be used alone. CDate runs
-                            ' outside the inner Try, so a date that cannot be parsed is swallowed
+                            ' outside the inner Try, so a date that cannot be parsed is reported
                             ' by the outer handler and the grid keeps its old rows.
                             If (Trim(oForm.Items.Item("SDate").Specific.String) <> "" And Trim(oForm.Items.Item("TDate").Specific.String) <> "") Then
                                 Extand = Extand & " and convert(nvarchar(10),t0.u_prtDate,112) >= '" & CDate(oForm.Items.Item("SDate").Specific.String).ToString("yyyyMMdd") & "'"
@@ -80,7 +80,7 @@ Public Class CALRAVEX_OUBC
                             End If
                             ' Unless ShowAll is checked, only lines not yet inspected are loaded.
                             If (oForm.Items.Item("ShowAll").Specific.Checked = False) Then
-                                Extand = Extand & " and t1.U_IsCheck = 'N'"
+                                Extand = Extand & " and isnull(t1.U_IsCheck,'N') = 'N'"
                             End If
 
                             Try
@@ -228,6 +228,7 @@ order by t0.DocEntry,t1.LineId"
                     End If
             End Select
         Catch ex As Exception
+            GlobalObject.SboApplication.SetStatusBarMessage(ex.Message, BoMessageTime.bmt_Short, True)
         End Try
     End Sub
 
