@@ -118,6 +118,10 @@ Public Class CalravexTests
         Assert.False(a.ClickItem(f.UniqueID, "1"))
         Assert.Equal("不允许添加空数据!", a.StatusBarText)
         Assert.Equal(1, Mat(f, "Mat1").RowCount)
+        a.SetStatusBarMessage("")
+        a.ClickMenu("1293") '添加模式下删行: 不按 1 添加单据
+        Assert.Contains("确认要删除该行?", a.MessageBoxes)
+        Assert.Equal("", a.StatusBarText)
     End Sub
 
     <Fact>
