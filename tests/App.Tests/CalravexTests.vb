@@ -152,6 +152,10 @@ Public Class CalravexTests
         Assert.Equal("0930", Cell(f, "Mat1", "ClaimTime", 1))
         Assert.False(a.ClickItem(f.UniqueID, "1"))
         Assert.Equal("供应商代码缺失，字段供应商!", a.StatusBarText)
+        a.SetStatusBarMessage("")
+        a.ClickMenu("1293") '添加模式下删行: 不按 1 添加单据
+        Assert.Contains("确认要删除该行?", a.MessageBoxes)
+        Assert.Equal("", a.StatusBarText)
     End Sub
 
     <Fact>
