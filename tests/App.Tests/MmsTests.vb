@@ -86,6 +86,17 @@ Public Class MmsTests
     End Sub
 
     <Fact>
+    Public Sub CheSpebAddRowMenuAddsALine()
+        Dim oApp = App(), oForm = OpenScreen("CHE_SPEB")
+        oApp.ClickMenu("1282")
+        Dim oMatrix As SAPbouiCOM.Matrix = oForm.Items.Item("Matrix").Specific
+        oMatrix.Columns.Item("ChePrj").Cells.Item(1).Specific.Value = "外观"
+        oApp.ClickMenu("1292")
+        Assert.Equal(2, oMatrix.RowCount)
+        oForm.Close()
+    End Sub
+
+    <Fact>
     Public Sub CheSpebDropsTheEmptyLastRowBeforeAdding()
         Dim oApp = App(), oForm = OpenScreen("CHE_SPEB")
         oApp.ClickMenu("1282")
