@@ -360,11 +360,15 @@ Public Class MmsTests
     Private Sub LogisticsLines(ByVal sClass As String)
         Dim oApp = App(), oForm = OpenScreen(sClass)
         oApp.ClickMenu("1281") : oApp.ClickMenu("1282") '新单据: 一空行
+        oApp.SetStatusBarMessage("")
         oApp.ChooseFromList(oForm.UniqueID, "Mat", Chosen("Code", "L1", "U_LodsProv", "广东", "U_LodsCity", "深圳", "U_LodsCont", "CN"), 1, "LomkCode")
         oApp.ChooseFromList(oForm.UniqueID, "Mat", Chosen("Code", "L2", "U_LodsProv", "江苏", "U_LodsCity", "苏州", "U_LodsCont", "CN"), 2, "LomkCode")
         Assert.Equal(3, oForm.Items.Item("Mat").Specific.RowCount)
         Assert.Equal("深圳", Cell(oForm, "Mat", "City", 1))
         Assert.Equal("L2", Cell(oForm, "Mat", "LomkCode", 2))
+        Assert.Equal("", oApp.StatusBarText) '整理行不越界
+        oApp.TypeValue(oForm.UniqueID, "Mat", "L3", 3, "LomkCode") '录入线路代码: 再留一空行
+        Assert.Equal(4, oForm.Items.Item("Mat").Specific.RowCount)
         oApp.ClickMenu("1286")
         Assert.Equal("请在确定模式下操作!", oApp.StatusBarText)
         oForm.Close()
