@@ -95,6 +95,15 @@ Public Class CalravexTests
     End Sub
 
     <Fact>
+    Public Sub PIBC_UnreadableDateIsReported()
+        Dim f = OpenScreen("CALRAVEX_PIBC")
+        a.TypeValue(f.UniqueID, "SDate", "abc")
+        a.SetStatusBarMessage("")
+        a.ClickItem(f.UniqueID, "DataLoad")
+        Assert.Contains("abc", a.StatusBarText)
+    End Sub
+
+    <Fact>
     Public Sub PRBC_BlankInspectorClearsCheckedRows()
         Dim f = OpenScreen("CALRAVEX_PRBC")
         Dim dt = Grid(f)
