@@ -63,6 +63,8 @@ Public Class MMS_LPROJ
 
                         ' All the deletes and inserts go to the database as one batch.
                         PublicClass.PublicFun.Get_DataRow(strSQL, Connection, "")
+                        ' The grid is emptied once written, so it must be reloaded before another write.
+                        _oMatrix.DataTable.Clear()
 
                         SboApplication.MessageBox("写入完毕！")
                     End If
