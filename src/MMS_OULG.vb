@@ -67,7 +67,7 @@ Public Class MMS_OULG
                             Else
                                 oDBDataSource.SetValue("U_GoodQty", 0, 0)
                             End If
-                            oDBDataSource.SetValue("U_LQty", 0, CDbl(IIf(Trim(oForm.Items.Item("SQty").Specific.string) = "", 0, oForm.Items.Item("SQty").Specific.string)) - CDbl(IIf(Trim(oForm.Items.Item("GoodQty").Specific.string) = "", 0, oForm.Items.Item("GoodQty").Specific.string)) - CDbl(IIf(Trim(oForm.Items.Item("GoodQty2").Specific.string) = "", 0, oForm.Items.Item("GoodQty2").Specific.string)))
+                            oDBDataSource.SetValue("U_LQty", 0, Math.Max(0, CDbl(IIf(Trim(oForm.Items.Item("SQty").Specific.string) = "", 0, oForm.Items.Item("SQty").Specific.string)) - CDbl(IIf(Trim(oForm.Items.Item("GoodQty").Specific.string) = "", 0, oForm.Items.Item("GoodQty").Specific.string)) - CDbl(IIf(Trim(oForm.Items.Item("GoodQty2").Specific.string) = "", 0, oForm.Items.Item("GoodQty2").Specific.string))))
                             oDBDataSource.SetValue("U_ComQty", 0, CDbl(IIf(Trim(oForm.Items.Item("ChkQty").Specific.string) = "", 0, oForm.Items.Item("ChkQty").Specific.string)) - CDbl(IIf(Trim(oForm.Items.Item("LQty").Specific.string) = "", 0, oForm.Items.Item("LQty").Specific.string)))
                             GlobalObject.SboApplication.SetStatusBarMessage("合格总数量超出了送检数量,已自动调整!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
                         Else
@@ -89,7 +89,7 @@ Public Class MMS_OULG
                                 oDBDataSource.SetValue("U_GoodQty2", 0, CDbl(IIf(Trim(oForm.Items.Item("SQty").Specific.string) = "", 0, oForm.Items.Item("SQty").Specific.string)) - CDbl(IIf(Trim(oForm.Items.Item("GoodQty").Specific.string) = "", 0, oForm.Items.Item("GoodQty").Specific.string)) - CDbl(IIf(Trim(oForm.Items.Item("LQty").Specific.string) = "", 0, oForm.Items.Item("LQty").Specific.string)))
                             Else
                                 oDBDataSource.SetValue("U_GoodQty", 0, 0)
-                                oDBDataSource.SetValue("U_GoodQty2", 0, CDbl(IIf(Trim(oForm.Items.Item("SQty").Specific.string) = "", 0, oForm.Items.Item("SQty").Specific.string)) - CDbl(IIf(Trim(oForm.Items.Item("GoodQty").Specific.string) = "", 0, oForm.Items.Item("GoodQty").Specific.string)) - CDbl(IIf(Trim(oForm.Items.Item("LQty").Specific.string) = "", 0, oForm.Items.Item("LQty").Specific.string)))
+                                oDBDataSource.SetValue("U_GoodQty2", 0, Math.Max(0, CDbl(IIf(Trim(oForm.Items.Item("SQty").Specific.string) = "", 0, oForm.Items.Item("SQty").Specific.string)) - CDbl(IIf(Trim(oForm.Items.Item("GoodQty").Specific.string) = "", 0, oForm.Items.Item("GoodQty").Specific.string)) - CDbl(IIf(Trim(oForm.Items.Item("LQty").Specific.string) = "", 0, oForm.Items.Item("LQty").Specific.string))))
                             End If
                             GlobalObject.SboApplication.SetStatusBarMessage("合格总数量超出了送检数量,已自动调整!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
                         Else
