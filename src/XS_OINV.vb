@@ -108,7 +108,7 @@ Public Class XS_OINV
                                 Exit Sub
                             End If
                             Dim DBS As DBDataSource
-                            DBS = oForm.DataSources.DBDataSources.Add("@SJ_OINV")
+                            DBS = oForm.DataSources.DBDataSources.Item("@SJ_OINV")
                             ' 'R' means approved and 'C' means cancelled. Both are final, so only
                             ' other statuses continue.
                             If Trim(DBS.GetValue("U_Status", 0)) = "R" Then
@@ -152,7 +152,7 @@ Public Class XS_OINV
                             oForm.Items.Item("Copy").Visible = False
                             ' The status changes to 'R' only after the write-back, because the
                             ' update statements select rows with status 'P'.
-                            strSQL = " update [@SJ_OINV] set U_Status = 'R' where DocEntry = '" & Replace(oForm.Items.Item("DocNum").Specific.string, "'", "''") & "'" & vbCrLf
+                            strSQL = " update [@SJ_OINV] set U_Status = 'R' where DocNum = '" & Replace(oForm.Items.Item("DocNum").Specific.string, "'", "''") & "'" & vbCrLf
                             Get_DataRow(strSQL, Connection, "")
                             oForm.Freeze(False)
                             SboApplication.MessageBox("对账完毕!")
