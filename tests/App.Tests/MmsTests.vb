@@ -464,6 +464,11 @@ Public Class MmsTests
         Dim oApp = App(), oForm = InspectionRecord("MMS_PRIR", "MMS_PRIR")
         oApp.TypeValue(oForm.UniqueID, "LQty", "60")
         Assert.Equal({10.0, 30.0, 10.0, 40.0}, {Num(oForm, "GoodQty"), Num(oForm, "GoodQty2"), Num(oForm, "PassRate"), Num(oForm, "ComQty")})
+        oApp.TypeValue(oForm.UniqueID, "LQty", "0")
+        oApp.TypeValue(oForm.UniqueID, "GoodQty2", "150") '让步数超出抽检数: 不合格数不为负
+        Assert.Equal({0.0, 0.0}, {Num(oForm, "GoodQty"), Num(oForm, "LQty")})
+        oApp.TypeValue(oForm.UniqueID, "LQty", "120") '不合格数超出抽检数: 让步数不为负
+        Assert.Equal({0.0, 0.0}, {Num(oForm, "GoodQty"), Num(oForm, "GoodQty2")})
         oForm.Close()
     End Sub
 
