@@ -460,6 +460,18 @@ Public Class MmsTests
     End Sub
 
     <Fact>
+    Public Sub OulgIgnoresItsEventsWhileTheListIsOpen()
+        Dim oApp = App(), oForm = OpenScreen("MMS_OULG")
+        oApp.TypeValue(oForm.UniqueID, "SQty", "100")
+        oApp.ClickItem(oForm.UniqueID, "CopyFrom")
+        Dim oList = oApp.Forms.ActiveForm, sLQty As String = oForm.Items.Item("LQty").Specific.String
+        oApp.TypeValue(oForm.UniqueID, "GoodQty", "80") '列表打开时父窗体不重算数量
+        Assert.Equal(sLQty, oForm.Items.Item("LQty").Specific.String)
+        oApp.CloseForm(oList.UniqueID)
+        oForm.Close()
+    End Sub
+
+    <Fact>
     Public Sub PrirMovesTheRejectsIntoBothGoodQuantities()
         Dim oApp = App(), oForm = InspectionRecord("MMS_PRIR", "MMS_PRIR")
         oApp.TypeValue(oForm.UniqueID, "LQty", "60")
