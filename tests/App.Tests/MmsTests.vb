@@ -456,6 +456,11 @@ Public Class MmsTests
         Dim oForm = InspectionRecord("MMS_OULG", "MMS_PRIR")
         Assert.Equal({50.0, 30.0, 20.0, 50.0, 80.0}, {Num(oForm, "GoodQty"), Num(oForm, "GoodQty2"), Num(oForm, "LQty"), Num(oForm, "PassRate"), Num(oForm, "ComQty")})
         Assert.Equal("合格总数量超出了送检数量,已自动调整!", StatusBarText())
+        Dim oApp = App()
+        oApp.TypeValue(oForm.UniqueID, "GoodQty2", "150") '让步数超出抽检数: 不合格数不为负
+        Assert.Equal({0.0, 0.0}, {Num(oForm, "GoodQty"), Num(oForm, "LQty")})
+        oApp.TypeValue(oForm.UniqueID, "LQty", "120") '不合格数超出抽检数: 让步数不为负
+        Assert.Equal({0.0, 0.0}, {Num(oForm, "GoodQty"), Num(oForm, "GoodQty2")})
         oForm.Close()
     End Sub
 
