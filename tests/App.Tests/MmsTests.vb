@@ -514,7 +514,7 @@ Public Class MmsTests
     End Sub
 
     '工单送检的复制从: 类型 A 生产订单清单, C 自制检验清单; 选择须有选中行, 查询需要公司数据库, 关闭解除关联
-    Private Sub InspectionListPicker(ByVal sType As String, ByVal sClass As String)
+    Private Sub InspectionListPicker(ByVal sType As String, ByVal sClass As String, ByVal sCopyFailed As String)
         Dim oApp = App(), oForm = OpenScreen("MMS_PRDC")
         oApp.SelectCombo(oForm.UniqueID, "Type", sType)
         oApp.ClickItem(oForm.UniqueID, "CopyFrom")
@@ -524,6 +524,14 @@ Public Class MmsTests
         Assert.Equal("请选择数据!", oApp.StatusBarText)
         oApp.ClickItem(oPick.UniqueID, "DataLoad")
         Assert.StartsWith("System.NotImplementedException: OleDb is not implemented.", oApp.StatusBarText)
+        Dim oDT = oPick.DataSources.DataTables.Item("DataTable") '复制选中行到父窗体失败时报告
+        If oDT.Columns.Count = 0 Then oDT.Columns.Add("生产订单", SAPbouiCOM.BoFieldsType.ft_AlphaNumeric)
+        oDT.Rows.Add(1)
+        oPick.Items.Item("Grid").Specific.DataTable = oDT
+        oPick.Items.Item("Grid").Specific.Rows.SelectedRows.Add(0)
+        oApp.SetStatusBarMessage("")
+        oApp.ClickItem(oPick.UniqueID, "Select")
+        Assert.StartsWith(sCopyFailed, oApp.StatusBarText)
         oApp.CloseForm(oPick.UniqueID)
         Assert.False(GlobalObject.Form_ModuleHas.ContainsKey(oForm.UniqueID))
         oForm.Close()
@@ -531,12 +539,12 @@ Public Class MmsTests
 
     <Fact>
     Public Sub PrdcProductionOrderPicker()
-        InspectionListPicker("A", "MMS_PRDC_PU")
+        InspectionListPicker("A", "MMS_PRDC_PU", "System.")
     End Sub
 
     <Fact>
     Public Sub PrdcOwnInspectionPicker()
-        InspectionListPicker("C", "MMS_PRDC_ZZ")
+        InspectionListPicker("C", "MMS_PRDC_ZZ", "选择失败 ex - ")
     End Sub
 
     <Fact>
