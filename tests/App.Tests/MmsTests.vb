@@ -410,8 +410,8 @@ Public Class MmsTests
         oApp.ClickItem(oForm.UniqueID, "Item2")
         oApp.TypeValue(oForm.UniqueID, "SJ_WDOC", "1001")
         oApp.SetStatusBarMessage("")
-        oApp.ClickItem(oForm.UniqueID, "BTN_QRY") '查询失败不报告 (空的 Catch)
-        Assert.Equal("", oApp.StatusBarText)
+        oApp.ClickItem(oForm.UniqueID, "BTN_QRY") '查询失败显示在状态栏
+        Assert.Equal("OleDb is not implemented.", oApp.StatusBarText)
         oForm.Close()
     End Sub
 
