@@ -158,9 +158,9 @@ Public Class MpsPart1Tests
         App().TypeValue(p.UniqueID, "SGDoc", "101")
         Dim oDT As SAPbouiCOM.DataTable = CType(p.Items.Item("Grid").Specific, SAPbouiCOM.Grid).DataTable
         oDT.Rows.Add(1) '上次查询的结果
-        App().ClickItem(p.UniqueID, "DataLoad") '先清空网格再查询；查询需要公司数据库，失败不报告
+        App().ClickItem(p.UniqueID, "DataLoad") '先清空网格再查询；查询需要公司数据库，失败显示在状态栏
         Assert.Equal(0, oDT.Rows.Count)
-        Assert.Equal("", StatusBarText())
+        Assert.StartsWith("System.NotImplementedException: OleDb is not implemented.", StatusBarText())
         App().CloseForm(p.UniqueID)
         Assert.False(GlobalObject.Form_ModuleHas.ContainsKey(f.UniqueID))
     End Sub
