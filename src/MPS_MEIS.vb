@@ -993,8 +993,8 @@ Public Class MPS_MEIS
                             i = i + 1
                         End If
                     End While
-                Else
-                    oDBDataSource1.SetValue("VisOrder", i - 1, i)
+                ElseIf oDBDataSource1.Size = 1 Then
+                    oDBDataSource1.SetValue("VisOrder", i, i + 1)
                 End If
 
                 Mat1.LoadFromDataSource()
