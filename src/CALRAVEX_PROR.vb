@@ -936,8 +936,8 @@ Public Class CALRAVEX_PROR
                             i += 1
                         End If
                     End While
-                Else
-                    oDBLDetail.SetValue("VisOrder", i - 1, i)
+                ElseIf oDBLDetail.Size = 1 Then
+                    oDBLDetail.SetValue("VisOrder", i, i + 1)
                 End If
                 oMatrix.LoadFromDataSource()
 
