@@ -10,6 +10,8 @@ Public Class MpsPart1Tests
         App().TypeValue(f.UniqueID, "InspeCode", "JY01")
         App().TypeValue(f.UniqueID, "InspeName", "外观")
         App().TypeValue(f.UniqueID, "InspeType", "A")
+        Assert.False(App().ClickItem(f.UniqueID, "1")) '未选参数类型
+        Assert.Equal("请选择对应参数类型！", StatusBarText())
         App().SelectCombo(f.UniqueID, "FieldType", "文字/数值")
         Assert.False(App().ClickItem(f.UniqueID, "1"))
         Assert.Equal("请选择对应参数类型！", StatusBarText())
