@@ -51,6 +51,16 @@ Public Class MpsPart1Tests
         App().TypeValue(f.UniqueID, "Mat1", "9", 2, "IssuedQty")
         Assert.False(App().ClickItem(f.UniqueID, "1"))
         Assert.Equal("物料- [M02]，实际发料 <> 实际领用 - 实际退料，请检查!", StatusBarText())
+        App().ClickItem(f.UniqueID, "Mat1", 2, "ReturnQty")
+        App().PressKey(f.UniqueID, "Mat1", 37, 2, "ReturnQty") '末行左移
+        Assert.Equal(2, m.GetCellFocus.rowIndex)
+        Assert.Equal(4, m.GetCellFocus.ColumnIndex)
+        App().ClickItem(f.UniqueID, "Mat1", 1, "ActUseQty")
+        App().PressKey(f.UniqueID, "Mat1", 38, 1, "ActUseQty") '首行上移到末行
+        Assert.Equal(2, m.GetCellFocus.rowIndex)
+        m.AddRow(2)
+        App().ClickMenu("1293") '删除行后去掉中间的空行
+        Assert.Equal(3, m.RowCount)
     End Sub
 
     <Fact>
