@@ -778,11 +778,11 @@ Public Class MPS_OUDE
 
                 Dim iRowsCount = 0
                 If DtD.Size > 1 Then
-                    ' Remove rows with no work order, except the last one. The index advances only
+                    ' Remove rows with no work order and no receipt, except the last one. The index advances only
                     ' when a row is kept, because removal shifts the next row into the same
                     ' offset. Kept rows are renumbered 1..n.
                     Do While iRowsCount < DtD.Size
-                        If (iRowsCount <> DtD.Size - 1) AndAlso Trim(DtD.GetValue("U_SGDoc", iRowsCount)) = "" Then
+                        If (iRowsCount <> DtD.Size - 1) AndAlso Trim(DtD.GetValue("U_SGDoc", iRowsCount)) = "" AndAlso Trim(DtD.GetValue("U_OutReDoc", iRowsCount)) = "" Then
                             DtD.RemoveRecord(iRowsCount)
                         Else
                             DtD.SetValue("VisOrder", iRowsCount, iRowsCount + 1)
