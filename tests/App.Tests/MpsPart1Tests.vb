@@ -31,6 +31,9 @@ Public Class MpsPart1Tests
         Assert.False(App().ClickItem(f.UniqueID, "1")) '保存需要公司数据库
         Assert.Equal(1, m.RowCount)
         Assert.Equal("The company database is not available here: adding SJ_OPRE needs it.", StatusBarText())
+        m.Clear()
+        App().ClickMenu("1292") '矩阵无行时添加行：重置为一行空行
+        Assert.Equal(1, m.RowCount)
     End Sub
 
     <Fact>
