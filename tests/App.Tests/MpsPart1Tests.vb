@@ -100,6 +100,17 @@ Public Class MpsPart1Tests
     End Sub
 
     <Fact>
+    Public Sub OICK_AddWithEmptyQuantityIsRefused()
+        Dim f As SAPbouiCOM.Form = OpenScreen("MPS_OICK")
+        Dim m As SAPbouiCOM.Matrix = f.Items.Item("Mat").Specific
+        m.AddRow(1)
+        App().TypeValue(f.UniqueID, "Mat", "R1", 1, "OutReDoc")
+        App().TypeValue(f.UniqueID, "Mat", "1", 1, "OutReLine")
+        Assert.False(App().ClickItem(f.UniqueID, "1")) '数量为空无法核对：报错且不交给添加
+        Assert.StartsWith("System.InvalidCastException", StatusBarText())
+    End Sub
+
+    <Fact>
     Public Sub OICK1_PickerNeedsRowsAndFreesParentOnClose()
         Dim f As SAPbouiCOM.Form = OpenScreen("MPS_OICK")
         App().TypeValue(f.UniqueID, "CardCode", "V002")
