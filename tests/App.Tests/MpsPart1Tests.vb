@@ -332,6 +332,8 @@ Public Class MpsPart1Tests
         Assert.Equal("MPS_MEIS1", p.TypeEx)
         App().ClickItem(p.UniqueID, "Select")
         Assert.Equal("请选择数据!", StatusBarText())
+        App().ClickItem(p.UniqueID, "DataLoad")
+        Assert.StartsWith("System.NotImplementedException: OleDb is not implemented.", StatusBarText()) '查询失败要报告
         App().CloseForm(p.UniqueID)
         Assert.False(GlobalObject.Form_ModuleHas.ContainsKey(f.UniqueID))
     End Sub
