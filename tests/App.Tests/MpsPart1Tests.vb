@@ -373,6 +373,8 @@ Public Class MpsPart1Tests
         Assert.Equal("25", f.Items.Item("DocTotal").Specific.String)
         Assert.False(App().ClickItem(f.UniqueID, "1"))
         Assert.Equal("请选择对应的费用类型，系统会自动获取对应科目!", StatusBarText())
+        App().ClickItem(f.UniqueID, "Mat", 1, "OutDoc")
+        Assert.False(App().ClickMenu("1293")) '用户删行被拦下
     End Sub
 
     <Fact>
