@@ -487,6 +487,21 @@ Public Class MpsPart1Tests
     End Sub
 
     <Fact>
+    Public Sub LWOPA_ReworkPickReadsReworkKeys()
+        Dim f As SAPbouiCOM.Form = OpenScreen("MPS_WOPA")
+        App().SelectCombo(f.UniqueID, "DocType", "B")
+        Dim p As SAPbouiCOM.Form = OpenPickerFrom(f, "DataLoad")
+        Dim oDT As SAPbouiCOM.DataTable = p.DataSources.DataTables.Item("DataTable")
+        oDT.Columns.Add("不良品处理单号", SAPbouiCOM.BoFieldsType.ft_AlphaNumeric)
+        oDT.Columns.Add("不良品处理行号", SAPbouiCOM.BoFieldsType.ft_AlphaNumeric)
+        oDT.Rows.Add(1)
+        oDT.SetValue("不良品处理单号", 0, "7") : oDT.SetValue("不良品处理行号", 0, "1")
+        p.Items.Item("Grid").Specific.Rows.SelectedRows.Add(0)
+        App().ClickItem(p.UniqueID, "Select")
+        Assert.StartsWith("System.NotImplementedException: OleDb is not implemented.", StatusBarText()) '返工行的键取齐后重读需要公司数据库
+    End Sub
+
+    <Fact>
     Public Sub MWOPA_NormTimeFromScheduleLineChecksMachine()
         Dim f As SAPbouiCOM.Form = OpenScreen("MPS_WOPA")
         App().ClickItem(f.UniqueID, "F2")
