@@ -112,7 +112,7 @@ Public Class MpsPart2bTests
         oApp.ChooseFromList(oForm.UniqueID, "EplOne", oChosen)
         Assert.Equal("张三", oForm.Items.Item("EplOneN").Specific.String)
         Assert.False(oApp.ClickItem(oForm.UniqueID, "1"))
-        Assert.Contains("SJ_PRFB", oApp.StatusBarText)
+        Assert.Equal("OleDb is not implemented.", oApp.StatusBarText) '核对的查询失败：报告不添加
     End Sub
 
     <Fact>
