@@ -258,6 +258,16 @@ Public Class MpsPart1Tests
     End Sub
 
     <Fact>
+    Public Sub OURE_DeleteRowRenumbersTheOnlyRecord()
+        Dim f As SAPbouiCOM.Form = OpenScreen("MPS_OURE")
+        Dim oDS As SAPbouiCOM.DBDataSource = f.DataSources.DBDataSources.Item("@SJ_MMSOURE1")
+        oDS.Clear() : oDS.InsertRecord(0) : oDS.SetValue("U_OutDoc", 0, "5") : oDS.SetValue("VisOrder", 0, "7")
+        f.Items.Item("Mat").Specific.LoadFromDataSource()
+        App().ClickMenu("1293")
+        Assert.Equal("1", f.Items.Item("Mat").Specific.Columns.Item("VisOrder").Cells.Item(1).Specific.String)
+    End Sub
+
+    <Fact>
     Public Sub OURE1_NormalShipmentPicker()
         Dim f As SAPbouiCOM.Form = OpenScreen("MPS_OURE")
         App().TypeValue(f.UniqueID, "CardCode", "V004")
