@@ -159,8 +159,8 @@ Public Class MPS_OURE2
                         dbSource2 = oform.DataSources.DBDataSources.Item("@SJ_MMSOURE")
                         ReCardCode = Trim(dbSource2.GetValue("U_CardCode", 0))
                         OutType = Trim(dbSource2.GetValue("U_OutType", 0))
-                        If OutDocNo <> "" AndAlso OutDocNo <> 0 Then
-                            CondStr = CondStr & " and  T0.DocEntry = '" & Replace(OutDocNo, "'", "''") & "'  "
+                        If OutDocNo <> "" AndAlso OutDocNo <> "0" Then
+                            CondStr = CondStr & " and  CAST(T0.DocEntry AS Nvarchar(30)) = '" & Replace(OutDocNo, "'", "''") & "'  "
                         End If
                         If ReCardCode <> "" Then
                             CondStr = CondStr & " and  T0.U_CardCode = '" & Replace(ReCardCode, "'", "''") & "' "
