@@ -276,6 +276,9 @@ Public Class MpsPart1Tests
         Assert.Equal("V004", p.Items.Item("CardCode").Specific.String)
         App().ClickItem(p.UniqueID, "Select")
         Assert.Equal("请选择数据!", StatusBarText())
+        App().TypeValue(p.UniqueID, "OutDoc", "A12") '单号不是数字时照样按单号查询（需要公司数据库）
+        App().ClickItem(p.UniqueID, "DataLoad")
+        Assert.StartsWith("System.NotImplementedException: OleDb is not implemented.", StatusBarText())
     End Sub
 
     <Fact>
