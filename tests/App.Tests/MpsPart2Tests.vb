@@ -11,6 +11,13 @@ Public Class MpsPart2Tests
         oApp.ClickItem(oForm.UniqueID, "Close")
         Assert.Contains("确认要关闭选择施工单?", oApp.MessageBoxes)
         Assert.Equal(0, oForm.Items.Item("Grid").Specific.DataTable.Rows.Count)
+        '选“是”关闭勾选的施工单：更新失败时报告
+        Dim oDT As SAPbouiCOM.DataTable = oForm.Items.Item("Grid").Specific.DataTable
+        oDT.Columns.Add("选择", SAPbouiCOM.BoFieldsType.ft_AlphaNumeric) : oDT.Columns.Add("施工单", SAPbouiCOM.BoFieldsType.ft_AlphaNumeric)
+        oDT.Rows.Add(1) : oDT.SetValue("选择", 0, "Y") : oDT.SetValue("施工单", 0, "101")
+        oApp.MessageBoxAnswer = 1
+        oApp.ClickItem(oForm.UniqueID, "Close")
+        Assert.Contains("company database", oApp.StatusBarText)
     End Sub
 
     <Fact>
