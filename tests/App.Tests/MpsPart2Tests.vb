@@ -159,6 +159,12 @@ Public Class MpsPart2Tests
         oApp.TypeValue(oForm.UniqueID, "CQuaQty", "7")
         Assert.Equal("合格数量必须≥0 且 ≤检验数量!", oApp.StatusBarText)
         Assert.Equal("0", oDBDS.GetValue("U_CQuaQty", 0))
+        '不合格数量等于检验数量：合格为 0，已算的工时与费用清零
+        oDBDS.SetValue("U_CNSumTime", 0, "3") : oDBDS.SetValue("U_CAccCost", 0, "9")
+        oApp.TypeValue(oForm.UniqueID, "CFaiQty", "5")
+        Assert.Equal("0", oDBDS.GetValue("U_CQuaQty", 0))
+        Assert.Equal("0", oDBDS.GetValue("U_CNSumTime", 0))
+        Assert.Equal("0", oDBDS.GetValue("U_CAccCost", 0))
     End Sub
 
     <Fact>
