@@ -124,6 +124,14 @@ Public Class MpsPart2Tests
         Dim oMat As SAPbouiCOM.Matrix = oForm.Items.Item("Mat").Specific
         oMat.LoadFromDataSource()
         Assert.Equal("3", oMat.Columns.Item("LineId").Cells.Item(1).Specific.String)
+        '改结算方式：行金额按合格数量（8 × 2），不按委外数量
+        For Each v As String In {"NOutQty:10", "GoodQty:8", "PriceBefDi:2"}
+            oForm.DataSources.DBDataSources.Item("@SJ_MMSOUPY1").SetValue("U_" & v.Split(":")(0), 0, v.Split(":")(1))
+        Next
+        oMat.LoadFromDataSource()
+        oMat.Columns.Item("SetWay").ValidValues.Add("A", "按件") '结算方式清单来自公司数据库
+        oApp.SelectCombo(oForm.UniqueID, "Mat", "A", 1, "SetWay")
+        Assert.Equal(16.0, CDbl(oMat.Columns.Item("LineTotal").Cells.Item(1).Specific.String))
         Assert.False(oApp.ClickItem(oForm.UniqueID, "1"))
         Assert.Equal("请选择供应商代码!", oApp.StatusBarText)
         oApp.ClickItem(oForm.UniqueID, "CopyFrom")
