@@ -53,6 +53,19 @@ Public Class MpsPart2cTests
     End Sub
 
     <Fact>
+    Public Sub ROUT1_RowDownLoadsTheRowsArea()
+        Dim oRout As SAPbouiCOM.DBDataSource = Nothing, oApp = App()
+        Dim oDlg As SAPbouiCOM.Form = OpenNormTimeEntry(oRout)
+        oRout.InsertRecord(1)
+        For Each s As String In {"OPCode:OP20", "Shift:ZL01", "OPTeam:数控", "ItemArea:5", "STime:1"}
+            oRout.SetValue("U_" & s.Split(":")(0), 1, s.Split(":")(1))
+        Next
+        oApp.ClickItem(oDlg.UniqueID, "Down")
+        Assert.Equal("2", oDlg.DataSources.UserDataSources.Item("RowNum").Value)
+        Assert.Equal(5.0, CDbl(oDlg.DataSources.UserDataSources.Item("ItemArea").Value))
+    End Sub
+
+    <Fact>
     Public Sub ROUT2_TreeBlocksRoutingUntilClosed()
         Dim oForm As SAPbouiCOM.Form = OpenScreen("MPS_ROUT_SELDAREX"), oApp = App()
         oApp.ClickItem(oForm.UniqueID, "ProTree")
@@ -79,6 +92,8 @@ Public Class MpsPart2cTests
         oDT.Rows.Add(2)
         oDT.SetValue("机群代码", 0, "M01") : oDT.SetValue("机群名称", 0, "冲床")
         oDT.SetValue("机群代码", 1, "M02 ") : oDT.SetValue("机群名称", 1, "折弯机")
+        Assert.False(oApp.CloseForm(oDlg.UniqueID)) '机群选择打开时不能关闭，登记保留
+        Assert.True(Module_FormModuleHas.ContainsKey(oDlg.UniqueID))
         oApp.ClickItem(oPick.UniqueID, "Select")
         Assert.Equal("请先选择有效数据行!", oApp.StatusBarText)
         oApp.ClickItem(oPick.UniqueID, "Grid", 1)
