@@ -679,7 +679,7 @@ Public Class MPS_OUDE
                         If pVal.ColUID = "SGDoc" And pVal.BeforeAction = False Then
                             ' The work order form is opened by DocNum, since SGDoc holds the work
                             ' order number shown in the picker.
-                            If Mat.Columns.Item("SGDoc").Cells.Item(1).Specific.string <> "" Then
+                            If Mat.Columns.Item("SGDoc").Cells.Item(pVal.Row).Specific.string <> "" Then
                                 Ofm_Call = FormCreate_Mgs(SboApplication, System.Reflection.Assembly.GetExecutingAssembly().GetManifestResourceStream("MMS.生产施工单.xml"), Mat.Columns.Item("SGDoc").Cells.Item(pVal.Row).Specific.string, FormCount, "", "DocNum")
                                 Ofm_Call.Items.Item("F1").Click(SAPbouiCOM.BoCellClickType.ct_Regular)
                                 Ofm_Call.Visible = True
