@@ -18,6 +18,19 @@ Public Class MpsPart2cTests
         oApp.TypeValue(oForm.UniqueID, "Matrix1", "110", 1, "OPOrder") : oApp.TypeValue(oForm.UniqueID, "Matrix1", "0", 1, "STime")
         Assert.False(oApp.ClickItem(oForm.UniqueID, "1"))
         Assert.Equal("标准工时不能为0!", oApp.StatusBarText)
+        '选中首行后加行：新行插在其后，末行也重排序号与行号
+        Dim oRout As SAPbouiCOM.DBDataSource = oForm.DataSources.DBDataSources.Item("@SJ_MMSROUT")
+        oRout.Clear()
+        For i As Integer = 0 To 2
+            oRout.InsertRecord(i) : oRout.SetValue("U_OPCode", i, "OP" & i + 1)
+        Next
+        oMat.LoadFromDataSource()
+        oApp.ClickItem(oForm.UniqueID, "Matrix1", 1)
+        oApp.ClickMenu("1292")
+        Assert.Equal(4, oRout.Size)
+        Assert.Equal("OP3", oRout.GetValue("U_OPCode", 3))
+        Assert.Equal("4", oRout.GetValue("LineID", 3))
+        Assert.Equal("140", oRout.GetValue("U_OPOrder", 3))
     End Sub
 
     '工艺路线新单据的首道工序（班组 ZL01）打开标准工时便捷录入，返回该窗体
