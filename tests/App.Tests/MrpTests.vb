@@ -130,6 +130,12 @@ Public Class MrpTests
     Public Sub ECNC_LoadOpensPickerAndLECNC_ChosenBomFillsHeader()
         Dim a = App()
         Dim f = Pick("MMS.ECN变更申请.xml")
+        Dim oH = f.DataSources.DBDataSources.Item("@SJ_MMS010H")
+        '最终审批的步骤失败（需要公司数据库）：单据不标为已审批，字段不锁
+        f.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
+        a.ClickItem(f.UniqueID, "Approve2")
+        Assert.NotEqual("Y", oH.GetValue("U_Status", 0))
+        Assert.True(f.Items.Item("Mat1").Enabled)
         a.ClickItem(f.UniqueID, "DataLoad2")
         Dim p = a.Forms.ActiveForm
         Assert.Equal("MRP_LECNC", p.TypeEx)
@@ -139,7 +145,6 @@ Public Class MrpTests
         Rows(p, "Grid", "N|N", "P1|P2", "产品一|产品二", "V1|V2", "P|S", "A|Q", "20240101|20240201")
         a.ClickItem(p.UniqueID, "Grid", 1)
         a.ClickItem(p.UniqueID, "Select")
-        Dim oH = f.DataSources.DBDataSources.Item("@SJ_MMS010H")
         Assert.Equal("P2", oH.GetValue("U_PrdCode", 0))
         Assert.Equal("V2", oH.GetValue("U_BOMCode", 0))
         Assert.Equal("Q", oH.GetValue("U_CType", 0))
