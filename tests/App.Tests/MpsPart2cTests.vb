@@ -130,6 +130,7 @@ Public Class MpsPart2cTests
         oCar.Columns.Add("Code", SAPbouiCOM.BoFieldsType.ft_AlphaNumeric) : oCar.Rows.Add(1) : oCar.SetValue("Code", 0, "粤A001")
         oApp.ChooseFromList(oForm.UniqueID, "Mat2", oCar, 1, "CarNO")
         Assert.Equal(2, oMat2.RowCount)
+        Assert.Equal("1", oMat2.Columns.Item("VisOrder").Cells.Item(1).Specific.String)
         Assert.Equal("2", oMat2.Columns.Item("VisOrder").Cells.Item(2).Specific.String)
         Assert.False(oApp.ClickItem(oForm.UniqueID, "1"))
         Assert.Equal("请选择派车类型，字段-【装运类型】!", oApp.StatusBarText)
