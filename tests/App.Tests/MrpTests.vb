@@ -59,6 +59,12 @@ Public Class MrpTests
         Assert.Equal("多选", f.Items.Item("LSType").Specific.Caption)
         Assert.Equal("1", f.Items.Item("LLine").Specific.Caption)
         Assert.StartsWith("System.NotImplementedException: OleDb is not implemented.", StatusBarText()) '该产品的选配明细需公司数据库
+        '换料窗体未关时关闭本窗体：关闭被拦下，与调用方的登记不动
+        Dim c = Pick("MMS.MRP_SAMA.xml"), s = Pick("MMS.销售订单_BOM选配.xml")
+        MMS.Form_ModuleHas.Add(f.UniqueID, s.UniqueID)
+        MMS.Module_FormModuleHas2.Add(f.UniqueID, c.UniqueID) : MMS.Form_ModuleHas2.Add(c.UniqueID, f.UniqueID)
+        Assert.False(App().CloseForm(f.UniqueID))
+        Assert.True(MMS.Module_FormModuleHas2.ContainsKey(f.UniqueID))
     End Sub
 
     <Fact>
