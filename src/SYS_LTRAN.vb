@@ -60,6 +60,7 @@ Public Class SYS_LTRAN
                                 Next
                             End If
                         Catch ex As Exception
+                            SboApplication.SetStatusBarMessage(ex.ToString, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
                         Finally
                             oForm.Freeze(False)
                         End Try
