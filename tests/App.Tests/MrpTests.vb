@@ -403,8 +403,10 @@ Public Class MrpTests
         MMS.Form_ModuleHas(oParent.UniqueID) = f.UniqueID
         MMS.Module_FormModuleHas(f.UniqueID) = oParent.UniqueID
         Rows(f, "Grid", "N|N")
+        oParent.Items.Item("13").Specific.AddRow(2)
         a.ClickItem(f.UniqueID, "Select")
         Assert.Equal("请选择数据!", a.StatusBarText)
+        Assert.Equal(2, oParent.Items.Item("13").Specific.RowCount)  '单据已有的行不被清掉
     End Sub
 
     '由父窗体的“选择订单”打开的选择清单：未选行就按“选择”，提示选数据
