@@ -478,7 +478,8 @@ Public Class MrpTests
         Rows(p, "Grid", "|", "M|S", "3|1", "12|7")
         a.ClickItem(p.UniqueID, "Grid", 1)
         Dim n As Integer = f.Items.Item("Mat1").Specific.RowCount
-        a.ClickItem(p.UniqueID, "Select")  '取计划行需公司数据库：错误被吞下，选择窗体仍开着
+        a.ClickItem(p.UniqueID, "Select")  '取计划行需公司数据库：报出错误，选择窗体仍开着
+        Assert.Equal("OleDb is not implemented.", a.StatusBarText)
         Assert.Equal(p.UniqueID, MMS.Form_ModuleHas(f.UniqueID))
         Assert.Equal(n, f.Items.Item("Mat1").Specific.RowCount)
     End Sub
