@@ -535,10 +535,16 @@ Public Class MrpTests
         a.ClickItem(f.UniqueID, "Select3")
         Dim p = a.Forms.ActiveForm
         Rows(p, "Grid", "采购入库|采购入库|采购入库", "5|5|6", "0|1|0", "A1|A2|A3", "4|2|7", "||", "||", "||", "|W9|", "S1||")
+        Dim m As SAPbouiCOM.Matrix = f.Items.Item("23").Specific
+        m.AddRow(3)
+        a.ClickItem(p.UniqueID, "Select")
+        Assert.Equal(3, m.RowCount)  '未选行：转储单的行不动，选择窗体仍开着
+        Assert.Equal(p.UniqueID, MMS.Form_ModuleHas(f.UniqueID))
+        a.ClickItem(p.UniqueID, "Rep")
+        Assert.Equal("修复完毕! 剩余可转储行数： 3", a.StatusBarText)
         a.ClickItem(p.UniqueID, "Grid", 2)
         p.Items.Item("Grid").Specific.Rows.SelectedRows.Add(0)
         a.ClickItem(p.UniqueID, "Select")
-        Dim m As SAPbouiCOM.Matrix = f.Items.Item("23").Specific
         Assert.Equal(2, m.RowCount)
         Assert.Equal({"A3", "7", "6", "Y"}, {"1", "10", "U_TLDoc", "U_FreeWhs"}.Select(Function(c) CStr(m.Columns.Item(c).Cells.Item(1).Specific.Value)))
         Assert.Equal({"A1", "S1", "N"}, {"1", "U_NumAtCard", "U_FreeWhs"}.Select(Function(c) CStr(m.Columns.Item(c).Cells.Item(2).Specific.Value)))
