@@ -302,8 +302,8 @@ Public Class MrpTests
         Assert.Equal("manager", f.Items.Item("User").Specific.String)
         Assert.Equal(1, f.Items.Item("Mat1").Specific.RowCount)
         Assert.False(a.ClickItem(f.UniqueID, "1"))
-        '删空行后留一行空行，RowCount = 0 的检查拦不住空单据，添加交给公司数据库
-        Assert.Equal("The company database is not available here: adding SJ_300 needs it.", a.StatusBarText)
+        '删空行后留一行空行，RowCount = 0 的检查拦不住空单据，行检查拦下空数量
+        Assert.Equal("第1行 领用数量不能为0!", a.StatusBarText)
         Assert.Equal(1, f.Items.Item("Mat1").Specific.RowCount)
     End Sub
 
