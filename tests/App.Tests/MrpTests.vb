@@ -381,9 +381,9 @@ Public Class MrpTests
         Assert.Equal("OleDb is not implemented.", StatusBarText())
         a.ClickItem(f.UniqueID, "Create")
         Assert.Equal("请在确定模式下操作!", StatusBarText())
-        '更新工单状态：代码不报数据库的失败
+        '更新工单状态需公司数据库：报出失败，不报成功
         a.ClickItem(f.UniqueID, "TStatus")
-        Assert.Equal("操作成功!", StatusBarText())
+        Assert.StartsWith("System.NotImplementedException: OleDb is not implemented.", StatusBarText())
     End Sub
 
     '选择清单：未选行就按“选择”，提示选数据
