@@ -37,13 +37,14 @@ Public Class MRP_MJLY
                         Dim oMatrix As SAPbouiCOM.Matrix
                         oMatrix = oForm.Items.Item(pVal.ItemUID).Specific
                         Try
-                            ' Nothing happens when the link cannot be resolved, because the
-                            ' exception is swallowed.
+                            ' When the link cannot be resolved, the error is shown on the
+                            ' status bar.
                             SysInit.LinkForm_Create.LinkForm_Create(oMatrix.Columns.Item(pVal.ColUID).ExtendedObject.LinkedObjectType, oMatrix.Columns.Item(pVal.ColUID).Cells.Item(pVal.Row).Specific.string, FormCount, SboApplication, Connection)
                             ' FormCount is bumped after each linked form so that the next form
                             ' gets a different counter.
                             FormCount = FormCount + 1
                         Catch ex As Exception
+                            SboApplication.SetStatusBarMessage(ex.Message, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
                         Finally
                             ' This runs in Finally so the form is never left frozen, even when
                             ' creating the link fails.
