@@ -175,9 +175,11 @@ Public Class MRP_MJLY
                 Call PublicFun.Menu_Add_MatrixRow("@SJ_MMSMJLY1", "Mat1", oForm, "ItemCode", "")
             ElseIf pVal.MenuUID = "1293" Then
                 If pVal.BeforeAction = False Then
-                    ' After a row is deleted, button 1 is clicked so the change goes through at
-                    ' once.
-                    oForm.Items.Item("1").Click(SAPbouiCOM.BoCellClickType.ct_Regular)
+                    ' Outside add mode, after a row is deleted, button 1 is clicked so the
+                    ' change goes through at once.
+                    If oForm.Mode <> SAPbouiCOM.BoFormMode.fm_ADD_MODE Then
+                        oForm.Items.Item("1").Click(SAPbouiCOM.BoCellClickType.ct_Regular)
+                    End If
                 Else
                     '判断是否删除记录
                     If pVal.BeforeAction = True Then
