@@ -245,6 +245,26 @@ Public Class MrpTests
     End Sub
 
     <Fact>
+    Public Sub MJLY_PickOnSecondRowKeepsFirstLine()
+        Dim f = OpenScreen("MRP_MJLY"), a = App()
+        a.ClickMenu("1282")
+        f.Items.Item("Mat1").Specific.AddRow(1)  '新单据的空行（日期取自公司数据库，此处未能由插件加上）
+        For Each sCode In {"T1", "T2"}
+            Dim oDT As New SAPbouiCOM.DataTable()
+            oDT.Columns.Add("ItemCode", SAPbouiCOM.BoFieldsType.ft_AlphaNumeric) : oDT.Columns.Add("ItemName", SAPbouiCOM.BoFieldsType.ft_AlphaNumeric)
+            oDT.Rows.Add(1) : oDT.SetValue("ItemCode", 0, sCode) : oDT.SetValue("ItemName", 0, "刀具" & sCode)
+            a.ChooseFromList(f.UniqueID, "Mat1", oDT, f.Items.Item("Mat1").Specific.RowCount, "ItemCode")
+        Next
+        Dim oL = f.DataSources.DBDataSources.Item("@SJ_MMSMJLY1")
+        Assert.Equal({"T1", "T2"}, {oL.GetValue("U_ItemCode", 0), oL.GetValue("U_ItemCode", 1)})
+        '添加模式下删行不提交未完成的单据
+        a.SetStatusBarMessage("")
+        a.ClickMenu("1293")
+        Assert.Equal(SAPbouiCOM.BoFormMode.fm_ADD_MODE, f.Mode)
+        Assert.Equal("", a.StatusBarText)
+    End Sub
+
+    <Fact>
     Public Sub MJRK_LoadOpensLoanListAndMJRK_OK_FillsLines()
         Dim f = OpenScreen("MRP_MJRK"), a = App()
         a.ClickItem(f.UniqueID, "DataLoad")
