@@ -278,6 +278,10 @@ Public Class MrpTests
         Assert.Equal(2, f.Items.Item("Mat1").Specific.RowCount)
         Assert.Equal("T3", oL.GetValue("U_ItemCode", 1))
         Assert.Equal("L2", oL.GetValue("U_MJLYDoc", 1))
+        '添加模式下删行不提交未完成的单据
+        a.SetStatusBarMessage("")
+        a.ClickMenu("1293")
+        Assert.Equal("", a.StatusBarText)
     End Sub
 
     <Fact>
