@@ -298,6 +298,15 @@ Public Class MrpTests
         Assert.Equal("N", p.Items.Item("IsWX").Specific.String)
         a.ClickItem(p.UniqueID, "Select")
         Assert.Equal("请选择数据!", a.StatusBarText)
+        a.CloseForm(p.UniqueID)
+        '添加模式下删行不提交未完成的单据
+        a.SetStatusBarMessage("")
+        a.ClickMenu("1293")
+        Assert.Equal("", a.StatusBarText)
+        '取消单据时选“否”：标准的取消也不再进行
+        f.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
+        a.MessageBoxAnswer = 2
+        Assert.False(a.ClickMenu("1284"))
     End Sub
 
     <Fact>
