@@ -408,6 +408,9 @@ Public Class MrpTests
         '需求行的委外类型 (O)：双击查外加工费用物料
         a.ClickItem(f.UniqueID, "F3")
         f.Items.Item("Mat2").Specific.AddRow(1)
+        a.SetStatusBarMessage("")
+        a.DoubleClickItem(f.UniqueID, "Mat2", 1, "ReType")  '未选委外类型：不响应
+        Assert.Equal("", StatusBarText())
         a.SelectCombo(f.UniqueID, "Mat2", "O", 1, "ReType")
         a.SetStatusBarMessage("")
         a.DoubleClickItem(f.UniqueID, "Mat2", 1, "ReType")
