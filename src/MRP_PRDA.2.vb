@@ -1056,8 +1056,8 @@ Partial Public Class MRP_PRDA
                     End If
                 Catch ex As Exception
                     PublicFun.Set_StatusBarMessage(SboApplication, SBOLanguage, ex.ToString, "", SAPbouiCOM.BoMessageTime.bmt_Short, False)
-                    SboCompany.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
-                    If SboCompany.Connected = True Then SboCompany.Disconnect()
+                    If SboCompany IsNot Nothing AndAlso SboCompany.InTransaction Then SboCompany.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
+                    If SboCompany IsNot Nothing AndAlso SboCompany.Connected = True Then SboCompany.Disconnect()
                     SboCompany = Nothing
                     System.GC.Collect()
                 End Try
