@@ -417,6 +417,12 @@ Public Class MrpTests
         Assert.Equal("OleDb is not implemented.", StatusBarText())
         a.ClickItem(f.UniqueID, "Create")
         Assert.Equal("请在确定模式下操作!", StatusBarText())
+        '确定模式下创建：库存核对需公司数据库，报出的是它的失败（尚无事务可回滚）
+        f.Items.Item("Mat2").Specific.Columns.Item("ItemCode").Cells.Item(1).Specific.String = "P1"
+        f.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
+        a.ClickItem(f.UniqueID, "Create")
+        Assert.StartsWith("System.NotImplementedException: OleDb is not implemented.", StatusBarText())
+        f.Mode = SAPbouiCOM.BoFormMode.fm_ADD_MODE
         '更新工单状态需公司数据库：报出失败，不报成功
         a.ClickItem(f.UniqueID, "TStatus")
         Assert.StartsWith("System.NotImplementedException: OleDb is not implemented.", StatusBarText())
