@@ -332,7 +332,8 @@ Public Class MRP_PREC
 
         Catch ex As Exception
             ' Any unexpected error is only shown on the status bar, and the event keeps its
-            ' BubbleEvent value.
+            ' BubbleEvent value. A DI transaction left open by the failure is rolled back.
+            If SboCompany IsNot Nothing AndAlso SboCompany.InTransaction Then SboCompany.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
             SboApplication.SetStatusBarMessage(ex.ToString, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
         End Try
     End Sub
