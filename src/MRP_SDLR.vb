@@ -680,7 +680,7 @@ Public Class MRP_SDLR : Inherits BaseForm
                             oMat = oForm.Items.Item("Mat").Specific
 
                             oForm.Freeze(True)
-                            oDBDSDet = oForm.DataSources.DBDataSources.Add("@SJ_MMSSDLR1")
+                            oDBDSDet = oForm.DataSources.DBDataSources.Item("@SJ_MMSSDLR1")
                             oMat.FlushToDataSource()
                             ' Matrix rows are 1-based and data source offsets are 0-based, hence
                             ' pVal.Row - 1. The typed value is flushed to the data source before
