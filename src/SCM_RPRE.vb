@@ -919,7 +919,7 @@ Public Class SCM_RPRE
                         oMatrix = oForm.Items.Item("Mat").Specific
                         ' Every exit from this branch unfreezes the form again.
                         oForm.Freeze(True)
-                        oDBSource_Line = oForm.DataSources.DBDataSources.Add("@SJ_MMSRPRE1")
+                        oDBSource_Line = oForm.DataSources.DBDataSources.Item("@SJ_MMSRPRE1")
                         ' Flushing first lets GetValue see the edited cell. Matrix rows are
                         ' 1-based and data source offsets are 0-based, hence Row - 1.
                         oMatrix.FlushToDataSource()
