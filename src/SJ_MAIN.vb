@@ -75,7 +75,7 @@ Public Class SJ_MAIN
                                 Return
                             End If
                             Dim oDBS_Head As SAPbouiCOM.DBDataSource
-                            oDBS_Head = oForm.DataSources.DBDataSources.Add("@SJ_MMSMAIN")
+                            oDBS_Head = oForm.DataSources.DBDataSources.Item("@SJ_MMSMAIN")
                             ' A document that is already confirmed or cancelled cannot be
                             ' confirmed again, so the dates are never stamped twice.
                             If Trim(oDBS_Head.GetValue("U_WddStatus", 0)) = "P" Then
