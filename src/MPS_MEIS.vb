@@ -491,7 +491,7 @@ Public Class MPS_MEIS
                         Next
 
                         Dim oDBDataSource As SAPbouiCOM.DBDataSource
-                        oDBDataSource = oForm.DataSources.DBDataSources.Add("@SJ_MMSMEIS")
+                        oDBDataSource = oForm.DataSources.DBDataSources.Item("@SJ_MMSMEIS")
                         oDBDataSource.SetValue("U_Status", 0, "B")
                         oForm.Mode = SAPbouiCOM.BoFormMode.fm_UPDATE_MODE
                         oForm.Items.Item("1").Click(SAPbouiCOM.BoCellClickType.ct_Regular)
