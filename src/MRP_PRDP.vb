@@ -138,7 +138,7 @@ Public Class MRP_PRDP : Inherits BaseForm
                         oform.Freeze(True)
                         oDBDS = oform.DataSources.DBDataSources.Item("@SJ_MMS200H")
                         oMatrix = oform.Items.Item("Mat1").Specific
-                        oDBDS = oform.DataSources.DBDataSources.Add("@SJ_MMS200L")
+                        oDBDS = oform.DataSources.DBDataSources.Item("@SJ_MMS200L")
                         oMatrix.FlushToDataSource()
                         sUpdateStr = ""
                         For i As Integer = 0 To oDBDS.Size - 1
@@ -236,7 +236,7 @@ Public Class MRP_PRDP : Inherits BaseForm
                         Else
                             Menu_Del_MatErrRow("Mat1", "@SJ_MMS200L", oform, "U_ORNO", "", "", "")
                         End If
-                        oDBDS = oform.DataSources.DBDataSources.Add("@SJ_MMS200L")
+                        oDBDS = oform.DataSources.DBDataSources.Item("@SJ_MMS200L")
                         oMatrix.FlushToDataSource()
                         ' sUpdateStr is a form-level field shared between the before and after
                         ' events, so it is cleared first; otherwise rows from an earlier attempt
