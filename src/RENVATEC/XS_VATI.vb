@@ -123,7 +123,7 @@ Public Class XS_VATI
                                 Exit Sub
                             End If
                             Dim obds As SAPbouiCOM.DBDataSource
-                            obds = oForm.DataSources.DBDataSources.Add("@SJ_VATI")
+                            obds = oForm.DataSources.DBDataSources.Item("@SJ_VATI")
                             ' The increments below add to U_KPTotal and U_KPQty every time they
                             ' run. Refusing approved ('R') and cancelled ('C') requests keeps a
                             ' source line from being counted twice.
