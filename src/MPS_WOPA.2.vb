@@ -318,8 +318,8 @@ Partial Public Class MPS_WOPA
                                     ' Same cleanup as for an add, but only Mat2 is cleaned here.
                                     oForm.Items.Item("WL_XL").Click(SAPbouiCOM.BoCellClickType.ct_Regular)
                                     Menu_Del_MatErrRow("Mat2", "@SJ_MMSWOPAT", oForm, "U_ItemCode", "", "", "")
-                                    oDBDataSourceLine = oForm.DataSources.DBDataSources.Add("@SJ_MMSWOPAH")
-                                    oDBDataSource = oForm.DataSources.DBDataSources.Add("@SJ_MMSWOPAT")
+                                    oDBDataSourceLine = oForm.DataSources.DBDataSources.Item("@SJ_MMSWOPAH")
+                                    oDBDataSource = oForm.DataSources.DBDataSources.Item("@SJ_MMSWOPAT")
                                     oMatrix1 = oForm.Items.Item("Mat2").Specific
                                     oMatrix1.FlushToDataSource()
                                     ' Each schedule line is checked in grid order, and the first
@@ -421,7 +421,7 @@ Partial Public Class MPS_WOPA
                                     ' Every exit from here also unfreezes the form in the Finally
                                     ' block below.
                                     oForm.Freeze(True)
-                                    oDBDataSourceLine0 = oForm.DataSources.DBDataSources.Add("@SJ_MMSWOPAH")
+                                    oDBDataSourceLine0 = oForm.DataSources.DBDataSources.Item("@SJ_MMSWOPAH")
                                     ' A header with status "Y" is finished, so the form is locked
                                     ' and nothing is rebuilt.
                                     If Trim(oDBDataSourceLine0.GetValue("U_Status", 0)) = "Y" Then
@@ -445,7 +445,7 @@ Partial Public Class MPS_WOPA
                                     End If
                                     Dim sFlag As Boolean
                                     Dim Mat1 As SAPbouiCOM.Matrix: Mat1 = oForm.Items.Item("Mat1").Specific
-                                    oDBDataSourceLine1 = oForm.DataSources.DBDataSources.Add("@SJ_MMSWOPAL")
+                                    oDBDataSourceLine1 = oForm.DataSources.DBDataSources.Item("@SJ_MMSWOPAL")
                                     Mat1.FlushToDataSource()
                                     ' Every order line needs an order number and a routing before
                                     ' operations can be generated from it.
@@ -1236,7 +1236,7 @@ Partial Public Class MPS_WOPA
                                 Try
                                     oForm.Freeze(True)
                                     oMatrix = oForm.Items.Item("Mat2").Specific
-                                    oDBDataSourceLine = oForm.DataSources.DBDataSources.Add("@SJ_MMSWOPAH")
+                                    oDBDataSourceLine = oForm.DataSources.DBDataSources.Item("@SJ_MMSWOPAH")
                                     If oForm.Mode <> SAPbouiCOM.BoFormMode.fm_OK_MODE Then
                                         GlobalObject.SboApplication.SetStatusBarMessage("请在确定模式下操作!", SAPbouiCOM.BoMessageTime.bmt_Short, True)
                                         oForm.Freeze(False)
@@ -1729,7 +1729,7 @@ Partial Public Class MPS_WOPA
                         Dim sQuery As String = ""
                         Try
                             oForm.Freeze(True)
-                            oDBDataSourceLine = oForm.DataSources.DBDataSources.Add("@SJ_MMSWOPAL")
+                            oDBDataSourceLine = oForm.DataSources.DBDataSources.Item("@SJ_MMSWOPAL")
                             oMatrix1.FlushToDataSource()
                             sQuery = ""
                             For i As Integer = 0 To oDBDataSourceLine.Size - 1
