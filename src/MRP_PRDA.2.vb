@@ -590,9 +590,9 @@ Partial Public Class MRP_PRDA
                         Exit Sub
                     End If
                     SboApplication.SetStatusBarMessage("开始批量批准!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
-                    mDBDa100H2 = mForm.DataSources.DBDataSources.Add("@SJ_MMS100H")
+                    mDBDa100H2 = mForm.DataSources.DBDataSources.Item("@SJ_MMS100H")
                     If Trim(mDBDa100H2.GetValue("U_Status", 0)) = "Y" Then
-                        mDBDa100H2 = mForm.DataSources.DBDataSources.Add("@SJ_MMS100T")
+                        mDBDa100H2 = mForm.DataSources.DBDataSources.Item("@SJ_MMS100T")
                         mMat3.FlushToDataSource()
 
                         Dim sString As String
@@ -635,10 +635,10 @@ Partial Public Class MRP_PRDA
                         Exit Sub
                     End If
                     SboApplication.SetStatusBarMessage("开始批量批准!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
-                    mDBDa100H2 = mForm.DataSources.DBDataSources.Add("@SJ_MMS100H")
+                    mDBDa100H2 = mForm.DataSources.DBDataSources.Item("@SJ_MMS100H")
                     If Trim(mDBDa100H2.GetValue("U_Status", 0)) = "Y" Then
                         PublicFun.SetCompany(True, SboApplication, SboCompany)
-                        mDBDa100H2 = mForm.DataSources.DBDataSources.Add("@SJ_MMS100T")
+                        mDBDa100H2 = mForm.DataSources.DBDataSources.Item("@SJ_MMS100T")
                         mMat3.FlushToDataSource()
                         Dim mProductionOrders As SAPbobsCOM.ProductionOrders
                         Dim sString As String
@@ -717,7 +717,7 @@ Partial Public Class MRP_PRDA
                         Exit Sub
                     End If
 
-                    mDBDa100H2 = mForm.DataSources.DBDataSources.Add("@SJ_MMS100T")
+                    mDBDa100H2 = mForm.DataSources.DBDataSources.Item("@SJ_MMS100T")
                     mMat3.FlushToDataSource()
                     Dim intRow, intTotalDI As Integer
                     Dim bMatch As Boolean
@@ -1096,7 +1096,7 @@ Partial Public Class MRP_PRDA
                     End If
 
 
-                    mDBDa1004 = mForm.DataSources.DBDataSources.Add("@SJ_MMS100T")
+                    mDBDa1004 = mForm.DataSources.DBDataSources.Item("@SJ_MMS100T")
                     mMat3.FlushToDataSource()
                     Dim iRow, iTotalDI As Integer
                     Dim bMatch As Boolean
@@ -1371,7 +1371,7 @@ Partial Public Class MRP_PRDA
 
                     mForm.Freeze(True)
                     mMat1 = mForm.Items.Item("Mat1").Specific
-                    mDBDa100T = mForm.DataSources.DBDataSources.Add("@SJ_MMS100T")
+                    mDBDa100T = mForm.DataSources.DBDataSources.Item("@SJ_MMS100T")
                     mMat1.FlushToDataSource()
                     sWhere = "("
                     For k = 0 To mDBDa100T.Size - 1
@@ -1433,7 +1433,7 @@ Partial Public Class MRP_PRDA
                         BubbleEvent = False
                         Exit Sub
                     Else
-                        mDBDa100L = mForm.DataSources.DBDataSources.Add("@SJ_MMS100L")
+                        mDBDa100L = mForm.DataSources.DBDataSources.Item("@SJ_MMS100L")
                         mMat1.FlushToDataSource()
                         sUpdateStr = ""
                         For k = 0 To mDBDa100L.Size - 1
