@@ -833,11 +833,11 @@ Public Class MRP_SDLR : Inherits BaseForm
                 Menu_Add_MatrixRow("@SJ_MMSSDLR1", "Mat", oForm, "ItemCode", "")
             ElseIf pVal.MenuUID = "1293" Then
                 If Not pVal.BeforeAction Then
-                    oForm.Items.Item("1").Click(SAPbouiCOM.BoCellClickType.ct_Regular)
+                    If oForm.Mode <> SAPbouiCOM.BoFormMode.fm_ADD_MODE Then oForm.Items.Item("1").Click(SAPbouiCOM.BoCellClickType.ct_Regular)
                 ElseIf pVal.BeforeAction Then
                     ' Deleting a row needs confirmation. A saved document is switched to update
-                    ' mode, and after the delete item "1" is pressed so the change is saved at
-                    ' once.
+                    ' mode, and outside add mode item "1" is pressed after the delete so the
+                    ' change is saved at once.
                     If Set_MsgBox(GlobalObject.SboApplication, GlobalObject.SBOLanguage, "确认要删除该行?", "Do you want To delete this record?", "是", "否", "Yes", "No") Then
                         If oForm.Mode <> SAPbouiCOM.BoFormMode.fm_ADD_MODE Then
                             oForm.Mode = SAPbouiCOM.BoFormMode.fm_UPDATE_MODE
