@@ -1135,7 +1135,7 @@ ELSE IF EXISTS(	SELECT TOP 1 1
         ElseIf pVal.MenuUID = "1293" Then
             If pVal.BeforeAction = False Then
                 '保存
-                oForm.Items.Item("1").Click(SAPbouiCOM.BoCellClickType.ct_Regular)
+                If oForm.Mode <> SAPbouiCOM.BoFormMode.fm_ADD_MODE Then oForm.Items.Item("1").Click(SAPbouiCOM.BoCellClickType.ct_Regular)
             ElseIf pVal.BeforeAction = True Then
                 ' Deleting a row asks for confirmation first. It then puts a saved document into
                 ' update mode so that the button-1 click after the action saves the change.
