@@ -442,7 +442,7 @@ Public Class MRP_ECNC : Inherits BaseForm
                 PublicClass.PublicFun.Menu_Add_MatrixRow("@SJ_MMS010L", "Mat1", oForm, "NItemCode", "")
             ElseIf pVal.MenuUID = "1293" Then
                 If Not pVal.BeforeAction Then
-                    oForm.Items.Item("1").Click(BoCellClickType.ct_Regular)
+                    If oForm.Mode <> BoFormMode.fm_ADD_MODE Then oForm.Items.Item("1").Click(BoCellClickType.ct_Regular)
                 ElseIf pVal.BeforeAction Then
                     ' Before a row delete the user must confirm. Outside add mode the form is put
                     ' into update mode so the deletion gets saved, and the after-action then
