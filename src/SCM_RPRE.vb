@@ -1109,9 +1109,9 @@ Public Class SCM_RPRE
                 PublicFun.Menu_Add_MatrixRow("@SJ_MMSRPRE1", "Mat", oForm, "ItemCode", "")
             ElseIf pVal.MenuUID = "1293" Then
                 If pVal.BeforeAction = False Then
-                    ' After a row is deleted, button 1 is pressed. In update mode this saves the
-                    ' deletion at once.
-                    oForm.Items.Item("1").Click(SAPbouiCOM.BoCellClickType.ct_Regular)
+                    ' Outside add mode, after a row is deleted, button 1 is pressed. In update mode
+                    ' this saves the deletion at once.
+                    If oForm.Mode <> SAPbouiCOM.BoFormMode.fm_ADD_MODE Then oForm.Items.Item("1").Click(SAPbouiCOM.BoCellClickType.ct_Regular)
                 ElseIf pVal.BeforeAction = True Then
                     '----------------------------------------------------------------  删除行
                     If PublicFun.Set_MsgBox(SboApplication, SBOLanguage, "确认要删除该行?", "Do you want to delete this record?", "是", "否", "Yes", "No") = True Then
