@@ -561,9 +561,9 @@ Public Class SJ_SCHL : Inherits BaseForm
                 PublicClass.PublicFun.Menu_Add_MatrixRow("@SJ_OISE1", "Mat", oForm, "ItemCode", "")
             ElseIf pVal.MenuUID = "1293" Then
                 If pVal.BeforeAction = False Then
-                    ' After a row is deleted, the save button is pressed in code so the deletion
-                    ' is written at once.
-                    oForm.Items.Item("1").Click(SAPbouiCOM.BoCellClickType.ct_Regular)
+                    ' Outside add mode, after a row is deleted, the save button is pressed in code
+                    ' so the deletion is written at once.
+                    If oForm.Mode <> SAPbouiCOM.BoFormMode.fm_ADD_MODE Then oForm.Items.Item("1").Click(SAPbouiCOM.BoCellClickType.ct_Regular)
                 ElseIf pVal.BeforeAction = True Then
                     If PublicClass.PublicFun.Set_MsgBox(GlobalObject.SboApplication, GlobalObject.SBOLanguage, "确认要删除该行?", "Do you want to delete this record?", "是", "否", "Yes", "No") = True Then
                         ' Once the deletion is confirmed, a saved document is put into update mode
