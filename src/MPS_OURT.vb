@@ -691,9 +691,9 @@ UPDATE [@SJ_OURT] SET U_Status = 'Y' WHERE DocEntry = '" & Trim(oForm.Items.Item
             Menu_Add_MatrixRow("", "Mat1", oForm, "DetePro", "")
         ElseIf pVal.MenuUID = "1293" Then
             If pVal.BeforeAction = False Then
-                ' After the deletion the main button is pressed, so the change is written right
-                ' away.
-                oForm.Items.Item("1").Click(SAPbouiCOM.BoCellClickType.ct_Regular)
+                ' Outside add mode, after the deletion the main button is pressed, so the change
+                ' is written right away.
+                If oForm.Mode <> SAPbouiCOM.BoFormMode.fm_ADD_MODE Then oForm.Items.Item("1").Click(SAPbouiCOM.BoCellClickType.ct_Regular)
             ElseIf pVal.BeforeAction = True Then
                 ' The row is deleted only after the user confirms. Switching to update mode makes
                 ' the deletion count as a change.
