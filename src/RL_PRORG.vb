@@ -1205,9 +1205,9 @@ ELSE IF EXISTS(	SELECT TOP 1 1
             Menu_Add_MatrixRow("", "Mat1", oform, "DetePro", "")
         ElseIf pVal.MenuUID = "1293" Then '删除行
             If pVal.BeforeAction = False Then
-                ' Once the row is deleted, the form is saved at once by pressing item 1, so a
-                ' deletion is not left pending.
-                oform.Items.Item("1").Click(SAPbouiCOM.BoCellClickType.ct_Regular)
+                ' Outside add mode, once the row is deleted, the form is saved at once by
+                ' pressing item 1, so a deletion is not left pending.
+                If oform.Mode <> SAPbouiCOM.BoFormMode.fm_ADD_MODE Then oform.Items.Item("1").Click(SAPbouiCOM.BoCellClickType.ct_Regular)
             ElseIf pVal.BeforeAction = True Then
                 ' Declining cancels the deletion. Accepting it moves a saved document into update
                 ' mode.
