@@ -758,8 +758,9 @@ Public Class SJ_QCPS
 
         ElseIf pVal.MenuUID = "1293" Then
             If Not pVal.BeforeAction Then
-                ' After a row is deleted, "1" is pressed so the deletion is saved at once.
-                oForm.Items.Item("1").Click(SAPbouiCOM.BoCellClickType.ct_Regular)
+                ' Outside add mode, after a row is deleted, "1" is pressed so the deletion is
+                ' saved at once.
+                If oForm.Mode <> SAPbouiCOM.BoFormMode.fm_ADD_MODE Then oForm.Items.Item("1").Click(SAPbouiCOM.BoCellClickType.ct_Regular)
             ElseIf pVal.BeforeAction Then
                 ' Deletion asks for confirmation first. Outside add mode the form switches to
                 ' update mode so the deletion can be saved.
