@@ -544,9 +544,9 @@ Public Class SJ_ONQC
             PublicClass.PublicFun.Menu_Add_MatrixRow("", "Mat1", oForm, "DetePro", "")
         ElseIf pVal.MenuUID = "1293" Then 'MAT
             If pVal.BeforeAction = False Then
-                ' After the row is deleted, button 1 is pressed so the change is committed at
-                ' once.
-                oForm.Items.Item("1").Click(SAPbouiCOM.BoCellClickType.ct_Regular)
+                ' Outside add mode, after the row is deleted, button 1 is pressed so the change
+                ' is committed at once.
+                If oForm.Mode <> SAPbouiCOM.BoFormMode.fm_ADD_MODE Then oForm.Items.Item("1").Click(SAPbouiCOM.BoCellClickType.ct_Regular)
             ElseIf pVal.BeforeAction = True Then
                 If PublicClass.PublicFun.Set_MsgBox(SboApplication, SBOLanguage, "确认要删除该行?", "Do you want to delete this record?", "是", "否", "Yes", "No") Then
                     ' A confirmed row delete on a saved document switches it to update mode so the
