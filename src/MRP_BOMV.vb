@@ -933,10 +933,9 @@ Public Class MRP_BOMV
     Private Sub Menu_DelRow(ByRef pVal As SAPbouiCOM.MenuEvent, ByRef BubbleEvent As Boolean)
         Dim Fm As SAPbouiCOM.Form
         Fm = SboApplication.Forms.ActiveForm
-        ' After the row is deleted, pressing "1" commits the change at once. In add mode this runs
-        ' the add path with its checks.
+        ' Outside add mode, after the row is deleted, pressing "1" commits the change at once.
         If pVal.BeforeAction = False Then
-            Fm.Items.Item("1").Click(SAPbouiCOM.BoCellClickType.ct_Regular)
+            If Fm.Mode <> BoFormMode.fm_ADD_MODE Then Fm.Items.Item("1").Click(SAPbouiCOM.BoCellClickType.ct_Regular)
         ElseIf pVal.BeforeAction = True Then
             If PublicFun.Set_MsgBox(SboApplication, SBOLanguage, "确认要删除该行?", "Do you want to delete this record?", "是", "否", "Yes", "No") = True Then
                 ' Outside add mode, the form is switched to update mode so that "1" saves.
