@@ -552,11 +552,11 @@ Public Class MRP_ECNC : Inherits BaseForm
             Call PublicClass.PublicFun.Set_INFM(oForm.BusinessObject.Type, oForm.Items.Item("DocNum").Specific.string, SboApplication.Company.UserName, Connection)
             If oForm.Items.Item("FMemo").Specific.selected.value = "S" Then
                 ' Only for type "S": marks this product's production orders with status R or P
-                ' with the request number. Orders whose DocEntry appears as a goods-issue base
+                ' with the request number. Orders whose DocNum appears as a goods-issue base
                 ' reference are left out. Both the orders and the issues are limited by the fixed
                 ' cut-off in the query.
                 sSql = " update  owor set u_ecnc = 'Y',u_ecndoc = '" & SqlText(oForm.Items.Item("DocNum").Specific.string) & "' " & vbLf & _
-                         " where ItemCode = '" & SqlText(oForm.Items.Item("PrdCode").Specific.string) & "' and Status in ('R','P') and DocEntry not in " & vbLf & _
+                         " where ItemCode = '" & SqlText(oForm.Items.Item("PrdCode").Specific.string) & "' and Status in ('R','P') and DocNum not in " & vbLf & _
                          " (select distinct Isnull(baseref,'') from IGE1 t1 left join OIGE t2 on t1.DocEntry = t2.DocEntry  where t2.DocDate >= '2017.10.01' ) and PostDate >=  '2017.10.01' " & vbLf
                 Call PublicClass.PublicFun.RecordSet(sSql, Connection, "")
             End If
