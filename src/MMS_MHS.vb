@@ -86,16 +86,17 @@ Public Class MMS_MHS
 
                     '原来的
                     strSQL = "    select t3.ID 唯一标识, t2.U_ProjCode 项目编号 ,t2.U_ProjName 项目名称,t1.U_EmpCode 人员代码,t1.U_EmpName 人员名称, t3.TimeByDP 分配数量,
-                                '" & SqlText(oForm1.Items.Item("UserDate").Specific.string) & "' 研发日期
+                                '" & SqlText(oForm1.Items.Item("UserDate").Specific.Value) & "' 研发日期
                             from [@SJ_PROJ1] t1 left join  [@SJ_PROJ] t2 on t1.DocEntry = t2.DocEntry 
-	                            left join (select * from  UserWorkTime where dueDate = '" & SqlText(oForm1.Items.Item("UserDate").Specific.string) & "') t3 
+	                            left join (select * from  UserWorkTime where dueDate = '" & SqlText(oForm1.Items.Item("UserDate").Specific.Value) & "') t3 
                                         on t2.U_ProjCode = t3.project  and t1.U_EmpCode = t3.usercode 
-                            where t1.U_EmpCode = '" & SqlText(_EmpCode) & "' and t1.U_StartDate <= '" & SqlText(oForm1.Items.Item("UserDate").Specific.string) & "'  
-                                and t1.U_EndDate >= '" & SqlText(oForm1.Items.Item("UserDate").Specific.string) & "'
+                            where t1.U_EmpCode = '" & SqlText(_EmpCode) & "' and t1.U_StartDate <= '" & SqlText(oForm1.Items.Item("UserDate").Specific.Value) & "'  
+                                and t1.U_EndDate >= '" & SqlText(oForm1.Items.Item("UserDate").Specific.Value) & "'
 	                          --  and t3.dueDate = '" & SqlText(oForm1.Items.Item("UserDate").Specific.string) & "'  "
 
 
                     oForm.Freeze(True)
+                    Try
                     oForm.DataSources.DataTables.Item("DataTable")
 
                     ' The query that runs is the second one. Its date filter is inside the derived
@@ -118,7 +119,9 @@ Public Class MMS_MHS
                     ' saving.
                     CType(_oMatrix.Columns.Item("分配数量"), Object).ColumnSetting.SumType = BoColumnSumType.bst_Auto
 
-                    oForm.Freeze(False)
+                    Finally
+                        oForm.Freeze(False)
+                    End Try
 
                 End If
             Case BoEventTypes.et_VALIDATE
