@@ -202,17 +202,17 @@ Public Class MPS_OUDE1
                             sSGDoc As String = Trim(oForm.Items.Item("SGDoc").Specific.[string]), sPlFromFDate As String = Trim(oForm.Items.Item("PlFFDate").Specific.String), sPlFromTDate As String = Trim(oForm.Items.Item("PlFTDate").Specific.[string]),
                             sPlToFDate As String = Trim(oForm.Items.Item("PlTFDate").Specific.[string]), sPlToTDate As String = Trim(oForm.Items.Item("PlTTDate").Specific.[string])
                         ' An entry equal to 0 counts as no filter, the same as a blank field.
-                        If sSalesDoc <> "" AndAlso sSalesDoc <> 0 Then
+                        If sSalesDoc <> "" AndAlso sSalesDoc <> "0" Then
                             sWhere = sWhere & " and  U_SalesDoc = '" & Replace(sSalesDoc, "'", "''") & "'  "
                         End If
-                        If sWODoc <> "" AndAlso sWODoc <> 0 Then
+                        If sWODoc <> "" AndAlso sWODoc <> "0" Then
                             sWhere = sWhere & " and  U_WODoc = '" & Replace(sWODoc, "'", "''") & "'  "
                         End If
                         If sCardCode <> "" Then
                             sWhere = sWhere & " and U_CardCode = '" & Replace(sCardCode, "'", "''") & "'  "
                         End If
-                        If sSGDoc <> "" AndAlso sSGDoc <> 0 Then
-                            sWhere = sWhere & " and  DocEntry = '" & Replace(sSGDoc, "'", "''") & "'  "
+                        If sSGDoc <> "" AndAlso sSGDoc <> "0" Then
+                            sWhere = sWhere & " and  CAST(DocEntry AS Nvarchar(30)) = '" & Replace(sSGDoc, "'", "''") & "'  "
                         End If
                         ' Each date pair filters from-only, to-only or both, comparing the stored
                         ' date as yyyyMMdd against the entered date in the same form.
