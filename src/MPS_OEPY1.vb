@@ -194,10 +194,9 @@ Public Class MPS_OEPY1
                         Dim sFCardCode As String
                         sFCardCode = Trim(oDBSourceH.GetValue("U_CardCode", 0))
 
-                        ' With late-bound comparison, a value of "0" means no document filter.
-                        ' Non-numeric text fails the conversion, and the outer handler reports it.
-                        If sDoc <> "" AndAlso sDoc <> 0 Then
-                            strWhere = strWhere & " and  T0.DocEntry = '" & Replace(sDoc, "'", "''") & "'  "
+                        ' A value of "0" means no document filter.
+                        If sDoc <> "" AndAlso sDoc <> "0" Then
+                            strWhere = strWhere & " and  CAST(T0.DocEntry AS Nvarchar(30)) = '" & Replace(sDoc, "'", "''") & "'  "
                         End If
                         ' This filter is added only when the calling document header already has a
                         ' supplier. The value matched is that header supplier.
