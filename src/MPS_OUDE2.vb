@@ -200,10 +200,9 @@ Public Class MPS_OUDE2
                         Dim ViewAll As String = Trim(oForm.DataSources.UserDataSources.Item("ViewAll").Value)
 
                         CardCode = Trim(oDBDataSource_Jz2.GetValue("U_CardCode", 0))
-                        ' The receipt number must be numeric, because CDbl throws otherwise and
-                        ' the outer handler shows the error. The value 0 means no filter.
-                        If OutReDoc <> "" AndAlso CDbl(OutReDoc) <> 0 Then
-                            sql2 = sql2 & " and  T0.DocEntry = '" & OutReDoc.Replace("'", "''") & "'  "
+                        ' The value 0 means no filter.
+                        If OutReDoc <> "" AndAlso OutReDoc <> "0" Then
+                            sql2 = sql2 & " and  CAST(T0.DocEntry AS Nvarchar(30)) = '" & OutReDoc.Replace("'", "''") & "'  "
                         End If
                         ' Dates are compared as yyyyMMdd strings, so text order equals date order.
                         ' Either bound may be given alone, and both bounds are inclusive.
