@@ -83,8 +83,8 @@ ORDER BY t2.ItemCode"
                         Dim OutType As String
                         OutType = Trim(oDBDataSource.GetValue("U_OutType", 0))
                         If OutReDoc <> "" Then
-                            If CDbl(OutReDoc) <> 0 Then
-                                wheresql = wheresql & " and  t2.DocEntry = N'" & Replace(OutReDoc, "'", "''") & "'  "
+                            If OutReDoc <> "0" Then
+                                wheresql = wheresql & " and  CAST(t2.DocEntry AS Nvarchar(30)) = N'" & Replace(OutReDoc, "'", "''") & "'  "
                             End If
                         End If
                         If CardCode <> "" Then
