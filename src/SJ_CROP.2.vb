@@ -1582,14 +1582,14 @@ ELSE IF EXISTS(	SELECT TOP 1 1
                     If pVal.Before_Action = False Then
                         oMatrix = oForm.Items.Item("Mat1").Specific
                         If pVal.ColUID = "ProtCode" And pVal.ItemUID = "Mat1" And pVal.Row = oMatrix.VisualRowCount Then
-                            If oMatrix.Columns.Item("ProtCode").Cells.Item(1).Specific.string <> "" Then
+                            If oMatrix.Columns.Item("ProtCode").Cells.Item(pVal.Row).Specific.string <> "" Then
                                 Menu_Add_MatrixRow("@SJ_CROP1", "Mat1", oForm, "ProtCode", "")
                             End If
                         End If
 
                         oMatrix = oForm.Items.Item("Mat2").Specific
                         If pVal.ColUID = "MatCode" And pVal.ItemUID = "Mat2" And pVal.Row = oMatrix.VisualRowCount Then
-                            If oMatrix.Columns.Item("MatCode").Cells.Item(1).Specific.string <> "" Then
+                            If oMatrix.Columns.Item("MatCode").Cells.Item(pVal.Row).Specific.string <> "" Then
                                 Menu_Add_MatrixRow("@SJ_CROP2", "Mat2", oForm, "MatCode", "")
                             End If
                         End If
