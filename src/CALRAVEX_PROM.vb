@@ -1304,8 +1304,8 @@ Public Class CALRAVEX_PROM
                             i = i + 1
                         End If
                     End While
-                Else
-                    oDBDataSource.SetValue("VisOrder", i - 1, CStr(i))
+                ElseIf oDBDataSource.Size = 1 Then
+                    oDBDataSource.SetValue("VisOrder", i, CStr(i + 1))
                 End If
                 oMatrix.LoadFromDataSource()
             Catch ex As Exception
