@@ -789,8 +789,8 @@ Public Class MPS_OUDE
                             iRowsCount = iRowsCount + 1
                         End If
                     Loop
-                Else
-                    DtD.SetValue("VisOrder", iRowsCount - 1, iRowsCount)
+                ElseIf DtD.Size = 1 Then
+                    DtD.SetValue("VisOrder", iRowsCount, iRowsCount + 1)
                 End If
 
                 Mat.LoadFromDataSource()
