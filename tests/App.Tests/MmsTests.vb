@@ -532,6 +532,7 @@ Public Class MmsTests
         oApp.SetStatusBarMessage("")
         oApp.ClickItem(oPick.UniqueID, "Select")
         Assert.StartsWith(sCopyFailed, oApp.StatusBarText)
+        Assert.DoesNotContain("Mat2", oApp.StatusBarText) '父窗体的第二个矩阵在布局中
         oApp.CloseForm(oPick.UniqueID)
         Assert.False(GlobalObject.Form_ModuleHas.ContainsKey(oForm.UniqueID))
         oForm.Close()
