@@ -272,8 +272,8 @@ Public Class RL_PRORG1
                                         oDBDS_PRM1.SetValue("U_ItemName", i, Trim(RecordSet1(i)("物料名称")))
                                         If Trim(oForm.DataSources.UserDataSources.Item("DocType").Value) = "B" Then
                                             oDBDS_PRM1.SetValue("U_BaseType", i, "B")
-                                            oDBDS_PRM1.SetValue("U_PurDoc", i, Trim(RecordSet1(i)("采购收货单")))
-                                            oDBDS_PRM1.SetValue("U_BaseEntry", i, Trim(RecordSet1(i)("采购收货单")))
+                                            oDBDS_PRM1.SetValue("U_PurDoc", i, Trim(RecordSet1(i)("采购收货内部编号")))
+                                            oDBDS_PRM1.SetValue("U_BaseEntry", i, Trim(RecordSet1(i)("采购收货内部编号")))
                                             ' The target warehouse is taken from the purchase
                                             ' order line when the receipt has a base line.
                                             ' Otherwise the item's default warehouse is used. The
@@ -373,6 +373,9 @@ Public Class RL_PRORG1
                                 ' adds no condition.
                                 vSql = "AND T0.CardCode = N'" & Replace(Trim(oForm.Items.Item("CardCode").Specific().String), "'", "''") & "'"
                             End If
+                            If Trim(oForm.Items.Item("CardName").Specific().String) <> "" Then
+                                vSql = vSql & " AND T3.CardName LIKE N'%" & Replace(Trim(oForm.Items.Item("CardName").Specific().String), "'", "''") & "%' "
+                            End If
                             If Trim(oForm.Items.Item("PDDoc").Specific().String) <> "" Then
                                 vSql = vSql & "AND T0.DocEntry = N'" & Replace(Trim(oForm.Items.Item("PDDoc").Specific().String), "'", "''") & "'"
                             End If
@@ -433,6 +436,9 @@ Public Class RL_PRORG1
                             If Trim(oForm.Items.Item("CardCode").Specific().String) <> "" Then
                                 vSql = "AND T0.U_CardCode = N'" & Replace(Trim(oForm.Items.Item("CardCode").Specific().String), "'", "''") & "'"
                             End If
+                            If Trim(oForm.Items.Item("CardName").Specific().String) <> "" Then
+                                vSql = vSql & " AND T0.U_CardName LIKE N'%" & Replace(Trim(oForm.Items.Item("CardName").Specific().String), "'", "''") & "%' "
+                            End If
                             If Trim(oForm.Items.Item("PDDoc").Specific().String) <> "" Then
                                 vSql = vSql & "AND T0.DocEntry = N'" & Replace(Trim(oForm.Items.Item("PDDoc").Specific().String), "'", "''") & "'"
                             End If
@@ -445,6 +451,9 @@ Public Class RL_PRORG1
                         ElseIf vDocType = "C" Then
                             If Trim(oForm.Items.Item("CardCode").Specific().String) <> "" Then
                                 vSql = "AND T0.CardCode = N'" & Replace(Trim(oForm.Items.Item("CardCode").Specific().String), "'", "''") & "'"
+                            End If
+                            If Trim(oForm.Items.Item("CardName").Specific().String) <> "" Then
+                                vSql = vSql & " AND T0.CardName LIKE N'%" & Replace(Trim(oForm.Items.Item("CardName").Specific().String), "'", "''") & "%' "
                             End If
                             If Trim(oForm.Items.Item("PDDoc").Specific().String) <> "" Then
                                 vSql = vSql & "AND T0.DocEntry = N'" & Replace(Trim(oForm.Items.Item("PDDoc").Specific().String), "'", "''") & "'"
