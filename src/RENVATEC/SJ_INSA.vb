@@ -55,7 +55,7 @@ Namespace RENVATEC
 
                                 oMatrix = oForm.Items.Item("Mat1").Specific
                                 ' A single row with no item means the user has chosen nothing.
-                                If oMatrix.VisualRowCount = 1 And oMatrix.Columns.Item("ItemCode").Cells.Item(1).Specific.string = "" Then
+                                If oMatrix.VisualRowCount = 1 AndAlso oMatrix.Columns.Item("ItemCode").Cells.Item(1).Specific.string = "" Then
                                     SboApplication.SetStatusBarMessage("请选择物料编号!", SAPbouiCOM.BoMessageTime.bmt_Short, True)
 
                                     BubbleEvent = False
@@ -66,6 +66,7 @@ Namespace RENVATEC
                                     If oMatrix.VisualRowCount = 0 Then
                                         SboApplication.SetStatusBarMessage("不允许添加空数据!", SAPbouiCOM.BoMessageTime.bmt_Short, True)
                                         BubbleEvent = False
+                                        oForm.Freeze(False)
                                         Exit Sub
                                     End If
                                 End If
@@ -96,6 +97,7 @@ Namespace RENVATEC
                             Else
                                 str = SboApplication.Company.UserName
                                 Dim oDBSource As SAPbouiCOM.DBDataSource
+                                Dim bTrans As Boolean = False
                                 oDBSource = oForm.DataSources.DBDataSources.Item("@SJ_INTSA1")
                                 Try
 
@@ -105,6 +107,7 @@ Namespace RENVATEC
                                     PublicClass.PublicFun.SetCompany(True, SboApplication, SboCompany)
                                     '开始事物
                                     SboCompany.StartTransaction()
+                                    bTrans = True
 
                                     '===========================出=============================================
                                     '生成 库存发货
@@ -147,8 +150,8 @@ Namespace RENVATEC
                                             Documents.Lines.BatchNumbers.Quantity = oDBSource.GetValue("U_NBatchQty", ji)
                                             Documents.Lines.BatchNumbers.Add()
                                             Documents.Lines.Add()
+                                            Boolean_1 = True
                                         End If
-                                        Boolean_1 = True
                                     Next
 
                                     If Boolean_1 Then
@@ -158,6 +161,7 @@ Namespace RENVATEC
                                             Descr = ""
                                             SboCompany.GetLastError(ErrCod, Descr)
                                             SboApplication.MessageBox("创建失败!  " & Descr, 1, "Ok", "", "")
+                                            If SboCompany.InTransaction Then SboCompany.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
                                             Exit Sub
                                         Else
                                             ' sNewDocEntry is reused for both new document numbers. It is
@@ -188,7 +192,7 @@ Namespace RENVATEC
                                         ' The receipt uses the same item and new-batch test as the
                                         ' issue. The new quantity goes into the new batch
                                         ' (U_NBatchNum) in the in warehouse.
-                                        If Trim(oDBSource.GetValue("U_ItemCode", ji)) <> "" And Trim(oDBSource.GetValue("U_NBatchNum", ji)) <> "" Then
+                                        If Trim(oDBSource.GetValue("U_ItemCode", ji)) <> "" And Trim(oDBSource.GetValue("U_NBatchNum", ji)) <> "" AndAlso oDBSource.GetValue("U_NBatchQty", ji) > 0 Then
 
                                             If oDBSource.GetValue("U_NBatchNum", ji) <> "" Then
 
@@ -227,10 +231,10 @@ Namespace RENVATEC
                                                 Documents.Lines.BatchNumbers.Quantity = oDBSource.GetValue("U_NBatchQty", ji)
                                                 Documents.Lines.BatchNumbers.Add()
                                                 Documents.Lines.Add()
+                                                Boolean_1 = True
                                             End If
 
                                         End If
-                                        Boolean_1 = True
                                     Next
                                     If Boolean_1 Then
                                         ' A failed receipt is reported the same way, and the
@@ -240,6 +244,7 @@ Namespace RENVATEC
                                             Dim Descr1 As String = ""
                                             SboCompany.GetLastError(ErrCod1, Descr1)
                                             SboApplication.MessageBox("创建失败!  " & Descr1, 1, "Ok", "", "")
+                                            If SboCompany.InTransaction Then SboCompany.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
                                             Exit Sub
                                         Else
                                             SboCompany.GetNewObjectCode(sNewDocEntry)
@@ -271,6 +276,7 @@ Namespace RENVATEC
                                     ' Any exception in the transfer is shown in full in the status
                                     ' bar.
                                     SboApplication.SetStatusBarMessage(ex.ToString, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
+                                    If bTrans AndAlso SboCompany.InTransaction Then SboCompany.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
                                 End Try
                             End If
                         End If
