@@ -16,6 +16,7 @@ Public Class SJ_OPBA
             ' to that linked form.
             BubbleEvent = False
             SboApplication.Forms.Item(Form_ModuleHas.Item(pVal.FormUID).ToString).Select()
+            Exit Sub
         End If
 
         Try
@@ -108,6 +109,7 @@ Public Class SJ_OPBA
                                         End If
                                     End If
                                 Catch ex As Exception
+                                    SboApplication.SetStatusBarMessage(ex.ToString, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
                                     ' On failure, an update-mode form is put back into OK mode.
                                     If mForm.Mode = SAPbouiCOM.BoFormMode.fm_UPDATE_MODE Then
                                         mForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
@@ -123,7 +125,7 @@ Public Class SJ_OPBA
                 Case SAPbouiCOM.BoEventTypes.et_ITEM_PRESSED  '---ITEM_PRESSED事件
                     ' After a successful add the form closes instead of staying open for another
                     ' entry.
-                    If pVal.ItemUID = "1" And pVal.BeforeAction = False Then '--點擊確認按鈕
+                    If pVal.ItemUID = "1" And pVal.BeforeAction = False And pVal.ActionSuccess = True Then '--點擊確認按鈕
                         If mForm.Mode = SAPbouiCOM.BoFormMode.fm_ADD_MODE Then
                             mForm.Close()
                         End If
@@ -250,7 +252,7 @@ Public Class SJ_OPBA
                 End If
 
             Catch ex As Exception
-
+                SboApplication.SetStatusBarMessage(ex.ToString, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
             Finally
                 mForm.Freeze(False)
 
