@@ -81,7 +81,7 @@ Public Class SJ_SFXD
                             oForm.Freeze(True)
                             Menu_Del_MatErrRow("Mat2", "@SJ_SFXD2", oForm, "U_MatCode", "", "", "")
                             oMat = oForm.Items.Item("Mat2").Specific
-                            If oMat.VisualRowCount = 1 And oMat.Columns.Item("MatCode").Cells.Item(1).Specific.String = "" Then
+                            If oMat.VisualRowCount = 0 OrElse (oMat.VisualRowCount = 1 AndAlso oMat.Columns.Item("MatCode").Cells.Item(1).Specific.String = "") Then
                                 SboApplication.SetStatusBarMessage("不允许添加空数据!", SAPbouiCOM.BoMessageTime.bmt_Short, True)
                                 BubbleEvent = False
                                 ' There is no Finally here, so the freeze is released by hand
