@@ -213,11 +213,13 @@ Public Class SYS_INV6
         Dim pricePoint = 5
 
 
-        Using Connection
+        With Connection
             Dim command As New OleDbCommand(sStr, Connection)
             command.Parameters.AddWithValue("@pricePoint", pricePoint)
+            Dim bOpened As Boolean = False
             Try
                 Connection.Open()
+                bOpened = True
                 Dim reader As OleDbDataReader = command.ExecuteReader()
                 While reader.Read()
                     Console.WriteLine(vbTab & "{0}" & vbTab & "{1}" & vbTab & "{2}",
@@ -225,8 +227,10 @@ Public Class SYS_INV6
                 End While
                 reader.Close()
             Catch ex As Exception
+            Finally
+                If bOpened Then Connection.Close()
             End Try
-        End Using
+        End With
 
 
         Adp = New OleDbDataAdapter(sStr, Connection)
