@@ -130,7 +130,7 @@ t2.U_SBOLine '发票/凭证行号',t2.U_SalDoc '交/退货单号',t2.U_SalNum �
                 ' outstanding amount, and has a payment date. CDbl throws on a non-numeric amount,
                 ' which ends the loop in ItemEvent's handler after the earlier rows are already
                 ' written.
-                If Trim(oGrid.DataTable.GetValue("选择", i)) = "Y" And Trim(oGrid.DataTable.GetValue("到账金额", i)) <> "" And CDbl(oGrid.DataTable.GetValue("待到账/开票金额", i)) >= CDbl(oGrid.DataTable.GetValue("到账金额", i)) And Trim(oGrid.DataTable.GetValue("实际付款日期", i)) <> "" Then
+                If Trim(oGrid.DataTable.GetValue("选择", i)) = "Y" AndAlso Trim(oGrid.DataTable.GetValue("到账金额", i)) <> "" AndAlso CDbl(oGrid.DataTable.GetValue("待到账/开票金额", i)) >= CDbl(oGrid.DataTable.GetValue("到账金额", i)) AndAlso Trim(oGrid.DataTable.GetValue("实际付款日期", i)) <> "" Then
                     ' Amounts are added, not set. Confirming 250 against 600 outstanding leaves
                     ' 350, and the row stays listed; once the outstanding amount reaches zero the
                     ' row drops out on reload. The amount is quoted, and SQL Server converts the
@@ -222,7 +222,6 @@ where DocEntry = '" & Trim(oGrid.DataTable.GetValue("对账订单编号", i)) & 
 "
                     Dim Rs As Data.DataRow()
                     Rs = PublicClass.PublicFun.Get_DataRow(SQLString, GlobalObject.Connection, "")
-                    GlobalObject.SboApplication.MessageBox("到账确认完毕!", 1, "Ok", "", "")
                 End If
                 If Trim(oGrid.DataTable.GetValue("选择", i)) = "Y" And Val(oGrid.DataTable.GetValue("待到账/开票金额", i)) < Val(oGrid.DataTable.GetValue("开票金额", i)) Then
                     GoodsCheck = False
@@ -321,6 +320,7 @@ where DocEntry = '" & Trim(oGrid.DataTable.GetValue("对账订单编号", i)) & 
         Catch ex As Exception
             ' Any exception from the handlers above ends here as a status bar message, and
             ' BubbleEvent is left unchanged.
+            oForm.Freeze(False)
             GlobalObject.SboApplication.SetStatusBarMessage(ex.ToString, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
         End Try
     End Sub 'ItemEven
