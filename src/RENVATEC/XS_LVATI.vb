@@ -81,14 +81,14 @@ Public Class XS_LVATI
                             vbLf & " and isnull(t10.U_IsApply,'')<>'一次申请' and t1.DocEntry in" & sDeliveryKeys & " union all  " &
                             vbLf & "SELECT '' 出货内部单号,t0.DocEntry 退货内部单号,t0.DocNum '出/退货单号',t1.LineNum '出/退货行号',convert(nvarchar(10),t0.DocDate,112) 交货日期,t2.SlpName 业务员," &
                             vbLf & "t10.ItemCode 物料代码,t10.Dscription 规格型号,-t10.Quantity-isnull(t10.U_KPQty,0) '出货数量(PCS)',t10.PriceAfVAT '出货单价(RMB)'," &
-                            vbLf & "(-t10.Quantity-isnull(t10.U_KPQty,0))*t10.PriceAfVAT '出货总额',isnull(t5.docnum,0) 销售订单,isnull(t5.docentry,0) 订单内部单号,isnull(t4.linenum,0) 销售订单行号,isnull(t6.quantity,0) 订单数量," &
+                            vbLf & "(-t10.Quantity-isnull(t10.U_KPQty,0))*t10.PriceAfVAT '出货总额',isnull(t5.docnum,0) 销售订单,isnull(t5.docentry,0) 订单内部单号,isnull(t6.linenum,0) 销售订单行号,isnull(t6.quantity,0) 订单数量," &
                             vbLf & "t11.DocNum '发票/凭证单号','' 发票内部单号,t11.DocEntry 凭证内部单号,t10.LineNum '发票/凭证行号'" &
                             vbLf & "FROM ORDN T0  INNER JOIN RDN1 T1 ON T0.DocEntry = T1.DocEntry " &
                             vbLf & "left outer join RIN1 T10 on T0.[DocEntry] = T10.[BaseEntry] and T1.[LineNum] = T10.[BaseLine] and t10.BaseType = 16" &
                             vbLf & " left  outer join ORIN T11 on T10.DocEntry = T11.DocEntry " &
                             vbLf & " left join oslp t2 on t0.SlpCode=t2.SlpCode " &
                             vbLf & " left join ODLN t3 on t1.baseref = t3.docnum " &
-                            " left join DLN1 t4 on t3.docentry = t4.docentry " &
+                            " left join DLN1 t4 on t3.docentry = t4.docentry and t1.baseline = t4.linenum " &
                             vbLf & " left join ordr t5 on t4.baseref = t5.docnum " &
                             " left join rdr1 t6 on t5.docentry = t6.docentry and t4.baseline = t6.linenum " &
                             vbLf & " where isnull(t10.U_PayTotal,0)<>0  and t10.VatGroup <> 'X0' " &
