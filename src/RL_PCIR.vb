@@ -8,6 +8,7 @@ Public Class RL_PCIR
     ''' These are Shared fields, so all open instances of this form share one value.
     ''' </summary>
     Public Shared sProCode, sPvalRow As String
+    Private Shared PvalRows As New System.Collections.Generic.Dictionary(Of String, String)
 
     Public Overrides Sub ItemEvent(ByVal FormUID As String, ByRef pVal As SAPbouiCOM.ItemEvent, ByRef BubbleEvent As Boolean)
 
@@ -79,6 +80,7 @@ Public Class RL_PCIR
                             Dim sdate As String, oDBSource As SAPbouiCOM.DBDataSource
                             sdate = Get_NowDate(GlobalObject.Connection) ''--获取系统日期
                             oForm.Freeze(True)
+                            Try
                             Set_ItemValue_DBS("U_ChkTime", oForm, sHour + sMinute, "@SJ_PCIR")
                             Set_ItemValue_DBS("U_ChkDate", oForm, sdate, "@SJ_PCIR")
                             With oForm.DataSources.DBDataSources.Item("@SJ_PCIR") '-----标题
@@ -87,7 +89,9 @@ Public Class RL_PCIR
                                 .SetValue("U_GoodQty", 0, CStr(CDbl(oForm.Items.Item("ChkQty").Specific.string)))
                                 Set_ItemValue_DBS("U_ChkDate", oForm, sdate, "@SJ_PCIR")
                             End With
+                            Finally
                             oForm.Freeze(False)
+                            End Try
                         End If
                     End If
                 Case SAPbouiCOM.BoEventTypes.et_CHOOSE_FROM_LIST
@@ -182,9 +186,11 @@ Public Class RL_PCIR
 
                     If pVal.BeforeAction = True Then
                         If pVal.ItemUID = "1" And ((oForm.Mode = SAPbouiCOM.BoFormMode.fm_UPDATE_MODE) Or (oForm.Mode = SAPbouiCOM.BoFormMode.fm_ADD_MODE)) Then
-                            ' sPvalRow is Shared, so all open instances share one saved row. The
-                            ' close handler of the linked form reads it to reselect that row.
+                            ' sPvalRow is Shared, so all open instances share one saved row. A
+                            ' copy is kept per form, and the close handler of this form reads
+                            ' that copy to reselect the row in its parent.
                             sPvalRow = Trim(oForm.Items.Item("PvalRow").Specific.String) '----选择行
+                            PvalRows(oForm.UniqueID) = sPvalRow
                             ' This runs before the action, so whatever it changes in @SJ_PCIR1 is
                             ' in place before the add or update is carried out.
                             Menu_Del_MatErrRow("Mat1", "@SJ_PCIR1", oForm, "U_DetePro")
@@ -202,6 +208,8 @@ Public Class RL_PCIR
                             ' DocNum is read before the refresh and the switch to find mode,
                             ' because switching modes clears the header fields.
                             sTxt = Trim(MainForm.Items.Item("DocNum").Specific.String)
+                            Dim sRow As String = ""
+                            PvalRows.TryGetValue(pVal.FormUID, sRow)
                             ' Both map entries are removed before the parent is refreshed.
                             ' Otherwise the guard at the top of ItemEvent would keep cancelling
                             ' the parent's events.
@@ -211,15 +219,15 @@ Public Class RL_PCIR
                                 MainForm.Freeze(True)
                                 MainForm.Refresh()
                                 ' With no DocNum the parent is only refreshed. With a DocNum it is
-                                ' reloaded by a find on that number, and the row saved in sPvalRow
-                                ' is reselected.
+                                ' reloaded by a find on that number, and the row saved by the closing
+                                ' form is reselected.
                                 If sTxt <> "" Then
                                     MainForm.Mode = SAPbouiCOM.BoFormMode.fm_FIND_MODE
                                     MainForm.Items.Item("DocNum").Enabled = True
                                     MainForm.Items.Item("DocNum").Specific.String = sTxt
                                     MainForm.Items.Item("1").Click(SAPbouiCOM.BoCellClickType.ct_Regular)
-                                    If sPvalRow <> "" Then
-                                        oMat.SelectRow(sPvalRow, True, True)
+                                    If sRow <> "" Then
+                                        oMat.SelectRow(sRow, True, True)
                                     End If
                                 End If
                             Catch ex As Exception
@@ -290,7 +298,7 @@ Public Class RL_PCIR
                                     Exit Sub
                                 End If
                             End Try
-                            If IsDBNull(row) = True OrElse row = mat.VisualRowCount Then
+                            If IsDBNull(row) = True Then
                                 row = 0
                             End If
 
@@ -319,10 +327,10 @@ Public Class RL_PCIR
                                     Exit Sub
                                 End If
                             End Try
-                            ' On row 1, the row is first set to VisualRowCount before the minus
+                            ' On row 1, the row is first set to VisualRowCount + 1 before the minus
                             ' one is applied.
                             If IsDBNull(row) = True OrElse row = 1 Then
-                                row = mat.VisualRowCount
+                                row = mat.VisualRowCount + 1
                             End If
 
                             If mat.GetCellFocus.ColumnIndex = 6 Then
@@ -348,7 +356,7 @@ Public Class RL_PCIR
                                     Exit Sub
                                 End If
                             End Try
-                            If IsDBNull(row) = True OrElse row = mat.VisualRowCount Then
+                            If IsDBNull(row) = True Then
                                 row = 0
                             End If
 
@@ -357,6 +365,14 @@ Public Class RL_PCIR
                             ElseIf mat.GetCellFocus.ColumnIndex = 7 Then
                                 mat.Columns.Item("Remark").Cells.Item(row).Click(SAPbouiCOM.BoCellClickType.ct_Regular)
                             ElseIf mat.GetCellFocus.ColumnIndex = 8 Then
+                                BubbleEvent = False
+                            End If
+                        Catch ex As Exception
+
+                        End Try
+                    ElseIf (pVal.CharPressed = "37" Or pVal.CharPressed = "39") And pVal.BeforeAction = True Then
+                        Try
+                            If (pVal.CharPressed = "37" And mat.GetCellFocus.ColumnIndex = 6) Or (pVal.CharPressed = "39" And mat.GetCellFocus.ColumnIndex = 8) Then
                                 BubbleEvent = False
                             End If
                         Catch ex As Exception
