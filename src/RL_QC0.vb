@@ -151,10 +151,10 @@ Public Class RL_QC0
                             End If
                             Dim oDBDataSource As SAPbouiCOM.DBDataSource
                             Dim strDocNum As String
-                            ' DocNum is read before menu 1282 switches the form to a new document,
+                            ' DocEntry is read before menu 1282 switches the form to a new document,
                             ' because MenuEvent then runs Set_FormData on it and the header no
                             ' longer shows the source template.
-                            strDocNum = oForm.Items.Item("DocNum").Specific.string
+                            strDocNum = Trim(oForm.DataSources.DBDataSources.Item("@SJ_QC0").GetValue("DocEntry", 0))
 
                             SboApplication.ActivateMenuItem(1282)
 
