@@ -151,8 +151,8 @@ Public Class SCM_RPRE_1 : Inherits BaseForm
                                 BubbleEvent = False
                                 Exit Sub
                             End If
-                            If Trim(MGrid.DataTable.GetValue("内部销售订单", MGrid.GetDataTableRowIndex(mRows.Item(Index, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))) = "" Then
-                                GlobalObject.SboApplication.SetStatusBarMessage("您选择的行数据中，未发现有效的内部销售订单，请检查数据!", SAPbouiCOM.BoMessageTime.bmt_Short, True)
+                            If Trim(MGrid.DataTable.GetValue("外部客户代码", MGrid.GetDataTableRowIndex(mRows.Item(Index, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))) <> Trim(MGrid.DataTable.GetValue("外部客户代码", MGrid.GetDataTableRowIndex(mRows.Item(0, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))) Then
+                                GlobalObject.SboApplication.SetStatusBarMessage("您选择的行数据中，发现有多个外部客户，请检查数据!", SAPbouiCOM.BoMessageTime.bmt_Short, True)
                                 BubbleEvent = False
                                 Exit Sub
                             End If
