@@ -73,7 +73,7 @@ Public Class SJ_BCPS
                     ' Loads the batch selections stored for this request. The filter is on
                     ' DocEntry only, so the grid lists the batches of every line, not just the one
                     ' double-clicked. Quotes are doubled to keep the value inside the SQL literal.
-                    Str_Sql = "select ItemCode 物料编号,DistNumber 批次号, Quantity 批次号  from [SJ_BatchSelect] where DocType = 'SJ_BCPS' and DocEntry = '" & Replace(Str_DocEntry, "'", "''") & "' "
+                    Str_Sql = "select ItemCode 物料编号,DistNumber 批次号, Quantity 数量  from [SJ_BatchSelect] where DocType = 'SJ_BCPS' and DocEntry = '" & Replace(Str_DocEntry, "'", "''") & "' "
                     aRow = PublicClass.PublicFun.Get_DataRow(Str_Sql, GlobalObject.Connection, "")
                     Dim j As Integer
                     ' The row count decides whether the grid is bound at all. An empty result
@@ -317,8 +317,8 @@ Public Class SJ_BCPS
 
                                         End If
 
+                                        oDocs_ProductionGenEntry.Lines.Add()
                                     Next
-                                    oDocs_ProductionGenEntry.Lines.Add()
                                 End If
 
                                 ' The receipt Add below is attempted only when at least one line
