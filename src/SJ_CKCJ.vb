@@ -278,7 +278,7 @@ Public Class SJ_CKCJ_L1
                                                     " from  OBTN t0  " & vbLf & _
                                                     " inner join OITM t1 on t0.ItemCode = t1.ItemCode  " & vbLf & _
                                                     " where t0.ExpDate <= GETDATE() " & vbLf & _
-                                                    " and  cast(t0.ItemCode as nvarchar(20))+'*'+cast(t0.DistNumber as nvarchar(20)) in " & ItemCodeDetail & vbLf & _
+                                                    " and  t0.ItemCode+'*'+t0.DistNumber in " & ItemCodeDetail & vbLf & _
                                                     " order by t0.ItemCode,t0.DistNumber  "
                             MyDr = Get_DataRow(sql_Batch, Connection, "")
                             ' The data form must be looked up before the loader closes, because
@@ -313,9 +313,11 @@ Public Class SJ_CKCJ_L1
                                     Next
                                 End If
                             Catch ex As Exception
-
+                                DataForm.Freeze(False)
+                                SboApplication.SetStatusBarMessage("Err - " & ex.Message, SAPbouiCOM.BoMessageTime.bmt_Short, True)
+                                Exit Sub
                             End Try
-                            ' This sits outside the Try, so the form unfreezes even if a row
+                            ' The Catch also unfreezes the form, so it unfreezes even if a row
                             ' fails. Rows after the failing one are not added.
                             DataForm.Freeze(False)
                             SboApplication.SetStatusBarMessage("数据加载成功!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
@@ -341,11 +343,11 @@ Public Class SJ_CKCJ_L1
                         End If
 
                         If frDate <> "" Then
-                            sql = sql & " and t0.DocDueDate >= N'" & frDate.Replace("'", "''") & "' "
+                            sql = sql & " and t0.ExpDate >= N'" & frDate.Replace("'", "''") & "' "
                         End If
 
                         If toDate <> "" Then
-                            sql = sql & " and t0.DocDueDate <= N'" & toDate.Replace("'", "''") & "'  "
+                            sql = sql & " and t0.ExpDate <= N'" & toDate.Replace("'", "''") & "'  "
                         End If
 
                         ' Unlike the copy query, dates stay as date values here, so the grid shows
