@@ -81,8 +81,8 @@ Public Class SJ_CRIR
                                         oDBSource.SetValue("U_GoodQty", 0, 0)
                                     End If
                                     ' The rejected quantity is then recomputed as the remainder
-                                    ' after GoodQty and GoodQty2.
-                                    oDBSource.SetValue("U_LQty", 0, CDbl(IIf(Trim(oForm.Items.Item("SQty").Specific.string) = "", 0, oForm.Items.Item("SQty").Specific.string)) - CDbl(IIf(Trim(oForm.Items.Item("GoodQty").Specific.string) = "", 0, oForm.Items.Item("GoodQty").Specific.string)) - CDbl(IIf(Trim(oForm.Items.Item("GoodQty2").Specific.string) = "", 0, oForm.Items.Item("GoodQty2").Specific.string)))
+                                    ' after GoodQty and GoodQty2, floored at 0.
+                                    oDBSource.SetValue("U_LQty", 0, Math.Max(0, CDbl(IIf(Trim(oForm.Items.Item("SQty").Specific.string) = "", 0, oForm.Items.Item("SQty").Specific.string)) - CDbl(IIf(Trim(oForm.Items.Item("GoodQty").Specific.string) = "", 0, oForm.Items.Item("GoodQty").Specific.string)) - CDbl(IIf(Trim(oForm.Items.Item("GoodQty2").Specific.string) = "", 0, oForm.Items.Item("GoodQty2").Specific.string))))
                                     GlobalObject.SboApplication.SetStatusBarMessage("合格总数量超出了送检数量,已自动调整!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
                                 Else
                                     oDBSource.SetValue("U_LQty", 0, CDbl(IIf(Trim(oForm.Items.Item("SQty").Specific.string) = "", 0, oForm.Items.Item("SQty").Specific.string)) - (CDbl(IIf(Trim(oForm.Items.Item("GoodQty").Specific.string) = "", 0, oForm.Items.Item("GoodQty").Specific.string)) + CDbl(IIf(Trim(oForm.Items.Item("GoodQty2").Specific.string) = "", 0, oForm.Items.Item("GoodQty2").Specific.string))))
@@ -111,7 +111,7 @@ Public Class SJ_CRIR
                                         oDBSource.SetValue("U_GoodQty2", 0, CDbl(IIf(Trim(oForm.Items.Item("SQty").Specific.string) = "", 0, oForm.Items.Item("SQty").Specific.string)) - CDbl(IIf(Trim(oForm.Items.Item("GoodQty").Specific.string) = "", 0, oForm.Items.Item("GoodQty").Specific.string)) - CDbl(IIf(Trim(oForm.Items.Item("LQty").Specific.string) = "", 0, oForm.Items.Item("LQty").Specific.string)))
                                     Else
                                         oDBSource.SetValue("U_GoodQty", 0, 0)
-                                        oDBSource.SetValue("U_GoodQty2", 0, CDbl(IIf(Trim(oForm.Items.Item("SQty").Specific.string) = "", 0, oForm.Items.Item("SQty").Specific.string)) - CDbl(IIf(Trim(oForm.Items.Item("GoodQty").Specific.string) = "", 0, oForm.Items.Item("GoodQty").Specific.string)) - CDbl(IIf(Trim(oForm.Items.Item("LQty").Specific.string) = "", 0, oForm.Items.Item("LQty").Specific.string)))
+                                        oDBSource.SetValue("U_GoodQty2", 0, Math.Max(0, CDbl(IIf(Trim(oForm.Items.Item("SQty").Specific.string) = "", 0, oForm.Items.Item("SQty").Specific.string)) - CDbl(IIf(Trim(oForm.Items.Item("GoodQty").Specific.string) = "", 0, oForm.Items.Item("GoodQty").Specific.string)) - CDbl(IIf(Trim(oForm.Items.Item("LQty").Specific.string) = "", 0, oForm.Items.Item("LQty").Specific.string))))
                                     End If
                                     GlobalObject.SboApplication.SetStatusBarMessage("合格总数量超出了送检数量,已自动调整!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
                                 Else
