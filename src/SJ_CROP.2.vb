@@ -489,7 +489,7 @@ ELSE IF EXISTS(	SELECT TOP 1 1
                                 left join (
                                     select ItemCode, SysNumber,Quantity from SJ_BatchSelect 
                                     where DocEntry =  '" & sDocNum & "' 
-                                    and LineId = 1 and Isnull(DocStatus,'N') = 'Y' and DocType = 'SJ_CROP' and BaseType='母件出库'
+                                    and LineId = '" & sLineId & "' and Isnull(DocStatus,'N') = 'Y' and DocType = 'SJ_CROP' and BaseType='母件出库'
                                     ) t5 on t1.ItemCode = t5.ItemCode and t1.SysNumber = t5.SysNumber 
                                 where t0.DocType='SJ_CROP' and t0.BaseType='母件转储' and t0.DocEntry = '" & sDocNum & "'  and t0.LineId='" & sLineId & "'
                                 and t0.ItemCode = '" & CropCode & "' and t0.WhsCode = '" & oMatrix_Temp.Columns.Item("WareCode").Cells.Item(pVal.Row).Specific.string & "'
@@ -1234,7 +1234,7 @@ ELSE IF EXISTS(	SELECT TOP 1 1
 	                                        select ItemCode, SysNumber,Quantity 
 	                                        from SJ_BatchSelect 
 	                                        where DocEntry =  '" & MDocNum & "' 
-	                                        and LineId = 1 and DocType = 'SJ_CROP' and BaseType='母件出库' 
+	                                        and LineId = '" & RecordSet_Temp(i)("LineId") & "' and DocType = 'SJ_CROP' and BaseType='母件出库' 
                                         ) t1 on t1.ItemCode = t0.ItemCode and t1.SysNumber = t0.SysNumber
                                         where t0.DocType='SJ_CROP' and t0.BaseType='母件转储' and t0.DocEntry = '" & MDocNum & "'  and t0.LineId = '" & RecordSet_Temp(i)("LineId") & "' " & " and WhsCode= '" & RecordSet_Temp(i)("U_WareCode") & "' "
                                 Dim RecordSet_Batch As System.Data.DataRow() = PublicFun.Get_DataRow(sSQL, GlobalObject.Connection, "")
@@ -1517,7 +1517,7 @@ ELSE IF EXISTS(	SELECT TOP 1 1
                                 where t0.DocEntry='" & Trim(oForm.Items.Item("DocNum").Specific.String) & "'
                                 and t0.LineId='" & oDBDataSource_Temp.GetValue("LineId", i - 1) & "'"
                                 Dim RecordSet_CHECK As System.Data.DataRow() = PublicFun.Get_DataRow(sSQL, GlobalObject.Connection, "")
-                                MResultDays = CStr(RecordSet_CHECK(0).Item(0))
+                                MResultDays = If(IsDBNull(RecordSet_CHECK(0).Item(0)), "0", CStr(RecordSet_CHECK(0).Item(0)))
                                 oDBDataSource_Temp.SetValue("U_ActQty", i - 1, MResultDays)
                                 oDBDataSource_Temp.SetValue("U_TLQty", i - 1, CDbl(oDBDataSource_Temp.GetValue("U_FPQty", i - 1)) - CDbl(oDBDataSource_Temp.GetValue("U_ActFPQty", i - 1)))
                             Next
@@ -2012,7 +2012,7 @@ ELSE IF EXISTS(	SELECT TOP 1 1
                         If pVal.ItemUID = "Mat2" And pVal.ColUID = "BQQty" Then
                             Dim DBS_Lines As SAPbouiCOM.DBDataSource
                             oMatrix = oForm.Items.Item("Mat2").Specific
-                            DBS_Lines = oForm.DataSources.DBDataSources.Add("@SJ_CROP2")
+                            DBS_Lines = oForm.DataSources.DBDataSources.Item("@SJ_CROP2")
                             Dim CEindex As Integer = 0
                             Dim ZS As Integer = 1
                             Dim SL As Integer = 0
