@@ -409,13 +409,13 @@ ELSE IF EXISTS(	SELECT TOP 1 1
                     ElseIf pVal.ItemUID = "F2" Then
                         oForm.PaneLevel = 2
                         ' Lists every inspection record whose U_ChkPDoc equals this document's
-                        ' DocNum, ordered by line, item and record number. The grid is sortable
+                        ' DocEntry, ordered by line, item and record number. The grid is sortable
                         ' and read-only, and record numbers link to the record form.
                         Dim sQuery As String = "select t0.U_ChkPLine 送检单行号,t0.DocNum 检验记录单号,t0.U_ItemCode 物料编号,t0.U_ItemName 物料描述,t3.U_ItemGG 规格型号,t0.U_BatchNo 批次号,t0.U_ChkQty 送检数量,
 	                                t0.U_SQty 抽检数量,t0.U_GoodQty 合格数,t0.U_GoodQty2 让步合格,t0.U_LQty 不合格数,t0.U_ComQty 收货数量,t0.U_PassRate 合格率,t0.U_ChkDate 检验日期,
 	                                t0.U_ChkTime 检验时间,t0.U_FResult 检验结论,t0.U_BResult 备注
                                 from [@SJ_DNJL] t0 left join OITM t3 on t0.U_ItemCode=t3.ItemCode
-                                where t0.U_ChkPDoc='" & SqlStr(oForm.Items.Item("DocNum").Specific.string) & "'
+                                where t0.U_ChkPDoc='" & SqlStr(oForm.Items.Item("DocEntry").Specific.string) & "'
                                 order by t0.U_ChkPLine,t0.U_ItemCode,t0.DocNum" & vbLf
                         Dim dsData As DataRow() = PublicClass.PublicFun.Get_DataRow(sQuery, Connection, "")
                         If dsData.Length > 0 Then
@@ -471,7 +471,7 @@ ELSE IF EXISTS(	SELECT TOP 1 1
                             oForm.Freeze(False)
                         Else
                             SboApplication.SetStatusBarMessage("无查询数据!", , False)
-                            Dim oGrid1 As SAPbouiCOM.Grid = oForm.Items.Item("Grid3").Specific
+                            Dim oGrid1 As SAPbouiCOM.Grid = oForm.Items.Item("SGrid3").Specific
                             oGrid1.DataTable = oForm.DataSources.DataTables.Item("DataTable")
                             oGrid1.DataTable.Clear()
                         End If
@@ -486,7 +486,7 @@ ELSE IF EXISTS(	SELECT TOP 1 1
                                     from SJ_BatchSelect t1 left join [@SJ_DNQC1] t2 on t1.DocEntry =t2.DocEntry and t1.LineId = t2.LineId  
                                     left join OWHS t3 on t3.WhsCode =t2.U_TWarehouse 
 								    left join OITM t4 on t1.ItemCode=t4.ItemCode 
-	                                where t1.DocType='SJ_DNQC' and t2.DocEntry =  '" & SqlStr(oForm.Items.Item("DocNum").Specific.string) & "' "
+	                                where t1.DocType='SJ_DNQC' and t2.DocEntry =  '" & SqlStr(oForm.Items.Item("DocEntry").Specific.string) & "' "
                         Dim dsData As DataRow() = PublicClass.PublicFun.Get_DataRow(sQuery, Connection, "")
                         If dsData.Length > 0 Then
                             oForm.Freeze(True)
@@ -780,7 +780,7 @@ ELSE IF EXISTS(	SELECT TOP 1 1
                                                     ' just added. That key is stored on the created
                                                     ' lines.
                                                     SboCompany.GetNewObjectCode(sDNDoc)
-                                                    sQry1 = " update [@SJ_purc1] set u_iscreate = N'Y',U_STDoc = '" & sDNDoc & "' where " &
+                                                    sQry1 = " update [@SJ_DNQC1] set u_iscreate = N'Y',U_STDoc = '" & sDNDoc & "' where " &
                                                                   "  docentry = '" & SqlStr(Trim(oForm.Items.Item("DocEntry").Specific.string)) & "' and LineId in " & sLineNums & " "
                                                     sQry2 = sQry2 & "   IF EXISTS(SELECT TOP 1 1  FROM [@SJ_DNQC1] WHERE DocEntry = '" & SqlStr(Trim(oForm.Items.Item("DocEntry").Specific.string)) & "' AND ISNULL(U_IsCreate,'N') <> N'N' )  " & vbLf &
                                                                         "SELECT 'TRUE'  " & vbLf &
@@ -890,7 +890,7 @@ ELSE IF EXISTS(	SELECT TOP 1 1
                                                                 ' no allocation is found, no batch is written and
                                                                 ' the DI API rejects a batch-managed line.
                                                                 sQry = "select DistNumber as 批次编号,Quantity as 批次数量 from  SJ_BatchSelect 
-                                                            where DocEntry='" & SqlStr(oForm.Items.Item("DocNum").Specific.string) & "' 
+                                                            where DocEntry='" & SqlStr(oForm.Items.Item("DocEntry").Specific.string) & "' 
                                                             and LineId='" & SqlStr(Trim(oDataSource.GetValue("LineId", i))) & "' 
                                                             and DocType='SJ_DNQC'
                                                             and ItemCode='" & SqlStr(Trim(oDataSource.GetValue("U_ItemCode", i))) & "'  "
@@ -939,8 +939,9 @@ ELSE IF EXISTS(	SELECT TOP 1 1
                                                     sQry1 = " update [@SJ_DNQC1] set u_iscreate = N'Y',U_DNDoc = '" & sDNDoc & "' where " &
                                                                  "  docentry = '" & SqlStr(Trim(oForm.Items.Item("DocEntry").Specific.string)) & "' and LineId in " & sLineNums & " "
                                                     ' After a delivery, the header is marked 'Y'
-                                                    ' whatever the state of the other lines.
-                                                    sQry1 = sQry1 & " UPDATE [@SJ_DNQC] SET U_Status = 'Y' WHERE DocEntry = '" & SqlStr(Trim(oForm.Items.Item("DocEntry").Specific.string)) & "' "
+                                                    ' only when no line is left uncreated.
+                                                    sQry1 = sQry1 & " IF NOT EXISTS(SELECT TOP 1 1  FROM [@SJ_DNQC1] WHERE DocEntry = '" & SqlStr(Trim(oForm.Items.Item("DocEntry").Specific.string)) & "' AND ISNULL(U_IsCreate,'N') = N'N' ) " & vbLf &
+                                                    " UPDATE [@SJ_DNQC] SET U_Status = 'Y' WHERE DocEntry = '" & SqlStr(Trim(oForm.Items.Item("DocEntry").Specific.string)) & "' "
                                                     dsData2 = PublicClass.PublicFun.Get_DataRow(sQry1, Connection, "")
                                                     SboCompany.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_Commit)
                                                     SboApplication.SetStatusBarMessage("添加销售交货单 成功！", SAPbouiCOM.BoMessageTime.bmt_Short, False)
@@ -1366,6 +1367,7 @@ from PDN1 t1
                     SboApplication.ActivateMenuItem("1304")
                     SboApplication.SetStatusBarMessage("单据取消成功!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
                 Catch ex As Exception
+                    SboApplication.SetStatusBarMessage("单据取消失败!" & ex.Message, SAPbouiCOM.BoMessageTime.bmt_Short, True)
                 Finally
                     oForm.Freeze(False)
                 End Try
