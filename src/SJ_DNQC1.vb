@@ -235,6 +235,8 @@ Public Class SJ_DNQC1
 
                         If Trim(oForm.Items.Item("CardCode").Specific.String) <> "" Then
                             addStr = "AND T0.U_CardCode = N'" & Replace(Trim(oForm.Items.Item("CardCode").Specific.String), "'", "''") & "'"
+                        Else
+                            addStr = " AND T0.U_CardName LIKE N'%" & Replace(Trim(oForm.Items.Item("CardName").Specific.String), "'", "''") & "%' "
                         End If
 
                         If Trim(oForm.Items.Item("PDDoc").Specific.String) <> "" Then
