@@ -197,15 +197,17 @@ Public Class SJ_LHWO
                                     End If
                                 Next
                             End If
-                            ' This runs for every matrix row. U_IsCF='Y' is what the check above
+                            ' This runs for every matrix row that has a production order. U_IsCF='Y' is what the check above
                             ' and Menu_Cancel use to tell split orders. U_MRPQty receives the
-                            ' batch count, which is 0 for a row left at its initial value.
+                            ' batch count.
+                            If Trim(oMat.Columns.Item("WODoc").Cells.Item(i).Specific.String) <> "" Then
                             sqlstr = "update t0 set  t0.U_IsCF='Y',U_MRPQty = " & CStr(cf) & vbCrLf &
                                         "                                    from OWOR t0 " & vbCrLf &
                                         "                                    where t0.DocEntry=" + SqlNumber(Trim(oMat.Columns.Item("WODoc").Cells.Item(i).Specific.String)) + " "
                             Dim dt1 As System.Data.DataRow() = PublicClass.PublicFun.Get_DataRow(sqlstr, GlobalObject.Connection)
+                            End If
                         Next
-                        sqlstr = " update [@SJ_LHWO] set U_Status='R' where DocNum=" + SqlNumber(Trim(oForm.Items.Item("DocEntry").Specific.String)) + " "
+                        sqlstr = " update [@SJ_LHWO] set U_Status='R' where DocEntry=" + SqlNumber(Trim(oForm.Items.Item("DocEntry").Specific.String)) + " "
                         ' Both statements go in one batch. Any line without a supply code is
                         ' removed from the split results once all rows are done.
                         sqlstr = sqlstr & " delete [@SJ_LHWO2] where DocEntry=" + SqlNumber(Trim(oForm.Items.Item("DocEntry").Specific.String)) + " and Isnull(U_SupplCode,'') = '' "
@@ -311,6 +313,7 @@ Public Class SJ_LHWO
                 SboApplication.ActivateMenuItem(1304)
                 SboApplication.SetStatusBarMessage("单据取消成功!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
             Catch ex As Exception
+                SboApplication.SetStatusBarMessage("单据取消失败! " & ex.Message, SAPbouiCOM.BoMessageTime.bmt_Short, True)
             Finally
                 oForm.Freeze(False)
             End Try
