@@ -170,6 +170,12 @@ Public Class SJ_LHWO1
                         If ItemName <> "" Then
                             WhereSql = WhereSql & " and t2.ItemName like '%" & Replace(ItemName, "'", "''") & "%'"
                         End If
+                        If PlFFDate <> "" Then
+                            WhereSql = WhereSql & " and t1.DueDate >= '" & Replace(PlFFDate, "'", "''") & "'"
+                        End If
+                        If PlFTDate <> "" Then
+                            WhereSql = WhereSql & " and t1.DueDate <= '" & Replace(PlFTDate, "'", "''") & "'"
+                        End If
                         SQLStr = "  select t1.DocEntry 生产订单, t1.ItemCode 物料代码,t2.ItemName 物料描述,t2.U_ItemGG 规格型号,t1.PostDate 订单日期,  " & vbCrLf &
                             "                                    t1.StartDate 开始日期, t1.DueDate 结束日期, t1.PlannedQty - Isnull(t3.U_YPQty,0) 可排数,Isnull(t1.U_PrdDays,0) [排单周期(天)]," & vbCrLf &
                             "                                    t1.PlannedQty - Isnull(t3.U_YPQty,0) 本次排产数, Isnull(t1.U_MaxPrdQty,0) 产能,Isnull(t3.U_YPQty,0) 备品数量 " & vbCrLf &
