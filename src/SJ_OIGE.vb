@@ -128,6 +128,12 @@ Public Class SJ_OIGE : Inherits BaseForm
                             Exit Sub
                         End If
                         Dim UsName As String = SboApplication.Company.UserName
+                        Dim AppSql As String = "select USER_CODE  from OUSR where USER_CODE = '" & SqlValue(UsName) & "' and Isnull(U_AppIG,'')  = 'Y'"
+                        RecordSet = PublicFun.Get_DataRow(AppSql, Connection, "")
+                        If RecordSet.Count = 0 Then
+                            SboApplication.MessageBox("当前用户没有执行权限！", 1, "Ok", "", "")
+                            Exit Sub
+                        End If
 
                         If oForm.Items.Item("Type").Specific.string = "" Then
                             SboApplication.SetStatusBarMessage("请维护发货类型！", SAPbouiCOM.BoMessageTime.bmt_Short, False)
@@ -238,7 +244,7 @@ Public Class SJ_OIGE : Inherits BaseForm
                             REQ_Select = "
                                          select t1.ItemCode 物料编号,t1.DistNumber 批次 ,t1.Quantity 数量 ,t2.U_WhsCode 仓库代码,t2.U_WhsName 仓库名称
                                             from SJ_BatchSelect t1 left join [@SJ_OIGE1] t2 on t1.DocEntry =t2.DocEntry and t1.LineId = t2.LineId 
-	                                        where t1.DocType='SJ_OIGE' and t1.DocEntry =  '" & SqlValue(oForm.Items.Item("DocNum").Specific.string) & "' "
+	                                        where t1.DocType='SJ_OIGE' and t1.DocEntry =  '" & SqlValue(oForm.Items.Item("DocEntry").Specific.string) & "' "
 
                             RecordSet = PublicFun.Get_DataRow(REQ_Select, Connection, "")
                             If RecordSet.Length > 0 Then
