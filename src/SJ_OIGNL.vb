@@ -37,6 +37,7 @@ Public Class SJ_OIGNL
                             ' the Catch reports it.
                             oFormShip = GlobalObject.SboApplication.Forms.Item(GlobalObject.Module_FormModuleHas.Item(pVal.FormUID))
                             oFormShip.Freeze(True)
+                            Try
                             oShipMatrix = oFormShip.Items.Item("Mat1").Specific
                             ' Existing lines are cleared, so a selection replaces the target's
                             ' lines and is not appended to them.
@@ -124,7 +125,9 @@ Public Class SJ_OIGNL
                             ' The matrix shows nothing new until it is reloaded from the filled
                             ' data source.
                             oShipMatrix.LoadFromDataSource()
+                            Finally
                             oFormShip.Freeze(False)
+                            End Try
                             ' Closing raises et_FORM_CLOSE below, which removes this form's
                             ' registration.
                             oForm.Close()
