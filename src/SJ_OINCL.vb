@@ -52,6 +52,7 @@ Public Class SJ_OINCL
                             ' registered for this picker window.
                             Dim oTarget As SAPbouiCOM.Form = GlobalObject.SboApplication.Forms.Item(GlobalObject.Module_FormModuleHas(pVal.FormUID))
                             oTarget.Freeze(True)
+                            Try
                             oMat = oTarget.Items.Item("Mat1").Specific
                             ' The matrix and its data source are both cleared, so the selection
                             ' replaces existing lines instead of adding to them.
@@ -132,7 +133,7 @@ Public Class SJ_OINCL
                                     MatchOITM.SetValue("U_BaseType", i, Trim(odtSource(i)("ObjType")))
                                     MatchOITM.SetValue("U_DHEntry", i, Trim(odtSource(i)("DHDocEntry")))
                                     MatchOITM.SetValue("U_DHLine", i, Trim(odtSource(i)("DHLineId")))
-                                    MatchOITM.SetValue("U_ShipDate", i, Trim(odtSource(i)("到货日期")))
+                                    MatchOITM.SetValue("U_ShipDate", i, Trim(odtSource(i)("到货日期").ToString()))
                                     ' The totals are sums over all copied rows. For example, lines
                                     ' of 150 and 80 give DocTotal 230.
                                     TotalVal += odtSource(i)("LineTotal")
@@ -149,7 +150,9 @@ Public Class SJ_OINCL
                             ' This runs even when nothing matched, so the matrix always reflects
                             ' the cleared or refilled data source.
                             oMat.LoadFromDataSource()
+                            Finally
                             oTarget.Freeze(False)
+                            End Try
                             ' Closing fires et_FORM_CLOSE, which removes this picker's entries
                             ' from both module maps.
                             oForm.Close()
