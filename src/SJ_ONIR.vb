@@ -79,13 +79,16 @@ Public Class SJ_ONIR
                         Dim tDate As String
                         tDate = PublicClass.PublicFun.Get_NowDate(GlobalObject.Connection)
                         oForm.Freeze(True)
+                        Try
                         PublicClass.PublicFun.Set_ItemValue_DBS("U_ChkTime", oForm, tHour & tMinute, "@SJ_ONIR", "WL_XL") ''检验时间
                         PublicClass.PublicFun.Set_ItemValue_DBS("U_ChkDate", oForm, tDate, "@SJ_ONIR", "WL_XL") ''检验日期
                         Dim dbs_Head As SAPbouiCOM.DBDataSource
                         dbs_Head = oForm.DataSources.DBDataSources.Item("@SJ_ONIR")
                         dbs_Head.SetValue("U_GoodQty", 0, CDbl(oForm.Items.Item("ChkQty").Specific.string))
                         PublicClass.PublicFun.Set_ItemValue_DBS("U_ChkDate", oForm, tDate, "@SJ_ONIR", "WL_XL") ''检验日期
+                        Finally
                         oForm.Freeze(False)
+                        End Try
                     End If
                 End If
 
@@ -258,7 +261,7 @@ Public Class SJ_ONIR
                         If IsDBNull(MatRow) Then
                             MatRow = 0
                         Else
-                            If MatRow = Mat1.VisualRowCount Then
+                            If MatRow > Mat1.VisualRowCount Then
                                 MatRow = 0
                             End If
                         End If
@@ -292,7 +295,7 @@ Public Class SJ_ONIR
                             MatRow = 0
                         Else
                             If MatRow = 1 Then
-                                MatRow = Mat1.VisualRowCount
+                                MatRow = Mat1.VisualRowCount + 1
                             End If
                         End If
                         If Mat1.GetCellFocus.ColumnIndex = 6 Then
@@ -323,7 +326,7 @@ Public Class SJ_ONIR
                         If IsDBNull(MatRow) Then
                             MatRow = 0
                         Else
-                            If MatRow = Mat1.VisualRowCount Then
+                            If MatRow > Mat1.VisualRowCount Then
                                 MatRow = 0
                             End If
                         End If
