@@ -349,12 +349,12 @@ Public Class SJ_ONQC
                         ElseIf pVal.ItemUID = "F2" Then
                             oForm.PaneLevel = 2
                             ' Lists the inspection records whose U_ChkPDoc matches this document's
-                            ' number, ordered by line, item and record number.
+                            ' entry, ordered by line, item and record number.
                             Dim ssql As String = "select t0.U_ChkPLine 送检单行号,t0.DocNum 检验记录单号,t0.U_ItemCode 物料编号,t0.U_ItemName 物料描述,t0.U_BatchNo 批次号,t0.U_ChkQty 送检数量,
 	                                t0.U_SQty 抽检数量,t0.U_GoodQty 合格数,t0.U_GoodQty2 让步合格,t0.U_LQty 不合格数,t0.U_ComQty 收货数量,t0.U_PassRate 合格率,t0.U_ChkDate 检验日期,
 	                                t0.U_ChkTime 检验时间,t0.U_FResult 检验结论,t0.U_BResult 备注
                                 from [@SJ_ONIR] t0 
-                                where t0.U_ChkPDoc='" & Replace(oForm.Items.Item("DocNum").Specific.string, "'", "''") & "'
+                                where t0.U_ChkPDoc='" & Replace(Trim(oForm.Items.Item("DocEntry").Specific.string), "'", "''") & "'
                                 order by t0.U_ChkPLine,t0.U_ItemCode,t0.DocNum" & Chr(10)
                             Dim ors() As DataRow
                             ors = PublicClass.PublicFun.Get_DataRow(ssql, Connection, "")
@@ -396,7 +396,7 @@ Public Class SJ_ONQC
                             Dim ssql As String = "select  t1.ItemCode 物料编号,t1.DistNumber 批次 ,t1.Quantity 数量,t1.Quantity-isnull(t1.ChkQty,0) 检验合格数量 ,t2.U_TWarehouse 仓库代码,t3.WhsName 仓库名称
                                 from SJ_BatchSelect t1 left join [@SJ_ONQC1] t2 on t1.DocEntry =t2.DocEntry and t1.LineId = t2.LineId 
                                 left join OWHS t3 on t3.WhsCode =t2.U_TWarehouse 
-                                where t1.DocType='SJ_ONQC' and t2.DocEntry='" & Replace(oForm.Items.Item("DocNum").Specific.string, "'", "''") & "'
+                                where t1.DocType='SJ_ONQC' and t2.DocEntry='" & Replace(Trim(oForm.Items.Item("DocEntry").Specific.string), "'", "''") & "'
                                 order by t2.LineId,t2.U_ItemCode,t1.DistNumber " & Chr(10)
                             Dim ors() As DataRow
                             ors = PublicClass.PublicFun.Get_DataRow(ssql, Connection, "")
