@@ -71,7 +71,7 @@ Public Class SJ_ONQC1
 	                                        left join OBTN t2 on t1.ItemCode = t2.ItemCode and t1.SysNumber = t2.SysNumber
                                             left join OITM t3 on t2.ItemCode = t3.ItemCode 
                                             left join OWHS t4 on t1.WhsCode = t4.WhsCode
-                                        where t1.Quantity > 0  and t1.WhsCode = '" & Replace(CStr(oform.Items.Item("WhsCode").Specific.String), "'", "''") & "'
+                                        where t1.Quantity > 0  and t1.WhsCode = '" & Replace(CStr(sbo_Grid.DataTable.GetValue("仓库代码", sbo_Grid.GetDataTableRowIndex(sbo_rows.Item(0, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))), "'", "''") & "'
                                               and cast(t2.ItemCode as nvarchar(100)) + '*' + cast(t2.DistNumber as nvarchar(100)) in	 " & itemstr & Chr(10) & "
                                         order by Datediff(day,t2.ExpDate,getdate()) desc "
                             ElseIf Trim(oform.Items.Item("ChkType").Specific.selected.value) = "B" Then '重检日
@@ -83,7 +83,7 @@ Public Class SJ_ONQC1
 	                                        left join OBTN t2 on t1.ItemCode = t2.ItemCode and t1.SysNumber = t2.SysNumber
                                             left join OITM t3 on t2.ItemCode = t3.ItemCode 
                                             left join OWHS t4 on t1.WhsCode = t4.WhsCode
-                                        where t1.Quantity > 0  and t1.WhsCode = '" & Replace(CStr(oform.Items.Item("WhsCode").Specific.String), "'", "''") & "'
+                                        where t1.Quantity > 0  and t1.WhsCode = '" & Replace(CStr(sbo_Grid.DataTable.GetValue("仓库代码", sbo_Grid.GetDataTableRowIndex(sbo_rows.Item(0, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))), "'", "''") & "'
                                             and cast(t2.ItemCode as nvarchar(100)) + '*' + cast(t2.DistNumber as nvarchar(100)) in	 " & itemstr & Chr(10) & "
                                         order by Datediff(day,t2.U_CheckDate,getdate()) desc "
 
