@@ -38,9 +38,9 @@ Public Class SJ_ORDR
                             ' the matrix as that call leaves it.
                             Call PublicFun.Menu_Del_MatErrRow("Mat1", "@SJ_ORDR1", oForm, "U_Qty")
                             oMatrix = oForm.Items.Item("Mat1").Specific
-                            ' A single row with an empty Qty counts as no data, so the save is
-                            ' cancelled.
-                            If oMatrix.VisualRowCount = 1 And oMatrix.Columns.Item("Qty").Cells.Item(1).Specific.string = "" Then
+                            ' No rows, or a single row with an empty Qty, counts as no data, so the
+                            ' save is cancelled.
+                            If oMatrix.VisualRowCount = 0 OrElse (oMatrix.VisualRowCount = 1 AndAlso oMatrix.Columns.Item("Qty").Cells.Item(1).Specific.string = "") Then
                                 SboApplication.SetStatusBarMessage("不允许添加空数据!", SAPbouiCOM.BoMessageTime.bmt_Short, True)
                                 BubbleEvent = False
                                 ' The form must be unfrozen before Exit Sub, or it stays frozen.
@@ -52,7 +52,7 @@ Public Class SJ_ORDR
                     End If
                 Case SAPbouiCOM.BoEventTypes.et_ITEM_PRESSED
                     ' The form closes once the press has finished in add mode.
-                    If pVal.ItemUID = "1" And pVal.BeforeAction = False Then
+                    If pVal.ItemUID = "1" And pVal.BeforeAction = False And pVal.ActionSuccess = True Then
                         If oForm.Mode = SAPbouiCOM.BoFormMode.fm_ADD_MODE Then
                             oForm.Close()
                         End If
@@ -82,7 +82,7 @@ Public Class SJ_ORDR
         Dim oRow As Integer
         oForm = SboApplication.Forms.ActiveForm
         oMatrix = oForm.Items.Item("Mat1").Specific
-        If pVal.MenuUID = "1292" Then '添加
+        If pVal.MenuUID = "1292" And pVal.BeforeAction = False Then '添加
             oForm = SboApplication.Forms.ActiveForm
             Call PublicFun.Menu_Add_MatrixRow("@SJ_ORDR1", "Mat1", oForm, "ShipDate", "")
         End If
@@ -163,6 +163,7 @@ Public Class SJ_ORDR
                     ObjForm.EnableMenu("1281", True)
                 End If
             Catch ex As Exception
+                SboApplication.SetStatusBarMessage(ex.ToString(), SAPbouiCOM.BoMessageTime.bmt_Medium, True)
             Finally
                 ObjForm.Freeze(False)
             End Try
