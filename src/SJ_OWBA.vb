@@ -114,11 +114,9 @@ Public Class SJ_OWBA
                                     End If
                                 End If
                             Catch ex As Exception
-                                ' A failed fill or save is not reported. A form left in update
-                                ' mode is put back to OK mode.
-                                If oForm.Mode = SAPbouiCOM.BoFormMode.fm_UPDATE_MODE Then
-                                    oForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
-                                End If
+                                ' A failed fill or save is reported, and the form keeps its mode
+                                ' so unsaved edits stay visible.
+                                SboApplication.SetStatusBarMessage(ex.Message, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
                             Finally
                                 oForm.Freeze(False)
                             End Try
@@ -127,7 +125,7 @@ Public Class SJ_OWBA
                     End If
 
                 Case SAPbouiCOM.BoEventTypes.et_ITEM_PRESSED   '1 点击事件
-                    If pVal.ItemUID = "1" And pVal.BeforeAction = False Then '发生之后
+                    If pVal.ItemUID = "1" And pVal.BeforeAction = False And pVal.ActionSuccess Then '发生之后
                         ' Only a successful add closes the form. An update keeps it open.
                         If oForm.Mode = SAPbouiCOM.BoFormMode.fm_ADD_MODE Then '只有在添加状态 退出
                             oForm.Close()
