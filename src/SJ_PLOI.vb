@@ -67,12 +67,12 @@ Public Class SJ_PLOI
                                     sSql = " SELECT  t0.[U_CardCode],t0.U_ItemCode, t2.U_Batch, t2.U_BoxNo FROM [LANNEZO_GZ].[dbo].[SJ_REBA2] AS t2
                                      LEFT JOIN [LANNEZO_GZ].[dbo].[@SJ_REBA1] AS t1 ON t2.DocEntry=t1.DocEntry  AND t2.LineId=t1.LineId
                                      LEFT JOIN  [LANNEZO_GZ].[dbo].[@SJ_REBA] AS t0 ON t1.DocEntry = t0.DocEntry
-                                     WHERE t0.[U_CardCode]='" & CardCode & "' and t0.U_ItemCode='" & ICODE & "' and t2.U_Batch='" & Batch & "' '"
+                                     WHERE t0.[U_CardCode]='" & CardCode & "' and t0.U_ItemCode='" & ICODE & "' and t2.U_Batch='" & Batch & "'"
                                     Dim dr As System.Data.DataRow() = Get_DataRow(sSql, Connection, "")
                                     If dr.Length = 0 Then
                                         Exit Do
                                     Else
-                                        Batch = Batch + Index
+                                        Batch = Batch & Index
                                     End If
                                     Index = Index + 1
                                 Loop
@@ -81,7 +81,7 @@ Public Class SJ_PLOI
                                     sSql = " SELECT  t0.[U_CardCode],t0.U_ItemCode, t2.U_Batch, t2.U_BoxNo FROM [LANNEZO_GZ].[dbo].[SJ_REBA2] AS t2
                                      LEFT JOIN [LANNEZO_GZ].[dbo].[@SJ_REBA1] AS t1 ON t2.DocEntry=t1.DocEntry  AND t2.LineId=t1.LineId
                                      LEFT JOIN  [LANNEZO_GZ].[dbo].[@SJ_REBA] AS t0 ON t1.DocEntry = t0.DocEntry
-                                     WHERE t0.[U_CardCode]='" & CardCode & "' and t0.U_ItemCode='" & ICODE & "' and t2.U_Batch='" & Batch & "' ' and t2.U_Batch='" & aa & "' '"
+                                     WHERE t0.[U_CardCode]='" & CardCode & "' and t0.U_ItemCode='" & ICODE & "' and t2.U_Batch='" & Batch & aa & "'"
                                     Dim dr As System.Data.DataRow() = Get_DataRow(sSql, Connection, "")
                                     If dr.Length = 0 Then
                                         Exit Do
@@ -98,7 +98,7 @@ Public Class SJ_PLOI
                                 sSql = " SELECT  t0.[U_CardCode],t0.U_ItemCode, t2.U_Batch, t2.U_BoxNo FROM [LANNEZO_GZ].[dbo].[SJ_REBA2] AS t2
                                      LEFT JOIN [LANNEZO_GZ].[dbo].[@SJ_REBA1] AS t1 ON t2.DocEntry=t1.DocEntry  AND t2.LineId=t1.LineId
                                      LEFT JOIN  [LANNEZO_GZ].[dbo].[@SJ_REBA] AS t0 ON t1.DocEntry = t0.DocEntry
-                                     WHERE t0.[U_CardCode]='' and t0.U_ItemCode='' and t2.U_Batch='' and t2.U_BoxNo='' " & "T0.DocEntry = '" & Replace(Trim(oForm.Items.Item("Barcode").Specific.String), "'", "''") & "'" & "" & ""
+                                     WHERE " & "T0.DocEntry = '" & Replace(Trim(oForm.Items.Item("Barcode").Specific.String), "'", "''") & "'" & "" & ""
 
                                 Dim drNO As System.Data.DataRow() = Get_DataRow(sSql, Connection, "")
                                 ' Only the first returned row is used. The Try/Finally unfreezes
@@ -253,6 +253,9 @@ Public Class SJ_PLOI
         If pVal.BeforeAction = True Then
             Dim oForm As SAPbouiCOM.Form
             oForm = FormCreate_AddFields(SboApplication, Assembly.GetExecutingAssembly.GetManifestResourceStream(docFormXml), FormCount, Connection, "", "")
+            ' Set_FormData runs for every user and switches the form to Add mode before the rights
+            ' check, so the check below can still restrict the mode.
+            Call Set_FormData(oForm)
             If Check_IsSuperUser(SboApplication.Company.UserName, Connection) = False Then
                 ' Right "F" allows every mode (-1). Any other right forces OK mode and allows only
                 ' flags 8 and 4, so SupportedModes becomes 12.
@@ -265,9 +268,6 @@ Public Class SJ_PLOI
                 End If
             Else
             End If
-            ' Set_FormData runs for every user and switches the form to Add mode after the rights
-            ' check.
-            Call Set_FormData(oForm)
             oForm.Visible = True
         End If
     End Sub
