@@ -148,7 +148,7 @@ Public Class SJ_PLOT
                                         "        ISNULL(CONVERT(varchar(12),T0.U_ToDate,112),'') 计划完工日期, " & vbLf &
                                         "        ISNULL(T0.U_ToTime,0) 计划完工时间, " & vbLf &
                                         "        ISNULL(T0.U_Remark,'')  备注 " & vbLf &
-                                        " FROM [@SJ_MMSDSPH] T0 LEFT JOIN OITM T1 ON T0.U_ItemCode = T1.ItemCode  WHERE T0.DocEntry = '" & Replace(Trim(P_Form.Items.Item("Barcode").Specific.String), "'", "''") & "'"
+                                        " FROM [@SJ_MMSDSPH] T0 LEFT JOIN OITM T1 ON T0.U_ItemCode = T1.ItemCode  WHERE T0.DocEntry = '" & Replace(FromDoc, "'", "''") & "'"
                                     DTR = Get_DataRow(sqlstr, Connection, "")
                                     If DTR.Length > 0 Then
                                         Try
@@ -160,7 +160,7 @@ Public Class SJ_PLOT
                                             DBD.SetValue("U_CardCode", 0, DTR(0).Item("生产日期"))
                                             DBD.SetValue("U_CardName", 0, DTR(0).Item("标签日期"))
                                         Catch ex As Exception
-
+                                            SboApplication.SetStatusBarMessage(ex.Message, SAPbouiCOM.BoMessageTime.bmt_Short, True)
                                         Finally
                                             P_Form.Freeze(False)
                                         End Try
@@ -261,6 +261,8 @@ Public Class SJ_PLOT
             Dim oForm As SAPbouiCOM.Form
             ' The form layout is read from an embedded resource named by docFormXml.
             oForm = FormCreate_AddFields(SboApplication, System.Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream(docFormXml), FormCount, Connection, "", "")
+            ' Defaults are applied before the rights check, so the mode set below is kept.
+            Set_FormData(oForm)
             ' Super users skip the rights check entirely. Other users with right "F" get
             ' SupportedModes -1, which is every mode. All remaining users start in OK mode and are
             ' limited to the flag sum 8 + 4 = 12.
@@ -274,9 +276,6 @@ Public Class SJ_PLOT
                 End If
             End If
 
-            ' Defaults are applied after the rights check, and Set_FormData switches the form to
-            ' Add mode again.
-            Set_FormData(oForm)
             oForm.Visible = True
         End If
     End Sub
