@@ -91,7 +91,7 @@ Public Class SJ_PRAT
                                 "       from [@SJ_MMSTASK] t0 left join [@SJ_MMSTASK1] t1 On t0.DocEntry=t1.DocEntry   " & vbLf &
                                 "       Left Join [@SJ_MMSPRTE] t2 on t2.DocNum=t1.U_TEName   " & vbLf &
                                 "       Left Join [@SJ_MMSPRTE1] t3 on t2.DocEntry=t3.DocEntry  " & vbLf &
-                                "       where isnull(t3.U_FType,'')='C' and t2.U_TeType ='B'   " & vbLf &
+                                "       where isnull(t3.U_FType,'')='C' and t2.U_TeType ='B'  and t0.U_PratCode='" & strPratCode & "'  " & vbLf &
                                 "       group by t0.U_TkDoc, t0.U_PratCode, t0.U_PratName  " & vbLf &
                                 "   )tb on tb.U_TkDoc=t0.U_TkDoc  " & vbLf &
                                 "   where isnull(t3.U_FType,'')<>'A' and t2.U_TeType ='B' and t0.U_PratCode='" & strPratCode & "'  " & vbLf &
@@ -269,7 +269,7 @@ Public Class SJ_PRAT
                             "            T1.U_WODoc 生产订单   " & vbLf &
                             "        FROM [@SJ_MMSFBAK] T0 inner join [@SJ_MMSFBAK1] T1 ON T0.DocEntry = T1.DocEntry   " & vbLf &
                             "        --WHERE  U_SalesDoc = @SDoc and U_SalesLine = @SLine   " & vbLf &
-                            "        group by  T1.U_PTime,T1.U_OpOrder,T1.U_WODoc     " & vbLf &
+                            "        group by  T1.U_OpOrder,T1.U_WODoc     " & vbLf &
                             "        )t2   " & vbLf &
                             "    On t1.U_OWORNO = t2.生产订单 And t1.U_OpOrder = t2.工序序号  " & vbLf &
                             "    left join OWOR t3 On t2.生产订单=t3.DocEntry " & vbLf &
@@ -310,15 +310,15 @@ Public Class SJ_PRAT
                             " sum(已付款)已付款,sum(未付款)未付款,''税率 from ( " & vbLf &
                             " select isnull(sum(t0.DocTotal-t0.VatSum),0) 未税金额,isnull(sum(t0.VatSum),0) 税额,isnull(sum(t0.DocTotal),0) 含税金额, " & vbLf &
                             " isnull(sum(t0.PaidToDate),0) 已付款,isnull((sum(t0.DocTotal-t0.PaidToDate)),0) 未付款 " & vbLf &
-                            " from OINV t0 left join INV1 t1 on t0.DocEntry=t1.DocEntry " & vbLf &
+                            " from OINV t0 where t0.DocEntry in (select t1.DocEntry from INV1 t1 " & vbLf &
                             " left join OVTG t2 on t1.VatGroup=t2.Code " & vbLf &
-                            " where isnull(t1.Project,'')<>'' and t1.Project= '" & strPratCode & "' " & vbLf &
+                            " where isnull(t1.Project,'')<>'' and t1.Project= '" & strPratCode & "') " & vbLf &
                             " union all " & vbLf &
                             " select isnull(-sum(t0.DocTotal-t0.VatSum),0) 未税金额,isnull(-sum(t0.VatSum),0) 税额,isnull(-sum(t0.DocTotal),0) 含税金额, " & vbLf &
                             " isnull(-sum(t0.PaidToDate),0) 已付款,isnull((-sum(t0.DocTotal-t0.PaidToDate)),0) 未付款 " & vbLf &
-                            " from ORIN t0 left join RIN1 t1 on t0.DocEntry=t1.DocEntry " & vbLf &
+                            " from ORIN t0 where t0.DocEntry in (select t1.DocEntry from RIN1 t1 " & vbLf &
                             " left join OVTG t2 on t1.VatGroup=t2.Code " & vbLf &
-                            " where isnull(t1.Project,'')<>'' and t1.Project= '" & strPratCode & "'  )t1 " & vbLf &
+                            " where isnull(t1.Project,'')<>'' and t1.Project= '" & strPratCode & "') )t1 " & vbLf &
                             " union all    " & vbLf &
                             " select distinct ''类型,t0.DocEntry 发票单号,CONVERT(varchar(100),t0.DocDate,102) 发票日期,CONVERT(varchar(100),t0.DocDueDate,102) 到期日,t0.CardCode 业务伙伴编码,t0.CardName 业务伙伴名称, " & vbLf &
                             " t0.DocTotal-t0.VatSum 未税金额,t0.VatSum 税额,t0.DocTotal 含税金额,t0.PaidToDate 已付款,t0.DocTotal-t0.PaidToDate 未付款,t2.Name 税率  " & vbLf &
@@ -337,15 +337,15 @@ Public Class SJ_PRAT
                             " sum(已付款)已付款,sum(未付款)未付款,''税率 from ( " & vbLf &
                             " select isnull(sum(t0.DocTotal-t0.VatSum),0) 未税金额,isnull(sum(t0.VatSum),0) 税额,isnull(sum(t0.DocTotal),0) 含税金额, " & vbLf &
                             " isnull(sum(t0.PaidToDate),0) 已付款,isnull((sum(t0.DocTotal-t0.PaidToDate)),0) 未付款 " & vbLf &
-                            " from OPCH t0 left join pch1 t1 on t0.DocEntry=t1.DocEntry " & vbLf &
+                            " from OPCH t0 where t0.DocEntry in (select t1.DocEntry from pch1 t1 " & vbLf &
                             " left join OVTG t2 on t1.VatGroup=t2.Code " & vbLf &
-                            " where isnull(t1.Project,'')<>'' and t1.Project= '" & strPratCode & "' " & vbLf &
+                            " where isnull(t1.Project,'')<>'' and t1.Project= '" & strPratCode & "') " & vbLf &
                             " union all " & vbLf &
                             " select isnull(-sum(t0.DocTotal-t0.VatSum),0) 未税金额,isnull(-sum(t0.VatSum),0) 税额,isnull(-sum(t0.DocTotal),0) 含税金额, " & vbLf &
                             " isnull(-sum(t0.PaidToDate),0) 已付款,isnull((-sum(t0.DocTotal-t0.PaidToDate)),0) 未付款 " & vbLf &
-                            " from ORPC t0 left join RPC1 t1 on t0.DocEntry=t1.DocEntry " & vbLf &
+                            " from ORPC t0 where t0.DocEntry in (select t1.DocEntry from RPC1 t1 " & vbLf &
                             " left join OVTG t2 on t1.VatGroup=t2.Code " & vbLf &
-                            " where isnull(t1.Project,'')<>'' and t1.Project= '" & strPratCode & "' )t1 " & vbLf &
+                            " where isnull(t1.Project,'')<>'' and t1.Project= '" & strPratCode & "') )t1 " & vbLf &
                             " union all    " & vbLf &
                             " select distinct ''类型,t0.DocEntry 发票单号,CONVERT(varchar(100),t0.DocDate,102) 发票日期,CONVERT(varchar(100),t0.DocDueDate,102) 到期日,t0.CardCode 业务伙伴编码,t0.CardName 业务伙伴名称, " & vbLf &
                             " t0.DocTotal-t0.VatSum 未税金额,t0.VatSum 税额,t0.DocTotal 含税金额,t0.PaidToDate 已付款,t0.DocTotal-t0.PaidToDate 未付款,t2.Name 税率  " & vbLf &
