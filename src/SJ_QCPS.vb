@@ -171,11 +171,14 @@ Public Class SJ_QCPS
                         oMatrix = CType(oForm.Items.Item("Mat1").Specific, SAPbouiCOM.Matrix)
                         SboApplication.SetStatusBarMessage("开始刷新!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
                         oForm.Freeze(True)
-                        For iRow As Integer = 1 To oMatrix.RowCount
-                            oMatrix.Columns.Item("ClaimDate").Cells.Item(iRow).Specific.String = oForm.Items.Item("DocDate").Specific.String
-                            oMatrix.Columns.Item("ClaimTime").Cells.Item(iRow).Specific.String = oForm.Items.Item("DocTime").Specific.String
-                        Next
-                        oForm.Freeze(False)
+                        Try
+                            For iRow As Integer = 1 To oMatrix.RowCount
+                                oMatrix.Columns.Item("ClaimDate").Cells.Item(iRow).Specific.String = oForm.Items.Item("DocDate").Specific.String
+                                oMatrix.Columns.Item("ClaimTime").Cells.Item(iRow).Specific.String = oForm.Items.Item("DocTime").Specific.String
+                            Next
+                        Finally
+                            oForm.Freeze(False)
+                        End Try
                         SboApplication.SetStatusBarMessage("刷新结束!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
                     End If
                 Case SAPbouiCOM.BoEventTypes.et_CLICK
@@ -309,7 +312,7 @@ Public Class SJ_QCPS
                         ' OutQty. The save check instead adds RBQty, so both sums must equal LQty
                         ' before posting. The OK-mode check above keeps unsaved edits out of this
                         ' comparison.
-                        sql1 = "select TOP 1 1 VisOrder,isnull(u_itemcode,'') u_itemcode from  [@SJ_QCPS1] where   DocEntry = '" & Sql_Text(Trim(oForm.Items.Item("DocEntry").Specific.String)) & "' AND  ISNULL(U_LQty,0) <> ISNULL(U_TgdQty,0)+ISNULL(U_OutQty,0) "
+                        sql1 = "select TOP 1 VisOrder+1 VisOrder,isnull(u_itemcode,'') u_itemcode from  [@SJ_QCPS1] where   DocEntry = '" & Sql_Text(Trim(oForm.Items.Item("DocEntry").Specific.String)) & "' AND  ISNULL(U_LQty,0) <> ISNULL(U_TgdQty,0)+ISNULL(U_OutQty,0) ORDER BY VisOrder "
                         dr = Get_DataRow(sql1, Connection)
                         If dr.Length > 0 Then
                             SboApplication.SetStatusBarMessage("行 - [" & Trim(dr(0)(0)) & "] 对应物料 - [" & Trim(dr(0)(1)) & "] 的转良数量+其他处理数量<>不合格数，清确认分配的值！", SAPbouiCOM.BoMessageTime.bmt_Short, True)
