@@ -33,7 +33,7 @@ Public Class SJ_QCPS1
                     ElseIf pVal.BeforeAction = False AndAlso pVal.ItemUID = "PDDoc" Then
                         Try
                             ' The PO filter stores the chosen document's DocEntry, which the load
-                            ' query compares with T0.DocEntry.
+                            ' query compares with t1.U_PurDoc.
                             oForm.DataSources.UserDataSources.Item("PDDoc").Value = PublicClass.PublicFun.Get_CHOOSE_FROM_LIST_Value(oForm, pVal, "DocEntry", 0)
                         Catch ex As Exception
 
@@ -204,7 +204,7 @@ order by t0.DocEntry,t1.VisOrder "
                         End If
                         If Trim(oForm.Items.Item("PDDoc").Specific.String) <> "" Then
                             ' When both are given, the two filters are combined with AND.
-                            subsql = subsql & "AND T0.DocEntry = '" & Replace(Trim(oForm.Items.Item("PDDoc").Specific.String), "'", "''") & "'"
+                            subsql = subsql & "AND t1.U_PurDoc = '" & Replace(Trim(oForm.Items.Item("PDDoc").Specific.String), "'", "''") & "'"
                         End If
 
                         ' Unlike the fill query, this list also hides lines with U_IsReturn set.
