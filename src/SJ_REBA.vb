@@ -116,6 +116,7 @@ Public Class SJ_REBA : Inherits BaseForm
                                     If oForm.Mode = SAPbouiCOM.BoFormMode.fm_UPDATE_MODE Then
                                         oForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
                                     End If
+                                    GlobalObject.SboApplication.SetStatusBarMessage(ex.ToString, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
                                 Finally
                                     oForm.Freeze(False)
                                 End Try
@@ -124,7 +125,7 @@ Public Class SJ_REBA : Inherits BaseForm
                         End If
                     End If
                 Case SAPbouiCOM.BoEventTypes.et_ITEM_PRESSED
-                    If pVal.ItemUID = "1" And pVal.BeforeAction = False Then
+                    If pVal.ItemUID = "1" And pVal.BeforeAction = False And pVal.ActionSuccess Then
                         If oForm.Mode = SAPbouiCOM.BoFormMode.fm_ADD_MODE Then
                             ' After a successful add the form closes rather than staying open for
                             ' another entry.
