@@ -41,7 +41,7 @@ Public Class SJ_SCHL_ADD : Inherits BaseForm
                             Sql = "select t0.DocEntry 施工单号,t0.U_WODoc 生产订单,t0.U_ItemCode 产品编号,t0.U_ItemName 产品描述,t0.U_RTCode 工艺代码,
 	                                    t0.U_OPOrder 工序序号,t0.U_OPCode 工序代码,t0.U_OPName 工序名称,t0.U_OPDesc 工序内容,t1.ItemCode 物料编号,isnull(t1.U_PrdWhsCode,'') 仓库代码,isnull(t4.WhsName,'') 仓库名称,
 	                                    t1.ItemName 物料描述,t2.InvntryUom 单位,t1.PlannedQty 计划数量,isnull(t1.IssuedQty,0) 已核料数量,t1.PlannedQty-isnull(t1.IssuedQty,0) 剩余核料数量,
-	                                    t0.U_FrDate 计划开始日期,t0.U_ToDate 计划结束日期,t0.U_SalesDoc 销售订单,t0.U_SalesLine 销售订单行号,t1.LineNum 生产订单行
+	                                    t0.U_FrDate 计划开始日期,t0.U_ToDate 计划结束日期,t0.U_SalesDoc 销售订单,t0.U_SalesLine 销售订单行号,t1.LineNum 生产订单行,t3.DocNum 生产订单号
                                     from [@SJ_MMSDSPH] t0 inner join WOR1 t1 on t0.U_WODoc=t1.DocEntry and t0.U_OPCode=t1.U_OP
                                     left join OITM t2 on t1.ItemCode=t2.ItemCode 
                                     left join OWOR t3 on t1.DocEntry=t3.DocEntry
@@ -83,17 +83,19 @@ Public Class SJ_SCHL_ADD : Inherits BaseForm
                                         ' Qty is the remaining quantity, planned minus issued, not
                                         ' the planned quantity.
                                         oMat.SetCellWithoutValidation(i + 1, "Qty", oRow(i)("剩余核料数量"))
-                                        ' BaseEntry and BaseNum both hold U_WODoc, and BaseLine
-                                        ' holds the component LineNum.
+                                        ' BaseEntry holds U_WODoc, BaseNum holds the production
+                                        ' order's DocNum, and BaseLine holds the component LineNum.
                                         oMat.SetCellWithoutValidation(i + 1, "BaseEntry", oRow(i)("生产订单"))
                                         oMat.SetCellWithoutValidation(i + 1, "BaseLine", oRow(i)("生产订单行"))
-                                        oMat.SetCellWithoutValidation(i + 1, "BaseNum", oRow(i)("生产订单"))
+                                        oMat.SetCellWithoutValidation(i + 1, "BaseNum", oRow(i)("生产订单号"))
                                         ' This is the same value used as the link type of the 生产订单
                                         ' grid column.
                                         oMat.SetCellWithoutValidation(i + 1, "BaseType", "202")
                                     Next
                                 End If
                             Catch ex As Exception
+                                oFormD.Freeze(False)
+                                Throw
                             End Try
                             oFormD.Freeze(False)
                             SboApplication.SetStatusBarMessage("数据加载成功!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
