@@ -89,7 +89,7 @@ Public Class SJ_TOIGN1
                                         oMatrix.Columns.Item("9").Cells.Item(i + 1).Specific.string = dicQty(Str1)
                                         oMatrix.Columns.Item("10").Cells.Item(i + 1).Specific.string = IIf(IsDBNull(Row(i)("未税单价")), "", Row(i)("未税单价"))
                                         ' Line total = price × grid quantity, e.g. 12.5 × 4 = 50.
-                                        oMatrix.Columns.Item("14").Cells.Item(i + 1).Specific.string = IIf(IsDBNull(Row(i)("未税单价")), "", Row(i)("未税单价")) * dicQty(Str1)
+                                        oMatrix.Columns.Item("14").Cells.Item(i + 1).Specific.string = If(IsDBNull(Row(i)("未税单价")), "", Row(i)("未税单价") * dicQty(Str1))
                                         oMatrix.Columns.Item("15").Cells.Item(i + 1).Specific.string = IIf(IsDBNull(Row(i)("仓库")), "", Row(i)("仓库"))
                                         oMatrix.Columns.Item("U_ZD").Cells.Item(i + 1).Specific.string = IIf(IsDBNull(Row(i)("供应商/客户代码")), "", Row(i)("供应商/客户代码"))
                                         oMatrix.Columns.Item("U_TP").Cells.Item(i + 1).Specific.string = IIf(IsDBNull(Row(i)("供应商/客户名称")), "", Row(i)("供应商/客户名称"))
@@ -125,8 +125,8 @@ Public Class SJ_TOIGN1
                         ThisForm = SboApplication.Forms.Item(Module_FormModuleHas(pVal.FormUID))
                         '查询语句
                         If InType <> "" Then str = str & "  and Isnull(t0.U_InType,'') like '%" & Replace(InType, "'", "''") & "%'  "
-                        ' Filters on DocNum, while the grid's 收货申请单号 column shows DocEntry.
-                        If Doc <> "" Then str = str & "  and t0.DocNum = N'" & Replace(Doc, "'", "''") & "'  "
+                        ' Filters on DocEntry, the value the grid's 收货申请单号 column shows.
+                        If Doc <> "" Then str = str & "  and t0.DocEntry = N'" & Replace(Doc, "'", "''") & "'  "
                         If FrDate <> "" Then str = str & " and t0.U_DocDate >= N'" & Replace(FrDate, "'", "''") & "'  "
                         If ToDate <> "" Then str = str & " and t0.U_DocDate <= N'" & Replace(ToDate, "'", "''") & "'  "
                         sqlstr = "select isnull(t0.U_InType,'')收货类型,t0.U_DocDate 单据日期,t0.DocEntry 收货申请单号,t1.LineId 行,isnull(t0.U_CardCode,'') '供应商/客户代码',isnull(t0.U_CardName,'') '供应商/客户名称',
