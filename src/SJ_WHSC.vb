@@ -57,11 +57,9 @@ Public Class SJ_WHSC
                             ' A label quantity of 0 skips the split entirely. This also avoids
                             ' dividing by zero, and ZS and QtyS keep their old values.
                             If oMat.Columns.Item("Qty").Cells.Item(pVal.Row).Specific.String <> 0 Then
-                                ' The \ operator rounds both operands to whole numbers before
-                                ' dividing, while Mod above keeps fractions. With decimal
-                                ' quantities, the label count and the remainder can come from
-                                ' different values.
-                                zsqty = oMat.Columns.Item("WHQty").Cells.Item(pVal.Row).Specific.String \ oMat.Columns.Item("Qty").Cells.Item(pVal.Row).Specific.String
+                                ' The label count is the whole part of the exact quotient, so
+                                ' it and the remainder from Mod above come from the same values.
+                                zsqty = CInt(Math.Floor(sumQty / Sqty))
                                 If Qty > 0 Then
                                     Qty = (sumQty - Sqty * zsqty)
                                     oMat.Columns.Item("ZS").Cells.Item(pVal.Row).Specific.String = zsqty + 1
@@ -198,7 +196,7 @@ Public Class SJ_WHSC
                                 Exit Sub
                             Next
                         ElseIf FPRows.Length = 0 Then
-                            sql = "update [@SJ_WHSC] set U_ISDY='Y'"
+                            sql = "update [@SJ_WHSC] set U_ISDY='Y' where isnull(U_ISDY,'')<>'W'"
                             FPRows = Get_DataRow(sql, Connection)
                             DocEntry = "update [@SJ_WHSC] set  U_ISDY='N',U_DocType='A' where DocEntry= '" & Replace(Trim(oForm.Items.Item("DocEntry").Specific.String), "'", "''") & "'"
                             FPRows = Get_DataRow(DocEntry, Connection)
@@ -274,10 +272,10 @@ Public Class SJ_WHSC
                                 Exit Sub
                             Next
                         ElseIf FPRows.Length = 0 Then
-                            ' Same two-step order as the finished-goods path: all documents become
-                            ' 'Y', then this one becomes 'N' with U_DocType 'B'. 'B' is written
-                            ' only after every item code has passed the '02' prefix check.
-                            sql = "update [@SJ_WHSC] set U_ISDY='Y'"
+                            ' Same two-step order as the finished-goods path: all documents except
+                            ' drafts in 'W' become 'Y', then this one becomes 'N' with U_DocType 'B'.
+                            ' 'B' is written only after every item code has passed the '02' prefix check.
+                            sql = "update [@SJ_WHSC] set U_ISDY='Y' where isnull(U_ISDY,'')<>'W'"
                             FPRows = Get_DataRow(sql, Connection)
                             DocEntry = "update [@SJ_WHSC] set  U_ISDY='N',U_DocType='B' where DocEntry= '" & Replace(Trim(oForm.Items.Item("DocEntry").Specific.String), "'", "''") & "'"
                             FPRows = Get_DataRow(DocEntry, Connection)
