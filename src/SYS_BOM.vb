@@ -49,6 +49,7 @@ Public Class SYS_BOM
                                     End With
                                 End If
                             Catch ex As Exception
+                                SboApplication.MessageBox(ex.Message, 1, "Ok")
                             Finally
                                 ' Unfreezing in Finally keeps the new form from staying frozen
                                 ' when a step above throws.
