@@ -46,7 +46,7 @@ Public Class SYS_LOIGE
                             ' e.g. 100 planned and 40 done gives 60.
                             sqlStr = "select distinct  t0.DocEntry 裁切计划单,t0.U_ItemCode 代码,t0.U_ItemName 描述,isnull(t0.U_PlansQty,0)-isnull(t0.U_PlanQty,0) 数量,t0.U_Warehouse 仓库,t2.DecreasAc  科目代码 ,t0.DocEntry 单号,t0.Object 类型" & vbLf &
                                      "from [@SJ_SFXD] t0 left join OWHS t2 On t0.U_Warehouse=t2.WhsCode" & vbLf &
-                                     "where t0.U_Status='N' and cast(t0.DocNum as nvarchar(10)) in " & codeinnerStr
+                                     "where t0.U_Status='N' and cast(t0.DocEntry as nvarchar(10)) in " & codeinnerStr
                             Dim dr() As DataRow = PublicFun.Get_DataRow(sqlStr, Connection, "")
                             ' Find the form that opened this picker before oForm.Close below,
                             ' because closing runs this form's et_FORM_CLOSE handler, which
