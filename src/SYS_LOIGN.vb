@@ -52,7 +52,7 @@ Public Class SYS_LOIGN
  Left Join( 
      Select AvgPrice, ItemCode, WhsCode from OITW 
  )t3 On t0.U_Entrepot=t3.WhsCode And t0.u_MatCode=t3.ItemCode 
- where t2.U_Status ='N' and cast(t2.DocNum as nvarchar(10))+'*'+ cast(t0.LineId as nvarchar(10)) in " & codeinnerStr
+ where t2.U_Status ='N' and cast(t0.DocEntry as nvarchar(10))+'*'+ cast(t0.LineId as nvarchar(10)) in " & codeinnerStr
 
                             Dim dr() As DataRow = PublicFun.Get_DataRow(sqlStr, Connection, "")
                             ' Read the opening form before oForm.Close, because the close handler
