@@ -40,7 +40,7 @@ Public Class SYS_LORDR
                                       "     case when t0.DocCur='RMB' then t1.GTotal else t1.GTotalFC end 含税总计,t1.Currency 币种,t1.ShipDate 交货日期 " & vbCrLf & _
                                       " from OPOR t0 left join POR1 t1 on t0.DocEntry=t1.DocEntry " & vbCrLf & _
                                       " left join OVTG t3 on t1.VatGroup=t3.Code and t3.Inactive='N' " & vbCrLf & _
-                                      " left join OVTG t4 on t3.Rate=t4.Rate and t4.Category='O' and t4.Inactive='N' " & vbCrLf & _
+                                      " left join (select Rate, min(Code) Code from OVTG where Category='O' and Inactive='N' group by Rate) t4 on t3.Rate=t4.Rate " & vbCrLf & _
                                       " where isnull(t1.U_IsCreate,'N')='N' " & vbCrLf & _
                                       " and cast(t0.DocEntry as nvarchar(20)) + '*' + cast(t1.LineNum as nvarchar(20)) in " & m_strWhere
                             Dim m_drSelectRecord() As DataRow
@@ -76,7 +76,7 @@ Public Class SYS_LORDR
                                         ' A tax code is chosen only when the query found a
                                         ' matching output group. It is selected by value, and a
                                         ' failed select leaves that row's tax code as it was.
-                                        If Trim$(m_drSelectRecord(i).Item("税码")) <> "" Then
+                                        If Not IsDBNull(m_drSelectRecord(i).Item("税码")) AndAlso Trim$(m_drSelectRecord(i).Item("税码")) <> "" Then
                                             Try
                                                 dtGrid.Columns.Item("18").Cells.Item(i + 1).Specific.Select(IIf(IsDBNull(m_drSelectRecord(i).Item("税码")), "", m_drSelectRecord(i).Item("税码")), SAPbouiCOM.BoSearchKey.psk_ByValue)
                                             Catch ex As Exception
