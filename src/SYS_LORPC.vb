@@ -65,8 +65,8 @@ Public Class SYS_LORPC
                                         ' type.
                                         Matrix0.Columns.Item("U_BaseType").Cells.Item(j).Specific.string = "18"
                                     Next
-                                    Form0.Freeze(False)
                                 End If
+                                Form0.Freeze(False)
                             Catch ex As Exception
                                 Form0.Freeze(False)
                                 SboApplication.SetStatusBarMessage("请确保物料编号、物料描述、数量、仓库、未税单价、含税单价、税码、未税行总计、采购员、基本参考、基本代码、基本类型、基本行等字段处于可显示并且可激活状态！", , True)
@@ -100,7 +100,7 @@ Public Class SYS_LORPC
 	                                t3.SlpName 采购员,t0.DocDate 过账日期,t0.TaxDate 单据日期,t0.DocDueDate 到期日,t0.Comments 备注,t0.DocEntry 内部单号
                                 from OPCH t0 left join PCH1 t1 on t0.DocEntry=t1.DocEntry
                                 left join OSLP t3 on t0.SlpCode=t3.SlpCode,OADM t2
-                                where t0.CANCELED='N' and t1.Price>0        "
+                                where t0.CANCELED='N' and t1.Price>0        " & sSql
                         ' Run only to test for rows; the grid's DataTable runs the query itself.
                         Dim datarow() As DataRow = Get_DataRow(sSql, Connection, "")
                         If datarow.Length > 0 Then
