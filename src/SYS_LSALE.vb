@@ -87,7 +87,7 @@ Public Class SYS_LSALE
                     Dim owhere = ""
 
                     If Trim(oForm.Items.Item("BaseEntry").Specific.String) <> "" Then
-                        owhere = " and t0.docentry = '" & Trim(oForm.Items.Item("BaseEntry").Specific.String) & "'"
+                        owhere = " and DocEntry = '" & Replace(Trim(oForm.Items.Item("BaseEntry").Specific.String), "'", "''") & "'"
                     End If
 
                     sql = " select U_CardCode 客户代码,U_CardName 客户名称 ,U_ItemCode 物料编号, U_ItemName 物料名称,U_PFDate 申请日期 
@@ -95,7 +95,7 @@ Public Class SYS_LSALE
                                 ,DocEntry 申请单号,LineId  申请行号
                                 from [@SJ_MMS300L] 
                                 where U_QTY -Isnull(U_SQTY,0) > 0 and (Isnull(U_CardCode,'') = '' or U_CardCode = '" + Replace(Trim(oForm.Items.Item("CardCode").Specific.String), "'", "''") + "')
-                                And U_PFDate >= '2022.01.12'"
+                                And U_PFDate >= '2022.01.12'" & owhere
 
                     odatatable = PublicClass.PublicFun.Get_DataRow(sql, Connection, "")
                     If odatatable.Length > 0 Then
@@ -106,9 +106,9 @@ Public Class SYS_LSALE
                         oGrid.DataTable = oForm.DataSources.DataTables.Item("DataTable") '绑定数据源
 
                         PublicFun.Set_GirdLinkedButtom(oGrid, GlobalObject.Connection)
-                        oGrid.Columns.Item("物料编号").LinkedObjectType = "4"
+                        CType(oGrid.Columns.Item("物料编号"), SAPbouiCOM.EditTextColumn).LinkedObjectType = "4"
 
-                        oGrid.Columns.Item("客户代码").LinkedObjectType = "2" 'set linkedobj
+                        CType(oGrid.Columns.Item("客户代码"), SAPbouiCOM.EditTextColumn).LinkedObjectType = "2" 'set linkedobj
 
                         PublicFun.Set_GirdLinkedButtom(oGrid, GlobalObject.Connection)
 
