@@ -136,6 +136,11 @@ where t0.CANCELED <> 'Y' and isnull(t1.Quantity,0) > isnull(t1.u_IstrQty,0)
                                     Exit Sub
                                 End If
                             Catch ex As Exception
+                                GlobalObject.SboApplication.SetStatusBarMessage(ex.ToString, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
+                                GlobalObject.Form_ModuleHas.Remove(pVal.FormUID)
+                                GlobalObject.Module_FormModuleHas.Remove(oCommForm.UniqueID)
+                                oCommForm.Close()
+                                oCommForm = Nothing
                             Finally
                                 ' The picker is shown even when no rows are found, because Finally
                                 ' also runs after Exit Sub.
