@@ -137,11 +137,11 @@ Public Class SYS_OPOR
                             ' VisOrder so that row n of the result matches matrix row n.
                             sql = " select t0.DocEntry 采购订单号,t1.LineNum 采购订单行号,t1.ItemCode 物料编号,t1.Dscription 物料描述,t1.Quantity 数量,t1.Price 单价,  " & vbLf &
                                  "     t4.Code 税码,t1.PriceAfVAT 含税单价,case when t0.DocCur='RMB' then t1.LineTotal else t1.TotalFrgn end 未税总计, " & vbLf &
-                                 "     case when t0.DocCur='RMB' then t1.GTotal else t1.GTotalFC end 含税总计,t1.Currency 币种,t1.ShipDate 交货日期  " & vbLf &
+                                 "     case when t0.DocCur='RMB' then t1.GTotal else t1.GTotalFC end 含税总计,t1.Currency 币种,t1.ShipDate 交货日期,isnull(t1.U_IsCreate,'N') 行已同步  " & vbLf &
                              " from OPOR t0 left join POR1 t1 on t0.DocEntry=t1.DocEntry  " & vbLf &
                              " left join OVTG t3 on t1.VatGroup=t3.Code and t3.Inactive='N'  " & vbLf &
-                             " left join OVTG t4 on t3.Rate=t4.Rate and t4.Category='O' and t4.Inactive='N'  " & vbLf &
-                             " where isnull(t1.U_IsCreate,'N')='N' and t0.DocNum= '" & Replace(Trim(oForm.Items.Item("8").Specific.string()), "'", "''") & "' order by t1.VisOrder " & vbLf
+                             " outer apply (select top 1 v.Code from OVTG v where v.Rate=t3.Rate and v.Category='O' and v.Inactive='N' order by v.Code) t4  " & vbLf &
+                             " where t0.DocNum= '" & Replace(Trim(oForm.Items.Item("8").Specific.string()), "'", "''") & "' order by t1.VisOrder " & vbLf
                             data = Get_DataRow(sql, Connection, "")
                             luStr = "(''"
                             Dim first As Boolean = False
@@ -149,16 +149,16 @@ Public Class SYS_OPOR
                             ' line up one to one with the matrix rows. Rows with a blank item
                             ' code, such as the empty last row, are skipped.
                             For num As Integer = 1 To oMatrix.RowCount
-                                If Trim(oMatrix.Columns.Item("1").Cells.Item(num).Specific.string()) <> "" Then
+                                If Trim(oMatrix.Columns.Item("1").Cells.Item(num).Specific.string()) <> "" AndAlso Trim(data(num - 1)("行已同步").ToString()) = "N" Then
                                     SboApplication.SetStatusBarMessage("正在同步销售订单第 " & num & " 行", SAPbouiCOM.BoMessageTime.bmt_Short, False)
                                     luStr = luStr & ",'" & Trim(oMatrix.Columns.Item("0").Cells.Item(num).Specific.string()) & "'"
 
-                                    order.Lines.ItemCode = Trim(data(num - 1)("物料编号"))
+                                    order.Lines.ItemCode = Trim(data(num - 1)("物料编号").ToString())
                                     order.Lines.Quantity = Trim(data(num - 1)("数量"))
                                     order.Lines.Price = Trim(data(num - 1)("单价"))
                                     order.Lines.PriceAfterVAT = Trim(data(num - 1)("含税单价"))
                                     order.Lines.LineTotal = Trim(data(num - 1)("未税总计"))
-                                    order.Lines.VatGroup = Trim(data(num - 1)("税码"))
+                                    order.Lines.VatGroup = Trim(data(num - 1)("税码").ToString())
                                     order.Lines.UserFields.Fields.Item("U_PuDoc").Value = Trim(data(num - 1)("采购订单号"))
                                     order.Lines.UserFields.Fields.Item("U_PuLine").Value = Trim(data(num - 1)("采购订单行号"))
                                     order.Lines.ShipDate = Trim(data(num - 1)("交货日期"))
