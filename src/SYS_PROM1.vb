@@ -144,7 +144,7 @@ order by t1.U_ItemCode,t0.docentry,t1.VisOrder"
 		t0.U_DocUser as [制单人],
 		t0.U_DocDate as [过账日期],
 		t0.U_Ref2 as [参考2],
-		t0.U_Remark + t2.生产订单 as [备注],
+		isnull(nullif(t0.U_Remark,'') + ' ','') + isnull(t2.生产订单,'') as [备注],
 		t0.U_JrnlMemo as [日记账备注]
 from [@SJ_PROM] t0 inner join [@SJ_PROM1] t1 on t0.DocEntry = t1.DocEntry 
  left join ( SELECT  DocEntry ,
