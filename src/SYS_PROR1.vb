@@ -40,7 +40,11 @@ Public Class SYS_PROR1
                         Dim oInfoForm As SAPbouiCOM.Form = GlobalObject.SboApplication.Forms.Item(GlobalObject.Module_FormModuleHas.Item(pVal.FormUID))
                         Dim oMatrix As SAPbouiCOM.Matrix = oInfoForm.Items.Item("13").Specific
                         Dim sDocEntry As String = ""
-                        Dim oCommForm As SAPbouiCOM.Form = GlobalObject.SboApplication.Forms.Item(oInfoForm.UDFFormUID)
+                        Dim oCommForm As SAPbouiCOM.Form = Nothing
+                        Try
+                            oCommForm = GlobalObject.SboApplication.Forms.Item(oInfoForm.UDFFormUID)
+                        Catch
+                        End Try
                         Dim sSql As String
 
                         If oSelectRows.Count = 0 Then
