@@ -93,7 +93,7 @@ Public Class SYS_PURE
         Try
             Dim objform As SAPbouiCOM.Form = SboApplication.Forms.ActiveForm
             ' The current purchase order is copied as a sales order into a second company
-            ' database. Its lines are read from POR1 using the document number in field 8.
+            ' database. Its lines are read from POR1 using the entry key of the current record.
             If pVal.MenuUID = "6405" And pVal.BeforeAction = False Then
                 SboApplication.SetStatusBarMessage("...", SAPbouiCOM.BoMessageTime.bmt_Short, False)
                 Dim oCom As SAPbobsCOM.Company
@@ -119,7 +119,7 @@ Public Class SYS_PURE
                 Order.DocDueDate = objform.Items.Item("12").Specific.string
                 Order.TaxDate = objform.Items.Item("46").Specific.string
                 Dim sSql As String
-                sSql = " select ItemCode,Quantity from POR1 where DocEntry = '" & Replace(objform.Items.Item("8").Specific.string, "'", "''") & "' "
+                sSql = " select ItemCode,Quantity from POR1 where DocEntry = '" & Replace(objform.DataSources.DBDataSources.Item("OPOR").GetValue("DocEntry", 0).Trim, "'", "''") & "' "
                 RecordSet = PublicClass.PublicFun.RecordSet(sSql, Connection, "")
                 For i = 0 To RecordSet.Length - 1
                     ' The first line already exists on Lines. Each later line needs Lines.Add
@@ -142,6 +142,7 @@ Public Class SYS_PURE
                     oCom.GetLastError(ErrCode, errMsg)
                     SboApplication.SetStatusBarMessage(errMsg, SAPbouiCOM.BoMessageTime.bmt_Short, False)
                 End If
+                oCom.Disconnect()
             End If
 
 
