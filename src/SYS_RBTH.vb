@@ -50,7 +50,7 @@ Public Class SYS_RBTH
                                     oMat.Columns.Item("0").Cells.Item(i).Click(SAPbouiCOM.BoCellClickType.ct_Regular)
                                     ' The batch matrix is cut to one row, so only row 1 is filled
                                     ' for each line.
-                                    Do While oMat1.VisualRowCount <> 1
+                                    Do While oMat1.VisualRowCount > 1
                                         oMat1.DeleteRow(oMat1.VisualRowCount)
                                     Loop
                                     If oMat1.VisualRowCount > 0 Then
