@@ -38,8 +38,8 @@ Public Class SYS_SAQU
                                             Try
                                                 oMat.Columns.Item("31").Cells.Item(r).Specific.string = str_Prj
                                             Catch ex As Exception
-                                                ' Any other failure is silently swallowed here, and
-                                                ' the loop moves on to the next row without asking.
+                                                ' Any other failure is raised to the Catch below,
+                                                ' which shows it and ends the update.
                                                 If ex.Message.Contains("Item - Form item is not editable") Then
                                                     '["形式项不可编辑] 
                                                     If GlobalObject.SboApplication.MessageBox("当前行[" & r.ToString & "]项目不可见或不可编辑，是否继续尝试更新其他行!？", 1, "是", "否", "") = 1 Then
@@ -50,12 +50,15 @@ Public Class SYS_SAQU
                                                         ' refocus click on 157 is skipped.
                                                         BubbleEvent = False : Exit Sub
                                                     End If
+                                                Else
+                                                    Throw
                                                 End If
                                             End Try
                                         End If
                                     Next
                                     GlobalObject.SboApplication.StatusBar.SetText("行项目更新完成。", SAPbouiCOM.BoMessageTime.bmt_Short, SAPbouiCOM.BoStatusBarMessageType.smt_Success)
                                 Catch ex As Exception
+                                    GlobalObject.SboApplication.SetStatusBarMessage(ex.ToString, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
                                 Finally
                                     oForm.PaneLevel = PaneLevel
                                     oForm.Freeze(False)
@@ -80,7 +83,7 @@ Public Class SYS_SAQU
                         Dim oDT As SAPbouiCOM.DataTable = CObj(pVal).SelectedObjects
                         ' When nothing was selected, this leaves without asking.
                         If oDT Is Nothing Then Exit Sub
-                        Dim str_Prj As String = oDT.Columns.Item("PrjCode").Cells.Item(pVal.Row).Value
+                        Dim str_Prj As String = oDT.Columns.Item("PrjCode").Cells.Item(0).Value
                         If GlobalObject.SboApplication.MessageBox("是否将现有行的[项目]字段更新为新值？", 1, "是", "否", "") = 1 Then
                             '修改默认项目
                             Dim PaneLevel As Integer
@@ -102,12 +105,15 @@ Public Class SYS_SAQU
                                                 Else
                                                     BubbleEvent = False : Exit Sub
                                                 End If
+                                            Else
+                                                Throw
                                             End If
                                         End Try
                                     End If
                                 Next
                                 GlobalObject.SboApplication.StatusBar.SetText("行项目更新完成。", SAPbouiCOM.BoMessageTime.bmt_Short, SAPbouiCOM.BoStatusBarMessageType.smt_Success)
                             Catch ex As Exception
+                                GlobalObject.SboApplication.SetStatusBarMessage(ex.ToString, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
                             Finally
                                 oForm.PaneLevel = PaneLevel
                                 oForm.Freeze(False)
