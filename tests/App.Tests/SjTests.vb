@@ -229,6 +229,27 @@ Public Class SjTests
         oForm.Close()
     End Sub
 
+    '批次调整的转换批次：发货失败（行缺原批次）或其后出错（收货取值查询需公司数据库）时回滚本次开始的事务，发货单不留下，再按仍可转换
+    <Fact>
+    Public Sub InsaTransferRollsBackOnFailure()
+        Dim oApp = App(), oForm = OpenScreen("SJ_INSA")
+        Dim oDS = oForm.DataSources.DBDataSources.Item("@SJ_INTSA1")
+        For Each s In {"U_ItemCode=A001", "U_NBatchNum=NB01", "U_NBatchQty=5", "U_WhsCodeOut=W01", "U_WhsCodeIn=W02"}
+            oDS.SetValue(s.Split("="c)(0), 0, s.Split("="c)(1))
+        Next
+        oForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
+        oApp.ClickItem(oForm.UniqueID, "TrBatch")
+        Assert.Equal({"创建失败!  Line 0: a batch without BatchNumber"}, oApp.MessageBoxes)
+        Assert.False(MMS.SboCompany.InTransaction)
+        oDS.SetValue("U_BatchNum", 0, "B01")
+        oApp.ClickItem(oForm.UniqueID, "TrBatch")
+        Assert.Contains("Recordset.DoQuery", StatusBarText())
+        Assert.False(MMS.SboCompany.InTransaction)
+        Dim oIssue As SAPbobsCOM.Documents = MMS.SboCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oInventoryGenExit)
+        Assert.False(oIssue.GetByKey(oForm.Items.Item("OutWHNO").Specific.String))
+        oForm.Close()
+    End Sub
+
     '页签：切换到该页后查询需公司数据库，失败显示在状态栏
     <Theory, InlineData("SJ_BCPS", "F2"), InlineData("SJ_DNQC", "F3 F4")>
     Public Sub TabQueryNeedsDatabase(ByVal sClass As String, ByVal sTabs As String)
