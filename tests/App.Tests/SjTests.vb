@@ -250,6 +250,17 @@ Public Class SjTests
         oForm.Close()
     End Sub
 
+    '批次调整的转换批次：没有可转换的行（无新批次）时不去添加空的发货单
+    <Fact>
+    Public Sub InsaTransferWithoutNewBatchAddsNothing()
+        Dim oApp = App(), oForm = OpenScreen("SJ_INSA")
+        oForm.DataSources.DBDataSources.Item("@SJ_INTSA1").SetValue("U_ItemCode", 0, "A001")
+        oForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
+        oApp.ClickItem(oForm.UniqueID, "TrBatch")
+        Assert.Empty(oApp.MessageBoxes)
+        oForm.Close()
+    End Sub
+
     '页签：切换到该页后查询需公司数据库，失败显示在状态栏
     <Theory, InlineData("SJ_BCPS", "F2"), InlineData("SJ_DNQC", "F3 F4")>
     Public Sub TabQueryNeedsDatabase(ByVal sClass As String, ByVal sTabs As String)
