@@ -106,6 +106,7 @@ Public Class SJ_CRBA
                                             End If
                                         End If
                                     Catch ex As Exception
+                                        SboApplication.SetStatusBarMessage(ex.ToString, BoMessageTime.bmt_Medium, True)
                                         ' After a failure, an update-mode form is set back to OK
                                         ' mode so it is no longer marked as changed.
                                         If oForm.Mode = BoFormMode.fm_UPDATE_MODE Then
@@ -122,7 +123,7 @@ Public Class SJ_CRBA
                 Case SAPbouiCOM.BoEventTypes.et_ITEM_PRESSED
                     ' A document saved in add mode closes the form instead of staying open for
                     ' another entry.
-                    If pVal.ItemUID = "1" And pVal.BeforeAction = False Then
+                    If pVal.ItemUID = "1" And pVal.BeforeAction = False And pVal.ActionSuccess = True Then
                         If oForm.Mode = BoFormMode.fm_ADD_MODE Then
                             oForm.Close()
                         End If
@@ -232,7 +233,7 @@ Public Class SJ_CRBA
                     oForm.EnableMenu("1281", True)
                 End If
             Catch ex As Exception
-
+                SboApplication.SetStatusBarMessage(ex.ToString, BoMessageTime.bmt_Medium, True)
             Finally
                 oForm.Freeze(False)
             End Try
