@@ -19,6 +19,15 @@ Public Class SjTests
         oForm.Close()
     End Sub
 
+    '批次设定：生成批号的查询需公司数据库，失败时在状态栏告知
+    <Theory, InlineData("SJ_OPBA"), InlineData("SJ_CRBA")>
+    Public Sub BatchNumbersTellWhenTheyFail(ByVal sClass As String)
+        Dim oForm = OpenScreen(sClass)
+        App().ClickItem(oForm.UniqueID, "CreBNum")
+        Assert.Contains("OleDb is not implemented.", StatusBarText())
+        oForm.Close()
+    End Sub
+
     '检验记录：由送检数量与合格数量算出不合格数量与合格率（SJ_CRIR 先按条件合格留下不合格 90，再输合格 60 超出送检数量，合格调为 0）
     <Theory, InlineData("SJ_CRIR", 90, 0), InlineData("SJ_DNJL", 30, 60), InlineData("SJ_ONIR", 30, 60)>
     Public Sub InspectionQuantities(ByVal sClass As String, ByVal dLQty As Double, ByVal dRate As Double)
