@@ -249,6 +249,7 @@ Public Class SJ_REBA : Inherits BaseForm
                 End If
 
             Catch ex As Exception
+                GlobalObject.SboApplication.SetStatusBarMessage(ex.ToString, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
             Finally
                 oForm.Freeze(False)
             End Try
