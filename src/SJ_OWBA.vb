@@ -241,7 +241,7 @@ Public Class SJ_OWBA
                 oForm.Freeze(True)
 
                 ' After a document loads, add mode gets the defaults again, and OK mode re-enables
-                ' the add and find menus. Load errors are ignored, and the freeze is always
+                ' the add and find menus. Load errors are shown in the status bar, and the freeze is always
                 ' released.
                 oForm.Items.Item("WL_XL").Click(SAPbouiCOM.BoCellClickType.ct_Regular)    '加载矩阵
                 If oForm.Mode = SAPbouiCOM.BoFormMode.fm_ADD_MODE Then
@@ -254,7 +254,7 @@ Public Class SJ_OWBA
                 End If
 
             Catch ex As Exception
-
+                SboApplication.SetStatusBarMessage(ex.ToString, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
             Finally
                 oForm.Freeze(False)
             End Try
