@@ -298,6 +298,19 @@ Public Class CalravexTests
         Assert.StartsWith("System.NotImplementedException: OleDb is not implemented.", a.StatusBarText)
     End Sub
 
+    '到账确认：未勾选行的到账金额清空后确认，该行不写也不出错，确认完毕后重新查询
+    <Fact>
+    Public Sub XS_INCO_ConfirmSkipsAnUncheckedRowWithAClearedAmount()
+        Dim f = OpenScreen("XS_INCO")
+        a.SelectCombo(f.UniqueID, "Total", "A")
+        Dim dt = Grid(f)
+        dt.Rows.Add(1)
+        a.TypeValue(f.UniqueID, "Grid", "", 0, "到账金额")
+        a.ClickItem(f.UniqueID, "Lock")
+        Assert.Equal({"到账确认完毕!"}, a.MessageBoxes)
+        Assert.StartsWith("System.NotImplementedException: OleDb is not implemented.", a.StatusBarText)
+    End Sub
+
     <Fact>
     Public Sub XS_OINV_SumsOfCheckedLines()
         Dim f = OpenScreen("XS_OINV")
