@@ -34,6 +34,7 @@ Public Class XS_VATI
                         If pVal.ItemUID = "Mat1" And pVal.ColUID = "Total" And pVal.ItemChanged = True Then
                             Dim oMat As SAPbouiCOM.Matrix = oForm.Items.Item("Mat1").Specific
                             oForm.Freeze(True)
+                            Try
                             Dim All_Total As Double = 0
                             For i = 1 To oMat.RowCount
                                 If oMat.Columns.Item("Select").Cells.Item(i).Specific.Checked = True Then
@@ -44,7 +45,9 @@ Public Class XS_VATI
                                 End If
                             Next
                             oForm.Items.Item("TotalSum").Specific.string = All_Total
-                            oForm.Freeze(False)
+                            Finally
+                                oForm.Freeze(False)
+                            End Try
                         End If
                     End If
 
@@ -143,52 +146,52 @@ Public Class XS_VATI
                             ' SQL string literal.
                             Dim sDocNum As String = Replace(CStr(oForm.Items.Item("DocNum").Specific.string), "'", "''")
                             ' Approval first stamps U_IsApply on delivery rows whose remaining
-                            ' amount is zero. Rows are matched on a "DocEntry*LineNum" key, e.g.
+                            ' amount after this approval is zero. Rows are matched on a "DocEntry*LineNum" key, e.g.
                             ' "125*3". Header U_SQCS 'A' gives the first-application label and any
                             ' other value gives the second. RMB lines compare GTotal with
                             ' U_KPTotal, and other currencies compare GTotalFC.
                             sSql = "	update [DLN1] set U_IsApply = SQCS  " & ControlChars.Lf &
                                     "	from [DLN1] t1   " & ControlChars.Lf &
-                                    "		Right join (select cast(t2.U_SalNum  as nvarchar(10)) + '*' + CAST(t2.U_SalLine  as nvarchar(10)) Doc,case when t1.U_SQCS = 'A' then '一次申请' else  '二次申请' end  SQCS" & ControlChars.Lf &
+                                    "		Right join (select cast(t2.U_SalNum  as nvarchar(10)) + '*' + CAST(t2.U_SalLine  as nvarchar(10)) Doc,case when t1.U_SQCS = 'A' then '一次申请' else  '二次申请' end  SQCS, t2.U_Total  Total" & ControlChars.Lf &
                                     "					from [@SJ_VATI] t1 left join [@SJ_VATI1]  t2 on t1.DocEntry = t2.DocEntry  " & ControlChars.Lf &
                                     "					where t1.DocNum = '" & sDocNum & "' and t1.U_Status = 'P' and t2.U_Select = 'Y'  " & ControlChars.Lf &
                                     "					) t2   " & ControlChars.Lf &
                                     "		on cast(t1.DocEntry  as nvarchar(10)) + '*' + CAST(t1.LineNum  as nvarchar(10)) = t2.Doc  " & ControlChars.Lf &
-                                    " where case when t1.Currency = 'RMB' then  t1.GTotal - Isnull(t1.U_KPTotal,0) else  t1.GTotalFC - Isnull(t1.U_KPTotal,0) end = 0 " & ControlChars.Lf
+                                    " where case when t1.Currency = 'RMB' then  t1.GTotal - Isnull(t1.U_KPTotal,0) else  t1.GTotalFC - Isnull(t1.U_KPTotal,0) end - t2.Total = 0 " & ControlChars.Lf
                             Call PublicClass.PublicFun.Get_DataRow(sSql, Connection, "")
 
                             ' The return rows are matched on U_THDoc and U_SalLine, using the same
                             ' remaining-amount rule as the delivery rows.
                             sSql = "	update [RDN1] set U_IsApply = SQCS  " & ControlChars.Lf &
                                   "	from [RDN1] t1   " & ControlChars.Lf &
-                                  "		Right join (select cast(t2.U_THDoc as nvarchar(10)) + '*' + CAST(t2.U_SalLine  as nvarchar(10)) Doc,case when t1.U_SQCS = 'A' then '一次申请' else  '二次申请' end  SQCS" & ControlChars.Lf &
+                                  "		Right join (select cast(t2.U_THDoc as nvarchar(10)) + '*' + CAST(t2.U_SalLine  as nvarchar(10)) Doc,case when t1.U_SQCS = 'A' then '一次申请' else  '二次申请' end  SQCS, t2.U_Total  Total" & ControlChars.Lf &
                                   "					from [@SJ_VATI] t1 left join [@SJ_VATI1]  t2 on t1.DocEntry = t2.DocEntry  " & ControlChars.Lf &
                                   "					where t1.DocNum = '" & sDocNum & "' and t1.U_Status = 'P' and t2.U_Select = 'Y'  " & ControlChars.Lf &
                                   "					) t2   " & ControlChars.Lf &
                                   "		on cast(t1.DocEntry  as nvarchar(10)) + '*' + CAST(t1.LineNum  as nvarchar(10)) = t2.Doc  " & ControlChars.Lf &
-                                  " where case when t1.Currency = 'RMB' then  t1.GTotal - Isnull(t1.U_KPTotal,0) else  t1.GTotalFC - Isnull(t1.U_KPTotal,0) end = 0 " & ControlChars.Lf
+                                  " where case when t1.Currency = 'RMB' then  t1.GTotal - Isnull(t1.U_KPTotal,0) else  t1.GTotalFC - Isnull(t1.U_KPTotal,0) end - t2.Total = 0 " & ControlChars.Lf
                             Call PublicClass.PublicFun.Get_DataRow(sSql, Connection, "")
 
                             ' The invoice rows are matched on U_SBONum and U_SBOLine.
                             sSql = "	update [INV1] set U_IsApply = SQCS  " & ControlChars.Lf &
                                   "	from [INV1] t1   " & ControlChars.Lf &
-                                  "		Right join (select cast(t2.U_SBONum  as nvarchar(10)) + '*' + CAST(t2.U_SBOLine  as nvarchar(10)) Doc,case when t1.U_SQCS = 'A' then '一次申请' else  '二次申请' end  SQCS" & ControlChars.Lf &
+                                  "		Right join (select cast(t2.U_SBONum  as nvarchar(10)) + '*' + CAST(t2.U_SBOLine  as nvarchar(10)) Doc,case when t1.U_SQCS = 'A' then '一次申请' else  '二次申请' end  SQCS, t2.U_Total  Total" & ControlChars.Lf &
                                   "					from [@SJ_VATI] t1 left join [@SJ_VATI1]  t2 on t1.DocEntry = t2.DocEntry  " & ControlChars.Lf &
                                   "					where t1.DocNum = '" & sDocNum & "' and t1.U_Status = 'P' and t2.U_Select = 'Y'  " & ControlChars.Lf &
                                   "					) t2   " & ControlChars.Lf &
                                   "		on cast(t1.DocEntry  as nvarchar(10)) + '*' + CAST(t1.LineNum  as nvarchar(10)) = t2.Doc  " & ControlChars.Lf &
-                                  " where case when t1.Currency = 'RMB' then  t1.GTotal - Isnull(t1.U_KPTotal,0) else  t1.GTotalFC - Isnull(t1.U_KPTotal,0) end = 0 " & ControlChars.Lf
+                                  " where case when t1.Currency = 'RMB' then  t1.GTotal - Isnull(t1.U_KPTotal,0) else  t1.GTotalFC - Isnull(t1.U_KPTotal,0) end - t2.Total = 0 " & ControlChars.Lf
                             Call PublicClass.PublicFun.Get_DataRow(sSql, Connection, "")
 
                             ' The credit memo rows (RIN1) are matched on U_DXDoc and U_SBOLine.
                             sSql = "	update [RIN1] set U_IsApply = SQCS  " & ControlChars.Lf &
                                   "	from [RIN1] t1   " & ControlChars.Lf &
-                                  "		Right join (select cast(t2.U_DXDoc  as nvarchar(10)) + '*' + CAST(t2.U_SBOLine  as nvarchar(10)) Doc,case when t1.U_SQCS = 'A' then '一次申请' else  '二次申请' end  SQCS" & ControlChars.Lf &
+                                  "		Right join (select cast(t2.U_DXDoc  as nvarchar(10)) + '*' + CAST(t2.U_SBOLine  as nvarchar(10)) Doc,case when t1.U_SQCS = 'A' then '一次申请' else  '二次申请' end  SQCS, t2.U_Total  Total" & ControlChars.Lf &
                                   "					from [@SJ_VATI] t1 left join [@SJ_VATI1]  t2 on t1.DocEntry = t2.DocEntry  " & ControlChars.Lf &
                                   "					where t1.DocNum = '" & sDocNum & "' and t1.U_Status = 'P' and t2.U_Select = 'Y'  " & ControlChars.Lf &
                                   "					) t2   " & ControlChars.Lf &
                                   "		on cast(t1.DocEntry  as nvarchar(10)) + '*' + CAST(t1.LineNum  as nvarchar(10)) = t2.Doc  " & ControlChars.Lf &
-                                  " where case when t1.Currency = 'RMB' then  t1.GTotal - Isnull(t1.U_KPTotal,0) else  t1.GTotalFC - Isnull(t1.U_KPTotal,0) end = 0 " & ControlChars.Lf
+                                  " where case when t1.Currency = 'RMB' then  t1.GTotal - Isnull(t1.U_KPTotal,0) else  t1.GTotalFC - Isnull(t1.U_KPTotal,0) end - t2.Total = 0 " & ControlChars.Lf
                             Call PublicClass.PublicFun.Get_DataRow(sSql, Connection, "")
 
                             ' Every statement before and after this one selects only headers whose
@@ -197,8 +200,8 @@ Public Class XS_VATI
                             Call PublicClass.PublicFun.Set_ItemValue_DBS("U_Status", oForm, "R", "@SJ_VATI", "WL_XL")
 
                             ' The U_IsApply statements above run before these U_KPTotal
-                            ' increments. So their zero-remaining test sees U_KPTotal as it stood
-                            ' before this approval's amounts are added.
+                            ' increments. So their zero-remaining test subtracts this approval's
+                            ' amount from U_KPTotal as it stood before the increments.
                             sSql = "	update [DLN1] set U_KPTotal =Isnull(U_KPTotal,0) + t2.Total  " & ControlChars.Lf &
                                     "	from [DLN1] t1   " & ControlChars.Lf &
                                     "		Right join (select cast(t2.U_SalNum  as nvarchar(10)) + '*' + CAST(t2.U_SalLine  as nvarchar(10)) Doc, t2.U_Total  Total " & ControlChars.Lf &
