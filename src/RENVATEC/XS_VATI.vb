@@ -18,10 +18,11 @@ Public Class XS_VATI
     Public Overrides Sub ItemEvent(FormUID As String, ByRef pVal As SAPbouiCOM.ItemEvent, ByRef BubbleEvent As Boolean)
         Dim oForm As SAPbouiCOM.Form = SboApplication.Forms.Item(FormUID)
         ' While a selection form opened from Copy is registered for this form, the event is
-        ' cancelled and focus moves to that selection form. The handling below still runs.
+        ' cancelled and focus moves to that selection form. The handling below is skipped.
         If Form_ModuleHas.ContainsKey(pVal.FormUID) Then
             BubbleEvent = False
             SboApplication.Forms.Item(Form_ModuleHas(pVal.FormUID).ToString).Select()
+            Exit Sub
         End If
         Try
             Dim sSql As String
@@ -107,6 +108,7 @@ Public Class XS_VATI
                             ' rebuilt from every row.
                             Dim oMat As SAPbouiCOM.Matrix = oForm.Items.Item("Mat1").Specific
                             oForm.Freeze(True)
+                            Try
                             Dim All_Total As Double = 0
                             For i = 1 To oMat.RowCount
                                 If oMat.Columns.Item("Select").Cells.Item(i).Specific.Checked = True Then
@@ -114,7 +116,9 @@ Public Class XS_VATI
                                 End If
                             Next
                             oForm.Items.Item("TotalSum").Specific.string = All_Total
-                            oForm.Freeze(False)
+                            Finally
+                                oForm.Freeze(False)
+                            End Try
                         ElseIf (pVal.ItemUID = "App") Then
 
                             ' The update statements read request lines from the database, not from
@@ -142,6 +146,7 @@ Public Class XS_VATI
                             End If
 
                             oForm.Freeze(True)
+                            Try
                             ' Single quotes are doubled because DocNum is placed inside a quoted
                             ' SQL string literal.
                             Dim sDocNum As String = Replace(CStr(oForm.Items.Item("DocNum").Specific.string), "'", "''")
@@ -289,7 +294,9 @@ Public Class XS_VATI
                             oForm.Items.Item("App").Visible = False
                             oForm.Items.Item("Cancel").Visible = False
                             oForm.Items.Item("Copy").Visible = False
-                            oForm.Freeze(False)
+                            Finally
+                                oForm.Freeze(False)
+                            End Try
                             SboApplication.MessageBox("申请完毕!", 1, "确认", "", "")
                         ElseIf (pVal.ItemUID = "Cancel") Then
                             oForm.Freeze(True)
