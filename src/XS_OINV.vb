@@ -17,7 +17,7 @@ Public Class XS_OINV
         If Form_ModuleHas.ContainsKey(pVal.FormUID) Then
             BubbleEvent = False
             SboApplication.Forms.Item(Form_ModuleHas(pVal.FormUID).ToString).Select()
-
+            Exit Sub
         End If
 
         Try
@@ -32,6 +32,7 @@ Public Class XS_OINV
                             Dim Total As Double
                             oMatrix = oForm.Items.Item("Mat1").Specific
                             oForm.Freeze(True)
+                            Try
                             PayTotal = 0 : Total = 0
                             ' Both totals are rebuilt from every checked row each time rather than
                             ' adjusted by the changed cell. The cell text is converted implicitly
@@ -45,7 +46,9 @@ Public Class XS_OINV
                             Next
                             oForm.Items.Item("PaySum").Specific.string = PayTotal
                             oForm.Items.Item("TotalSum").Specific.string = Total
-                            oForm.Freeze(False)
+                            Finally
+                                oForm.Freeze(False)
+                            End Try
                         End If
                     End If
 
@@ -121,6 +124,7 @@ Public Class XS_OINV
                                 Exit Sub
                             End If
                             oForm.Freeze(True)
+                            Try
                             strSQL = "	update [DLN1] set U_PayTotal =Isnull(U_PayTotal,0) + t2.PayTotal  " & vbNewLine _
                                     & "	from [DLN1] t1   " & vbNewLine _
                                     & "		Right join (select cast(t2.U_SalNum  as nvarchar(10)) + '*' + CAST(t2.U_SalLine  as nvarchar(10)) Doc, t2.U_PayTotal  PayTotal " & vbNewLine _
@@ -154,7 +158,9 @@ Public Class XS_OINV
                             ' update statements select rows with status 'P'.
                             strSQL = " update [@SJ_OINV] set U_Status = 'R' where DocNum = '" & Replace(oForm.Items.Item("DocNum").Specific.string, "'", "''") & "'" & vbCrLf
                             Get_DataRow(strSQL, Connection, "")
-                            oForm.Freeze(False)
+                            Finally
+                                oForm.Freeze(False)
+                            End Try
                             SboApplication.MessageBox("对账完毕!")
                         ElseIf pVal.ItemUID = "Cancel" Then
                             oForm.Freeze(True)
