@@ -92,6 +92,7 @@ Public Class XS_OINV
                             Dim Total As Double
                             oMatrix = oForm.Items.Item("Mat1").Specific
                             oForm.Freeze(True)
+                            Try
                             PayTotal = 0 : Total = 0
                             For intRow As Integer = 1 To oMatrix.RowCount Step 1
                                 If oMatrix.Columns.Item("Select").Cells.Item(intRow).Specific.Checked = True Then
@@ -101,7 +102,9 @@ Public Class XS_OINV
                             Next
                             oForm.Items.Item("PaySum").Specific.string = PayTotal
                             oForm.Items.Item("TotalSum").Specific.string = Total
-                            oForm.Freeze(False)
+                            Finally
+                                oForm.Freeze(False)
+                            End Try
                         ElseIf pVal.ItemUID = "App" Then
                             ' Approval is allowed only in OK mode, that is on a saved document
                             ' with no pending edits.
