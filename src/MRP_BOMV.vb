@@ -300,10 +300,10 @@ Public Class MRP_BOMV
     End Sub
 
     ''' <summary>
-    ''' Copies only the lines of the current document into a new one. DocNum is read before the add
+    ''' Copies only the lines of the current document into a new one. DocEntry is read before the add
     ''' menu ("1282", 添加) runs, because that switch clears the form and runs Set_FormData through
-    ''' MenuEvent. Lines are fetched by DocEntry = DocNum, so the copy depends on the two numbers
-    ''' being equal. Only these twelve columns are copied; price, IMethod, Father and PurType are
+    ''' MenuEvent. Lines are fetched by the header's DocEntry, not by the DocNum shown.
+    ''' Only these twelve columns are copied; price, IMethod, Father and PurType are
     ''' not.
     ''' </summary>
     Private Sub Duplicate(ByVal oForm As SAPbouiCOM.Form)
@@ -312,7 +312,7 @@ Public Class MRP_BOMV
         Dim sSQL As String
         Dim oLines As SAPbouiCOM.DBDataSource
 
-        sDocNum = oForm.Items.Item("DocNum").Specific.string
+        sDocNum = Trim(oForm.DataSources.DBDataSources.Item("@SJ_MMSBOMC").GetValue("DocEntry", 0))
 
 
         SboApplication.ActivateMenuItem("1282")
