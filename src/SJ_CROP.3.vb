@@ -8,10 +8,10 @@ Partial Public Class SJ_CROP : Inherits BaseForm
         Dim oDataRow As DataRow()
         Dim Sql As String
         Dim oMat1, oMat2 As SAPbouiCOM.Matrix
-        ' DocNum is read before menu 1282 is activated, because MenuEvent answers 1282 by running
+        ' DocEntry is read before menu 1282 is activated, because MenuEvent answers 1282 by running
         ' Set_FormData on this form. Single quotes are doubled because the value is concatenated
         ' into a SQL string literal.
-        Dim DocEntry As String = Trim(oForm.Items.Item("DocNum").Specific.string).Replace("'", "''")
+        Dim DocEntry As String = Trim(oForm.DataSources.DBDataSources.Item("@SJ_CROP").GetValue("DocEntry", 0)).Replace("'", "''")
         SboApplication.ActivateMenuItem("1282")
         Dim oDBMaster As SAPbouiCOM.DBDataSource = oForm.DataSources.DBDataSources.Item("@SJ_CROP") '主表
         Dim oDBLine1 As SAPbouiCOM.DBDataSource = oForm.DataSources.DBDataSources.Item("@SJ_CROP1") '行表
@@ -25,7 +25,7 @@ Partial Public Class SJ_CROP : Inherits BaseForm
             '第一行矩阵
             oMat1.Clear()
             oDBLine1.Clear()
-            ' The text of the DocNum field is matched against DocEntry. Rows with an empty or null
+            ' The header's DocEntry is matched against DocEntry. Rows with an empty or null
             ' LineId are not copied.
             Sql = " select t0.DocEntry,isnull(t0.U_ProtCode,'') 母件编号,isnull(t0.U_ProtName,'') 母件描述,isnull(t0.U_ItemGG,'') 规格,isnull(t0.U_Unit,'') 单位,isnull(t0.U_Quantity,0) 数量
 	                    ,isnull(t0.U_WareCode,'') 材料仓编号,isnull(t0.U_WhsName,'') 材料仓名称,isnull(t0.U_TWhsCode,'') 裁切仓编号,isnull(t0.U_TWhsName,'') 裁切仓名称,t0.LineId
