@@ -329,6 +329,18 @@ Public Class CalravexTests
     End Sub
 
     <Fact>
+    Public Sub XS_OINV_RefusedClickWhileSelectionOpenRunsNoHandler()
+        Dim f = OpenScreen("XS_OINV")
+        a.TypeValue(f.UniqueID, "CardCode", "C001")
+        Dim p = Picker(f, "Copy")
+        a.SetStatusBarMessage("")
+        Assert.False(a.ClickItem(f.UniqueID, "1"))
+        Assert.Equal("", a.StatusBarText) '保存前的行清理与空数据检查不再对被拒的事件运行
+        Assert.Same(p, a.Forms.ActiveForm)
+        a.CloseForm(p.UniqueID)
+    End Sub
+
+    <Fact>
     Public Sub XS_LOINV_OpensForCustomer()
         Dim f = OpenScreen("XS_OINV")
         a.TypeValue(f.UniqueID, "CardCode", "C001")
