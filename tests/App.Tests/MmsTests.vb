@@ -496,6 +496,35 @@ Public Class MmsTests
         oForm.Close()
     End Sub
 
+    '两张采购收货单各开一张检验记录 (如 RL_PRORG 双击行): 各自保存后关闭第一张, 它的父窗体重选的是它记下的行, 不是另一张的
+    <Fact>
+    Public Sub PcirReselectsTheRowSavedByTheClosingRecord()
+        Dim oApp = App(), oParents As New List(Of SAPbouiCOM.Form), oRecords As New List(Of SAPbouiCOM.Form)
+        For i As Integer = 1 To 2
+            oApp.LoadBatchActions("<Application><forms><action type=""add""><form uid=""PCIRP" & i & """ FormType=""PCIRP"" visible=""1""><items><action type=""add"">" &
+                "<item uid=""1"" type=""4""/><item uid=""DocNum"" type=""16""/><item uid=""Mat1"" type=""127""><specific><columns><action type=""add""><column uid=""C"" type=""16""/></action></columns></specific></item>" &
+                "</action></items></form></action></forms></Application>")
+            Dim oParent = oApp.Forms.Item("PCIRP" & i)
+            oParent.Items.Item("Mat1").Specific.AddRow(2)
+            oParent.Items.Item("DocNum").Specific.String = "1"
+            Dim oRecord = PublicClass.PublicFun.FormCreate(oApp, GetType(Start).Assembly.GetManifestResourceStream("MMS.采购检验记录.xml"), GlobalObject.FormCount)
+            GlobalObject.Form_ModuleHas.Add(oParent.UniqueID, oRecord.UniqueID)
+            GlobalObject.Module_FormModuleHas.Add(oRecord.UniqueID, oParent.UniqueID)
+            oRecord.Items.Item("PvalRow").Specific.String = CStr(i)
+            oParents.Add(oParent) : oRecords.Add(oRecord)
+        Next
+        For Each oRecord In oRecords
+            oApp.ClickItem(oRecord.UniqueID, "1") '添加需要公司数据库, 行号在按下前已记下
+        Next
+        oApp.CloseForm(oRecords(0).UniqueID)
+        Dim oMat As SAPbouiCOM.Matrix = oParents(0).Items.Item("Mat1").Specific
+        Assert.Equal({True, False}, {oMat.IsRowSelected(1), oMat.IsRowSelected(2)})
+        oApp.CloseForm(oRecords(1).UniqueID)
+        For Each oParent In oParents
+            oParent.Close()
+        Next
+    End Sub
+
     <Fact>
     Public Sub PrdcCopyNeedsTheInspectionType()
         Dim oApp = App(), oForm = OpenScreen("MMS_PRDC")
