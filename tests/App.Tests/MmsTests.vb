@@ -540,6 +540,18 @@ Public Class MmsTests
         oForm.Close()
     End Sub
 
+    '检验项目矩阵的方向键: 首行按上回到末行
+    <Fact>
+    Public Sub PcirUpOnTheFirstRowWrapsToTheLastRow()
+        Dim oApp = App(), oForm = OpenScreen("RL_PCIR")
+        Dim oMat As SAPbouiCOM.Matrix = oForm.Items.Item("Mat1").Specific
+        oMat.AddRow(2)
+        oApp.ClickItem(oForm.UniqueID, "Mat1", 1, "Data")
+        oApp.PressKey(oForm.UniqueID, "Mat1", 38, 1, "Data")
+        Assert.Equal({oMat.VisualRowCount, 6}, {oMat.GetCellFocus.rowIndex, oMat.GetCellFocus.ColumnIndex})
+        oForm.Close()
+    End Sub
+
     <Fact>
     Public Sub PrdcCopyNeedsTheInspectionType()
         Dim oApp = App(), oForm = OpenScreen("MMS_PRDC")
