@@ -552,6 +552,19 @@ Public Class MmsTests
         oForm.Close()
     End Sub
 
+    '检验项目矩阵的方向键: 首列 (数据) 按左、末列 (备注) 按右在按键前取消
+    <Fact>
+    Public Sub PcirLeftOnTheFirstColumnAndRightOnTheLastAreCancelled()
+        Dim oApp = App(), oForm = OpenScreen("RL_PCIR")
+        Dim oMat As SAPbouiCOM.Matrix = oForm.Items.Item("Mat1").Specific
+        oMat.AddRow(1)
+        oApp.ClickItem(oForm.UniqueID, "Mat1", 1, "Data")
+        Assert.False(oApp.PressKey(oForm.UniqueID, "Mat1", 37, 1, "Data"))
+        oApp.ClickItem(oForm.UniqueID, "Mat1", 1, "Remark")
+        Assert.False(oApp.PressKey(oForm.UniqueID, "Mat1", 39, 1, "Remark"))
+        oForm.Close()
+    End Sub
+
     <Fact>
     Public Sub PrdcCopyNeedsTheInspectionType()
         Dim oApp = App(), oForm = OpenScreen("MMS_PRDC")
