@@ -197,7 +197,6 @@ Public Class SCM_RPRE
                             Dim oRecordSet_conn As DataRow()
                             Dim sConnectSql As String = ""
                             Dim sConnectSql2 As String = ""
-                            oForm1 = SboApplication.Forms.Item(oForm.UDFFormUID)
                             If Trim(oForm.Items.Item("CCardCode").Specific.String) = "" Then
                                 SboApplication.SetStatusBarMessage("请填写外部客户编号!", BoMessageTime.bmt_Short)
                                 oForm.Items.Item("CCardCode").Click(SAPbouiCOM.BoCellClickType.ct_Regular)
@@ -220,7 +219,7 @@ Public Class SCM_RPRE
                             End If
                             ' A line that has an item but an empty warehouse blocks the operation.
                             ' Rows without an item are ignored.
-                            sSql = " select 1 from [@SJ_MMSRPRE1] t0 where t0.u_whscode = '' and isnull(t0.u_itemcode,'') <> '' and t0.DocEntry = '" & Replace(Trim(oForm.Items.Item("DocEntry").Specific.string), "'", "''") & "'"
+                            sSql = " select 1 from [@SJ_MMSRPRE1] t0 where isnull(t0.u_whscode,'') = '' and isnull(t0.u_itemcode,'') <> '' and t0.DocEntry = '" & Replace(Trim(oForm.Items.Item("DocEntry").Specific.string), "'", "''") & "'"
                             oRecordSet2 = PublicFun.Get_DataRow(sSql, Connection, "")
                             If oRecordSet2.Length > 0 Then
                                 SboApplication.SetStatusBarMessage("仓库不允许为空，请检查!", BoMessageTime.bmt_Short)
@@ -276,6 +275,7 @@ Public Class SCM_RPRE
                                     BubbleEvent = False
                                     Exit Sub
                                 End If
+                                Try
 
                                 Dim oOline As Integer
                                 Dim oPurchaseOrderQ As SAPbobsCOM.Documents
@@ -404,6 +404,9 @@ Public Class SCM_RPRE
                                     sSql_Update = "update [@SJ_MMSRPRE] set U_SalDoc2='" & Replace(str_PurchDocEntry, "'", "''") & "' where DocEntry= '" & Replace(Trim(oForm.Items.Item("DocEntry").Specific.String), "'", "''") & "'"
                                     oUpdateRecordSet = PublicFun.Get_DataRow(sSql_Update, Connection, "")
                                 End If
+                                Finally
+                                    If oSboCompany.Connected Then oSboCompany.Disconnect()
+                                End Try
                                 oForm.Freeze(True)
                                 ' Update mode followed by a click on button 1 takes the form
                                 ' through its own save path, including the date checks.
@@ -428,7 +431,6 @@ Public Class SCM_RPRE
                             Dim sConnectSql As String = ""
                             Dim sConnectSql2 As String = ""
 
-                            oForm1 = SboApplication.Forms.Item(oForm.UDFFormUID)
                             oDBSource = oForm.DataSources.DBDataSources.Item("@SJ_MMSRPRE")
                             oDBSource_Line = oForm.DataSources.DBDataSources.Item("@SJ_MMSRPRE1")
                             If oForm.Mode <> BoFormMode.fm_OK_MODE Then
@@ -442,7 +444,7 @@ Public Class SCM_RPRE
                                 SboApplication.MessageBox("该单据已同步收货，请勿重复操作！")
                                 Exit Sub
                             End If
-                            sSql = " select 1 from [@SJ_MMSRPRE1] t0 where t0.u_whscode = '' and isnull(t0.u_itemcode,'') <> '' and t0.DocEntry = '" & Replace(Trim(oForm.Items.Item("DocEntry").Specific.string), "'", "''") & "'"
+                            sSql = " select 1 from [@SJ_MMSRPRE1] t0 where isnull(t0.u_whscode,'') = '' and isnull(t0.u_itemcode,'') <> '' and t0.DocEntry = '" & Replace(Trim(oForm.Items.Item("DocEntry").Specific.string), "'", "''") & "'"
                             oRecordSet2 = PublicFun.Get_DataRow(sSql, Connection, "")
                             If oRecordSet2.Length > 0 Then
                                 SboApplication.SetStatusBarMessage("仓库不允许为空，请检查!", BoMessageTime.bmt_Short)
@@ -490,6 +492,7 @@ Public Class SCM_RPRE
                                     BubbleEvent = False
                                     Exit Sub
                                 End If
+                                Try
                                 Dim oOline As Integer
                                 Dim oPurchaseOrderQ As SAPbobsCOM.Documents
                                 ' Receipt side: a purchase delivery note in the partner company,
@@ -610,6 +613,9 @@ Public Class SCM_RPRE
                                     sSql_Update = "update[@SJ_MMSRPRE] set U_PODoc='" & Replace(str_PurchDocEntry, "'", "''") & "' where DocEntry= '" & Replace(Trim(oForm.Items.Item("DocEntry").Specific.String), "'", "''") & "'"
                                     oUpdateRecordSet = PublicFun.Get_DataRow(sSql_Update, GlobalObject.Connection, "")
                                 End If
+                                Finally
+                                    If oSboCompany.Connected Then oSboCompany.Disconnect()
+                                End Try
                                 oForm.Freeze(True)
                                 oForm.Mode = BoFormMode.fm_UPDATE_MODE
                                 oForm.Items.Item("1").Click(SAPbouiCOM.BoCellClickType.ct_Regular)
@@ -654,7 +660,7 @@ Public Class SCM_RPRE
                                 Exit Sub
                             End If
 
-                            sSql = " select 1 from [@SJ_MMSRPRE1] t0 where t0.u_whscode = '' and isnull(t0.u_itemcode,'') <> '' and t0.DocEntry = '" & Replace(Trim(oForm.Items.Item("DocEntry").Specific.string), "'", "''") & "'"
+                            sSql = " select 1 from [@SJ_MMSRPRE1] t0 where isnull(t0.u_whscode,'') = '' and isnull(t0.u_itemcode,'') <> '' and t0.DocEntry = '" & Replace(Trim(oForm.Items.Item("DocEntry").Specific.string), "'", "''") & "'"
                             oRecordSet2 = PublicFun.Get_DataRow(sSql, Connection, "")
                             If oRecordSet2.Length > 0 Then
                                 SboApplication.SetStatusBarMessage("仓库不允许为空，请检查!", BoMessageTime.bmt_Short)
@@ -1263,8 +1269,9 @@ Public Class SCM_RPRE
                     Catch ex As Exception
                     End Try
                 Next
-                ' psk_Index is zero-based, so the second branch in BPLId order is preselected.
-                oForm.Items.Item("BPLId").Specific.Select(1, BoSearchKey.psk_Index)
+                ' psk_Index is zero-based, so the second branch in BPLId order is preselected,
+                ' or the only branch when there is just one.
+                oForm.Items.Item("BPLId").Specific.Select(If(oRds.Length > 1, 1, 0), BoSearchKey.psk_Index)
             End If
         End If
     End Sub
