@@ -13,6 +13,7 @@ Public Class SJ_DNJL
     ''' read when a linked child form closes, so only the last saved value survives.
     ''' </summary>
     Public Shared sPvalRow As String
+    Private Shared PvalRows As New System.Collections.Generic.Dictionary(Of String, String)
 
     Public Overrides Sub ItemEvent(FormUID As String, ByRef pVal As SAPbouiCOM.ItemEvent, ByRef BubbleEvent As Boolean)
         Dim oform As SAPbouiCOM.Form
@@ -93,6 +94,7 @@ Public Class SJ_DNJL
                             ptime = PublicClass.PublicFun.Get_NowDate(GlobalObject.Connection)
 
                             oform.Freeze(True)
+                            Try
                             Call PublicClass.PublicFun.Set_ItemValue_DBS("U_ChkTime", oform, h & m, "@SJ_DNJL", "WL_XL")
                             Call PublicClass.PublicFun.Set_ItemValue_DBS("U_ChkDate", oform, ptime, "@SJ_DNJL", "WL_XL")
 
@@ -100,7 +102,9 @@ Public Class SJ_DNJL
                                 .SetValue("U_GoodQty", 0, CDbl(oform.Items.Item("ChkQty").Specific.string))
                                 Call PublicClass.PublicFun.Set_ItemValue_DBS("U_ChkDate", oform, ptime, "@SJ_DNJL", "WL_XL")
                             End With
+                            Finally
                             oform.Freeze(False)
+                            End Try
                         End If
                     End If
                 Case SAPbouiCOM.BoEventTypes.et_CHOOSE_FROM_LIST
@@ -201,9 +205,11 @@ Public Class SJ_DNJL
 
                     If pVal.BeforeAction = True Then
                         If pVal.ItemUID = "1" And (oform.Mode = SAPbouiCOM.BoFormMode.fm_UPDATE_MODE Or oform.Mode = SAPbouiCOM.BoFormMode.fm_ADD_MODE) Then
-                            ' The row number is kept in the shared field before saving. When a
-                            ' linked child form closes, its parent uses it to reselect that row.
+                            ' The row number is kept in the shared field and per form before
+                            ' saving. When this form closes as a linked child, its parent
+                            ' reselects the row kept for it.
                             sPvalRow = Trim(oform.Items.Item("PvalRow").Specific.String)
+                            PvalRows(oform.UniqueID) = sPvalRow
 
                             Call PublicClass.PublicFun.Menu_Del_MatErrRow("Mat1", "@SJ_DNJL1", oform, "U_DetePro", "", "", "")
 
@@ -247,6 +253,8 @@ Public Class SJ_DNJL
                             oModMat = oModForm.Items.Item("Mat1").Specific
                             Dim Doc As String
                             Doc = Trim(oModForm.Items.Item("DocNum").Specific.String)
+                            Dim sRow As String = ""
+                            PvalRows.TryGetValue(pVal.FormUID, sRow)
                             ' The parent's entry has to be removed first, because its key is
                             ' looked up through the child entry removed on the next line.
                             GlobalObject.Form_ModuleHas.Remove(GlobalObject.Module_FormModuleHas.Item(pVal.FormUID).ToString)
@@ -262,8 +270,8 @@ Public Class SJ_DNJL
                                     oModForm.Items.Item("DocNum").Enabled = True
                                     oModForm.Items.Item("DocNum").Specific.String = Doc
                                     oModForm.Items.Item("1").Click(SAPbouiCOM.BoCellClickType.ct_Regular)
-                                    If sPvalRow <> "" Then
-                                        oModMat.SelectRow(CInt(sPvalRow), True, True)
+                                    If sRow <> "" Then
+                                        oModMat.SelectRow(CInt(sRow), True, True)
                                     End If
                                 End If
 
@@ -334,7 +342,7 @@ Public Class SJ_DNJL
                                     Exit Sub
                                 End If
                             End Try
-                            If IsDBNull(rowid) Or rowid = objMatrix.VisualRowCount Then
+                            If IsDBNull(rowid) Then
                                 rowid = 0
                             End If
                             If objMatrix.GetCellFocus.ColumnIndex = 6 Then
@@ -363,7 +371,7 @@ Public Class SJ_DNJL
                                 End If
                             End Try
                             If IsDBNull(rowid) Or rowid = 1 Then
-                                rowid = objMatrix.VisualRowCount
+                                rowid = objMatrix.VisualRowCount + 1
                             End If
                             If objMatrix.GetCellFocus.ColumnIndex = 6 Then
                                 objMatrix.Columns.Item("Data").Cells.Item(rowid - 1).Click(SAPbouiCOM.BoCellClickType.ct_Regular)
@@ -389,7 +397,7 @@ Public Class SJ_DNJL
                                     Exit Sub
                                 End If
                             End Try
-                            If IsDBNull(rowid) Or rowid = objMatrix.VisualRowCount Then
+                            If IsDBNull(rowid) Then
                                 rowid = 0
                             End If
                             If objMatrix.GetCellFocus.ColumnIndex = 6 Then
@@ -400,6 +408,14 @@ Public Class SJ_DNJL
                                 ' Pressing right in the last navigable column is swallowed.
                                 BubbleEvent = False
                                 Exit Sub
+                            End If
+                        Catch ex As Exception
+
+                        End Try
+                    ElseIf (pVal.CharPressed = "37" Or pVal.CharPressed = "39") And pVal.BeforeAction = True Then
+                        Try
+                            If (pVal.CharPressed = "37" And objMatrix.GetCellFocus.ColumnIndex = 6) Or (pVal.CharPressed = "39" And objMatrix.GetCellFocus.ColumnIndex = 8) Then
+                                BubbleEvent = False
                             End If
                         Catch ex As Exception
 
