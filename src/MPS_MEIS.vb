@@ -128,7 +128,7 @@ Public Class MPS_MEIS
                                     Exit Sub
                                 End If
                             End Try
-                            If IsDBNull(oRow) = True Or oRow = oMat.VisualRowCount Then oRow = 0
+                            If IsDBNull(oRow) = True Then oRow = 0
                             If oMat.GetCellFocus.ColumnIndex = 4 Then
                                 BubbleEvent = False
                                 Exit Sub
@@ -151,7 +151,7 @@ Public Class MPS_MEIS
                                     Exit Sub
                                 End If
                             End Try
-                            If IsDBNull(oRow) = True Or oRow = 1 Then oRow = oMat.VisualRowCount
+                            If IsDBNull(oRow) = True Or oRow = 1 Then oRow = oMat.VisualRowCount + 1
                             If oMat.GetCellFocus.ColumnIndex = 4 Then
                                 oMat.Columns.Item("ActUseQty").Cells.Item(oRow - 1).Click(SAPbouiCOM.BoCellClickType.ct_Regular)
                             ElseIf oMat.GetCellFocus.ColumnIndex = 5 Then
@@ -175,7 +175,7 @@ Public Class MPS_MEIS
                                     Exit Sub
                                 End If
                             End Try
-                            If IsDBNull(oRow) = True Or oRow = oMat.VisualRowCount Then oRow = 0
+                            If IsDBNull(oRow) = True Then oRow = 0
                             If oMat.GetCellFocus.ColumnIndex = 4 Then
                                 oMat.Columns.Item("ReturnQty").Cells.Item(oRow).Click(SAPbouiCOM.BoCellClickType.ct_Regular)
                             ElseIf oMat.GetCellFocus.ColumnIndex = 5 Then
@@ -183,6 +183,14 @@ Public Class MPS_MEIS
                             ElseIf oMat.GetCellFocus.ColumnIndex = 6 Then
                                 BubbleEvent = False
                                 Exit Sub
+                            End If
+                        Catch ex As Exception
+
+                        End Try
+                    ElseIf (pVal.CharPressed = "37" Or pVal.CharPressed = "39") And pVal.BeforeAction = True Then
+                        Try
+                            If (pVal.CharPressed = "37" And oMat.GetCellFocus.ColumnIndex = 4) Or (pVal.CharPressed = "39" And oMat.GetCellFocus.ColumnIndex = 6) Then
+                                BubbleEvent = False
                             End If
                         Catch ex As Exception
 
