@@ -427,6 +427,13 @@ Public Class MPS_ISSE
                         End If
                     Catch ex As Exception
                     End Try
+                ElseIf (pVal.CharPressed = "37" Or pVal.CharPressed = "39") And pVal.BeforeAction = True Then
+                    Try
+                        If (pVal.CharPressed = "37" And oMatrix.GetCellFocus.ColumnIndex = 4) Or (pVal.CharPressed = "39" And oMatrix.GetCellFocus.ColumnIndex = 6) Then
+                            BubbleEvent = False
+                        End If
+                    Catch ex As Exception
+                    End Try
                 End If
 
             End If
