@@ -43,6 +43,21 @@ Public Class SjTests
         oForm.Close()
     End Sub
 
+    '检验记录 SJ_CRIR：条件合格 150 或不合格 120 超出送检数量 100 时，调整出的不合格/条件合格数量不为负，收货数量不超出实检数量
+    <Fact>
+    Public Sub InspectionQuantitiesNotNegative()
+        Dim oForm = OpenScreen("SJ_CRIR")
+        Dim oHead = oForm.DataSources.DBDataSources.Item("@SJ_CRIR")
+        For Each sItem In {"SQty", "ChkQty"}
+            App().TypeValue(oForm.UniqueID, sItem, "100")
+        Next
+        App().TypeValue(oForm.UniqueID, "GoodQty2", "150")
+        Assert.Equal({0.0, 100.0}, {CDbl(oHead.GetValue("U_LQty", 0)), CDbl(oHead.GetValue("U_ComQty", 0))})
+        App().TypeValue(oForm.UniqueID, "LQty", "120")
+        Assert.Equal(0.0, CDbl(oHead.GetValue("U_GoodQty2", 0)))
+        oForm.Close()
+    End Sub
+
     '客户端的发货/收货单（720/721，带取消按钮"2"）载入时挂接加上的按钮：仅添加模式下打开发货/收货申请清单，并登记父子关系
     <Theory, InlineData("720", "Out", "发货申请", 330, "SJ_TOIGE1"), InlineData("721", "In", "收货申请", 420, "SJ_TOIGN1")>
     Public Sub RequestListFromClientDocument(ByVal sFormType As String, ByVal sButton As String, ByVal sCaption As String, ByVal iLeft As Integer, ByVal sPicker As String)
