@@ -626,6 +626,7 @@ Public Class SJ_ONQC
 
                 SboApplication.SetStatusBarMessage("单据取消成功!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
             Catch ex As Exception
+                SboApplication.SetStatusBarMessage("单据取消失败!" & ex.Message, SAPbouiCOM.BoMessageTime.bmt_Short, True)
 
             Finally
                 oForm.Freeze(False)
