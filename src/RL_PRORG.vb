@@ -555,12 +555,12 @@ ELSE IF EXISTS(	SELECT TOP 1 1
                         Dim RecordSet As System.Data.DataRow()
 
                         ' Inspection records for this document, filtered by U_ChkPDoc against the
-                        ' DocNum item and ordered by line, item, then record.
+                        ' DocEntry item and ordered by line, item, then record.
                         Dim StrSql As String = "select t0.U_ChkPLine 送检单行号,t0.DocNum 检验记录单号,t0.U_ItemCode 物料编号,t0.U_ItemName 物料描述,t3.U_ItemGG 规格型号,t0.U_BatchNo 批次号,t0.U_ChkQty 送检数量,
 	                                t0.U_SQty 抽检数量,t0.U_GoodQty 合格数,t0.U_GoodQty2 让步合格,t0.U_LQty 不合格数,t0.U_ComQty 收货数量,t0.U_PassRate 合格率,t0.U_ChkDate 检验日期,
 	                                t0.U_ChkTime 检验时间,t0.U_FResult 检验结论,t0.U_BResult 备注
                                 from [@SJ_PCIR] t0 left join OITM t3 on t0.U_ItemCode=t3.ItemCode
-                                where t0.U_ChkPDoc='" & SqlText(oform.Items.Item("DocNum").Specific.string) & "'
+                                where t0.U_ChkPDoc='" & SqlText(oform.Items.Item("DocEntry").Specific.string) & "'
                                 order by t0.U_ChkPLine,t0.U_ItemCode,t0.DocNum" & vbLf
 
                         RecordSet = Get_DataRow(StrSql, Connection, "")
@@ -600,7 +600,7 @@ ELSE IF EXISTS(	SELECT TOP 1 1
                                 from SJ_BatchSelect t1 left join [@SJ_PURC1] t2 on t1.DocEntry =t2.DocEntry and t1.LineId = t2.LineId 
                                 left join OWHS t3 on t3.WhsCode =t2.U_TWarehouse 
 								    left join OITM t4 on t1.ItemCode=t4.ItemCode 
-                                where t1.DocType='SJ_PURC' and t2.DocEntry='" & SqlText(oform.Items.Item("DocNum").Specific.string) & "'
+                                where t1.DocType='SJ_PURC' and t2.DocEntry='" & SqlText(oform.Items.Item("DocEntry").Specific.string) & "'
                                 order by t2.LineId,t2.U_ItemCode,t1.DistNumber " & vbLf
 
                         RecordSet = Get_DataRow(StrSql, Connection, "")
@@ -1004,9 +1004,9 @@ ELSE IF EXISTS(	SELECT TOP 1 1
                                         ' The new receipt's key is written to U_PurDoc on every
                                         ' listed line, together with U_IsCreate Y.
                                         StrSql1 = " update [@SJ_purc1] set u_iscreate = N'Y',U_PurDoc = '" & SqlText(CreateNum) & "' where   docentry = '" & SqlText(Trim(oform.Items.Item("DocEntry").Specific.string)) & "' and LineId in " & CheckSchedule & " "
-                                        ' The header is set to Y after every successful receipt,
-                                        ' whether or not unchosen lines remain.
-                                        StrSql1 = StrSql1 & " UPDATE [@SJ_PURC] SET U_Status = 'Y' WHERE DocEntry = '" & SqlText(Trim(oform.Items.Item("DocEntry").Specific.string)) & "' "
+                                        ' The header is set to Y only when no line is left with both
+                                        ' U_IsCreate and U_IsReturn at N.
+                                        StrSql1 = StrSql1 & " IF NOT EXISTS(SELECT TOP 1 1  FROM [@SJ_PURC1] WHERE DocEntry = '" & SqlText(Trim(oform.Items.Item("DocEntry").Specific.string)) & "' AND ISNULL(U_IsCreate,'N') = N'N'  AND ISNULL(U_IsReturn,'N') = N'N') " & vbLf & "UPDATE [@SJ_PURC] SET U_Status = 'Y' WHERE DocEntry = '" & SqlText(Trim(oform.Items.Item("DocEntry").Specific.string)) & "' "
                                         ' This update runs through Get_DataRow on Connection, not
                                         ' through the DI recordset used on the transfer path.
                                         RecordSet = Get_DataRow(StrSql1, Connection, "") '更新采购送验单行的创建状态
@@ -1441,12 +1441,13 @@ ELSE IF EXISTS(	SELECT TOP 1 1
                     ' still count as referenced in the POR1 step.
                     StrSqlU = StrSqlU & " UPDATE [@SJ_PURC] SET U_Status = 'C' WHERE DocEntry = '" & SqlText(Trim(oForm.Items.Item("DocEntry").Specific.String)) & "'"
                     ' All statements run as one batch through PublicFun.RecordSet. An exception is
-                    ' swallowed, the success message is skipped, and the form is still unfrozen.
+                    ' reported, the success message is skipped, and the form is still unfrozen.
                     PublicClass.PublicFun.RecordSet(StrSqlU, Connection, "")
                     SboApplication.ActivateMenuItem(1304)
                     SboApplication.SetStatusBarMessage("单据取消成功!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
 
                 Catch ex As Exception
+                    SboApplication.SetStatusBarMessage("单据取消失败!" & ex.Message, SAPbouiCOM.BoMessageTime.bmt_Short, True)
                 Finally
                     oForm.Freeze(False)
                 End Try
