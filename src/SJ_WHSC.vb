@@ -30,7 +30,7 @@ Public Class SJ_WHSC
                 '小标签
                 If ((Not pVal.BeforeAction And pVal.ItemChanged And pVal.ItemUID = "Mat1" And pVal.ColUID = "Qty") Or pVal.ColUID = "WHQty") Then
                     oMat = oForm.Items.Item("Mat1").Specific
-                    sboDataSource = oForm.DataSources.DBDataSources.Add("@SJ_WHSC1")
+                    sboDataSource = oForm.DataSources.DBDataSources.Item("@SJ_WHSC1")
                     Dim Qty As Double = 0
                     Dim zsqty As Integer = 1
                     Dim sumQty As Double = 0
