@@ -294,7 +294,7 @@ Public Class SJ_LHWO
             ' A split document may be cancelled only while none of its batch lines is marked
             ' U_IsPC='Y'.
             If Trim(oDBDSHead.GetValue("U_Status", 0)) = "R" Then
-                str_SQL = "select * from [@SJ_LHWO2] where Isnull(U_IsPC,'') = 'Y' and DocEntry = " & SqlText(Trim(oForm.Items.Item("DocNum").Specific.String))
+                str_SQL = "select * from [@SJ_LHWO2] where Isnull(U_IsPC,'') = 'Y' and DocEntry = " & SqlText(Trim(oForm.Items.Item("DocEntry").Specific.String))
                 RecordSet = PublicClass.PublicFun.Get_DataRow(str_SQL, GlobalObject.Connection)
                 If RecordSet.Length > 0 Then
                     SboApplication.SetStatusBarMessage("单据已排程不允许取消!", SAPbouiCOM.BoMessageTime.bmt_Short, True)
@@ -305,10 +305,10 @@ Public Class SJ_LHWO
 
             Try
                 oForm.Freeze(True)
-                str_SQL = " UPDATE [@SJ_LHWO] SET U_Status = 'C' WHERE DocEntry = " & SqlText(Trim(oForm.Items.Item("DocNum").Specific.String))
+                str_SQL = " UPDATE [@SJ_LHWO] SET U_Status = 'C' WHERE DocEntry = " & SqlText(Trim(oForm.Items.Item("DocEntry").Specific.String))
                 ' Clearing U_IsCF on the document's orders allows them to be split again by
                 ' another document.
-                str_SQL = str_SQL & " UPDATE OWOR set U_IsCF = 'N' where DocEntry in ( select U_WODoc  from [@SJ_LHWO1] WHERE DocEntry = " & SqlText(Trim(oForm.Items.Item("DocNum").Specific.String)) & ")"
+                str_SQL = str_SQL & " UPDATE OWOR set U_IsCF = 'N' where DocEntry in ( select U_WODoc  from [@SJ_LHWO1] WHERE DocEntry = " & SqlText(Trim(oForm.Items.Item("DocEntry").Specific.String)) & ")"
                 PublicClass.PublicFun.RecordSet(str_SQL, GlobalObject.Connection)
                 SboApplication.ActivateMenuItem(1304)
                 SboApplication.SetStatusBarMessage("单据取消成功!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
