@@ -110,7 +110,7 @@ Public Class SJ_OIGNL
                                     '到货单信息
                                     oDBDataSource.SetValue("U_DHEntry", i, Trim(oDatarows(i).Item("DHDocEntry")))
                                     oDBDataSource.SetValue("U_DHLine", i, Trim(oDatarows(i).Item("DHLineId")))
-                                    oDBDataSource.SetValue("U_ShipDate", i, Trim(oDatarows(i).Item("到货日期")))
+                                    oDBDataSource.SetValue("U_ShipDate", i, Trim(oDatarows(i).Item("到货日期").ToString()))
 
                                     ' DocTotalAll sums the pre-tax line totals and DocTotalAllAT
                                     ' sums the gross ones.
