@@ -230,7 +230,7 @@ Public Class SJ_OIGN
                             sqlstr = "
                                  select t1.ItemCode 物料编号,t1.DistNumber 批次 ,t1.Quantity 数量 ,t2.U_WhsCode 仓库代码,t2.U_WhsName 仓库名称
                                     from SJ_BatchSelect t1 left join [@SJ_OIGN1] t2 on t1.DocEntry =t2.DocEntry and t1.LineId = t2.LineId 
-	                                where t1.DocType='SJ_OIGN' and t1.DocEntry =  '" & QuoteSql(oForm.Items.Item("DocNum").Specific.string) & "' "
+	                                where t1.DocType='SJ_OIGN' and t1.DocEntry =  '" & QuoteSql(oForm.Items.Item("DocEntry").Specific.string) & "' "
                             '执行查询
                             Dim dr() As DataRow = Get_DataRow(sqlstr, Connection)
                             If dr.Length > 0 Then
