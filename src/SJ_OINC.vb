@@ -228,7 +228,7 @@ Public Class SJ_OINC
                             sqlstr = "
                                  select t1.ItemCode 物料编号,t1.DistNumber 批次 ,t1.Quantity 数量 ,t2.U_WhsCode 仓库代码,t2.U_WhsName 仓库名称
                                     from SJ_BatchSelect t1 left join [@SJ_OINC1] t2 on t1.DocEntry =t2.DocEntry and t1.LineId = t2.LineId 
-	                                where t1.DocType='SJ_OINC' and t1.DocEntry =  '" & QuoteSql(oForm.Items.Item("DocNum").Specific.string) & "' "
+	                                where t1.DocType='SJ_OINC' and t1.DocEntry =  '" & QuoteSql(oForm.Items.Item("DocEntry").Specific.string) & "' "
                             DRows = PublicClass.PublicFun.Get_DataRow(sqlstr, GlobalObject.Connection, "")
                             If DRows.Length > 0 Then
                                 oForm.Freeze(True)
