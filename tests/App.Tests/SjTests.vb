@@ -58,6 +58,26 @@ Public Class SjTests
         oForm.Close()
     End Sub
 
+    '检验记录明细的方向键：末行按←、→在同一行左右移动，首行按↑回到末行（列 Data/Result 为第 6/7 列）
+    <Theory, InlineData("SJ_ONIR"), InlineData("SJ_DNJL")>
+    Public Sub InspectionArrowKeysAtEdgeRows(ByVal sClass As String)
+        Dim oForm = OpenScreen(sClass)
+        Dim oMat As SAPbouiCOM.Matrix = oForm.Items.Item("Mat1").Specific
+        If oMat.RowCount = 0 Then App().ClickMenu("1292")
+        App().TypeValue(oForm.UniqueID, "Mat1", "P1", 1, "DetePro")
+        App().ClickMenu("1292")
+        Assert.Equal(2, oMat.RowCount)
+        App().ClickItem(oForm.UniqueID, "Mat1", 2, "Result")
+        App().PressKey(oForm.UniqueID, "Mat1", 37, 2, "Result")
+        Assert.Equal({2, 6}, {oMat.GetCellFocus.rowIndex, oMat.GetCellFocus.ColumnIndex})
+        App().PressKey(oForm.UniqueID, "Mat1", 39, 2, "Data")
+        Assert.Equal({2, 7}, {oMat.GetCellFocus.rowIndex, oMat.GetCellFocus.ColumnIndex})
+        App().ClickItem(oForm.UniqueID, "Mat1", 1, "Data")
+        App().PressKey(oForm.UniqueID, "Mat1", 38, 1, "Data")
+        Assert.Equal({2, 6}, {oMat.GetCellFocus.rowIndex, oMat.GetCellFocus.ColumnIndex})
+        oForm.Close()
+    End Sub
+
     '客户端的发货/收货单（720/721，带取消按钮"2"）载入时挂接加上的按钮：仅添加模式下打开发货/收货申请清单，并登记父子关系
     <Theory, InlineData("720", "Out", "发货申请", 330, "SJ_TOIGE1"), InlineData("721", "In", "收货申请", 420, "SJ_TOIGN1")>
     Public Sub RequestListFromClientDocument(ByVal sFormType As String, ByVal sButton As String, ByVal sCaption As String, ByVal iLeft As Integer, ByVal sPicker As String)
