@@ -181,6 +181,20 @@ Public Class SjTests
         oForm.Close()
     End Sub
 
+    '发货申请：提交审批先查当前用户的审批权限（需公司数据库），查不到时不询问、不批准，单据仍在确定模式
+    <Fact>
+    Public Sub IssueRequestApprovalChecksRights()
+        Dim oForm = OpenScreen("SJ_OIGE")
+        oForm.DataSources.DBDataSources.Item("@SJ_OIGE").SetValue("U_Type", 0, "A")
+        oForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
+        Dim a = App()
+        a.ClickItem(oForm.UniqueID, "AppDoc")
+        Assert.Equal("OleDb is not implemented.", StatusBarText())
+        Assert.Empty(a.MessageBoxes)
+        Assert.Equal(SAPbouiCOM.BoFormMode.fm_OK_MODE, oForm.Mode)
+        oForm.Close()
+    End Sub
+
     '裁切计划：分配与批次页签须已保存的单据；计算按钮删去空行，逐行算出 数量=片数×每片数，利用率=数量/母卷数，面积=数量×宽度
     <Fact>
     Public Sub CuttingPlanCount()
