@@ -368,6 +368,20 @@ Public Class SjTests
         oForm.Close()
     End Sub
 
+    '生产订单排单：确定模式下取消单据（确认后），写入失败时状态栏报告失败，不被悄悄吞掉
+    <Fact>
+    Public Sub OrderSplitCancelReportsFailure()
+        Dim oForm = OpenScreen("SJ_LHWO")
+        oForm.DataSources.DBDataSources.Item("@SJ_LHWO").SetValue("U_Status", 0, "P")
+        oForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
+        Dim a = App()
+        Assert.False(a.ClickMenu("1284"))
+        Assert.Equal({"确认要取消单据?"}, a.MessageBoxes)
+        Assert.Equal("单据取消失败! OleDb is not implemented.", StatusBarText())
+        Assert.True(StatusBarIsError())
+        oForm.Close()
+    End Sub
+
     '仓库标签：复制 Excel 先查打印状态，需公司数据库
     <Fact>
     Public Sub LabelRowsCheckPrintState()
