@@ -28,6 +28,21 @@ Public Class SjTests
         oForm.Close()
     End Sub
 
+    '生产批次设定：已保存的单据改动后（更新模式）按批量生成批次，查工单批次需公司数据库：失败显示在状态栏，窗体仍为更新模式
+    <Fact>
+    Public Sub BatchFillFailureKeepsUpdateMode()
+        Dim oForm = OpenScreen("SJ_OWBA")
+        App().ClickMenu("1292")
+        App().TypeValue(oForm.UniqueID, "Mat1", "5", 1, "Qty")
+        oForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
+        App().TypeValue(oForm.UniqueID, "Mat1", "6", 1, "Qty")
+        Assert.Equal(SAPbouiCOM.BoFormMode.fm_UPDATE_MODE, oForm.Mode)
+        App().ClickItem(oForm.UniqueID, "CreBNum")
+        Assert.Equal("OleDb is not implemented.", StatusBarText())
+        Assert.Equal(SAPbouiCOM.BoFormMode.fm_UPDATE_MODE, oForm.Mode)
+        oForm.Close()
+    End Sub
+
     '检验记录：由送检数量与合格数量算出不合格数量与合格率（SJ_CRIR 先按条件合格留下不合格 90，再输合格 60 超出送检数量，合格调为 0）
     <Theory, InlineData("SJ_CRIR", 90, 0), InlineData("SJ_DNJL", 30, 60), InlineData("SJ_ONIR", 30, 60)>
     Public Sub InspectionQuantities(ByVal sClass As String, ByVal dLQty As Double, ByVal dRate As Double)
