@@ -43,6 +43,15 @@ Public Class SjTests
         oForm.Close()
     End Sub
 
+    '采购交期设定：添加后的数据事件在添加模式下重填默认值，取日期需公司数据库：失败显示在状态栏
+    <Fact>
+    Public Sub DeliveryDateDefaultsAfterAddReportFailure()
+        Dim oForm = OpenScreen("SJ_ORDR")
+        App().RaiseFormData(oForm.UniqueID, SAPbouiCOM.BoEventTypes.et_FORM_DATA_ADD)
+        Assert.Contains("OleDb is not implemented.", StatusBarText())
+        oForm.Close()
+    End Sub
+
     '检验记录：由送检数量与合格数量算出不合格数量与合格率（SJ_CRIR 先按条件合格留下不合格 90，再输合格 60 超出送检数量，合格调为 0）
     <Theory, InlineData("SJ_CRIR", 90, 0), InlineData("SJ_DNJL", 30, 60), InlineData("SJ_ONIR", 30, 60)>
     Public Sub InspectionQuantities(ByVal sClass As String, ByVal dLQty As Double, ByVal dRate As Double)
