@@ -111,11 +111,8 @@ Public Class SJ_REBA : Inherits BaseForm
                                         End If
                                     End If
                                 Catch ex As Exception
-                                    ' On failure the form goes back to OK mode, so the half-filled
-                                    ' batches are not treated as pending changes.
-                                    If oForm.Mode = SAPbouiCOM.BoFormMode.fm_UPDATE_MODE Then
-                                        oForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
-                                    End If
+                                    ' On failure the form keeps its mode, so unsaved edits stay
+                                    ' visible.
                                     GlobalObject.SboApplication.SetStatusBarMessage(ex.ToString, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
                                 Finally
                                     oForm.Freeze(False)
