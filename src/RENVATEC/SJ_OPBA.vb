@@ -110,10 +110,7 @@ Public Class SJ_OPBA
                                     End If
                                 Catch ex As Exception
                                     SboApplication.SetStatusBarMessage(ex.ToString, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
-                                    ' On failure, an update-mode form is put back into OK mode.
-                                    If mForm.Mode = SAPbouiCOM.BoFormMode.fm_UPDATE_MODE Then
-                                        mForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
-                                    End If
+                                    ' On failure, the form keeps its mode so unsaved edits stay visible.
                                 Finally
                                     mForm.Freeze(False)
                                 End Try
