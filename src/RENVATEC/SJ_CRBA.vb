@@ -106,12 +106,9 @@ Public Class SJ_CRBA
                                             End If
                                         End If
                                     Catch ex As Exception
+                                        ' A failure is reported, and the form keeps its mode so
+                                        ' unsaved edits stay visible.
                                         SboApplication.SetStatusBarMessage(ex.ToString, BoMessageTime.bmt_Medium, True)
-                                        ' After a failure, an update-mode form is set back to OK
-                                        ' mode so it is no longer marked as changed.
-                                        If oForm.Mode = BoFormMode.fm_UPDATE_MODE Then
-                                            oForm.Mode = BoFormMode.fm_OK_MODE
-                                        End If
                                     End Try
                                 Finally
                                     oForm.Freeze(False)
@@ -123,7 +120,7 @@ Public Class SJ_CRBA
                 Case SAPbouiCOM.BoEventTypes.et_ITEM_PRESSED
                     ' A document saved in add mode closes the form instead of staying open for
                     ' another entry.
-                    If pVal.ItemUID = "1" And pVal.BeforeAction = False And pVal.ActionSuccess = True Then
+                    If pVal.ItemUID = "1" And pVal.BeforeAction = False And pVal.ActionSuccess Then
                         If oForm.Mode = BoFormMode.fm_ADD_MODE Then
                             oForm.Close()
                         End If
@@ -222,7 +219,7 @@ Public Class SJ_CRBA
             Try
                 oForm.Freeze(True)
                 ' Runs after the load or add finishes. Add mode refills the defaults. OK mode
-                ' enables menus 1282 and 1281. Errors are ignored, but the freeze is always
+                ' enables menus 1282 and 1281. Errors are reported, and the freeze is always
                 ' released.
                 oForm.Items.Item("WL_XL").Click(BoCellClickType.ct_Regular)
                 If oForm.Mode = BoFormMode.fm_ADD_MODE Then
