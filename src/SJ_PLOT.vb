@@ -133,7 +133,7 @@ Public Class SJ_PLOT
                                             DBD.SetValue("U_SCDate", 0, DTR(0).Item("生产日期"))
                                             DBD.SetValue("U_BQDate", 0, DTR(0).Item("标签日期"))
                                         Catch ex As Exception
-
+                                            SboApplication.SetStatusBarMessage(ex.Message, SAPbouiCOM.BoMessageTime.bmt_Short, True)
                                         Finally
                                             P_Form.Freeze(False)
                                         End Try
