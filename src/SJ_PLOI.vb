@@ -103,7 +103,7 @@ Public Class SJ_PLOI
                                 Dim drNO As System.Data.DataRow() = Get_DataRow(sSql, Connection, "")
                                 ' Only the first returned row is used. The Try/Finally unfreezes
                                 ' the form even if a column is missing. Any exception is
-                                ' swallowed, and values set before the failing column stay set.
+                                ' reported, and values set before the failing column stay set.
                                 If drNO.Length > 0 Then
                                     Try
                                         oForm.Freeze(True)
@@ -115,7 +115,7 @@ Public Class SJ_PLOI
                                         oDBSource.SetValue("U_CardName", 0, drNO(0).Item("标签日期"))
 
                                     Catch ex As Exception
-
+                                        SboApplication.SetStatusBarMessage(ex.Message, SAPbouiCOM.BoMessageTime.bmt_Short, True)
                                     Finally
                                         oForm.Freeze(False)
                                     End Try
