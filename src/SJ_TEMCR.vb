@@ -154,6 +154,8 @@ Public Class SJ_TEMCR
         Dim oForm As SAPbouiCOM.Form
         If pVal.BeforeAction = True Then
             oForm = Get_FormCreate(SboApplication, docFormXml, FormCount, Connection)
+            ' Set_FormData switches the form to Add mode, so it runs before the rights check.
+            Set_FormData(oForm)
 
             ' Superusers keep the form's own modes. Other users are limited by their form right.
             If Check_IsSuperUser(SboApplication.Company.UserName, Connection) = False Then
@@ -170,7 +172,6 @@ Public Class SJ_TEMCR
             Else
 
             End If
-            Set_FormData(oForm)
 
             oForm.Visible = True
         End If
