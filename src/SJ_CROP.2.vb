@@ -977,9 +977,9 @@ ELSE IF EXISTS(	SELECT TOP 1 1
                             Exit Sub
                         End If
 
-                        sSQL = "select TOP 1 1 VisOrder,isnull(U_ProtCode,'') u_itemcode from  [@SJ_CROP1] 
+                        sSQL = "select TOP 1 VisOrder+1 VisOrder,isnull(U_ProtCode,'') u_itemcode from  [@SJ_CROP1] 
                                 where   DocEntry = '" & Trim(oForm.Items.Item("DocNum").Specific.String) & "' 
-                                AND  (ISNULL(U_Quantity,0) = 0 or ISNULL(U_FPQty,0) = 0)"
+                                AND  (ISNULL(U_Quantity,0) = 0 or ISNULL(U_FPQty,0) = 0) ORDER BY VisOrder"
                         Dim oRecord_CHCK As System.Data.DataRow() = PublicFun.Get_DataRow(sSQL, GlobalObject.Connection, "")
                         If oRecord_CHCK.Length > 0 Then
                             GlobalObject.SboApplication.SetStatusBarMessage("行 - [" & Trim(oRecord_CHCK(0).Item(0)) & "] 对应物料 - [" & Trim(oRecord_CHCK(0).Item(1)) & "] 的计划数量未填或者转储数量未分配批次，请检查数据！", SAPbouiCOM.BoMessageTime.bmt_Short, True)
@@ -987,9 +987,9 @@ ELSE IF EXISTS(	SELECT TOP 1 1
                             Exit Sub
                         End If
 
-                        sSQL = "select TOP 1 1 VisOrder,isnull(U_ProtCode,'') u_itemcode from  [@SJ_CROP1] 
+                        sSQL = "select TOP 1 VisOrder+1 VisOrder,isnull(U_ProtCode,'') u_itemcode from  [@SJ_CROP1] 
                                 where DocEntry = '" & Trim(oForm.Items.Item("DocNum").Specific.String) & "' 
-                                AND  (ISNULL(U_WareCode,'') = '' or ISNULL(U_TWhsCode,'') = '')"
+                                AND  (ISNULL(U_WareCode,'') = '' or ISNULL(U_TWhsCode,'') = '') ORDER BY VisOrder"
                         oRecord_CHCK = PublicFun.Get_DataRow(sSQL, GlobalObject.Connection, "")
                         If oRecord_CHCK.Length > 0 Then
                             GlobalObject.SboApplication.SetStatusBarMessage("母件行 - [" & Trim(oRecord_CHCK(0).Item(0)) & "] 仓库或者到仓库不能为空！", SAPbouiCOM.BoMessageTime.bmt_Short, True)
@@ -1074,9 +1074,9 @@ ELSE IF EXISTS(	SELECT TOP 1 1
                             Exit Sub
                         End If
 
-                        sSQL = "select TOP 1 1 VisOrder,isnull(U_ProtCode,'') u_itemcode from  [@SJ_CROP1] 
+                        sSQL = "select TOP 1 VisOrder+1 VisOrder,isnull(U_ProtCode,'') u_itemcode from  [@SJ_CROP1] 
                                 where   DocEntry = '" & Trim(oForm.Items.Item("DocNum").Specific.String) & "' 
-                                AND  (ISNULL(U_ActQty,0) = 0 or ISNULL(U_ActFPQty,0) = 0)"
+                                AND  (ISNULL(U_ActQty,0) = 0 or ISNULL(U_ActFPQty,0) = 0) ORDER BY VisOrder"
                         Dim oRecord_CHCK As System.Data.DataRow() = PublicFun.Get_DataRow(sSQL, GlobalObject.Connection, "")
                         If oRecord_CHCK.Length > 0 Then
                             GlobalObject.SboApplication.SetStatusBarMessage("行 - [" & Trim(oRecord_CHCK(0).Item(0)) & "] 对应物料 - [" & Trim(oRecord_CHCK(0).Item(1)) & "] 的实际数量未填或者实际数量未分配批次，请检查数据！", SAPbouiCOM.BoMessageTime.bmt_Short, True)
@@ -1085,9 +1085,9 @@ ELSE IF EXISTS(	SELECT TOP 1 1
                         End If
 
 
-                        sSQL = "select TOP 1 1 VisOrder,isnull(U_ProtCode,'') u_itemcode from  [@SJ_CROP1] 
+                        sSQL = "select TOP 1 VisOrder+1 VisOrder,isnull(U_ProtCode,'') u_itemcode from  [@SJ_CROP1] 
                                 where DocEntry = '" & Trim(oForm.Items.Item("DocNum").Specific.String) & "' 
-                                AND  (ISNULL(U_WareCode,'') = '' or ISNULL(U_TWhsCode,'') = '')"
+                                AND  (ISNULL(U_WareCode,'') = '' or ISNULL(U_TWhsCode,'') = '') ORDER BY VisOrder"
                         oRecord_CHCK = PublicFun.Get_DataRow(sSQL, GlobalObject.Connection, "")
                         If oRecord_CHCK.Length > 0 Then
                             GlobalObject.SboApplication.SetStatusBarMessage("母件行 - [" & Trim(oRecord_CHCK(0).Item(0)) & "] 仓库或者到仓库不能为空！", SAPbouiCOM.BoMessageTime.bmt_Short, True)
@@ -1096,12 +1096,12 @@ ELSE IF EXISTS(	SELECT TOP 1 1
                         End If
 
                         sSQL = "select
-                                TOP 1 1 VisOrder, '母件的实际数量['+cast (t1.U_ActQty as varchar)+']，与批次分配数量['+cast (t1.U_ActFPQty as varchar)+']，不一致！' as AA
+                                TOP 1 t1.VisOrder+1 VisOrder, '母件的实际数量['+cast (t1.U_ActQty as varchar)+']，与批次分配数量['+cast (t1.U_ActFPQty as varchar)+']，不一致！' as AA
                                 from [@SJ_CROP] t0 
                                 left join [@SJ_CROP1] t1 on t0.DocEntry=t1.DocEntry 
                                 where t0.DocEntry = '" & Trim(oForm.Items.Item("DocNum").Specific.String) & "' 
                                 and t1.U_ActQty>0 and t1.U_ActFPQty>0 
-                                and t1.U_ActQty<>t1.U_ActFPQty"
+                                and t1.U_ActQty<>t1.U_ActFPQty order by t1.VisOrder"
 
                         oRecord_CHCK = PublicFun.Get_DataRow(sSQL, GlobalObject.Connection, "")
                         If oRecord_CHCK.Length > 0 Then
@@ -1198,9 +1198,9 @@ ELSE IF EXISTS(	SELECT TOP 1 1
                             Exit Sub
                         End If
 
-                        sSQL = "select TOP 1 1 VisOrder,isnull(U_ProtCode,'') u_itemcode from  [@SJ_CROP1] 
+                        sSQL = "select TOP 1 VisOrder+1 VisOrder,isnull(U_ProtCode,'') u_itemcode from  [@SJ_CROP1] 
                                 where   DocEntry = '" & Trim(oForm.Items.Item("DocNum").Specific.String) & "' 
-                                AND  (ISNULL(U_ActQty,0) = 0 or ISNULL(U_ActFPQty,0) = 0 or ISNULL(U_TLQty,0) = 0)"
+                                AND  (ISNULL(U_ActQty,0) = 0 or ISNULL(U_ActFPQty,0) = 0 or ISNULL(U_TLQty,0) = 0) ORDER BY VisOrder"
                         Dim oRecord_CHCK As System.Data.DataRow() = PublicFun.Get_DataRow(sSQL, GlobalObject.Connection, "")
                         If oRecord_CHCK.Length > 0 Then
                             GlobalObject.SboApplication.SetStatusBarMessage("行 - [" & Trim(oRecord_CHCK(0).Item(0)) & "] 对应物料 - [" & Trim(oRecord_CHCK(0).Item(1)) & "] 的实际数量\退料数量为空或者实际数量未分配批次，请检查数据！", SAPbouiCOM.BoMessageTime.bmt_Short, True)
@@ -1293,9 +1293,9 @@ ELSE IF EXISTS(	SELECT TOP 1 1
                             Exit Sub
                         End If
 
-                        sSQL = "select TOP 1 1 VisOrder,U_Entrepot, U_TWhsCode from  [@SJ_CROP2] 
+                        sSQL = "select TOP 1 VisOrder+1 VisOrder,U_Entrepot, U_TWhsCode from  [@SJ_CROP2] 
                                 where DocEntry = '" & Trim(oForm.Items.Item("DocNum").Specific.String) & "' 
-                                AND  (ISNULL(U_Entrepot,'') = '' or ISNULL(U_TWhsCode,'') = '')"
+                                AND  (ISNULL(U_Entrepot,'') = '' or ISNULL(U_TWhsCode,'') = '') ORDER BY VisOrder"
                         Dim oRecord_CHCK As System.Data.DataRow() = PublicFun.Get_DataRow(sSQL, GlobalObject.Connection, "")
                         If oRecord_CHCK.Length > 0 Then
                             GlobalObject.SboApplication.SetStatusBarMessage("子件行数据 - [" & Trim(oRecord_CHCK(0).Item(0)) & "] 仓库或者原材料到仓库不能为空！", SAPbouiCOM.BoMessageTime.bmt_Short, True)
