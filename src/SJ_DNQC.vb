@@ -349,11 +349,14 @@ ELSE IF EXISTS(	SELECT TOP 1 1
                         oMatrix = oForm.Items.Item("Mat1").Specific
                         SboApplication.SetStatusBarMessage("开始刷新!", , False)
                         oForm.Freeze(True)
-                        For r As Integer = 1 To oMatrix.RowCount
-                            oMatrix.Columns.Item("ClaimDate").Cells.Item(r).Specific.string = oForm.Items.Item("DocDate").Specific.string
-                            oMatrix.Columns.Item("ClaimTime").Cells.Item(r).Specific.string = oForm.Items.Item("DocTime").Specific.string
-                        Next
-                        oForm.Freeze(False)
+                        Try
+                            For r As Integer = 1 To oMatrix.RowCount
+                                oMatrix.Columns.Item("ClaimDate").Cells.Item(r).Specific.string = oForm.Items.Item("DocDate").Specific.string
+                                oMatrix.Columns.Item("ClaimTime").Cells.Item(r).Specific.string = oForm.Items.Item("DocTime").Specific.string
+                            Next
+                        Finally
+                            oForm.Freeze(False)
+                        End Try
                         SboApplication.SetStatusBarMessage("刷新结束!", , False)
                     End If
                 Case SAPbouiCOM.BoEventTypes.et_MATRIX_LINK_PRESSED
@@ -555,10 +558,10 @@ ELSE IF EXISTS(	SELECT TOP 1 1
                                     End If
 
                                     '判断单据合格或部分合格或不合格时，内容是否有选中未检验行
-                                    sQuery = "select TOP 1 1 VisOrder,isnull(u_itemcode,'') u_itemcode from  [@SJ_DNQC1] where " &
+                                    sQuery = "select TOP 1 VisOrder+1 VisOrder,isnull(u_itemcode,'') u_itemcode from  [@SJ_DNQC1] where " &
                                    "  DocEntry = '" & SqlStr(Trim(oForm.Items.Item("DocEntry").Specific.string)) & "' AND " &
                                    " ISNULL(U_IsCheck,'N') <> 'Y' AND " &
-                                   "ISNULL(U_Choose,'N') = 'Y' "
+                                   "ISNULL(U_Choose,'N') = 'Y' ORDER BY VisOrder "
                                     ' Refuses the run if any selected line is not yet inspected
                                     ' (U_IsCheck not 'Y'). The message names the first such row by
                                     ' VisOrder and item code.
