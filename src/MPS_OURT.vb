@@ -112,11 +112,14 @@ Public Class MPS_OURT : Inherits BaseForm
                         SboApplication.SetStatusBarMessage("开始刷新!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
                         ' Freezing stops the form from repainting after every cell write.
                         oForm.Freeze(True)
-                        For Count = 1 To objmatrix.RowCount
-                            objmatrix.Columns.Item("ClaimDate").Cells.Item(Count).Specific.string = oForm.Items.Item("DocDate").Specific.string
-                            objmatrix.Columns.Item("ClaimTime").Cells.Item(Count).Specific.string = oForm.Items.Item("DocTime").Specific.string
-                        Next
-                        oForm.Freeze(False)
+                        Try
+                            For Count = 1 To objmatrix.RowCount
+                                objmatrix.Columns.Item("ClaimDate").Cells.Item(Count).Specific.string = oForm.Items.Item("DocDate").Specific.string
+                                objmatrix.Columns.Item("ClaimTime").Cells.Item(Count).Specific.string = oForm.Items.Item("DocTime").Specific.string
+                            Next
+                        Finally
+                            oForm.Freeze(False)
+                        End Try
                         SboApplication.SetStatusBarMessage("刷新结束!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
                     End If
                 Case SAPbouiCOM.BoEventTypes.et_CLICK
@@ -236,7 +239,7 @@ Public Class MPS_OURT : Inherits BaseForm
                                 Exit Sub
                             End If
                             'P2  有未检验物料是否检验完成，否则操作终止
-                            strSQL = "select TOP 1 1 VisOrder,isnull(u_itemcode,'') u_itemcode from  [@SJ_OURT1] where   DocEntry = '" & Trim(oForm.Items.Item("DocEntry").Specific.string).Replace("'", "''") & "' AND  ISNULL(U_IsCheck,'N') <> 'Y' AND ISNULL(U_Choose,'N') = 'Y' "
+                            strSQL = "select TOP 1 VisOrder+1 VisOrder,isnull(u_itemcode,'') u_itemcode from  [@SJ_OURT1] where   DocEntry = '" & Trim(oForm.Items.Item("DocEntry").Specific.string).Replace("'", "''") & "' AND  ISNULL(U_IsCheck,'N') <> 'Y' AND ISNULL(U_Choose,'N') = 'Y' ORDER BY VisOrder "
                             oDataRow = Get_DataRow(strSQL, Connection, "")
                             If oDataRow.Length > 0 Then
                                 SboApplication.SetStatusBarMessage("行 - [" & Trim(oDataRow(0)(0)) & "] 对应物料 - [" & Trim(oDataRow(0)(1)) & "] 还未检验完成，请先检验完成或取消选中此行物料再执行此操作，操作终止！", SAPbouiCOM.BoMessageTime.bmt_Short, True)
@@ -404,7 +407,7 @@ end "
                                 Exit Sub
                             End If
                             'P2  有未检验物料是否检验完成，否则操作终止
-                            strSQL = "select TOP 1 1 VisOrder,isnull(u_itemcode,'') u_itemcode from  [@SJ_OURT1] where   DocEntry = '" & Trim(oForm.Items.Item("DocEntry").Specific.string).Replace("'", "''") & "' AND  ISNULL(U_IsCheck,'N') <> 'Y' AND ISNULL(U_Choose,'N') = 'Y' "
+                            strSQL = "select TOP 1 VisOrder+1 VisOrder,isnull(u_itemcode,'') u_itemcode from  [@SJ_OURT1] where   DocEntry = '" & Trim(oForm.Items.Item("DocEntry").Specific.string).Replace("'", "''") & "' AND  ISNULL(U_IsCheck,'N') <> 'Y' AND ISNULL(U_Choose,'N') = 'Y' ORDER BY VisOrder "
                             oDataRow = Get_DataRow(strSQL, Connection, "")
                             If oDataRow.Length > 0 Then
                                 SboApplication.SetStatusBarMessage("行 - [" & Trim(oDataRow(0)(0)) & "] 对应物料 - [" & Trim(oDataRow(0)(1)) & "] 还未检验完成，请先检验完成或取消选中此行物料再执行此操作，操作终止！", SAPbouiCOM.BoMessageTime.bmt_Short, True)
