@@ -554,11 +554,14 @@ Public Class MMS_PRDC
                         oForm.Freeze(True)
                         ' Header date and time are copied to every line, overwriting per-line
                         ' values. Freezing keeps the matrix from redrawing for each cell.
-                        For i As Integer = 1 To oMatrix.RowCount
-                            oMatrix.Columns.Item("ClaimDate").Cells.Item(i).Specific.string = oForm.Items.Item("DocDate").Specific.string
-                            oMatrix.Columns.Item("ClaimTime").Cells.Item(i).Specific.string = oForm.Items.Item("DocTime").Specific.string
-                        Next
-                        oForm.Freeze(False)
+                        Try
+                            For i As Integer = 1 To oMatrix.RowCount
+                                oMatrix.Columns.Item("ClaimDate").Cells.Item(i).Specific.string = oForm.Items.Item("DocDate").Specific.string
+                                oMatrix.Columns.Item("ClaimTime").Cells.Item(i).Specific.string = oForm.Items.Item("DocTime").Specific.string
+                            Next
+                        Finally
+                            oForm.Freeze(False)
+                        End Try
                         Call SboApplication.SetStatusBarMessage("刷新结束!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
                     End If
                 Case SAPbouiCOM.BoEventTypes.et_CLICK
