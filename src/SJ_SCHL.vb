@@ -208,7 +208,7 @@ Public Class SJ_SCHL : Inherits BaseForm
                                  select t1.ItemCode 物料编号,t3.ItemName 物料名称,t3.U_ItemGG 规格型号,t1.DistNumber 批次 ,t1.Quantity 数量 ,t2.U_WhsCode 仓库代码,t2.U_WhsName 仓库名称
                                     from SJ_BatchSelect t1 left join [@SJ_SCHL1] t2 on t1.DocEntry =t2.DocEntry and t1.LineId = t2.LineId 
 								    left join OITM t3 on t1.ItemCode=t3.ItemCode
-	                                where t1.DocType='SJ_SCHL' and t1.DocEntry =  '" & Replace(CStr(oForm.Items.Item("DocNum").Specific.string), "'", "''") & "' "
+	                                where t1.DocType='SJ_SCHL' and t1.DocEntry =  '" & Replace(CStr(oForm.Items.Item("DocEntry").Specific.string), "'", "''") & "' "
                                 Dim oRecordSet34() As DataRow = PublicClass.PublicFun.Get_DataRow(sSQL34, GlobalObject.Connection, "")
                                 If oRecordSet34.Length > 0 Then
 
@@ -317,7 +317,8 @@ Public Class SJ_SCHL : Inherits BaseForm
                                 ' literals through CDbl, so a non-numeric value throws here.
                                 Dim selExit As String =
                                     "select DistNumber as 批次编号,Quantity as 批次数量 from  SJ_BatchSelect where DocEntry=" & CDbl(oRecordSet1(ss).Item("核料单号")) &
-                                    " and LineId=" & CDbl(oRecordSet1(ss).Item("核料单行号")) & " and ItemCode='" & Replace(CStr(oRecordSet1(ss).Item("物料编号")), "'", "''") & "'  "
+                                    " and LineId=" & CDbl(oRecordSet1(ss).Item("核料单行号")) & " and ItemCode='" & Replace(CStr(oRecordSet1(ss).Item("物料编号")), "'", "''") & "'  " &
+                                    " and DocType='SJ_SCHL' and Isnull(DocStatus,'N') = 'Y' "
 
                                 Dim ExitRecordset() As DataRow = PublicClass.PublicFun.Get_DataRow(selExit, GlobalObject.Connection, "")
                                 If ExitRecordset.Length > 0 Then
@@ -558,7 +559,7 @@ Public Class SJ_SCHL : Inherits BaseForm
                 oForm.EnableMenu("1281", False)
             ElseIf pVal.MenuUID = "1292" And pVal.BeforeAction = False Then
                 oForm = GlobalObject.SboApplication.Forms.ActiveForm
-                PublicClass.PublicFun.Menu_Add_MatrixRow("@SJ_OISE1", "Mat", oForm, "ItemCode", "")
+                PublicClass.PublicFun.Menu_Add_MatrixRow("@SJ_SCHL1", "Mat", oForm, "ItemCode", "")
             ElseIf pVal.MenuUID = "1293" Then
                 If pVal.BeforeAction = False Then
                     ' Outside add mode, after a row is deleted, the save button is pressed in code
@@ -598,9 +599,14 @@ Public Class SJ_SCHL : Inherits BaseForm
         Dim oDBSrc_Line As SAPbouiCOM.DBDataSource
 
         oMat = oForm.Items.Item("Mat").Specific
-        oDBSrc_Line = oForm.DataSources.DBDataSources.Add("@SJ_OISE1")
+        Try
+            oDBSrc_Line = oForm.DataSources.DBDataSources.Item("@SJ_OISE1")
+        Catch ex As Exception
+            oDBSrc_Line = oForm.DataSources.DBDataSources.Add("@SJ_OISE1")
+        End Try
         oMat.FlushToDataSource()
         PublicClass.PublicFun.Last_Approve(oForm.TypeEx, oForm.Items.Item("DocNum").Specific.string, GlobalObject.sSysUserName, sSql, GlobalObject.Connection)
+        oForm.Freeze(False)
 
         LastAPPItem = LastAPPItem
     End Function
