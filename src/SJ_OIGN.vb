@@ -328,6 +328,7 @@ Public Class SJ_OIGN
                             If oForm.Mode = SAPbouiCOM.BoFormMode.fm_UPDATE_MODE Then
                                 oForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
                             End If
+                            SboApplication.SetStatusBarMessage(ex.ToString, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
                         Finally
                             oForm.Freeze(False)
                         End Try
