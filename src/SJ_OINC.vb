@@ -313,6 +313,7 @@ Public Class SJ_OINC
                             If oForm.Mode = SAPbouiCOM.BoFormMode.fm_UPDATE_MODE Then
                                 oForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
                             End If
+                            GlobalObject.SboApplication.SetStatusBarMessage(ex.ToString, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
                         Finally
                             oForm.Freeze(False)
                         End Try
