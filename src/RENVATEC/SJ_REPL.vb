@@ -274,6 +274,7 @@ Public Class SJ_REPL : Inherits BaseForm
                             ' On error the form goes back to OK mode, so it is not left flagged as
                             ' changed.
                             If oForm.Mode = SAPbouiCOM.BoFormMode.fm_UPDATE_MODE Then oForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
+                            SboApplication.SetStatusBarMessage(ex.ToString, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
                         Finally
                             oForm.Freeze(False)
                         End Try
