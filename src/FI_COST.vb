@@ -668,7 +668,7 @@ having Sum(Isnull([JZFee],0)) > 0  "
                 oForm.EnableMenu("1281", False)
             ElseIf pVal.MenuUID = "1292" And pVal.BeforeAction = False Then '添加行
                 oForm = SboApplication.Forms.ActiveForm
-                PublicFun.Menu_Add_MatrixRow("@SJ_MMSTPYP1", "Mat1", oForm, "AcctCode", "")
+                PublicFun.Menu_Add_MatrixRow("@SJ_COST1", "Mat1", oForm, "AcctCode", "")
             ElseIf pVal.MenuUID = "1293" Then  'Delete
                 oForm = SboApplication.Forms.ActiveForm
                 If pVal.BeforeAction = True Then
