@@ -637,10 +637,11 @@ Public Class MPS_WQCF
         LastAPPItem = True
         oForm.Freeze(True)
         oMatrix = oForm.Items.Item("Mat").Specific
-        oDBDataSource = oForm.DataSources.DBDataSources.Add("@SJ_MMSTDIS1")
+        oDBDataSource = oForm.DataSources.DBDataSources.Item("@SJ_MMSTDIS1")
         oMatrix.FlushToDataSource()
         Last_Approve(oForm.TypeEx, oForm.Items.Item("DocNum").Specific.string, sSysUserName _
                               , txtX, Connection)
+        oForm.Freeze(False)
 
         LastAPPItem = LastAPPItem
     End Function
