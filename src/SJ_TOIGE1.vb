@@ -81,10 +81,8 @@ Public Class SJ_TOIGE1
                                         oMatrix.Columns.Item("10").Cells().Item(i + 1).Specific.string = IIf(IsDBNull(Rs(i)("未税单价")), "", Rs(i)("未税单价"))
                                         ' Line total is unit price times chosen quantity, for
                                         ' example 2.5 × 4 = 10. Both are strings multiplied
-                                        ' late-bound. A null price yields "" here, the
-                                        ' multiplication fails, and the catch below clears the
-                                        ' matrix.
-                                        oMatrix.Columns.Item("14").Cells().Item(i + 1).Specific.string = IIf(IsDBNull(Rs(i)("未税单价")), "", Rs(i)("未税单价")) * hshTab(key)
+                                        ' late-bound. A null price leaves the total empty.
+                                        oMatrix.Columns.Item("14").Cells().Item(i + 1).Specific.string = If(IsDBNull(Rs(i)("未税单价")), "", Rs(i)("未税单价") * hshTab(key))
                                         oMatrix.Columns.Item("15").Cells().Item(i + 1).Specific.string = IIf(IsDBNull(Rs(i)("仓库")), "", Rs(i)("仓库"))
                                         oMatrix.Columns.Item("U_ZD").Cells().Item(i + 1).Specific.string = IIf(IsDBNull(Rs(i)("供应商/客户代码")), "", Rs(i)("供应商/客户代码"))
 
@@ -122,7 +120,7 @@ Public Class SJ_TOIGE1
                             sql1 = sql1 + "  and Isnull(t0.U_InType,'') = '" + Replace(InType, "'", "''") + "'  "
                         End If
                         If DocEntry <> "" Then
-                            sql1 = sql1 + "  and t0.DocNum = N'" + Replace(DocEntry, "'", "''") + "'  "
+                            sql1 = sql1 + "  and t0.DocEntry = N'" + Replace(DocEntry, "'", "''") + "'  "
                         End If
                         If FrDate <> "" Then
                             sql1 = sql1 + " and t0.DocDate >= N'" + Replace(FrDate, "'", "''") + "'  "
