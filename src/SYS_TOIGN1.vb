@@ -112,8 +112,8 @@ Public Class SYS_TOIGN1
                             sqlStr = sqlStr & "  and Isnull(t0.U_InType,'') like '%" & Replace(InType, "'", "''") & "%'  "
                         End If
                         If DocEntry <> "" Then
-                            ' The DocEntry field is compared with DocNum.
-                            sqlStr = sqlStr & "  and t0.DocNum = N'" & Replace(DocEntry, "'", "''") & "'  "
+                            ' The DocEntry field is compared with DocEntry, the number the grid shows.
+                            sqlStr = sqlStr & "  and t0.DocEntry = N'" & Replace(DocEntry, "'", "''") & "'  "
                         End If
                         If FrDate <> "" Then
                             ' Both date bounds are inclusive and are passed as text.
