@@ -118,9 +118,9 @@ Public Class SJ_SCHL_ADD : Inherits BaseForm
                         ' oFormD is fetched here but is not needed to build the filter.
                         oFormD = SboApplication.Forms.Item(Module_FormModuleHas(pVal.FormUID))
                         ' Each filter is added only when its field is non-empty, with quotes
-                        ' doubled. The DocEntry field is matched against t0.DocNum.
+                        ' doubled. The DocEntry field is matched against t0.DocEntry.
                         If DocEntry <> "" Then
-                            str = str + "  and t0.DocNum = N'" + DocEntry.Replace("'", "''") + "'  "
+                            str = str + "  and t0.DocEntry = N'" + DocEntry.Replace("'", "''") + "'  "
                         End If
                         If ItemGG <> "" Then
                             str = str + " and t2.U_ItemGG like '%" + ItemGG.Replace("'", "''") + "%'"
