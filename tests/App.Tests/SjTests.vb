@@ -20,7 +20,7 @@ Public Class SjTests
     End Sub
 
     '批次设定：生成批号的查询需公司数据库，失败时在状态栏告知
-    <Theory, InlineData("SJ_OPBA"), InlineData("SJ_CRBA")>
+    <Theory, InlineData("SJ_OPBA"), InlineData("SJ_CRBA"), InlineData("SJ_REBA")>
     Public Sub BatchNumbersTellWhenTheyFail(ByVal sClass As String)
         Dim oForm = OpenScreen(sClass)
         App().ClickItem(oForm.UniqueID, "CreBNum")
