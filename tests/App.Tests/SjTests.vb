@@ -367,6 +367,21 @@ Public Class SjTests
         oForm.Close()
     End Sub
 
+    '核料单：加行菜单给本窗体的明细表加行
+    <Fact>
+    Public Sub CheckSheetAddsRow()
+        Dim oForm = OpenScreen("SJ_SCHL")
+        Dim oMat As SAPbouiCOM.Matrix = oForm.Items.Item("Mat").Specific
+        App().ClickMenu("1292")
+        Dim iRows = oMat.RowCount
+        Assert.True(iRows > 0)
+        App().TypeValue(oForm.UniqueID, "Mat", "A001", iRows, "ItemCode")
+        App().ClickMenu("1292")
+        Assert.Equal(iRows + 1, oMat.RowCount)
+        Assert.Equal("", StatusBarText())
+        oForm.Close()
+    End Sub
+
     '库存检验：更新按检验类型写选中行的日期（无选中行时也提示完毕）；批次页签查询需公司数据库
     <Fact>
     Public Sub StockCheckUpdate()
