@@ -430,6 +430,19 @@ Public Class SjTests
         oForm.Close()
     End Sub
 
+    '仓库标签：带小数的每张标签数量按实际商数拆分张数（25 按每张 2.5 为 10 张，无尾数）
+    <Fact>
+    Public Sub LabelSplitWithDecimalQuantity()
+        Dim oForm = OpenScreen("SJ_WHSC")
+        Dim oMat As SAPbouiCOM.Matrix = oForm.Items.Item("Mat1").Specific
+        App().ClickMenu("1282")
+        App().TypeValue(oForm.UniqueID, "Mat1", "25", 1, "WHQty")
+        App().TypeValue(oForm.UniqueID, "Mat1", "2.5", 1, "Qty")
+        Assert.Equal(10.0, CDbl(oMat.Columns.Item("ZS").Cells.Item(1).Specific.String))
+        Assert.Equal(0.0, CDbl(oMat.Columns.Item("QtyS").Cells.Item(1).Specific.String))
+        oForm.Close()
+    End Sub
+
     '裁切计划设定：确认须在确定模式；加行后保存前删去空的物料行，添加需公司数据库；载入已确认的单据锁定明细
     <Fact>
     Public Sub CutSettingDropsEmptyRows()
