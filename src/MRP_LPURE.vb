@@ -74,8 +74,8 @@ Public Class MRP_LPURE
                                             objmat.Columns.Item("25").Cells.Item(rec).Specific.string = IIf(IsDBNull(drDetail(rec - 1).Item(7)), "", drDetail(rec - 1).Item(7))
                                         End If
                                     Next
-                                    refNewForm.Freeze(False)
                                 End If
+                                refNewForm.Freeze(False)
                             Catch ex As Exception
                                 ' The form is unfrozen so a failed cell write does not leave the
                                 ' order locked. Writing to a hidden or inactive column throws,
