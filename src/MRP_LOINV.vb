@@ -72,8 +72,8 @@ Public Class MRP_LOINV
                                         oMat.Columns.Item("U_SQty").Cells.Item(i).Specific.string = oTable(i - 1).Item("完工结算数")
                                         oMat.Columns.Item("U_SPrice").Cells.Item(i).Specific.string = oTable(i - 1).Item("结算单价")
                                     Next
-                                    oForm_Front.Freeze(False)
                                 End If
+                                oForm_Front.Freeze(False)
                             Catch ex As Exception
                                 '界面解冻
                                 oForm_Front.Freeze(False)
