@@ -38,7 +38,6 @@ Public Class SYS_PROM1
                         Dim sSQL As String
                         Dim oRecord() As DataRow
 
-                        Dim oSmatForm As SAPbouiCOM.Form = SboApplication.Forms.Item(oForm.UDFFormUID)
 
                         ' With no row selected nothing is cleared, so the document lines stay as
                         ' they were.
