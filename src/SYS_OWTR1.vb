@@ -33,7 +33,6 @@ Public Class SYS_OWTR1
                         Dim UDFForm As Form = SboApplication.Forms.Item(Module_FormModuleHas(pVal.FormUID))
                         Dim Matrix0 As Matrix = UDFForm.Items.Item("23").Specific
                         Dim sReqDoc As String = ""
-                        Dim trgtFrm As Form = SboApplication.Forms.Item(UDFForm.UDFFormUID)
                         If oRows.Count = 0 Then
                             SboApplication.SetStatusBarMessage("请选择明细数据!")
                             BubbleEvent = False
@@ -131,7 +130,7 @@ where t1.DocEntry = '" & Replace(sReqDoc, "'", "''") & "' and isnull(t1.U_Quanti
 		t0.U_DocUser as [制单人],
 		t0.U_DocDate as [过账日期],
 		t0.U_Ref2 as [参考2],
-		t0.U_Remark + t2.生产订单 as [备注],
+		isnull(nullif(t0.U_Remark,'') + ' ','') + isnull(t2.生产订单,'') as [备注],
 		t3.ItemCode 产品编码,t4.ItemName 产品名称,
 		t0.U_JrnlMemo as [日记账备注]
 from [@SJ_PROM] t0 inner join [@SJ_PROM1] t1 on t0.DocEntry = t1.DocEntry 
