@@ -62,8 +62,8 @@ Public Class SYS_SALE
                                                 oMatrix.Columns.Item("31").Cells.Item(J).Specific.string = sItem
                                             Catch ex As Exception
                                                 ' Only "not editable" errors prompt the user. Any
-                                                ' other error on a cell is ignored and the loop
-                                                ' moves on.
+                                                ' other error is raised to the Catch below, which
+                                                ' shows it and ends the update.
                                                 If ex.Message.Contains("Item - Form item is not editable") Then
                                                     Dim resultJ As Integer = SboApplication.MessageBox("当前行[" & J.ToString & "]项目不可见或不可编辑，是否继续尝试更新其他行!？", 1, "是", "否", "")
                                                     ' Yes continues with the next row. No stops the
@@ -75,12 +75,15 @@ Public Class SYS_SALE
                                                         BubbleEvent = False
                                                         Exit Sub
                                                     End If
+                                                Else
+                                                    Throw
                                                 End If
                                             End Try
                                         End If
                                     Next
                                     SboApplication.StatusBar.SetText("行项目更新完成。", SAPbouiCOM.BoMessageTime.bmt_Short, SAPbouiCOM.BoStatusBarMessageType.smt_Success)
                                 Catch ex As Exception
+                                    SboApplication.SetStatusBarMessage(ex.ToString, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
                                 Finally
                                     oForm.PaneLevel = tmpPaneLevel
                                     oForm.Freeze(False)
@@ -109,7 +112,7 @@ Public Class SYS_SALE
                         Dim sValue As String = ""
                         ' Unlike the validate path, any chosen project is offered for copying, not
                         ' only a blank one.
-                        sValue = oDataTable.Columns.Item("PrjCode").Cells.Item(pVal.Row).Value
+                        sValue = oDataTable.Columns.Item("PrjCode").Cells.Item(0).Value
                         Dim result As Integer = SboApplication.MessageBox("是否将现有行的[项目]字段更新为新值？", 1, "是", "否", "")
                         If result = 1 Then
                             Dim tmpPaneLevel As Integer
@@ -132,12 +135,15 @@ Public Class SYS_SALE
                                                     BubbleEvent = False
                                                     Exit Sub
                                                 End If
+                                            Else
+                                                Throw
                                             End If
                                         End Try
                                     End If
                                 Next
                                 SboApplication.StatusBar.SetText("行项目更新完成。", SAPbouiCOM.BoMessageTime.bmt_Short, SAPbouiCOM.BoStatusBarMessageType.smt_Success)
                             Catch ex As Exception
+                                SboApplication.SetStatusBarMessage(ex.ToString, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
                             Finally
                                 oForm.PaneLevel = tmpPaneLevel
                                 oForm.Freeze(False)
