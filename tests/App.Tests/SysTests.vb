@@ -458,6 +458,22 @@ Public Class SysTests
     End Sub
 
     <Fact>
+    Public Sub ReceiptRequestListStillResetsTheLinesAfterTheUserFieldsPaneIsClosed()
+        Dim f = Sys("65214", Mtx("13", "60", "61", "9"))
+        Rows(f, "13", 2)
+        a.ClickMenu("6913")
+        a.ClickItem(f.UniqueID, "CopyFrom")
+        Dim p = Picker(f)
+        a.CloseForm(f.UDFFormUID) '用户在选择窗体打开后关掉了自定义字段窗格
+        GridRows(p, 1).DataTable.SetValue("申请单号", 0, "7")
+        a.ClickItem(p.UniqueID, "Grid", 0)
+        a.ClickItem(p.UniqueID, "Select")
+        Assert.StartsWith("System.NotImplementedException: OleDb is not implemented.", a.StatusBarText)
+        Assert.Contains("at MMS.SYS_PROR1.ItemEvent", a.StatusBarText)
+        Assert.Equal(1, CType(f.Items.Item("13").Specific, SAPbouiCOM.Matrix).RowCount)
+    End Sub
+
+    <Fact>
     Public Sub PurchaseRequestOpensSuggestionPicker()
         Dim f = Sys("1470000200", Mtx("38", "1"), 1)
         Assert.Equal("需求建议", f.Items.Item("Select").Specific.Caption)
