@@ -517,6 +517,16 @@ Public Class SysTests
     End Sub
 
     <Fact>
+    Public Sub BatchDefinitionAutoCreatePassesLinesWithoutBatchRows()
+        Dim f = Sys("41", Its(4, "234000002", "36", "1") & Mtx("35", "0", "5", "234000020") & Mtx("3", "2", "234000024", "11", "10"), 1)
+        Rows(f, "35", 2)
+        Cell(f, "35", "5", 1).String = "A"
+        a.ClickItem(f.UniqueID, "AutoS")
+        Assert.Equal(0, CType(f.Items.Item("3").Specific, SAPbouiCOM.Matrix).VisualRowCount)
+        Assert.False(a.StatusBarIsError, a.StatusBarText)
+    End Sub
+
+    <Fact>
     Public Sub BatchSelectionAutoButtonReplacesSelectButtonUnlessDifferences()
         Dim f = Sys("42", Its(8, "7") & "<item uid=""16"" type=""4"" left=""120"" top=""200"" width=""60"" height=""19""/>" & Its(4, "1") & Mtx("3", "0"), 1)
         Assert.Equal("全部自动选择", f.Items.Item("AutoS").Specific.Caption)
