@@ -553,6 +553,20 @@ Public Class SysTests
     End Sub
 
     <Fact>
+    Public Sub SalesQuotationHeaderProjectChosenWithoutARowIsCopiedToLines()
+        Dim f = Sys("149", "<item uid=""157"" type=""16""><specific ChooseFromListUID=""CFL_PRJ""/></item>" & Mtx("38", "1", "31"), 1,
+                    "<ChooseFromListCollection><action type=""add""><ChooseFromList UniqueID=""CFL_PRJ"" ObjectType=""63""/></action></ChooseFromListCollection>")
+        Rows(f, "38", 2)
+        Cell(f, "38", "1", 1).String = "A"
+        Dim oChosen As New SAPbouiCOM.DataTable()
+        oChosen.Columns.Add("PrjCode", SAPbouiCOM.BoFieldsType.ft_AlphaNumeric)
+        oChosen.Rows.Add(1) : oChosen.SetValue("PrjCode", 0, "PRJ-5")
+        a.ChooseFromList(f.UniqueID, "157", oChosen) '表头字段：事件不带行号
+        Assert.Equal({"PRJ-5", ""}, {1, 2}.Select(Function(r) Cell(f, "38", "31", r).String & ""))
+        Assert.Equal("行项目更新完成。", a.StatusBarText)
+    End Sub
+
+    <Fact>
     Public Sub GoodsReceiptOpensProductionReturnRequestList()
         Dim f = Sys("721", Mtx("13", "1", "9", "15", "59"), 1)
         Assert.Equal("生产退料申请", f.Items.Item("PROR").Specific.Caption) : Assert.Equal(330, f.Items.Item("PROR").Left)
