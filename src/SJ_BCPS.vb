@@ -117,7 +117,7 @@ Public Class SJ_BCPS
                             from SJ_BatchSelect t1 left join [@SJ_BCPS1] t2 on t1.DocEntry =t2.DocEntry and t1.LineId = t2.LineId 
                             left join OWHS t3 on t3.WhsCode =t2.U_WareCode
 							left join OITM t4 on t1.ItemCode=t4.ItemCode 
-                            where t1.DocType='SJ_BCPS' and t1.DocEntry='" & Replace(oForm.Items.Item("DocNum").Specific.string, "'", "''") & "' "
+                            where t1.DocType='SJ_BCPS' and t1.DocEntry='" & Replace(oForm.Items.Item("DocEntry").Specific.string, "'", "''") & "' "
 
                     aRow = PublicClass.PublicFun.Get_DataRow(Str_Sql, GlobalObject.Connection, "")
                     If aRow.Length > 0 Then
@@ -401,7 +401,7 @@ Public Class SJ_BCPS
 
                     ' Reverse approval sets status 'R', the state in which the request can be
                     ' edited and approved again.
-                    Str_Sql = " update [@SJ_BCPS] set U_WddStatus = 'R' where DocEntry = '" & Replace(oForm.Items.Item("DocNum").Specific.string, "'", "''") & "'" & Chr(10)
+                    Str_Sql = " update [@SJ_BCPS] set U_WddStatus = 'R' where DocEntry = '" & Replace(oForm.Items.Item("DocEntry").Specific.string, "'", "''") & "'" & Chr(10)
                     PublicClass.PublicFun.Get_DataRow(Str_Sql, GlobalObject.Connection, "")
 
                     oForm.Items.Item("DocType").Enabled = False
