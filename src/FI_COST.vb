@@ -678,7 +678,7 @@ having Sum(Isnull([JZFee],0)) > 0  "
                         Exit Sub
                     End If
                 Else
-                    PublicClass.PublicFun.Menu_Del_MatRow("@SJ_MMSTPYP1", "Mat1", oForm, "U_AcctCode", "")
+                    PublicClass.PublicFun.Menu_Del_MatRow("@SJ_COST1", "Mat1", oForm, "U_AcctCode", "")
                 End If
 
             End If
