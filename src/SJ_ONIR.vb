@@ -6,6 +6,7 @@ Public Class SJ_ONIR
 #End Region
 #Region "保存行号"
     Public Shared sPvalRow As String
+    Private Shared PvalRows As New System.Collections.Generic.Dictionary(Of String, String)
 #End Region
 
 
@@ -157,8 +158,9 @@ Public Class SJ_ONIR
                     If pVal.ItemUID = "1" And (oForm.Mode = SAPbouiCOM.BoFormMode.fm_UPDATE_MODE Or oForm.Mode = SAPbouiCOM.BoFormMode.fm_ADD_MODE) Then
                         ' The row number is kept so the row can be reselected after a child form
                         ' closes. The field is Shared, so all open instances of this form use one
-                        ' value.
+                        ' value; a copy is kept per form for its close handler.
                         sPvalRow = Trim(oForm.Items.Item("PvalRow").Specific.String)
+                        PvalRows(oForm.UniqueID) = sPvalRow
                         ' Runs before the Add/Update goes ahead, on the detail table keyed by
                         ' U_DetePro.
                         PublicClass.PublicFun.Menu_Del_MatErrRow("Mat1", "@SJ_ONIR1", oForm, "U_DetePro", "", "", "")
@@ -172,6 +174,8 @@ Public Class SJ_ONIR
                         Dim oParentForm = GlobalObject.SboApplication.Forms.Item(Module_FormModuleHas(pVal.FormUID))
                         Dim Mat1 As SAPbouiCOM.Matrix = oParentForm.Items.Item("Mat1").Specific
                         Dim sDocNum As String = Trim(oParentForm.Items.Item("DocNum").Specific.String)
+                        Dim sRow As String = ""
+                        PvalRows.TryGetValue(pVal.FormUID, sRow)
                         ' Must come before the next line, since the parent's key is read through
                         ' the entry that line removes.
                         Form_ModuleHas.Remove(Module_FormModuleHas(pVal.FormUID).ToString)
@@ -186,8 +190,8 @@ Public Class SJ_ONIR
                                 oParentForm.Items.Item("DocNum").Enabled = True
                                 oParentForm.Items.Item("DocNum").Specific.String = sDocNum
                                 oParentForm.Items.Item("1").Click(SAPbouiCOM.BoCellClickType.ct_Regular)
-                                If sPvalRow <> "" Then
-                                    Mat1.SelectRow(sPvalRow, True, True)
+                                If sRow <> "" Then
+                                    Mat1.SelectRow(sRow, True, True)
                                 End If
                             End If
                         Catch ex As Exception
@@ -339,6 +343,13 @@ Public Class SJ_ONIR
                         ElseIf Mat1.GetCellFocus.ColumnIndex = 8 Then
                             BubbleEvent = False
                             Exit Sub
+                        End If
+                    Catch ex As Exception
+                    End Try
+                ElseIf (pVal.CharPressed = "37" Or pVal.CharPressed = "39") And pVal.BeforeAction Then
+                    Try
+                        If (pVal.CharPressed = "37" And Mat1.GetCellFocus.ColumnIndex = 6) Or (pVal.CharPressed = "39" And Mat1.GetCellFocus.ColumnIndex = 8) Then
+                            BubbleEvent = False
                         End If
                     Catch ex As Exception
                     End Try
