@@ -525,33 +525,6 @@ Public Class MmsTests
         Next
     End Sub
 
-    '检验项目矩阵的方向键: 末行按左、右移到同一行的相邻列
-    <Fact>
-    Public Sub PcirLeftAndRightOnTheLastRowStayOnThatRow()
-        Dim oApp = App(), oForm = OpenScreen("RL_PCIR")
-        Dim oMat As SAPbouiCOM.Matrix = oForm.Items.Item("Mat1").Specific
-        oMat.AddRow(2)
-        Dim iLast As Integer = oMat.VisualRowCount
-        For Each oKey In {New With {.Code = 37, .Col = 6}, New With {.Code = 39, .Col = 8}}
-            oApp.ClickItem(oForm.UniqueID, "Mat1", iLast, "Result")
-            oApp.PressKey(oForm.UniqueID, "Mat1", oKey.Code, iLast, "Result")
-            Assert.Equal({iLast, oKey.Col}, {oMat.GetCellFocus.rowIndex, oMat.GetCellFocus.ColumnIndex})
-        Next
-        oForm.Close()
-    End Sub
-
-    '检验项目矩阵的方向键: 首行按上回到末行
-    <Fact>
-    Public Sub PcirUpOnTheFirstRowWrapsToTheLastRow()
-        Dim oApp = App(), oForm = OpenScreen("RL_PCIR")
-        Dim oMat As SAPbouiCOM.Matrix = oForm.Items.Item("Mat1").Specific
-        oMat.AddRow(2)
-        oApp.ClickItem(oForm.UniqueID, "Mat1", 1, "Data")
-        oApp.PressKey(oForm.UniqueID, "Mat1", 38, 1, "Data")
-        Assert.Equal({oMat.VisualRowCount, 6}, {oMat.GetCellFocus.rowIndex, oMat.GetCellFocus.ColumnIndex})
-        oForm.Close()
-    End Sub
-
     '检验项目矩阵的方向键: 首列 (数据) 按左、末列 (备注) 按右在按键前取消
     <Fact>
     Public Sub PcirLeftOnTheFirstColumnAndRightOnTheLastAreCancelled()

@@ -83,7 +83,7 @@ Public Class SjTests
     End Sub
 
     '检验记录明细的方向键：末行按←、→在同一行左右移动，首行按↑回到末行（列 Data/Result 为第 6/7 列）
-    <Theory, InlineData("SJ_ONIR"), InlineData("SJ_DNJL")>
+    <Theory, InlineData("SJ_ONIR"), InlineData("SJ_DNJL"), InlineData("RL_PCIR")>
     Public Sub InspectionArrowKeysAtEdgeRows(ByVal sClass As String)
         Dim oForm = OpenScreen(sClass)
         Dim oMat As SAPbouiCOM.Matrix = oForm.Items.Item("Mat1").Specific
