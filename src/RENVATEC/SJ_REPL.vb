@@ -79,7 +79,6 @@ Public Class SJ_REPL : Inherits BaseForm
                                     sqlstr = " select DocNum from [@SJ_REBA] where U_ChkPDoc = '" & SqlText(DocEntry) & "' and U_ChkPLine = '" & SqlText(LineId) & "' "
                                     RowVal = PublicClass.PublicFun.Get_DataRow(sqlstr, Connection, "")
                                     If RowVal.Length > 0 Then
-                                        FormCount = 0
                                         oForm = PublicClass.PublicFun.FormCreate_Mgs(SboApplication, System.Reflection.Assembly.GetExecutingAssembly().GetManifestResourceStream("RENVATEC.收货计划批次设定.xml"), RowVal(0).Item(0), FormCount, "", "DocNum")
                                         ' The pair is registered both ways. The check at the start
                                         ' of this handler can then redirect to the child, and the
@@ -89,7 +88,6 @@ Public Class SJ_REPL : Inherits BaseForm
                                         oForm.ReportType = "A001"
                                         oForm.Visible = True
                                     Else
-                                        FormCount = 0
                                         oForm = PublicClass.PublicFun.FormCreate(SboApplication, System.Reflection.Assembly.GetExecutingAssembly().GetManifestResourceStream("RENVATEC.收货计划批次设定.xml"), FormCount, "")
                                         Form_ModuleHas.Add(pVal.FormUID, oForm.UniqueID)
                                         Module_FormModuleHas.Add(oForm.UniqueID, pVal.FormUID)
@@ -176,7 +174,6 @@ Public Class SJ_REPL : Inherits BaseForm
                             oForm.Freeze(False)
                             Exit Sub
                         End If
-                        FormCount = 0
                         oForm = PublicClass.PublicFun.FormCreate(SboApplication, System.Reflection.Assembly.GetExecutingAssembly().GetManifestResourceStream("RENVATEC.选择采购订单.xml"), FormCount, "")
                         Form_ModuleHas.Add(pVal.FormUID, oForm.UniqueID)
                         Module_FormModuleHas.Add(oForm.UniqueID, pVal.FormUID)

@@ -169,6 +169,21 @@ Public Class SjTests
         oForm.Close()
     End Sub
 
+    '两张收货计划各自打开采购订单选择窗体：两个选择窗体同时打开，各自登记在自己的父窗体下
+    <Fact>
+    Public Sub ReplenishmentPlansOpenTheirPickersSideBySide()
+        Dim oForms = {OpenScreen("SJ_REPL"), OpenScreen("SJ_REPL")}
+        For Each oForm In oForms
+            App().TypeValue(oForm.UniqueID, "CardCode", "C001")
+            App().ClickItem(oForm.UniqueID, "DataLoad")
+            Assert.True(MMS.Form_ModuleHas.ContainsKey(oForm.UniqueID), StatusBarText())
+        Next
+        For Each oForm In oForms
+            App().CloseForm(MMS.Form_ModuleHas(oForm.UniqueID))
+            oForm.Close()
+        Next
+    End Sub
+
     '收货申请（按父窗体的收货类型）：已收货完成（A）时打开选择窗体后提示
     <Fact>
     Public Sub ReceiptDoneWarnsOnLoad()
