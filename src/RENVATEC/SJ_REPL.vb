@@ -268,9 +268,8 @@ Public Class SJ_REPL : Inherits BaseForm
                                 End If
                             End If
                         Catch ex As Exception
-                            ' On error the form goes back to OK mode, so it is not left flagged as
-                            ' changed.
-                            If oForm.Mode = SAPbouiCOM.BoFormMode.fm_UPDATE_MODE Then oForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
+                            ' On failure the form keeps its mode, so unsaved edits stay
+                            ' visible.
                             SboApplication.SetStatusBarMessage(ex.ToString, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
                         Finally
                             oForm.Freeze(False)
