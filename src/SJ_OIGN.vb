@@ -323,11 +323,8 @@ Public Class SJ_OIGN
                                 End If
                             End If
                         Catch ex As Exception
-                            ' On any failure the form is put back to OK mode rather than left in
-                            ' update mode.
-                            If oForm.Mode = SAPbouiCOM.BoFormMode.fm_UPDATE_MODE Then
-                                oForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
-                            End If
+                            ' On failure the form keeps its mode, so unsaved edits stay
+                            ' visible.
                             SboApplication.SetStatusBarMessage(ex.ToString, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
                         Finally
                             oForm.Freeze(False)

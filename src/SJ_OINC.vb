@@ -308,11 +308,8 @@ Public Class SJ_OINC
                                 End If
                             End If
                         Catch ex As Exception
-                            ' On any failure the form goes back to OK mode, so the next action
-                            ' still passes the OK-mode checks.
-                            If oForm.Mode = SAPbouiCOM.BoFormMode.fm_UPDATE_MODE Then
-                                oForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
-                            End If
+                            ' On failure the form keeps its mode, so unsaved edits stay
+                            ' visible.
                             GlobalObject.SboApplication.SetStatusBarMessage(ex.ToString, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
                         Finally
                             oForm.Freeze(False)
