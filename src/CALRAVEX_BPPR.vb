@@ -544,7 +544,7 @@ Public Class CALRAVEX_BPPR
                 str = Get_FormRight("CALRAVEX_BPPR", SboApplication.Company.UserName, Connection)
                 If str = "F" Then
                     ' -1 sets every bit, so users with right "F" get all modes.
-                    SboForm.SupportedModes = -1
+                    SboForm.SupportedModes = BoAutoFormMode.afm_All
                     Set_FormData(SboForm)
                 Else
                     SboForm.Mode = BoFormMode.fm_OK_MODE
