@@ -526,7 +526,7 @@ where t0.ExpDate <= GETDATE() "
 
             If Not PublicFun.Check_IsSuperUser(GlobalObject.SboApplication.Company.UserName, GlobalObject.Connection) Then
                 If Get_FormRight("CALRAVEX_BPSR", GlobalObject.SboApplication.Company.UserName, GlobalObject.Connection) = "F" Then
-                    oForm.SupportedModes = -1
+                    oForm.SupportedModes = BoAutoFormMode.afm_All
                     Set_FormData(oForm)
                 Else
                     oForm.Mode = BoFormMode.fm_OK_MODE
