@@ -267,11 +267,11 @@ order by t0.DocEntry,t1.LineId"
             ' combo.
             If PublicClass.PublicFun.Check_IsSuperUser(MMS.GlobalObject.SboApplication.Company.UserName, MMS.GlobalObject.Connection) = False Then
                 If PublicClass.PublicFun.Get_FormRight("CALRAVEX_PIBC", MMS.GlobalObject.SboApplication.Company.UserName, MMS.GlobalObject.Connection) = "F" Then
-                    oForm.SupportedModes = -1
+                    oForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_All
                     Set_FormData(oForm)
                 Else
                     oForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
-                    oForm.SupportedModes = 8
+                    oForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_View
                     oForm.SupportedModes += 4
                 End If
             Else
