@@ -802,10 +802,10 @@ UPDATE [@SJ_PPDW] SET U_Status = 'Y' WHERE DocEntry = '" & Trim(oForm.Items.Item
             ' right opens in OK mode with 8 + 4 = 12. Super users keep the form's defaults.
             If PublicFun.Check_IsSuperUser(SboApplication.Company.UserName, Connection) = False Then
                 If PublicFun.Get_FormRight("CALRAVEX_PPDW", SboApplication.Company.UserName, Connection) = "F" Then
-                    oForm.SupportedModes = -1
+                    oForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_All
                 Else
                     oForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
-                    oForm.SupportedModes = 8
+                    oForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_View
                     oForm.SupportedModes += 4
                 End If
             Else
