@@ -274,15 +274,15 @@ where DocEntry = '" & Replace(Trim(grid.DataTable.GetValue("送检单号", RS)),
                 ' combo. Any other right value shows the form with its defaults.
                 If PublicClass.PublicFun.Check_IsSuperUser(GlobalObject.SboApplication.Company.UserName, GlobalObject.Connection) = False Then
                     If PublicClass.PublicFun.Get_FormRight("CALRAVEX_PRBC", GlobalObject.SboApplication.Company.UserName, GlobalObject.Connection) = "F" Then
-                        oForm.SupportedModes = -1
+                        oForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_All
                         Call Set_FormData(oForm)     '生成窗体后设置窗体选项
                     ElseIf PublicClass.PublicFun.Get_FormRight("CALRAVEX_PRBC", GlobalObject.SboApplication.Company.UserName, GlobalObject.Connection) = "N" Then
                         oForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
-                        oForm.SupportedModes = 8
+                        oForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_View
                         oForm.SupportedModes += 4
                     End If
                 Else
-                    oForm.SupportedModes = -1
+                    oForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_All
                     Call Set_FormData(oForm)     '生成窗体后设置窗体选项
                 End If
 
