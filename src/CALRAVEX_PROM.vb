@@ -1396,10 +1396,10 @@ Public Class CALRAVEX_PROM
             ' OK mode, limited to the mode set 8 plus 4.
             If Check_IsSuperUser(SboApplication.Company.UserName, Connection) = False Then
                 If Get_FormRight("CALRAVEX_PROM", SboApplication.Company.UserName, Connection) = "F" Then
-                    oform.SupportedModes = -1
+                    oform.SupportedModes = BoAutoFormMode.afm_All
                 Else
                     oform.Mode = BoFormMode.fm_OK_MODE
-                    oform.SupportedModes = 8
+                    oform.SupportedModes = BoAutoFormMode.afm_View
                     oform.SupportedModes += 4
                 End If
             End If
