@@ -969,7 +969,7 @@ Public Class CALRAVEX_PROR
             ' (-1). Everyone else gets view and find only, starting in OK mode.
             If Check_IsSuperUser(SboApplication.Company.UserName, Connection) = False Then
                 If Get_FormRight("CALRAVEX_PROR", SboApplication.Company.UserName, Connection) = "F" Then
-                    oForm.SupportedModes = -1
+                    oForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_All
                 Else
                     oForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
                     oForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_View
