@@ -138,7 +138,7 @@ Public Class CHE_SPEB
                 ' it read-only, with Find allowed.
                 If Get_FormRight("CHE_SPEB", SboApplication.Company.UserName, Connection) = "F" Then
                     ' -1 enables every form mode.
-                    oForm.SupportedModes = -1
+                    oForm.SupportedModes = BoAutoFormMode.afm_All
                     Set_FormData(oForm)
 
                 Else
