@@ -698,11 +698,11 @@ having Sum(Isnull([JZFee],0)) > 0  "
             oform = PublicFun.FormCreate(SboApplication, System.Reflection.Assembly.GetExecutingAssembly().GetManifestResourceStream(docFormXml), FormCount, "")
             If PublicFun.Check_IsSuperUser(SboApplication.Company.UserName, Connection) = False Then
                 If PublicFun.Get_FormRight("FI_COST", SboApplication.Company.UserName, Connection) = "F" Then
-                    oform.SupportedModes = -1
+                    oform.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_All
                     Set_FormData(oform)
                 Else
                     oform.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
-                    oform.SupportedModes = 8
+                    oform.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_View
                 End If
             Else
                 Set_FormData(oform)
