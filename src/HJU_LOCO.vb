@@ -327,7 +327,7 @@ Public Class HJU_LOCO
             If PublicFun.Check_IsSuperUser(SboApplication.Company.UserName, Connection) = False Then
                 If PublicFun.Get_FormRight("HJU_LOCO", SboApplication.Company.UserName, Connection) = "F" Then
 
-                    oForm.SupportedModes = -1 '全模式
+                    oForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_All '全模式
                     Set_FormData(oForm)
 
                 Else
