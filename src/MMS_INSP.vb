@@ -227,10 +227,10 @@ Public Class MMS_INSP
             objForm = FormCreate(SboApplication, System.Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream(docFormXml), FormCount)
             If Check_IsSuperUser(SboApplication.Company.UserName, Connection) = False Then
                 If Get_FormRight("MMS_INSP", SboApplication.Company.UserName, Connection) = "F" Then
-                    objForm.SupportedModes = -1
+                    objForm.SupportedModes = BoAutoFormMode.afm_All
                 Else
                     objForm.Mode = BoFormMode.fm_OK_MODE
-                    objForm.SupportedModes = 8
+                    objForm.SupportedModes = BoAutoFormMode.afm_View
                 End If
             End If
             objForm.Visible = True
