@@ -256,7 +256,7 @@ Public Class MMS_MHS
                 ' A right of "F" sets SupportedModes to -1. Any other non-superuser opens in OK
                 ' mode, and SupportedModes ends as 4 + 4 + 4 = 12.
                 If PublicClass.PublicFun.Get_FormRight("MMS_MHS", SboApplication.Company.UserName, Connection) = "F" Then
-                    oForm.SupportedModes = -1
+                    oForm.SupportedModes = BoAutoFormMode.afm_All
                 Else
                     oForm.Mode = BoFormMode.fm_OK_MODE
                     oForm.SupportedModes = 4 + 4
