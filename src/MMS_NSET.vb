@@ -477,10 +477,10 @@ Public Class MMS_NSET
                 ' the form in OK mode with supported modes limited to 8.
                 If PublicClass.PublicFun.Check_IsSuperUser(GlobalObject.SboApplication.Company.UserName, GlobalObject.Connection) = False Then  '非超级用户时
                     If PublicClass.PublicFun.Get_FormRight("MMS_NSET", GlobalObject.SboApplication.Company.UserName, GlobalObject.Connection) = "F" Then
-                        oForm.SupportedModes = -1
+                        oForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_All
                     Else
                         oForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
-                        oForm.SupportedModes = 8
+                        oForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_View
                     End If
                 Else
                     ' This branch is for superusers. It makes sure the single settings row,
