@@ -260,10 +260,10 @@ Public Class MMS_OPCH
             otemp_forms = FormCreate(SboApplication, System.Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream(docFormXml), FormCount, "")
             If Not Check_IsSuperUser(SboApplication.Company.UserName, Connection) Then
                 If Get_FormRight("MMS_OPCH", SboApplication.Company.UserName, Connection) = "F" Then
-                    otemp_forms.SupportedModes = -1
+                    otemp_forms.SupportedModes = BoAutoFormMode.afm_All
                 Else
                     otemp_forms.Mode = BoFormMode.fm_OK_MODE
-                    otemp_forms.SupportedModes = 8
+                    otemp_forms.SupportedModes = BoAutoFormMode.afm_View
                 End If
             End If
             Set_FormData(otemp_forms)
