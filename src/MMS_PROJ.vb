@@ -240,11 +240,11 @@ Public Class MMS_PROJ
                 ' from their right on MMS_PROJ: F sets -1, and any other right opens the form in
                 ' OK mode with SupportedModes 8 + 4 = 12.
                 If Get_FormRight("MMS_PROJ", GlobalObject.SboApplication.Company.UserName, GlobalObject.Connection) = "F" Then '权限为F，失效窗体和失效弹出菜单
-                    oForm.SupportedModes = -1
+                    oForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_All
 
                 Else
                     oForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
-                    oForm.SupportedModes = 8
+                    oForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_View
                     oForm.SupportedModes += 4
 
                 End If
