@@ -295,7 +295,7 @@ eeee:
                 '非超级用户
                 If PublicClass.PublicFun.Get_FormRight("MMS_TRAC", GlobalObject.SboApplication.Company.UserName, GlobalObject.Connection) = "F" Then
                     '状态正常
-                    oForm.SupportedModes = -1
+                    oForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_All
                     ' Set_FormData runs only for superusers and users whose form right is "F". In
                     ' the read-only branch, Item1 is not preselected, so a query there takes the
                     ' production order path unless the user selects Item1.
@@ -303,7 +303,7 @@ eeee:
                 Else
                     '状态只读
                     oForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
-                    oForm.SupportedModes = 8
+                    oForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_View
                     oForm.SupportedModes += 4
                 End If
             Else
