@@ -492,11 +492,11 @@ where t0.DocEntry = '" & Replace(Trim(oForm.Items.Item("SGDoc").Specific.String)
             ' SupportedModes is the bit mask 8 + 4 = 12, so Set_FormData is skipped for them.
             If PublicClass.PublicFun.Check_IsSuperUser(SboApplication.Company.UserName, Connection) = False Then
                 If PublicClass.PublicFun.Get_FormRight("MPS_DSPH", SboApplication.Company.UserName, Connection) = "F" Then
-                    oForm.SupportedModes = -1
+                    oForm.SupportedModes = BoAutoFormMode.afm_All
                     Set_FormData(oForm)
                 Else
                     oForm.Mode = BoFormMode.fm_OK_MODE
-                    oForm.SupportedModes = 8
+                    oForm.SupportedModes = BoAutoFormMode.afm_View
                     oForm.SupportedModes += 4
                 End If
             Else
