@@ -22,22 +22,22 @@ Public Class CALRAVEX_PIBC
                                 ' inspector is emptied on every ticked row. Otherwise that row's
                                 ' inspector is copied to every ticked row, including rows that
                                 ' already had one.
-                                If Trim(Trim(oGrid.DataTable.GetValue("质检员", pVal.Row))) = "" Then
+                                If Trim(oGrid.DataTable.GetValue("质检员", pVal.Row)) = "" Then
                                     If PublicClass.PublicFun.Set_MsgBox(MMS.GlobalObject.SboApplication, MMS.GlobalObject.SBOLanguage, "是否清空当前选中行数据的质检员?", "Do you want to Create delivery?", "是", "否", "Yes", "No") = True Then
                                         For i As Integer = 0 To oGrid.DataTable.Rows.Count - 1
                                             ' The load query fills 选择 with '' and the checkbox
                                             ' column then stores "Y" when ticked, so only an exact
                                             ' "Y" counts as selected.
-                                            If Trim(Trim(oGrid.DataTable.GetValue("选择", i))) = "Y" Then
+                                            If Trim(oGrid.DataTable.GetValue("选择", i)) = "Y" Then
                                                 oGrid.DataTable.SetValue("质检员", i, "")
                                             End If
                                         Next
                                     End If
                                 Else
-                                    If PublicClass.PublicFun.Set_MsgBox(MMS.GlobalObject.SboApplication, MMS.GlobalObject.SBOLanguage, "是否讲其他选中行设置为当前质检员 - 【" & Trim(Trim(oGrid.DataTable.GetValue("质检员", pVal.Row))) & "】?", "Do you want to Create delivery?", "是", "否", "Yes", "No") = True Then
+                                    If PublicClass.PublicFun.Set_MsgBox(MMS.GlobalObject.SboApplication, MMS.GlobalObject.SBOLanguage, "是否讲其他选中行设置为当前质检员 - 【" & Trim(oGrid.DataTable.GetValue("质检员", pVal.Row)) & "】?", "Do you want to Create delivery?", "是", "否", "Yes", "No") = True Then
                                         For i As Integer = 0 To oGrid.DataTable.Rows.Count - 1
-                                            If Trim(Trim(oGrid.DataTable.GetValue("选择", i))) = "Y" Then
-                                                oGrid.DataTable.SetValue("质检员", i, Trim(Trim(oGrid.DataTable.GetValue("质检员", pVal.Row))))
+                                            If Trim(oGrid.DataTable.GetValue("选择", i)) = "Y" Then
+                                                oGrid.DataTable.SetValue("质检员", i, Trim(oGrid.DataTable.GetValue("质检员", pVal.Row)))
                                             End If
                                         Next
                                     End If
