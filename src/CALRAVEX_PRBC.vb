@@ -21,19 +21,19 @@ Namespace MMS
                                 ' it is ticked itself. Only the grid's DataTable is changed;
                                 ' nothing reaches the database until Confirm.
                                 If pVal.ColUID = "质检员" Then
-                                    If Trim(Trim(grid.DataTable.GetValue("质检员", pVal.Row))) = "" Then
+                                    If Trim(grid.DataTable.GetValue("质检员", pVal.Row)) = "" Then
                                         If PublicClass.PublicFun.Set_MsgBox(GlobalObject.SboApplication, GlobalObject.SBOLanguage, "是否清空当前选中行数据的质检员?", "Do you want to Create delivery?", "是", "否", "Yes", "No") = True Then
                                             For R = 0 To grid.DataTable.Rows.Count - 1
-                                                If Trim(Trim(grid.DataTable.GetValue("选择", R))) = "Y" Then
+                                                If Trim(grid.DataTable.GetValue("选择", R)) = "Y" Then
                                                     grid.DataTable.SetValue("质检员", R, "")
                                                 End If
                                             Next
                                         End If
                                     Else
-                                        If PublicClass.PublicFun.Set_MsgBox(GlobalObject.SboApplication, GlobalObject.SBOLanguage, "是否讲其他选中行设置为当前质检员 - " & "【" & Trim(Trim(grid.DataTable.GetValue("质检员", pVal.Row))) & "】?", "Do you want to Create delivery?", "是", "否", "Yes", "No") = True Then
+                                        If PublicClass.PublicFun.Set_MsgBox(GlobalObject.SboApplication, GlobalObject.SBOLanguage, "是否讲其他选中行设置为当前质检员 - " & "【" & Trim(grid.DataTable.GetValue("质检员", pVal.Row)) & "】?", "Do you want to Create delivery?", "是", "否", "Yes", "No") = True Then
                                             For R = 0 To grid.DataTable.Rows.Count - 1
-                                                If Trim(Trim(grid.DataTable.GetValue("选择", R))) = "Y" Then
-                                                    grid.DataTable.SetValue("质检员", R, Trim(Trim(grid.DataTable.GetValue("质检员", pVal.Row))))
+                                                If Trim(grid.DataTable.GetValue("选择", R)) = "Y" Then
+                                                    grid.DataTable.SetValue("质检员", R, Trim(grid.DataTable.GetValue("质检员", pVal.Row)))
                                                 End If
                                             Next
                                         End If
