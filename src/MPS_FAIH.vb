@@ -403,7 +403,7 @@ where t0.DocEntry = '" & Replace(Trim(oForm.Items.Item("SGDoc").Specific.String)
 
                                     Dim ss As DataRow() = PublicClass.PublicFun.Get_DataRow(sSql, Connection, "")
                                     If ss.Length > 0 Then
-                                        Dim doc As String = Trim(Trim(oForm.Items.Item("PLDoc").Specific.String))
+                                        Dim doc As String = Trim(oForm.Items.Item("PLDoc").Specific.String)
                                         ' 工序号 goes in without quotes, so it has to hold a number
                                         ' or the EXEC text is not valid.
                                         sSql = "EXEC SJ_MMS_SumTime " & CDbl(ss(0)("计划数量")) & "," &
