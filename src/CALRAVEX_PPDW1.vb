@@ -116,15 +116,15 @@ Namespace MMS
                                          "Isnull(t1.ID,'') 单号, Isnull(t1.shipId,'') 送货通知单,Isnull( t2.CardCode,'') 供应商代码, Isnull(t2.CardName,'') 供应商名称 from CRMRL..shiptzd t1 left join OPOR t2 on t1.PONUM = t2.DocEntry where t1.ID in   " & strKeys
                             End If
                             rs = PublicClass.PublicFun.Get_DataRow(str, GlobalObject.Connection, "")
-                            Dim oFormChild As SAPbouiCOM.Form
+                            Dim oFormParent As SAPbouiCOM.Form
                             ' Writes into the form that opened this lookup, found through the UID
                             ' mapping kept for this form.
-                            oFormChild = SboApplication.Forms.Item(Module_FormModuleHas.Item(pVal.FormUID))
+                            oFormParent = SboApplication.Forms.Item(Module_FormModuleHas.Item(pVal.FormUID))
                             ' Frozen so the form does not redraw per row. The catch unfreezes and
                             ' shows the error, then the form is unfrozen again below on every
                             ' path.
-                            oFormChild.Freeze(True)
-                            Dim mat1 As SAPbouiCOM.Matrix = oFormChild.Items.Item("Mat1").Specific
+                            oFormParent.Freeze(True)
+                            Dim mat1 As SAPbouiCOM.Matrix = oFormParent.Items.Item("Mat1").Specific
                             ' The target matrix and detail source are emptied before filling, so
                             ' the copy replaces existing lines and leaves none when the query
                             ' returns nothing.
@@ -132,8 +132,8 @@ Namespace MMS
                             Dim strGroupSql As String = ""
                             Dim dbds_D As SAPbouiCOM.DBDataSource
                             Dim dbds_H As SAPbouiCOM.DBDataSource
-                            dbds_D = oFormChild.DataSources.DBDataSources.Item("@SJ_PPDW1")
-                            dbds_H = oFormChild.DataSources.DBDataSources.Item("@SJ_PPDW")
+                            dbds_D = oFormParent.DataSources.DBDataSources.Item("@SJ_PPDW1")
+                            dbds_H = oFormParent.DataSources.DBDataSources.Item("@SJ_PPDW")
                             dbds_D.Clear()
 
                             Try
@@ -179,11 +179,11 @@ Namespace MMS
                                     mat1.LoadFromDataSource()
                                 End If
                             Catch ex As Exception
-                                oFormChild.Freeze(False)
+                                oFormParent.Freeze(False)
                                 SboApplication.MessageBox(ex.Message, 1, "Ok", "", "")
                             End Try
 
-                            oFormChild.Freeze(False)
+                            oFormParent.Freeze(False)
                             ' The lookup closes even after an error. Closing fires FORM_CLOSE,
                             ' which removes the UID mapping.
                             oForm.Close()
