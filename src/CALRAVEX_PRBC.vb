@@ -185,16 +185,16 @@ order by t0.DocEntry,t1.LineId"
 
                                     If iChecked > 0 Then
                                         If PublicClass.PublicFun.Set_MsgBox(GlobalObject.SboApplication, GlobalObject.SBOLanguage, "是否确认前选中行的检验结果，并立即确认?", "Do you want to Create delivery?", "是", "否", "Yes", "No") = True Then
-                                            For RS = 0 To grid.DataTable.Rows.Count - 1
+                                            For i = 0 To grid.DataTable.Rows.Count - 1
                                                 If GlobalObject.Logger.IsDebugEnabled = True Then
                                                     GlobalObject.Logger.Debug("日志信息: 反馈入库检验结果;改变行颜色成功;第" & CType(GlobalObject.CurrentRow, String) & "行;")
                                                 End If
 
-                                                GlobalObject.SboApplication.SetStatusBarMessage("正在反馈检验结果，单号 - [" & Trim(grid.DataTable.GetValue("送检单号", RS)) & "] 物料 - [" & Trim(grid.DataTable.GetValue("物料描述", RS)) & "], 进度[" & iProgress.ToString & "/" & iChecked.ToString & "]... ...！", SAPbouiCOM.BoMessageTime.bmt_Short, False)
+                                                GlobalObject.SboApplication.SetStatusBarMessage("正在反馈检验结果，单号 - [" & Trim(grid.DataTable.GetValue("送检单号", i)) & "] 物料 - [" & Trim(grid.DataTable.GetValue("物料描述", i)) & "], 进度[" & iProgress.ToString & "/" & iChecked.ToString & "]... ...！", SAPbouiCOM.BoMessageTime.bmt_Short, False)
 
-                                                If Trim(grid.DataTable.GetValue("选择", RS)) = "Y" Then
-                                                    GlobalObject.Logger.Warn("日志信息1：" & Trim(grid.DataTable.GetValue("质检员", RS)))
-                                                    GlobalObject.Logger.Warn("日志信息2：" & Trim(grid.DataTable.GetValue("是否检验", RS)))
+                                                If Trim(grid.DataTable.GetValue("选择", i)) = "Y" Then
+                                                    GlobalObject.Logger.Warn("日志信息1：" & Trim(grid.DataTable.GetValue("质检员", i)))
+                                                    GlobalObject.Logger.Warn("日志信息2：" & Trim(grid.DataTable.GetValue("是否检验", i)))
                                                     ' Only lines whose hidden 是否检验 is still N are
                                                     ' written; checked lines already inspected are
                                                     ' skipped but still advance the iProgress counter.
@@ -203,21 +203,21 @@ order by t0.DocEntry,t1.LineId"
                                                     ' '1405', the form the query shows as HH:MM. A
                                                     ' failing update is ignored and the loop goes on to
                                                     ' the next row.
-                                                    If Trim(grid.DataTable.GetValue("是否检验", RS)) = "N" Then
+                                                    If Trim(grid.DataTable.GetValue("是否检验", i)) = "N" Then
                                                         Try
                                                             stringSql = "update [@SJ_INVC1] 
 set U_IsCheck = 'Y' 
 	,U_IsDefault ='Y' 
-	,U_SQty = " & CType(grid.DataTable.GetValue("抽检数量", RS), Double) & " 
-	,U_InQty = " & CType(grid.DataTable.GetValue("验收数量", RS), Double) & " 
-	,U_GoodQty = " & CType(grid.DataTable.GetValue("合格数量", RS), Double) & " 
-	,U_GoodQty2 = " & CType(grid.DataTable.GetValue("让步接收", RS), Double) & " 
-	,U_LQty = " & CType(grid.DataTable.GetValue("不合格", RS), Double) & " 
-	,U_CheckUser = '" & Replace(Trim(grid.DataTable.GetValue("质检员", RS)), "'", "''") & "' 
+	,U_SQty = " & CType(grid.DataTable.GetValue("抽检数量", i), Double) & " 
+	,U_InQty = " & CType(grid.DataTable.GetValue("验收数量", i), Double) & " 
+	,U_GoodQty = " & CType(grid.DataTable.GetValue("合格数量", i), Double) & " 
+	,U_GoodQty2 = " & CType(grid.DataTable.GetValue("让步接收", i), Double) & " 
+	,U_LQty = " & CType(grid.DataTable.GetValue("不合格", i), Double) & " 
+	,U_CheckUser = '" & Replace(Trim(grid.DataTable.GetValue("质检员", i)), "'", "''") & "' 
 	,U_FResult = 'Y' 
 	,U_DueDate = CONVERT(nvarchar(10),GETDATE(),112) 
 	,U_DueTime = right(('00'+convert(nvarchar(2),DATEPART(HH,GETDATE()))),2)+right(('00'+convert(nvarchar(2),DATEPART(MI,GETDATE()))),2)
-where DocEntry = '" & Replace(Trim(grid.DataTable.GetValue("送检单号", RS)), "'", "''") & "' and LineId = '" & Replace(Trim(grid.DataTable.GetValue("送检单行", RS)), "'", "''") & "'"
+where DocEntry = '" & Replace(Trim(grid.DataTable.GetValue("送检单号", i)), "'", "''") & "' and LineId = '" & Replace(Trim(grid.DataTable.GetValue("送检单行", i)), "'", "''") & "'"
                                                             PublicClass.PublicFun.RecordSet(stringSql, GlobalObject.Connection, "")
 
                                                         Catch ex As Exception
