@@ -122,15 +122,15 @@ Public Class CALRAVEX_PROM
                     ' the first WOR1 line of that order with that item. If the order has no such
                     ' line, ProLine keeps its old value.
                     If pVal.ItemUID = "Mat" And (pVal.ColUID = "ProDocNo" Or pVal.ColUID = "ItemCode") And pVal.ItemChanged Then
-                        Dim sumsql As String
-                        Dim SumObject As DataRow()
+                        Dim lineSql As String
+                        Dim LineObject As DataRow()
 
-                        sumsql = "select  LineNum from wor1 where DocEntry = '" & SqlText(mat1.Columns.Item("ProDocNo").Cells.Item(pVal.Row).Specific.string) & "' 
+                        lineSql = "select  LineNum from wor1 where DocEntry = '" & SqlText(mat1.Columns.Item("ProDocNo").Cells.Item(pVal.Row).Specific.string) & "' 
                                         and ItemCode = '" & SqlText(mat1.Columns.Item("ItemCode").Cells.Item(pVal.Row).Specific.string) & "'"
-                        SumObject = Get_DataRow(sumsql, Connection, "")
+                        LineObject = Get_DataRow(lineSql, Connection, "")
 
-                        If SumObject.Length > 0 Then
-                            mat1.Columns.Item("ProLine").Cells.Item(pVal.Row).Specific.string = SumObject(0)("LineNum")
+                        If LineObject.Length > 0 Then
+                            mat1.Columns.Item("ProLine").Cells.Item(pVal.Row).Specific.string = LineObject(0)("LineNum")
                         End If
                     End If
                 End If
@@ -1237,11 +1237,11 @@ Public Class CALRAVEX_PROM
     ''' in the combo are not cleared first.
     ''' </summary>
     Public Sub Set_ComboxValue_2(ByRef sStr As String, ByVal oForm As SAPbouiCOM.Form, ByVal sItemUID As String, ByVal Connection As OleDb.OleDbConnection, Optional ByVal defaultValue As String = "")
-        Dim Chk_Docnum As DataRow()
-        Chk_Docnum = PublicClass.PublicFun.RecordSet(sStr, Connection, "")
-        If Chk_Docnum.Length > 0 Then
-            For ik As Integer = 0 To Chk_Docnum.Length - 1
-                oForm.Items.Item(sItemUID).Specific.ValidValues.Add(Chk_Docnum(ik)(0), Chk_Docnum(ik)(1))
+        Dim ValueRows As DataRow()
+        ValueRows = PublicClass.PublicFun.RecordSet(sStr, Connection, "")
+        If ValueRows.Length > 0 Then
+            For ik As Integer = 0 To ValueRows.Length - 1
+                oForm.Items.Item(sItemUID).Specific.ValidValues.Add(ValueRows(ik)(0), ValueRows(ik)(1))
             Next
         End If
     End Sub
