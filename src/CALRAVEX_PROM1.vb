@@ -175,8 +175,8 @@ Public Class CALRAVEX_PROM1
                         Sql = ""
                         PSql = ""
                         SlpSql = ""
-                        Dim DocNum, TemName, ItemGG, ItemCode, PlFFDate, PlFTDate, DocUser, UseSign, DocUserV, OPName, OPCode, ItemName As String
-                        TemName = ""
+                        Dim DocNum, QtyFilter, ItemGG, ItemCode, PlFFDate, PlFTDate, DocUser, UseSign, DocUserV, OPName, OPCode, ItemName As String
+                        QtyFilter = ""
                         Dim WorkOrderDr() As DataRow
                         Dim DoType As String
                         ' ProdEntry filters on the order DocEntry.
@@ -197,9 +197,9 @@ Public Class CALRAVEX_PROM1
                         ' filter.
                         DoType = Trim(oBaseForm.Items.Item("DocType").Specific.Selected.Value)
                         If DoType = "B" Then
-                            TemName = " and  isnull(U_AppQty,0) >= t1.PlannedQty "
+                            QtyFilter = " and  isnull(U_AppQty,0) >= t1.PlannedQty "
                         ElseIf DoType = "A" Then
-                            TemName = "  and isnull(U_AppQty,0) < t1.PlannedQty "
+                            QtyFilter = "  and isnull(U_AppQty,0) < t1.PlannedQty "
                         End If
                         ' An empty value and "999" both mean all creators.
                         If DocUser <> "" And DocUser <> "999" Then
@@ -281,7 +281,7 @@ Public Class CALRAVEX_PROM1
                                     "	inner join OITM t11 on t11.ItemCode = t0.ItemCode " & vbLf & _
                                     "	left join [@SJ_MMSOPRE] t12 on t12.Code = t1.U_OP " & vbLf & _
                                 "where (t0.Type = 'P' OR t0.Type = 'S' )  and t2.InvntItem = 'Y'  and t0.Status  ='R' and T1.IssueType = 'M'  and isnull(t1.U_PRType,'A')='A' -- and isnull(t12.U_IsPR,'N')='N' " & vbCrLf & _
-                                "                                    " & TemName & SlpSql & PSql & vbLf & _
+                                "                                    " & QtyFilter & SlpSql & PSql & vbLf & _
                                 " and case when '" & DoType & "' = 'B' then 1 else case isnull(t2.U_IsINT,'B') when 'A' then ceiling(t1.PlannedQty - isnull(t1.U_AppQty,0.00)) else t1.PlannedQty - isnull(t1.U_AppQty,0.00) end end>0" & vbLf & _
                                 "order by t0.DocEntry DESC,t1.U_OP,t1.LineNum "
                         ' The same SQL runs twice, once here to test for rows and once to fill the
