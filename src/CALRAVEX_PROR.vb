@@ -31,7 +31,7 @@ Public Class CALRAVEX_PROR
                 ' Allocation works only on a saved record in OK mode, because the batch rows in
                 ' SJ_BatchSelect are keyed by the saved DocEntry and LineId.
                 If (pVal.ItemUID = "Mat" And pVal.ColUID = "Quantity" And pVal.BeforeAction = False) Then
-                    Dim ssql, sItemCode, sQualtity, sDocEntry, sVisOrder, sProDocNo, sProLine, sIsEntity, sDocType, sWhsCode, sTWhsCode As String
+                    Dim ssql, sItemCode, sQualtity, sDocEntry, sLineId, sProDocNo, sProLine, sIsEntity, sDocType, sWhsCode, sTWhsCode As String
                     Dim oDT As System.Data.DataRow()
                     If Not (oForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE) Then
                         SboApplication.SetStatusBarMessage("请在确定模式下执行此操作!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
@@ -48,7 +48,7 @@ Public Class CALRAVEX_PROR
                     sWhsCode = oMatrix.Columns.Item("WhsCode").Cells.Item(pVal.Row).Specific.string
                     sTWhsCode = oMatrix.Columns.Item("TWhsCode").Cells.Item(pVal.Row).Specific.string
                     sDocEntry = oForm.Items.Item("DocEntry").Specific.string
-                    sVisOrder = oMatrix.Columns.Item("LineId").Cells.Item(pVal.Row).Specific.string
+                    sLineId = oMatrix.Columns.Item("LineId").Cells.Item(pVal.Row).Specific.string
                     sProDocNo = oMatrix.Columns.Item("ProDocNo").Cells.Item(pVal.Row).Specific.string
                     sProLine = oMatrix.Columns.Item("ProLine").Cells.Item(pVal.Row).Specific.string
                     sIsEntity = oForm.Items.Item("IsEntity").Specific.selected.value
@@ -70,7 +70,7 @@ Public Class CALRAVEX_PROR
                     oForm.Items.Item("ItemCode").Specific.string = sItemCode
                     oForm.Items.Item("Quantity").Specific.string = sQualtity
                     oForm.Items.Item("DocEntry").Specific.string = sDocEntry
-                    oForm.Items.Item("LineId").Specific.string = sVisOrder
+                    oForm.Items.Item("LineId").Specific.string = sLineId
                     oForm.Freeze(True)
 
                     If sDocType = "B" Or sDocType = "C" Then
@@ -97,7 +97,7 @@ Public Class CALRAVEX_PROR
                                                 ) t4 on t1.ItemCode = t4.ItemCode and t1.SysNumber = t4.SysNumber  
 								    left join (
                                                select ItemCode, SysNumber,Quantity from SJ_BatchSelect 
-                                               where DocEntry = '" & SqlStr(sDocEntry) & "' and LineId = '" & SqlStr(sVisOrder) & "' 
+                                               where DocEntry = '" & SqlStr(sDocEntry) & "' and LineId = '" & SqlStr(sLineId) & "' 
                                                and Isnull(DocStatus,'N') = 'Y' and DocType = 'SJ_PROR'
                                                ) t5 on t1.ItemCode = t5.ItemCode and t1.SysNumber = t5.SysNumber            
                                     left join OWHS t6 on t2.WhsCode = t6.WhsCode                                    
@@ -138,7 +138,7 @@ Public Class CALRAVEX_PROR
                                                     ) t40 on t3.ItemCode = t40.ItemCode and t3.SysNumber = t40.SysNumber  
 								        left join (
                                                     select ItemCode, SysNumber,Quantity from SJ_BatchSelect 
-                                                    where DocEntry = '" & SqlStr(sDocEntry) & "' and LineId = '" & SqlStr(sVisOrder) & "' 
+                                                    where DocEntry = '" & SqlStr(sDocEntry) & "' and LineId = '" & SqlStr(sLineId) & "' 
                                                     and Isnull(DocStatus,'N') = 'Y' and DocType = 'SJ_PROR'
                                                     ) t50 on t3.ItemCode = t50.ItemCode and t3.SysNumber = t50.SysNumber  
                                     where  t1.DocType = '60' and t8.BaseType = '202' and t1.BaseEntry = '" & SqlStr(sProDocNo) & "' 
