@@ -19,14 +19,14 @@ Public Class CALRAVEX_PROR1
                         Dim smForm As SAPbouiCOM.Form
                         Dim Matrix1 As SAPbouiCOM.Matrix
                         Dim ht As New Hashtable
-                        Dim oTempRec2, oTempRec1 As SAPbouiCOM.DBDataSource
+                        Dim oDBDLine, oDBDHead As SAPbouiCOM.DBDataSource
                         Dim ExistRow As Boolean = False
                         ' The parent form's UID comes from the map entry for this form. If there
                         ' is no entry, this throws and the outer handler reports it.
                         smForm = SboApplication.Forms.Item(Module_FormModuleHas(pVal.FormUID))
                         Matrix1 = DirectCast(smForm.Items.Item("Mat").Specific, SAPbouiCOM.Matrix)
-                        oTempRec2 = smForm.DataSources.DBDataSources.Item("@SJ_PROR1")
-                        oTempRec1 = smForm.DataSources.DBDataSources.Item("@SJ_PROR")
+                        oDBDLine = smForm.DataSources.DBDataSources.Item("@SJ_PROR1")
+                        oDBDHead = smForm.DataSources.DBDataSources.Item("@SJ_PROR")
                         ' Checked means the new rows are appended to the existing lines. Unchecked
                         ' means the lines are cleared and replaced.
                         ExistRow = oForm.Items.Item("RowAdd").Specific.Checked
@@ -38,15 +38,15 @@ Public Class CALRAVEX_PROR1
                                     ' Collects the order*line keys already on the document when
                                     ' appending. Rows with an empty order number or an empty line
                                     ' number are ignored.
-                                    For k = 0 To oTempRec2.Size - 1
-                                        If Not Trim(oTempRec2.GetValue("U_ProDocNo", k)) = "" AndAlso Not Trim(oTempRec2.GetValue("U_ProLine", k)) = "" Then
+                                    For k = 0 To oDBDLine.Size - 1
+                                        If Not Trim(oDBDLine.GetValue("U_ProDocNo", k)) = "" AndAlso Not Trim(oDBDLine.GetValue("U_ProLine", k)) = "" Then
                                             ' Hashtable.Add throws on an existing key, so a pair
                                             ' that appears twice in the document is added only
                                             ' once.
-                                            If ht.ContainsKey(Trim(oTempRec2.GetValue("U_ProDocNo", k)) & "*" & Trim(oTempRec2.GetValue("U_ProLine", k))) Then
+                                            If ht.ContainsKey(Trim(oDBDLine.GetValue("U_ProDocNo", k)) & "*" & Trim(oDBDLine.GetValue("U_ProLine", k))) Then
                                                 Continue For
                                             Else
-                                                ht.Add(Trim(oTempRec2.GetValue("U_ProDocNo", k)) & "*" & Trim(oTempRec2.GetValue("U_ProLine", k)), 1)
+                                                ht.Add(Trim(oDBDLine.GetValue("U_ProDocNo", k)) & "*" & Trim(oDBDLine.GetValue("U_ProLine", k)), 1)
                                             End If
                                         End If
                                     Next
@@ -101,14 +101,14 @@ where (t0.Type = 'P' OR t0.Type = 'S' )  and t2.InvntItem = 'Y'  and t0.Status  
                                 i = 0
 
                                 Dim quantity As Double = 0
-                                oTempRec2 = smForm.DataSources.DBDataSources.Item("@SJ_PROR1")
-                                oTempRec1 = smForm.DataSources.DBDataSources.Item("@SJ_PROR")
+                                oDBDLine = smForm.DataSources.DBDataSources.Item("@SJ_PROR1")
+                                oDBDHead = smForm.DataSources.DBDataSources.Item("@SJ_PROR")
                                 Try
                                     ' An empty result leaves the document unchanged, but the
                                     ' screen still closes below.
                                     If (selectpoItem.Length > 0) Then
                                         If Not ExistRow Then
-                                            oTempRec2.Clear()
+                                            oDBDLine.Clear()
                                         End If
 
                                         For i = 0 To selectpoItem.Length - 1
@@ -116,37 +116,37 @@ where (t0.Type = 'P' OR t0.Type = 'S' )  and t2.InvntItem = 'Y'  and t0.Status  
                                             ' blank row and gets filled in place. Otherwise a new
                                             ' record is appended. After Clear, Size is 0, so a
                                             ' record is always inserted.
-                                            If oTempRec2.Size = 0 OrElse (oTempRec2.Size > 0 AndAlso oTempRec2.GetValue("U_ProDocNo", oTempRec2.Size - 1) <> "") Then
-                                                oTempRec2.InsertRecord(oTempRec2.Size)
+                                            If oDBDLine.Size = 0 OrElse (oDBDLine.Size > 0 AndAlso oDBDLine.GetValue("U_ProDocNo", oDBDLine.Size - 1) <> "") Then
+                                                oDBDLine.InsertRecord(oDBDLine.Size)
                                             End If
-                                            oTempRec2.SetValue("U_ProDocNo", oTempRec2.Size - 1, selectpoItem(i)("订单编号"))
-                                            oTempRec2.SetValue("U_ProLine", oTempRec2.Size - 1, selectpoItem(i)("行号"))
-                                            oTempRec2.SetValue("U_WhsCode", oTempRec2.Size - 1, selectpoItem(i)("从仓库").ToString())
-                                            oTempRec2.SetValue("U_WhsName", oTempRec2.Size - 1, selectpoItem(i)("从仓库名称").ToString())
+                                            oDBDLine.SetValue("U_ProDocNo", oDBDLine.Size - 1, selectpoItem(i)("订单编号"))
+                                            oDBDLine.SetValue("U_ProLine", oDBDLine.Size - 1, selectpoItem(i)("行号"))
+                                            oDBDLine.SetValue("U_WhsCode", oDBDLine.Size - 1, selectpoItem(i)("从仓库").ToString())
+                                            oDBDLine.SetValue("U_WhsName", oDBDLine.Size - 1, selectpoItem(i)("从仓库名称").ToString())
                                             ' "A" copies the issued quantity and "B" copies the
                                             ' applied quantity. Other types leave U_Quantity
                                             ' unset.
                                             If sDocType = "A" Then
-                                                oTempRec2.SetValue("U_Quantity", oTempRec2.Size - 1, selectpoItem(i)("已发数量"))
+                                                oDBDLine.SetValue("U_Quantity", oDBDLine.Size - 1, selectpoItem(i)("已发数量"))
                                             ElseIf sDocType = "B" Then
-                                                oTempRec2.SetValue("U_Quantity", oTempRec2.Size - 1, selectpoItem(i)("已领\申请数量"))
+                                                oDBDLine.SetValue("U_Quantity", oDBDLine.Size - 1, selectpoItem(i)("已领\申请数量"))
                                             End If
-                                            oTempRec2.SetValue("U_ItemCode", oTempRec2.Size - 1, selectpoItem(i)("物料编码"))
-                                            oTempRec2.SetValue("U_ItemName", oTempRec2.Size - 1, selectpoItem(i)("物料描述"))
-                                            oTempRec2.SetValue("U_ItemGG", oTempRec2.Size - 1, selectpoItem(i)("规格型号"))
-                                            oTempRec2.SetValue("U_TWhsCode", oTempRec2.Size - 1, selectpoItem(i)("到仓库").ToString())
-                                            oTempRec2.SetValue("U_TWhsName", oTempRec2.Size - 1, selectpoItem(i)("到仓库名称").ToString())
+                                            oDBDLine.SetValue("U_ItemCode", oDBDLine.Size - 1, selectpoItem(i)("物料编码"))
+                                            oDBDLine.SetValue("U_ItemName", oDBDLine.Size - 1, selectpoItem(i)("物料描述"))
+                                            oDBDLine.SetValue("U_ItemGG", oDBDLine.Size - 1, selectpoItem(i)("规格型号"))
+                                            oDBDLine.SetValue("U_TWhsCode", oDBDLine.Size - 1, selectpoItem(i)("到仓库").ToString())
+                                            oDBDLine.SetValue("U_TWhsName", oDBDLine.Size - 1, selectpoItem(i)("到仓库名称").ToString())
                                         Next
 
                                         ' Renumbers every record, including kept ones, so appended
                                         ' rows continue the sequence. For example, 2 old rows plus
                                         ' 3 new rows give 1 to 5.
-                                        For m As Integer = 0 To oTempRec2.Size - 1
-                                            oTempRec2.SetValue("VisOrder", m, m + 1)
+                                        For m As Integer = 0 To oDBDLine.Size - 1
+                                            oDBDLine.SetValue("VisOrder", m, m + 1)
                                         Next
                                         ' The matrix shows the data source only after this reload.
                                         Matrix1.LoadFromDataSource()
-                                        oTempRec1.SetValue("U_Remark", 0, "基于 生产订单.")
+                                        oDBDHead.SetValue("U_Remark", 0, "基于 生产订单.")
 
                                     End If
                                 Catch ex As Exception
@@ -193,34 +193,34 @@ where (t0.Type = 'P' OR t0.Type = 'S' )  and t2.InvntItem = 'Y'  and t0.Status  
                                 i = 0
 
                                 Dim quantity As Double = 0
-                                oTempRec2 = smForm.DataSources.DBDataSources.Item("@SJ_PROR1")
-                                oTempRec1 = smForm.DataSources.DBDataSources.Item("@SJ_PROR")
+                                oDBDLine = smForm.DataSources.DBDataSources.Item("@SJ_PROR1")
+                                oDBDHead = smForm.DataSources.DBDataSources.Item("@SJ_PROR")
                                 Try
                                     If (selectpoItem.Length > 0) Then
                                         If Not ExistRow Then
-                                            oTempRec2.Clear()
+                                            oDBDLine.Clear()
                                         End If
 
                                         For i = 0 To selectpoItem.Length - 1
-                                            If oTempRec2.Size = 0 OrElse (oTempRec2.Size > 0 AndAlso oTempRec2.GetValue("U_ProDocNo", oTempRec2.Size - 1) <> "") Then
-                                                oTempRec2.InsertRecord(oTempRec2.Size)
+                                            If oDBDLine.Size = 0 OrElse (oDBDLine.Size > 0 AndAlso oDBDLine.GetValue("U_ProDocNo", oDBDLine.Size - 1) <> "") Then
+                                                oDBDLine.InsertRecord(oDBDLine.Size)
                                             End If
-                                            oTempRec2.SetValue("U_ProDocNo", oTempRec2.Size - 1, selectpoItem(i)("生产订单"))
-                                            oTempRec2.SetValue("U_BatchNum", oTempRec2.Size - 1, selectpoItem(i)("批次号"))
-                                            oTempRec2.SetValue("U_Quantity", oTempRec2.Size - 1, selectpoItem(i)("可入库数量"))
-                                            oTempRec2.SetValue("U_ItemCode", oTempRec2.Size - 1, selectpoItem(i)("产品代码"))
-                                            oTempRec2.SetValue("U_ItemName", oTempRec2.Size - 1, selectpoItem(i)("物料描述"))
-                                            oTempRec2.SetValue("U_ItemGG", oTempRec2.Size - 1, selectpoItem(i)("规格"))
-                                            oTempRec2.SetValue("U_TWhsCode", oTempRec2.Size - 1, selectpoItem(i)("入库仓库"))
-                                            oTempRec2.SetValue("U_TWhsName", oTempRec2.Size - 1, selectpoItem(i)("仓库名称"))
+                                            oDBDLine.SetValue("U_ProDocNo", oDBDLine.Size - 1, selectpoItem(i)("生产订单"))
+                                            oDBDLine.SetValue("U_BatchNum", oDBDLine.Size - 1, selectpoItem(i)("批次号"))
+                                            oDBDLine.SetValue("U_Quantity", oDBDLine.Size - 1, selectpoItem(i)("可入库数量"))
+                                            oDBDLine.SetValue("U_ItemCode", oDBDLine.Size - 1, selectpoItem(i)("产品代码"))
+                                            oDBDLine.SetValue("U_ItemName", oDBDLine.Size - 1, selectpoItem(i)("物料描述"))
+                                            oDBDLine.SetValue("U_ItemGG", oDBDLine.Size - 1, selectpoItem(i)("规格"))
+                                            oDBDLine.SetValue("U_TWhsCode", oDBDLine.Size - 1, selectpoItem(i)("入库仓库"))
+                                            oDBDLine.SetValue("U_TWhsName", oDBDLine.Size - 1, selectpoItem(i)("仓库名称"))
 
                                         Next
 
-                                        For m As Integer = 0 To oTempRec2.Size - 1
-                                            oTempRec2.SetValue("VisOrder", m, m + 1)
+                                        For m As Integer = 0 To oDBDLine.Size - 1
+                                            oDBDLine.SetValue("VisOrder", m, m + 1)
                                         Next
                                         Matrix1.LoadFromDataSource()
-                                        oTempRec1.SetValue("U_Remark", 0, "基于 生产订单.")
+                                        oDBDHead.SetValue("U_Remark", 0, "基于 生产订单.")
 
                                     End If
                                 Catch ex As Exception
