@@ -54,12 +54,12 @@ Public Class CALRAVEX_REPY1
                             Dim Rs = PublicClass.PublicFun.Get_DataRow(Str_SQL, Connection, "")
                             ' The target document form is found through the map keyed by this
                             ' picker's UID.
-                            Dim NewForm As SAPbouiCOM.Form = SboApplication.Forms.Item(Module_FormModuleHas(pVal.FormUID))
-                            Dim Mat1 As SAPbouiCOM.Matrix = NewForm.Items.Item("Mat").Specific
+                            Dim ParentForm As SAPbouiCOM.Form = SboApplication.Forms.Item(Module_FormModuleHas(pVal.FormUID))
+                            Dim Mat1 As SAPbouiCOM.Matrix = ParentForm.Items.Item("Mat").Specific
                             i = 0
                             Dim TotalLine As Double = 0
-                            Dim oDBDataSource1 As SAPbouiCOM.DBDataSource = NewForm.DataSources.DBDataSources.Item("@SJ_MMSOUDP1")
-                            Dim oDBDataSource As SAPbouiCOM.DBDataSource = NewForm.DataSources.DBDataSources.Item("@SJ_MMSOUDP")
+                            Dim oDBDataSource1 As SAPbouiCOM.DBDataSource = ParentForm.DataSources.DBDataSources.Item("@SJ_MMSOUDP1")
+                            Dim oDBDataSource As SAPbouiCOM.DBDataSource = ParentForm.DataSources.DBDataSources.Item("@SJ_MMSOUDP")
                             ' Existing lines are dropped, so the selection replaces the document's
                             ' lines rather than adding to them.
                             oDBDataSource1.Clear()
@@ -140,8 +140,8 @@ Public Class CALRAVEX_REPY1
                         Dim Str_Cardcode As String = Trim(oForm.Items.Item("CardCode").Specific.string)
                         Dim Str_FromDate As String = Trim(oForm.Items.Item("PlFFDate").Specific.String)
                         Dim Str_ToDate As String = Trim(oForm.Items.Item("PlFTDate").Specific.string)
-                        Dim NewForm As SAPbouiCOM.Form = SboApplication.Forms.Item(Module_FormModuleHas(pVal.FormUID))
-                        Dim oDBDataSource As SAPbouiCOM.DBDataSource = NewForm.DataSources.DBDataSources.Item("@SJ_MMSOUDP")
+                        Dim ParentForm As SAPbouiCOM.Form = SboApplication.Forms.Item(Module_FormModuleHas(pVal.FormUID))
+                        Dim oDBDataSource As SAPbouiCOM.DBDataSource = ParentForm.DataSources.DBDataSources.Item("@SJ_MMSOUDP")
                         Dim WsType As String = Trim(oDBDataSource.GetValue("U_OutType", 0))
                         If Str_WorkOrder <> "" Then
                             ' An order number of 0 adds no order filter.
