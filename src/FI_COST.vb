@@ -319,15 +319,15 @@ from [SJ_Cost_OJDT] "
                     ' A document already at G has its journal entry. Stopping here keeps a second
                     ' entry from being posted for it.
                     strSQL = "select DocNum from  [@SJ_COST] where   DocNum = '" + SqlText(Trim(oForm.Items.Item("DocNum").Specific.string)) + "' AND  U_Status = N'G' "
-                    Dim RowsCount As DataRow() = PublicFun.Get_DataRow(strSQL, Connection, "")
-                    If RowsCount.Length > 0 Then
+                    Dim oRows As DataRow() = PublicFun.Get_DataRow(strSQL, Connection, "")
+                    If oRows.Length > 0 Then
                         SboApplication.SetStatusBarMessage("此单据已过账,操作终止!", SAPbouiCOM.BoMessageTime.bmt_Short, True)
                         BubbleEvent = False
                         Exit Sub
                     End If
                     strSQL = "select  DocNum from  [@SJ_COST] where   DocNum = '" + SqlText(Trim(oForm.Items.Item("DocNum").Specific.string)) + "' AND  (U_Status = N'C' OR  CANCELED = N'Y') "
-                    RowsCount = PublicFun.Get_DataRow(strSQL, Connection, "")
-                    If RowsCount.Length > 0 Then
+                    oRows = PublicFun.Get_DataRow(strSQL, Connection, "")
+                    If oRows.Length > 0 Then
                         SboApplication.SetStatusBarMessage("此单据已取消,操作终止!", SAPbouiCOM.BoMessageTime.bmt_Short, True)
                         BubbleEvent = False : Exit Sub
                     End If
@@ -418,23 +418,23 @@ from [SJ_Cost_OJDT] "
                     ' Revaluation needs status G. Any other status, including P, C and F, stops
                     ' here.
                     strSQL = "select DocNum from  [@SJ_COST] where   DocNum = '" + SqlText(Trim(oForm.Items.Item("DocNum").Specific.string)) + "' AND  U_Status <> N'G' "
-                    Dim RowsCount As DataRow() = PublicFun.Get_DataRow(strSQL, Connection, "")
-                    If RowsCount.Length > 0 Then
+                    Dim oRows As DataRow() = PublicFun.Get_DataRow(strSQL, Connection, "")
+                    If oRows.Length > 0 Then
                         SboApplication.SetStatusBarMessage("请先进行费用结转，再执行此操作!", SAPbouiCOM.BoMessageTime.bmt_Short, True)
                         BubbleEvent = False
                         Exit Sub
                     End If
 
                     strSQL = "select DocNum from  [@SJ_COST] where   DocNum = '" + SqlText(Trim(oForm.Items.Item("DocNum").Specific.string)) + "' AND  U_Status = N'F' "
-                    RowsCount = PublicFun.Get_DataRow(strSQL, Connection, "")
-                    If RowsCount.Length > 0 Then
+                    oRows = PublicFun.Get_DataRow(strSQL, Connection, "")
+                    If oRows.Length > 0 Then
                         SboApplication.SetStatusBarMessage("此单据已重估,操作终止!", SAPbouiCOM.BoMessageTime.bmt_Short, True)
                         BubbleEvent = False
                         Exit Sub
                     End If
                     strSQL = "select  DocNum from  [@SJ_COST] where   DocNum = '" + SqlText(Trim(oForm.Items.Item("DocNum").Specific.string)) + "' AND  (U_Status = N'C' OR  CANCELED = N'Y') "
-                    RowsCount = PublicFun.Get_DataRow(strSQL, Connection, "")
-                    If RowsCount.Length > 0 Then
+                    oRows = PublicFun.Get_DataRow(strSQL, Connection, "")
+                    If oRows.Length > 0 Then
                         SboApplication.SetStatusBarMessage("此单据已取消,操作终止!", SAPbouiCOM.BoMessageTime.bmt_Short, True)
                         BubbleEvent = False
                         Exit Sub
@@ -516,7 +516,7 @@ from [SJ_Cost_OJDT] "
 
                         Dim ReavID As String = ""
                         Dim strSQL1 As String = ""
-                        Dim RowsCount1 As Double = 0
+                        Dim JZFeeSum As Double = 0
                         SboCompany.GetNewObjectCode(ReavID)
                         ' Returns at most one row: the 产成品 JZFee total, and only when that total
                         ' is above zero. With no row, the Else branch sets F without a reversal
@@ -542,12 +542,12 @@ having Sum(Isnull([JZFee],0)) > 0  "
                                     oPV.Lines.AccountCode = "6401"
                                     oPV.Lines.Debit = RecordSet(k).Item("结转金额")
                                     oPV.Lines.Add()
-                                    RowsCount1 += RecordSet(k).Item("结转金额")
+                                    JZFeeSum += RecordSet(k).Item("结转金额")
                                 End If
                             Next
 
                             oPV.Lines.AccountCode = "500110"
-                            oPV.Lines.Credit = RowsCount1
+                            oPV.Lines.Credit = JZFeeSum
                             oPV.Lines.Add()
                             If oPV.Add <> 0 Then
                                 Dim nErr As Integer
