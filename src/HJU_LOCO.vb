@@ -21,7 +21,7 @@ Public Class HJU_LOCO
 
             Case SAPbouiCOM.BoEventTypes.et_CHOOSE_FROM_LIST
                 Dim oMatrix As SAPbouiCOM.Matrix
-                Dim oDBS_H As SAPbouiCOM.DBDataSource
+                Dim oDBS_D As SAPbouiCOM.DBDataSource
                 '================================================================================================================================================
                 If pVal.ItemUID = "LoptCode" Then
                     If pVal.BeforeAction = False Then
@@ -43,7 +43,7 @@ Public Class HJU_LOCO
                     If pVal.ItemUID = "Mat" Then
                         If pVal.BeforeAction = False Then
                             oMatrix = oForm.Items.Item("Mat").Specific
-                            oDBS_H = oForm.DataSources.DBDataSources.Item("@SJ_LOCO1")
+                            oDBS_D = oForm.DataSources.DBDataSources.Item("@SJ_LOCO1")
                             If pVal.ColUID = "LomkCode" Then
                                 Try
                                     oMatrix.Columns.Item("LomkCode").Cells.Item(pVal.Row).Specific.String = PublicFun.Get_CHOOSE_FROM_LIST_Value(oForm, pVal, "Code", 0)
@@ -80,24 +80,24 @@ Public Class HJU_LOCO
                                 ' below.
                                 oMatrix.FlushToDataSource()
                                 Dim i As Integer = 0
-                                If oDBS_H.Size > 1 Then
+                                If oDBS_D.Size > 1 Then
                                     ' i only advances when a record is kept, because RemoveRecord
                                     ' shifts later records down one index. The last record is
                                     ' always kept so one blank entry line stays at the end. Keys
                                     ' A, "", B, "" end as A, B, "" with VisOrder 1, 2, 3.
-                                    While i < oDBS_H.Size
-                                        If i <> oDBS_H.Size - 1 AndAlso Trim(oDBS_H.GetValue("U_LomkCode", i)) = "" Then
-                                            oDBS_H.RemoveRecord(i)
+                                    While i < oDBS_D.Size
+                                        If i <> oDBS_D.Size - 1 AndAlso Trim(oDBS_D.GetValue("U_LomkCode", i)) = "" Then
+                                            oDBS_D.RemoveRecord(i)
                                         Else
-                                            oDBS_H.SetValue("VisOrder", i, i + 1)
-                                            oDBS_H.SetValue("LineId", i, "")
+                                            oDBS_D.SetValue("VisOrder", i, i + 1)
+                                            oDBS_D.SetValue("LineId", i, "")
                                             i = i + 1
                                         End If
                                     End While
                                 Else
-                                    If oDBS_H.Size = 1 Then
-                                        oDBS_H.SetValue("VisOrder", 0, 1)
-                                        oDBS_H.SetValue("LineId", 0, "")
+                                    If oDBS_D.Size = 1 Then
+                                        oDBS_D.SetValue("VisOrder", 0, 1)
+                                        oDBS_D.SetValue("LineId", 0, "")
                                     End If
                                 End If
 
@@ -249,23 +249,23 @@ Public Class HJU_LOCO
             iRow = oMatrix.GetNextSelectedRow
 
             If iRow > 0 Then
-                Dim oDBS_H As SAPbouiCOM.DBDataSource
-                oDBS_H = oForm.DataSources.DBDataSources.Item("@SJ_LOCO1")
+                Dim oDBS_D As SAPbouiCOM.DBDataSource
+                oDBS_D = oForm.DataSources.DBDataSources.Item("@SJ_LOCO1")
 
                 Try
                     oForm.Freeze(True)
                     '插入数据
-                    oDBS_H.InsertRecord(iRow)
+                    oDBS_D.InsertRecord(iRow)
                     '添加字段数据
-                    oDBS_H.SetValue("U_LomkCode", iRow, "")
-                    oDBS_H.SetValue("U_State", iRow, "")
-                    oDBS_H.SetValue("U_City", iRow, "")
-                    oDBS_H.SetValue("U_Country", iRow, "")
-                    oDBS_H.SetValue("U_SecType", iRow, "")
-                    oDBS_H.SetValue("U_RangeFrom", iRow, 0)
-                    oDBS_H.SetValue("U_RangeTo", iRow, 0)
-                    oDBS_H.SetValue("U_Price", iRow, 0)
-                    oDBS_H.SetValue("U_MinVote", iRow, 0)
+                    oDBS_D.SetValue("U_LomkCode", iRow, "")
+                    oDBS_D.SetValue("U_State", iRow, "")
+                    oDBS_D.SetValue("U_City", iRow, "")
+                    oDBS_D.SetValue("U_Country", iRow, "")
+                    oDBS_D.SetValue("U_SecType", iRow, "")
+                    oDBS_D.SetValue("U_RangeFrom", iRow, 0)
+                    oDBS_D.SetValue("U_RangeTo", iRow, 0)
+                    oDBS_D.SetValue("U_Price", iRow, 0)
+                    oDBS_D.SetValue("U_MinVote", iRow, 0)
                 Catch ex As Exception
 
                 Finally
