@@ -43,7 +43,7 @@ Public Class MMS_INIT
     Public Shared SpField7 As Boolean
     Public Shared SpField8 As Boolean
     Public Shared SpField9 As Boolean
-    Private WithEvents oTimePicker As New System.Windows.Forms.Timer
+    Private WithEvents oVersionTimer As New System.Windows.Forms.Timer
 
     ''' <summary>
     ''' Stores the login details in GlobalObject for later use. It returns a fixed string when
@@ -66,7 +66,7 @@ Public Class MMS_INIT
 
         Return ""
     End Function
-    Private Sub Timer1_Tick(ByVal sender As Object, ByVal e As System.EventArgs) Handles oTimePicker.Tick
+    Private Sub oVersionTimer_Tick(ByVal sender As Object, ByVal e As System.EventArgs) Handles oVersionTimer.Tick
 
         ' This reads the DLL from a folder for each database and user. For example, database DB1
         ' and user U1 give StartupPath\DB1\U1\MMS.DLL.
@@ -79,8 +79,8 @@ Public Class MMS_INIT
             ' tick.
             If oFile.FileVersion <> GlobalObject.RecordSet(0)(0) And Not GlobalObject.sMessage Then
                 GlobalObject.sMessage = True
-                Dim sMgs As Integer = GlobalObject.SboApplication.MessageBox("你当前使用的MMS版本与数据库上传的不一致,可能是有新版本更新" + vbLf + "建议你关闭SBO并重新启动,系统将自动更新,如果还出现提示,请重启电脑!", 1, "确认", "", "")
-                If sMgs = 1 Then
+                Dim iMsg As Integer = GlobalObject.SboApplication.MessageBox("你当前使用的MMS版本与数据库上传的不一致,可能是有新版本更新" + vbLf + "建议你关闭SBO并重新启动,系统将自动更新,如果还出现提示,请重启电脑!", 1, "确认", "", "")
+                If iMsg = 1 Then
                     GlobalObject.sMessage = False
                 End If
             End If
@@ -136,7 +136,7 @@ Public Class MMS_INIT
                 sSysFields = Trim(GlobalObject.RecordSet(0)("单据关键字标题"))
                 sMgsTime = Trim(GlobalObject.RecordSet(0)("系统通知间隔时间"))
                 '版本检查定时器按系统通知间隔（分钟）运行
-                If Val(sMgsTime) > 0 Then oTimePicker.Interval = Val(sMgsTime) * 60000 : oTimePicker.Start()
+                If Val(sMgsTime) > 0 Then oVersionTimer.Interval = Val(sMgsTime) * 60000 : oVersionTimer.Start()
                 sSysFields_Detail = Trim(GlobalObject.RecordSet(0)("单据关键字(明细)"))
                 IsPrjCode = Trim(GlobalObject.RecordSet(0)("单据行关键字是否为项目字段"))
                 IsLockIssue = Trim(GlobalObject.RecordSet(0)("被锁定库存不允许发货"))
