@@ -187,11 +187,11 @@ Public Class MMS_INSP
                         End If
                     End If
                 Case BoEventTypes.et_MATRIX_LINK_PRESSED
-                    Dim dt_Temp As Grid
-                    dt_Temp = oform.Items.Item("Grid").Specific
+                    Dim oGrid As Grid
+                    oGrid = oform.Items.Item("Grid").Specific
                     If pVal.BeforeAction = False Then
                         If pVal.ItemUID = "Find" Then
-                            Find_data_(dt_Temp)
+                            Find_data_(oGrid)
                             If oform.Items.Item("DocEntry").Specific Then
                                 oform = FormCreate_Mgs(SboApplication, System.Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream("增值税票.xml"), "DocEntry", FormCount, , "DocNum")
                                 oform.Visible = True
