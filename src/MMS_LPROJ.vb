@@ -25,16 +25,16 @@ Public Class MMS_LPROJ
             Select Case pVal.EventType
                 Case SAPbouiCOM.BoEventTypes.et_CLICK
                     If pVal.ItemUID = "Select" And pVal.BeforeAction = False Then
-                        Dim _oMatrix As SAPbouiCOM.Grid
+                        Dim oGrid As SAPbouiCOM.Grid
                         Dim _sumQty As Double = 0
 
-                        _oMatrix = oForm.Items.Item("Grid").Specific
+                        oGrid = oForm.Items.Item("Grid").Specific
                         ' The allocation total is rounded to 2 decimals and must equal Qty. For
                         ' example, 3.333 + 4.167 = 7.5 matches Qty 7.5. GetDataTableRowIndex maps
                         ' a grid row to its data table row, so sorting the grid does not mix rows
                         ' up.
-                        For i As Integer = 0 To _oMatrix.Rows.Count - 1 Step 1
-                            _sumQty += CDbl(_oMatrix.DataTable.GetValue("分配数量", _oMatrix.GetDataTableRowIndex(i)))
+                        For i As Integer = 0 To oGrid.Rows.Count - 1 Step 1
+                            _sumQty += CDbl(oGrid.DataTable.GetValue("分配数量", oGrid.GetDataTableRowIndex(i)))
                         Next
 
                         '2019-07-08 Add
@@ -50,21 +50,21 @@ Public Class MMS_LPROJ
                         ' inserted. A row with no ID deletes nothing, and every row is inserted,
                         ' including a 0 allocation. InvariantCulture keeps the decimal point, so
                         ' 7,5 is never written.
-                        For i As Integer = 0 To _oMatrix.Rows.Count - 1 Step 1
+                        For i As Integer = 0 To oGrid.Rows.Count - 1 Step 1
 
-                            strSQL = strSQL & " delete UserWorkTime where ID = '" & SqlText(_oMatrix.DataTable.GetValue("唯一标识", _oMatrix.GetDataTableRowIndex(i))) & "' 
+                            strSQL = strSQL & " delete UserWorkTime where ID = '" & SqlText(oGrid.DataTable.GetValue("唯一标识", oGrid.GetDataTableRowIndex(i))) & "' 
                                      Insert into UserWorkTime(usercode,username,project,dueDate,TimeByDP)
-                                     values('" & SqlText(_oMatrix.DataTable.GetValue("人员代码", _oMatrix.GetDataTableRowIndex(i))) & "'
-                                            ,'" & SqlText(_oMatrix.DataTable.GetValue("人员名称", _oMatrix.GetDataTableRowIndex(i))) & "'
-                                             ,'" & SqlText(_oMatrix.DataTable.GetValue("项目编号", _oMatrix.GetDataTableRowIndex(i))) & "'
-                                            ,'" & SqlText(_oMatrix.DataTable.GetValue("研发日期", _oMatrix.GetDataTableRowIndex(i))) & "'
-                                             ," & CDbl(_oMatrix.DataTable.GetValue("分配数量", _oMatrix.GetDataTableRowIndex(i))).ToString(Globalization.CultureInfo.InvariantCulture) & ")"
+                                     values('" & SqlText(oGrid.DataTable.GetValue("人员代码", oGrid.GetDataTableRowIndex(i))) & "'
+                                            ,'" & SqlText(oGrid.DataTable.GetValue("人员名称", oGrid.GetDataTableRowIndex(i))) & "'
+                                             ,'" & SqlText(oGrid.DataTable.GetValue("项目编号", oGrid.GetDataTableRowIndex(i))) & "'
+                                            ,'" & SqlText(oGrid.DataTable.GetValue("研发日期", oGrid.GetDataTableRowIndex(i))) & "'
+                                             ," & CDbl(oGrid.DataTable.GetValue("分配数量", oGrid.GetDataTableRowIndex(i))).ToString(Globalization.CultureInfo.InvariantCulture) & ")"
                         Next
 
                         ' All the deletes and inserts go to the database as one batch.
                         PublicClass.PublicFun.Get_DataRow(strSQL, Connection, "")
                         ' The grid is emptied once written, so it must be reloaded before another write.
-                        _oMatrix.DataTable.Clear()
+                        oGrid.DataTable.Clear()
 
                         SboApplication.MessageBox("写入完毕！")
                     End If
