@@ -59,7 +59,7 @@ Public Class MMS_MHS
                     Dim _IDate As Date = oForm.Items.Item("UserDate").Specific.string
 
                     Dim oForm1 As SAPbouiCOM.Form
-                    Dim _oMatrix As Grid
+                    Dim oGrid As Grid
                     ' From here on oForm is the new split form. oForm1 keeps this form so its
                     ' UserDate can still be read.
                     oForm1 = oForm
@@ -74,7 +74,7 @@ Public Class MMS_MHS
                     oForm.Items.Item("Qty").Specific.string = _Qty
                     '数据 Grid
 
-                    _oMatrix = oForm.Items.Item("Grid").Specific
+                    oGrid = oForm.Items.Item("Grid").Specific
 
                     strSQL = "    select t3.ID 唯一标识, t2.U_ProjCode 项目编号 ,t2.U_ProjName 项目名称,t1.U_EmpCode 人员代码,t1.U_EmpName 人员名称, t3.TimeByDP 分配数量,
                                 '" & SqlText(oForm1.Items.Item("UserDate").Specific.string) & "' 研发日期
@@ -103,21 +103,21 @@ Public Class MMS_MHS
                     ' table, so every project assigned to the employee on that date is listed. A
                     ' project with no UserWorkTime row yet shows an empty ID and allocation.
                     oForm.DataSources.DataTables.Item(0).ExecuteQuery(strSQL)
-                    _oMatrix.DataTable = oForm.DataSources.DataTables.Item("DataTable")
+                    oGrid.DataTable = oForm.DataSources.DataTables.Item("DataTable")
 
                     ' Only the allocation can be edited. ID, project, employee and date are
                     ' written back unchanged when the split is saved.
-                    _oMatrix.Columns.Item("唯一标识").Editable = False
-                    _oMatrix.Columns.Item("项目编号").Editable = False
-                    _oMatrix.Columns.Item("项目名称").Editable = False
-                    _oMatrix.Columns.Item("人员代码").Editable = False
-                    _oMatrix.Columns.Item("人员名称").Editable = False
-                    _oMatrix.Columns.Item("研发日期").Editable = False
-                    _oMatrix.Columns.Item("分配数量").Editable = True
+                    oGrid.Columns.Item("唯一标识").Editable = False
+                    oGrid.Columns.Item("项目编号").Editable = False
+                    oGrid.Columns.Item("项目名称").Editable = False
+                    oGrid.Columns.Item("人员代码").Editable = False
+                    oGrid.Columns.Item("人员名称").Editable = False
+                    oGrid.Columns.Item("研发日期").Editable = False
+                    oGrid.Columns.Item("分配数量").Editable = True
 
                     ' The automatic column total lets the user compare the split with Qty before
                     ' saving.
-                    CType(_oMatrix.Columns.Item("分配数量"), Object).ColumnSetting.SumType = BoColumnSumType.bst_Auto
+                    CType(oGrid.Columns.Item("分配数量"), Object).ColumnSetting.SumType = BoColumnSumType.bst_Auto
 
                     Finally
                         oForm.Freeze(False)
