@@ -219,7 +219,7 @@ Public Class MMS_PRDC
                             Dim buttonPressed As Integer
                             Dim Val_1, Val_2, Val_3, Val_4 As String
                             Dim DBS_Head, DBS_Line As SAPbouiCOM.DBDataSource
-                            Dim NowDate, NowTime As String
+                            Dim NowDate, NowUser As String
                             Dim Matrix As SAPbouiCOM.Matrix
 
                             PODoc = ""
@@ -279,9 +279,9 @@ Public Class MMS_PRDC
                                 Call DBS_Head.SetValue("U_Qty", 0, ChkQty)
 
                                 NowDate = Get_NowDate(Connection)
-                                NowTime = SboApplication.Company.UserName
+                                NowUser = SboApplication.Company.UserName
                                 Call Set_ItemValue_DBS("U_Date", oForm, NowDate, "@SJ_OWBA", "WL_XL")
-                                Call Set_ItemValue_DBS("U_User", oForm, NowTime, "@SJ_OWBA", "WL_XL")
+                                Call Set_ItemValue_DBS("U_User", oForm, NowUser, "@SJ_OWBA", "WL_XL")
 
                                 Matrix = oForm.Items.Item("Mat1").Specific
                                 Matrix.Clear()
@@ -310,7 +310,7 @@ Public Class MMS_PRDC
                             Dim buttonPressed As Integer
                             Dim Val_1, Val_2, Val_3, Val_4 As String
                             Dim DBS_Head, DBS_Line As SAPbouiCOM.DBDataSource
-                            Dim NowDate, NowTime As String
+                            Dim NowDate, NowUser As String
                             Dim Matrix As SAPbouiCOM.Matrix
 
                             Dim PO_I As Integer
@@ -441,9 +441,9 @@ Public Class MMS_PRDC
 
 
                                 NowDate = Get_NowDate(Connection)
-                                NowTime = SboApplication.Company.UserName
+                                NowUser = SboApplication.Company.UserName
                                 Call Set_ItemValue_DBS("U_PrtDate", oForm, NowDate, "@SJ_PRIR", "WL_XL")
-                                Call Set_ItemValue_DBS("U_DocUser", oForm, NowTime, "@SJ_PRIR", "WL_XL")
+                                Call Set_ItemValue_DBS("U_DocUser", oForm, NowUser, "@SJ_PRIR", "WL_XL")
 
                                 Dim sTime1 As String = ""
                                 Dim sTime2 As String = ""
