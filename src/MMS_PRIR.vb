@@ -264,9 +264,9 @@ Public Class MMS_PRIR
                         If Module_FormModuleHas.ContainsKey(pVal.FormUID) Then
                             Dim oParForm As SAPbouiCOM.Form
                             oParForm = SboApplication.Forms.Item(Module_FormModuleHas(pVal.FormUID))
-                            Dim sMutFUID As String
-                            sMutFUID = ""
-                            sMutFUID = Trim(oParForm.Items.Item("DocNum").Specific.String)
+                            Dim sDocNum As String
+                            sDocNum = ""
+                            sDocNum = Trim(oParForm.Items.Item("DocNum").Specific.String)
                             ' The parent's UID has to be read from Module_FormModuleHas before the
                             ' next line removes that key. Clearing both maps lets the parent
                             ' accept events again.
@@ -278,10 +278,10 @@ Public Class MMS_PRIR
                                 ' If the parent held a document, it is reloaded by switching to
                                 ' find mode, putting its DocNum back and pressing "1". An empty
                                 ' DocNum only refreshes the parent.
-                                If sMutFUID <> "" Then
+                                If sDocNum <> "" Then
                                     oParForm.Mode = SAPbouiCOM.BoFormMode.fm_FIND_MODE
                                     oParForm.Items.Item("DocNum").Enabled = True
-                                    oParForm.Items.Item("DocNum").Specific.String = sMutFUID
+                                    oParForm.Items.Item("DocNum").Specific.String = sDocNum
                                     oParForm.Items.Item("1").Click(SAPbouiCOM.BoCellClickType.ct_Regular)
                                 End If
                             Catch ex As Exception
