@@ -102,11 +102,11 @@ Public Class MMS_TRAC
     If (oRS.Length = 0) Then
         GlobalObject.SboApplication.SetStatusBarMessage("销售订单，没有符合条件的记录", SAPbouiCOM.BoMessageTime.bmt_Short, False)
     Else
-            ' MessageBox returns 1 for the first button, "是". Any other answer jumps to eeee,
+            ' MessageBox returns 1 for the first button, "是". Any other answer jumps to ExitQuery,
             ' which leaves the already cleared matrix empty.
             If oRS.Length > 150 Then
                 If GlobalObject.SboApplication.MessageBox("可能是选择条件有误，记录超过150行，显示这些记录将需很长时间，是否继续", 1, "是", "否", "") <> 1 Then
-                    GoTo eeee
+                    GoTo ExitQuery
                 End If
             End If
             Dim i As Integer
@@ -148,7 +148,7 @@ Public Class MMS_TRAC
             oMtx.LoadFromDataSource()
     End If
 
-eeee:
+ExitQuery:
 
     Return Nothing
     End Function
@@ -243,7 +243,7 @@ eeee:
         Else
             If oRS.Length > 150 Then
                 If GlobalObject.SboApplication.MessageBox("可能是选择条件有误，记录超过150行，显示这些记录将需很长时间，是否继续", 1, "是", "否", "") <> 1 Then
-                    GoTo eeee
+                    GoTo ExitQuery
                 End If
             End If
 
@@ -268,7 +268,7 @@ eeee:
             oMtx.LoadFromDataSource()
         End If
 
-eeee:
+ExitQuery:
 
         Return Nothing
 
