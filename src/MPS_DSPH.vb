@@ -471,13 +471,13 @@ Public Class MPS_DSPH
                     oForm.Freeze(False)
                     '工作中心
                 ElseIf pVal.ItemUID = "LWCenter" And pVal.BeforeAction = False Then
-                    Dim Code As String
+                    Dim sCodeSql As String
                     ' The master record is looked up first, so a code that no longer exists opens
                     ' nothing. The Code returned by the lookup, not the typed text, is the key the
                     ' new form loads.
-                    Code = " select Code from [@SJ_MMSRETM] where Code = '" & Replace(oForm.Items.Item("WCenter").Specific.string, "'", "''") & "'  "
+                    sCodeSql = " select Code from [@SJ_MMSRETM] where Code = '" & Replace(oForm.Items.Item("WCenter").Specific.string, "'", "''") & "'  "
 
-                    GlobalObject.RecordSet = PublicClass.PublicFun.RecordSet(Code, GlobalObject.Connection, "")
+                    GlobalObject.RecordSet = PublicClass.PublicFun.RecordSet(sCodeSql, GlobalObject.Connection, "")
                     If GlobalObject.RecordSet.Length > 0 Then
                         Dim oForm2 As SAPbouiCOM.Form
                         oForm2 = PublicClass.PublicFun.FormCreate_MasterUDO(GlobalObject.SboApplication, System.Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream("MMS.工作中心及日历.xml"), GlobalObject.RecordSet(0).Item(0), GlobalObject.FormCount, "WCCode", MMS_INIT.sTitleKeyName)
@@ -492,9 +492,9 @@ Public Class MPS_DSPH
                     End If
                     '车间
                 ElseIf pVal.ItemUID = "LDeptCode" And pVal.BeforeAction = False Then
-                    Dim Code As String
-                    Code = " select Code from [@SJ_MMSPROM] where Code = '" & Replace(oForm.Items.Item("DeptCode").Specific.string, "'", "''") & "'  "
-                    GlobalObject.RecordSet = PublicClass.PublicFun.RecordSet(Code, GlobalObject.Connection, "")
+                    Dim sCodeSql As String
+                    sCodeSql = " select Code from [@SJ_MMSPROM] where Code = '" & Replace(oForm.Items.Item("DeptCode").Specific.string, "'", "''") & "'  "
+                    GlobalObject.RecordSet = PublicClass.PublicFun.RecordSet(sCodeSql, GlobalObject.Connection, "")
                     If GlobalObject.RecordSet.Length > 0 Then
                         Dim oForm2 As SAPbouiCOM.Form
                         oForm2 = PublicClass.PublicFun.FormCreate_MasterUDO(GlobalObject.SboApplication, System.Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream("MMS.车间主数据.xml"), GlobalObject.RecordSet(0).Item(0), GlobalObject.FormCount, "WorkCode", MMS_INIT.sTitleKeyName)
@@ -503,9 +503,9 @@ Public Class MPS_DSPH
                     End If
                     '工序代码
                 ElseIf pVal.ItemUID = "LOPCode" And pVal.BeforeAction = False Then
-                    Dim Code As String
-                    Code = " select Code from [@SJ_MMSOPRE] where Code = '" & Replace(oForm.Items.Item("OPCode").Specific.string, "'", "''") & "'  "
-                    GlobalObject.RecordSet = PublicClass.PublicFun.RecordSet(Code, GlobalObject.Connection, "")
+                    Dim sCodeSql As String
+                    sCodeSql = " select Code from [@SJ_MMSOPRE] where Code = '" & Replace(oForm.Items.Item("OPCode").Specific.string, "'", "''") & "'  "
+                    GlobalObject.RecordSet = PublicClass.PublicFun.RecordSet(sCodeSql, GlobalObject.Connection, "")
                     If GlobalObject.RecordSet.Length > 0 Then
                         Dim oForm2 As SAPbouiCOM.Form
                         oForm2 = PublicClass.PublicFun.FormCreate_MasterUDO(GlobalObject.SboApplication, System.Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream("MMS.工序资源设置.xml"), GlobalObject.RecordSet(0).Item(0), GlobalObject.FormCount, "OPCode", MMS_INIT.sTitleKeyName)
@@ -514,9 +514,9 @@ Public Class MPS_DSPH
                     End If
                     '标准工艺卡编号
                 ElseIf pVal.ItemUID = "LRTCode" And pVal.BeforeAction = False Then
-                    Dim Code As String
-                    Code = " select Code from [@SJ_MMSROUM] where Code = '" & Replace(Trim(oForm.Items.Item("RTCode").Specific.string), "'", "''") & "'  "
-                    GlobalObject.RecordSet = PublicClass.PublicFun.RecordSet(Code, GlobalObject.Connection, "")
+                    Dim sCodeSql As String
+                    sCodeSql = " select Code from [@SJ_MMSROUM] where Code = '" & Replace(Trim(oForm.Items.Item("RTCode").Specific.string), "'", "''") & "'  "
+                    GlobalObject.RecordSet = PublicClass.PublicFun.RecordSet(sCodeSql, GlobalObject.Connection, "")
                     If GlobalObject.RecordSet.Length > 0 Then
                         Dim oForm2 As SAPbouiCOM.Form
                         oForm2 = PublicClass.PublicFun.FormCreate_MasterUDO(GlobalObject.SboApplication, System.Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream("MMS.标准工艺卡.xml"), GlobalObject.RecordSet(0).Item(0), GlobalObject.FormCount, "RTCode", MMS_INIT.sTitleKeyName)
@@ -525,9 +525,9 @@ Public Class MPS_DSPH
                     End If
                     '设备编号
                 ElseIf pVal.ItemUID = "LWcRes" And pVal.BeforeAction = False Then
-                    Dim Code As String
-                    Code = " select Code from [@SJ_MMSWCGP] where Code = '" & Replace(oForm.Items.Item("WcRes").Specific.string, "'", "''") & "'"
-                    GlobalObject.RecordSet = PublicClass.PublicFun.RecordSet(Code, GlobalObject.Connection, "")
+                    Dim sCodeSql As String
+                    sCodeSql = " select Code from [@SJ_MMSWCGP] where Code = '" & Replace(oForm.Items.Item("WcRes").Specific.string, "'", "''") & "'"
+                    GlobalObject.RecordSet = PublicClass.PublicFun.RecordSet(sCodeSql, GlobalObject.Connection, "")
                     If GlobalObject.RecordSet.Length > 0 Then
                         Dim oForm2 As SAPbouiCOM.Form
                         oForm2 = PublicClass.PublicFun.FormCreate_MasterUDO(GlobalObject.SboApplication, System.Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream("MMS.资源.xml"), GlobalObject.RecordSet(0).Item(0), GlobalObject.FormCount, "Code", MMS_INIT.sTitleKeyName)
