@@ -97,7 +97,7 @@ Public Class MPS_FAIH
                             FaiQty = oDBSource.GetValue("U_NFaiQty", 0) ''处理数量
 
                             Dim oDBSource1 As DBDataSource = oForm.DataSources.DBDataSources.Item("@SJ_MMSFAIH1")
-                            Dim DSPHKey As String = Replace(Trim(oDBSource.GetValue("DocEntry", 0)), "'", "''")
+                            Dim FAIHKey As String = Replace(Trim(oDBSource.GetValue("DocEntry", 0)), "'", "''")
 
                             ' Every line is checked before any SQL is built, so a single bad line
                             ' stops approval with nothing written. The matrix cell gets focus at i
@@ -162,7 +162,7 @@ Public Class MPS_FAIH
 	                                                inner join [@SJ_MMSQCLS] t2 on t2.DocEntry = t1.U_QCLSDoc
 	                                                inner join [@SJ_MMSDSPH] t3 on t3.DocEntry = t0.U_SGDoc
 	                                                inner join [@SJ_MMSFBAK1] t4 on t4.DocEntry = t2.U_RWDoc and t4.LineId = t2.U_RWLineId
-                                                where t0.DocEntry = '" & DSPHKey & "' 
+                                                where t0.DocEntry = '" & FAIHKey & "' 
 	                                                and t1.U_HandType = 'Z' and t1.LineId = " & CInt(Trim(oDBSource1.GetValue("LineId", i))) & "
                                                 update nnm1 set nextnumber =  @DocEntry + 1 where objectcode = 'SJ_REFB'
                                                 update onnm set autokey = @DocEntry + 1 where objectcode = 'SJ_REFB'"
@@ -182,7 +182,7 @@ Public Class MPS_FAIH
 	                                            inner join [@SJ_MMSQCLS] t2 on t2.DocEntry = t1.U_QCLSDoc
 	                                            inner join [@SJ_MMSDSPH] t3 on t3.DocEntry = t0.U_SGDoc
 	                                            inner join [@SJ_MMSFBAK1] t4 on t4.DocEntry = t2.U_RWDoc and t4.LineId = t2.U_RWLineId
-                                            where t0.DocEntry = '" & DSPHKey & "' 
+                                            where t0.DocEntry = '" & FAIHKey & "' 
 	                                            and t1.U_HandType = 'P' and t1.LineId = " & CInt(Trim(oDBSource1.GetValue("LineId", i))) & "
 
                                             update t4 set t4.U_crQty2 = isnull(t4.U_crQty2,0) + " & CDbl(oDBSource1.GetValue("U_HandQty", i)) & ", t4.U_FaiQty = isnull(t4.U_FaiQty,0) - " & CDbl(oDBSource1.GetValue("U_HandQty", i)) & " 
@@ -191,7 +191,7 @@ Public Class MPS_FAIH
 	                                            inner join [@SJ_MMSQCLS] t2 on t2.DocEntry = t1.U_QCLSDoc
 	                                            inner join [@SJ_MMSDSPH] t3 on t3.DocEntry = t0.U_SGDoc
 	                                            inner join [@SJ_MMSPRFB] t4 on t4.U_ToFBAKDoc = t2.U_RWDoc  
-                                            where t0.DocEntry = '" & DSPHKey & "'
+                                            where t0.DocEntry = '" & FAIHKey & "'
 	                                            and t1.U_HandType = 'P' and t1.LineId = " & CInt(Trim(oDBSource1.GetValue("LineId", i))) & " "
                                     '********20160325 en ******************
 
@@ -208,7 +208,7 @@ Public Class MPS_FAIH
                             ' All statements go to the server as one batch in a single call, with
                             ' vbLf between them. The type-specific statements come first, then the
                             ' feedback insert.
-                            StrSQL = "set xact_abort on" & vbLf & "begin tran" & vbLf & "declare @DocEntry as nvarchar(30)" & vbLf & NextSQL & vbLf & vbCr & NextSQL_Fee & vbLf & " Update [@SJ_MMSFAIH] set U_Status = 'Y' WHERE DocEntry = '" & DSPHKEy & "'" & vbLf & "commit tran" & vbLf & "set xact_abort off"
+                            StrSQL = "set xact_abort on" & vbLf & "begin tran" & vbLf & "declare @DocEntry as nvarchar(30)" & vbLf & NextSQL & vbLf & vbCr & NextSQL_Fee & vbLf & " Update [@SJ_MMSFAIH] set U_Status = 'Y' WHERE DocEntry = '" & FAIHKey & "'" & vbLf & "commit tran" & vbLf & "set xact_abort off"
                             If StrSQL <> "" Then PublicClass.PublicFun.RecordSet(StrSQL, Connection, "")
 
 
