@@ -34,14 +34,14 @@ Public Class MMS_OPCH
                             For k As Integer = 1 To otemp_Matrix.RowCount
                                 If otemp_Matrix.Columns.Item("Select").Cells.Item(k).Specific.Checked = True Then
                                     ' PaySum gets the sum of the PayTotal column and TotalSum the
-                                    ' sum of the Total column, despite the variable names. Cell
-                                    ' text is converted to Double implicitly.
-                                    dbTotal = dbTotal + otemp_Matrix.Columns.Item("PayTotal").Cells.Item(k).Specific.string
-                                    dbPayTotal = dbPayTotal + otemp_Matrix.Columns.Item("Total").Cells.Item(k).Specific.string
+                                    ' sum of the Total column. Cell text is converted to Double
+                                    ' implicitly.
+                                    dbPayTotal = dbPayTotal + otemp_Matrix.Columns.Item("PayTotal").Cells.Item(k).Specific.string
+                                    dbTotal = dbTotal + otemp_Matrix.Columns.Item("Total").Cells.Item(k).Specific.string
                                 End If
                             Next
-                            otemp_forms.Items.Item("PaySum").Specific.string = dbTotal
-                            otemp_forms.Items.Item("TotalSum").Specific.string = dbPayTotal
+                            otemp_forms.Items.Item("PaySum").Specific.string = dbPayTotal
+                            otemp_forms.Items.Item("TotalSum").Specific.string = dbTotal
                             Finally
                                 otemp_forms.Freeze(False)
                             End Try
@@ -94,12 +94,12 @@ Public Class MMS_OPCH
                             Dim dbTotal As Double = 0, dbPayTotal As Double = 0
                             For k As Integer = 1 To otemp_Matrix.RowCount
                                 If otemp_Matrix.Columns.Item("Select").Cells.Item(k).Specific.Checked = True Then
-                                    dbTotal = dbTotal + otemp_Matrix.Columns.Item("PayTotal").Cells.Item(k).Specific.string
-                                    dbPayTotal = dbPayTotal + otemp_Matrix.Columns.Item("Total").Cells.Item(k).Specific.string
+                                    dbPayTotal = dbPayTotal + otemp_Matrix.Columns.Item("PayTotal").Cells.Item(k).Specific.string
+                                    dbTotal = dbTotal + otemp_Matrix.Columns.Item("Total").Cells.Item(k).Specific.string
                                 End If
                             Next
-                            otemp_forms.Items.Item("PaySum").Specific.string = dbTotal
-                            otemp_forms.Items.Item("TotalSum").Specific.string = dbPayTotal
+                            otemp_forms.Items.Item("PaySum").Specific.string = dbPayTotal
+                            otemp_forms.Items.Item("TotalSum").Specific.string = dbTotal
                             otemp_forms.Freeze(False)
                         ElseIf pVal.ItemUID = "Create" Then
                         ElseIf pVal.ItemUID = "App" Then
