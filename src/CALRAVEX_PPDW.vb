@@ -39,8 +39,7 @@ Public Class CALRAVEX_PPDW
                 End If
 
                 If oMat.VisualRowCount > 0 Then
-                    Dim _Loop As Integer = oMat.VisualRowCount
-                    For i As Integer = 1 To _Loop
+                    For i As Integer = 1 To oMat.VisualRowCount
                         ' Matrix rows are 1-based and data source offsets are 0-based, hence i -
                         ' 1.
                         If Trim(oDBDatasourceLines.GetValue("U_IsCreate", i - 1)) = "Y" OrElse Trim(oDBDatasourceLines.GetValue("U_IsReturn", i - 1)) = "Y" Then
@@ -154,8 +153,7 @@ Public Class CALRAVEX_PPDW
                         Dim oMat As SAPbouiCOM.Matrix = oForm.Items.Item("Mat1").Specific
                         SboApplication.SetStatusBarMessage("开始刷新!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
                         oForm.Freeze(True)
-                        Dim iRow As Integer = oMat.RowCount
-                        For i As Integer = 1 To iRow
+                        For i As Integer = 1 To oMat.RowCount
                             oMat.Columns.Item("ClaimDate").Cells.Item(i).Specific.string = oForm.Items.Item("DocDate").Specific.string
                             oMat.Columns.Item("ClaimTime").Cells.Item(i).Specific.string = oForm.Items.Item("DocTime").Specific.string
                         Next
@@ -188,8 +186,7 @@ Public Class CALRAVEX_PPDW
                             ' numbers match what is left.
                             Dim oMat As SAPbouiCOM.Matrix = oForm.Items.Item("Mat1").Specific
                             If oMat.VisualRowCount > 0 Then
-                                Dim _Loop As Integer = oMat.VisualRowCount
-                                For i As Integer = 1 To _Loop
+                                For i As Integer = 1 To oMat.VisualRowCount
                                     If Trim(oMat.Columns.Item("ItemCode").Cells.Item(i).Specific.string) = "" Then
                                         SboApplication.SetStatusBarMessage("不允许添加空数据!", SAPbouiCOM.BoMessageTime.bmt_Short, True)
                                         BubbleEvent = False
@@ -685,8 +682,7 @@ UPDATE [@SJ_PPDW] SET U_Status = 'Y' WHERE DocEntry = '" & Trim(oForm.Items.Item
 
 
                             If oMat.VisualRowCount > 0 Then
-                                Dim _Loop As Integer = oMat.VisualRowCount
-                                For i As Integer = 1 To _Loop
+                                For i As Integer = 1 To oMat.VisualRowCount
                                     If Trim(oDBDatasourceLines.GetValue("U_IsCreate", i - 1)) = "Y" OrElse Trim(oDBDatasourceLines.GetValue("U_IsReturn", i - 1)) = "Y" Then
                                         oMat.CommonSetting.SetRowEditable(i, False)
                                     Else
