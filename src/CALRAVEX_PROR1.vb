@@ -244,7 +244,7 @@ where (t0.Type = 'P' OR t0.Type = 'S' )  and t2.InvntItem = 'Y'  and t0.Status  
                         ' code.
                         Dim DocEntry As String = Trim(oForm.Items.Item("DocKey").Specific.String)
                         Dim ItemCode As String = Trim(oForm.Items.Item("ItemCode").Specific.String)
-                        Dim CardSo As String = DirectCast(Trim(oForm.Items.Item("CardSo").Specific.String), String)
+                        Dim CardSo As String = Trim(oForm.Items.Item("CardSo").Specific.String)
                         If sDocType = "A" Or sDocType = "B" Then
                             If ItemCode <> "" Then
                                 ' Single quotes are doubled so the text stays inside the literal.
