@@ -196,8 +196,7 @@ Public Class CALRAVEX_REPY1
                             oForm.Freeze(True)
                             oGrid = oForm.Items.Item("Grid").Specific
                             Dim oSource As SAPbouiCOM.DataTable = oForm.DataSources.DataTables.Item("DataTable")
-                            Dim oTable As SAPbouiCOM.DataTable = oForm.DataSources.DataTables.Item(0)
-                            oTable.ExecuteQuery(Str_SQL)
+                            oForm.DataSources.DataTables.Item(0).ExecuteQuery(Str_SQL)
                             oGrid.DataTable = oForm.DataSources.DataTables.Item("DataTable")
                             For i As Integer = 0 To oGrid.Columns.Count - 1
                                 oGrid.Columns.Item(i).TitleObject.Sortable = True
