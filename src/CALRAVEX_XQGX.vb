@@ -32,10 +32,8 @@ Public Class CALRAVEX_XQGX
                                     BubbleEvent = False '————不传递事件到SAP
                                     Exit Sub
                                 End If
-                                Dim oFormCopy As SAPbouiCOM.Form
-                                oFormCopy = PublicFun.FormCreate(SboApplication, Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream("MMS.效期更新_加载.xml"), FormCount, MMS_INIT.sTitleKeyName)
+                                oForm = PublicFun.FormCreate(SboApplication, Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream("MMS.效期更新_加载.xml"), FormCount, MMS_INIT.sTitleKeyName)
 
-                                oForm = oFormCopy
                                 ' Both maps link this form and the loading form; the loading
                                 ' form's close handler removes both entries, keyed by its own UID.
                                 Form_ModuleHas.Add(pVal.FormUID, oForm.UniqueID)
