@@ -172,10 +172,8 @@ Public Class MMS_PRDC
                             ' matters because the grid columns are sortable. A record number of 0
                             ' opens nothing.
                             If oGrid.DataTable.GetValue("检验记录单号", oGrid.GetDataTableRowIndex(pVal.Row)) <> 0 Then
-                                Dim oSOForm As SAPbouiCOM.Form
                                 Dim CID As Integer
-                                oSOForm = PublicClass.PublicFun.FormCreate_Mgs(SboApplication, Assembly.GetExecutingAssembly.GetManifestResourceStream("MMS.生产检验记录.xml"), oGrid.DataTable.GetValue("检验记录单号", oGrid.GetDataTableRowIndex(pVal.Row)), FormCount, "", "DocNum")
-                                oForm = oSOForm
+                                oForm = PublicClass.PublicFun.FormCreate_Mgs(SboApplication, Assembly.GetExecutingAssembly.GetManifestResourceStream("MMS.生产检验记录.xml"), oGrid.DataTable.GetValue("检验记录单号", oGrid.GetDataTableRowIndex(pVal.Row)), FormCount, "", "DocNum")
 
                                 Dim PMatrix As SAPbouiCOM.Matrix
                                 PMatrix = oForm.Items.Item("Mat1").Specific
@@ -245,10 +243,8 @@ Public Class MMS_PRDC
                             If Matrix_Rec.Length > 0 Then
                                 Dim FormID As String
                                 Dim DocGuid As String
-                                Dim oSOForm As SAPbouiCOM.Form
                                 Dim ReportType As String
-                                oSOForm = PublicClass.PublicFun.FormCreate_Mgs(SboApplication, Assembly.GetExecutingAssembly.GetManifestResourceStream("MMS.工单送检批次设定.xml"), Matrix_Rec(0)(0), FormCount, "", "DocNum")
-                                oForm = oSOForm
+                                oForm = PublicClass.PublicFun.FormCreate_Mgs(SboApplication, Assembly.GetExecutingAssembly.GetManifestResourceStream("MMS.工单送检批次设定.xml"), Matrix_Rec(0)(0), FormCount, "", "DocNum")
                                 ' Form_ModuleHas maps this form to the child it opened, and
                                 ' Module_FormModuleHas maps back. Add fails if this form already
                                 ' has a child registered, and the outer handler then shows the
@@ -259,9 +255,7 @@ Public Class MMS_PRDC
                                 oForm.Visible = True
                             Else
                                 Dim ReportType As String
-                                Dim oSOForm As SAPbouiCOM.Form
-                                oSOForm = PublicClass.PublicFun.FormCreate(SboApplication, Assembly.GetExecutingAssembly.GetManifestResourceStream("MMS.工单送检批次设定.xml"), FormCount, "")
-                                oForm = oSOForm
+                                oForm = PublicClass.PublicFun.FormCreate(SboApplication, Assembly.GetExecutingAssembly.GetManifestResourceStream("MMS.工单送检批次设定.xml"), FormCount, "")
                                 Form_ModuleHas.Add(pVal.FormUID, oForm.UniqueID)
                                 Module_FormModuleHas.Add(oForm.UniqueID, pVal.FormUID)
 
@@ -332,18 +326,14 @@ Public Class MMS_PRDC
                             If Matrix_Rec.Length > 0 Then
                                 Dim FormID As String
                                 Dim DocGuid As String
-                                Dim oSOForm As SAPbouiCOM.Form
                                 Dim ReportType As String
-                                oSOForm = PublicClass.PublicFun.FormCreate_Mgs(SboApplication, Assembly.GetExecutingAssembly.GetManifestResourceStream("MMS.生产检验记录.xml"), Matrix_Rec(0)(0), FormCount, "", "DocNum")
-                                oForm = oSOForm
+                                oForm = PublicClass.PublicFun.FormCreate_Mgs(SboApplication, Assembly.GetExecutingAssembly.GetManifestResourceStream("MMS.生产检验记录.xml"), Matrix_Rec(0)(0), FormCount, "", "DocNum")
                                 Form_ModuleHas.Add(pVal.FormUID, oForm.UniqueID)
                                 Module_FormModuleHas.Add(oForm.UniqueID, pVal.FormUID)
                                 oForm.Visible = True
                             Else
                                 Dim ReportType As String
-                                Dim oSOForm As SAPbouiCOM.Form
-                                oSOForm = PublicClass.PublicFun.FormCreate(SboApplication, Assembly.GetExecutingAssembly.GetManifestResourceStream("MMS.生产检验记录.xml"), FormCount, "")
-                                oForm = oSOForm
+                                oForm = PublicClass.PublicFun.FormCreate(SboApplication, Assembly.GetExecutingAssembly.GetManifestResourceStream("MMS.生产检验记录.xml"), FormCount, "")
                                 Form_ModuleHas.Add(pVal.FormUID, oForm.UniqueID)
                                 Module_FormModuleHas.Add(oForm.UniqueID, pVal.FormUID)
 
@@ -683,18 +673,14 @@ Public Class MMS_PRDC
                             End If
                             If Trim(DBS_H.GetValue("U_Type", 0)) = "A" Then
                                 Dim sFromDate As String = Trim(oForm.Items.Item("PostDate").Specific.String)
-                                Dim oSOForm As SAPbouiCOM.Form
-                                oSOForm = PublicClass.PublicFun.FormCreate(SboApplication, Assembly.GetExecutingAssembly.GetManifestResourceStream("MMS.生产订单清单.xml"), FormCount, "")
-                                oForm = oSOForm
+                                oForm = PublicClass.PublicFun.FormCreate(SboApplication, Assembly.GetExecutingAssembly.GetManifestResourceStream("MMS.生产订单清单.xml"), FormCount, "")
                                 Form_ModuleHas.Add(pVal.FormUID, oForm.UniqueID)
                                 Module_FormModuleHas.Add(oForm.UniqueID, pVal.FormUID)
                                 oForm.Items.Item("DateFrom").Specific.String = sFromDate
                                 oForm.Items.Item("DateTo").Specific.String = sFromDate
                             ElseIf Trim(DBS_H.GetValue("U_Type", 0)) = "C" Then
                                 Dim sFromDate As String = Trim(oForm.Items.Item("PostDate").Specific.String)
-                                Dim oSOForm As SAPbouiCOM.Form
-                                oSOForm = PublicClass.PublicFun.FormCreate(SboApplication, Assembly.GetExecutingAssembly.GetManifestResourceStream("MMS.自制检验清单.xml"), FormCount, "")
-                                oForm = oSOForm
+                                oForm = PublicClass.PublicFun.FormCreate(SboApplication, Assembly.GetExecutingAssembly.GetManifestResourceStream("MMS.自制检验清单.xml"), FormCount, "")
                                 Form_ModuleHas.Add(pVal.FormUID, oForm.UniqueID)
                                 Module_FormModuleHas.Add(oForm.UniqueID, pVal.FormUID)
                                 oForm.Items.Item("DateFrom").Specific.String = sFromDate
