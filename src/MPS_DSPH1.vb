@@ -55,7 +55,7 @@ Public Class MPS_DSPH1
                             oForm.Items.Item("WL_XL").Click(SAPbouiCOM.BoCellClickType.ct_Regular)
 
                             ' TeamCode and ProCode must both be non-blank after trimming.
-                            ' Otherwise the message at 219 is shown and the click is cancelled.
+                            ' Otherwise the message at the end is shown and the click is cancelled.
                             If Microsoft.VisualBasic.Trim(oForm.DataSources.UserDataSources.Item("TeamCode").Value) <> "" And Microsoft.VisualBasic.Trim(oForm.DataSources.UserDataSources.Item("ProCode").Value) <> "" Then
                                 ' For these five teams, a blank OPTeam blocks the click before any
                                 ' other check, including the AssTime override below.
@@ -76,7 +76,7 @@ Public Class MPS_DSPH1
                                     ElseIf Microsoft.VisualBasic.Trim(oForm.DataSources.UserDataSources.Item("TeamCode").Value) = "ZL01" Then
 
 
-                                        ' ZL01 is not in the list at 54, so OPTeam is not required
+                                        ' ZL01 is not in the team list above, so OPTeam is not required
                                         ' here. PITTime must be numeric and nonzero.
                                         If Microsoft.VisualBasic.Trim(oForm.DataSources.UserDataSources.Item("McCode").Value) = "" _
                                         Or CType(oForm.DataSources.UserDataSources.Item("PITTime").Value, Double) = 0 Then
