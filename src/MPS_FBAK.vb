@@ -908,11 +908,11 @@ Public Class MPS_FBAK
 
             If Not Check_IsSuperUser(GlobalObject.SboApplication.Company.UserName, GlobalObject.Connection) Then
                 If Get_FormRight("MPS_FBAK", GlobalObject.SboApplication.Company.UserName, GlobalObject.Connection) = "F" Then
-                    objForm.SupportedModes = -1
+                    objForm.SupportedModes = BoAutoFormMode.afm_All
                     Set_FormData(objForm)
                 Else
                     objForm.Mode = BoFormMode.fm_OK_MODE
-                    objForm.SupportedModes = 8
+                    objForm.SupportedModes = BoAutoFormMode.afm_View
                     objForm.SupportedModes = objForm.SupportedModes + 4
                 End If
             Else

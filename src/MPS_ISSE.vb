@@ -548,13 +548,13 @@ Public Class MPS_ISSE
                 btnRight = PublicClass.PublicFun.Get_FormRight("MPS_MEIS", SboApplication.Company.UserName, Connection)
                 If btnRight = "F" Then
                     ' Right F sets every mode bit (-1) and prepares a new document.
-                    oForm.SupportedModes = -1
+                    oForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_All
                     Set_FormData(oForm)
                 Else
                     ' Any other right opens the form in OK mode, with supported modes limited to 8
                     ' plus 4.
                     oForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
-                    oForm.SupportedModes = 8
+                    oForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_View
                     oForm.SupportedModes = oForm.SupportedModes + 4
                 End If
             Else

@@ -300,7 +300,7 @@ Public Class MPS_MMTS
             ' find.
             If PublicFun.Check_IsSuperUser(GlobalObject.SboApplication.Company.UserName, GlobalObject.Connection) = False Then
                 If PublicFun.Get_FormRight("NORMERA_MMTS", GlobalObject.SboApplication.Company.UserName, GlobalObject.Connection) = "F" Then
-                    oForm.SupportedModes = -1
+                    oForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_All
                     Set_ChooseFromData(oForm)
                     Set_FormData(oForm)
                 Else

@@ -763,11 +763,11 @@ Public Class MPS_OEPY
             ' modes.
             If PublicClass.PublicFun.Check_IsSuperUser(GlobalObject.SboApplication.Company.UserName, GlobalObject.Connection) = False Then
                 If PublicClass.PublicFun.Get_FormRight("MPS_OEPY", GlobalObject.SboApplication.Company.UserName, GlobalObject.Connection) = "F" Then
-                    oForm.SupportedModes = -1
+                    oForm.SupportedModes = BoAutoFormMode.afm_All
                     Set_FormData(oForm)
                 Else
                     oForm.Mode = BoFormMode.fm_OK_MODE
-                    oForm.SupportedModes = 8
+                    oForm.SupportedModes = BoAutoFormMode.afm_View
                     oForm.SupportedModes = (oForm.SupportedModes + 4)
                 End If
             Else

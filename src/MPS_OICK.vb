@@ -361,7 +361,7 @@ Public Class MPS_OICK
             ' set.
             If Not Check_IsSuperUser(GlobalObject.SboApplication.Company.UserName, GlobalObject.Connection) Then
                 If Get_FormRight(Form.TypeEx, GlobalObject.SboApplication.Company.UserName, GlobalObject.Connection) = "F" Then
-                    Form.SupportedModes = -1
+                    Form.SupportedModes = BoAutoFormMode.afm_All
                 Else
                     Form.Mode = BoFormMode.fm_OK_MODE
                     Form.SupportedModes = 4 + 4

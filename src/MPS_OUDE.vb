@@ -947,11 +947,11 @@ Public Class MPS_OUDE
             ' add-ready form. Anyone else gets view plus find (8 + 4 = 12) and cannot add.
             If Not Check_IsSuperUser(SboApplication.Company.UserName, Connection) Then
                 If Get_FormRight("MPS_OUDE", SboApplication.Company.UserName, Connection) = "F" Then
-                    Ofm.SupportedModes = -1
+                    Ofm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_All
                     Call Set_FormData(Ofm) '创建表单和数据
                 Else
                     Ofm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
-                    Ofm.SupportedModes = 8
+                    Ofm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_View
                     Ofm.SupportedModes += 4
                 End If
             Else

@@ -697,7 +697,7 @@ Public Class MPS_OURE : Inherits BaseForm
             If Check_IsSuperUser(SboApplication.Company.UserName, Connection) = False Then
                 '用户没有系统管理员权限
                 If Get_FormRight("MPS_OUDE", SboApplication.Company.UserName, Connection) = "F" Then
-                    oForm.SupportedModes = -1
+                    oForm.SupportedModes = BoAutoFormMode.afm_All
                     Set_FormData(oForm)
                 Else
                     oForm.Mode = BoFormMode.fm_OK_MODE

@@ -731,11 +731,11 @@ UPDATE [@SJ_OURT] SET U_Status = 'Y' WHERE DocEntry = '" & Trim(oForm.Items.Item
             ' Everyone else starts in OK mode with SupportedModes 12, which is 8 plus 4.
             If Not Check_IsSuperUser(SboApplication.Company.UserName, Connection) Then
                 If Get_FormRight("MPS_OURT", SboApplication.Company.UserName, Connection) = "F" Then
-                    oForm.SupportedModes = -1
+                    oForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_All
                 Else
                     oForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
 
-                    oForm.SupportedModes = 8
+                    oForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_View
                     oForm.SupportedModes += 4
                 End If
             Else

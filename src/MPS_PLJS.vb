@@ -177,10 +177,10 @@ order by t2.DocEntry,t1.DocEntry,t0.DocEntry "
                 ' A right of "F" sets SupportedModes to -1. Any other right opens the form in OK
                 ' mode with SupportedModes 8.
                 If PublicClass.PublicFun.Get_FormRight("CXSP_PWCL", GlobalObject.SboApplication.Company.UserName, GlobalObject.Connection) = "F" Then
-                    oForm.SupportedModes = -1
+                    oForm.SupportedModes = BoAutoFormMode.afm_All
                 Else
                     oForm.Mode = BoFormMode.fm_OK_MODE
-                    oForm.SupportedModes = 8
+                    oForm.SupportedModes = BoAutoFormMode.afm_View
                 End If
             End If
             oForm.Visible = True

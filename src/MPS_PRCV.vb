@@ -836,13 +836,13 @@ Public Class MPS_PRCV
             oForm = oForm1
             If Not PublicClass.PublicFun.Check_IsSuperUser(GlobalObject.SboApplication.Company.UserName, GlobalObject.Connection) Then
                 If PublicClass.PublicFun.Get_FormRight("MPS_PRCV", GlobalObject.SboApplication.Company.UserName, GlobalObject.Connection) = "F" Then
-                    oForm.SupportedModes = -1
+                    oForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_All
                     Set_FormData(oForm)
                 Else
                     ' Other users open in OK mode with supported modes 8 + 4 = 12, the View and
                     ' Find flags, so they can look up documents but not add them.
                     oForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
-                    oForm.SupportedModes = 8
+                    oForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_View
                     oForm.SupportedModes += 4
                 End If
             Else

@@ -49,7 +49,7 @@ Public Class MPS_PROM
             ' gets view plus find.
             If PublicClass.PublicFun.Check_IsSuperUser(GlobalObject.SboApplication.Company.UserName, GlobalObject.Connection) = False Then
                 If PublicClass.PublicFun.Get_FormRight("MPS_PROM", GlobalObject.SboApplication.Company.UserName, GlobalObject.Connection) = "F" Then
-                    oForm.SupportedModes = -1
+                    oForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_All
                 Else
                     oForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
                     oForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_View

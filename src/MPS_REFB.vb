@@ -913,11 +913,11 @@ WHERE Code = '" & SqlText(Trim(BackSql_Rec(0)("排版程式号"))) & "' AND Line
             oForm = PublicClass.PublicFun.FormCreate(SboApplication, System.Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream(docFormXml), FormCount, sTitleKeyName)
             If Not PublicClass.PublicFun.Check_IsSuperUser(SboApplication.Company.UserName, Connection) Then
                 If PublicClass.PublicFun.Get_FormRight("MPS_REFB", SboApplication.Company.UserName, Connection) = "F" Then
-                    oForm.SupportedModes = -1 '设置所有模式可用
+                    oForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_All '设置所有模式可用
                     Set_FormData(oForm)
                 Else
                     oForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
-                    oForm.SupportedModes = 8
+                    oForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_View
                     oForm.SupportedModes += 4
                 End If
             Else

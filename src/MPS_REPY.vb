@@ -736,10 +736,10 @@ Public Class MPS_REPY
                 ' Users with right "F" get SupportedModes -1. All others open in OK mode with
                 ' SupportedModes 8 + 4 = 12.
                 If PublicClass.PublicFun.Get_FormRight("MPS_REPY", SboApplication.Company.UserName, Connection) = "F" Then
-                    oForm.SupportedModes = -1
+                    oForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_All
                 Else
                     oForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
-                    oForm.SupportedModes = 8
+                    oForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_View
                     oForm.SupportedModes += 4
                 End If
             End If
