@@ -24,15 +24,15 @@ Public Class MPS_ISSE
         Try
             If pVal.EventType = BoEventTypes.et_CLICK Then
                 If pVal.ItemUID = "Query" And pVal.BeforeAction = False Then
-                    Dim sResult As String = ""
+                    Dim sEffQtySql As String = ""
                     Dim s_getPro As String = ""
                     Dim s_getKit As String = ""
                     Dim dtPro As DataRow()
-                    Dim dtKit As DataRow()
+                    Dim dtEffQty As DataRow()
                     Dim sWhere As String = ""
 
                     oMatrix = oForm.Items.Item("Mat1").Specific
-                    Dim dsHeader As SAPbouiCOM.DBDataSource = oForm.DataSources.DBDataSources.Item("@SJ_MMSISSE1")
+                    Dim dsHeader1 As SAPbouiCOM.DBDataSource = oForm.DataSources.DBDataSources.Item("@SJ_MMSISSE1")
                     ' The query fills rows for a new document, so it runs only in add mode.
                     If oForm.Mode <> SAPbouiCOM.BoFormMode.fm_ADD_MODE Then
                         SboApplication.SetStatusBarMessage("请在添加模式下操作!", SAPbouiCOM.BoMessageTime.bmt_Short, True)
@@ -67,25 +67,25 @@ Public Class MPS_ISSE
                     dtPro = PublicClass.PublicFun.Get_DataRow(s_getPro, Connection, "")
                     ' The data source is cleared before rows are inserted, so running the query
                     ' again replaces the rows instead of adding to them.
-                    dsHeader.Clear()
+                    dsHeader1.Clear()
                     If dtPro.Length > 0 Then
                         For i = 0 To dtPro.Length - 1
-                            dsHeader.InsertRecord(i)
-                            dsHeader.SetValue("U_ItemCode", i, Trim(dtPro(i).Item("U_ItemCode")))
-                            dsHeader.SetValue("U_ItemName", i, Trim(dtPro(i).Item("U_ItemName")))
-                            dsHeader.SetValue("U_PlanQty", i, CStr(CDbl(dtPro(i).Item("U_PlanQty"))))
-                            dsHeader.SetValue("U_Warehouse", i, Get_WarehouseCode("D", ""))
+                            dsHeader1.InsertRecord(i)
+                            dsHeader1.SetValue("U_ItemCode", i, Trim(dtPro(i).Item("U_ItemCode")))
+                            dsHeader1.SetValue("U_ItemName", i, Trim(dtPro(i).Item("U_ItemName")))
+                            dsHeader1.SetValue("U_PlanQty", i, CStr(CDbl(dtPro(i).Item("U_PlanQty"))))
+                            dsHeader1.SetValue("U_Warehouse", i, Get_WarehouseCode("D", ""))
                             Try
                                 ' Available quantity is on hand plus on order minus committed. For
                                 ' example, 100 + 20 - 30 gives 90. Any failure in this lookup is
                                 ' ignored and leaves EffQty blank for that row.
-                                sResult = " SELECT ISNULL(OnHand,0)+ISNULL(OnOrder,0)-ISNULL(IsCommited,0) " & vbCrLf & _
+                                sEffQtySql = " SELECT ISNULL(OnHand,0)+ISNULL(OnOrder,0)-ISNULL(IsCommited,0) " & vbCrLf & _
                                           " FROM  OITW  " & vbCrLf & _
                                           " WHERE ItemCode = '" & SqlText(Trim(dtPro(i).Item("U_ItemCode"))) & "' AND WhsCode = '" & SqlText(Trim(Get_WarehouseCode("D", ""))) & "' "
-                                dtKit = PublicClass.PublicFun.Get_DataRow(sResult, Connection, "")
-                                If dtKit.Length > 0 Then
+                                dtEffQty = PublicClass.PublicFun.Get_DataRow(sEffQtySql, Connection, "")
+                                If dtEffQty.Length > 0 Then
                                     Try
-                                        dsHeader.SetValue("U_EffQty", i, Trim(dtKit(0)(0)))
+                                        dsHeader1.SetValue("U_EffQty", i, Trim(dtEffQty(0)(0)))
                                     Catch ex As Exception
                                     End Try
                                 End If
@@ -239,14 +239,14 @@ Public Class MPS_ISSE
                         oMatrix.FlushToDataSource()
                         For i = 1 To oMatrix.VisualRowCount
                             If Trim(oMatrix.Columns.Item("ItemCode").Cells.Item(i).Specific.String) <> "" Then
-                                Dim num1 As Double = Math.Round(CDbl(IIf(Trim(oMatrix.Columns.Item("ActUseQty").Cells.Item(i).Specific.String) = "", 0, oMatrix.Columns.Item("ActUseQty").Cells.Item(i).Specific.String)), 2)
-                                Dim num2 As Double = Math.Round(CDbl(IIf(Trim(oMatrix.Columns.Item("ReturnQty").Cells.Item(i).Specific.String) = "", 0, oMatrix.Columns.Item("ReturnQty").Cells.Item(i).Specific.String)), 2)
-                                Dim num3 As Double = Math.Round(CDbl(IIf(Trim(oMatrix.Columns.Item("IssuedQty").Cells.Item(i).Specific.String) = "", 0, oMatrix.Columns.Item("IssuedQty").Cells.Item(i).Specific.String)), 2)
+                                Dim dActUseQty As Double = Math.Round(CDbl(IIf(Trim(oMatrix.Columns.Item("ActUseQty").Cells.Item(i).Specific.String) = "", 0, oMatrix.Columns.Item("ActUseQty").Cells.Item(i).Specific.String)), 2)
+                                Dim dReturnQty As Double = Math.Round(CDbl(IIf(Trim(oMatrix.Columns.Item("ReturnQty").Cells.Item(i).Specific.String) = "", 0, oMatrix.Columns.Item("ReturnQty").Cells.Item(i).Specific.String)), 2)
+                                Dim dIssuedQty As Double = Math.Round(CDbl(IIf(Trim(oMatrix.Columns.Item("IssuedQty").Cells.Item(i).Specific.String) = "", 0, oMatrix.Columns.Item("IssuedQty").Cells.Item(i).Specific.String)), 2)
                                 ' A row passes only when actual use equals return plus issued.
                                 ' Each value is first rounded to 2 places, and blank cells count
                                 ' as 0. For example, use 10, return 2.5 and issued 7.5 is
                                 ' accepted, while issued 7.4 is rejected.
-                                If Math.Round(num1, 4) <> Math.Round(num2 + num3, 4) Then
+                                If Math.Round(dActUseQty, 4) <> Math.Round(dReturnQty + dIssuedQty, 4) Then
                                     SboApplication.SetStatusBarMessage("物料- [" & Trim(oMatrix.Columns.Item("ItemCode").Cells.Item(i).Specific.String) & "]，实际发料 <> 实际领用 - 实际退料，请检查!", SAPbouiCOM.BoMessageTime.bmt_Short, True)
                                     BubbleEvent = False
                                     Exit Sub
