@@ -150,16 +150,16 @@ Public Class MPS_LFBAK
                         ' Only one filter applies, checked in this order: work order (SGDoc), then
                         ' production order (OWORNO), then the PLDoc document through a join.
                         Dim sOWORNO As String = Trim(oForm.Items.Item("OWORNO").Specific.string)
-                        Dim sWODoc As String = Trim(oForm.DataSources.UserDataSources.Item("SGDoc").Value)
+                        Dim sSGDoc As String = Trim(oForm.DataSources.UserDataSources.Item("SGDoc").Value)
                         Dim sPlDoc As String = Trim(oForm.DataSources.UserDataSources.Item("PLDoc").Value)
-                        Dim sGrid As String
+                        Dim sDocType As String
                         Dim oSboForm As SAPbouiCOM.Form
 
                         oSboForm = SboApplication.Forms.Item(Module_FormModuleHas(pVal.FormUID))
 
                         ' The document type comes from the parent form's RepotType combo, so only
                         ' orders of the report's type are listed.
-                        sGrid = Trim(oSboForm.Items.Item("RepotType").Specific.selected.value)
+                        sDocType = Trim(oSboForm.Items.Item("RepotType").Specific.selected.value)
                         Try
                             oForm.Freeze(True)
                             oGrid = oForm.Items.Item("Grid").Specific
@@ -169,11 +169,11 @@ Public Class MPS_LFBAK
                             ' rather than showing earlier results.
                             oGrid.DataTable.Clear()
 
-                            If sWODoc <> "" Then
+                            If sSGDoc <> "" Then
                                 ' Single quotes are doubled so the value stays inside the SQL
                                 ' string literal.
-                                sWos = " and t1.DocEntry = '" & Replace(sWODoc, "'", "''") & "' "
-                            ElseIf sWODoc = "" Then
+                                sWos = " and t1.DocEntry = '" & Replace(sSGDoc, "'", "''") & "' "
+                            ElseIf sSGDoc = "" Then
 
                                 If sOWORNO <> "" Then
                                     sWos = " and t1.U_WODoc = '" & Replace(sOWORNO, "'", "''") & "' "
@@ -195,7 +195,7 @@ Public Class MPS_LFBAK
       when U_OPType2 = 'E'  then N'入库工序' 
       end 工序位置, 
  Convert(int,ISNULL(t1.U_sQty,0) - ISNULL(t1.U_FeeQty,0)) 剩余报工数量   
- from [@SJ_MMSDSPH] t1 " & sTable & "where ISNULL(T1.U_Subcont,'N') <> 'Y' AND T1.U_DocType = '" & Replace(sGrid, "'", "''") & "' and ISNULL(t1.U_SQty,0) - ISNULL(t1.U_FeeQty,0) > 0 " & _
+ from [@SJ_MMSDSPH] t1 " & sTable & "where ISNULL(T1.U_Subcont,'N') <> 'Y' AND T1.U_DocType = '" & Replace(sDocType, "'", "''") & "' and ISNULL(t1.U_SQty,0) - ISNULL(t1.U_FeeQty,0) > 0 " & _
 vbNewLine & sWos & _
 vbNewLine & sPr
 
