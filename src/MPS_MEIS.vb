@@ -259,7 +259,7 @@ Public Class MPS_MEIS
                     ElseIf pVal.ItemUID = "Query" And pVal.BeforeAction = False Then
                         Dim PlanSql As String = ""
                         Dim ActuSql As String = ""
-                        Dim IssueSql As String = ""
+                        Dim EffQtySql As String = ""
                         Dim oMat1 As SAPbouiCOM.Matrix
                         Dim oDBDataSource1 As SAPbouiCOM.DBDataSource
                         Dim oDBDataSource2 As SAPbouiCOM.DBDataSource
@@ -373,11 +373,11 @@ Public Class MPS_MEIS
                                 oDBDataSource2.SetValue("U_IssueQty", i, CDbl(oDT2(i)("实际发料")))
                                 oDBDataSource2.SetValue("U_Warehouse", i, oDT2(i)("U_Warehouse"))
                                 Try
-                                    IssueSql = " SELECT ISNULL(OnHand,0)+ISNULL(OnOrder,0)-ISNULL(IsCommited,0) " & vbLf _
+                                    EffQtySql = " SELECT ISNULL(OnHand,0)+ISNULL(OnOrder,0)-ISNULL(IsCommited,0) " & vbLf _
                                         & " FROM  OITW  " & vbLf _
                                         & " WHERE ItemCode = '" & Trim(oDT2(i)("U_ItemCode")) & "' AND WhsCode = '" & Trim(PublicClass.PublicFun.Get_WarehouseCode("D", "")) & "' "
                                     Dim oRec() As System.Data.DataRow
-                                    oRec = PublicClass.PublicFun.Get_DataRow(IssueSql, GlobalObject.Connection, "")
+                                    oRec = PublicClass.PublicFun.Get_DataRow(EffQtySql, GlobalObject.Connection, "")
                                     If oRec.Length > 0 Then
                                         Try
                                             oDBDataSource2.SetValue("U_EffQty", i, Trim(oRec(0)(0)))
@@ -413,7 +413,7 @@ Public Class MPS_MEIS
                                 BubbleEvent = False
                                 Exit Sub
                             End If
-                            Dim aStr As String = "("
+                            Dim ProDocList As String = "("
                             Dim ProSql As String = ""
                             Dim oDBDataSource1 As SAPbouiCOM.DBDataSource
                             Dim oDBDataSource2 As SAPbouiCOM.DBDataSource
@@ -424,9 +424,9 @@ Public Class MPS_MEIS
                             oDBDataSource2 = oForm.DataSources.DBDataSources.Item("@SJ_MMSMEIS2")
                             ''拼接ABCD 形式的生产订单
                             For i As Integer = 0 To oDBDataSource1.Size - 1
-                                aStr = aStr & "'" & Trim(oDBDataSource1.GetValue("U_ProDoc", i)) & "',"
+                                ProDocList = ProDocList & "'" & Trim(oDBDataSource1.GetValue("U_ProDoc", i)) & "',"
                             Next
-                            aStr = aStr & "'')"
+                            ProDocList = ProDocList & "'')"
 
                             oForm = PublicClass.PublicFun.FormCreate(GlobalObject.SboApplication, System.Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream("MMS.汇总物料_选择.xml"), GlobalObject.FormCount, "")
 
@@ -441,7 +441,7 @@ Public Class MPS_MEIS
                                 & "				SELECT T1.ItemCode  ,T2.ItemName , T1.PlannedQty, T1.IssuedQty   " & vbLf _
                                 & "				FROM OWOR T0 LEFT JOIN WOR1 T1 ON T0.DocEntry = T1.DocEntry " & vbLf _
                                 & "                            LEFT JOIN OITM T2 ON T1.ItemCode = T2.ItemCode " & vbLf _
-                                & "				WHERE T1.DocEntry IN (SELECT DocEntry FROM OWOR WHERE DocNum IN " & aStr & ") " & vbLf _
+                                & "				WHERE T1.DocEntry IN (SELECT DocEntry FROM OWOR WHERE DocNum IN " & ProDocList & ") " & vbLf _
                                 & "				    AND T1.IssueType = 'M' " & vbLf _
                                 & "				) A " & vbLf _
                                 & "GROUP BY A.ItemCode,A.ItemName ORDER BY RIGHT(A.ItemName,2)"
@@ -756,7 +756,7 @@ Public Class MPS_MEIS
                                                 UseQtySqlstr = "SELECT U_ItemCode,U_ProDoc,U_ProLine,U_ActUseQty,U_Warehouse,LineId FROM [@SJ_MMSMEIS3]	WHERE DocEntry = '" & Trim(oForm.Items.Item("DocEntry").Specific.string) & "' AND U_ProDoc = '" & Trim(oDataRow(i)("U_ProDoc")) & "' AND U_ItemCode =  '" & Trim(oRows(j)("U_ItemCode")) & "'  AND ISNULL(U_HasPick,'N') = 'N' "
                                                 oLines = PublicClass.PublicFun.Get_DataRow(UseQtySqlstr, GlobalObject.Connection, "")
                                                 If oLines.Length > 0 Then
-                                                    Dim Smallnum As Integer = 0
+                                                    Dim BatchIndex As Integer = 0
                                                     Dim SumBO As Double = 0
                                                     Dim Inquan As Double = 0
                                                     sql = " select t2.DistNumber, t1.Quantity from OBTQ t1 left join OBTN t2 on t1.ItemCode = t2.ItemCode and t1.SysNumber = t2.SysNumber " & vbLf _
@@ -769,23 +769,23 @@ Public Class MPS_MEIS
                                                         oDoc.Lines.Quantity = oLines(k)("U_ActUseQty")
                                                         oDoc.Lines.WarehouseCode = Trim(oLines(k)("U_Warehouse"))
                                                         Inquan = oLines(k)("U_ActUseQty")
-                                                        For m As Integer = Smallnum To oBON.Length - 1
-                                                            If Inquan <= (oBON(Smallnum)("Quantity") - SumBO) AndAlso Inquan > 0 Then
-                                                                oDoc.Lines.BatchNumbers.BatchNumber = oBON(Smallnum)(0)
+                                                        For m As Integer = BatchIndex To oBON.Length - 1
+                                                            If Inquan <= (oBON(BatchIndex)("Quantity") - SumBO) AndAlso Inquan > 0 Then
+                                                                oDoc.Lines.BatchNumbers.BatchNumber = oBON(BatchIndex)(0)
                                                                 oDoc.Lines.BatchNumbers.Quantity = Inquan
                                                                 SumBO = Inquan + SumBO
                                                                 Inquan = 0
                                                                 oDoc.Lines.Add()
                                                                 Exit For
-                                                            ElseIf Inquan > (oBON(Smallnum)("Quantity") - SumBO) Then
-                                                                oDoc.Lines.BatchNumbers.BatchNumber = oBON(Smallnum)(0)
-                                                                oDoc.Lines.BatchNumbers.Quantity = oBON(Smallnum)("Quantity") - SumBO
-                                                                Inquan = Math.Round(Inquan - (oBON(Smallnum)("Quantity") - SumBO), 6)
+                                                            ElseIf Inquan > (oBON(BatchIndex)("Quantity") - SumBO) Then
+                                                                oDoc.Lines.BatchNumbers.BatchNumber = oBON(BatchIndex)(0)
+                                                                oDoc.Lines.BatchNumbers.Quantity = oBON(BatchIndex)("Quantity") - SumBO
+                                                                Inquan = Math.Round(Inquan - (oBON(BatchIndex)("Quantity") - SumBO), 6)
                                                                 SumBO = 0
                                                                 If Inquan <> 0 Then
                                                                     oDoc.Lines.BatchNumbers.Add()
                                                                 End If
-                                                                Smallnum += 1
+                                                                BatchIndex += 1
                                                             End If
                                                         Next
                                                         itemLS = itemLS & Trim(oLines(k)("LineId")) & ","
@@ -838,12 +838,12 @@ Public Class MPS_MEIS
                                         End Try
                                     End If
                                 Next
-                                Dim DocEntry As String = Trim(oForm.Items.Item("DocNum").Specific.String)
-                                QuerySql = "UPDATE [@SJ_MMSMEIS] SET U_Status = 'Y' WHERE DocNum = '" & DocEntry.Replace("'", "''") & "' "
+                                Dim DocNum As String = Trim(oForm.Items.Item("DocNum").Specific.String)
+                                QuerySql = "UPDATE [@SJ_MMSMEIS] SET U_Status = 'Y' WHERE DocNum = '" & DocNum.Replace("'", "''") & "' "
                                 PublicClass.PublicFun.RecordSet(QuerySql, GlobalObject.Connection, "")
                                 oForm.Mode = SAPbouiCOM.BoFormMode.fm_FIND_MODE
                                 oForm.Items.Item("DocNum").Enabled = True
-                                oForm.Items.Item("DocNum").Specific.String = DocEntry
+                                oForm.Items.Item("DocNum").Specific.String = DocNum
                                 oForm.Items.Item("1").Click(SAPbouiCOM.BoCellClickType.ct_Regular)
                                 oForm.Items.Item("WL_XL").Click(SAPbouiCOM.BoCellClickType.ct_Regular)
                                 oForm.Items.Item("Mat2").Enabled = False
@@ -922,18 +922,18 @@ Public Class MPS_MEIS
                             Try
                                 oForm.Freeze(True)
 
-                                Dim DocEntry As String = Trim(oForm.Items.Item("DocNum").Specific.String)
-                                QuerySql = "UPDATE  [@SJ_MMSMEIS] SET    U_Status = 'C' WHERE  DocNum = '" & DocEntry.Replace("'", "''") & "' "
+                                Dim DocNum As String = Trim(oForm.Items.Item("DocNum").Specific.String)
+                                QuerySql = "UPDATE  [@SJ_MMSMEIS] SET    U_Status = 'C' WHERE  DocNum = '" & DocNum.Replace("'", "''") & "' "
                                 If oForm.Items.Item("Replace").Specific.Checked = True Then
-                                    QuerySql = QuerySql & "UPDATE [@SJ_MMSISSE] SET U_Status = 'P' WHERE U_PostDate = (SELECT U_PrtDate FROM [@SJ_MMSMEIS] WHERE  DocNum = '" & DocEntry.Replace("'", "''") & "') AND U_Status <> 'C' AND ISNULL(U_Replace,'N') = 'Y'"
+                                    QuerySql = QuerySql & "UPDATE [@SJ_MMSISSE] SET U_Status = 'P' WHERE U_PostDate = (SELECT U_PrtDate FROM [@SJ_MMSMEIS] WHERE  DocNum = '" & DocNum.Replace("'", "''") & "') AND U_Status <> 'C' AND ISNULL(U_Replace,'N') = 'Y'"
                                 Else
-                                    QuerySql = QuerySql & "UPDATE [@SJ_MMSISSE] SET U_Status = 'P' WHERE U_PostDate = (SELECT U_PrtDate FROM [@SJ_MMSMEIS] WHERE  DocNum = '" & DocEntry.Replace("'", "''") & "') AND U_Status <> 'C' AND ISNULL(U_Replace,'N') <> 'Y'"
+                                    QuerySql = QuerySql & "UPDATE [@SJ_MMSISSE] SET U_Status = 'P' WHERE U_PostDate = (SELECT U_PrtDate FROM [@SJ_MMSMEIS] WHERE  DocNum = '" & DocNum.Replace("'", "''") & "') AND U_Status <> 'C' AND ISNULL(U_Replace,'N') <> 'Y'"
                                 End If
 
                                 PublicClass.PublicFun.RecordSet(QuerySql, GlobalObject.Connection, "")
                                 oForm.Mode = SAPbouiCOM.BoFormMode.fm_FIND_MODE
                                 oForm.Items.Item("DocNum").Enabled = True
-                                oForm.Items.Item("DocNum").Specific.String = DocEntry
+                                oForm.Items.Item("DocNum").Specific.String = DocNum
                                 oForm.Items.Item("1").Click(SAPbouiCOM.BoCellClickType.ct_Regular)
                                 GlobalObject.SboApplication.SetStatusBarMessage("取消成功!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
 
