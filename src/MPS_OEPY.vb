@@ -79,7 +79,7 @@ Public Class MPS_OEPY
 
     Public Overrides Sub ItemEvent(ByVal FormUID As String, ByRef pVal As SAPbouiCOM.ItemEvent, ByRef BubbleEvent As Boolean)
         Dim sSQL As String = ""
-        Dim sWhere() As System.Data.DataRow
+        Dim oDataRows() As System.Data.DataRow
         Dim oForm As SAPbouiCOM.Form = GlobalObject.SboApplication.Forms.Item(FormUID)
         ' While this form has an open chooser (parent -> child in Form_ModuleHas), BubbleEvent is
         ' cleared and the chooser is brought forward. The Select Case below still runs.
@@ -200,10 +200,10 @@ Public Class MPS_OEPY
                             If Trim(oMatrix.Columns.Item("SGDoc").Cells.Item(oMatrix.VisualRowCount).Specific.string) <> "" Then
                                 oMatrix = oForm.Items.Item("Mat").Specific
                                 oMatrix.FlushToDataSource()
-                                Dim DBD_Head As SAPbouiCOM.DBDataSource = oForm.DataSources.DBDataSources.Item("@SJ_MMSOEPY1")
-                                DBD_Head.InsertRecord(DBD_Head.Size)
-                                For n As Integer = 0 To DBD_Head.Size - 1
-                                    DBD_Head.SetValue("VisOrder", n, n + 1)
+                                Dim DBD_Head1 As SAPbouiCOM.DBDataSource = oForm.DataSources.DBDataSources.Item("@SJ_MMSOEPY1")
+                                DBD_Head1.InsertRecord(DBD_Head1.Size)
+                                For n As Integer = 0 To DBD_Head1.Size - 1
+                                    DBD_Head1.SetValue("VisOrder", n, n + 1)
                                 Next
                                 oMatrix.LoadFromDataSource()
                             End If
@@ -237,8 +237,8 @@ Public Class MPS_OEPY
                         ' Stretches RECT to enclose Mat, with 5 pixels spare on the right and 10
                         ' below. For example, RECT.Left 5, Mat.Left 10 and Mat.Width 500 give a
                         ' width of 510.
-                        oForm.Items.Item("RECT").Width = CType(oForm.Items.Item("Mat").Left - oForm.Items.Item("RECT").Left + oForm.Items.Item("Mat").Width + 5, Integer)
-                        oForm.Items.Item("RECT").Height = CType(oForm.Items.Item("Mat").Top - oForm.Items.Item("RECT").Top + oForm.Items.Item("Mat").Height + 10, Integer)
+                        oForm.Items.Item("RECT").Width = oForm.Items.Item("Mat").Left - oForm.Items.Item("RECT").Left + oForm.Items.Item("Mat").Width + 5
+                        oForm.Items.Item("RECT").Height = oForm.Items.Item("Mat").Top - oForm.Items.Item("RECT").Top + oForm.Items.Item("Mat").Height + 10
                     End If
 
                 Case BoEventTypes.et_CLICK
@@ -398,9 +398,9 @@ Public Class MPS_OEPY
                              & "inner join OPLN t1 on t0.ListNum = t1.ListNum  " & Chr(10) _
                              & "where t0.CardCode = '" & Replace(Trim(DBD_Head.GetValue("U_CardCode", 0)), "'", "''") & "' "
 
-                        sWhere = PublicClass.PublicFun.Get_DataRow(sSQL, GlobalObject.Connection, "")
-                        If sWhere.Length > 0 Then
-                            IsGrossPrice = sWhere(0).Item(0)
+                        oDataRows = PublicClass.PublicFun.Get_DataRow(sSQL, GlobalObject.Connection, "")
+                        If oDataRows.Length > 0 Then
+                            IsGrossPrice = oDataRows(0).Item(0)
                         End If
 
                         ' Must come before GetBusinessObject below. After the loop the company
@@ -542,7 +542,7 @@ Public Class MPS_OEPY
                             End If
 
                         ElseIf pVal.ItemUID = "Mat" Then
-                            Dim DBD_Head As SAPbouiCOM.DBDataSource = oForm.DataSources.DBDataSources.Item("@SJ_MMSOEPY1")
+                            Dim DBD_Head1 As SAPbouiCOM.DBDataSource = oForm.DataSources.DBDataSources.Item("@SJ_MMSOEPY1")
                             ' Flushes first so the data source holds the values just typed before
                             ' any GetValue below.
                             oMatrix.FlushToDataSource()
@@ -574,7 +574,7 @@ Public Class MPS_OEPY
                                 Next
                                 oForm.Items.Item("DocTotal").Specific.String = TotalSum
                             ElseIf (pVal.ColUID = "Acreage" Or pVal.ColUID = "Weight") And pVal.ItemChanged = True Then
-                                If Trim(DBD_Head.GetValue("U_SetWay", pVal.Row - 1)) <> "" Then
+                                If Trim(DBD_Head1.GetValue("U_SetWay", pVal.Row - 1)) <> "" Then
                                     ' Only rows with a SetWay are priced by SJ_SetOutPrice. It
                                     ' takes card, item, operation, SetWay, AffiType, Acreage,
                                     ' Weight, NOutQty and BaseTime, in that order. Its price is
@@ -583,12 +583,12 @@ Public Class MPS_OEPY
                                     Try
                                         oForm.Freeze(True)
                                         Try
-                                            sSQL = ("EXEC SJ_SetOutPrice '" & Replace(Trim(oForm.Items.Item("CardCode").Specific.String), "'", "''") & "','" & Replace(Trim(DBD_Head.GetValue("U_ItemCode", pVal.Row - 1)), "'", "''") & "','" & Replace(Trim(DBD_Head.GetValue("U_OPCode", pVal.Row - 1)), "'", "''") & "','" & Replace(Trim(DBD_Head.GetValue("U_SetWay", pVal.Row - 1)), "'", "''") & "','" & Replace(Trim(DBD_Head.GetValue("U_AffiType", pVal.Row - 1)), "'", "''") & "'," & CDbl(DBD_Head.GetValue("U_Acreage", pVal.Row - 1)) & "," & CDbl(DBD_Head.GetValue("U_Weight", pVal.Row - 1)) & "," & CDbl(DBD_Head.GetValue("U_NOutQty", pVal.Row - 1)) & "," & CDbl(DBD_Head.GetValue("U_BaseTime", pVal.Row - 1))) & ""
-                                            sWhere = PublicClass.PublicFun.Get_DataRow(sSQL, GlobalObject.Connection, "")
-                                            If sWhere.Length > 0 AndAlso Trim(sWhere(0).Item(0)) <> "" AndAlso CDbl(sWhere(0).Item(1)) <> 0 Then
-                                                DBD_Head.SetValue("U_PriceBefDi", pVal.Row - 1, CDbl(sWhere(0).Item(1)))
+                                            sSQL = ("EXEC SJ_SetOutPrice '" & Replace(Trim(oForm.Items.Item("CardCode").Specific.String), "'", "''") & "','" & Replace(Trim(DBD_Head1.GetValue("U_ItemCode", pVal.Row - 1)), "'", "''") & "','" & Replace(Trim(DBD_Head1.GetValue("U_OPCode", pVal.Row - 1)), "'", "''") & "','" & Replace(Trim(DBD_Head1.GetValue("U_SetWay", pVal.Row - 1)), "'", "''") & "','" & Replace(Trim(DBD_Head1.GetValue("U_AffiType", pVal.Row - 1)), "'", "''") & "'," & CDbl(DBD_Head1.GetValue("U_Acreage", pVal.Row - 1)) & "," & CDbl(DBD_Head1.GetValue("U_Weight", pVal.Row - 1)) & "," & CDbl(DBD_Head1.GetValue("U_NOutQty", pVal.Row - 1)) & "," & CDbl(DBD_Head1.GetValue("U_BaseTime", pVal.Row - 1))) & ""
+                                            oDataRows = PublicClass.PublicFun.Get_DataRow(sSQL, GlobalObject.Connection, "")
+                                            If oDataRows.Length > 0 AndAlso Trim(oDataRows(0).Item(0)) <> "" AndAlso CDbl(oDataRows(0).Item(1)) <> 0 Then
+                                                DBD_Head1.SetValue("U_PriceBefDi", pVal.Row - 1, CDbl(oDataRows(0).Item(1)))
                                             Else
-                                                DBD_Head.SetValue("U_PriceBefDi", pVal.Row - 1, 0)
+                                                DBD_Head1.SetValue("U_PriceBefDi", pVal.Row - 1, 0)
                                             End If
                                         Catch ex As Exception
 
@@ -628,9 +628,9 @@ Public Class MPS_OEPY
                                 oForm.Freeze(True)
                                 sSQL = ("EXEC SJ_SetOutPrice '" & Replace(Trim(oForm.Items.Item("CardCode").Specific.String), "'", "''") & "','" & Replace(Trim(DBD_Head1.GetValue("U_ItemCode", pVal.Row - 1)), "'", "''") & "','" & Replace(Trim(DBD_Head1.GetValue("U_OPCode", pVal.Row - 1)), "'", "''") & "','" & Replace(Trim(DBD_Head1.GetValue("U_SetWay", pVal.Row - 1)), "'", "''") & "','" & Replace(Trim(DBD_Head1.GetValue("U_AffiType", pVal.Row - 1)), "'", "''") & "'," & CDbl(DBD_Head1.GetValue("U_Acreage", pVal.Row - 1)) & "," & CDbl(DBD_Head1.GetValue("U_Weight", pVal.Row - 1)) & "," & CDbl(DBD_Head1.GetValue("U_NOutQty", pVal.Row - 1)) & "," & CDbl(DBD_Head1.GetValue("U_BaseTime", pVal.Row - 1))) & ""
 
-                                sWhere = PublicClass.PublicFun.Get_DataRow(sSQL, GlobalObject.Connection, "")
-                                If sWhere.Length > 0 AndAlso Trim(sWhere(0).Item(0)) <> "" AndAlso CDbl(sWhere(0).Item(1)) <> 0 Then
-                                    DBD_Head1.SetValue("U_PriceBefDi", pVal.Row - 1, CDbl(sWhere(0).Item(1)))
+                                oDataRows = PublicClass.PublicFun.Get_DataRow(sSQL, GlobalObject.Connection, "")
+                                If oDataRows.Length > 0 AndAlso Trim(oDataRows(0).Item(0)) <> "" AndAlso CDbl(oDataRows(0).Item(1)) <> 0 Then
+                                    DBD_Head1.SetValue("U_PriceBefDi", pVal.Row - 1, CDbl(oDataRows(0).Item(1)))
                                 Else
                                     DBD_Head1.SetValue("U_PriceBefDi", pVal.Row - 1, 0)
                                 End If
@@ -784,11 +784,11 @@ Public Class MPS_OEPY
         Dim DocDueDate As String
         Dim day As Integer = 4
         Dim number As Double = 1
-        Dim date0 As Date = Now()
+        Dim dDueDate As Date = Now()
         ' The due date is the day after today, from the date part only, so it rolls over at month
         ' end. It is stored as yyyyMMdd.
-        date0 = DateAdd(DateInterval.Day, CType(number, Double), date0.Date)
-        DocDueDate = Trim(date0.ToString("yyyyMMdd"))
+        dDueDate = DateAdd(DateInterval.Day, number, dDueDate.Date)
+        DocDueDate = Trim(dDueDate.ToString("yyyyMMdd"))
         Dim DBD_Head As SAPbouiCOM.DBDataSource
         DBD_Head = oForm.DataSources.DBDataSources.Item("@SJ_MMSOEPY")
         oForm.Freeze(True)
