@@ -20,7 +20,7 @@ Public Class MPS_OEPY1
             Select Case pVal.EventType
                 Case SAPbouiCOM.BoEventTypes.et_CLICK
                     If (pVal.ItemUID = "Select") And pVal.BeforeAction = False Then
-                        Dim strString2 As String = "("
+                        Dim strOutDocs As String = "("
                         Dim i, j As Integer
                         oGrid = oForm.Items.Item("Grid").Specific
                         oRows = oGrid.Rows.SelectedRows
@@ -30,12 +30,12 @@ Public Class MPS_OEPY1
                                 ' differ from the DataTable order. GetDataTableRowIndex maps each
                                 ' selected row back to its DataTable row. Quotes are doubled so a
                                 ' value cannot end the SQL literal.
-                                strString2 = strString2 & "'" & Replace(CStr(oGrid.DataTable.GetValue("委外退货单", oGrid.GetDataTableRowIndex(oRows.Item(j, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))), "'", "''") & "',"
+                                strOutDocs = strOutDocs & "'" & Replace(CStr(oGrid.DataTable.GetValue("委外退货单", oGrid.GetDataTableRowIndex(oRows.Item(j, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))), "'", "''") & "',"
                             Next j
 
                             ' The closing '' element takes the trailing comma left by the loop, so
                             ' the IN list is always valid SQL.
-                            strString2 = strString2 & "'')"
+                            strOutDocs = strOutDocs & "'')"
                             ' The Chinese column aliases are the keys read from oDataRow below.
                             ' Renaming an alias here breaks the matching SetValue lookup.
                             sSQL = " SELECT T0.DocEntry 委外退货单号, " & vbLf & _
@@ -72,7 +72,7 @@ Public Class MPS_OEPY1
                                    "		ISNULL(T0.U_NOutQty,0) 委外发出数量,  " & vbLf & _
                                    "		ISNULL(T0.U_Remark,'') 备注  " & vbLf & _
                                    " FROM [@SJ_MMSOUDE1] T0  RIGHT JOIN [@SJ_MMSOUDE] T2 ON T0.DocEntry = T2.DocEntry  " & vbLf & _
-                                   " WHERE T0.DocEntry in  " & strString2 & ""
+                                   " WHERE T0.DocEntry in  " & strOutDocs & ""
 
                             oDataRow = PublicFun.Get_DataRow(sSQL, GlobalObject.Connection, "")
 
@@ -179,7 +179,7 @@ Public Class MPS_OEPY1
                         End If
 
                     ElseIf (pVal.ItemUID = "DataLoad") And pVal.BeforeAction = False Then
-                        Dim DocEntry As String = ""
+                        Dim strSql As String = ""
                         Dim strWhere As String = ""
                         Dim sDoc As String = Trim(oForm.Items.Item("OutDoc").Specific.String)
                         Dim sCard As String = Trim(oForm.Items.Item("CardCode").Specific.String)
@@ -218,7 +218,7 @@ Public Class MPS_OEPY1
                         ' Select handler. Only repair returns (type 'B') that are open ('P' or no
                         ' status) are listed. DISTINCT folds the one-row-per-line result of the
                         ' join back to one row per document.
-                        DocEntry = " SELECT DISTINCT T0.DocNum 委外退货单长编号,T0.DocEntry 委外退货单, " & vbLf & _
+                        strSql = " SELECT DISTINCT T0.DocNum 委外退货单长编号,T0.DocEntry 委外退货单, " & vbLf & _
                                     " 				 T0.CreateDate 退货日期 ,  " & vbLf & _
                                     " 				 T0.U_CardCode 供应商代码 ,  " & vbLf & _
                                   "				 T0.U_CardName 供应商名称,  " & vbLf & _
@@ -228,7 +228,7 @@ Public Class MPS_OEPY1
 
                         ' This query runs once to test for rows, and the DataTable then runs the
                         ' same SQL again to fill the grid.
-                        oDataRow = PublicFun.Get_DataRow(DocEntry, GlobalObject.Connection, "")
+                        oDataRow = PublicFun.Get_DataRow(strSql, GlobalObject.Connection, "")
                         If oDataRow.Length > 0 Then
                             ' Freezing stops the form from redrawing while the DataTable is
                             ' replaced and its columns are reconfigured.
@@ -239,7 +239,7 @@ Public Class MPS_OEPY1
                             dt = oForm.DataSources.DataTables.Item("DataTable")
                             ' Item(0) is expected to be the same table as the one named
                             ' "DataTable" on the next line.
-                            oForm.DataSources.DataTables.Item(0).ExecuteQuery(DocEntry)
+                            oForm.DataSources.DataTables.Item(0).ExecuteQuery(strSql)
                             oGrid.DataTable = oForm.DataSources.DataTables.Item("DataTable")
                             For j As Integer = 0 To oGrid.Columns.Count - 1
                                 oGrid.Columns.Item(j).TitleObject.Sortable = True
