@@ -21,21 +21,21 @@ Public Class MPS_OICK1
             If (pVal.EventType = SAPbouiCOM.BoEventTypes.et_CLICK) Then
                 '选择
                 If pVal.ItemUID = "Select" And pVal.BeforeAction = False Then
-                    Dim oMatrix As SAPbouiCOM.Grid
+                    Dim oGrid As SAPbouiCOM.Grid
                     Dim oSelectedRows As SAPbouiCOM.SelectedRows
                     Dim DT_SQL As DataRow()
                     Dim SQL_Body As String
                     Dim pi As Integer
                     Dim DocEntry As String = "("
-                    oMatrix = objForm.Items.Item("Grid").Specific
-                    oSelectedRows = oMatrix.Rows.SelectedRows()
+                    oGrid = objForm.Items.Item("Grid").Specific
+                    oSelectedRows = oGrid.Rows.SelectedRows()
 
                     If oSelectedRows.Count > 0 Then
                         For i = 0 To oSelectedRows.Count - 1
                             ' GetDataTableRowIndex maps the visible grid row back to its data
                             ' table row. Without it, picks go wrong once the user sorts a column,
                             ' since sorting is enabled after each load.
-                            DocEntry = DocEntry & "'" & CStr(oMatrix.DataTable.GetValue("委外收货单", (oMatrix.GetDataTableRowIndex(oSelectedRows.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder))))) & "',"
+                            DocEntry = DocEntry & "'" & CStr(oGrid.DataTable.GetValue("委外收货单", (oGrid.GetDataTableRowIndex(oSelectedRows.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder))))) & "',"
                         Next
                         ' The trailing comma after the last number needs one more element to close
                         ' the list. For example, picks 12 and 15 give ('12','15','').
