@@ -83,7 +83,7 @@ Public Class MPS_OUCK
                     ElseIf pVal.BeforeAction = False And pVal.ItemUID = "SplitLine" Then
                         ' A click on the disabled button does nothing.
                         If oForm.Items.Item("SplitLine").Enabled = False Then Exit Sub
-                        Dim ErrLineNum As Integer = 0
+                        Dim SplitLineNum As Integer = 0
                         Dim oMatrix As SAPbouiCOM.Matrix
                         oMatrix = oForm.Items.Item("Mat1").Specific
                         Dim VisualRowCount As Integer = oMatrix.VisualRowCount
@@ -95,21 +95,21 @@ Public Class MPS_OUCK
                                     SboApplication.SetStatusBarMessage("已检验的行不允许拆分!", SAPbouiCOM.BoMessageTime.bmt_Short, True)
                                     Exit Sub
                                 Else
-                                    ErrLineNum = i
+                                    SplitLineNum = i
                                 End If
                             End If
                         Next
-                        If ErrLineNum > 0 Then
+                        If SplitLineNum > 0 Then
                             ' Find mode is rejected because the split needs a loaded or new
                             ' document.
                             If oForm.Mode <> SAPbouiCOM.BoFormMode.fm_ADD_MODE And oForm.Mode <> SAPbouiCOM.BoFormMode.fm_OK_MODE And oForm.Mode <> SAPbouiCOM.BoFormMode.fm_UPDATE_MODE Then
                                 SboApplication.SetStatusBarMessage("请在确定模式下操作!", SAPbouiCOM.BoMessageTime.bmt_Short, True)
                                 Exit Sub
                             End If
-                            Dim ItemCode As String = Trim(oMatrix.Columns.Item("ItemCode").Cells.Item(ErrLineNum).Specific.String)
-                            Dim ItemName As String = Trim(oMatrix.Columns.Item("ItemName").Cells.Item(ErrLineNum).Specific.String)
-                            Dim CheckQty As String = CDbl(oMatrix.Columns.Item("CheckQty").Cells.Item(ErrLineNum).Specific.String)
-                            Dim PvalRow As String = ErrLineNum.ToString
+                            Dim ItemCode As String = Trim(oMatrix.Columns.Item("ItemCode").Cells.Item(SplitLineNum).Specific.String)
+                            Dim ItemName As String = Trim(oMatrix.Columns.Item("ItemName").Cells.Item(SplitLineNum).Specific.String)
+                            Dim CheckQty As String = CDbl(oMatrix.Columns.Item("CheckQty").Cells.Item(SplitLineNum).Specific.String)
+                            Dim PvalRow As String = SplitLineNum.ToString
 
                             '打开拆分页面
                             oForm = FormCreate(SboApplication, System.Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream("MMS.委外收货检验_拆分行.xml"), FormCount, "")
@@ -219,7 +219,7 @@ Public Class MPS_OUCK
 
                         Dim SqlStr As String
                         Dim ITEMLINE As String = ""
-                        Dim IS_TRUE As Boolean = False
+                        Dim LinesAdded As Boolean = False
                         Dim odbds_Detail As SAPbouiCOM.DBDataSource
                         Dim oInvGenEntry As SAPbobsCOM.Documents
                         Dim intRetCode As Integer
@@ -303,7 +303,7 @@ Public Class MPS_OUCK
                                 ITEMLINE = ITEMLINE & Trim(odbds_Detail.GetValue("LineId", n)) & ","
 
                                 oInvGenEntry.Lines.Add()
-                                IS_TRUE = True
+                                LinesAdded = True
                             ElseIf Trim(RecordSet(0).Item("DocEntry")) <> "" And Trim(odbds_Detail.GetValue("U_Choose", n)) = "Y" And Trim(odbds_Detail.GetValue("U_IsCreate", n)) <> "Y" And Trim(odbds_Detail.GetValue("U_IsCheck", n)) = "Y" And odbds_Detail.GetValue("U_OUFBQty", n) = 0 Then
                                 ITEMLINE = ITEMLINE & Trim(odbds_Detail.GetValue("LineId", n)) & ","
                             End If
@@ -320,7 +320,7 @@ Public Class MPS_OUCK
                         ' The DI document is added only when at least one line with a quantity
                         ' went into it. If every collected line had qty 0, those lines are only
                         ' flagged as created and no receipt is posted.
-                        If IS_TRUE = True Then
+                        If LinesAdded = True Then
                             ' Add returns 0 on success. On any other code the error text comes
                             ' from GetLastError, and no line is flagged, so the same lines can be
                             ' posted again.
@@ -440,7 +440,7 @@ Public Class MPS_OUCK
                     If pVal.ItemUID = "1" And pVal.BeforeAction = False And pVal.ActionSuccess = True And oForm.Mode = SAPbouiCOM.BoFormMode.fm_ADD_MODE Then
                         Try
                             If OnlyStr <> "" Then
-                                PublicClass.PublicFun.RecordSet("" & OnlyStr & "", Connection, "")
+                                PublicClass.PublicFun.RecordSet(OnlyStr, Connection, "")
                             End If
                             Set_FormData(oForm)
                         Catch ex As Exception
@@ -750,9 +750,9 @@ Public Class MPS_OUCK
         Dim odbds_Form As SAPbouiCOM.DBDataSource
         Dim odbds_Detail As SAPbouiCOM.DBDataSource
         Dim strSQL As String = ""
-        Dim strSAYS As String = ""
+        Dim strCancelSQL As String = ""
         Dim STRSJ As String = ""
-        Dim RecordBoolean() As System.Data.DataRow
+        Dim CreatedRows() As System.Data.DataRow
         Dim oMatrix As SAPbouiCOM.Matrix
         Dim boolCancel As Boolean = False
         oForm = SboApplication.Forms.ActiveForm
@@ -783,8 +783,8 @@ Public Class MPS_OUCK
                 Exit Sub
             Else
                 strSQL = "SELECT top 1 1 FROM [@SJ_MMSOUCK1] WHERE DocEntry = '" & EscSql(Trim(oForm.Items.Item("DocEntry").Specific.String)) & "' and isnull(U_IsCreate,'N') = 'Y' "
-                RecordBoolean = Get_DataRow(strSQL, Connection, "")
-                If RecordBoolean.Length > 0 Then
+                CreatedRows = Get_DataRow(strSQL, Connection, "")
+                If CreatedRows.Length > 0 Then
                     SboApplication.SetStatusBarMessage("已经基于当前单据生成收货，不允许取消!", SAPbouiCOM.BoMessageTime.bmt_Short, True)
                     BubbleEvent = False
                     Exit Sub
@@ -796,7 +796,7 @@ Public Class MPS_OUCK
                     ' document has 50 on an order, another document has 30 with no failures, and a
                     ' third has 40 with 5 failed, returned, and 35 received. The new value is 0 +
                     ' 30 + 35 = 65.
-                    strSAYS = "update OWOR set U_ChkQty = t2.U_CheckQty  " & vbLf & _
+                    strCancelSQL = "update OWOR set U_ChkQty = t2.U_CheckQty  " & vbLf & _
                                 "from OWOR t1 Right  join 	  " & vbLf & _
                                 "	(	select	CAST(t1.U_OWORNO as nvarchar(10)) Doc,  " & vbLf & _
                                 "				Sum(case when t0.DocEntry = '" & EscSql(Trim(oForm.Items.Item("DocEntry").Specific.String)) & "' " & vbLf & _
@@ -820,14 +820,14 @@ Public Class MPS_OUCK
                                 "	on CAST(t1.DocEntry  as nvarchar(10)) = t2.Doc  "
 
 
-                    If strSAYS <> "" Then
+                    If strCancelSQL <> "" Then
                         Try
                             oForm.Freeze(True)
                             ' The status change to 'C' is added to the same batch, so both
                             ' statements go to the database in one call. Status 'C' is what the
                             ' Create button and the cancel menu check to refuse further work.
-                            strSAYS = strSAYS & " UPDATE [@SJ_MMSOUCK] SET U_Status = 'C' WHERE DocEntry = '" & EscSql(Trim(oForm.Items.Item("DocEntry").Specific.String)) & "'"
-                            PublicClass.PublicFun.RecordSet(strSAYS, Connection, "")
+                            strCancelSQL = strCancelSQL & " UPDATE [@SJ_MMSOUCK] SET U_Status = 'C' WHERE DocEntry = '" & EscSql(Trim(oForm.Items.Item("DocEntry").Specific.String)) & "'"
+                            PublicClass.PublicFun.RecordSet(strCancelSQL, Connection, "")
                             ' Menu 1304 refreshes the record, so the form shows the cancelled
                             ' status.
                             SboApplication.ActivateMenuItem(CStr(1304))
