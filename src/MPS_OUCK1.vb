@@ -72,7 +72,7 @@ ORDER BY t2.ItemCode"
                     ElseIf pVal.ItemUID = "DataLoad" And pVal.BeforeAction = False Then
                         Dim sql, wheresql As String
                         Dim i As Integer
-                        Dim ItemMatrix1 As SAPbouiCOM.Grid
+                        Dim oGrid As SAPbouiCOM.Grid
                         Dim rows() As Data.DataRow
                         Dim OutReDoc As String = Trim(oForm.Items.Item("OutReDoc").Specific.string)
                         Dim CardCode As String = Trim(oForm.Items.Item("CardCode").Specific.string)
@@ -106,20 +106,20 @@ from OWOR t2 left join OITM t1 on t2.ItemCode = t1.ItemCode
                         rows = PublicClass.PublicFun.Get_DataRow(sql, GlobalObject.Connection, "")
                         If rows.Length > 0 Then
                             oForm.Freeze(True)
-                            ItemMatrix1 = oForm.Items.Item("Grid").Specific
+                            oGrid = oForm.Items.Item("Grid").Specific
                             Dim oGrid1DT As SAPbouiCOM.DataTable
                             oGrid1DT = oForm.DataSources.DataTables.Item("DataTable")
                             oForm.DataSources.DataTables.Item(0).ExecuteQuery(sql)
-                            ItemMatrix1.DataTable = oForm.DataSources.DataTables.Item("DataTable")
-                            For i = 0 To ItemMatrix1.Columns.Count - 1
-                                ItemMatrix1.Columns.Item(i).TitleObject.Sortable = True
+                            oGrid.DataTable = oForm.DataSources.DataTables.Item("DataTable")
+                            For i = 0 To oGrid.Columns.Count - 1
+                                oGrid.Columns.Item(i).TitleObject.Sortable = True
                             Next
                             oForm.Freeze(False)
                         Else
                             SboApplication.SetStatusBarMessage("当前无待检验委外单据!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
-                            ItemMatrix1 = oForm.Items.Item("Grid").Specific  '清空子表数据
-                            ItemMatrix1.DataTable = oForm.DataSources.DataTables.Item("DataTable")
-                            ItemMatrix1.DataTable.Clear()
+                            oGrid = oForm.Items.Item("Grid").Specific  '清空子表数据
+                            oGrid.DataTable = oForm.DataSources.DataTables.Item("DataTable")
+                            oGrid.DataTable.Clear()
                         End If
                     End If
                 Case SAPbouiCOM.BoEventTypes.et_FORM_CLOSE
