@@ -970,7 +970,7 @@ Public Class MPS_OUDE
     ''' the due date one day ahead.
     ''' </summary>
     Private Sub Set_FormData(ByVal oForm As SAPbouiCOM.Form)
-        Dim Dtd As SAPbouiCOM.DBDataSource
+        Dim DtH As SAPbouiCOM.DBDataSource
         Dim colTime As DateInterval
         Dim iTime As Double
         Dim dtmDocDueDate As Date
@@ -988,12 +988,12 @@ Public Class MPS_OUDE
         ' as the string for 3 March in that form.
         sDoDueDate = Trim(dtmDocDueDate.ToString("yyyyMMdd"))
 
-        Dtd = oForm.DataSources.DBDataSources.Item("@SJ_MMSOUDE")
+        DtH = oForm.DataSources.DBDataSources.Item("@SJ_MMSOUDE")
         Set_ItemValue("DocUser", oForm, sSysUserName, "WL_XL") '申请人
 
         Set_ItemValue("DocDate", oForm, 0, "WL_XL") '日期 - 过帐日期
-        Dtd.SetValue("U_OutType", 0, "A")
-        Dtd.SetValue("U_DocDueDate", 0, sDoDueDate)
+        DtH.SetValue("U_OutType", 0, "A")
+        DtH.SetValue("U_DocDueDate", 0, sDoDueDate)
 
         oForm.Items.Item("CardCode").Click(SAPbouiCOM.BoCellClickType.ct_Regular)
 
