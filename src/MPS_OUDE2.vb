@@ -149,13 +149,13 @@ Public Class MPS_OUDE2
                                                 ' This renumbers the lines from 1 so the matrix
                                                 ' shows them in order after removals.
                                                 oDBDataSource_Jz1.SetValue("VisOrder", z, z + 1)
-                                                dbRowTotal = CDbl(dbRowTotal) + CDbl(oDBDataSource_Jz1.GetValue("U_LineTotal", z))
+                                                dbRowTotal = dbRowTotal + CDbl(oDBDataSource_Jz1.GetValue("U_LineTotal", z))
                                                 z = z + 1
                                             End If
                                         End While
                                     ElseIf oDBDataSource_Jz1.Size = 1 Then
                                         oDBDataSource_Jz1.SetValue("VisOrder", 0, 1)
-                                        dbRowTotal = CDbl(dbRowTotal) + CDbl(oDBDataSource_Jz1.GetValue("U_LineTotal", 0))
+                                        dbRowTotal = dbRowTotal + CDbl(oDBDataSource_Jz1.GetValue("U_LineTotal", 0))
                                     End If
                                     oMatrix_Jz.LoadFromDataSource()
                                     ' The header total is overwritten with the sum of the kept
