@@ -83,10 +83,10 @@ Public Class MPS_OURE1
                             Dim uForm As SAPbouiCOM.Form = GlobalObject.SboApplication.Forms.Item(GlobalObject.Module_FormModuleHas(pVal.FormUID))
                             Dim oMatrix As SAPbouiCOM.Matrix = uForm.Items.Item("Mat").Specific
                             Dim dt_Import As DBDataSource
-                            Dim Det_Import As DBDataSource
+                            Dim Head_Import As DBDataSource
                             j = 0
                             dt_Import = uForm.DataSources.DBDataSources.Item("@SJ_MMSOURE1")
-                            Det_Import = uForm.DataSources.DBDataSources.Item("@SJ_MMSOURE")
+                            Head_Import = uForm.DataSources.DBDataSources.Item("@SJ_MMSOURE")
                             Try
                                 If dr.Length > 0 Then
                                     For j = 0 To dr.Length - 1
@@ -153,7 +153,7 @@ Public Class MPS_OURE1
                                         dt_Import.SetValue("U_DocDueDate", dt_Import.Size - 1, CStr(dr(j).Item("交货日期")))
                                         ' Every imported line gets the same date, taken from the
                                         ' receipt header's U_ReDate.
-                                        dt_Import.SetValue("U_NowDueDate", dt_Import.Size - 1, Det_Import.GetValue("U_ReDate", 0))
+                                        dt_Import.SetValue("U_NowDueDate", dt_Import.Size - 1, Head_Import.GetValue("U_ReDate", 0))
 
 
                                     Next
@@ -183,8 +183,8 @@ Public Class MPS_OURE1
                                     ' source, so this must come after all the edits above.
                                     oMatrix.LoadFromDataSource()
 
-                                    Det_Import.SetValue("U_OutType", 0, "A")
-                                    Det_Import.SetValue("U_Remark", 0, "基于 委外发货单(正常).")
+                                    Head_Import.SetValue("U_OutType", 0, "A")
+                                    Head_Import.SetValue("U_Remark", 0, "基于 委外发货单(正常).")
 
                                 End If
                             Catch ex As Exception
@@ -272,42 +272,42 @@ Public Class MPS_OURE1
                         ' The query runs once here to test for rows and again through ExecuteQuery
                         ' to fill the grid.
                         If dr.Length > 0 Then
-                            Dim sGrid As SAPbouiCOM.Grid
+                            Dim oGrid As SAPbouiCOM.Grid
                             ' Freezing stops the form redrawing while the grid is rebound and its
                             ' columns are set up.
                             oForm.Freeze(True)
-                            sGrid = oForm.Items.Item("Grid").Specific
+                            oGrid = oForm.Items.Item("Grid").Specific
                             oForm.DataSources.DataTables.Item("DataTable")
                             oForm.DataSources.DataTables.Item(0).ExecuteQuery(strSQL)
-                            sGrid.DataTable = oForm.DataSources.DataTables.Item("DataTable")
+                            oGrid.DataTable = oForm.DataSources.DataTables.Item("DataTable")
 
-                            For j As Integer = 0 To sGrid.Columns.Count - 1
-                                sGrid.Columns.Item(j).TitleObject.Sortable = True
+                            For j As Integer = 0 To oGrid.Columns.Count - 1
+                                oGrid.Columns.Item(j).TitleObject.Sortable = True
                             Next
 
                             ' These link arrows raise et_MATRIX_LINK_PRESSED. The handler below
                             ' then opens the form by column.
-                            CObj(sGrid.Columns.Item("委外发货单长编号")).LinkedObjectType = "SJ_OUDE"
-                            CObj(sGrid.Columns.Item("施工单")).LinkedObjectType = "SJ_DSPH"
+                            CObj(oGrid.Columns.Item("委外发货单长编号")).LinkedObjectType = "SJ_OUDE"
+                            CObj(oGrid.Columns.Item("施工单")).LinkedObjectType = "SJ_DSPH"
                             oForm.Freeze(False)
                         Else
                             GlobalObject.SboApplication.SetStatusBarMessage("当前无可收货数据!", BoMessageTime.bmt_Short, False)
-                            Dim sGrid As SAPbouiCOM.Grid
-                            sGrid = oForm.Items.Item("Grid").Specific
-                            sGrid.DataTable = oForm.DataSources.DataTables.Item("DataTable")
+                            Dim oGrid As SAPbouiCOM.Grid
+                            oGrid = oForm.Items.Item("Grid").Specific
+                            oGrid.DataTable = oForm.DataSources.DataTables.Item("DataTable")
                             ' When nothing matches, the grid is emptied so rows from an earlier
                             ' load cannot be selected.
-                            sGrid.DataTable.Clear()
+                            oGrid.DataTable.Clear()
                         End If
                     End If
                 Case SAPbouiCOM.BoEventTypes.et_MATRIX_LINK_PRESSED
                     Dim DocEntry As String = ""
                     If pVal.ItemUID = "Grid" Then
-                        Dim sGrid As SAPbouiCOM.Grid
-                        sGrid = oForm.Items.Item("Grid").Specific
+                        Dim oGrid As SAPbouiCOM.Grid
+                        oGrid = oForm.Items.Item("Grid").Specific
                         ' The grid can be sorted, so the clicked row is mapped to its data table
                         ' row before the value is read.
-                        DocEntry = sGrid.DataTable.GetValue(pVal.ColUID, sGrid.GetDataTableRowIndex(pVal.Row))
+                        DocEntry = oGrid.DataTable.GetValue(pVal.ColUID, oGrid.GetDataTableRowIndex(pVal.Row))
                         If pVal.ColUID = "施工单" And pVal.BeforeAction = False Then
                             If DocEntry <> "" Then
                                 oForm = PublicClass.PublicFun.FormCreate_Mgs(GlobalObject.SboApplication, System.Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream("MMS.生产施工单.xml"), DocEntry, GlobalObject.FormCount, "", "DocNum")
