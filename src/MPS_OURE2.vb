@@ -20,7 +20,7 @@ Public Class MPS_OURE2
                     If pVal.ItemUID = "Select" And pVal.BeforeAction = False Then
                         Dim objGrid As SAPbouiCOM.Grid = objForm.Items.Item("Grid").Specific
                         Dim objSelectRows As SAPbouiCOM.SelectedRows = objGrid.Rows.SelectedRows
-                        Dim LastLine As String = "("
+                        Dim LineKeys As String = "("
                         Dim sSql As String
                         If objSelectRows.Count > 0 Then
                             ' Columns are sortable, so grid positions can differ from data table
@@ -30,11 +30,11 @@ Public Class MPS_OURE2
                                 ' Each key is "DocEntry*LineId" and must match the concatenation
                                 ' in the WHERE clause below. Example: rows 12/1 and 12/3 give
                                 ' ('12*1','12*3',
-                                LastLine = LastLine & "'" & objGrid.DataTable.GetValue("委外发货单", objGrid.GetDataTableRowIndex(objSelectRows.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder))) & "*" & objGrid.DataTable.GetValue("委外发货单行号", objGrid.GetDataTableRowIndex(objSelectRows.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder))) & "',"
+                                LineKeys = LineKeys & "'" & objGrid.DataTable.GetValue("委外发货单", objGrid.GetDataTableRowIndex(objSelectRows.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder))) & "*" & objGrid.DataTable.GetValue("委外发货单行号", objGrid.GetDataTableRowIndex(objSelectRows.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder))) & "',"
                             Next
                             ' The empty literal closes the list after the trailing comma, e.g.
                             ' ('12*1','12*3','').
-                            LastLine &= "'')"
+                            LineKeys &= "'')"
                             sSql = " SELECT T2.DocEntry 委外单号,
          T0.LineId 委外行号, 
          ISNULL(T2.U_OutType,'A')   委外类型, 
@@ -69,7 +69,7 @@ Public Class MPS_OURE2
          ISNULL(T0.U_Remark,'') 备注 
  FROM [@SJ_MMSOUDE1] T0 LEFT JOIN [@SJ_MMSDSPH] T1 ON T0.U_SGDoc = T1.DocEntry 
                       JOIN [@SJ_MMSOUDE] T2 ON T0.DocEntry = T2.DocEntry 
- WHERE  (CAST(T0.DocEntry AS Nvarchar(30))  + '*' + CAST(T0.lineID AS Nvarchar(30))) IN " & LastLine & ""
+ WHERE  (CAST(T0.DocEntry AS Nvarchar(30))  + '*' + CAST(T0.lineID AS Nvarchar(30))) IN " & LineKeys & ""
                             Dim itemRows() As System.Data.DataRow = PublicClass.PublicFun.Get_DataRow(sSql, GlobalObject.Connection, "")
                             Dim j As Integer = 0
                             ' The receipt form is found through Module_FormModuleHas, keyed by
