@@ -437,8 +437,8 @@ end "
                             oDoc_PurchaseBack = SboCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oPurchaseDeliveryNotes)
                             objRS = SboCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
                             objRS1 = SboCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
-                            Dim oDBD_DisBom As SAPbouiCOM.DBDataSource
-                            oDBD_DisBom = oForm.DataSources.DBDataSources.Item("@SJ_OURT1")
+                            Dim oDBD_Detail As SAPbouiCOM.DBDataSource
+                            oDBD_Detail = oForm.DataSources.DBDataSources.Item("@SJ_OURT1")
                             Try
                                 ' The receipt Add and the flag updates on @SJ_OURT1 and @SJ_OURT
                                 ' run in one DI transaction, so the flags are committed only
@@ -455,52 +455,52 @@ end "
                                 Dim rCount As Integer = 0
                                 Dim iID As Integer = 0
 
-                                For iCount = 0 To oDBD_DisBom.Size - 1
+                                For iCount = 0 To oDBD_Detail.Size - 1
                                     ' A row goes into the receipt only when it has an item, has no
                                     ' receipt yet, is chosen, and its InQty does not exceed
                                     ' ChkQty. ChkQty 50 with InQty 50 is included; InQty 60 is
                                     ' skipped. IsCheck is not tested here because the earlier
                                     ' query already rejected chosen rows that are not checked.
-                                    If Trim(oDBD_DisBom.GetValue("U_ItemCode", iCount)) <> "" And Trim(oDBD_DisBom.GetValue("U_IsCreate", iCount)) <> "Y" And CDbl(oDBD_DisBom.GetValue("U_InQty", iCount)) <= CDbl(oDBD_DisBom.GetValue("U_ChkQty", iCount)) And Trim(oDBD_DisBom.GetValue("U_Choose", iCount)) = "Y" Then
+                                    If Trim(oDBD_Detail.GetValue("U_ItemCode", iCount)) <> "" And Trim(oDBD_Detail.GetValue("U_IsCreate", iCount)) <> "Y" And CDbl(oDBD_Detail.GetValue("U_InQty", iCount)) <= CDbl(oDBD_Detail.GetValue("U_ChkQty", iCount)) And Trim(oDBD_Detail.GetValue("U_Choose", iCount)) = "Y" Then
 
                                         SboApplication.SetStatusBarMessage("正在退货第 " & iCount + 1 & " 行", SAPbouiCOM.BoMessageTime.bmt_Short, False)
-                                        oDoc_PurchaseBack.Lines.ItemCode = Trim(oDBD_DisBom.GetValue("U_ItemCode", iCount))
-                                        oDoc_PurchaseBack.Lines.Quantity = CDbl(IIf(IsDBNull(oDBD_DisBom.GetValue("U_InQty", iCount)), 0, oDBD_DisBom.GetValue("U_InQty", iCount)))
-                                        oDoc_PurchaseBack.Lines.BaseEntry = Trim(oDBD_DisBom.GetValue("U_PurDoc", iCount))
-                                        oDoc_PurchaseBack.Lines.BaseLine = Trim(oDBD_DisBom.GetValue("U_PurLine", iCount))
+                                        oDoc_PurchaseBack.Lines.ItemCode = Trim(oDBD_Detail.GetValue("U_ItemCode", iCount))
+                                        oDoc_PurchaseBack.Lines.Quantity = CDbl(IIf(IsDBNull(oDBD_Detail.GetValue("U_InQty", iCount)), 0, oDBD_Detail.GetValue("U_InQty", iCount)))
+                                        oDoc_PurchaseBack.Lines.BaseEntry = Trim(oDBD_Detail.GetValue("U_PurDoc", iCount))
+                                        oDoc_PurchaseBack.Lines.BaseLine = Trim(oDBD_Detail.GetValue("U_PurLine", iCount))
                                         ' Base type 22 is the purchase order object. With
                                         ' BaseEntry and BaseLine it links each receipt line to its
                                         ' order line.
                                         oDoc_PurchaseBack.Lines.BaseType = "22"
-                                        oDoc_PurchaseBack.Lines.WarehouseCode = Trim(oDBD_DisBom.GetValue("U_FWarehouse", iCount))
-                                        If Item_IsManBtchNum(Trim(IIf(IsDBNull(oDBD_DisBom.GetValue("U_ItemCode", iCount)), 0, oDBD_DisBom.GetValue("U_ItemCode", iCount)))) Then
+                                        oDoc_PurchaseBack.Lines.WarehouseCode = Trim(oDBD_Detail.GetValue("U_FWarehouse", iCount))
+                                        If Item_IsManBtchNum(Trim(IIf(IsDBNull(oDBD_Detail.GetValue("U_ItemCode", iCount)), 0, oDBD_Detail.GetValue("U_ItemCode", iCount)))) Then
                                             oDoc_PurchaseBack.Lines.BatchNumbers.SetCurrentLine(0)
                                             ' One batch takes the whole InQty of the row. The
                                             ' batch number comes from the item code alone.
-                                            oDoc_PurchaseBack.Lines.BatchNumbers.BatchNumber = Get_BathByItemCode(Trim(oDBD_DisBom.GetValue("U_ItemCode", iCount)), "", "")
-                                            oDoc_PurchaseBack.Lines.BatchNumbers.Quantity = CDbl(IIf(IsDBNull(oDBD_DisBom.GetValue("U_InQty", iCount)), 0, oDBD_DisBom.GetValue("U_InQty", iCount)))
+                                            oDoc_PurchaseBack.Lines.BatchNumbers.BatchNumber = Get_BathByItemCode(Trim(oDBD_Detail.GetValue("U_ItemCode", iCount)), "", "")
+                                            oDoc_PurchaseBack.Lines.BatchNumbers.Quantity = CDbl(IIf(IsDBNull(oDBD_Detail.GetValue("U_InQty", iCount)), 0, oDBD_Detail.GetValue("U_InQty", iCount)))
                                             oDoc_PurchaseBack.Lines.BatchNumbers.Add()
-                                            If If_WarehouseBinActivat(Trim(oDBD_DisBom.GetValue("U_FWarehouse", iCount)), "") Then
+                                            If If_WarehouseBinActivat(Trim(oDBD_Detail.GetValue("U_FWarehouse", iCount)), "") Then
                                                 oDoc_PurchaseBack.Lines.BinAllocations.SetCurrentLine(0)
                                                 oDoc_PurchaseBack.Lines.BinAllocations.AllowNegativeQuantity = SAPbobsCOM.BoYesNoEnum.tNO
                                                 ' A base line of 0 ties the bin allocation to the
                                                 ' single batch line set just above.
                                                 oDoc_PurchaseBack.Lines.BinAllocations.SerialAndBatchNumbersBaseLine = 0
-                                                oDoc_PurchaseBack.Lines.BinAllocations.BinAbsEntry = Get_BinAbsEntryByLocation(Trim(oDBD_DisBom.GetValue("U_FLocation", iCount)), "")
-                                                oDoc_PurchaseBack.Lines.BinAllocations.Quantity = CDbl(IIf(IsDBNull(oDBD_DisBom.GetValue("U_InQty", iCount)), 0, oDBD_DisBom.GetValue("U_InQty", iCount)))
+                                                oDoc_PurchaseBack.Lines.BinAllocations.BinAbsEntry = Get_BinAbsEntryByLocation(Trim(oDBD_Detail.GetValue("U_FLocation", iCount)), "")
+                                                oDoc_PurchaseBack.Lines.BinAllocations.Quantity = CDbl(IIf(IsDBNull(oDBD_Detail.GetValue("U_InQty", iCount)), 0, oDBD_Detail.GetValue("U_InQty", iCount)))
                                                 oDoc_PurchaseBack.Lines.BinAllocations.Add()
                                             End If
                                         Else
-                                            If If_WarehouseBinActivat(Trim(oDBD_DisBom.GetValue("U_FWarehouse", iCount)), "") Then
+                                            If If_WarehouseBinActivat(Trim(oDBD_Detail.GetValue("U_FWarehouse", iCount)), "") Then
                                                 oDoc_PurchaseBack.Lines.BinAllocations.SetCurrentLine(0)
                                                 oDoc_PurchaseBack.Lines.BinAllocations.AllowNegativeQuantity = SAPbobsCOM.BoYesNoEnum.tNO
                                                 oDoc_PurchaseBack.Lines.BinAllocations.SerialAndBatchNumbersBaseLine = 0
-                                                oDoc_PurchaseBack.Lines.BinAllocations.BinAbsEntry = Get_BinAbsEntryByLocation(Trim(oDBD_DisBom.GetValue("U_FLocation", iCount)), "")
-                                                oDoc_PurchaseBack.Lines.BinAllocations.Quantity = CDbl(IIf(IsDBNull(oDBD_DisBom.GetValue("U_InQty", iCount)), 0, oDBD_DisBom.GetValue("U_InQty", iCount)))
+                                                oDoc_PurchaseBack.Lines.BinAllocations.BinAbsEntry = Get_BinAbsEntryByLocation(Trim(oDBD_Detail.GetValue("U_FLocation", iCount)), "")
+                                                oDoc_PurchaseBack.Lines.BinAllocations.Quantity = CDbl(IIf(IsDBNull(oDBD_Detail.GetValue("U_InQty", iCount)), 0, oDBD_Detail.GetValue("U_InQty", iCount)))
                                                 oDoc_PurchaseBack.Lines.BinAllocations.Add()
                                             End If
                                         End If
-                                        sLineIds = sLineIds & Trim(oDBD_DisBom.GetValue("LineId", iCount)) & ","
+                                        sLineIds = sLineIds & Trim(oDBD_Detail.GetValue("LineId", iCount)) & ","
                                         oDoc_PurchaseBack.Lines.Add()
                                     End If
                                 Next
@@ -581,8 +581,8 @@ UPDATE [@SJ_OURT] SET U_Status = 'Y' WHERE DocEntry = '" & Trim(oForm.Items.Item
                         Try
                             Dim objmatrix As SAPbouiCOM.Matrix
                             objmatrix = oForm.Items.Item("Mat1").Specific
-                            Dim oDBD_DISBOM As SAPbouiCOM.DBDataSource
-                            oDBD_DISBOM = oForm.DataSources.DBDataSources.Item("@SJ_OURT1")
+                            Dim oDBD_Detail As SAPbouiCOM.DBDataSource
+                            oDBD_Detail = oForm.DataSources.DBDataSources.Item("@SJ_OURT1")
                             oForm.Freeze(True)
                             oForm.Items.Item("WL_XL").Click(SAPbouiCOM.BoCellClickType.ct_Regular)
                             Dim strSQL As String = ""
@@ -603,7 +603,7 @@ UPDATE [@SJ_OURT] SET U_Status = 'Y' WHERE DocEntry = '" & Trim(oForm.Items.Item
                                     ' Other lines get columns 1 and 10 editable again. The matrix
                                     ' row count is one-based and the data source index is
                                     ' zero-based, hence count - 1.
-                                    If Trim(oDBD_DISBOM.GetValue("U_IsCreate", count - 1)) = "Y" OrElse Trim(oDBD_DISBOM.GetValue("U_IsReturn", count - 1)) = "Y" Then
+                                    If Trim(oDBD_Detail.GetValue("U_IsCreate", count - 1)) = "Y" OrElse Trim(oDBD_Detail.GetValue("U_IsReturn", count - 1)) = "Y" Then
                                         objmatrix.CommonSetting.SetRowEditable(count, False)
                                     Else
                                         objmatrix.CommonSetting.SetCellEditable(count, 1, True)
