@@ -73,11 +73,11 @@ Namespace MMS
                             Exit Sub
                         End If
 
-                        Dim oMatrix As SAPbouiCOM.Grid
-                        oMatrix = oform.Items.Item("Grid").Specific
+                        Dim oGrid As SAPbouiCOM.Grid
+                        oGrid = oform.Items.Item("Grid").Specific
 
                         Dim selrows As SAPbouiCOM.SelectedRows
-                        selrows = oMatrix.Rows.SelectedRows
+                        selrows = oGrid.Rows.SelectedRows
 
                         ' This is the last index, so it is -1 when nothing is selected. The loop
                         ' below only runs when the count is above zero.
@@ -91,7 +91,7 @@ Namespace MMS
                                     ' '15*3', to match the cast expression in the query's IN
                                     ' clause. GetDataTableRowIndex maps the grid row back to its
                                     ' DataTable row, because the grid columns are sortable.
-                                    asql = asql + "'" + oMatrix.DataTable.GetValue("内部编号", oMatrix.GetDataTableRowIndex(selrows.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder))) + "*" + oMatrix.DataTable.GetValue("内部行编号", oMatrix.GetDataTableRowIndex(selrows.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder))) + "',"
+                                    asql = asql + "'" + oGrid.DataTable.GetValue("内部编号", oGrid.GetDataTableRowIndex(selrows.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder))) + "*" + oGrid.DataTable.GetValue("内部行编号", oGrid.GetDataTableRowIndex(selrows.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder))) + "',"
                                 Next
                                 ' The closing '' takes up the trailing comma, giving a valid list
                                 ' such as ('15*3','').
@@ -127,7 +127,7 @@ Namespace MMS
                 "order by t0.DocEntry,t1.VisOrder "
                             Else
                                 For i = 0 To rows
-                                    asql = asql + "'" + oMatrix.DataTable.GetValue("单号", oMatrix.GetDataTableRowIndex(selrows.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder))) + "',"
+                                    asql = asql + "'" + oGrid.DataTable.GetValue("单号", oGrid.GetDataTableRowIndex(selrows.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder))) + "',"
                                 Next
                                 asql = asql + "'')"
                                 sql = " select 'WBO' 数据类型, Isnull(t1.PONUM,'') 采购单号, Isnull(t1.LineNum,'') 行号," & _
@@ -213,7 +213,7 @@ Namespace MMS
 
                     End If
                     If pVal.ItemUID = "DataLoad" And pVal.BeforeAction = False Then
-                        Dim Matrix As SAPbouiCOM.Grid
+                        Dim oGrid As SAPbouiCOM.Grid
                         Dim matrixlist As DataRow()
                         Dim sCondition As String = ""
 
@@ -260,23 +260,23 @@ Namespace MMS
                         If matrixlist.Length > 0 Then
                             Try
                                 oform.Freeze(True)
-                                Matrix = oform.Items.Item("Grid").Specific
+                                oGrid = oform.Items.Item("Grid").Specific
                                 Dim oTable As SAPbouiCOM.DataTable
                                 oTable = oform.DataSources.DataTables.Item("DataTable")
                                 ' Item(0) is taken to be the same table as "DataTable" bound on
                                 ' the next line.
                                 oform.DataSources.DataTables.Item(0).ExecuteQuery(sql)
-                                Matrix.DataTable = oform.DataSources.DataTables.Item("DataTable")
+                                oGrid.DataTable = oform.DataSources.DataTables.Item("DataTable")
                                 ' Columns are read-only so the grid only serves for selection.
                                 ' Sorting is why Select maps rows through GetDataTableRowIndex.
-                                For j As Integer = 0 To Matrix.Columns.Count - 1
-                                    Matrix.Columns.Item(j).Editable = False
-                                    Matrix.Columns.Item(j).TitleObject.Sortable = True
+                                For j As Integer = 0 To oGrid.Columns.Count - 1
+                                    oGrid.Columns.Item(j).Editable = False
+                                    oGrid.Columns.Item(j).TitleObject.Sortable = True
                                 Next
                                 ' Hidden but still in the DataTable, because Select builds its
                                 ' keys from these two columns.
-                                Matrix.Columns.Item("内部编号").Visible = False
-                                Matrix.Columns.Item("内部行编号").Visible = False
+                                oGrid.Columns.Item("内部编号").Visible = False
+                                oGrid.Columns.Item("内部行编号").Visible = False
 
                             Catch ex As Exception
 
@@ -288,9 +288,9 @@ Namespace MMS
                             SboApplication.SetStatusBarMessage("当前无满足条件数据!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
                             ' Clears the grid so rows from an earlier query cannot be selected
                             ' under the new filter.
-                            Matrix = oform.Items.Item("Grid").Specific
-                            Matrix.DataTable = oform.DataSources.DataTables.Item("DataTable")
-                            Matrix.DataTable.Clear()
+                            oGrid = oform.Items.Item("Grid").Specific
+                            oGrid.DataTable = oform.DataSources.DataTables.Item("DataTable")
+                            oGrid.DataTable.Clear()
                         End If
                     End If
                 Case SAPbouiCOM.BoEventTypes.et_FORM_CLOSE
