@@ -112,10 +112,10 @@ order by t2.DocEntry,t1.DocEntry,t0.DocEntry "
                             If oGrid.DataTable Is Nothing = False Then
                                 If oGrid.DataTable.Rows.Count > 0 Then
                                     Dim iCount As Integer = 1
-                                    Dim strSQL_Insert As String = ""
+                                    Dim strSQL_Update As String = ""
                                     PublicClass.PublicFun.SetCompany(True, GlobalObject.SboApplication, GlobalObject.SboCompany)
-                                    Dim oRecordSet_Insert As SAPbobsCOM.Recordset
-                                    oRecordSet_Insert = GlobalObject.SboCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+                                    Dim oRecordSet_Update As SAPbobsCOM.Recordset
+                                    oRecordSet_Update = GlobalObject.SboCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
                                     Dim strPPMaxCode As String = ""
                                     For i = 0 To oGrid.DataTable.Rows.Count - 1 Step 1
                                         ' Only rows whose checkbox holds "Y" are closed. The other
@@ -130,10 +130,10 @@ order by t2.DocEntry,t1.DocEntry,t0.DocEntry "
                                             ' schedule whose U_DEPTNO equals this work order's
                                             ' DocEntry, which is the same key the search join
                                             ' uses, then sets the work order's U_DocStatus to 'B'.
-                                            strSQL_Insert = " update [@SJ_MMSWOPAT] set U_IsCancel = 'Y' WHERE U_DEPTNO = '" & Replace(Trim(oGrid.DataTable.GetValue("施工单", i)), "'", "''") & "'"
-                                            strSQL_Insert &= " UPDATE [@SJ_MMSDSPH] SET U_DocStatus = 'B' WHERE DocEntry = '" & Replace(Trim(oGrid.DataTable.GetValue("施工单", i)), "'", "''") & "'"
+                                            strSQL_Update = " update [@SJ_MMSWOPAT] set U_IsCancel = 'Y' WHERE U_DEPTNO = '" & Replace(Trim(oGrid.DataTable.GetValue("施工单", i)), "'", "''") & "'"
+                                            strSQL_Update &= " UPDATE [@SJ_MMSDSPH] SET U_DocStatus = 'B' WHERE DocEntry = '" & Replace(Trim(oGrid.DataTable.GetValue("施工单", i)), "'", "''") & "'"
 
-                                            oRecordSet_Insert.DoQuery(strSQL_Insert)
+                                            oRecordSet_Update.DoQuery(strSQL_Update)
                                         Else
                                             Dim strMSG As String = "执行数据检查 进度 - [" & (i + 1).ToString & "/" & oGrid.DataTable.Rows.Count.ToString & "]"
                                             GlobalObject.SboApplication.SetStatusBarMessage(strMSG, SAPbouiCOM.BoMessageTime.bmt_Short, False)
