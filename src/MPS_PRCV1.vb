@@ -33,8 +33,8 @@ Public Class MPS_PRCV1
 
                     If pVal.ItemUID = "Select" And pVal.BeforeAction = False Then
                         Dim oGrid As Grid
-                        Dim aryDt As SelectedRows
-                        Dim strCardCode As String = "("
+                        Dim oSelectedRows As SelectedRows
+                        Dim strSGDocList As String = "("
                         Dim oMatrix As Matrix
                         Dim strSql As String
                         Dim aryDr As System.Data.DataRow()
@@ -42,18 +42,18 @@ Public Class MPS_PRCV1
                         Dim strName As String = "From"
 
                         oGrid = frm.Items.Item("Grid").Specific
-                        aryDt = oGrid.Rows.SelectedRows
-                        If aryDt.Count > 0 Then
-                            For I = 0 To aryDt.Count - 1
+                        oSelectedRows = oGrid.Rows.SelectedRows
+                        If oSelectedRows.Count > 0 Then
+                            For I = 0 To oSelectedRows.Count - 1
                                 ' Collects the work ticket of each selected grid row into a quoted
                                 ' SQL list, doubling single quotes. GetDataTableRowIndex maps the
                                 ' grid row to its data table row, which can differ from the grid
                                 ' row number.
-                                strCardCode = strCardCode & "'" & Replace(oGrid.DataTable.GetValue("生产施工单", oGrid.GetDataTableRowIndex(aryDt.Item(I, BoOrderType.ot_SelectionOrder))), "'", "''") & "',"
+                                strSGDocList = strSGDocList & "'" & Replace(oGrid.DataTable.GetValue("生产施工单", oGrid.GetDataTableRowIndex(oSelectedRows.Item(I, BoOrderType.ot_SelectionOrder))), "'", "''") & "',"
                             Next
                             ' The closing '' gives the trailing comma a partner, so the list is
                             ' valid SQL. For example, two rows give ('12','15','').
-                            strCardCode = strCardCode & "'')"
+                            strSGDocList = strSGDocList & "'')"
 
                             ' Filters by work ticket only, so every schedule line of a selected
                             ' ticket is loaded, not just the selected rows. The column aliases
@@ -73,7 +73,7 @@ Public Class MPS_PRCV1
         "        ISNULL(T1.U_SQty,0) - ISNULL(T1.U_FeeQty,0) 可转产数量," & vbLf &
         "        isnull(CONVERT(varchar(12),T0.U_SDate,112),'') 计划开始日期," & vbLf &
         "        isnull(CONVERT(varchar(12),T0.U_EDate,112),'') 计划结束日期" & vbLf &
-        "  FROM [@SJ_MMSWOPAT] T0  JOIN [@SJ_MMSDSPH] T1 ON T0.U_DEPTNO = T1.DocEntry where ISNULL(T1.U_SQty,0) - ISNULL(T1.U_FeeQty,0)> 0 and T0.U_DEPTNO in" & strCardCode
+        "  FROM [@SJ_MMSWOPAT] T0  JOIN [@SJ_MMSDSPH] T1 ON T0.U_DEPTNO = T1.DocEntry where ISNULL(T1.U_SQty,0) - ISNULL(T1.U_FeeQty,0)> 0 and T0.U_DEPTNO in" & strSGDocList
                             aryDr = Get_DataRow(strSql, Connection, "")
                             Dim SboForm As Form
                             ' Module_FormModuleHas maps this dialog's UID to the calling form's
@@ -116,13 +116,13 @@ Public Class MPS_PRCV1
                             ' Closing raises et_FORM_CLOSE, which drops this dialog's entries from
                             ' both mapping tables.
                             frm.Close()
-                        ElseIf aryDt.Count = 0 Then
+                        ElseIf oSelectedRows.Count = 0 Then
                             SboApplication.SetStatusBarMessage("请选择数据!", BoMessageTime.bmt_Short, False)
                         End If
                     ElseIf pVal.ItemUID = "DataLoad" And pVal.BeforeAction = False Then
                         Dim oGrid As Grid
                         Dim sSql As String = ""
-                        Dim stmp As String = ""
+                        Dim sWhere As String = ""
                         Dim oDt As DataTable
                         Dim aryDr As System.Data.DataRow()
                         ' The filters are optional and combine with AND. A blank field adds no
@@ -132,13 +132,13 @@ Public Class MPS_PRCV1
                         Dim sSGDoc As String = Trim(frm.Items.Item("SGDoc").Specific.string)
 
                         If sDoc <> "" Then
-                            stmp = stmp & " and  T0.U_OWORNO = '" & Replace(sDoc, "'", "''") & "'  "
+                            sWhere = sWhere & " and  T0.U_OWORNO = '" & Replace(sDoc, "'", "''") & "'  "
                         End If
                         If sSCHDoc <> "" Then
-                            stmp = stmp & " and T0.docentry = '" & Replace(sSCHDoc, "'", "''") & "'  "
+                            sWhere = sWhere & " and T0.docentry = '" & Replace(sSCHDoc, "'", "''") & "'  "
                         End If
                         If sSGDoc <> "" Then
-                            stmp = stmp & " and  T0.U_DEPTNO = '" & Replace(sSGDoc, "'", "''") & "'  "
+                            sWhere = sWhere & " and  T0.U_DEPTNO = '" & Replace(sSGDoc, "'", "''") & "'  "
                         End If
 
                         ' The alias 生产施工单 is the column the Select handler reads. Renaming it
@@ -157,7 +157,7 @@ Public Class MPS_PRCV1
         "        T0.U_SDate 计划开始日期," & vbLf &
         "        T0.U_EDate 计划结束日期" & vbLf &
         "  FROM [@SJ_MMSWOPAT] T0  JOIN [@SJ_MMSDSPH] T1 ON T0.U_DEPTNO = T1.DocEntry " & vbLf &
-" where ISNULL(T1.U_SQty,0) - ISNULL(T1.U_FeeQty,0)> 0  " & stmp
+" where ISNULL(T1.U_SQty,0) - ISNULL(T1.U_FeeQty,0)> 0  " & sWhere
 
                         ' This first run only checks whether any rows exist. The grid is filled by
                         ' running the same query again below.
