@@ -472,8 +472,8 @@ Public Class MPS_PRFB_SELDAREX
     Private Sub Item_Click(ByVal FormUID As String, ByRef pVal As ItemEvent, ByRef BubbleEvent As Boolean)
         Dim oForm As SAPbouiCOM.Form
         Dim sSql As String = ""
-        Dim seqUp As String = ""
-        Dim Wo_Val As String = ""
+        Dim sRepaWkSql As String = ""
+        Dim sSumTimeSql As String = ""
         oForm = SboApplication.Forms.Item(FormUID)
         sItemUID = pVal.ItemUID
         Try
@@ -587,8 +587,8 @@ Public Class MPS_PRFB_SELDAREX
 
                         '160311 判断工时 未录入样品默认为0 所需委外不做判断
 
-                        Dim s As String = "SELECT TOP 1 ISNULL(ItmsGrpCod,'')  FROM OITM where ItemCode = '" & SqlText(Trim(oForm.Items.Item("ItemCode").Specific.string)) & "' "
-                        Dim dr() As DataRow = Get_DataRow(s, Connection, "")
+                        Dim sItemGroupSql As String = "SELECT TOP 1 ISNULL(ItmsGrpCod,'')  FROM OITM where ItemCode = '" & SqlText(Trim(oForm.Items.Item("ItemCode").Specific.string)) & "' "
+                        Dim dr() As DataRow = Get_DataRow(sItemGroupSql, Connection, "")
                         If dr.Length > 0 Then
 
                             ' Item group 121 requires recorded sample time of at least 1, except
@@ -614,7 +614,7 @@ Public Class MPS_PRFB_SELDAREX
 
                                         ' Only in that case is this report's time added to the
                                         ' card's running U_SumTime.
-                                        Wo_Val = "UPDATE [@SJ_MMSDSPH] SET U_SumTime = ISNULL(U_SumTime,0)+" & CDbl(oForm.Items.Item("NSumTime").Specific.String) & vbLf & "WHERE DocEntry = '" & SqlText(Trim(oForm.Items.Item("SGDoc").Specific.string)) & "'"
+                                        sSumTimeSql = "UPDATE [@SJ_MMSDSPH] SET U_SumTime = ISNULL(U_SumTime,0)+" & CDbl(oForm.Items.Item("NSumTime").Specific.String) & vbLf & "WHERE DocEntry = '" & SqlText(Trim(oForm.Items.Item("SGDoc").Specific.string)) & "'"
 
                                     End If
 
@@ -633,14 +633,14 @@ Public Class MPS_PRFB_SELDAREX
                             ' A rework report (DocType B) also adds the quantity to U_RepaWkQty on
                             ' the card named in DSPHDoc.
                             If Trim(oForm.Items.Item("DocType").Specific.selected.value) = "B" Then
-                                seqUp = "UPDATE [@SJ_MMSDSPH] SET U_RepaWkQty = ISNULL( U_RepaWkQty,0) +" & CDbl(oForm.Items.Item("NFeeQty").Specific.string) & vbLf & "WHERE DocEntry = '" & SqlText(Trim(oForm.Items.Item("DSPHDoc").Specific.string)) & "'"
+                                sRepaWkSql = "UPDATE [@SJ_MMSDSPH] SET U_RepaWkQty = ISNULL( U_RepaWkQty,0) +" & CDbl(oForm.Items.Item("NFeeQty").Specific.string) & vbLf & "WHERE DocEntry = '" & SqlText(Trim(oForm.Items.Item("DSPHDoc").Specific.string)) & "'"
                             Else
-                                seqUp = ""
+                                sRepaWkSql = ""
                             End If
 
-                            ' Wo_Val is empty unless the sample-time rule applied, and seqUp is
+                            ' sSumTimeSql is empty unless the sample-time rule applied, and sRepaWkSql is
                             ' empty unless this is a rework report.
-                            OnlyStr = sSql & seqUp & Wo_Val
+                            OnlyStr = sSql & sRepaWkSql & sSumTimeSql
 
                         Catch ex As Exception
                             SboApplication.MessageBox("报工失败！", 1, "Ok")
@@ -831,8 +831,8 @@ Public Class MPS_PRFB_SELDAREX
 
                         End Try
 
-                        Dim s As String = "SELECT TOP 1 ItmsGrpCod  FROM OITM where ItemCode = '" & SqlText(Trim(ods(0)("产品编号"))) & "' "
-                        Dim dr() As DataRow = Get_DataRow(s, Connection, "")
+                        Dim sItemGroupSql As String = "SELECT TOP 1 ItmsGrpCod  FROM OITM where ItemCode = '" & SqlText(Trim(ods(0)("产品编号"))) & "' "
+                        Dim dr() As DataRow = Get_DataRow(sItemGroupSql, Connection, "")
                         If dr.Length > 0 AndAlso dr(0)(0) = "121" AndAlso Trim(oForm.Items.Item("Shift").Specific.string) <> "ZL01" AndAlso Trim(oForm.Items.Item("Shift").Specific.string) <> "ZB01" Then ' 非总装零件不做判断
                             oForm.Items.Item("SampEntry").Visible = True
                         Else
@@ -1014,19 +1014,19 @@ Public Class MPS_PRFB_SELDAREX
     Private Function FormCreate_NC(SBO_Application As SAPbouiCOM.Application, FileStream As Stream,
                                          sDoc As String, ByRef FormCount As Integer, Optional sTitleKeyName As String = "", Optional sItemUID As String = "DocEntry") As SAPbouiCOM.Form
 
-        Dim xPath As New XmlDocument
+        Dim xDoc As New XmlDocument
         Dim FormID As String
         Dim xText As String
         Dim SBSRead As New StreamReader(FileStream)
         xText = SBSRead.ReadToEnd()
         SBSRead.Close()
-        xPath.LoadXml(xText)
+        xDoc.LoadXml(xText)
         ' A FormCount suffix gives each opened form a unique UID, and the counter is advanced
         ' through ByRef. Example: uid X with count 7 becomes X_7 and the count becomes 8.
-        FormID = xPath.SelectSingleNode("Application/forms/action/form/@uid").InnerText & "_" & FormCount
-        xPath.SelectSingleNode("Application/forms/action/form/@uid").InnerText = FormID
+        FormID = xDoc.SelectSingleNode("Application/forms/action/form/@uid").InnerText & "_" & FormCount
+        xDoc.SelectSingleNode("Application/forms/action/form/@uid").InnerText = FormID
         FormCount = FormCount + 1
-        SBO_Application.LoadBatchActions(xPath.InnerXml)
+        SBO_Application.LoadBatchActions(xDoc.InnerXml)
         Dim oForm As SAPbouiCOM.Form = SBO_Application.Forms.Item(FormID)
         ' Opens in find mode, puts the key in, clicks "1" to run the find, then locks the key
         ' field. The sItemUID parameter shadows the class field, which this function leaves
