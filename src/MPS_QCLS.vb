@@ -1003,9 +1003,9 @@ Public Class MPS_QCLS
                             sSQL = " select Code from [@SJ_MMSINIS] where Code = '" & SqlText(Trim(oMatrix.Columns.Item("InspeCode").Cells.Item(pVal.Row).Specific.string)) & "'"
                             RecordSet = PublicFun.RecordSet(sSQL, Connection, "")
                             If RecordSet.Length > 0 Then
-                                Dim oItemArea As SAPbouiCOM.Form
-                                oItemArea = PublicFun.FormCreate_MasterUDO(SboApplication, [Assembly].GetExecutingAssembly.GetManifestResourceStream("MMS.检验项目.xml"), RecordSet(0)(0), FormCount, "InspeCode", MMS_INIT.sTitleKeyName)
-                                oForm = oItemArea
+                                Dim oInspeForm As SAPbouiCOM.Form
+                                oInspeForm = PublicFun.FormCreate_MasterUDO(SboApplication, [Assembly].GetExecutingAssembly.GetManifestResourceStream("MMS.检验项目.xml"), RecordSet(0)(0), FormCount, "InspeCode", MMS_INIT.sTitleKeyName)
+                                oForm = oInspeForm
                                 oForm.Visible = True
                             End If
                         End If
@@ -1146,23 +1146,23 @@ Public Class MPS_QCLS
     Private Sub FormCreate_NC(ByVal SBO_Application As SAPbouiCOM.Application, ByVal FileStream As IO.Stream, ByVal sDoc As String, ByRef FormCount As Integer, Optional ByVal sTitleKeyName As String = "", Optional ByVal sItemUID As String = "DocEntry")
 
         Dim objXml As New Xml.XmlDocument
-        Dim Str As String
-        Dim StrForm As String
+        Dim sXml As String
+        Dim sNewUniqueID As String
         Dim Ostream As IO.StreamReader
         Ostream = New IO.StreamReader(FileStream)
-        Str = Ostream.ReadToEnd
-        objXml.LoadXml(Str)
-        StrForm = objXml.SelectSingleNode("Application/forms/action/form/@uid").InnerText & "_" & FormCount
+        sXml = Ostream.ReadToEnd
+        objXml.LoadXml(sXml)
+        sNewUniqueID = objXml.SelectSingleNode("Application/forms/action/form/@uid").InnerText & "_" & FormCount
 
-        objXml.SelectSingleNode("Application/forms/action/form/@uid").InnerText = StrForm
+        objXml.SelectSingleNode("Application/forms/action/form/@uid").InnerText = sNewUniqueID
         FormCount += 1
         SBO_Application.LoadBatchActions(objXml.InnerXml)
         Dim oForm As SAPbouiCOM.Form
-        oForm = SBO_Application.Forms.Item(StrForm)
+        oForm = SBO_Application.Forms.Item(sNewUniqueID)
 
         oForm.Freeze(True)
         If Not SBO_Application.Forms.ActiveForm Is Nothing Then
-            If SBO_Application.Forms.ActiveForm.UniqueID = StrForm Then
+            If SBO_Application.Forms.ActiveForm.UniqueID = sNewUniqueID Then
             End If
         End If
         oForm.Mode = SAPbouiCOM.BoFormMode.fm_FIND_MODE
