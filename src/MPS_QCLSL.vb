@@ -208,7 +208,7 @@ Public Class MPS_QCLSL
                             ' is filled by ExecuteQuery below on the same SQL.
                             rowsArr = Get_DataRow(sSql, Connection, "")
                             If rowsArr.Length > 0 Then
-                                Dim oFormMat As SAPbouiCOM.DataTable = oForm.DataSources.DataTables.Item("DataTable")
+                                Dim oDataTable As SAPbouiCOM.DataTable = oForm.DataSources.DataTables.Item("DataTable")
                                 oForm.DataSources.DataTables.Item(0).ExecuteQuery(sSql)
                                 ' Link arrows open the production order (202) and the item master
                                 ' record (4).
