@@ -243,8 +243,8 @@ Public Class MPS_REFB
                             ' With an original inspected quantity above 0, the whole corrected
                             ' quantity counts as inspected and qualified. Example: CNFeeQty 7
                             ' gives CCheckQty 7, CQuaQty 7, CFaiQty 0.
-                            DBSource.SetValue("U_CCheckQty", 0, CDbl(CDbl(oForm.Items.Item("CNFeeQty").Specific.String)))
-                            DBSource.SetValue("U_CQuaQty", 0, CDbl(CDbl(oForm.Items.Item("CNFeeQty").Specific.String)))
+                            DBSource.SetValue("U_CCheckQty", 0, CDbl(oForm.Items.Item("CNFeeQty").Specific.String))
+                            DBSource.SetValue("U_CQuaQty", 0, CDbl(oForm.Items.Item("CNFeeQty").Specific.String))
                             DBSource.SetValue("U_CFaiQty", 0, CDbl(0))
                             DBSource.SetValue("U_CScrQty", 0, CDbl(0))
                             DBSource.SetValue("U_CNSumTime", 0, CDbl(0))
@@ -346,7 +346,7 @@ Public Class MPS_REFB
             Else
                 ' Failed is checked minus qualified, e.g. 10 checked and 8 qualified give 2. Scrap
                 ' is reset because its limit has just changed.
-                DBSource.SetValue("U_CFaiQty", 0, CDbl(CDbl(oForm.Items.Item("CCheckQty").Specific.String) - CDbl(oForm.Items.Item("CQuaQty").Specific.String)))
+                DBSource.SetValue("U_CFaiQty", 0, CDbl(oForm.Items.Item("CCheckQty").Specific.String) - CDbl(oForm.Items.Item("CQuaQty").Specific.String))
                 Try
                     oForm.Freeze(True)
                     DBSource.SetValue("U_CScrQty", 0, CDbl(0))
@@ -433,7 +433,7 @@ Public Class MPS_REFB
                 Try
                     oForm.Freeze(True)
                     ' Qualified is derived the other way, e.g. 10 checked and 3 failed give 7.
-                    DBSource.SetValue("U_CQuaQty", 0, CDbl(CDbl(oForm.Items.Item("CCheckQty").Specific.String) - CDbl(oForm.Items.Item("CFaiQty").Specific.String)))
+                    DBSource.SetValue("U_CQuaQty", 0, CDbl(oForm.Items.Item("CCheckQty").Specific.String) - CDbl(oForm.Items.Item("CFaiQty").Specific.String))
                     DBSource.SetValue("U_CScrQty", 0, CDbl(0))
                     DBSource.SetValue("U_CNSumTime", 0, CDbl(0))
                     DBSource.SetValue("U_CAccCost", 0, CDbl(0))
@@ -834,8 +834,8 @@ WHERE Code = '" & SqlText(Trim(BackSql_Rec(0)("排版程式号"))) & "' AND Line
                 If Not pVal.BeforeAction Then
                     ' The inspection record form opens only when QCTemp matches a DocEntry in
                     ' @SJ_MMSMMTS. Otherwise nothing happens.
-                    Dim Str As String = Trim(oForm.Items.Item("QCTemp").Specific.string)
-                    BackSql = " select DocEntry from [@SJ_MMSMMTS] where DocEntry = '" & SqlText(Str) & "'"
+                    Dim sQCTemp As String = Trim(oForm.Items.Item("QCTemp").Specific.string)
+                    BackSql = " select DocEntry from [@SJ_MMSMMTS] where DocEntry = '" & SqlText(sQCTemp) & "'"
                     RecordSet = PublicClass.PublicFun.RecordSet(BackSql, Connection, "")
                     If RecordSet.Length > 0 Then
                         ' oForm now points at the new form, so nothing after this touches the
