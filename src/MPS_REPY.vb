@@ -163,10 +163,10 @@ Public Class MPS_REPY
                         oForm.DataSources.UserDataSources.Item("CardCode").Value = sUPCardCode
                     ElseIf pVal.ItemUID = "Create" And pVal.BeforeAction = False Then
                         Dim oDoc As SAPbobsCOM.Documents
-                        Dim sString As String = ""
+                        Dim sSql As String = ""
                         Dim sPurDocEntry As String = ""
                         Dim sOURContByDoc As String = "("
-                        Dim SysData As New Hashtable
+                        Dim List_Cardcode As New Hashtable
                         Dim sDocContByRow As New Hashtable
                         Dim oMatrix As SAPbouiCOM.Matrix
                         oMatrix = otemp_form.Items.Item("Mat").Specific
@@ -202,10 +202,10 @@ Public Class MPS_REPY
                             If CDbl(oMatrix.Columns.Item("OUFBQty").Cells.Item(i).Specific.string) * CDbl(oMatrix.Columns.Item("PriceBefDi").Cells.Item(i).Specific.string) > 0 Then
                                 '里面记录了供应商，上游单据号，上游行
                                 If Trim(otemp_form.Items.Item("CardCode").Specific.string) <> "" Then
-                                    ' The key is always the header supplier, so SysData holds at
+                                    ' The key is always the header supplier, so List_Cardcode holds at
                                     ' most one entry and at most one receipt is created per run.
-                                    If Not SysData.ContainsKey(Trim(otemp_form.Items.Item("CardCode").Specific.string)) Then
-                                        SysData.Add(Trim(otemp_form.Items.Item("CardCode").Specific.string), Trim(otemp_form.Items.Item("CardCode").Specific.string))
+                                    If Not List_Cardcode.ContainsKey(Trim(otemp_form.Items.Item("CardCode").Specific.string)) Then
+                                        List_Cardcode.Add(Trim(otemp_form.Items.Item("CardCode").Specific.string), Trim(otemp_form.Items.Item("CardCode").Specific.string))
                                     End If
                                 End If
                                 '单号相等的取与下游单据相关系的行  
@@ -244,13 +244,13 @@ Public Class MPS_REPY
                         Dim sIsgrossPrc As String = "N"
                         ' IsGrossPrc comes from the supplier's price list; with no matching price
                         ' list the inner join returns no row and the flag stays "N".
-                        sString = "select isnull(t1.IsGrossPrc,'N')  " & vbLf & "from ocrd t0   " & vbLf & vbTab & "inner join OPLN t1 on t0.ListNum = t1.ListNum  " & vbLf & "where t0.CardCode = '" & Trim(oDBHead.GetValue("U_CardCode", 0)).Replace("'", "''") & "' "
-                        Dim DRGross() As DataRow = Get_DataRow(sString, Connection, "")
+                        sSql = "select isnull(t1.IsGrossPrc,'N')  " & vbLf & "from ocrd t0   " & vbLf & vbTab & "inner join OPLN t1 on t0.ListNum = t1.ListNum  " & vbLf & "where t0.CardCode = '" & Trim(oDBHead.GetValue("U_CardCode", 0)).Replace("'", "''") & "' "
+                        Dim DRGross() As DataRow = Get_DataRow(sSql, Connection, "")
                         If DRGross.Length > 0 Then
                             sIsgrossPrc = DRGross(0).Item(0)
                         End If
                         PublicClass.PublicFun.SetCompany(True, SboApplication, GlobalObject.SboCompany)
-                        For Each kvp1 As DictionaryEntry In SysData
+                        For Each kvp1 As DictionaryEntry In List_Cardcode
                             ' A new document object is built for each supplier entry.
                             oDoc = GlobalObject.SboCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oPurchaseDeliveryNotes)
                             oDoc.CardCode = Trim(kvp1.Value)
@@ -339,16 +339,16 @@ Public Class MPS_REPY
                                 sUPdSql = "UPDATE [@SJ_MMSOURE] SET U_Status = 'I' WHERE DocEntry in " & sOURContByDoc & ""
                                 sDocNumSql = "SELECT DocNum FROM OPDN WHERE DocEntry = '" & sPurDocEntry & "'"
                                 Dim DR() As DataRow = Get_DataRow(sDocNumSql, Connection, "")
-                                If SysData.Count = 1 Then
+                                If List_Cardcode.Count = 1 Then
                                     ' The header gets the receipt number only when exactly one
                                     ' supplier receipt was made in this run.
-                                    sString = " update [@SJ_MMSOUPY] set U_PurFBDoc = '" & Trim(DR(0).Item(0)) & "' where DocEntry = '" & Trim(otemp_form.Items.Item("DocEntry").Specific.String) & "' "
+                                    sSql = " update [@SJ_MMSOUPY] set U_PurFBDoc = '" & Trim(DR(0).Item(0)) & "' where DocEntry = '" & Trim(otemp_form.Items.Item("DocEntry").Specific.String) & "' "
                                 End If
 
                                 ' Marks the posted lines. The header becomes "Y" only when no line
                                 ' with GoodQty above 0 is left uncreated, so a partly posted
                                 ' document can still be processed by Create.
-                                sString = sString & " update [@SJ_MMSOUPY1] set U_IsCreate = N'Y', U_PurFBDoc = '" & Trim(DR(0).Item(0)) & "' where DocEntry = '" & Trim(otemp_form.Items.Item("DocEntry").Specific.String) & "' and LineId in " & sLineByDoc & "" & vbLf & _
+                                sSql = sSql & " update [@SJ_MMSOUPY1] set U_IsCreate = N'Y', U_PurFBDoc = '" & Trim(DR(0).Item(0)) & "' where DocEntry = '" & Trim(otemp_form.Items.Item("DocEntry").Specific.String) & "' and LineId in " & sLineByDoc & "" & vbLf & _
                                 " DECLARE @IsPur AS BIT = 1  " & vbLf & _
                                 " IF (SELECT COUNT(*) FROM [@SJ_MMSOUPY1] WHERE ISNULL(U_IsCreate,'N') <> 'Y' and isnull(U_GoodQty,0) > 0 and DocEntry = '" & Trim(otemp_form.Items.Item("DocEntry").Specific.String) & "') = 0 " & vbLf & _
                                 " SET @IsPur = 0 " & vbLf & _
@@ -359,7 +359,7 @@ Public Class MPS_REPY
 
                                 ' The fee-table batch and the source-receipt update are sent
                                 ' together, and only after the receipt was added.
-                                PublicFun.RecordSet(sString & sUPdSql, Connection, "")
+                                PublicFun.RecordSet(sSql & sUPdSql, Connection, "")
 
                             End If
                         Next
@@ -503,10 +503,10 @@ Public Class MPS_REPY
                                 otemp_form.Freeze(True)
 
                                 Try
-                                    Dim sString As String = "EXEC SJ_SetOutPrice '" & Trim(otemp_form.Items.Item("CardCode").Specific.String).Replace("'", "''") & "','" & Trim(oDBDetail.GetValue("U_ItemCode", pVal.Row - 1)).Replace("'", "''") & "','" & Trim(oDBDetail.GetValue("U_OPCode", pVal.Row - 1)).Replace("'", "''") & "','" & _
+                                    Dim sSql As String = "EXEC SJ_SetOutPrice '" & Trim(otemp_form.Items.Item("CardCode").Specific.String).Replace("'", "''") & "','" & Trim(oDBDetail.GetValue("U_ItemCode", pVal.Row - 1)).Replace("'", "''") & "','" & Trim(oDBDetail.GetValue("U_OPCode", pVal.Row - 1)).Replace("'", "''") & "','" & _
                                     Trim(oDBDetail.GetValue("U_SetWay", pVal.Row - 1)).Replace("'", "''") & "','" & Trim(oDBDetail.GetValue("U_AffiType", pVal.Row - 1)).Replace("'", "''") & "'," & CDbl(oDBDetail.GetValue("U_Acreage", pVal.Row - 1)) & "," & CDbl(oDBDetail.GetValue("U_Weight", pVal.Row - 1)) & "," & CDbl(oDBDetail.GetValue("U_NOutQty", pVal.Row - 1)) & "," & CDbl(oDBDetail.GetValue("U_BaseTime", pVal.Row - 1)) & ""
 
-                                    Dim DR() As DataRow = Get_DataRow(sString, Connection, "")
+                                    Dim DR() As DataRow = Get_DataRow(sSql, Connection, "")
                                     ' A price is accepted only when the first column is filled and
                                     ' the second is not 0; any other result stores 0.
                                     If DR.Length > 0 AndAlso Trim(DR(0).Item(0)) <> "" AndAlso CDbl(DR(0).Item(1)) <> 0 Then
@@ -558,8 +558,8 @@ Public Class MPS_REPY
                             If pVal.ColUID = "CostType" AndAlso pVal.ItemChanged Then
                                 ' The first returned column goes into CtlAccount. When no fee type
                                 ' matches by Name, CtlAccount keeps its previous value.
-                                Dim sString As String = "SELECT TOP 1   ISNULL(U_AccCrd,'') 借方总账科目,ISNULL(U_ACCDBT,'') 贷方总账科目 FROM [@SJ_MMSFEET] WHERE Name = '" & Trim(oMat.Columns.Item("CostType").Cells.Item(pVal.Row).Specific.string).Replace("'", "''") & "'"
-                                Dim DR() As DataRow = Get_DataRow(sString, Connection, "")
+                                Dim sSql As String = "SELECT TOP 1   ISNULL(U_AccCrd,'') 借方总账科目,ISNULL(U_ACCDBT,'') 贷方总账科目 FROM [@SJ_MMSFEET] WHERE Name = '" & Trim(oMat.Columns.Item("CostType").Cells.Item(pVal.Row).Specific.string).Replace("'", "''") & "'"
+                                Dim DR() As DataRow = Get_DataRow(sSql, Connection, "")
                                 If DR.Length > 0 Then
                                     oMat.Columns.Item("CtlAccount").Cells.Item(pVal.Row).Specific.string = DR(0).Item(0)
                                 End If
@@ -591,9 +591,9 @@ Public Class MPS_REPY
                                     otemp_form.Freeze(True)
 
                                     Try
-                                        Dim sString As String = "EXEC SJ_SetOutPrice '" & Trim(otemp_form.Items.Item("CardCode").Specific.String).Replace("'", "''") & "','" & Trim(oDBDetail.GetValue("U_ItemCode", pVal.Row - 1)).Replace("'", "''") & "','" & Trim(oDBDetail.GetValue("U_OPCode", pVal.Row - 1)).Replace("'", "''") & "','" & _
+                                        Dim sSql As String = "EXEC SJ_SetOutPrice '" & Trim(otemp_form.Items.Item("CardCode").Specific.String).Replace("'", "''") & "','" & Trim(oDBDetail.GetValue("U_ItemCode", pVal.Row - 1)).Replace("'", "''") & "','" & Trim(oDBDetail.GetValue("U_OPCode", pVal.Row - 1)).Replace("'", "''") & "','" & _
                                         Trim(oDBDetail.GetValue("U_SetWay", pVal.Row - 1)).Replace("'", "''") & "','" & Trim(oDBDetail.GetValue("U_AffiType", pVal.Row - 1)).Replace("'", "''") & "'," & CDbl(oDBDetail.GetValue("U_Acreage", pVal.Row - 1)) & "," & CDbl(oDBDetail.GetValue("U_Weight", pVal.Row - 1)) & "," & CDbl(oDBDetail.GetValue("U_NOutQty", pVal.Row - 1)) & "," & CDbl(oDBDetail.GetValue("U_BaseTime", pVal.Row - 1)) & ""
-                                        Dim DR() As DataRow = Get_DataRow(sString, Connection, "")
+                                        Dim DR() As DataRow = Get_DataRow(sSql, Connection, "")
                                         If DR.Length > 0 AndAlso Trim(DR(0).Item(0)) <> "" AndAlso CDbl(DR(0).Item(1)) <> 0 Then
                                             oDBDetail.SetValue("U_PriceBefDi", pVal.Row - 1, CDbl(DR(0).Item(1)))
                                         Else
