@@ -26,8 +26,8 @@ Public Class MPS_REPY
     ''' 覆盖选择窗体事件
     ''' </summary>
     Public Overrides Sub ItemEvent(FormUID As String, ByRef pVal As SAPbouiCOM.ItemEvent, ByRef BubbleEvent As Boolean)
-        Dim otemp_form As SAPbouiCOM.Form
-        otemp_form = SboApplication.Forms.Item(FormUID)
+        Dim oForm As SAPbouiCOM.Form
+        oForm = SboApplication.Forms.Item(FormUID)
         ' While a selection form opened from here is registered, this form's events are blocked
         ' and focus goes back to that selection form.
         If Form_ModuleHas.ContainsKey(pVal.FormUID) Then
@@ -41,46 +41,46 @@ Public Class MPS_REPY
                 Case SAPbouiCOM.BoEventTypes.et_CHOOSE_FROM_LIST
 
                     Dim oMatrix As SAPbouiCOM.Matrix
-                    oMatrix = otemp_form.Items.Item("Mat").Specific
+                    oMatrix = oForm.Items.Item("Mat").Specific
                     If pVal.BeforeAction = False Then
                         If pVal.ItemUID = "Mat" And pVal.ColUID = "DetePro" Then
 
                             Try
                                 ' Each cell is filled in its own Try, so a failed read or write on
                                 ' one field leaves the other fields filled.
-                                oMatrix.Columns.Item("DetePro").Cells.Item(pVal.Row).Specific.string = Get_CHOOSE_FROM_LIST_Value(otemp_form, pVal, "Code", 0)
+                                oMatrix.Columns.Item("DetePro").Cells.Item(pVal.Row).Specific.string = Get_CHOOSE_FROM_LIST_Value(oForm, pVal, "Code", 0)
                             Catch ex As Exception
 
                             End Try
                             Try
-                                oMatrix.Columns.Item("DeteDesc").Cells.Item(pVal.Row).Specific.string = Get_CHOOSE_FROM_LIST_Value(otemp_form, pVal, "Name", 0)
+                                oMatrix.Columns.Item("DeteDesc").Cells.Item(pVal.Row).Specific.string = Get_CHOOSE_FROM_LIST_Value(oForm, pVal, "Name", 0)
                             Catch ex As Exception
 
                             End Try
                             Try
                                 ' DeteType is a combo, so the value is selected by key rather than
                                 ' written as text.
-                                oMatrix.Columns.Item("DeteType").Cells.Item(pVal.Row).Specific.Select(Get_CHOOSE_FROM_LIST_Value(otemp_form, pVal, "U_DeteType", 0), SAPbouiCOM.BoSearchKey.psk_ByValue)
+                                oMatrix.Columns.Item("DeteType").Cells.Item(pVal.Row).Specific.Select(Get_CHOOSE_FROM_LIST_Value(oForm, pVal, "U_DeteType", 0), SAPbouiCOM.BoSearchKey.psk_ByValue)
                             Catch ex As Exception
 
                             End Try
                             Try
-                                oMatrix.Columns.Item("DeteTool").Cells.Item(pVal.Row).Specific.string = Get_CHOOSE_FROM_LIST_Value(otemp_form, pVal, "U_DeteTool", 0)
+                                oMatrix.Columns.Item("DeteTool").Cells.Item(pVal.Row).Specific.string = Get_CHOOSE_FROM_LIST_Value(oForm, pVal, "U_DeteTool", 0)
                             Catch ex As Exception
 
                             End Try
                             Try
-                                oMatrix.Columns.Item("PassCaps").Cells.Item(pVal.Row).Specific.string = Get_CHOOSE_FROM_LIST_Value(otemp_form, pVal, "U_PassCaps", 0)
+                                oMatrix.Columns.Item("PassCaps").Cells.Item(pVal.Row).Specific.string = Get_CHOOSE_FROM_LIST_Value(oForm, pVal, "U_PassCaps", 0)
                             Catch ex As Exception
 
                             End Try
                             Try
-                                oMatrix.Columns.Item("PassLow").Cells.Item(pVal.Row).Specific.string = Get_CHOOSE_FROM_LIST_Value(otemp_form, pVal, "U_PassLow", 0)
+                                oMatrix.Columns.Item("PassLow").Cells.Item(pVal.Row).Specific.string = Get_CHOOSE_FROM_LIST_Value(oForm, pVal, "U_PassLow", 0)
                             Catch ex As Exception
 
                             End Try
                             Try
-                                oMatrix.Columns.Item("DeteLevl").Cells.Item(pVal.Row).Specific.string = Get_CHOOSE_FROM_LIST_Value(otemp_form, pVal, "U_DeteLevl", 0)
+                                oMatrix.Columns.Item("DeteLevl").Cells.Item(pVal.Row).Specific.string = Get_CHOOSE_FROM_LIST_Value(oForm, pVal, "U_DeteLevl", 0)
                             Catch ex As Exception
 
                             End Try
@@ -93,25 +93,25 @@ Public Class MPS_REPY
                             End Try
                         ElseIf pVal.ItemUID = "CardCode" Then
                             Try
-                                otemp_form.Items.Item("CardCode").Specific.string = Get_CHOOSE_FROM_LIST_Value(otemp_form, pVal, "CardCode", 0)
+                                oForm.Items.Item("CardCode").Specific.string = Get_CHOOSE_FROM_LIST_Value(oForm, pVal, "CardCode", 0)
                             Catch ex As Exception
 
                             End Try
                             Try
-                                otemp_form.Items.Item("CardName").Specific.string = Get_CHOOSE_FROM_LIST_Value(otemp_form, pVal, "CardName", 0)
+                                oForm.Items.Item("CardName").Specific.string = Get_CHOOSE_FROM_LIST_Value(oForm, pVal, "CardName", 0)
                             Catch ex As Exception
 
                             End Try
                         ElseIf pVal.ItemUID = "TaxCode" Then
                             If pVal.BeforeAction = False Then
                                 Try
-                                    otemp_form.Items.Item("TaxCode").Specific.string = Get_CHOOSE_FROM_LIST_Value(otemp_form, pVal, "Code", 0)
+                                    oForm.Items.Item("TaxCode").Specific.string = Get_CHOOSE_FROM_LIST_Value(oForm, pVal, "Code", 0)
                                 Catch ex As Exception
 
                                 End Try
 
                                 Try
-                                    otemp_form.Items.Item("TaxName").Specific.string = Get_CHOOSE_FROM_LIST_Value(otemp_form, pVal, "Name", 0)
+                                    oForm.Items.Item("TaxName").Specific.string = Get_CHOOSE_FROM_LIST_Value(oForm, pVal, "Name", 0)
                                 Catch ex As Exception
 
                                 End Try
@@ -121,14 +121,14 @@ Public Class MPS_REPY
                     End If
 
                 Case SAPbouiCOM.BoEventTypes.et_FORM_RESIZE
-                    otemp_form = SboApplication.Forms.Item(FormUID)
-                    If pVal.BeforeAction = False And otemp_form.Visible = True Then
+                    oForm = SboApplication.Forms.Item(FormUID)
+                    If pVal.BeforeAction = False And oForm.Visible = True Then
 
                         ' RECT is stretched to enclose Mat with a 5-unit right and 10-unit bottom
                         ' margin. With RECT.Left 10, Mat.Left 15 and Mat.Width 500, the width is
                         ' 15 - 10 + 500 + 5 = 510.
-                        otemp_form.Items.Item("RECT").Width = otemp_form.Items.Item("Mat").Left - otemp_form.Items.Item("RECT").Left + otemp_form.Items.Item("Mat").Width + 5
-                        otemp_form.Items.Item("RECT").Height = otemp_form.Items.Item("Mat").Top - otemp_form.Items.Item("RECT").Top + otemp_form.Items.Item("Mat").Height + 10
+                        oForm.Items.Item("RECT").Width = oForm.Items.Item("Mat").Left - oForm.Items.Item("RECT").Left + oForm.Items.Item("Mat").Width + 5
+                        oForm.Items.Item("RECT").Height = oForm.Items.Item("Mat").Top - oForm.Items.Item("RECT").Top + oForm.Items.Item("Mat").Height + 10
 
                     End If
 
@@ -138,29 +138,29 @@ Public Class MPS_REPY
 
                         ' Copying from source receipts is only allowed while a new document is
                         ' being added.
-                        If otemp_form.Mode <> BoFormMode.fm_ADD_MODE Then
+                        If oForm.Mode <> BoFormMode.fm_ADD_MODE Then
                             SboApplication.SetStatusBarMessage("请在添加模式下操作!", BoMessageTime.bmt_Short, False)
                             Exit Sub
                         End If
                         ' The supplier code is handed to the selection form, so it must be chosen
                         ' first.
-                        If Trim(otemp_form.Items.Item("CardCode").Specific.String) = "" Then
+                        If Trim(oForm.Items.Item("CardCode").Specific.String) = "" Then
                             SboApplication.SetStatusBarMessage("请选择客户编码！", BoMessageTime.bmt_Short, True)
                             BubbleEvent = False
                             Exit Sub
                         End If
                         '初始化上游客户编码
-                        Dim sUPCardCode As String = Trim(otemp_form.Items.Item("CardCode").Specific.string)
+                        Dim sUPCardCode As String = Trim(oForm.Items.Item("CardCode").Specific.string)
                         '加载选择窗体
-                        Dim oForm As SAPbouiCOM.Form
-                        oForm = PublicClass.PublicFun.FormCreate(SboApplication, Assembly.GetExecutingAssembly.GetManifestResourceStream("MMS.委外收货费用_选择.xml"), FormCount, sTitleKeyName)
+                        Dim oChooseForm As SAPbouiCOM.Form
+                        oChooseForm = PublicClass.PublicFun.FormCreate(SboApplication, Assembly.GetExecutingAssembly.GetManifestResourceStream("MMS.委外收货费用_选择.xml"), FormCount, sTitleKeyName)
 
                         ' Both lookups must be registered: this form's events stay blocked while
                         ' its UID is a key in Form_ModuleHas.
-                        Form_ModuleHas.Add(pVal.FormUID, oForm.UniqueID) '对象调用添加至注册列表
-                        Module_FormModuleHas.Add(oForm.UniqueID, pVal.FormUID) '自身程式添加至被调用列表
+                        Form_ModuleHas.Add(pVal.FormUID, oChooseForm.UniqueID) '对象调用添加至注册列表
+                        Module_FormModuleHas.Add(oChooseForm.UniqueID, pVal.FormUID) '自身程式添加至被调用列表
                         '中转代码至选择窗体
-                        oForm.DataSources.UserDataSources.Item("CardCode").Value = sUPCardCode
+                        oChooseForm.DataSources.UserDataSources.Item("CardCode").Value = sUPCardCode
                     ElseIf pVal.ItemUID = "Create" And pVal.BeforeAction = False Then
                         Dim oDoc As SAPbobsCOM.Documents
                         Dim sSql As String = ""
@@ -169,14 +169,14 @@ Public Class MPS_REPY
                         Dim List_Cardcode As New Hashtable
                         Dim sDocContByRow As New Hashtable
                         Dim oMatrix As SAPbouiCOM.Matrix
-                        oMatrix = otemp_form.Items.Item("Mat").Specific
+                        oMatrix = oForm.Items.Item("Mat").Specific
                         Dim oDBHead As SAPbouiCOM.DBDataSource
                         Dim oDBDetail As SAPbouiCOM.DBDataSource
-                        oDBHead = otemp_form.DataSources.DBDataSources.Item("@SJ_MMSOUPY")
-                        oDBDetail = otemp_form.DataSources.DBDataSources.Item("@SJ_MMSOUPY1")
+                        oDBHead = oForm.DataSources.DBDataSources.Item("@SJ_MMSOUPY")
+                        oDBDetail = oForm.DataSources.DBDataSources.Item("@SJ_MMSOUPY1")
                         ' Create needs a saved document in OK mode, because DocEntry and DocNum
                         ' are written onto the receipt lines and used in the update SQL.
-                        If (otemp_form.Mode <> BoFormMode.fm_OK_MODE) Then
+                        If (oForm.Mode <> BoFormMode.fm_OK_MODE) Then
                             SboApplication.SetStatusBarMessage("在确定模式下操作！", BoMessageTime.bmt_Short, True)
                             BubbleEvent = False
                             Exit Sub
@@ -201,11 +201,11 @@ Public Class MPS_REPY
                             '收货数量大于0
                             If CDbl(oMatrix.Columns.Item("OUFBQty").Cells.Item(i).Specific.string) * CDbl(oMatrix.Columns.Item("PriceBefDi").Cells.Item(i).Specific.string) > 0 Then
                                 '里面记录了供应商，上游单据号，上游行
-                                If Trim(otemp_form.Items.Item("CardCode").Specific.string) <> "" Then
+                                If Trim(oForm.Items.Item("CardCode").Specific.string) <> "" Then
                                     ' The key is always the header supplier, so List_Cardcode holds at
                                     ' most one entry and at most one receipt is created per run.
-                                    If Not List_Cardcode.ContainsKey(Trim(otemp_form.Items.Item("CardCode").Specific.string)) Then
-                                        List_Cardcode.Add(Trim(otemp_form.Items.Item("CardCode").Specific.string), Trim(otemp_form.Items.Item("CardCode").Specific.string))
+                                    If Not List_Cardcode.ContainsKey(Trim(oForm.Items.Item("CardCode").Specific.string)) Then
+                                        List_Cardcode.Add(Trim(oForm.Items.Item("CardCode").Specific.string), Trim(oForm.Items.Item("CardCode").Specific.string))
                                     End If
                                 End If
                                 '单号相等的取与下游单据相关系的行  
@@ -261,7 +261,7 @@ Public Class MPS_REPY
                             ' each line instead of an item code, which is why AccountCode is set
                             ' per line.
                             oDoc.DocType = SAPbobsCOM.BoDocumentTypes.dDocument_Service
-                            oDoc.Comments = "基于 委外收货-费用 " & Trim(otemp_form.Items.Item("DocNum").Specific.String) & "."
+                            oDoc.Comments = "基于 委外收货-费用 " & Trim(oForm.Items.Item("DocNum").Specific.String) & "."
                             ' The list starts with an empty literal so every LineId can be
                             ' appended as ",'x'". LineIds 1 and 3 give ('','1','3'); with no lines
                             ' it stays ('').
@@ -278,7 +278,7 @@ Public Class MPS_REPY
                                     Continue For
                                 End If
                                 '2.是当前供应商的数据
-                                If kvp1.Value <> Trim(otemp_form.Items.Item("CardCode").Specific.string) Then
+                                If kvp1.Value <> Trim(oForm.Items.Item("CardCode").Specific.string) Then
                                     Continue For
                                 End If
 
@@ -298,7 +298,7 @@ Public Class MPS_REPY
                                 End If
                                 oDoc.Lines.AccountCode = Trim(oMatrix.Columns.Item("CtlAccount").Cells.Item(i).Specific.string)
                                 ' All lines get the one tax code from the header.
-                                oDoc.Lines.VatGroup = Trim(otemp_form.Items.Item("TaxCode").Specific.string)
+                                oDoc.Lines.VatGroup = Trim(oForm.Items.Item("TaxCode").Specific.string)
                                 oDoc.Lines.UserFields.Fields.Item("U_SItemCode").Value = Trim(oMatrix.Columns.Item("ItemCode").Cells.Item(i).Specific.string)
                                 oDoc.Lines.UserFields.Fields.Item("U_SItemName").Value = Trim(oMatrix.Columns.Item("ItemName").Cells.Item(i).Specific.string)
                                 oDoc.Lines.UserFields.Fields.Item("U_SetQty").Value = CDbl(oMatrix.Columns.Item("GoodQty").Cells.Item(i).Specific.string)
@@ -309,8 +309,8 @@ Public Class MPS_REPY
                                 ' These four fields tie each receipt line back to this fee
                                 ' document and its LineId.
                                 oDoc.Lines.UserFields.Fields.Item("U_BaseType").Value = "SJ_OUPY"
-                                oDoc.Lines.UserFields.Fields.Item("U_BaseEntry").Value = Trim(otemp_form.Items.Item("DocEntry").Specific.String)
-                                oDoc.Lines.UserFields.Fields.Item("U_BaseNum").Value = Trim(otemp_form.Items.Item("DocNum").Specific.String)
+                                oDoc.Lines.UserFields.Fields.Item("U_BaseEntry").Value = Trim(oForm.Items.Item("DocEntry").Specific.String)
+                                oDoc.Lines.UserFields.Fields.Item("U_BaseNum").Value = Trim(oForm.Items.Item("DocNum").Specific.String)
                                 oDoc.Lines.UserFields.Fields.Item("U_BaseLine").Value = Trim(oMatrix.Columns.Item("LineId").Cells.Item(i).Specific.string)
                                 oDoc.Lines.Add()
 
@@ -342,20 +342,20 @@ Public Class MPS_REPY
                                 If List_Cardcode.Count = 1 Then
                                     ' The header gets the receipt number only when exactly one
                                     ' supplier receipt was made in this run.
-                                    sSql = " update [@SJ_MMSOUPY] set U_PurFBDoc = '" & Trim(DR(0).Item(0)) & "' where DocEntry = '" & Trim(otemp_form.Items.Item("DocEntry").Specific.String) & "' "
+                                    sSql = " update [@SJ_MMSOUPY] set U_PurFBDoc = '" & Trim(DR(0).Item(0)) & "' where DocEntry = '" & Trim(oForm.Items.Item("DocEntry").Specific.String) & "' "
                                 End If
 
                                 ' Marks the posted lines. The header becomes "Y" only when no line
                                 ' with GoodQty above 0 is left uncreated, so a partly posted
                                 ' document can still be processed by Create.
-                                sSql = sSql & " update [@SJ_MMSOUPY1] set U_IsCreate = N'Y', U_PurFBDoc = '" & Trim(DR(0).Item(0)) & "' where DocEntry = '" & Trim(otemp_form.Items.Item("DocEntry").Specific.String) & "' and LineId in " & sLineByDoc & "" & vbLf & _
+                                sSql = sSql & " update [@SJ_MMSOUPY1] set U_IsCreate = N'Y', U_PurFBDoc = '" & Trim(DR(0).Item(0)) & "' where DocEntry = '" & Trim(oForm.Items.Item("DocEntry").Specific.String) & "' and LineId in " & sLineByDoc & "" & vbLf & _
                                 " DECLARE @IsPur AS BIT = 1  " & vbLf & _
-                                " IF (SELECT COUNT(*) FROM [@SJ_MMSOUPY1] WHERE ISNULL(U_IsCreate,'N') <> 'Y' and isnull(U_GoodQty,0) > 0 and DocEntry = '" & Trim(otemp_form.Items.Item("DocEntry").Specific.String) & "') = 0 " & vbLf & _
+                                " IF (SELECT COUNT(*) FROM [@SJ_MMSOUPY1] WHERE ISNULL(U_IsCreate,'N') <> 'Y' and isnull(U_GoodQty,0) > 0 and DocEntry = '" & Trim(oForm.Items.Item("DocEntry").Specific.String) & "') = 0 " & vbLf & _
                                 " SET @IsPur = 0 " & vbLf & _
                                 " ELSE " & vbLf & _
                                 " SET @IsPur = 1 " & vbLf & _
                                 " IF @IsPur = 0 " & vbLf & _
-                                " UPDATE [@SJ_MMSOUPY] SET U_Status = 'Y' WHERE DocEntry = '" & Trim(otemp_form.Items.Item("DocEntry").Specific.String) & "' "
+                                " UPDATE [@SJ_MMSOUPY] SET U_Status = 'Y' WHERE DocEntry = '" & Trim(oForm.Items.Item("DocEntry").Specific.String) & "' "
 
                                 ' The fee-table batch and the source-receipt update are sent
                                 ' together, and only after the receipt was added.
@@ -373,20 +373,20 @@ Public Class MPS_REPY
                         Call GC.Collect()
                         SboApplication.MessageBox("操作完毕!")
                         Dim sDocNum As String
-                        sDocNum = otemp_form.Items.Item("DocNum").Specific.string()
+                        sDocNum = oForm.Items.Item("DocNum").Specific.string()
 
-                        otemp_form.Freeze(True)
+                        oForm.Freeze(True)
                         ' The document is reloaded in Find mode so the form shows the new statuses
                         ' and receipt numbers.
-                        otemp_form.Mode = SAPbouiCOM.BoFormMode.fm_FIND_MODE
+                        oForm.Mode = SAPbouiCOM.BoFormMode.fm_FIND_MODE
                         ' DocNum is enabled only long enough to enter the search value; the click
                         ' on WL_XL moves focus off it before it is disabled again.
-                        otemp_form.Items.Item("DocNum").Enabled = True
-                        otemp_form.Items.Item("DocNum").Specific.string = sDocNum
-                        otemp_form.Items.Item("WL_XL").Click(SAPbouiCOM.BoCellClickType.ct_Regular)
-                        otemp_form.Items.Item("DocNum").Enabled = False
-                        otemp_form.Items.Item("1").Click(SAPbouiCOM.BoCellClickType.ct_Regular)
-                        otemp_form.Freeze(False)
+                        oForm.Items.Item("DocNum").Enabled = True
+                        oForm.Items.Item("DocNum").Specific.string = sDocNum
+                        oForm.Items.Item("WL_XL").Click(SAPbouiCOM.BoCellClickType.ct_Regular)
+                        oForm.Items.Item("DocNum").Enabled = False
+                        oForm.Items.Item("1").Click(SAPbouiCOM.BoCellClickType.ct_Regular)
+                        oForm.Freeze(False)
                     ElseIf pVal.ItemUID = "1" Then
                         Dim sPurDocEntry As String = ""
                         Dim sPurLineNum As String = ""
@@ -394,26 +394,26 @@ Public Class MPS_REPY
                         Dim sOURContByDoc As String = "("
 
                         Dim oDBHead As SAPbouiCOM.DBDataSource
-                        oDBHead = otemp_form.DataSources.DBDataSources.Item("@SJ_MMSOUPY")
+                        oDBHead = oForm.DataSources.DBDataSources.Item("@SJ_MMSOUPY")
                         Dim oMatrix As SAPbouiCOM.Matrix
-                        oMatrix = otemp_form.Items.Item("Mat").Specific
+                        oMatrix = oForm.Items.Item("Mat").Specific
 
                         If pVal.BeforeAction = True Then
                             ' The pending update is cleared on every save attempt, so an UPDATE
                             ' from an earlier Add cannot run again.
                             OnlyStr = ""
-                            If otemp_form.Mode = SAPbouiCOM.BoFormMode.fm_ADD_MODE Then
-                                If Trim(otemp_form.Items.Item("CardCode").Specific.String) = "" Then
+                            If oForm.Mode = SAPbouiCOM.BoFormMode.fm_ADD_MODE Then
+                                If Trim(oForm.Items.Item("CardCode").Specific.String) = "" Then
                                     SboApplication.SetStatusBarMessage("请选择供应商代码!", SAPbouiCOM.BoMessageTime.bmt_Short, True)
                                     BubbleEvent = False
                                     Exit Sub
                                 End If
-                                If Trim(otemp_form.Items.Item("TaxCode").Specific.String) = "" Then
+                                If Trim(oForm.Items.Item("TaxCode").Specific.String) = "" Then
                                     SboApplication.SetStatusBarMessage("税码不能为空!", SAPbouiCOM.BoMessageTime.bmt_Short, True)
                                     BubbleEvent = False
                                     Exit Sub
                                 End If
-                                PublicFun.Menu_Del_MatErrRow("Mat", "@SJ_MMSOUPY1", otemp_form, "U_OutReDoc", "", "", "")
+                                PublicFun.Menu_Del_MatErrRow("Mat", "@SJ_MMSOUPY1", oForm, "U_OutReDoc", "", "", "")
                                 '【不允许添加空数据】
                                 If oMatrix.VisualRowCount = 1 Then
                                     If oMatrix.Columns.Item("OutReDoc").Cells.Item(1).Specific.string = "" Then
@@ -454,7 +454,7 @@ Public Class MPS_REPY
                                 ' Add succeeds, so a rejected save leaves the source receipts
                                 ' untouched.
                                 OnlyStr = "UPDATE [@SJ_MMSOURE] SET U_PurQuote = 'Y' ,U_Status = 'O' WHERE DocEntry in " & sOURContByDoc & ""
-                            ElseIf otemp_form.Mode = SAPbouiCOM.BoFormMode.fm_UPDATE_MODE Then
+                            ElseIf oForm.Mode = SAPbouiCOM.BoFormMode.fm_UPDATE_MODE Then
                                 '不允许更改已被生成单据的数据
                                 If Trim(oDBHead.GetValue("U_Status", 0)) = "Y" Then
                                     SboApplication.SetStatusBarMessage("当前单据已经收货完成，不允许修改数据！", BoMessageTime.bmt_Short, True)
@@ -468,28 +468,28 @@ Public Class MPS_REPY
                 Case SAPbouiCOM.BoEventTypes.et_ITEM_PRESSED
                     ' After a successful Add the form stays in Add mode; the source receipts are
                     ' updated and the header defaults are filled in again for the next document.
-                    If pVal.ItemUID = "1" And pVal.BeforeAction = False And pVal.ActionSuccess And otemp_form.Mode = SAPbouiCOM.BoFormMode.fm_ADD_MODE Then
+                    If pVal.ItemUID = "1" And pVal.BeforeAction = False And pVal.ActionSuccess And oForm.Mode = SAPbouiCOM.BoFormMode.fm_ADD_MODE Then
                         If OnlyStr <> "" Then
                             PublicFun.RecordSet(OnlyStr, Connection, "")
                         End If
-                        Call Set_FormData(otemp_form)
+                        Call Set_FormData(oForm)
 
                     End If
                 Case SAPbouiCOM.BoEventTypes.et_COMBO_SELECT
                     Dim oDBDetail As SAPbouiCOM.DBDataSource
-                    oDBDetail = otemp_form.DataSources.DBDataSources.Item("@SJ_MMSOUPY1")
+                    oDBDetail = oForm.DataSources.DBDataSources.Item("@SJ_MMSOUPY1")
                     Dim oMat As SAPbouiCOM.Matrix
-                    oMat = otemp_form.Items.Item("Mat").Specific
+                    oMat = oForm.Items.Item("Mat").Specific
                     If (pVal.ItemUID = "OutType") And (pVal.BeforeAction = False) Then
                         Try
-                            otemp_form.Freeze(True)
+                            oForm.Freeze(True)
                             ' Changing OutType empties all detail lines.
                             oDBDetail.Clear()
                             oMat.LoadFromDataSource()
                         Catch ex As Exception
 
                         Finally
-                            otemp_form.Freeze(False)
+                            oForm.Freeze(False)
                         End Try
                     ElseIf (pVal.ItemUID = "Mat") And (pVal.BeforeAction = False) Then
 
@@ -500,10 +500,10 @@ Public Class MPS_REPY
                             '基于调价单带出单价
                             Try
 
-                                otemp_form.Freeze(True)
+                                oForm.Freeze(True)
 
                                 Try
-                                    Dim sSql As String = "EXEC SJ_SetOutPrice '" & Trim(otemp_form.Items.Item("CardCode").Specific.String).Replace("'", "''") & "','" & Trim(oDBDetail.GetValue("U_ItemCode", pVal.Row - 1)).Replace("'", "''") & "','" & Trim(oDBDetail.GetValue("U_OPCode", pVal.Row - 1)).Replace("'", "''") & "','" & _
+                                    Dim sSql As String = "EXEC SJ_SetOutPrice '" & Trim(oForm.Items.Item("CardCode").Specific.String).Replace("'", "''") & "','" & Trim(oDBDetail.GetValue("U_ItemCode", pVal.Row - 1)).Replace("'", "''") & "','" & Trim(oDBDetail.GetValue("U_OPCode", pVal.Row - 1)).Replace("'", "''") & "','" & _
                                     Trim(oDBDetail.GetValue("U_SetWay", pVal.Row - 1)).Replace("'", "''") & "','" & Trim(oDBDetail.GetValue("U_AffiType", pVal.Row - 1)).Replace("'", "''") & "'," & CDbl(oDBDetail.GetValue("U_Acreage", pVal.Row - 1)) & "," & CDbl(oDBDetail.GetValue("U_Weight", pVal.Row - 1)) & "," & CDbl(oDBDetail.GetValue("U_NOutQty", pVal.Row - 1)) & "," & CDbl(oDBDetail.GetValue("U_BaseTime", pVal.Row - 1)) & ""
 
                                     Dim DR() As DataRow = Get_DataRow(sSql, Connection, "")
@@ -535,12 +535,12 @@ Public Class MPS_REPY
                                 For i As Integer = 1 To oMatRowCount
                                     dDocTotal = dDocTotal + CDbl(oMat.Columns.Item("LineTotal").Cells.Item(i).Specific.string)
                                 Next
-                                otemp_form.Items.Item("DocTotal").Specific.string = dDocTotal
+                                oForm.Items.Item("DocTotal").Specific.string = dDocTotal
 
                             Catch ex As Exception
 
                             Finally
-                                otemp_form.Freeze(False)
+                                oForm.Freeze(False)
                             End Try
                         End If
 
@@ -548,12 +548,12 @@ Public Class MPS_REPY
                 Case SAPbouiCOM.BoEventTypes.et_VALIDATE
                     Dim oMat As SAPbouiCOM.Matrix
                     Dim oDBDetail As SAPbouiCOM.DBDataSource
-                    oMat = otemp_form.Items.Item("Mat").Specific
+                    oMat = oForm.Items.Item("Mat").Specific
                     ' The matrix is flushed before any branch so oDBDetail matches the screen.
                     oMat.FlushToDataSource()
                     If pVal.ItemUID = "Mat" Then
 
-                        oDBDetail = otemp_form.DataSources.DBDataSources.Item("@SJ_MMSOUPY1")
+                        oDBDetail = oForm.DataSources.DBDataSources.Item("@SJ_MMSOUPY1")
                         If pVal.BeforeAction = False Then
                             If pVal.ColUID = "CostType" AndAlso pVal.ItemChanged Then
                                 ' The first returned column goes into CtlAccount. When no fee type
@@ -572,7 +572,7 @@ Public Class MPS_REPY
                                 For i As Integer = 1 To oMatRowCount
                                     dDocTotal = dDocTotal + CDbl(oMat.Columns.Item("LineTotal").Cells.Item(i).Specific.string)
                                 Next
-                                otemp_form.Items.Item("DocTotal").Specific.string = dDocTotal
+                                oForm.Items.Item("DocTotal").Specific.string = dDocTotal
 
                             ElseIf pVal.ColUID = "NOutQty" AndAlso pVal.ItemChanged Then
 
@@ -583,15 +583,15 @@ Public Class MPS_REPY
                                 For i As Integer = 1 To oMatRowCount
                                     dDocTotal = dDocTotal + CDbl(oMat.Columns.Item("LineTotal").Cells.Item(i).Specific.string)
                                 Next
-                                otemp_form.Items.Item("DocTotal").Specific.string = dDocTotal
+                                oForm.Items.Item("DocTotal").Specific.string = dDocTotal
 
                             ElseIf (pVal.ColUID = "Acreage" OrElse pVal.ColUID = "Weight") AndAlso pVal.ItemChanged AndAlso Trim(oDBDetail.GetValue("U_SetWay", pVal.Row - 1)) <> "" Then
                                 Try
 
-                                    otemp_form.Freeze(True)
+                                    oForm.Freeze(True)
 
                                     Try
-                                        Dim sSql As String = "EXEC SJ_SetOutPrice '" & Trim(otemp_form.Items.Item("CardCode").Specific.String).Replace("'", "''") & "','" & Trim(oDBDetail.GetValue("U_ItemCode", pVal.Row - 1)).Replace("'", "''") & "','" & Trim(oDBDetail.GetValue("U_OPCode", pVal.Row - 1)).Replace("'", "''") & "','" & _
+                                        Dim sSql As String = "EXEC SJ_SetOutPrice '" & Trim(oForm.Items.Item("CardCode").Specific.String).Replace("'", "''") & "','" & Trim(oDBDetail.GetValue("U_ItemCode", pVal.Row - 1)).Replace("'", "''") & "','" & Trim(oDBDetail.GetValue("U_OPCode", pVal.Row - 1)).Replace("'", "''") & "','" & _
                                         Trim(oDBDetail.GetValue("U_SetWay", pVal.Row - 1)).Replace("'", "''") & "','" & Trim(oDBDetail.GetValue("U_AffiType", pVal.Row - 1)).Replace("'", "''") & "'," & CDbl(oDBDetail.GetValue("U_Acreage", pVal.Row - 1)) & "," & CDbl(oDBDetail.GetValue("U_Weight", pVal.Row - 1)) & "," & CDbl(oDBDetail.GetValue("U_NOutQty", pVal.Row - 1)) & "," & CDbl(oDBDetail.GetValue("U_BaseTime", pVal.Row - 1)) & ""
                                         Dim DR() As DataRow = Get_DataRow(sSql, Connection, "")
                                         If DR.Length > 0 AndAlso Trim(DR(0).Item(0)) <> "" AndAlso CDbl(DR(0).Item(1)) <> 0 Then
@@ -613,12 +613,12 @@ Public Class MPS_REPY
                                     For i As Integer = 1 To oMatRowCount
                                         dDocTotal = dDocTotal + CDbl(oMat.Columns.Item("LineTotal").Cells.Item(i).Specific.string)
                                     Next
-                                    otemp_form.Items.Item("DocTotal").Specific.string = dDocTotal
+                                    oForm.Items.Item("DocTotal").Specific.string = dDocTotal
 
                                 Catch ex As Exception
 
                                 Finally
-                                    otemp_form.Freeze(False)
+                                    oForm.Freeze(False)
                                 End Try
                             End If
                         End If
@@ -631,10 +631,10 @@ Public Class MPS_REPY
 
 
                         Try
-                            otemp_form.Visible = True
+                            oForm.Visible = True
                             If SboApplication.MessageBox("是否关闭当前窗体?", , "是", "取消") = 1 Then
-                                otemp_form.Visible = False
-                                otemp_form.Items.Item("2").Click(SAPbouiCOM.BoCellClickType.ct_Regular)
+                                oForm.Visible = False
+                                oForm.Items.Item("2").Click(SAPbouiCOM.BoCellClickType.ct_Regular)
                                 spValItemUID = ""
                             End If
 
@@ -650,7 +650,7 @@ Public Class MPS_REPY
                         If SboApplication.MessageBox("是否自动将当前费用类型更新到其他行？", , "是", "否", "取消") = 1 Then
                             '【将此单元格的值更新其他行】
                             Dim oMat As SAPbouiCOM.Matrix
-                            oMat = otemp_form.Items.Item("Mat").Specific
+                            oMat = oForm.Items.Item("Mat").Specific
                             Dim sValue As String = oMat.Columns.Item(pVal.ColUID).Cells.Item(pVal.Row).Specific.string
                             For i As Integer = 1 To oMat.VisualRowCount
                                 ' Rows without an item code are left empty.
@@ -674,20 +674,20 @@ Public Class MPS_REPY
     ''' 覆盖菜单事件
     ''' </summary>
     Public Overrides Sub MenuEvent(ByRef pVal As SAPbouiCOM.MenuEvent, ByRef BubbleEvent As Boolean)
-        Dim otemp_form As SAPbouiCOM.Form
-        otemp_form = SboApplication.Forms.ActiveForm
+        Dim oForm As SAPbouiCOM.Form
+        oForm = SboApplication.Forms.ActiveForm
         ' After "1282" (Add) the Add entry is disabled, Find is enabled, and the header defaults
         ' are filled in.
         If pVal.MenuUID = "1282" And pVal.BeforeAction = False Then
             '创建新的对象，锁定工具栏
             Try
-                otemp_form.Freeze(True)
-                otemp_form.EnableMenu("1282", False)
-                otemp_form.EnableMenu("1281", True)
-                Call Set_FormData(otemp_form)
+                oForm.Freeze(True)
+                oForm.EnableMenu("1282", False)
+                oForm.EnableMenu("1281", True)
+                Call Set_FormData(oForm)
             Catch ex As Exception
             Finally
-                otemp_form.Freeze(False)
+                oForm.Freeze(False)
             End Try
 
 
@@ -695,24 +695,24 @@ Public Class MPS_REPY
             ' This branch has no BeforeAction check, so it runs both before and after the Find
             ' menu action.
             Try
-                otemp_form.Freeze(True)
-                otemp_form.EnableMenu("1282", True)
-                otemp_form.EnableMenu("1281", False)
+                oForm.Freeze(True)
+                oForm.EnableMenu("1282", True)
+                oForm.EnableMenu("1281", False)
             Catch ex As Exception
             Finally
-                otemp_form.Freeze(False)
+                oForm.Freeze(False)
             End Try
 
 
         ElseIf pVal.MenuUID = "1290" Or pVal.MenuUID = "1288" Or pVal.MenuUID = "1289" Or pVal.MenuUID = "1291" Then
             '跳转至前后数据行，解锁工具栏
             Try
-                otemp_form.Freeze(True)
-                otemp_form.EnableMenu("1282", True)
-                otemp_form.EnableMenu("1281", True)
+                oForm.Freeze(True)
+                oForm.EnableMenu("1282", True)
+                oForm.EnableMenu("1281", True)
             Catch ex As Exception
             Finally
-                otemp_form.Freeze(False)
+                oForm.Freeze(False)
             End Try
 
         End If
@@ -721,10 +721,10 @@ Public Class MPS_REPY
 
 
     Public Sub LayoutKeyInfo(ByRef BOInfo As SAPbouiCOM.LayoutKeyInfo, ByRef BubbleEvent As Boolean)
-        Dim otemp_form As SAPbouiCOM.Form
-        otemp_form = SboApplication.Forms.ActiveForm
+        Dim oForm As SAPbouiCOM.Form
+        oForm = SboApplication.Forms.ActiveForm
         ' The print layout is keyed by the document's DocEntry.
-        BOInfo.LayoutKey = otemp_form.Items.Item("DocEntry").Specific.string
+        BOInfo.LayoutKey = oForm.Items.Item("DocEntry").Specific.string
     End Sub
 
     Public Sub MenuEvent_FormCreate(ByRef pVal As SAPbouiCOM.MenuEvent, ByRef BubbleEvent As Boolean, docFormXml As String, bModule As Boolean)
