@@ -181,7 +181,7 @@ Public Class MPS_REPY
                             BubbleEvent = False
                             Exit Sub
                         End If
-                        ' Status "Y" is set by the batch at 282 once every line with a quantity is
+                        ' Status "Y" is set by the batch below once every line with a quantity is
                         ' posted; it blocks a second Create.
                         If Trim(oDBHead.GetValue("U_Status", 0)) = "Y" Then
                             SboApplication.SetStatusBarMessage("当前单据已创建【采购收货单】，操作终止！", BoMessageTime.bmt_Short, True)
@@ -317,7 +317,7 @@ Public Class MPS_REPY
                             Next
                             sLineByDoc = sLineByDoc & ")"
                             ' A failed Add shows the DI error and leaves the handler. The line and
-                            ' source-document updates below, the disconnect at 296 and the form
+                            ' source-document updates below, the disconnect and the form
                             ' reload are then skipped, so no line is marked as created.
                             If (oDoc.Add() <> 0) Then
                                 Dim iErrCode As Integer
