@@ -14,7 +14,7 @@ Public Class MPS_REPY1 : Inherits BaseForm
             Select Case pVal.EventType
                 Case SAPbouiCOM.BoEventTypes.et_CLICK
                     If pVal.ItemUID = "Select" And pVal.BeforeAction = False Then
-                        Dim oGrid As SAPbouiCOM.Grid, Str_Temp As String = "("
+                        Dim oGrid As SAPbouiCOM.Grid, OutReDocList As String = "("
                         Dim oRows As SAPbouiCOM.SelectedRows
                         Dim oDataRow() As System.Data.DataRow, SqlStr As String
                         oGrid = oForm.Items.Item("Grid").Specific
@@ -25,11 +25,11 @@ Public Class MPS_REPY1 : Inherits BaseForm
                                 ' Grid sorting is enabled, so each selected grid row is mapped to
                                 ' its data table row before reading the document number. For rows
                                 ' 12 and 15 the list becomes ('12','15',.
-                                Str_Temp = Str_Temp & "'" & oGrid.DataTable.GetValue("委外收货单", oGrid.GetDataTableRowIndex(oRows.Item(Count, SAPbouiCOM.BoOrderType.ot_SelectionOrder))) & "',"
+                                OutReDocList = OutReDocList & "'" & oGrid.DataTable.GetValue("委外收货单", oGrid.GetDataTableRowIndex(oRows.Item(Count, SAPbouiCOM.BoOrderType.ot_SelectionOrder))) & "',"
                             Next
                             ' Closes the list so the trailing comma left by the loop is still
                             ' valid SQL.
-                            Str_Temp &= "'')"
+                            OutReDocList &= "'')"
                             ' Returns one row per line of every chosen receipt. The inner join to
                             ' OITM drops lines whose item code is not in OITM. The left join keeps
                             ' lines with no matching [@SJ_MMSDSPH] record, and their received
@@ -76,7 +76,7 @@ Public Class MPS_REPY1 : Inherits BaseForm
  FROM [@SJ_MMSOURE1] T0 LEFT JOIN [@SJ_MMSDSPH] T1 ON T0.U_SGDoc = T1.DocEntry 
                       JOIN [@SJ_MMSOURE] T2 ON T0.DocEntry = T2.DocEntry 
                       JOIN OITM T3 ON T0.U_ItemCode = T3.ItemCode 
- WHERE T0.DocEntry in " & Str_Temp & ""
+ WHERE T0.DocEntry in " & OutReDocList & ""
                             oDataRow = Get_DataRow(SqlStr, Connection, "")
                             Dim MatrixForm As SAPbouiCOM.Form, oMatrix As SAPbouiCOM.Matrix
                             Dim RowCount As Integer, AllTotal As Double = 0
@@ -156,23 +156,23 @@ Public Class MPS_REPY1 : Inherits BaseForm
                         Dim oGrid As SAPbouiCOM.Grid, SqlStr As String, Wherestr As String = ""
                         Dim oDataRow() As System.Data.DataRow
                         SqlStr = "" : Wherestr = ""
-                        Dim Types As String, CardCode As String, DocDateF As String, DocDateT As String
-                        Types = Trim(oForm.Items.Item("OutReDoc").Specific.string)    '委外单号
+                        Dim OutReDoc As String, CardCode As String, DocDateF As String, DocDateT As String
+                        OutReDoc = Trim(oForm.Items.Item("OutReDoc").Specific.string)    '委外单号
                         CardCode = Trim(oForm.Items.Item("CardCode").Specific.string) '供应商代码
                         DocDateF = Trim(oForm.Items.Item("PlFFDate").Specific.String) '日期从 
                         DocDateT = Trim(oForm.Items.Item("PlFTDate").Specific.string)
-                        Dim oForm1 As SAPbouiCOM.Form, FormMatrixs As SAPbouiCOM.DBDataSource, Str As String
+                        Dim oForm1 As SAPbouiCOM.Form, dbds_CM As SAPbouiCOM.DBDataSource, OutType As String
                         oForm1 = SboApplication.Forms.Item(Module_FormModuleHas(pVal.FormUID))
-                        FormMatrixs = oForm1.DataSources.DBDataSources.Item("@SJ_MMSOUPY")
+                        dbds_CM = oForm1.DataSources.DBDataSources.Item("@SJ_MMSOUPY")
                         ' Only documents of the outsourcing type already set on the settlement
                         ' header are listed.
-                        Str = Trim(FormMatrixs.GetValue("U_OutType", 0))
-                        If Not Types = "" Then
+                        OutType = Trim(dbds_CM.GetValue("U_OutType", 0))
+                        If Not OutReDoc = "" Then
                             ' A value of 0 means no document filter. The text is compared as a
                             ' number, so non-numeric input raises an error, which the outer
                             ' handler shows, and no query runs.
-                            If Not Types = 0 Then
-                                Wherestr = Wherestr & " and  ISNULL(T0.DocEntry,'') = '" & Replace(Types, "'", "''") & "'  "
+                            If Not OutReDoc = 0 Then
+                                Wherestr = Wherestr & " and  ISNULL(T0.DocEntry,'') = '" & Replace(OutReDoc, "'", "''") & "'  "
                             End If
                         End If
                         If Not CardCode = "" Then
@@ -194,7 +194,7 @@ Public Class MPS_REPY1 : Inherits BaseForm
        CASE T0.U_OutType WHEN 'A' THEN '正常订单' WHEN 'B' THEN '委外返修' ELSE '' END 委外类型, 
        T0.U_DocDate 委外日期 ,T0.U_CardCode 供应商代码 ,T0.U_CardName 供应商名称
  FROM [@SJ_MMSOURE] T0 JOIN [@SJ_MMSOURE1] T1 ON T0.DocEntry = T1.DocEntry 
- WHERE ISNULL(T0.U_Status,'') = 'Y' AND ISNULL(T0.U_PurQuote,'') <> 'Y' " & " and ISNULL(T0.U_OutType,'') = '" & Replace(Str, "'", "''") & "'" & Wherestr & "" & ""
+ WHERE ISNULL(T0.U_Status,'') = 'Y' AND ISNULL(T0.U_PurQuote,'') <> 'Y' " & " and ISNULL(T0.U_OutType,'') = '" & Replace(OutType, "'", "''") & "'" & Wherestr & "" & ""
                         Dim oDataTable As SAPbouiCOM.DataTable
                         oDataRow = Get_DataRow(SqlStr, Connection, "")
                         ' The query runs twice: once here to test for rows, and again below to
