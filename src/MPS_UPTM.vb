@@ -27,7 +27,7 @@ Public Class MPS_UPTM
 
 
         Try
-            Dim oMatrix As SAPbouiCOM.Grid
+            Dim oGrid As SAPbouiCOM.Grid
             Select Case pVal.EventType
                 Case SAPbouiCOM.BoEventTypes.et_CHOOSE_FROM_LIST
 
@@ -187,7 +187,7 @@ WHERE 1 = 1 ", sItemCode, sOPCode, sTeamCode, sWcRes)
                             If oDRows.Length > 0 Then
                                 SboApplication.SetStatusBarMessage(String.Concat("共【", CStr(oDRows.Length), "】行数据！正在加载......"), SAPbouiCOM.BoMessageTime.bmt_Long, False)
                                 oForm.Freeze(True)
-                                oMatrix = oForm.Items.Item("Grid").Specific
+                                oGrid = oForm.Items.Item("Grid").Specific
                                 Dim eData As SAPbouiCOM.DataTable = oForm.DataSources.DataTables.Item("DataTable")
                                 Dim RefreshData As SAPbouiCOM.DataTable = oForm.DataSources.DataTables.Item(0)
 
@@ -195,28 +195,28 @@ WHERE 1 = 1 ", sItemCode, sOPCode, sTeamCode, sWcRes)
                                 ' then binding "DataTable". This only shows the fresh rows if
                                 ' "DataTable" is the form's first data table.
                                 RefreshData.ExecuteQuery(sSql)
-                                oMatrix.DataTable = oForm.DataSources.DataTables.Item("DataTable")
+                                oGrid.DataTable = oForm.DataSources.DataTables.Item("DataTable")
 
                                 ' Single selection; the tick column, not row selection, decides
                                 ' which rows are processed.
-                                oMatrix.SelectionMode = SAPbouiCOM.BoMatrixSelect.ms_Single
+                                oGrid.SelectionMode = SAPbouiCOM.BoMatrixSelect.ms_Single
 
                                 '调整列及隐藏列
-                                For i As Integer = 0 To oMatrix.Columns.Count - 1
-                                    oMatrix.Columns.Item(i).TitleObject.Sortable = True
+                                For i As Integer = 0 To oGrid.Columns.Count - 1
+                                    oGrid.Columns.Item(i).TitleObject.Sortable = True
 
                                     ' Only the tick column (index 0) and the last four "新…"
                                     ' columns (40–43) stay editable. With 44 columns, indices 1 to
                                     ' 39 become read-only.
-                                    If i >= 1 AndAlso i <= oMatrix.Columns.Count - 5 Then
-                                        oMatrix.Columns.Item(i).Editable = False
+                                    If i >= 1 AndAlso i <= oGrid.Columns.Count - 5 Then
+                                        oGrid.Columns.Item(i).Editable = False
                                     End If
 
                                     ' With 44 columns, indices 9 (LineId) to 35 (单件理论时间) are
                                     ' hidden. The compute and update steps still read these
                                     ' columns from the data table.
-                                    If i >= 9 AndAlso i <= oMatrix.Columns.Count - 9 Then
-                                        oMatrix.Columns.Item(i).Visible = False
+                                    If i >= 9 AndAlso i <= oGrid.Columns.Count - 9 Then
+                                        oGrid.Columns.Item(i).Visible = False
                                     End If
                                 Next
 
@@ -226,43 +226,43 @@ WHERE 1 = 1 ", sItemCode, sOPCode, sTeamCode, sWcRes)
                                 ' Clears the colour left by an earlier compute, which marks rows
                                 ' at this same position (41). The font reset is skipped above
                                 ' 10000 rows.
-                                For i As Integer = 0 To oMatrix.DataTable.Rows.Count - 1
-                                    If oMatrix.CommonSetting.GetCellBackColor(i + 1, 41) <> -1 Then
-                                        oMatrix.CommonSetting.SetCellBackColor(i + 1, 41, -1)
+                                For i As Integer = 0 To oGrid.DataTable.Rows.Count - 1
+                                    If oGrid.CommonSetting.GetCellBackColor(i + 1, 41) <> -1 Then
+                                        oGrid.CommonSetting.SetCellBackColor(i + 1, 41, -1)
                                     End If
-                                    If oLargeData = False AndAlso oMatrix.CommonSetting.GetCellFontStyle(i + 1, 41) <> 0 Then
-                                        oMatrix.CommonSetting.SetRowFontStyle(i + 1, SAPbouiCOM.BoFontStyle.fs_Plain)
+                                    If oLargeData = False AndAlso oGrid.CommonSetting.GetCellFontStyle(i + 1, 41) <> 0 Then
+                                        oGrid.CommonSetting.SetRowFontStyle(i + 1, SAPbouiCOM.BoFontStyle.fs_Plain)
                                     End If
                                 Next
 
                                 ' The query returns 'Y' in every row, so after each load every row
                                 ' is ticked.
-                                oMatrix.Columns.Item(0).Type = SAPbouiCOM.BoGridColumnType.gct_CheckBox
-                                oMatrix.AutoResizeColumns()
+                                oGrid.Columns.Item(0).Type = SAPbouiCOM.BoGridColumnType.gct_CheckBox
+                                oGrid.AutoResizeColumns()
                                 oForm.Freeze(False)
                                 SboApplication.SetStatusBarMessage("数据加载完毕！", SAPbouiCOM.BoMessageTime.bmt_Short, False)
                             Else
                                 SboApplication.SetStatusBarMessage("未找到数据!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
                                 ' An empty result still binds and clears the grid, so rows from
                                 ' the previous search do not linger.
-                                oMatrix = oForm.Items.Item("Grid").Specific
-                                oMatrix.DataTable = oForm.DataSources.DataTables.Item("DataTable")
-                                oMatrix.DataTable.Clear()
+                                oGrid = oForm.Items.Item("Grid").Specific
+                                oGrid.DataTable = oForm.DataSources.DataTables.Item("DataTable")
+                                oGrid.DataTable.Clear()
                             End If
 
                         End If
                     ElseIf pVal.ItemUID = "ComPut" And pVal.BeforeAction = False Then
 
                         Dim iRow As Integer = 0
-                        oMatrix = oForm.Items.Item("Grid").Specific
+                        oGrid = oForm.Items.Item("Grid").Specific
                         SboApplication.SetStatusBarMessage("开始逐行计算工时！", SAPbouiCOM.BoMessageTime.bmt_Short, False)
                         Try
                             oForm.Freeze(True)
-                            For i As Integer = 0 To oMatrix.Rows.Count - 1
+                            For i As Integer = 0 To oGrid.Rows.Count - 1
 
                                 ' GetDataTableRowIndex maps the on-screen row to its data table
                                 ' row. The grid is sortable, so the two can differ.
-                                If Trim(oMatrix.DataTable.GetValue("选择", oMatrix.GetDataTableRowIndex(i))) = "Y" Then
+                                If Trim(oGrid.DataTable.GetValue("选择", oGrid.GetDataTableRowIndex(i))) = "Y" Then
                                     iRow = iRow + 1
 
                                     ' Arguments are positional and must match the procedure's
@@ -270,7 +270,7 @@ WHERE 1 = 1 ", sItemCode, sOPCode, sTeamCode, sWcRes)
                                     ' does not supply. The first result row is expected to hold
                                     ' standard, setup, operation and loading times in columns 0 to
                                     ' 3.
-                                    sSql = String.Concat("EXEC SJ_MMS_NormTime '", Trim(oMatrix.DataTable.GetValue("工艺参数", oMatrix.GetDataTableRowIndex(i))).Replace("'", "''"), "','','", Trim(oMatrix.DataTable.GetValue("工序", oMatrix.GetDataTableRowIndex(i))).Replace("'", "''"), "','','','", Trim(oMatrix.DataTable.GetValue("班组", oMatrix.GetDataTableRowIndex(i))).Replace("'", "''"), "','','", Trim(oMatrix.DataTable.GetValue("机群", oMatrix.GetDataTableRowIndex(i))).Replace("'", "''"), "','','", CStr(CDec(oMatrix.DataTable.GetValue("单件理论时间", oMatrix.GetDataTableRowIndex(i)))), "','", Trim(oMatrix.DataTable.GetValue("刀具数", oMatrix.GetDataTableRowIndex(i))).Replace("'", "''"), "','", Trim(oMatrix.DataTable.GetValue("工艺数量", oMatrix.GetDataTableRowIndex(i))).Replace("'", "''"), "','", Trim(oMatrix.DataTable.GetValue("并模次数", oMatrix.GetDataTableRowIndex(i))).Replace("'", "''"), "','", Trim(oMatrix.DataTable.GetValue("折弯边长", oMatrix.GetDataTableRowIndex(i))).Replace("'", "''"), "','", Trim(oMatrix.DataTable.GetValue("刀数", oMatrix.GetDataTableRowIndex(i))).Replace("'", "''"), "','", Trim(oMatrix.DataTable.GetValue("焊点数", oMatrix.GetDataTableRowIndex(i))).Replace("'", "''"), "','", CStr(CDec(oMatrix.DataTable.GetValue("焊线长度", oMatrix.GetDataTableRowIndex(i)))), "','", Trim(oMatrix.DataTable.GetValue("种钉数量", oMatrix.GetDataTableRowIndex(i))).Replace("'", "''"), "','", CStr(CDec(oMatrix.DataTable.GetValue("打磨长度", oMatrix.GetDataTableRowIndex(i)))), "','", Trim(oMatrix.DataTable.GetValue("打磨点数", oMatrix.GetDataTableRowIndex(i))).Replace("'", "''"), "','", Trim(oMatrix.DataTable.GetValue("拉边面数", oMatrix.GetDataTableRowIndex(i))).Replace("'", "''"), "','", Trim(oMatrix.DataTable.GetValue("拉丝面数", oMatrix.GetDataTableRowIndex(i))).Replace("'", "''"), "','", Trim(oMatrix.DataTable.GetValue("拉丝次数", oMatrix.GetDataTableRowIndex(i))).Replace("'", "''"), "','", CStr(CDec(oMatrix.DataTable.GetValue("抛光长度", oMatrix.GetDataTableRowIndex(i)))), "','", Trim(oMatrix.DataTable.GetValue("靠位点数", oMatrix.GetDataTableRowIndex(i))).Replace("'", "''"), "','", Trim(oMatrix.DataTable.GetValue("难度等级", oMatrix.GetDataTableRowIndex(i))).Replace("'", "''"), "','", Trim(oMatrix.DataTable.GetValue("包装层数", oMatrix.GetDataTableRowIndex(i))).Replace("'", "''"), "','", Trim(oMatrix.DataTable.GetValue("截面形状", oMatrix.GetDataTableRowIndex(i))).Replace("'", "''"), "','", Trim(oMatrix.DataTable.GetValue("包装标准", oMatrix.GetDataTableRowIndex(i))).Replace("'", "''"), "','", Trim(oMatrix.DataTable.GetValue("种钉次数", oMatrix.GetDataTableRowIndex(i))).Replace("'", "''"), "','", Trim(oMatrix.DataTable.GetValue("丝印次数", oMatrix.GetDataTableRowIndex(i))).Replace("'", "''"), "','", Trim(oMatrix.DataTable.GetValue("卷圆次数", oMatrix.GetDataTableRowIndex(i))).Replace("'", "''"), "','", CStr(CDec(oMatrix.DataTable.GetValue("工件面积", oMatrix.GetDataTableRowIndex(i)))), "','", Trim(oMatrix.DataTable.GetValue("特殊加工系数", oMatrix.GetDataTableRowIndex(i))).Replace("'", "''"), "','", Trim(oMatrix.DataTable.GetValue("产品编码", oMatrix.GetDataTableRowIndex(i))).Replace("'", "''"), "',''")
+                                    sSql = String.Concat("EXEC SJ_MMS_NormTime '", Trim(oGrid.DataTable.GetValue("工艺参数", oGrid.GetDataTableRowIndex(i))).Replace("'", "''"), "','','", Trim(oGrid.DataTable.GetValue("工序", oGrid.GetDataTableRowIndex(i))).Replace("'", "''"), "','','','", Trim(oGrid.DataTable.GetValue("班组", oGrid.GetDataTableRowIndex(i))).Replace("'", "''"), "','','", Trim(oGrid.DataTable.GetValue("机群", oGrid.GetDataTableRowIndex(i))).Replace("'", "''"), "','','", CStr(CDec(oGrid.DataTable.GetValue("单件理论时间", oGrid.GetDataTableRowIndex(i)))), "','", Trim(oGrid.DataTable.GetValue("刀具数", oGrid.GetDataTableRowIndex(i))).Replace("'", "''"), "','", Trim(oGrid.DataTable.GetValue("工艺数量", oGrid.GetDataTableRowIndex(i))).Replace("'", "''"), "','", Trim(oGrid.DataTable.GetValue("并模次数", oGrid.GetDataTableRowIndex(i))).Replace("'", "''"), "','", Trim(oGrid.DataTable.GetValue("折弯边长", oGrid.GetDataTableRowIndex(i))).Replace("'", "''"), "','", Trim(oGrid.DataTable.GetValue("刀数", oGrid.GetDataTableRowIndex(i))).Replace("'", "''"), "','", Trim(oGrid.DataTable.GetValue("焊点数", oGrid.GetDataTableRowIndex(i))).Replace("'", "''"), "','", CStr(CDec(oGrid.DataTable.GetValue("焊线长度", oGrid.GetDataTableRowIndex(i)))), "','", Trim(oGrid.DataTable.GetValue("种钉数量", oGrid.GetDataTableRowIndex(i))).Replace("'", "''"), "','", CStr(CDec(oGrid.DataTable.GetValue("打磨长度", oGrid.GetDataTableRowIndex(i)))), "','", Trim(oGrid.DataTable.GetValue("打磨点数", oGrid.GetDataTableRowIndex(i))).Replace("'", "''"), "','", Trim(oGrid.DataTable.GetValue("拉边面数", oGrid.GetDataTableRowIndex(i))).Replace("'", "''"), "','", Trim(oGrid.DataTable.GetValue("拉丝面数", oGrid.GetDataTableRowIndex(i))).Replace("'", "''"), "','", Trim(oGrid.DataTable.GetValue("拉丝次数", oGrid.GetDataTableRowIndex(i))).Replace("'", "''"), "','", CStr(CDec(oGrid.DataTable.GetValue("抛光长度", oGrid.GetDataTableRowIndex(i)))), "','", Trim(oGrid.DataTable.GetValue("靠位点数", oGrid.GetDataTableRowIndex(i))).Replace("'", "''"), "','", Trim(oGrid.DataTable.GetValue("难度等级", oGrid.GetDataTableRowIndex(i))).Replace("'", "''"), "','", Trim(oGrid.DataTable.GetValue("包装层数", oGrid.GetDataTableRowIndex(i))).Replace("'", "''"), "','", Trim(oGrid.DataTable.GetValue("截面形状", oGrid.GetDataTableRowIndex(i))).Replace("'", "''"), "','", Trim(oGrid.DataTable.GetValue("包装标准", oGrid.GetDataTableRowIndex(i))).Replace("'", "''"), "','", Trim(oGrid.DataTable.GetValue("种钉次数", oGrid.GetDataTableRowIndex(i))).Replace("'", "''"), "','", Trim(oGrid.DataTable.GetValue("丝印次数", oGrid.GetDataTableRowIndex(i))).Replace("'", "''"), "','", Trim(oGrid.DataTable.GetValue("卷圆次数", oGrid.GetDataTableRowIndex(i))).Replace("'", "''"), "','", CStr(CDec(oGrid.DataTable.GetValue("工件面积", oGrid.GetDataTableRowIndex(i)))), "','", Trim(oGrid.DataTable.GetValue("特殊加工系数", oGrid.GetDataTableRowIndex(i))).Replace("'", "''"), "','", Trim(oGrid.DataTable.GetValue("产品编码", oGrid.GetDataTableRowIndex(i))).Replace("'", "''"), "',''")
 
 
                                     Try
@@ -281,23 +281,23 @@ WHERE 1 = 1 ", sItemCode, sOPCode, sTeamCode, sWcRes)
                                         ' they were: 0 after a load, or the result of an earlier
                                         ' compute.
                                         If oDRows.Length = 0 OrElse CDbl(oDRows(0)(0)) = 0 Then
-                                            oMatrix.CommonSetting.SetCellBackColor(i + 1, 41, 8421631)
+                                            oGrid.CommonSetting.SetCellBackColor(i + 1, 41, 8421631)
                                         Else
                                             ' Values go into the data table rows mapped from the
                                             ' on-screen row, so they stay with the right line
                                             ' after sorting.
-                                            oMatrix.DataTable.SetValue("新标准工时", oMatrix.GetDataTableRowIndex(i), CDbl(oDRows(0)(0)))
-                                            oMatrix.DataTable.SetValue("新准备工时", oMatrix.GetDataTableRowIndex(i), CDbl(oDRows(0)(1)))
-                                            oMatrix.DataTable.SetValue("新操作时间", oMatrix.GetDataTableRowIndex(i), CDbl(oDRows(0)(2)))
-                                            oMatrix.DataTable.SetValue("新上下料时间", oMatrix.GetDataTableRowIndex(i), CDbl(oDRows(0)(3)))
+                                            oGrid.DataTable.SetValue("新标准工时", oGrid.GetDataTableRowIndex(i), CDbl(oDRows(0)(0)))
+                                            oGrid.DataTable.SetValue("新准备工时", oGrid.GetDataTableRowIndex(i), CDbl(oDRows(0)(1)))
+                                            oGrid.DataTable.SetValue("新操作时间", oGrid.GetDataTableRowIndex(i), CDbl(oDRows(0)(2)))
+                                            oGrid.DataTable.SetValue("新上下料时间", oGrid.GetDataTableRowIndex(i), CDbl(oDRows(0)(3)))
                                         End If
                                     Catch ex As Exception
-                                        oMatrix.CommonSetting.SetCellBackColor(i + 1, 41, 8421631)
+                                        oGrid.CommonSetting.SetCellBackColor(i + 1, 41, 8421631)
                                     End Try
                                     If iRow <> 0 Then
-                                        SboApplication.SetStatusBarMessage(String.Concat("正在计算第 【", Trim(oMatrix.DataTable.GetValue("#", oMatrix.GetDataTableRowIndex(i))), "/", Trim(oMatrix.DataTable.GetValue("#", oMatrix.GetDataTableRowIndex(oMatrix.DataTable.Rows.Count - 1))), "】 行"), SAPbouiCOM.BoMessageTime.bmt_Short, False)
+                                        SboApplication.SetStatusBarMessage(String.Concat("正在计算第 【", Trim(oGrid.DataTable.GetValue("#", oGrid.GetDataTableRowIndex(i))), "/", Trim(oGrid.DataTable.GetValue("#", oGrid.GetDataTableRowIndex(oGrid.DataTable.Rows.Count - 1))), "】 行"), SAPbouiCOM.BoMessageTime.bmt_Short, False)
                                     End If
-                                    oMatrix.Columns.Item("新标准工时").Click(i + 1, True)
+                                    oGrid.Columns.Item("新标准工时").Click(i + 1, True)
 
                                 End If
 
@@ -322,31 +322,31 @@ WHERE 1 = 1 ", sItemCode, sOPCode, sTeamCode, sWcRes)
                         End If
 
                     ElseIf pVal.ItemUID = "Grid" And pVal.Row <> -1 And pVal.ColUID = "选择" And pVal.BeforeAction = False Then
-                        oMatrix = oForm.Items.Item("Grid").Specific
+                        oGrid = oForm.Items.Item("Grid").Specific
                         ' This runs after the click, so the value read is the new tick state.
                         ' Unticked rows turn bold and ticked rows plain. Row-style calls take
                         ' pVal.Row + 1.
-                        If Trim(oMatrix.DataTable.GetValue("选择", oMatrix.GetDataTableRowIndex(pVal.Row))) = "Y" Then
-                            oMatrix.CommonSetting.SetRowFontStyle(pVal.Row + 1, SAPbouiCOM.BoFontStyle.fs_Plain)
+                        If Trim(oGrid.DataTable.GetValue("选择", oGrid.GetDataTableRowIndex(pVal.Row))) = "Y" Then
+                            oGrid.CommonSetting.SetRowFontStyle(pVal.Row + 1, SAPbouiCOM.BoFontStyle.fs_Plain)
                         Else
-                            oMatrix.CommonSetting.SetRowFontStyle(pVal.Row + 1, SAPbouiCOM.BoFontStyle.fs_Bold)
+                            oGrid.CommonSetting.SetRowFontStyle(pVal.Row + 1, SAPbouiCOM.BoFontStyle.fs_Bold)
                         End If
                     ElseIf pVal.ItemUID = "UpDate" And pVal.BeforeAction = False Then
                         Dim iRow As Integer = 0
-                        oMatrix = oForm.Items.Item("Grid").Specific
+                        oGrid = oForm.Items.Item("Grid").Specific
                         Try
                             oForm.Freeze(True)
-                            For i As Integer = 0 To oMatrix.DataTable.Rows.Count - 1
-                                If Trim(oMatrix.DataTable.GetValue("选择", oMatrix.GetDataTableRowIndex(i))) = "Y" Then
+                            For i As Integer = 0 To oGrid.DataTable.Rows.Count - 1
+                                If Trim(oGrid.DataTable.GetValue("选择", oGrid.GetDataTableRowIndex(i))) = "Y" Then
                                     iRow = iRow + 1
                                     ' One ticked row with zero new standard time stops the whole
                                     ' save before any SQL runs, so nothing is written. Fix that
                                     ' row, then click again.
-                                    If CDbl(oMatrix.DataTable.GetValue("新标准工时", oMatrix.GetDataTableRowIndex(i))) = 0 Then
+                                    If CDbl(oGrid.DataTable.GetValue("新标准工时", oGrid.GetDataTableRowIndex(i))) = 0 Then
                                         ' Focus index 40 follows the query's column order.
-                                        SboApplication.SetStatusBarMessage("第 " & CDbl(oMatrix.DataTable.GetValue("#", oMatrix.GetDataTableRowIndex(i))) & " 行单件工时为0，请检查!", SAPbouiCOM.BoMessageTime.bmt_Short, True)
-                                        oMatrix.Rows.SelectedRows.Add(i)
-                                        oMatrix.SetCellFocus(i, 40)
+                                        SboApplication.SetStatusBarMessage("第 " & CDbl(oGrid.DataTable.GetValue("#", oGrid.GetDataTableRowIndex(i))) & " 行单件工时为0，请检查!", SAPbouiCOM.BoMessageTime.bmt_Short, True)
+                                        oGrid.Rows.SelectedRows.Add(i)
+                                        oGrid.SetCellFocus(i, 40)
                                         BubbleEvent = False
                                         Return
                                     Else
@@ -354,7 +354,7 @@ WHERE 1 = 1 ", sItemCode, sOPCode, sTeamCode, sWcRes)
                                         ' the loop. sSql starts empty for each click event, so the
                                         ' batch holds only these UPDATEs. Each row is matched by
                                         ' routing Code plus LineId.
-                                        sSql = String.Concat(sSql, " UPDATE [@SJ_MMSROUT]  " & vbLf & " SET U_STime = ", CStr(CDbl(oMatrix.DataTable.GetValue("新标准工时", oMatrix.GetDataTableRowIndex(i)))), ", " & vbLf & "     U_PTime = ", CStr(CDbl(oMatrix.DataTable.GetValue("新准备工时", oMatrix.GetDataTableRowIndex(i)))), ", " & vbLf & "     U_WorkTime = ", CStr(CDbl(oMatrix.DataTable.GetValue("新操作时间", oMatrix.GetDataTableRowIndex(i)))), ", " & vbLf & "     U_SGLUTime = ", CStr(CDbl(oMatrix.DataTable.GetValue("新上下料时间", oMatrix.GetDataTableRowIndex(i)))), " " & vbLf & " WHERE Code = '", Trim(Trim(oMatrix.DataTable.GetValue("工艺代码", oMatrix.GetDataTableRowIndex(i)))).Replace("'", "''"), "' AND LineId = '", Trim(Trim(oMatrix.DataTable.GetValue("LineId", oMatrix.GetDataTableRowIndex(i)))).Replace("'", "''"), "' ")
+                                        sSql = String.Concat(sSql, " UPDATE [@SJ_MMSROUT]  " & vbLf & " SET U_STime = ", CStr(CDbl(oGrid.DataTable.GetValue("新标准工时", oGrid.GetDataTableRowIndex(i)))), ", " & vbLf & "     U_PTime = ", CStr(CDbl(oGrid.DataTable.GetValue("新准备工时", oGrid.GetDataTableRowIndex(i)))), ", " & vbLf & "     U_WorkTime = ", CStr(CDbl(oGrid.DataTable.GetValue("新操作时间", oGrid.GetDataTableRowIndex(i)))), ", " & vbLf & "     U_SGLUTime = ", CStr(CDbl(oGrid.DataTable.GetValue("新上下料时间", oGrid.GetDataTableRowIndex(i)))), " " & vbLf & " WHERE Code = '", Trim(Trim(oGrid.DataTable.GetValue("工艺代码", oGrid.GetDataTableRowIndex(i)))).Replace("'", "''"), "' AND LineId = '", Trim(Trim(oGrid.DataTable.GetValue("LineId", oGrid.GetDataTableRowIndex(i)))).Replace("'", "''"), "' ")
                                     End If
 
                                 End If
