@@ -1080,10 +1080,10 @@ Partial Public Class MPS_WOPA
                                     End If
                                 ElseIf pVal.BeforeAction = False Then
                                     '**********20190831  从生产订单行数heUDF U_ReqDocDate 读取改为总时间占比方式读取
-                                    Dim ht As New Hashtable
-                                    Dim ht3 As New Hashtable
-                                    Dim ht4 As New Hashtable
-                                    Dim ht5 As New Hashtable
+                                    Dim htLineCount As New Hashtable
+                                    Dim htDayOffset As New Hashtable
+                                    Dim htLinesDone As New Hashtable
+                                    Dim htUnitTimeSum As New Hashtable
                                     Dim iTemp As Integer
                                     Dim iTemp3 As Double
                                     Dim iTemp4 As Double
@@ -1093,9 +1093,9 @@ Partial Public Class MPS_WOPA
                                     ' Whole days between the two dates; the 1st to the 11th gives
                                     ' 10.
                                     Dim spanDays As Integer = DateDiff(DateInterval.Day, dFromDate, dToDate)
-                                    ' The first pass covers only lines without a work ticket. ht
-                                    ' counts those lines per order, ht5 sums their unit time per
-                                    ' order, and ht3 starts each order's running day offset at 0.
+                                    ' The first pass covers only lines without a work ticket. htLineCount
+                                    ' counts those lines per order, htUnitTimeSum sums their unit time per
+                                    ' order, and htDayOffset starts each order's running day offset at 0.
                                     ' A line where both unit time and preparation time are 0 stops
                                     ' the run, and the Finally block below focuses its cell.
                                     For i As Integer = 0 To oDBDataSourceLine2.Size - 1
@@ -1112,22 +1112,22 @@ Partial Public Class MPS_WOPA
                                                 BubbleEvent = False
                                                 Exit Sub
                                             End If
-                                            If Not ht.ContainsKey(Trim(oDBDataSourceLine2.GetValue("U_OWORNO", i))) Then
-                                                ht.Add(Trim(oDBDataSourceLine2.GetValue("U_OWORNO", i)), 1)
-                                                If Not ht3.ContainsKey(Trim(oDBDataSourceLine2.GetValue("U_OWORNO", i))) Then
-                                                    ht3.Add(Trim(oDBDataSourceLine2.GetValue("U_OWORNO", i)), 0)
+                                            If Not htLineCount.ContainsKey(Trim(oDBDataSourceLine2.GetValue("U_OWORNO", i))) Then
+                                                htLineCount.Add(Trim(oDBDataSourceLine2.GetValue("U_OWORNO", i)), 1)
+                                                If Not htDayOffset.ContainsKey(Trim(oDBDataSourceLine2.GetValue("U_OWORNO", i))) Then
+                                                    htDayOffset.Add(Trim(oDBDataSourceLine2.GetValue("U_OWORNO", i)), 0)
                                                 End If
                                             Else
-                                                iTemp = ht.Item(Trim(oDBDataSourceLine2.GetValue("U_OWORNO", i))) + 1
-                                                ht.Remove(Trim(oDBDataSourceLine2.GetValue("U_OWORNO", i)))
-                                                ht.Add(Trim(oDBDataSourceLine2.GetValue("U_OWORNO", i)), iTemp)
+                                                iTemp = htLineCount.Item(Trim(oDBDataSourceLine2.GetValue("U_OWORNO", i))) + 1
+                                                htLineCount.Remove(Trim(oDBDataSourceLine2.GetValue("U_OWORNO", i)))
+                                                htLineCount.Add(Trim(oDBDataSourceLine2.GetValue("U_OWORNO", i)), iTemp)
                                             End If
-                                            If Not ht5.ContainsKey(Trim(oDBDataSourceLine2.GetValue("U_OWORNO", i))) Then
-                                                ht5.Add(Trim(oDBDataSourceLine2.GetValue("U_OWORNO", i)), CType(oDBDataSourceLine2.GetValue("U_UnitTime", i), Double))
+                                            If Not htUnitTimeSum.ContainsKey(Trim(oDBDataSourceLine2.GetValue("U_OWORNO", i))) Then
+                                                htUnitTimeSum.Add(Trim(oDBDataSourceLine2.GetValue("U_OWORNO", i)), CType(oDBDataSourceLine2.GetValue("U_UnitTime", i), Double))
                                             Else
-                                                iTemp4 = ht5.Item(Trim(oDBDataSourceLine2.GetValue("U_OWORNO", i)))
-                                                ht5.Remove(Trim(oDBDataSourceLine2.GetValue("U_OWORNO", i)))
-                                                ht5.Add(Trim(oDBDataSourceLine2.GetValue("U_OWORNO", i)), iTemp4 + CType(oDBDataSourceLine2.GetValue("U_UnitTime", i), Double))
+                                                iTemp4 = htUnitTimeSum.Item(Trim(oDBDataSourceLine2.GetValue("U_OWORNO", i)))
+                                                htUnitTimeSum.Remove(Trim(oDBDataSourceLine2.GetValue("U_OWORNO", i)))
+                                                htUnitTimeSum.Add(Trim(oDBDataSourceLine2.GetValue("U_OWORNO", i)), iTemp4 + CType(oDBDataSourceLine2.GetValue("U_UnitTime", i), Double))
                                             End If
                                         End If
                                     Next
@@ -1148,14 +1148,14 @@ Partial Public Class MPS_WOPA
                                                 ' the data source's yyyyMMdd form.
                                                 oDBDataSourceLine2.SetValue("U_SDate", i, oDBDataSourceLine.GetValue("U_FromDate", 0))
                                                 oDBDataSourceLine2.SetValue("U_EDate", i, oDBDataSourceLine.GetValue("U_ToDate", 0))
-                                            ElseIf ht.Item(Trim(oDBDataSourceLine2.GetValue("U_OWORNO", i))) = 1 Then  '生产订单下只有一个工序
+                                            ElseIf htLineCount.Item(Trim(oDBDataSourceLine2.GetValue("U_OWORNO", i))) = 1 Then  '生产订单下只有一个工序
                                                 oDBDataSourceLine2.SetValue("U_SDate", i, oDBDataSourceLine.GetValue("U_FromDate", 0))
                                                 oDBDataSourceLine2.SetValue("U_EDate", i, oDBDataSourceLine.GetValue("U_ToDate", 0))
                                             Else
-                                                ' ht4 counts the lines of this order handled so far.
-                                                ' Comparing it with ht finds the order's last line.
-                                                If Not ht4.ContainsKey(Trim(oDBDataSourceLine2.GetValue("U_OWORNO", i))) Then  '生产订单的第一个工序
-                                                    ht4.Add(Trim(oDBDataSourceLine2.GetValue("U_OWORNO", i)), 1)
+                                                ' htLinesDone counts the lines of this order handled so far.
+                                                ' Comparing it with htLineCount finds the order's last line.
+                                                If Not htLinesDone.ContainsKey(Trim(oDBDataSourceLine2.GetValue("U_OWORNO", i))) Then  '生产订单的第一个工序
+                                                    htLinesDone.Add(Trim(oDBDataSourceLine2.GetValue("U_OWORNO", i)), 1)
                                                     oDBDataSourceLine2.SetValue("U_SDate", i, oDBDataSourceLine.GetValue("U_FromDate", 0))
                                                     ' The share is cut to six decimals before it is
                                                     ' added, and the running offset keeps the fraction;
@@ -1163,31 +1163,31 @@ Partial Public Class MPS_WOPA
                                                     ' Example: 10 × 1/3 adds 3.333333, so this line ends
                                                     ' on day 3 and the next line continues from
                                                     ' 3.333333.
-                                                    iTemp3 = CType(ht3.Item(Trim(oDBDataSourceLine2.GetValue("U_OWORNO", i))), Double) + Math.Floor(spanDays * (CType(oDBDataSourceLine2.GetValue("U_UnitTime", i), Double) / ht5.Item(Trim(oDBDataSourceLine2.GetValue("U_OWORNO", i)))) * 1000000) / 1000000
-                                                    ht3.Remove(Trim(oDBDataSourceLine2.GetValue("U_OWORNO", i)))
-                                                    ht3.Add(Trim(oDBDataSourceLine2.GetValue("U_OWORNO", i)), iTemp3)
+                                                    iTemp3 = CType(htDayOffset.Item(Trim(oDBDataSourceLine2.GetValue("U_OWORNO", i))), Double) + Math.Floor(spanDays * (CType(oDBDataSourceLine2.GetValue("U_UnitTime", i), Double) / htUnitTimeSum.Item(Trim(oDBDataSourceLine2.GetValue("U_OWORNO", i)))) * 1000000) / 1000000
+                                                    htDayOffset.Remove(Trim(oDBDataSourceLine2.GetValue("U_OWORNO", i)))
+                                                    htDayOffset.Add(Trim(oDBDataSourceLine2.GetValue("U_OWORNO", i)), iTemp3)
                                                     ' The date is FromDate plus the whole days of the
                                                     ' running offset, so an offset of 3.9 gives FromDate
                                                     ' + 3.
                                                     dTemp = DateAdd(DateInterval.Day, Math.Floor(iTemp3), dFromDate)
                                                     oDBDataSourceLine2.SetValue("U_EDate", i, dTemp.ToString("yyyyMMdd"))
                                                 Else  '生产订单的后续工序
-                                                    iTemp = ht4.Item(Trim(oDBDataSourceLine2.GetValue("U_OWORNO", i))) + 1
-                                                    ht4.Remove(Trim(oDBDataSourceLine2.GetValue("U_OWORNO", i)))
-                                                    ht4.Add(Trim(oDBDataSourceLine2.GetValue("U_OWORNO", i)), iTemp)
-                                                    iTemp3 = ht3.Item(Trim(oDBDataSourceLine2.GetValue("U_OWORNO", i)))
+                                                    iTemp = htLinesDone.Item(Trim(oDBDataSourceLine2.GetValue("U_OWORNO", i))) + 1
+                                                    htLinesDone.Remove(Trim(oDBDataSourceLine2.GetValue("U_OWORNO", i)))
+                                                    htLinesDone.Add(Trim(oDBDataSourceLine2.GetValue("U_OWORNO", i)), iTemp)
+                                                    iTemp3 = htDayOffset.Item(Trim(oDBDataSourceLine2.GetValue("U_OWORNO", i)))
                                                     ' Every line except the order's last ends at its
                                                     ' running offset. The last line always ends on
                                                     ' ToDate, so the order fills the whole range even
                                                     ' after rounding.
-                                                    If Not ht4.Item(Trim(oDBDataSourceLine2.GetValue("U_OWORNO", i))) = ht.Item(Trim(oDBDataSourceLine2.GetValue("U_OWORNO", i))) Then
+                                                    If Not htLinesDone.Item(Trim(oDBDataSourceLine2.GetValue("U_OWORNO", i))) = htLineCount.Item(Trim(oDBDataSourceLine2.GetValue("U_OWORNO", i))) Then
                                                         dTemp = DateAdd(DateInterval.Day, Math.Floor(iTemp3), dFromDate)
                                                         oDBDataSourceLine2.SetValue("U_SDate", i, dTemp.ToString("yyyyMMdd"))
-                                                        iTemp3 = CType(ht3.Item(Trim(oDBDataSourceLine2.GetValue("U_OWORNO", i))), Double) + Math.Floor(spanDays * (CType(oDBDataSourceLine2.GetValue("U_UnitTime", i), Double) / ht5.Item(Trim(oDBDataSourceLine2.GetValue("U_OWORNO", i)))) * 1000000) / 1000000
+                                                        iTemp3 = CType(htDayOffset.Item(Trim(oDBDataSourceLine2.GetValue("U_OWORNO", i))), Double) + Math.Floor(spanDays * (CType(oDBDataSourceLine2.GetValue("U_UnitTime", i), Double) / htUnitTimeSum.Item(Trim(oDBDataSourceLine2.GetValue("U_OWORNO", i)))) * 1000000) / 1000000
                                                         dTemp = DateAdd(DateInterval.Day, Math.Floor(iTemp3), dFromDate)
                                                         oDBDataSourceLine2.SetValue("U_EDate", i, dTemp.ToString("yyyyMMdd"))
-                                                        ht3.Remove(Trim(oDBDataSourceLine2.GetValue("U_OWORNO", i)))
-                                                        ht3.Add(Trim(oDBDataSourceLine2.GetValue("U_OWORNO", i)), iTemp3)
+                                                        htDayOffset.Remove(Trim(oDBDataSourceLine2.GetValue("U_OWORNO", i)))
+                                                        htDayOffset.Add(Trim(oDBDataSourceLine2.GetValue("U_OWORNO", i)), iTemp3)
                                                     Else  '最后一个工序
                                                         ' The last line starts where the previous line of
                                                         ' its order ended.
