@@ -240,7 +240,7 @@ Public Class MPS_SVTM : Inherits BaseForm
             If PublicClass.PublicFun.Check_IsSuperUser(GlobalObject.SboApplication.Company.UserName, GlobalObject.Connection) = False Then
                 If PublicClass.PublicFun.Get_FormRight("MPS_SVTM", GlobalObject.SboApplication.Company.UserName, GlobalObject.Connection) = "F" Then
                     ' A value of -1 enables every form mode.
-                    oForm.SupportedModes = -1
+                    oForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_All
                     Set_FormData(oForm)
                 Else
                     oForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE

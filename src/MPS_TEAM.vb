@@ -56,10 +56,10 @@ Public Class MPS_TEAM
                 ' Right "F" gets -1, with every mode bit set. Any other right opens in OK mode
                 ' with the mask 12 (8 plus 4).
                 If Get_FormRight("MPS_TEAM", GlobalObject.SboApplication.Company.UserName, GlobalObject.Connection) = "F" Then
-                    oForm.SupportedModes = -1
+                    oForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_All
                 Else
                     oForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
-                    oForm.SupportedModes = 8
+                    oForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_View
                     oForm.SupportedModes += 4
                 End If
             End If

@@ -77,7 +77,7 @@ Partial Public Class MPS_UCAR : Inherits BaseForm
                     Set_FormData(oForm)
                 Else
                     oForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
-                    oForm.SupportedModes = 8
+                    oForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_View
                     ' SupportedModes is a bit mask, so += adds the Add flag only if that bit is
                     ' not already in 8; otherwise the sum sets a different bit.
                     oForm.SupportedModes += SAPbouiCOM.BoAutoFormMode.afm_Add

@@ -235,7 +235,7 @@ Public Class MPS_WCGP
                 ' A right of "F" leaves all modes available and opens the form ready for a new
                 ' record; any other right opens it in OK mode limited to update and view.
                 If PublicFun.Get_FormRight("MPS_WCGP", GlobalObject.SboApplication.Company.UserName, GlobalObject.Connection) = "F" Then
-                    oForm.SupportedModes = -1
+                    oForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_All
                     Set_FormData(oForm)
                 Else
                     oForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE

@@ -353,13 +353,13 @@ Partial Public Class MPS_WOPA
             If PublicClass.PublicFun.Check_IsSuperUser(GlobalObject.SboApplication.Company.UserName, GlobalObject.Connection) = False Then
                 If PublicClass.PublicFun.Get_FormRight("MPS_WOPA", GlobalObject.SboApplication.Company.UserName, GlobalObject.Connection) = "F" Then
                     ' -1 has every bit set, so every form mode flag is allowed.
-                    oForm.SupportedModes = -1
+                    oForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_All
                     Set_FormData(oForm)
                 Else
                     oForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE '全部只读
                     ' The flags add up to 12. Set_FormData is not called here, so no new-document
                     ' defaults are filled in.
-                    oForm.SupportedModes = 8
+                    oForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_View
                     oForm.SupportedModes += 4
                 End If
             Else

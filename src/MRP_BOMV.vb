@@ -785,7 +785,7 @@ Public Class MRP_BOMV
             Fm = PublicFun.FormCreate_AddFields(SboApplication, Assembly.GetExecutingAssembly.GetManifestResourceStream(docFormXml), FormCount, Connection, "@SJ_MMSBOMC1", MMS_INIT.sTitleKeyName)
             If Not PublicFun.Check_IsSuperUser(SboApplication.Company.UserName, Connection) Then
                 If PublicFun.Get_FormRight("MRP_BOMV", SboApplication.Company.UserName, Connection) = "F" Then
-                    Fm.SupportedModes = -1
+                    Fm.SupportedModes = BoAutoFormMode.afm_All
                     Call Set_FormData(Fm)
                 Else
                     Fm.Mode = BoFormMode.fm_OK_MODE

@@ -86,7 +86,7 @@ Namespace MMS
                     If PublicClass.PublicFun.Get_FormRight("MRP_COST", SboApplication.Company.UserName, Connection) = "F" Then
                         ' -1 sets every bit, so all modes are allowed for users whose right is
                         ' "F".
-                        oForm.SupportedModes = -1
+                        oForm.SupportedModes = BoAutoFormMode.afm_All
                         Set_FormData(oForm)
                     Else
                         oForm.Mode = BoFormMode.fm_OK_MODE

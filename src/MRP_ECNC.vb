@@ -605,7 +605,7 @@ Public Class MRP_ECNC : Inherits BaseForm
             ' new-document defaults. Everyone else opens in OK mode limited to view and find.
             If Not PublicClass.PublicFun.Check_IsSuperUser(SboApplication.Company.UserName, Connection) Then
                 If PublicClass.PublicFun.Get_FormRight("MRP_ECNC", SboApplication.Company.UserName, Connection) = "F" Then
-                    oForm.SupportedModes = -1
+                    oForm.SupportedModes = BoAutoFormMode.afm_All
                     Call Set_FormData(oForm)
                 Else
                     oForm.Mode = BoFormMode.fm_OK_MODE

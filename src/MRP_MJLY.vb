@@ -249,7 +249,7 @@ Public Class MRP_MJLY
                     Call Set_FormData(oForm)
                 Else
                     oForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
-                    oForm.SupportedModes = 8
+                    oForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_View
                 End If
             Else
                 Call Set_FormData(oForm)

@@ -199,11 +199,11 @@ Public Class MRP_MJRK
                 ' Right "F" allows every mode. Any other right opens in OK mode with
                 ' SupportedModes 8, which limits the form to viewing.
                 If PublicFun.Get_FormRight("MRP_MJRK", SboApplication.Company.UserName, Connection) = "F" Then
-                    oForm.SupportedModes = -1
+                    oForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_All
                     Set_FormData(oForm)
                 Else
                     oForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
-                    oForm.SupportedModes = 8
+                    oForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_View
                 End If
             Else
                 Set_FormData(oForm)
