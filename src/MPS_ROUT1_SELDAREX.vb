@@ -21,14 +21,14 @@ Namespace MMS
             End If
             Select Case pVal.EventType
                 Case SAPbouiCOM.BoEventTypes.et_CLICK
-                    Dim oDBDataSourceHeader As SAPbouiCOM.DBDataSource
+                    Dim oProDataSource As SAPbouiCOM.DBDataSource
                     Dim sSql As String = ""
                     Dim oDr As Data.DataRow()
                     ' The routing form is found through the child-to-parent map, so this form must
                     ' be registered there before any click arrives. Its row data lives in
                     ' "@SJ_MMSROUT" on that parent.
                     iForm = SboApplication.Forms.Item(Module_FormModuleHas(pVal.FormUID))
-                    oDBDataSourceHeader = iForm.DataSources.DBDataSources.Item("@SJ_MMSROUT")
+                    oProDataSource = iForm.DataSources.DBDataSources.Item("@SJ_MMSROUT")
                     ' RowNum is the 1-based position of the routing row being edited. Every read
                     ' and write below uses RowNum - 1.
                     oRowNum = oForm.DataSources.UserDataSources.Item("RowNum").Value
@@ -224,59 +224,59 @@ Namespace MMS
                             ' first, because the procedure call below reads all of its inputs from
                             ' the row and not from the form. Moving the call above these writes
                             ' would compute times from the row's old values.
-                            oDBDataSourceHeader.SetValue("U_Shift", oRowNum - 1, oForm.DataSources.UserDataSources.Item("TeamCode").Value)
-                            oDBDataSourceHeader.SetValue("U_TeamName", oRowNum - 1, oForm.DataSources.UserDataSources.Item("TeamName").Value)
-                            oDBDataSourceHeader.SetValue("U_OPCode", oRowNum - 1, oForm.DataSources.UserDataSources.Item("ProCode").Value)
-                            oDBDataSourceHeader.SetValue("U_OPName", oRowNum - 1, oForm.DataSources.UserDataSources.Item("ProName").Value)
-                            oDBDataSourceHeader.SetValue("U_OPOrder", oRowNum - 1, oForm.DataSources.UserDataSources.Item("OPOrder").Value)
-                            oDBDataSourceHeader.SetValue("U_OPDesc", oRowNum - 1, oForm.DataSources.UserDataSources.Item("ProDesc").Value)
+                            oProDataSource.SetValue("U_Shift", oRowNum - 1, oForm.DataSources.UserDataSources.Item("TeamCode").Value)
+                            oProDataSource.SetValue("U_TeamName", oRowNum - 1, oForm.DataSources.UserDataSources.Item("TeamName").Value)
+                            oProDataSource.SetValue("U_OPCode", oRowNum - 1, oForm.DataSources.UserDataSources.Item("ProCode").Value)
+                            oProDataSource.SetValue("U_OPName", oRowNum - 1, oForm.DataSources.UserDataSources.Item("ProName").Value)
+                            oProDataSource.SetValue("U_OPOrder", oRowNum - 1, oForm.DataSources.UserDataSources.Item("OPOrder").Value)
+                            oProDataSource.SetValue("U_OPDesc", oRowNum - 1, oForm.DataSources.UserDataSources.Item("ProDesc").Value)
 
                             ' CDec needs numeric text. A blank NormTime, PITTime or other decimal
                             ' field throws here, and there is no Try in this branch.
-                            oDBDataSourceHeader.SetValue("U_STime", oRowNum - 1, CDec(oForm.DataSources.UserDataSources.Item("NormTime").Value))
-                            oDBDataSourceHeader.SetValue("U_WCRes", oRowNum - 1, oForm.DataSources.UserDataSources.Item("McCode").Value)
-                            oDBDataSourceHeader.SetValue("U_WCResName", oRowNum - 1, oForm.DataSources.UserDataSources.Item("McName").Value)
-                            oDBDataSourceHeader.SetValue("U_PITTime", oRowNum - 1, CDec(oForm.DataSources.UserDataSources.Item("PITTime").Value))
-                            oDBDataSourceHeader.SetValue("U_SubRemark", oRowNum - 1, oForm.DataSources.UserDataSources.Item("Remark").Value)
-                            oDBDataSourceHeader.SetValue("U_ToolNum", oRowNum - 1, oForm.DataSources.UserDataSources.Item("ToolNum").Value)
+                            oProDataSource.SetValue("U_STime", oRowNum - 1, CDec(oForm.DataSources.UserDataSources.Item("NormTime").Value))
+                            oProDataSource.SetValue("U_WCRes", oRowNum - 1, oForm.DataSources.UserDataSources.Item("McCode").Value)
+                            oProDataSource.SetValue("U_WCResName", oRowNum - 1, oForm.DataSources.UserDataSources.Item("McName").Value)
+                            oProDataSource.SetValue("U_PITTime", oRowNum - 1, CDec(oForm.DataSources.UserDataSources.Item("PITTime").Value))
+                            oProDataSource.SetValue("U_SubRemark", oRowNum - 1, oForm.DataSources.UserDataSources.Item("Remark").Value)
+                            oProDataSource.SetValue("U_ToolNum", oRowNum - 1, oForm.DataSources.UserDataSources.Item("ToolNum").Value)
                             ' UpMold and LowMold are not copied back, so the row keeps whatever
                             ' values it already had for them.
-                            oDBDataSourceHeader.SetValue("U_ROUTNum", oRowNum - 1, oForm.DataSources.UserDataSources.Item("ROUTNum").Value)
+                            oProDataSource.SetValue("U_ROUTNum", oRowNum - 1, oForm.DataSources.UserDataSources.Item("ROUTNum").Value)
 
 
-                            oDBDataSourceHeader.SetValue("U_BendNum", oRowNum - 1, oForm.DataSources.UserDataSources.Item("BendNum").Value)
+                            oProDataSource.SetValue("U_BendNum", oRowNum - 1, oForm.DataSources.UserDataSources.Item("BendNum").Value)
                             ' BendSide, DODCode and Specoef are stored trimmed. The other text
                             ' fields are stored exactly as entered.
-                            oDBDataSourceHeader.SetValue("U_BendSide", oRowNum - 1, Trim(oForm.DataSources.UserDataSources.Item("BendSide").Value))
-                            oDBDataSourceHeader.SetValue("U_CutNum", oRowNum - 1, oForm.DataSources.UserDataSources.Item("CutNum").Value)
-                            oDBDataSourceHeader.SetValue("U_JoinNum", oRowNum - 1, oForm.DataSources.UserDataSources.Item("JoinNum").Value)
-                            oDBDataSourceHeader.SetValue("U_JoinLgth", oRowNum - 1, CDec(oForm.DataSources.UserDataSources.Item("JoinLgth").Value))
-                            oDBDataSourceHeader.SetValue("U_SowNum", oRowNum - 1, oForm.DataSources.UserDataSources.Item("SowNum").Value)
-                            oDBDataSourceHeader.SetValue("U_PolLgth", oRowNum - 1, CDec(oForm.DataSources.UserDataSources.Item("PolLgth").Value))
-                            oDBDataSourceHeader.SetValue("U_PolNum", oRowNum - 1, oForm.DataSources.UserDataSources.Item("PolNum").Value)
-                            oDBDataSourceHeader.SetValue("U_PuSdFace", oRowNum - 1, oForm.DataSources.UserDataSources.Item("PuSdFace").Value)
-                            oDBDataSourceHeader.SetValue("U_DrawFace", oRowNum - 1, oForm.DataSources.UserDataSources.Item("DrawFace").Value)
-                            oDBDataSourceHeader.SetValue("U_DrawView", oRowNum - 1, oForm.DataSources.UserDataSources.Item("DrawView").Value)
-                            oDBDataSourceHeader.SetValue("U_Worklgth", oRowNum - 1, CDec(oForm.DataSources.UserDataSources.Item("Worklgth").Value))
-                            oDBDataSourceHeader.SetValue("U_ByBitNum", oRowNum - 1, oForm.DataSources.UserDataSources.Item("ByBitNum").Value)
-                            oDBDataSourceHeader.SetValue("U_RollView", oRowNum - 1, oForm.DataSources.UserDataSources.Item("RollView").Value)
+                            oProDataSource.SetValue("U_BendSide", oRowNum - 1, Trim(oForm.DataSources.UserDataSources.Item("BendSide").Value))
+                            oProDataSource.SetValue("U_CutNum", oRowNum - 1, oForm.DataSources.UserDataSources.Item("CutNum").Value)
+                            oProDataSource.SetValue("U_JoinNum", oRowNum - 1, oForm.DataSources.UserDataSources.Item("JoinNum").Value)
+                            oProDataSource.SetValue("U_JoinLgth", oRowNum - 1, CDec(oForm.DataSources.UserDataSources.Item("JoinLgth").Value))
+                            oProDataSource.SetValue("U_SowNum", oRowNum - 1, oForm.DataSources.UserDataSources.Item("SowNum").Value)
+                            oProDataSource.SetValue("U_PolLgth", oRowNum - 1, CDec(oForm.DataSources.UserDataSources.Item("PolLgth").Value))
+                            oProDataSource.SetValue("U_PolNum", oRowNum - 1, oForm.DataSources.UserDataSources.Item("PolNum").Value)
+                            oProDataSource.SetValue("U_PuSdFace", oRowNum - 1, oForm.DataSources.UserDataSources.Item("PuSdFace").Value)
+                            oProDataSource.SetValue("U_DrawFace", oRowNum - 1, oForm.DataSources.UserDataSources.Item("DrawFace").Value)
+                            oProDataSource.SetValue("U_DrawView", oRowNum - 1, oForm.DataSources.UserDataSources.Item("DrawView").Value)
+                            oProDataSource.SetValue("U_Worklgth", oRowNum - 1, CDec(oForm.DataSources.UserDataSources.Item("Worklgth").Value))
+                            oProDataSource.SetValue("U_ByBitNum", oRowNum - 1, oForm.DataSources.UserDataSources.Item("ByBitNum").Value)
+                            oProDataSource.SetValue("U_RollView", oRowNum - 1, oForm.DataSources.UserDataSources.Item("RollView").Value)
 
 
-                            oDBDataSourceHeader.SetValue("U_PackLay", oRowNum - 1, oForm.DataSources.UserDataSources.Item("PackLay").Value)
-                            oDBDataSourceHeader.SetValue("U_SecShape", oRowNum - 1, oForm.DataSources.UserDataSources.Item("SecShape").Value)
-                            oDBDataSourceHeader.SetValue("U_PackNorm", oRowNum - 1, oForm.DataSources.UserDataSources.Item("PackNorm").Value)
-                            oDBDataSourceHeader.SetValue("U_AcTimes", oRowNum - 1, oForm.DataSources.UserDataSources.Item("AcTimes").Value)
+                            oProDataSource.SetValue("U_PackLay", oRowNum - 1, oForm.DataSources.UserDataSources.Item("PackLay").Value)
+                            oProDataSource.SetValue("U_SecShape", oRowNum - 1, oForm.DataSources.UserDataSources.Item("SecShape").Value)
+                            oProDataSource.SetValue("U_PackNorm", oRowNum - 1, oForm.DataSources.UserDataSources.Item("PackNorm").Value)
+                            oProDataSource.SetValue("U_AcTimes", oRowNum - 1, oForm.DataSources.UserDataSources.Item("AcTimes").Value)
 
 
                             ' OPTeam is written here, so the procedure reads the process type from
                             ' the row as the first of its values.
-                            oDBDataSourceHeader.SetValue("U_OPTeam", oRowNum - 1, oForm.DataSources.UserDataSources.Item("OPTeam").Value)
-                            oDBDataSourceHeader.SetValue("U_ScrView", oRowNum - 1, oForm.DataSources.UserDataSources.Item("ScrView").Value)
-                            oDBDataSourceHeader.SetValue("U_WorkTime", oRowNum - 1, CDec(oForm.DataSources.UserDataSources.Item("WorkTime").Value))
-                            oDBDataSourceHeader.SetValue("U_SGLUTime", oRowNum - 1, CDec(oForm.DataSources.UserDataSources.Item("SGLUTime").Value))
-                            oDBDataSourceHeader.SetValue("U_DODCode", oRowNum - 1, Trim(oForm.DataSources.UserDataSources.Item("DODCode").Value))
-                            oDBDataSourceHeader.SetValue("U_ItemArea", oRowNum - 1, CDec(oForm.DataSources.UserDataSources.Item("ItemArea").Value))
-                            oDBDataSourceHeader.SetValue("U_Specoef", oRowNum - 1, Trim(oForm.DataSources.UserDataSources.Item("Specoef").Value))
+                            oProDataSource.SetValue("U_OPTeam", oRowNum - 1, oForm.DataSources.UserDataSources.Item("OPTeam").Value)
+                            oProDataSource.SetValue("U_ScrView", oRowNum - 1, oForm.DataSources.UserDataSources.Item("ScrView").Value)
+                            oProDataSource.SetValue("U_WorkTime", oRowNum - 1, CDec(oForm.DataSources.UserDataSources.Item("WorkTime").Value))
+                            oProDataSource.SetValue("U_SGLUTime", oRowNum - 1, CDec(oForm.DataSources.UserDataSources.Item("SGLUTime").Value))
+                            oProDataSource.SetValue("U_DODCode", oRowNum - 1, Trim(oForm.DataSources.UserDataSources.Item("DODCode").Value))
+                            oProDataSource.SetValue("U_ItemArea", oRowNum - 1, CDec(oForm.DataSources.UserDataSources.Item("ItemArea").Value))
+                            oProDataSource.SetValue("U_Specoef", oRowNum - 1, Trim(oForm.DataSources.UserDataSources.Item("Specoef").Value))
 
 
                             ' The procedure takes 36 positional values, and their order must match
@@ -287,7 +287,7 @@ Namespace MMS
                             ' BendSide, DODCode and Specoef. Text values pass through SqlText so a
                             ' quote inside them stays inside its literal. The decimal values are
                             ' turned into text by concatenation and are also sent quoted.
-                            sSql = "EXEC SJ_MMS_NormTime '" & SqlText(Trim(oDBDataSourceHeader.GetValue("U_OPTeam", oRowNum - 1))) & "','" & SqlText(Trim(oDBDataSourceHeader.GetValue("U_OPOrder", oRowNum - 1))) & "','" & SqlText(Trim(oDBDataSourceHeader.GetValue("U_OPCode", oRowNum - 1))) & "','" & SqlText(Trim(oDBDataSourceHeader.GetValue("U_OPName", oRowNum - 1))) & "','" & SqlText(Trim(oDBDataSourceHeader.GetValue("U_OPDesc", oRowNum - 1))) & "','" & SqlText(Trim(oDBDataSourceHeader.GetValue("U_Shift", oRowNum - 1))) & "','" & SqlText(Trim(oDBDataSourceHeader.GetValue("U_TeamName", oRowNum - 1))) & "','" & SqlText(Trim(oDBDataSourceHeader.GetValue("U_WCRes", oRowNum - 1))) & "','" & SqlText(Trim(oDBDataSourceHeader.GetValue("U_WCResName", oRowNum - 1))) & "','" & CDec(oDBDataSourceHeader.GetValue("U_PITTime", oRowNum - 1)) & "','" & SqlText(Trim(oDBDataSourceHeader.GetValue("U_ToolNum", oRowNum - 1))) & "','" & SqlText(Trim(oDBDataSourceHeader.GetValue("U_ROUTNum", oRowNum - 1))) & "','" & SqlText(Trim(oDBDataSourceHeader.GetValue("U_BendNum", oRowNum - 1))) & "','" & SqlText(Trim(oDBDataSourceHeader.GetValue("U_BendSide", oRowNum - 1))) & "','" & SqlText(Trim(oDBDataSourceHeader.GetValue("U_CutNum", oRowNum - 1))) & "','" & SqlText(Trim(oDBDataSourceHeader.GetValue("U_JoinNum", oRowNum - 1))) & "','" & CDec(oDBDataSourceHeader.GetValue("U_JoinLgth", oRowNum - 1)) & "','" & SqlText(Trim(oDBDataSourceHeader.GetValue("U_SowNum", oRowNum - 1))) & "','" & CDec(oDBDataSourceHeader.GetValue("U_PolLgth", oRowNum - 1)) & "','" & SqlText(Trim(oDBDataSourceHeader.GetValue("U_PolNum", oRowNum - 1))) & "','" & SqlText(Trim(oDBDataSourceHeader.GetValue("U_PuSdFace", oRowNum - 1))) & "','" & SqlText(Trim(oDBDataSourceHeader.GetValue("U_DrawFace", oRowNum - 1))) & "','" & SqlText(Trim(oDBDataSourceHeader.GetValue("U_DrawView", oRowNum - 1))) & "','" & CDec(oDBDataSourceHeader.GetValue("U_Worklgth", oRowNum - 1)) & "','" & SqlText(Trim(oDBDataSourceHeader.GetValue("U_ByBitNum", oRowNum - 1))) & "','" & SqlText(Trim(oDBDataSourceHeader.GetValue("U_DODCode", oRowNum - 1))) & "','" & SqlText(Trim(oDBDataSourceHeader.GetValue("U_PackLay", oRowNum - 1))) & "','" & SqlText(Trim(oDBDataSourceHeader.GetValue("U_SecShape", oRowNum - 1))) & "','" & SqlText(Trim(oDBDataSourceHeader.GetValue("U_PackNorm", oRowNum - 1))) & "','" & SqlText(Trim(oDBDataSourceHeader.GetValue("U_AcTimes", oRowNum - 1))) & "','" & SqlText(Trim(oDBDataSourceHeader.GetValue("U_ScrView", oRowNum - 1))) & "','" & SqlText(Trim(oDBDataSourceHeader.GetValue("U_RollView", oRowNum - 1))) & "','" & CDec(oDBDataSourceHeader.GetValue("U_ItemArea", oRowNum - 1)) & "','" & SqlText(Trim(oDBDataSourceHeader.GetValue("U_Specoef", oRowNum - 1))) & "','" & SqlText(Trim(iForm.Items.Item("ItemCode").Specific.string)) & "','" & SqlText(Trim(iForm.Items.Item("ItemName").Specific.string)) & "'"
+                            sSql = "EXEC SJ_MMS_NormTime '" & SqlText(Trim(oProDataSource.GetValue("U_OPTeam", oRowNum - 1))) & "','" & SqlText(Trim(oProDataSource.GetValue("U_OPOrder", oRowNum - 1))) & "','" & SqlText(Trim(oProDataSource.GetValue("U_OPCode", oRowNum - 1))) & "','" & SqlText(Trim(oProDataSource.GetValue("U_OPName", oRowNum - 1))) & "','" & SqlText(Trim(oProDataSource.GetValue("U_OPDesc", oRowNum - 1))) & "','" & SqlText(Trim(oProDataSource.GetValue("U_Shift", oRowNum - 1))) & "','" & SqlText(Trim(oProDataSource.GetValue("U_TeamName", oRowNum - 1))) & "','" & SqlText(Trim(oProDataSource.GetValue("U_WCRes", oRowNum - 1))) & "','" & SqlText(Trim(oProDataSource.GetValue("U_WCResName", oRowNum - 1))) & "','" & CDec(oProDataSource.GetValue("U_PITTime", oRowNum - 1)) & "','" & SqlText(Trim(oProDataSource.GetValue("U_ToolNum", oRowNum - 1))) & "','" & SqlText(Trim(oProDataSource.GetValue("U_ROUTNum", oRowNum - 1))) & "','" & SqlText(Trim(oProDataSource.GetValue("U_BendNum", oRowNum - 1))) & "','" & SqlText(Trim(oProDataSource.GetValue("U_BendSide", oRowNum - 1))) & "','" & SqlText(Trim(oProDataSource.GetValue("U_CutNum", oRowNum - 1))) & "','" & SqlText(Trim(oProDataSource.GetValue("U_JoinNum", oRowNum - 1))) & "','" & CDec(oProDataSource.GetValue("U_JoinLgth", oRowNum - 1)) & "','" & SqlText(Trim(oProDataSource.GetValue("U_SowNum", oRowNum - 1))) & "','" & CDec(oProDataSource.GetValue("U_PolLgth", oRowNum - 1)) & "','" & SqlText(Trim(oProDataSource.GetValue("U_PolNum", oRowNum - 1))) & "','" & SqlText(Trim(oProDataSource.GetValue("U_PuSdFace", oRowNum - 1))) & "','" & SqlText(Trim(oProDataSource.GetValue("U_DrawFace", oRowNum - 1))) & "','" & SqlText(Trim(oProDataSource.GetValue("U_DrawView", oRowNum - 1))) & "','" & CDec(oProDataSource.GetValue("U_Worklgth", oRowNum - 1)) & "','" & SqlText(Trim(oProDataSource.GetValue("U_ByBitNum", oRowNum - 1))) & "','" & SqlText(Trim(oProDataSource.GetValue("U_DODCode", oRowNum - 1))) & "','" & SqlText(Trim(oProDataSource.GetValue("U_PackLay", oRowNum - 1))) & "','" & SqlText(Trim(oProDataSource.GetValue("U_SecShape", oRowNum - 1))) & "','" & SqlText(Trim(oProDataSource.GetValue("U_PackNorm", oRowNum - 1))) & "','" & SqlText(Trim(oProDataSource.GetValue("U_AcTimes", oRowNum - 1))) & "','" & SqlText(Trim(oProDataSource.GetValue("U_ScrView", oRowNum - 1))) & "','" & SqlText(Trim(oProDataSource.GetValue("U_RollView", oRowNum - 1))) & "','" & CDec(oProDataSource.GetValue("U_ItemArea", oRowNum - 1)) & "','" & SqlText(Trim(oProDataSource.GetValue("U_Specoef", oRowNum - 1))) & "','" & SqlText(Trim(iForm.Items.Item("ItemCode").Specific.string)) & "','" & SqlText(Trim(iForm.Items.Item("ItemName").Specific.string)) & "'"
 
                             ' The procedure must return at least one row of four numeric columns,
                             ' in the order standard time, production time, work time and the
@@ -305,10 +305,10 @@ Namespace MMS
                             ' Any other AssTime overrides the standard and production times with
                             ' the values typed on the form.
                             If oForm.DataSources.UserDataSources.Item("AssTime").Value = 0 Then
-                                oDBDataSourceHeader.SetValue("U_STime", oRowNum - 1, iMP_Normtime)
-                                oDBDataSourceHeader.SetValue("U_PTime", oRowNum - 1, iMP_Plantime)
-                                oDBDataSourceHeader.SetValue("U_WorkTime", oRowNum - 1, iMP_worktime)
-                                oDBDataSourceHeader.SetValue("U_SGLUTime", oRowNum - 1, iMP_Slgluinetime)
+                                oProDataSource.SetValue("U_STime", oRowNum - 1, iMP_Normtime)
+                                oProDataSource.SetValue("U_PTime", oRowNum - 1, iMP_Plantime)
+                                oProDataSource.SetValue("U_WorkTime", oRowNum - 1, iMP_worktime)
+                                oProDataSource.SetValue("U_SGLUTime", oRowNum - 1, iMP_Slgluinetime)
 
                                 ' The form shows the computed times, so the user sees what was
                                 ' stored in the row.
@@ -320,51 +320,51 @@ Namespace MMS
                                 ' RowDown refill AssTime and APlanTime from U_STime and U_PTime
                                 ' when it is "Y", so whenever the flag is "Y" those two columns
                                 ' must hold the entered values and not computed ones.
-                                oDBDataSourceHeader.SetValue("U_IsAss", oRowNum - 1, "N")
+                                oProDataSource.SetValue("U_IsAss", oRowNum - 1, "N")
                             Else
                                 ' AssTime goes into U_STime and APlanTime into U_PTime. Example:
                                 ' AssTime 12.5 and APlanTime 40 store 12.5 and 40 and a WorkTime
                                 ' of 0, whatever the procedure returned for the first three
                                 ' columns.
-                                oDBDataSourceHeader.SetValue("U_STime", oRowNum - 1, CDbl(oForm.DataSources.UserDataSources.Item("AssTime").Value))
-                                oDBDataSourceHeader.SetValue("U_PTime", oRowNum - 1, CDbl(oForm.DataSources.UserDataSources.Item("APlanTime").Value))
-                                oDBDataSourceHeader.SetValue("U_WorkTime", oRowNum - 1, 0)
+                                oProDataSource.SetValue("U_STime", oRowNum - 1, CDbl(oForm.DataSources.UserDataSources.Item("AssTime").Value))
+                                oProDataSource.SetValue("U_PTime", oRowNum - 1, CDbl(oForm.DataSources.UserDataSources.Item("APlanTime").Value))
+                                oProDataSource.SetValue("U_WorkTime", oRowNum - 1, 0)
                                 ' In the hand-entered case the row keeps the procedure's fourth
                                 ' value while the form shows 0 for it. WorkTime is 0 in both.
                                 ' After moving away and back, the form shows the stored fourth
                                 ' value, because navigation loads it from the row.
-                                oDBDataSourceHeader.SetValue("U_SGLUTime", oRowNum - 1, iMP_Slgluinetime)
+                                oProDataSource.SetValue("U_SGLUTime", oRowNum - 1, iMP_Slgluinetime)
 
                                 oForm.DataSources.UserDataSources.Item("NormTime").Value = CDbl(oForm.DataSources.UserDataSources.Item("AssTime").Value)
                                 oForm.DataSources.UserDataSources.Item("PlanTime").Value = CDbl(oForm.DataSources.UserDataSources.Item("APlanTime").Value)
                                 oForm.DataSources.UserDataSources.Item("WorkTime").Value = 0
                                 oForm.DataSources.UserDataSources.Item("SGLUTime").Value = 0
-                                oDBDataSourceHeader.SetValue("U_IsAss", oRowNum - 1, "Y")
+                                oProDataSource.SetValue("U_IsAss", oRowNum - 1, "Y")
                             End If
 
                         End If
                     End If
                     If pVal.ItemUID = "Up" And pVal.BeforeAction = False Then
                         '向上 
-                        Call RowUp(FormUID, oRowNum, oDBDataSourceHeader, BubbleEvent)
+                        Call RowUp(FormUID, oRowNum, oProDataSource, BubbleEvent)
                     ElseIf pVal.ItemUID = "Down" And pVal.BeforeAction = False Then
                         '向下 
-                        Call RowDown(FormUID, oRowNum, oDBDataSourceHeader, BubbleEvent)
+                        Call RowDown(FormUID, oRowNum, oProDataSource, BubbleEvent)
                     End If
                 Case SAPbouiCOM.BoEventTypes.et_KEY_DOWN
-                    Dim oDBDataSourceHeader As SAPbouiCOM.DBDataSource
+                    Dim oProDataSource As SAPbouiCOM.DBDataSource
                     oRowNum = oForm.DataSources.UserDataSources.Item("RowNum").Value
                     ' CharPressed carries the key code: 38 is the up arrow, 40 the down arrow and
                     ' 32 the space bar. All three are handled only after the key has been
                     ' processed.
                     If pVal.CharPressed = "38" And (Not pVal.BeforeAction) Then
                         iForm = SboApplication.Forms.Item(Module_FormModuleHas(pVal.FormUID))
-                        oDBDataSourceHeader = iForm.DataSources.DBDataSources.Item("@SJ_MMSROUT")
-                        Call RowUp(FormUID, oRowNum, oDBDataSourceHeader, BubbleEvent)
+                        oProDataSource = iForm.DataSources.DBDataSources.Item("@SJ_MMSROUT")
+                        Call RowUp(FormUID, oRowNum, oProDataSource, BubbleEvent)
                     ElseIf pVal.CharPressed = "40" And (Not pVal.BeforeAction) Then
                         iForm = SboApplication.Forms.Item(Module_FormModuleHas(pVal.FormUID))
-                        oDBDataSourceHeader = iForm.DataSources.DBDataSources.Item("@SJ_MMSROUT")
-                        Call RowDown(FormUID, oRowNum, oDBDataSourceHeader, BubbleEvent)
+                        oProDataSource = iForm.DataSources.DBDataSources.Item("@SJ_MMSROUT")
+                        Call RowDown(FormUID, oRowNum, oProDataSource, BubbleEvent)
                     ElseIf pVal.CharPressed = "32" And (Not pVal.BeforeAction) Then
                         ' IsFocus is "Y" only while McCode has focus, as maintained by the focus
                         ' handlers below. A space pressed in any other field does nothing here.
