@@ -84,7 +84,7 @@ Public Class MRP_LPUAP
                                         ' Rows are added one per result and written at i + 1
                                         ' because matrix rows are 1-based. This relies on the
                                         ' matrix being empty after Clear.
-                                        CType(oMatrix, SAPbouiCOM.IMatrix).AddRow()
+                                        oMatrix.AddRow()
                                         Try
                                             ' When the item has a conversion item, column "1" and
                                             ' "11" get the converted item and its quantity, and
