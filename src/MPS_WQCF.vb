@@ -632,7 +632,7 @@ Public Class MPS_WQCF
     Private Function LastAPPItem(ByVal oForm As SAPbouiCOM.Form) As Boolean
         Dim oDBDataSource As SAPbouiCOM.DBDataSource
         Dim oMatrix As SAPbouiCOM.Matrix
-        Dim txtX As String = ""
+        Dim sRemark As String = ""
 
         LastAPPItem = True
         oForm.Freeze(True)
@@ -640,7 +640,7 @@ Public Class MPS_WQCF
         oDBDataSource = oForm.DataSources.DBDataSources.Item("@SJ_MMSTDIS1")
         oMatrix.FlushToDataSource()
         Last_Approve(oForm.TypeEx, oForm.Items.Item("DocNum").Specific.string, sSysUserName _
-                              , txtX, Connection)
+                              , sRemark, Connection)
         oForm.Freeze(False)
 
         LastAPPItem = LastAPPItem
