@@ -81,7 +81,7 @@ Public Class MPS_WQCF_ST : Inherits BaseForm
 							oFormFrom = SboApplication.Forms.Item(GlobalObject.Module_FormModuleHas(pVal.FormUID))
 							oMatFrom = oFormFrom.Items.Item("Mat").Specific
 							count = 0
-							Dim FromID As String = ""
+							Dim sRemark As String = ""
 							Dim FromName As String = ""
 
 							Dim oDBSFrom As DBDataSource
@@ -197,8 +197,8 @@ Public Class MPS_WQCF_ST : Inherits BaseForm
 
 								Try
 									oDBSFrom1.SetValue("U_DocTotal", 0, CJTotal)
-									FromID = oDBSFrom1.GetValue("U_Remark", 0)
-									oDBSFrom1.SetValue("U_Remark", 0, FromID)
+									sRemark = oDBSFrom1.GetValue("U_Remark", 0)
+									oDBSFrom1.SetValue("U_Remark", 0, sRemark)
 								Catch ex As Exception
 								End Try
 
