@@ -113,10 +113,10 @@ Public Class MRP_APPL
                 '根据UserID读取权限
                 If PublicClass.PublicFun.Get_FormRight("MRP_APPL", GlobalObject.SboApplication.Company.UserName, GlobalObject.Connection) = "F" Then
                     '无权限
-                    oForm.SupportedModes = (-1)
+                    oForm.SupportedModes = BoAutoFormMode.afm_All
                 Else
                     oForm.Mode = BoFormMode.fm_OK_MODE
-                    oForm.SupportedModes = (8)
+                    oForm.SupportedModes = BoAutoFormMode.afm_View
                     '只有增加和更新
                     oForm.SupportedModes = (oForm.SupportedModes + 4)
 
