@@ -186,10 +186,10 @@ Public Class MRP_BOMS
                             ' Each checked Grid2 row adds one INSERT that copies the BOM line
                             ' matching the version, the father in LPrd and the row's item code. If
                             ' no line matches, nothing is inserted.
-                            For length = 0 To oGrid.Rows.Count - 1
-                                If oGrid.DataTable.GetValue("选择", length) = "Y" Then
-                                    sUpFN = oGrid.DataTable.GetValue("更新物料", length)
-                                    sUpFA = oGrid.DataTable.GetValue("描述", length)
+                            For iRow = 0 To oGrid.Rows.Count - 1
+                                If oGrid.DataTable.GetValue("选择", iRow) = "Y" Then
+                                    sUpFN = oGrid.DataTable.GetValue("更新物料", iRow)
+                                    sUpFA = oGrid.DataTable.GetValue("描述", iRow)
                                     iCount = iCount + 1
                                     ' With no replacement item, the BOM line is copied unchanged
                                     ' and only the blank update fields are stored.
@@ -206,7 +206,7 @@ Public Class MRP_BOMS
                                                       "  ,[U_Warehouse],[U_IMethod],[U_Price],[U_OP],t1.[U_Remark],[U_NQty],[U_BItemCode]  " & Chr(13) & Chr(10) & _
                                                       "  ,[U_BCardCode],[U_CardCode],[U_CardName],[U_LeadTime],[U_Site],[U_PurType]  " & Chr(13) & Chr(10) & _
                                                       "  ,t1.[U_BOMCode],[U_BOMS], '" & SqlText(sUpFN) & "', '" & SqlText(sUpFA) & "' from [@SJ_MMSBOMC1] t1 left join [@SJ_MMSBOMC] t2 on t1.DocEntry = t2.DocEntry   " & Chr(13) & Chr(10) & _
-                                                      " where t2.U_BOMCode = '" & SqlText(oForm.Items.Item("Ver").Specific.string) & "' and t1.U_Father = '" & SqlText(oForm.Items.Item("LPrd").Specific.Caption) & "' " & " and t1.U_ItemCode = '" & SqlText(oGrid.DataTable.GetValue("物料代码", length)) & "' " & Chr(13) & Chr(10)
+                                                      " where t2.U_BOMCode = '" & SqlText(oForm.Items.Item("Ver").Specific.string) & "' and t1.U_Father = '" & SqlText(oForm.Items.Item("LPrd").Specific.Caption) & "' " & " and t1.U_ItemCode = '" & SqlText(oGrid.DataTable.GetValue("物料代码", iRow)) & "' " & Chr(13) & Chr(10)
                                     Else
                                         ' When a replacement item is given, the chosen item and
                                         ' its name move to U_UpItemCode and U_UpItemName, and the
@@ -224,7 +224,7 @@ Public Class MRP_BOMS
                                                       "  ,[U_Warehouse],[U_IMethod],[U_Price],[U_OP],t1.[U_Remark],[U_NQty],[U_BItemCode]  " & Chr(13) & Chr(10) & _
                                                       "  ,[U_BCardCode],[U_CardCode],[U_CardName],[U_LeadTime],[U_Site],[U_PurType]  " & Chr(13) & Chr(10) & _
                                                       "  ,t1.[U_BOMCode],[U_BOMS],[U_ItemCode] , [U_ItemName] from [@SJ_MMSBOMC1] t1 left join [@SJ_MMSBOMC] t2 on t1.DocEntry = t2.DocEntry   " & Chr(13) & Chr(10) & _
-                                                      " where t2.U_BOMCode = '" & SqlText(oForm.Items.Item("Ver").Specific.string) & "' and t1.U_Father = '" & SqlText(oForm.Items.Item("LPrd").Specific.Caption) & "' " & " and t1.U_ItemCode = '" & SqlText(oGrid.DataTable.GetValue("物料代码", length)) & "' " & Chr(13) & Chr(10)
+                                                      " where t2.U_BOMCode = '" & SqlText(oForm.Items.Item("Ver").Specific.string) & "' and t1.U_Father = '" & SqlText(oForm.Items.Item("LPrd").Specific.Caption) & "' " & " and t1.U_ItemCode = '" & SqlText(oGrid.DataTable.GetValue("物料代码", iRow)) & "' " & Chr(13) & Chr(10)
                                     End If
 
                                 End If
@@ -285,8 +285,8 @@ Public Class MRP_BOMS
                             ' marked 已选配 gives 未选配, an empty grid gives 无选配清单, and all rows marked
                             ' gives 已选配完整.
                             If oGrid.Rows.Count > 0 Then
-                                For length = 0 To oGrid.Rows.Count - 1
-                                    If oGrid.DataTable.GetValue("是否选配", length) <> "已选配" Then
+                                For iRow = 0 To oGrid.Rows.Count - 1
+                                    If oGrid.DataTable.GetValue("是否选配", iRow) <> "已选配" Then
                                         If oUDform.Type = 139 Then
                                             If oMat.Columns.Item("U_BOMS").Cells.Item(MMS.GlobalObject.IsSelectRow).Specific.string <> "未选配" Then
                                                 oMat.Columns.Item("U_BOMS").Cells.Item(MMS.GlobalObject.IsSelectRow).Specific.string = "未选配"
