@@ -800,7 +800,6 @@ Public Class MRP_BOMV
     End Sub
 
     Private Sub Set_FormData(ByVal oForm As SAPbouiCOM.Form)
-        Dim sFieldName As String
         Dim oMatrix As SAPbouiCOM.Matrix
 
 
@@ -809,11 +808,9 @@ Public Class MRP_BOMV
         oForm.Mode = SAPbouiCOM.BoFormMode.fm_ADD_MODE
 
         oForm.Freeze(True)
-        sFieldName = "User"
-        PublicFun.Set_ItemValue(sFieldName, oForm, SboApplication.Company.UserName, "WL_XL")
+        PublicFun.Set_ItemValue("User", oForm, SboApplication.Company.UserName, "WL_XL")
 
-        sFieldName = "Date"
-        PublicFun.Set_ItemValue(sFieldName, oForm, 0, "WL_XL")
+        PublicFun.Set_ItemValue("Date", oForm, 0, "WL_XL")
 
 
         oMatrix = oForm.Items.Item("Matrix").Specific
