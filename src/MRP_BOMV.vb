@@ -629,7 +629,7 @@ Public Class MRP_BOMV
                         Dim pCFL As ChooseFromList
                         pCFL = Fm.ChooseFromLists.Item("CFL_8")
 
-                        Dim sYesCon As SAPbouiCOM.Condition = Nothing
+                        Dim oCon As SAPbouiCOM.Condition = Nothing
 
                         Dim oCons As SAPbouiCOM.Conditions
                         oCons = pCFL.GetConditions()
@@ -639,13 +639,13 @@ Public Class MRP_BOMV
                         Dim MArr As DataRow() = PublicFun.Get_DataRow(sSQL, Connection, "")
                         If MArr.Length > 0 Then
                             For i As Integer = 0 To MArr.Length - 1
-                                sYesCon = oCons.Add()
-                                sYesCon.Alias = "Code"
-                                sYesCon.Operation = SAPbouiCOM.BoConditionOperation.co_EQUAL
-                                sYesCon.CondVal = MArr(i)(0)
-                                sYesCon.Relationship = SAPbouiCOM.BoConditionRelationship.cr_OR
+                                oCon = oCons.Add()
+                                oCon.Alias = "Code"
+                                oCon.Operation = SAPbouiCOM.BoConditionOperation.co_EQUAL
+                                oCon.CondVal = MArr(i)(0)
+                                oCon.Relationship = SAPbouiCOM.BoConditionRelationship.cr_OR
                             Next
-                            sYesCon.Relationship = SAPbouiCOM.BoConditionRelationship.cr_NONE
+                            oCon.Relationship = SAPbouiCOM.BoConditionRelationship.cr_NONE
                         End If
                         pCFL = Fm.ChooseFromLists.Item("CFL_8")
                         pCFL.SetConditions(oCons)
