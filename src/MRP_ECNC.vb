@@ -213,11 +213,11 @@ Public Class MRP_ECNC : Inherits BaseForm
                             If pVal.ItemUID = "1" And oForm.Mode = BoFormMode.fm_ADD_MODE Then
                                 '删除空行
                                 PublicClass.PublicFun.Menu_Del_MatErrRow("Mat1", "@SJ_MMS010L", oForm, "U_OItemCode", "", "U_NItemCode", "")
-                                Dim mat3 As SAPbouiCOM.Matrix
-                                mat3 = oForm.Items.Item("Mat1").Specific
+                                Dim Mat1 As SAPbouiCOM.Matrix
+                                Mat1 = oForm.Items.Item("Mat1").Specific
                                 ' Blank rows have already been removed, so a matrix holding only
                                 ' blank rows counts as empty and the add is refused.
-                                If mat3.VisualRowCount = 0 Then
+                                If Mat1.VisualRowCount = 0 Then
                                     SboApplication.SetStatusBarMessage("不允许添加空数据!", BoMessageTime.bmt_Short, True)
                                     BubbleEvent = False
                                     Exit Sub
@@ -337,80 +337,80 @@ Public Class MRP_ECNC : Inherits BaseForm
 
                             End Try
                         ElseIf pVal.ItemUID = "Mat1" Then
-                            Dim Mat2 As SAPbouiCOM.Matrix
-                            Mat2 = oForm.Items.Item(pVal.ItemUID).Specific
+                            Dim Mat1 As SAPbouiCOM.Matrix
+                            Mat1 = oForm.Items.Item(pVal.ItemUID).Specific
                             If pVal.ColUID = "NItemCode" Then
                                 Try
-                                    Mat2.Columns.Item("NItemCode").Cells.Item(pVal.Row).Specific.string = PublicClass.PublicFun.Get_CHOOSE_FROM_LIST_Value(oForm, pVal, "ItemCode", 0)
+                                    Mat1.Columns.Item("NItemCode").Cells.Item(pVal.Row).Specific.string = PublicClass.PublicFun.Get_CHOOSE_FROM_LIST_Value(oForm, pVal, "ItemCode", 0)
                                 Catch ex As Exception
 
                                 End Try
                                 Try
-                                    Mat2.Columns.Item("NItemName").Cells.Item(pVal.Row).Specific.string = PublicClass.PublicFun.Get_CHOOSE_FROM_LIST_Value(oForm, pVal, "ItemName", 0)
+                                    Mat1.Columns.Item("NItemName").Cells.Item(pVal.Row).Specific.string = PublicClass.PublicFun.Get_CHOOSE_FROM_LIST_Value(oForm, pVal, "ItemName", 0)
                                 Catch ex As Exception
 
                                 End Try
                                 ' A row with no old item code is an addition, so quantity defaults
                                 ' to 1.
-                                If Mat2.Columns.Item("OItemCode").Cells.Item(pVal.Row).Specific.string = "" Then
-                                    Mat2.Columns.Item("QTY").Cells.Item(pVal.Row).Specific.string = 1
+                                If Mat1.Columns.Item("OItemCode").Cells.Item(pVal.Row).Specific.string = "" Then
+                                    Mat1.Columns.Item("QTY").Cells.Item(pVal.Row).Specific.string = 1
                                 End If
                                 ' Unit and default warehouse come from the item master. A missing
                                 ' item leaves both cells unchanged.
-                                Dim sSql As String = "select top 1 isnull(invntryuom,''),isnull(DfltWH,'')  from oitm where  ItemCode  = '" & SqlText(Trim(Mat2.Columns.Item("NItemCode").Cells.Item(pVal.Row).Specific.string)) & "' "
+                                Dim sSql As String = "select top 1 isnull(invntryuom,''),isnull(DfltWH,'')  from oitm where  ItemCode  = '" & SqlText(Trim(Mat1.Columns.Item("NItemCode").Cells.Item(pVal.Row).Specific.string)) & "' "
                                 RecordSet = PublicClass.PublicFun.RecordSet(sSql, Connection, "")
                                 If RecordSet.Length > 0 Then
                                     Try
-                                        Mat2.Columns.Item("Unit").Cells.Item(pVal.Row).Specific.string = RecordSet(0).Item(0)
+                                        Mat1.Columns.Item("Unit").Cells.Item(pVal.Row).Specific.string = RecordSet(0).Item(0)
                                     Catch ex As Exception
 
                                     End Try
                                     Try
-                                        Mat2.Columns.Item("Warehouse").Cells.Item(pVal.Row).Specific.string = RecordSet(0).Item(1)
+                                        Mat1.Columns.Item("Warehouse").Cells.Item(pVal.Row).Specific.string = RecordSet(0).Item(1)
                                     Catch ex As Exception
 
                                     End Try
                                 End If
                                 ' Focus goes back to the item code cell after the other columns
                                 ' are filled.
-                                Mat2.Columns.Item("NItemCode").Cells.Item(pVal.Row).Click(BoCellClickType.ct_Regular)
+                                Mat1.Columns.Item("NItemCode").Cells.Item(pVal.Row).Click(BoCellClickType.ct_Regular)
                             ElseIf pVal.ColUID = "Warehouse" Then
                                 Try
-                                    Mat2.Columns.Item("Warehouse").Cells.Item(pVal.Row).Specific.string = PublicClass.PublicFun.Get_CHOOSE_FROM_LIST_Value(oForm, pVal, "WhsCode", 0)
+                                    Mat1.Columns.Item("Warehouse").Cells.Item(pVal.Row).Specific.string = PublicClass.PublicFun.Get_CHOOSE_FROM_LIST_Value(oForm, pVal, "WhsCode", 0)
                                 Catch ex As Exception
 
                                 End Try
                             ElseIf pVal.ColUID = "CardCode" Then
                                 Try
-                                    Mat2.Columns.Item("CardCode").Cells.Item(pVal.Row).Specific.string = PublicClass.PublicFun.Get_CHOOSE_FROM_LIST_Value(oForm, pVal, "CardCode", 0)
+                                    Mat1.Columns.Item("CardCode").Cells.Item(pVal.Row).Specific.string = PublicClass.PublicFun.Get_CHOOSE_FROM_LIST_Value(oForm, pVal, "CardCode", 0)
                                 Catch ex As Exception
 
                                 End Try
                                 Try
-                                    Mat2.Columns.Item("CardName").Cells.Item(pVal.Row).Specific.string = PublicClass.PublicFun.Get_CHOOSE_FROM_LIST_Value(oForm, pVal, "CardName", 0)
+                                    Mat1.Columns.Item("CardName").Cells.Item(pVal.Row).Specific.string = PublicClass.PublicFun.Get_CHOOSE_FROM_LIST_Value(oForm, pVal, "CardName", 0)
                                 Catch ex As Exception
 
                                 End Try
                             ElseIf pVal.ColUID = "OP" Then
                                 Try
-                                    Mat2.Columns.Item("OP").Cells.Item(pVal.Row).Specific.string = PublicClass.PublicFun.Get_CHOOSE_FROM_LIST_Value(oForm, pVal, "Code", 0)
+                                    Mat1.Columns.Item("OP").Cells.Item(pVal.Row).Specific.string = PublicClass.PublicFun.Get_CHOOSE_FROM_LIST_Value(oForm, pVal, "Code", 0)
                                 Catch ex As Exception
 
                                 End Try
                                 Try
-                                    Mat2.Columns.Item("OPName").Cells.Item(pVal.Row).Specific.string = PublicClass.PublicFun.Get_CHOOSE_FROM_LIST_Value(oForm, pVal, "U_Remark", 0)
+                                    Mat1.Columns.Item("OPName").Cells.Item(pVal.Row).Specific.string = PublicClass.PublicFun.Get_CHOOSE_FROM_LIST_Value(oForm, pVal, "U_Remark", 0)
                                 Catch ex As Exception
 
                                 End Try
                             ElseIf pVal.ColUID = "BItemCode" Then
                                 Try
-                                    Mat2.Columns.Item("BItemCode").Cells.Item(pVal.Row).Specific.string = PublicClass.PublicFun.Get_CHOOSE_FROM_LIST_Value(oForm, pVal, "ItemCode", 0)
+                                    Mat1.Columns.Item("BItemCode").Cells.Item(pVal.Row).Specific.string = PublicClass.PublicFun.Get_CHOOSE_FROM_LIST_Value(oForm, pVal, "ItemCode", 0)
                                 Catch ex As Exception
 
                                 End Try
                             ElseIf pVal.ColUID = "BCardCode" Then
                                 Try
-                                    Mat2.Columns.Item("BCardCode").Cells.Item(pVal.Row).Specific.string = PublicClass.PublicFun.Get_CHOOSE_FROM_LIST_Value(oForm, pVal, "CardCode", 0)
+                                    Mat1.Columns.Item("BCardCode").Cells.Item(pVal.Row).Specific.string = PublicClass.PublicFun.Get_CHOOSE_FROM_LIST_Value(oForm, pVal, "CardCode", 0)
                                 Catch ex As Exception
 
                                 End Try
