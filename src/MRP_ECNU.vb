@@ -257,10 +257,10 @@ Public Class MRP_ECNU
                         oRs.DoQuery(strSQL)
 
                     Else
-                        Dim temp_I As Integer
-                        Dim temp_S As String
-                        GlobalObject.SboCompany.GetLastError(temp_I, temp_S)
-                        GlobalObject.SboApplication.MessageBox(temp_S)
+                        Dim iErrCode As Integer
+                        Dim sErrMsg As String
+                        GlobalObject.SboCompany.GetLastError(iErrCode, sErrMsg)
+                        GlobalObject.SboApplication.MessageBox(sErrMsg)
                     End If
                 End If
             End If
@@ -298,10 +298,10 @@ Public Class MRP_ECNU
                             End If
                         Next
                         If oProduction.Update() <> 0 Then
-                            Dim temp_I As Integer
-                            Dim temp_S As String
-                            GlobalObject.SboCompany.GetLastError(temp_I, temp_S)
-                            GlobalObject.SboApplication.MessageBox(temp_S.ToString)
+                            Dim iErrCode As Integer
+                            Dim sErrMsg As String
+                            GlobalObject.SboCompany.GetLastError(iErrCode, sErrMsg)
+                            GlobalObject.SboApplication.MessageBox(sErrMsg.ToString)
                         End If
                     End If
                 End If
@@ -401,10 +401,10 @@ Public Class MRP_ECNU
                                      "  update [@SJ_MMS010H] set  U_ChaStatus = 'Y' where DocEntry  = '" & SqlQuote(bomno) & "'  " & vbLf
                         oRs.DoQuery(strSQL)
                     Else
-                        Dim temp_I As Integer
-                        Dim temp_S As String
-                        GlobalObject.SboCompany.GetLastError(temp_I, temp_S)
-                        GlobalObject.SboApplication.MessageBox(temp_S)
+                        Dim iErrCode As Integer
+                        Dim sErrMsg As String
+                        GlobalObject.SboCompany.GetLastError(iErrCode, sErrMsg)
+                        GlobalObject.SboApplication.MessageBox(sErrMsg)
                     End If
                 End If
             End If
@@ -484,9 +484,9 @@ Public Class MRP_ECNU
                                 objGrid = oForm.Items.Item("Grid").Specific
                                 If pVal.ColUID = "ECN变更单号" Then '跳转到ECN变更申请单
                                     If Trim(objGrid.DataTable.GetValue("ECN变更单号", pVal.Row)) <> "" Then
-                                        Dim ECNDr As String
-                                        ECNDr = " select DocEntry from [@SJ_MMS010H] where DocEntry = '" & SqlQuote(Trim(objGrid.DataTable.GetValue("ECN变更单号", pVal.Row))) & "'"
-                                        GlobalObject.RecordSet = PublicClass.PublicFun.RecordSet(ECNDr, GlobalObject.Connection, "")
+                                        Dim strSQL As String
+                                        strSQL = " select DocEntry from [@SJ_MMS010H] where DocEntry = '" & SqlQuote(Trim(objGrid.DataTable.GetValue("ECN变更单号", pVal.Row))) & "'"
+                                        GlobalObject.RecordSet = PublicClass.PublicFun.RecordSet(strSQL, GlobalObject.Connection, "")
                                         If GlobalObject.RecordSet.Length > 0 Then
                                             ' The change request form is opened on the DocEntry
                                             ' returned by the query, and only when that DocEntry
