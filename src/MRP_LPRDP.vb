@@ -10,11 +10,11 @@ Public Class MRP_LPRDP
         Try
             Select Case pVal.EventType
                 Case BoEventTypes.et_MATRIX_LINK_PRESSED
-                    Dim lMat As SAPbouiCOM.Grid = fMain.Items.Item("Grid").Specific
+                    Dim oGrid As SAPbouiCOM.Grid = fMain.Items.Item("Grid").Specific
                     If Not pVal.BeforeAction Then
                         ' The clicked row is mapped through GetDataTableRowIndex so a sorted grid
                         ' opens the right record.
-                        SysInit.LinkForm_Create.LinkForm_Create(lMat.Columns.Item(pVal.ColUID).LinkedObjectType, lMat.DataTable.GetValue(pVal.ColUID, lMat.GetDataTableRowIndex(pVal.Row)), GlobalObject.FormCount, GlobalObject.SboApplication, GlobalObject.Connection)
+                        SysInit.LinkForm_Create.LinkForm_Create(oGrid.Columns.Item(pVal.ColUID).LinkedObjectType, oGrid.DataTable.GetValue(pVal.ColUID, oGrid.GetDataTableRowIndex(pVal.Row)), GlobalObject.FormCount, GlobalObject.SboApplication, GlobalObject.Connection)
                         GlobalObject.FormCount += 1
                     End If
                 Case SAPbouiCOM.BoEventTypes.et_CLICK
