@@ -22,8 +22,8 @@ Public Class MRP_LPREC : Inherits BaseForm
                         Grid1 = oForm.Items.Item("Grid").Specific
                         oSelRows = Grid1.Rows.SelectedRows
                         Dim i As Integer
-                        Dim DataName As String = ""
-                        Dim UName As String = ""
+                        Dim sSql As String = ""
+                        Dim sWhere As String = ""
                         If oSelRows.Count > 0 Then
                             Dim strWOCodes As String
                             Dim strItem = "From"
@@ -45,7 +45,7 @@ Public Class MRP_LPREC : Inherits BaseForm
                             ' QuaQty - HstQty when IsCheck is 'Y' and FeeQty - HstQty otherwise.
                             ' For example, 8 passed and 3 received gives 5. DocEntry is cast to
                             ' nvarchar because the IN list holds quoted strings.
-                            DataName = " select t1.U_SalesDoc  销售订单,ISNULL(t1.U_WODoc,'')  [生产订单],ISNULL(t1.DocEntry,'')  施工单号, " & vbLf & _
+                            sSql = " select t1.U_SalesDoc  销售订单,ISNULL(t1.U_WODoc,'')  [生产订单],ISNULL(t1.DocEntry,'')  施工单号, " & vbLf & _
                                          " ISNULL(t1.U_ORNO,'')  " & MMS_INIT.sTitleKeyName & ",t1.U_DTL010  关键字明细,ISNULL(t1.U_ItemCode,'') 物料代码, " & vbLf & _
                                          " ISNULL(t1.U_ItemName,'') 物料描述, ISNULL(t1.U_DocType,'') 单据类型,  " & vbLf & _
                                          " ISNULL(t1.U_SQty,0) - ISNULL(t1.U_FeeQty,0) 剩余报工数量 , " & vbLf & _
@@ -70,7 +70,7 @@ Public Class MRP_LPREC : Inherits BaseForm
                                          "" & strWOCodes & ""
 
 
-                            rsDR = PublicClass.PublicFun.Get_DataRow(DataName, Connection, "")
+                            rsDR = PublicClass.PublicFun.Get_DataRow(sSql, Connection, "")
                             Dim oForm1 As SAPbouiCOM.Form
                             ' The parent form is found through the UID registered for this picker.
                             ' This reference is taken before the picker closes, because closing it
@@ -119,24 +119,24 @@ Public Class MRP_LPREC : Inherits BaseForm
                                         dt.SetValue("U_Memo", iArray, rsDR(iArray).Item("备注"))
 
                                         '获取仓库 --Begin---------------------
-                                        Dim sWDataName As String
+                                        Dim sWhsSql As String
                                         Dim rsWhsDR As DataRow()
 
                                         ' EnableCustomMod chooses between the add-in's own
                                         ' work-order table and the standard OWOR table as the
                                         ' source of the warehouse.
                                         If MMS_INIT.EnableCustomMod = True Then
-                                            sWDataName = " select Isnull(t1.U_Warehouse,'') WhsCode,t2.WhsName from [@SJ_MMSOWOR] t1 " & _
+                                            sWhsSql = " select Isnull(t1.U_Warehouse,'') WhsCode,t2.WhsName from [@SJ_MMSOWOR] t1 " & _
                                                          "left join OWHS t2 on t1.U_Warehouse = t2.WhsCode " & _
                                                          "where t1.DocEntry = '" & Replace(rsDR(iArray).Item("生产订单").ToString(), "'", "''") & "' "
                                         Else
-                                            sWDataName = " select Isnull(t1.Warehouse,'') WhsCode,t2.WhsName from OWOR t1 " & _
+                                            sWhsSql = " select Isnull(t1.Warehouse,'') WhsCode,t2.WhsName from OWOR t1 " & _
                                                          "left join OWHS t2 on t1.Warehouse = t2.WhsCode " & _
                                                          "where t1.DocEntry = '" & Replace(rsDR(iArray).Item("生产订单").ToString(), "'", "''") & "' "
                                         End If
                                         ' One lookup runs per line. If no work order matches, the
                                         ' line's warehouse fields stay empty.
-                                        rsWhsDR = PublicClass.PublicFun.Get_DataRow(sWDataName, Connection, "")
+                                        rsWhsDR = PublicClass.PublicFun.Get_DataRow(sWhsSql, Connection, "")
                                         If rsWhsDR.Length > 0 Then
                                             dt.SetValue("U_WhsCode", iArray, rsWhsDR(0).Item("WhsCode"))
                                             dt.SetValue("U_WhsName", iArray, rsWhsDR(0).Item("WhsName"))
@@ -163,8 +163,8 @@ Public Class MRP_LPREC : Inherits BaseForm
                         End If
 
                     ElseIf pVal.ItemUID = "DataLoad" And pVal.BeforeAction = False Then
-                        Dim DataName As String = ""
-                        Dim UName As String = ""
+                        Dim sSql As String = ""
+                        Dim sWhere As String = ""
 
                         Dim sOWONo As String = oForm.Items.Item("OWORNO").Specific.string
                         Dim sCHType As String = oForm.Items.Item("CHType").Specific.string
@@ -178,29 +178,29 @@ Public Class MRP_LPREC : Inherits BaseForm
                             cGrid.DataTable.Clear()
 
                             If sOWONo <> "" Then
-                                UName = " and t1.U_WODoc = '" & Replace(sOWONo, "'", "''") & "' "
+                                sWhere = " and t1.U_WODoc = '" & Replace(sOWONo, "'", "''") & "' "
                             ElseIf sCHType <> "" Then
-                                UName = " and t1.DocEntry = '" & Replace(sCHType, "'", "''") & "' "
+                                sWhere = " and t1.DocEntry = '" & Replace(sCHType, "'", "''") & "' "
                             End If
                             ' Only tickets at position 'E' with a receivable quantity above zero
                             ' are listed. The CASE expression matches the one used for 可入库数量 in
                             ' the Select query.
-                            DataName = " select t1.U_SalesDoc  销售订单,t1.U_WODoc 生产订单, t1.DocEntry 施工单编号, " & vbLf & _
+                            sSql = " select t1.U_SalesDoc  销售订单,t1.U_WODoc 生产订单, t1.DocEntry 施工单编号, " & vbLf & _
                                          " t1.U_ItemCode 物料代码, t1.U_ItemName 物料名称, " & vbLf & _
                                          " CASE ISNULL(U_IsCheck,'N') WHEN 'Y' THEN ISNULL(t1.U_QuaQty,0) - ISNULL(t1.U_HstQty,0) WHEN 'N' THEN ISNULL(t1.U_FeeQty,0) - ISNULL(t1.U_HstQty,0) END 可入库数量, " & vbLf & _
                                          " t1.U_ORNO  [" & MMS_INIT.sTitleKeyName & "] ,t1.U_DTL010  [关键字(明细)] " & vbLf & _
                                          " from [@SJ_MMSDSPH] t1 where U_OPType2 = 'E' " & vbLf & _
-                                         " and  CASE ISNULL(U_IsCheck,'N') WHEN 'Y' THEN ISNULL(t1.U_QuaQty,0) - ISNULL(t1.U_HstQty,0) WHEN 'N' THEN ISNULL(t1.U_FeeQty,0) - ISNULL(t1.U_HstQty,0) END > 0 " & UName
+                                         " and  CASE ISNULL(U_IsCheck,'N') WHEN 'Y' THEN ISNULL(t1.U_QuaQty,0) - ISNULL(t1.U_HstQty,0) WHEN 'N' THEN ISNULL(t1.U_FeeQty,0) - ISNULL(t1.U_HstQty,0) END > 0 " & sWhere
 
 
                             ' The query first runs as a plain fetch to test whether any rows
                             ' exist. Only then does it load the grid, so an empty result leaves
                             ' the grid cleared and shows a message instead.
-                            rsDR = PublicClass.PublicFun.Get_DataRow(DataName, Connection, "")
+                            rsDR = PublicClass.PublicFun.Get_DataRow(sSql, Connection, "")
                             If rsDR.Length > 0 Then
                                 Dim oDataTable As SAPbouiCOM.DataTable
                                 oDataTable = oForm.DataSources.DataTables.Item("DataTable")
-                                oForm.DataSources.DataTables.Item(0).ExecuteQuery(DataName)
+                                oForm.DataSources.DataTables.Item(0).ExecuteQuery(sSql)
 
                                 ' These are set after ExecuteQuery because the query rebuilds the
                                 ' grid columns. 202 links the cell to production orders and 4
