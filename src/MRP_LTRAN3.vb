@@ -29,15 +29,15 @@ Public Class MRP_LTRAN3
                         ' that entry is absent, the lookup throws and the outer handler shows the
                         ' error.
                         Dim SourceForm As SAPbouiCOM.Form = GlobalObject.SboApplication.Forms.Item(GlobalObject.Module_FormModuleHas(pVal.FormUID))
-                        Dim SourceFormGrid As SAPbouiCOM.Matrix = SourceForm.Items.Item("23").Specific
+                        Dim SourceFormMatrix As SAPbouiCOM.Matrix = SourceForm.Items.Item("23").Specific
                         Dim Grid1 As SAPbouiCOM.Grid = oForm.Items.Item("Grid").Specific
                         Dim dr1s As SAPbouiCOM.SelectedRows = Grid1.Rows.SelectedRows
 
                         ' The matrix is cleared only when rows are selected. Pressing Select
                         ' with nothing selected leaves the matrix as it is and keeps this form open.
                         If dr1s.Count > 0 Then
-                            SourceFormGrid.Clear()
-                            SourceFormGrid.AddRow()
+                            SourceFormMatrix.Clear()
+                            SourceFormMatrix.AddRow()
                         End If
 
 
@@ -50,33 +50,33 @@ Public Class MRP_LTRAN3
                                         ' selected row except the last. Row count then equals
                                         ' selection count, e.g. 3 selected give 1 + 2 = 3 rows.
                                         ' Matrix rows are 1-based, hence I + 1.
-                                        If Not I = dr1s.Count - 1 Then SourceFormGrid.AddRow()
+                                        If Not I = dr1s.Count - 1 Then SourceFormMatrix.AddRow()
                                         ' ot_SelectionOrder walks rows in the order they were
                                         ' picked. GetDataTableRowIndex maps a grid row back to its
                                         ' data-table row, so values stay correct after the user
                                         ' sorts a column.
-                                        SourceFormGrid.Columns.Item(1).Cells.Item(I + 1).Specific.string = CStr(Grid1.DataTable.GetValue("物料代码", Grid1.GetDataTableRowIndex(dr1s.Item(I, SAPbouiCOM.BoOrderType.ot_SelectionOrder))))
-                                        SourceFormGrid.Columns.Item(10).Cells.Item(I + 1).Specific.string = CStr(Grid1.DataTable.GetValue("可转储数量", Grid1.GetDataTableRowIndex(dr1s.Item(I, SAPbouiCOM.BoOrderType.ot_SelectionOrder))))
-                                        SourceFormGrid.Columns.Item("U_TLDoc").Cells.Item(I + 1).Specific.string = CStr(Grid1.DataTable.GetValue("单号", Grid1.GetDataTableRowIndex(dr1s.Item(I, SAPbouiCOM.BoOrderType.ot_SelectionOrder))))
-                                        SourceFormGrid.Columns.Item("U_TLLin").Cells.Item(I + 1).Specific.string = CStr(Grid1.DataTable.GetValue("行号", Grid1.GetDataTableRowIndex(dr1s.Item(I, SAPbouiCOM.BoOrderType.ot_SelectionOrder))))
-                                        SourceFormGrid.Columns.Item("U_TransWsType").Cells.Item(I + 1).Specific.string = CStr(Grid1.DataTable.GetValue("类型", Grid1.GetDataTableRowIndex(dr1s.Item(I, SAPbouiCOM.BoOrderType.ot_SelectionOrder))))
-                                        SourceFormGrid.Columns.Item("U_NumAtCard").Cells.Item(I + 1).Specific.string = CStr(Grid1.DataTable.GetValue("销售订单编号", Grid1.GetDataTableRowIndex(dr1s.Item(I, SAPbouiCOM.BoOrderType.ot_SelectionOrder))))
-                                        SourceFormGrid.Columns.Item("U_OWORNO").Cells.Item(I + 1).Specific.string = CStr(Grid1.DataTable.GetValue("生产订单编号", Grid1.GetDataTableRowIndex(dr1s.Item(I, SAPbouiCOM.BoOrderType.ot_SelectionOrder))))
+                                        SourceFormMatrix.Columns.Item(1).Cells.Item(I + 1).Specific.string = CStr(Grid1.DataTable.GetValue("物料代码", Grid1.GetDataTableRowIndex(dr1s.Item(I, SAPbouiCOM.BoOrderType.ot_SelectionOrder))))
+                                        SourceFormMatrix.Columns.Item(10).Cells.Item(I + 1).Specific.string = CStr(Grid1.DataTable.GetValue("可转储数量", Grid1.GetDataTableRowIndex(dr1s.Item(I, SAPbouiCOM.BoOrderType.ot_SelectionOrder))))
+                                        SourceFormMatrix.Columns.Item("U_TLDoc").Cells.Item(I + 1).Specific.string = CStr(Grid1.DataTable.GetValue("单号", Grid1.GetDataTableRowIndex(dr1s.Item(I, SAPbouiCOM.BoOrderType.ot_SelectionOrder))))
+                                        SourceFormMatrix.Columns.Item("U_TLLin").Cells.Item(I + 1).Specific.string = CStr(Grid1.DataTable.GetValue("行号", Grid1.GetDataTableRowIndex(dr1s.Item(I, SAPbouiCOM.BoOrderType.ot_SelectionOrder))))
+                                        SourceFormMatrix.Columns.Item("U_TransWsType").Cells.Item(I + 1).Specific.string = CStr(Grid1.DataTable.GetValue("类型", Grid1.GetDataTableRowIndex(dr1s.Item(I, SAPbouiCOM.BoOrderType.ot_SelectionOrder))))
+                                        SourceFormMatrix.Columns.Item("U_NumAtCard").Cells.Item(I + 1).Specific.string = CStr(Grid1.DataTable.GetValue("销售订单编号", Grid1.GetDataTableRowIndex(dr1s.Item(I, SAPbouiCOM.BoOrderType.ot_SelectionOrder))))
+                                        SourceFormMatrix.Columns.Item("U_OWORNO").Cells.Item(I + 1).Specific.string = CStr(Grid1.DataTable.GetValue("生产订单编号", Grid1.GetDataTableRowIndex(dr1s.Item(I, SAPbouiCOM.BoOrderType.ot_SelectionOrder))))
                                         ' These three columns are filled only for the two company
                                         ' names listed. The same names switch the Type B load
                                         ' query to OpenCreQty.
                                         If GlobalObject.SboApplication.Company.Name = "示例企业" Or GlobalObject.SboApplication.Company.Name = "测试(示例企业)" Then
-                                            SourceFormGrid.Columns.Item("U_013").Cells.Item(I + 1).Specific.string = CStr(Grid1.DataTable.GetValue("采购订单", Grid1.GetDataTableRowIndex(dr1s.Item(I, SAPbouiCOM.BoOrderType.ot_SelectionOrder))))
-                                            SourceFormGrid.Columns.Item("U_CardCode").Cells.Item(I + 1).Specific.string = CStr(Grid1.DataTable.GetValue("客户代码", Grid1.GetDataTableRowIndex(dr1s.Item(I, SAPbouiCOM.BoOrderType.ot_SelectionOrder))))
-                                            SourceFormGrid.Columns.Item("U_CardName").Cells.Item(I + 1).Specific.string = CStr(Grid1.DataTable.GetValue("客户名称", Grid1.GetDataTableRowIndex(dr1s.Item(I, SAPbouiCOM.BoOrderType.ot_SelectionOrder))))
+                                            SourceFormMatrix.Columns.Item("U_013").Cells.Item(I + 1).Specific.string = CStr(Grid1.DataTable.GetValue("采购订单", Grid1.GetDataTableRowIndex(dr1s.Item(I, SAPbouiCOM.BoOrderType.ot_SelectionOrder))))
+                                            SourceFormMatrix.Columns.Item("U_CardCode").Cells.Item(I + 1).Specific.string = CStr(Grid1.DataTable.GetValue("客户代码", Grid1.GetDataTableRowIndex(dr1s.Item(I, SAPbouiCOM.BoOrderType.ot_SelectionOrder))))
+                                            SourceFormMatrix.Columns.Item("U_CardName").Cells.Item(I + 1).Specific.string = CStr(Grid1.DataTable.GetValue("客户名称", Grid1.GetDataTableRowIndex(dr1s.Item(I, SAPbouiCOM.BoOrderType.ot_SelectionOrder))))
                                         End If
 
                                         ' A line with no sales order number goes to U_FreeWhs = Y,
                                         ' and any line with one goes to N.
                                         If CStr(Grid1.DataTable.GetValue("销售订单编号", Grid1.GetDataTableRowIndex(dr1s.Item(I, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))) = "" Then
-                                            SourceFormGrid.Columns.Item("U_FreeWhs").Cells.Item(I + 1).Specific.Select("Y", SAPbouiCOM.BoSearchKey.psk_ByValue)
+                                            SourceFormMatrix.Columns.Item("U_FreeWhs").Cells.Item(I + 1).Specific.Select("Y", SAPbouiCOM.BoSearchKey.psk_ByValue)
                                         Else
-                                            SourceFormGrid.Columns.Item("U_FreeWhs").Cells.Item(I + 1).Specific.Select("N", SAPbouiCOM.BoSearchKey.psk_ByValue)
+                                            SourceFormMatrix.Columns.Item("U_FreeWhs").Cells.Item(I + 1).Specific.Select("N", SAPbouiCOM.BoSearchKey.psk_ByValue)
                                         End If
                                     Next
                                 ElseIf oForm.DataSources.UserDataSources.Item("Type").Value = "C" Then
@@ -84,13 +84,13 @@ Public Class MRP_LTRAN3
                                     '查询生成订单上的生产订单编号
                                     '生成订单信息
                                     For I = 0 To dr1s.Count - 1
-                                        If Not I = dr1s.Count - 1 Then SourceFormGrid.AddRow()
-                                        SourceFormGrid.Columns.Item(1).Cells.Item(I + 1).Specific.string = CStr(Grid1.DataTable.GetValue("物料代码", Grid1.GetDataTableRowIndex(dr1s.Item(I, SAPbouiCOM.BoOrderType.ot_SelectionOrder))))
-                                        SourceFormGrid.Columns.Item(10).Cells.Item(I + 1).Specific.string = CStr(Grid1.DataTable.GetValue("可转储数量", Grid1.GetDataTableRowIndex(dr1s.Item(I, SAPbouiCOM.BoOrderType.ot_SelectionOrder))))
-                                        SourceFormGrid.Columns.Item("U_TLDoc").Cells.Item(I + 1).Specific.string = CStr(Grid1.DataTable.GetValue("单号", Grid1.GetDataTableRowIndex(dr1s.Item(I, SAPbouiCOM.BoOrderType.ot_SelectionOrder))))
-                                        SourceFormGrid.Columns.Item("U_TLLin").Cells.Item(I + 1).Specific.string = CStr(Grid1.DataTable.GetValue("行号", Grid1.GetDataTableRowIndex(dr1s.Item(I, SAPbouiCOM.BoOrderType.ot_SelectionOrder))))
-                                        SourceFormGrid.Columns.Item("U_TransWsType").Cells.Item(I + 1).Specific.string = CStr(Grid1.DataTable.GetValue("类型", Grid1.GetDataTableRowIndex(dr1s.Item(I, SAPbouiCOM.BoOrderType.ot_SelectionOrder))))
-                                        SourceFormGrid.Columns.Item("U_NumAtCard").Cells.Item(I + 1).Specific.string = CStr(Grid1.DataTable.GetValue("销售订单编号", Grid1.GetDataTableRowIndex(dr1s.Item(I, SAPbouiCOM.BoOrderType.ot_SelectionOrder))))
+                                        If Not I = dr1s.Count - 1 Then SourceFormMatrix.AddRow()
+                                        SourceFormMatrix.Columns.Item(1).Cells.Item(I + 1).Specific.string = CStr(Grid1.DataTable.GetValue("物料代码", Grid1.GetDataTableRowIndex(dr1s.Item(I, SAPbouiCOM.BoOrderType.ot_SelectionOrder))))
+                                        SourceFormMatrix.Columns.Item(10).Cells.Item(I + 1).Specific.string = CStr(Grid1.DataTable.GetValue("可转储数量", Grid1.GetDataTableRowIndex(dr1s.Item(I, SAPbouiCOM.BoOrderType.ot_SelectionOrder))))
+                                        SourceFormMatrix.Columns.Item("U_TLDoc").Cells.Item(I + 1).Specific.string = CStr(Grid1.DataTable.GetValue("单号", Grid1.GetDataTableRowIndex(dr1s.Item(I, SAPbouiCOM.BoOrderType.ot_SelectionOrder))))
+                                        SourceFormMatrix.Columns.Item("U_TLLin").Cells.Item(I + 1).Specific.string = CStr(Grid1.DataTable.GetValue("行号", Grid1.GetDataTableRowIndex(dr1s.Item(I, SAPbouiCOM.BoOrderType.ot_SelectionOrder))))
+                                        SourceFormMatrix.Columns.Item("U_TransWsType").Cells.Item(I + 1).Specific.string = CStr(Grid1.DataTable.GetValue("类型", Grid1.GetDataTableRowIndex(dr1s.Item(I, SAPbouiCOM.BoOrderType.ot_SelectionOrder))))
+                                        SourceFormMatrix.Columns.Item("U_NumAtCard").Cells.Item(I + 1).Specific.string = CStr(Grid1.DataTable.GetValue("销售订单编号", Grid1.GetDataTableRowIndex(dr1s.Item(I, SAPbouiCOM.BoOrderType.ot_SelectionOrder))))
 
                                         ' The grid's production order number is used as DocEntry
                                         ' to read that order's item and MPS fields for the lookup
@@ -109,39 +109,39 @@ Public Class MRP_LTRAN3
                                         ' When no such order exists, the production order number
                                         ' from the grid row is kept.
                                         If GlobalObject.RecordSet.Length > 0 Then
-                                            SourceFormGrid.Columns.Item("U_OWORNO").Cells.Item(I + 1).Specific.string = GlobalObject.RecordSet(0)(0)
+                                            SourceFormMatrix.Columns.Item("U_OWORNO").Cells.Item(I + 1).Specific.string = GlobalObject.RecordSet(0)(0)
                                         Else
-                                            SourceFormGrid.Columns.Item("U_OWORNO").Cells.Item(I + 1).Specific.string = CStr(Grid1.DataTable.GetValue("生产订单编号", Grid1.GetDataTableRowIndex(dr1s.Item(I, SAPbouiCOM.BoOrderType.ot_SelectionOrder))))
+                                            SourceFormMatrix.Columns.Item("U_OWORNO").Cells.Item(I + 1).Specific.string = CStr(Grid1.DataTable.GetValue("生产订单编号", Grid1.GetDataTableRowIndex(dr1s.Item(I, SAPbouiCOM.BoOrderType.ot_SelectionOrder))))
                                         End If
 
                                         If CStr(Grid1.DataTable.GetValue("销售订单编号", Grid1.GetDataTableRowIndex(dr1s.Item(I, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))) = "" Then
-                                            SourceFormGrid.Columns.Item("U_FreeWhs").Cells.Item(I + 1).Specific.Select("Y", SAPbouiCOM.BoSearchKey.psk_ByValue)
+                                            SourceFormMatrix.Columns.Item("U_FreeWhs").Cells.Item(I + 1).Specific.Select("Y", SAPbouiCOM.BoSearchKey.psk_ByValue)
                                         Else
-                                            SourceFormGrid.Columns.Item("U_FreeWhs").Cells.Item(I + 1).Specific.Select("N", SAPbouiCOM.BoSearchKey.psk_ByValue)
+                                            SourceFormMatrix.Columns.Item("U_FreeWhs").Cells.Item(I + 1).Specific.Select("N", SAPbouiCOM.BoSearchKey.psk_ByValue)
                                         End If
                                     Next
 
                                 ElseIf oForm.DataSources.UserDataSources.Item("Type").Value = "A" Then  '采购到货
 
                                     For I = 0 To dr1s.Count - 1
-                                        If Not I = dr1s.Count - 1 Then SourceFormGrid.AddRow()
-                                        SourceFormGrid.Columns.Item(1).Cells.Item(I + 1).Specific.string = CStr(Grid1.DataTable.GetValue("物料代码", Grid1.GetDataTableRowIndex(dr1s.Item(I, SAPbouiCOM.BoOrderType.ot_SelectionOrder))))
-                                        SourceFormGrid.Columns.Item(10).Cells.Item(I + 1).Specific.string = CStr(Grid1.DataTable.GetValue("可转储数量", Grid1.GetDataTableRowIndex(dr1s.Item(I, SAPbouiCOM.BoOrderType.ot_SelectionOrder))))
+                                        If Not I = dr1s.Count - 1 Then SourceFormMatrix.AddRow()
+                                        SourceFormMatrix.Columns.Item(1).Cells.Item(I + 1).Specific.string = CStr(Grid1.DataTable.GetValue("物料代码", Grid1.GetDataTableRowIndex(dr1s.Item(I, SAPbouiCOM.BoOrderType.ot_SelectionOrder))))
+                                        SourceFormMatrix.Columns.Item(10).Cells.Item(I + 1).Specific.string = CStr(Grid1.DataTable.GetValue("可转储数量", Grid1.GetDataTableRowIndex(dr1s.Item(I, SAPbouiCOM.BoOrderType.ot_SelectionOrder))))
                                         ' For transfer lines the receipt reference carried on the
                                         ' transfer goes to U_TLDoc/U_TLLin, while the transfer's
                                         ' own document and line go to U_PLDoc/U_PLLin.
-                                        SourceFormGrid.Columns.Item("U_TLDoc").Cells.Item(I + 1).Specific.string = CStr(Grid1.DataTable.GetValue("采购入库单号", Grid1.GetDataTableRowIndex(dr1s.Item(I, SAPbouiCOM.BoOrderType.ot_SelectionOrder))))
-                                        SourceFormGrid.Columns.Item("U_TLLin").Cells.Item(I + 1).Specific.string = CStr(Grid1.DataTable.GetValue("采购入库行号", Grid1.GetDataTableRowIndex(dr1s.Item(I, SAPbouiCOM.BoOrderType.ot_SelectionOrder))))
-                                        SourceFormGrid.Columns.Item("U_PLDoc").Cells.Item(I + 1).Specific.string = CStr(Grid1.DataTable.GetValue("单号", Grid1.GetDataTableRowIndex(dr1s.Item(I, SAPbouiCOM.BoOrderType.ot_SelectionOrder))))
-                                        SourceFormGrid.Columns.Item("U_PLLin").Cells.Item(I + 1).Specific.string = CStr(Grid1.DataTable.GetValue("行号", Grid1.GetDataTableRowIndex(dr1s.Item(I, SAPbouiCOM.BoOrderType.ot_SelectionOrder))))
-                                        SourceFormGrid.Columns.Item("U_TransWsType").Cells.Item(I + 1).Specific.string = CStr(Grid1.DataTable.GetValue("类型", Grid1.GetDataTableRowIndex(dr1s.Item(I, SAPbouiCOM.BoOrderType.ot_SelectionOrder))))
-                                        SourceFormGrid.Columns.Item("U_NumAtCard").Cells.Item(I + 1).Specific.string = CStr(Grid1.DataTable.GetValue("销售订单编号", Grid1.GetDataTableRowIndex(dr1s.Item(I, SAPbouiCOM.BoOrderType.ot_SelectionOrder))))
-                                        SourceFormGrid.Columns.Item("U_OWORNO").Cells.Item(I + 1).Specific.string = CStr(Grid1.DataTable.GetValue("生产订单编号", Grid1.GetDataTableRowIndex(dr1s.Item(I, SAPbouiCOM.BoOrderType.ot_SelectionOrder))))
+                                        SourceFormMatrix.Columns.Item("U_TLDoc").Cells.Item(I + 1).Specific.string = CStr(Grid1.DataTable.GetValue("采购入库单号", Grid1.GetDataTableRowIndex(dr1s.Item(I, SAPbouiCOM.BoOrderType.ot_SelectionOrder))))
+                                        SourceFormMatrix.Columns.Item("U_TLLin").Cells.Item(I + 1).Specific.string = CStr(Grid1.DataTable.GetValue("采购入库行号", Grid1.GetDataTableRowIndex(dr1s.Item(I, SAPbouiCOM.BoOrderType.ot_SelectionOrder))))
+                                        SourceFormMatrix.Columns.Item("U_PLDoc").Cells.Item(I + 1).Specific.string = CStr(Grid1.DataTable.GetValue("单号", Grid1.GetDataTableRowIndex(dr1s.Item(I, SAPbouiCOM.BoOrderType.ot_SelectionOrder))))
+                                        SourceFormMatrix.Columns.Item("U_PLLin").Cells.Item(I + 1).Specific.string = CStr(Grid1.DataTable.GetValue("行号", Grid1.GetDataTableRowIndex(dr1s.Item(I, SAPbouiCOM.BoOrderType.ot_SelectionOrder))))
+                                        SourceFormMatrix.Columns.Item("U_TransWsType").Cells.Item(I + 1).Specific.string = CStr(Grid1.DataTable.GetValue("类型", Grid1.GetDataTableRowIndex(dr1s.Item(I, SAPbouiCOM.BoOrderType.ot_SelectionOrder))))
+                                        SourceFormMatrix.Columns.Item("U_NumAtCard").Cells.Item(I + 1).Specific.string = CStr(Grid1.DataTable.GetValue("销售订单编号", Grid1.GetDataTableRowIndex(dr1s.Item(I, SAPbouiCOM.BoOrderType.ot_SelectionOrder))))
+                                        SourceFormMatrix.Columns.Item("U_OWORNO").Cells.Item(I + 1).Specific.string = CStr(Grid1.DataTable.GetValue("生产订单编号", Grid1.GetDataTableRowIndex(dr1s.Item(I, SAPbouiCOM.BoOrderType.ot_SelectionOrder))))
 
                                         If CStr(Grid1.DataTable.GetValue("销售订单编号", Grid1.GetDataTableRowIndex(dr1s.Item(I, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))) = "" Then
-                                            SourceFormGrid.Columns.Item("U_FreeWhs").Cells.Item(I + 1).Specific.Select("Y", SAPbouiCOM.BoSearchKey.psk_ByValue)
+                                            SourceFormMatrix.Columns.Item("U_FreeWhs").Cells.Item(I + 1).Specific.Select("Y", SAPbouiCOM.BoSearchKey.psk_ByValue)
                                         Else
-                                            SourceFormGrid.Columns.Item("U_FreeWhs").Cells.Item(I + 1).Specific.Select("N", SAPbouiCOM.BoSearchKey.psk_ByValue)
+                                            SourceFormMatrix.Columns.Item("U_FreeWhs").Cells.Item(I + 1).Specific.Select("N", SAPbouiCOM.BoSearchKey.psk_ByValue)
                                         End If
                                     Next
 
