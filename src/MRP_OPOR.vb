@@ -119,15 +119,15 @@ Public Class MRP_OPOR
                                             oMatrix = oForm.Items.Item("Mat1").Specific
                                             oMatrix.Clear()
                                             dtl.Clear()
-                                            Dim qq1 As Integer
+                                            Dim i As Integer
                                             ' The loop runs once and inserts a single detail row
                                             ' holding the line quantity and ship date. A further
                                             ' empty record is then appended at dtl.Size, leaving a
                                             ' blank row for entry.
-                                            For qq1 = 0 To 0
-                                                dtl.InsertRecord(qq1)
-                                                dtl.SetValue("U_Qty", qq1, sQty)
-                                                dtl.SetValue("U_ShipDate", qq1, sShipDate)
+                                            For i = 0 To 0
+                                                dtl.InsertRecord(i)
+                                                dtl.SetValue("U_Qty", i, sQty)
+                                                dtl.SetValue("U_ShipDate", i, sShipDate)
                                             Next
                                             dtl.InsertRecord(dtl.Size)
                                             oMatrix.LoadFromDataSource()
