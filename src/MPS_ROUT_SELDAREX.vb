@@ -1220,9 +1220,7 @@ Public Class MPS_ROUT_SELDAREX
                 strSql = " select Code from [@SJ_MMSOPRE] where Code = '" & Replace(oMatrix.Columns.Item("OPCode").Cells.Item(pVal.Row).Specific.string, "'", "''") & "'"
                 RecordSet = PublicClass.PublicFun.RecordSet(strSql, Connection, "")
                 If RecordSet.Length > 0 Then
-                    Dim oForms As SAPbouiCOM.Form
-                    oForms = PublicClass.PublicFun.FormCreate_MasterUDO(MMS.SboApplication, System.Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream("MMS.工序资源设置.xml"), RecordSet(0)(0), MMS.FormCount, "OPCode", MMS_INIT.sTitleKeyName)
-                    oForm = oForms
+                    oForm = PublicClass.PublicFun.FormCreate_MasterUDO(MMS.SboApplication, System.Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream("MMS.工序资源设置.xml"), RecordSet(0)(0), MMS.FormCount, "OPCode", MMS_INIT.sTitleKeyName)
                     oForm.Items.Item("F1").Click(SAPbouiCOM.BoCellClickType.ct_Regular) '定位到第一页面
                     oForm.Visible = True
                 Else
@@ -1236,9 +1234,7 @@ Public Class MPS_ROUT_SELDAREX
                 strSql = " select Code from [@SJ_MMSWCGP] where Code = '" & Replace(oMatrix.Columns.Item("WCRes").Cells.Item(pVal.Row).Specific.string, "'", "''") & "'"
                 RecordSet = PublicClass.PublicFun.RecordSet(strSql, Connection, "")
                 If RecordSet.Length > 0 Then
-                    Dim oForms As SAPbouiCOM.Form
-                    oForms = PublicClass.PublicFun.FormCreate_MasterUDO(MMS.SboApplication, System.Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream("MMS.资源.xml"), RecordSet(0)(0), MMS.FormCount, "Code", MMS_INIT.sTitleKeyName)
-                    oForm = oForms
+                    oForm = PublicClass.PublicFun.FormCreate_MasterUDO(MMS.SboApplication, System.Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream("MMS.资源.xml"), RecordSet(0)(0), MMS.FormCount, "Code", MMS_INIT.sTitleKeyName)
                     oForm.Items.Item("hl1").Click(SAPbouiCOM.BoCellClickType.ct_Regular) '定位到第一页面
                     oForm.Visible = True
                 Else
@@ -1250,9 +1246,7 @@ Public Class MPS_ROUT_SELDAREX
                 strSql = " select DocEntry from [@SJ_MMSMMTS] where DocEntry = '" & Replace(Trim(oMatrix.Columns.Item("CheckDoc").Cells.Item(pVal.Row).Specific.string), "'", "''") & "'  "
                 RecordSet = PublicClass.PublicFun.RecordSet(strSql, Connection, "")
                 If RecordSet.Length > 0 Then
-                    Dim oForms As SAPbouiCOM.Form
-                    oForms = PublicClass.PublicFun.FormCreate_MasterUDO(MMS.SboApplication, System.Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream("MMS.检验记录_模版.xml"), RecordSet(0)(0), MMS.FormCount, "DocEntry", MMS_INIT.sTitleKeyName)
-                    oForm = oForms
+                    oForm = PublicClass.PublicFun.FormCreate_MasterUDO(MMS.SboApplication, System.Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream("MMS.检验记录_模版.xml"), RecordSet(0)(0), MMS.FormCount, "DocEntry", MMS_INIT.sTitleKeyName)
                     oForm.Items.Item("F1").Click(SAPbouiCOM.BoCellClickType.ct_Regular) '定位到第一页面
                     ' The template form is opened with AutoManaged off, so its items are not
                     ' switched by form mode.

@@ -8,7 +8,7 @@ Partial Public Class MPS_UCAR : Inherits BaseForm
     Public Overrides Sub ItemEvent(ByVal FormUID As String, ByRef pVal As SAPbouiCOM.ItemEvent, ByRef BubbleEvent As Boolean)
 #Region ""
         Dim sPath As String
-        Dim oForm, oForm1 As SAPbouiCOM.Form
+        Dim oForm As SAPbouiCOM.Form
         oForm = SboApplication.Forms.Item(FormUID)
         If Form_ModuleHas.ContainsKey(pVal.FormUID) Then
             BubbleEvent = False
@@ -53,8 +53,7 @@ Partial Public Class MPS_UCAR : Inherits BaseForm
                         strSQL = "SELECT CODE AS 车牌号码 FROM [@SJ_CARN] "
                         RecordSet = Get_DataRow(strSQL, Connection, "")
                         If RecordSet.Length > 0 Then
-                            oForm1 = FormCreate(SboApplication, System.Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream("MMS.车辆选择清单.xml"), FormCount, "")
-                            oForm = oForm1
+                            oForm = FormCreate(SboApplication, System.Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream("MMS.车辆选择清单.xml"), FormCount, "")
                             Form_ModuleHas.Add(pVal.FormUID, oForm.UniqueID)
                             Module_FormModuleHas.Add(oForm.UniqueID, pVal.FormUID)
                             rsrow1 = Get_DataRow(strSQL, Connection, "")
@@ -74,8 +73,7 @@ Partial Public Class MPS_UCAR : Inherits BaseForm
                             BubbleEvent = False
                             Return
                         End If
-                        oForm1 = FormCreate(SboApplication, System.Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream("MMS.用车申请单_交货请求.xml"), FormCount, "")
-                        oForm = oForm1
+                        oForm = FormCreate(SboApplication, System.Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream("MMS.用车申请单_交货请求.xml"), FormCount, "")
                         Form_ModuleHas.Add(pVal.FormUID, oForm.UniqueID)
                         Module_FormModuleHas.Add(oForm.UniqueID, pVal.FormUID)
                         oForm.Items.Item("DataLoad").Click(SAPbouiCOM.BoCellClickType.ct_Regular)
@@ -1115,8 +1113,7 @@ Partial Public Class MPS_UCAR : Inherits BaseForm
 
                             RecordSet = Get_DataRow(SumSQL, Connection, "")
                             If RecordSet.Length > 0 Then
-                                oForm1 = FormCreate(SboApplication, System.Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream("MMS.按定单的汇总清单.xml"), FormCount, "")
-                                oForm = oForm1
+                                oForm = FormCreate(SboApplication, System.Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream("MMS.按定单的汇总清单.xml"), FormCount, "")
                                 Form_ModuleHas.Add(pVal.FormUID, oForm.UniqueID)
                                 Module_FormModuleHas.Add(oForm.UniqueID, pVal.FormUID)
                                 rsrow1 = Get_DataRow(SumSQL, Connection, "")

@@ -149,11 +149,9 @@ Public Class MPS_WQCF
                             ' The customer and carrier values have quotes doubled. The date pair
                             ' is wide enough to cover any document date.
                             sSQL = " EXEC DJ_GetDocsByCardCode '" & SqlValue(sCardcode1) & "' ,'" & SqlValue(sTrancode1) & "','1900-01-01','9999-01-01'"
-                            Dim oForm2 As SAPbouiCOM.Form
                             ' From here on oForm refers to the picker, not the sheet. The two maps
                             ' record the link in both directions so each form can find the other.
-                            oForm2 = PublicClass.PublicFun.FormCreate(SboApplication, Assembly.GetExecutingAssembly().GetManifestResourceStream("MMS.第三方运费应付_单据选择.xml"), FormCount, "")
-                            oForm = oForm2
+                            oForm = PublicClass.PublicFun.FormCreate(SboApplication, Assembly.GetExecutingAssembly().GetManifestResourceStream("MMS.第三方运费应付_单据选择.xml"), FormCount, "")
                             Form_ModuleHas.Add(pVal.FormUID, oForm.UniqueID)
                             Module_FormModuleHas.Add(oForm.UniqueID, pVal.FormUID)
                             oForm.Items.Item("CardCode").Specific.String = sCardcode1

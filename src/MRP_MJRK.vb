@@ -96,9 +96,7 @@ Public Class MRP_MJRK
                             SboApplication.SetStatusBarMessage("请在添加模式下操作!")
                             Exit Sub
                         End If
-                        Dim oForm1 As SAPbouiCOM.Form
-                        oForm1 = PublicFun.FormCreate(SboApplication, System.Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream("MMS.工具借出清单.xml"), FormCount, "")
-                        oForm = oForm1
+                        oForm = PublicFun.FormCreate(SboApplication, System.Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream("MMS.工具借出清单.xml"), FormCount, "")
                         ' Two-way link between this form and the list, used to block this form
                         ' (see the check at the top) and to find it when lines are picked.
                         Form_ModuleHas.Add(pVal.FormUID, oForm.UniqueID)
