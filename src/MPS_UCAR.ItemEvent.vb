@@ -727,7 +727,7 @@ Partial Public Class MPS_UCAR : Inherits BaseForm
 
                                                         '获取单据头的源公司
 
-                                                        If Trim(Trim(rsrow2(n).Item("源公司"))) = "陈村" Then
+                                                        If Trim(rsrow2(n).Item("源公司")) = "陈村" Then
                                                             Try
 
                                                                 Dim rsHead As String = ""
