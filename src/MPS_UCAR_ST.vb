@@ -90,7 +90,7 @@ order by t2.DocEntry,t3.LineNum "
                             ' cannot be selected.
                             oGrid.DataTable = thisForm.DataSources.DataTables.Item("DataTable")
                             oGrid.DataTable.Clear()
-                            GlobalObject.SboApplication.SetStatusBarMessage(String.Format("{0}", "当前条件未找到数据!"), SAPbouiCOM.BoMessageTime.bmt_Short, False)
+                            GlobalObject.SboApplication.SetStatusBarMessage("当前条件未找到数据!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
                             BubbleEvent = False
                         End If
 
@@ -110,7 +110,7 @@ order by t2.DocEntry,t3.LineNum "
                         oGrid = TryCast(thisForm.Items.Item("Grid").Specific, SAPbouiCOM.Grid)
                         oSelRows = oGrid.Rows.SelectedRows
                         If oSelRows.Count > 0 Then
-                            GlobalObject.SboApplication.SetStatusBarMessage(String.Format("{0}", "正在准备数据，请稍后!"), SAPbouiCOM.BoMessageTime.bmt_Short, False)
+                            GlobalObject.SboApplication.SetStatusBarMessage("正在准备数据，请稍后!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
                             Dim oform As SAPbouiCOM.Form = GlobalObject.SboApplication.Forms.Item(GlobalObject.Module_FormModuleHas(pVal.FormUID))
                             oMatrix = oform.Items.Item("Mat1").Specific
                             i = 0
@@ -137,7 +137,7 @@ order by t2.DocEntry,t3.LineNum "
                             ' sorted the grid.
                             For i = 0 To oSelRows.Count - 1
                                 If hasSo.ContainsKey(Trim(oGrid.DataTable.GetValue("基本代码", oGrid.GetDataTableRowIndex(oSelRows.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))) & "*" & Trim(oGrid.DataTable.GetValue("基本行", oGrid.GetDataTableRowIndex(oSelRows.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder))))) = True Then
-                                    GlobalObject.SboApplication.SetStatusBarMessage(String.Format("{0}", "请求单号 [" & Trim(oGrid.DataTable.GetValue("基本代码", oGrid.GetDataTableRowIndex(oSelRows.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))) & "] 行 [" & Trim(oGrid.DataTable.GetValue("基本行", oGrid.GetDataTableRowIndex(oSelRows.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))) & "]已经选择，不允许重复选择!"), SAPbouiCOM.BoMessageTime.bmt_Short, True)
+                                    GlobalObject.SboApplication.SetStatusBarMessage("请求单号 [" & Trim(oGrid.DataTable.GetValue("基本代码", oGrid.GetDataTableRowIndex(oSelRows.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))) & "] 行 [" & Trim(oGrid.DataTable.GetValue("基本行", oGrid.GetDataTableRowIndex(oSelRows.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))) & "]已经选择，不允许重复选择!", SAPbouiCOM.BoMessageTime.bmt_Short, True)
                                     BubbleEvent = False
                                     Exit Sub
                                 End If
@@ -187,11 +187,11 @@ where isnull(t1.U_Qty,0) - isnull(t1.U_PickQty,0) >0
                             ' still closes.
                             If Find_DataRow.Length > 0 Then
                                 Try
-                                    GlobalObject.SboApplication.SetStatusBarMessage(String.Format("{0}", "数据准备完成，开始加载数据...!"), SAPbouiCOM.BoMessageTime.bmt_Short, False)
+                                    GlobalObject.SboApplication.SetStatusBarMessage("数据准备完成，开始加载数据...!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
                                     oform.Freeze(True)
 
                                     For i = 0 To Find_DataRow.Length - 1
-                                        GlobalObject.SboApplication.SetStatusBarMessage(String.Format("{0}", "正在加载数据...[" & (i + 1).ToString & "/" & Find_DataRow.Length.ToString & "]!"), SAPbouiCOM.BoMessageTime.bmt_Short, False)
+                                        GlobalObject.SboApplication.SetStatusBarMessage("正在加载数据...[" & (i + 1).ToString & "/" & Find_DataRow.Length.ToString & "]!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
                                         ' A trailing row with empty U_BaseEntry is reused instead
                                         ' of adding another, so the matrix's blank entry row is
                                         ' filled first.
@@ -268,11 +268,11 @@ where isnull(t1.U_Qty,0) - isnull(t1.U_PickQty,0) >0
                                         dbMain.SetValue("U_Note", 0, Note)
                                     Catch ex As Exception
                                     End Try
-                                    GlobalObject.SboApplication.SetStatusBarMessage(String.Format("{0}", "加载完毕!"), SAPbouiCOM.BoMessageTime.bmt_Short, False)
+                                    GlobalObject.SboApplication.SetStatusBarMessage("加载完毕!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
                                 Catch ex As Exception
                                     ' On error the picker stays open because Exit Sub skips Close.
                                     ' Finally still unfreezes the target form.
-                                    GlobalObject.SboApplication.SetStatusBarMessage(String.Format("{0}", "加载失败！ ex - " & ex.Message), SAPbouiCOM.BoMessageTime.bmt_Short, True)
+                                    GlobalObject.SboApplication.SetStatusBarMessage("加载失败！ ex - " & ex.Message, SAPbouiCOM.BoMessageTime.bmt_Short, True)
                                     BubbleEvent = False
                                     Exit Sub
                                 Finally
@@ -284,7 +284,7 @@ where isnull(t1.U_Qty,0) - isnull(t1.U_PickQty,0) >0
 
                         ElseIf oSelRows.Count = 0 Then
 
-                            GlobalObject.SboApplication.SetStatusBarMessage(String.Format("{0}", "请选择数据!"), SAPbouiCOM.BoMessageTime.bmt_Short, False)
+                            GlobalObject.SboApplication.SetStatusBarMessage("请选择数据!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
 
                         Else
                         End If
