@@ -68,14 +68,14 @@ Partial Public Class MRP_PRDA
 
             If Not PublicFun.Check_IsSuperUser(GlobalObject.SboApplication.Company.UserName, Connection) Then
                 If PublicFun.Get_FormRight("MRP_PRDA", GlobalObject.SboApplication.Company.UserName, Connection) = "F" Then
-                    oForm.SupportedModes = -1
+                    oForm.SupportedModes = BoAutoFormMode.afm_All
                     Set_FormData(oForm)
                 Else
                     oForm.Mode = BoFormMode.fm_OK_MODE
                     ' Users without right "F" open read-only in OK mode, with flags 8 and 4 added
                     ' to give 12 (view plus find). Only the "F" branch and super users get the
                     ' initial data.
-                    oForm.SupportedModes = 8
+                    oForm.SupportedModes = BoAutoFormMode.afm_View
                     oForm.SupportedModes += 4
                 End If
             Else

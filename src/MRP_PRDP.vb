@@ -408,11 +408,11 @@ Public Class MRP_PRDP : Inherits BaseForm
                 ' Non-superusers with right F get every mode (-1) and the default header values;
                 ' others open in OK mode with modes 8 + 4 = 12.
                 If Get_FormRight("MRP_PRDP", SboApplication.Company.UserName, Connection) = "F" Then
-                    oForm.SupportedModes = -1
+                    oForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_All
                     Set_FormData(oForm)
                 Else
                     oForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
-                    oForm.SupportedModes = 8
+                    oForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_View
                     oForm.SupportedModes += 4
                 End If
             Else

@@ -111,10 +111,10 @@ Public Class MRP_REWP
             '权限：菜单中的非管理页菜单都可添加数据'
             If PublicFun.Check_IsSuperUser(GlobalObject.SboApplication.Company.UserName, GlobalObject.Connection) = False Then
                 If PublicFun.Get_FormRight("MRP_WORE", GlobalObject.SboApplication.Company.UserName, GlobalObject.Connection) = "F" Then
-                    oForm.SupportedModes = -1
+                    oForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_All
                 Else
                     oForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
-                    oForm.SupportedModes = 8
+                    oForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_View
                     oForm.SupportedModes += 4
                 End If
             End If

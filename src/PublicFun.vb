@@ -173,7 +173,7 @@ Public Module PublicFun
 
     ''' <summary>系统管理员打开的窗体可用全部模式</summary>
     Public Sub SetAdministration(ByVal oForm As SAPbouiCOM.Form, ByVal conn As OleDbConnection)
-        If Check_IsSuperUser(MMS.GlobalObject.SboApplication.Company.UserName, conn) Then oForm.SupportedModes = -1
+        If Check_IsSuperUser(MMS.GlobalObject.SboApplication.Company.UserName, conn) Then oForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_All
     End Sub
 #End Region
 
