@@ -338,13 +338,13 @@ Public Class MRP_SAMA
             If Not Check_IsSuperUser(SboApplication.Company.UserName, Connection) Then
                 If Get_FormRight("MRP_SAMA", SboApplication.Company.UserName, Connection) = "F" Then
                     ' -1 allows every form mode.
-                    oform.SupportedModes = -1
+                    oform.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_All
                     Set_FormData(oform)
                 Else
                     oform.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
                     ' 8 plus 4 gives 12, which allows view and find. Add and update are not
                     ' allowed.
-                    oform.SupportedModes = 8
+                    oform.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_View
                     oform.SupportedModes += 4
                 End If
             Else

@@ -993,7 +993,7 @@ Public Class MRP_SDLR : Inherits BaseForm
             oForm = FormCreate(SboApplication, System.Reflection.Assembly.GetExecutingAssembly().GetManifestResourceStream(docFormXml), FormCount, "")
             If Not Check_IsSuperUser(GlobalObject.SboApplication.Company.UserName, GlobalObject.Connection) Then
                 If (Get_FormRight("MRP_SDLR", GlobalObject.SboApplication.Company.UserName, GlobalObject.Connection) = "F") Then
-                    oForm.SupportedModes = -1
+                    oForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_All
                     Set_FormData(oForm)
                 Else
                     oForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE

@@ -247,10 +247,10 @@ Public Class MRP_TWOR
             ' right opens in OK mode with modes limited to the values set here.
             If Check_IsSuperUser(SboApplication.Company.UserName, Connection) = False Then
                 If Get_FormRight("MRP_TWOR", SboApplication.Company.UserName, Connection) = "F" Then
-                    oLoadForm.SupportedModes = -1
+                    oLoadForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_All
                 Else
                     oLoadForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
-                    oLoadForm.SupportedModes = 8
+                    oLoadForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_View
                     oLoadForm.SupportedModes += 4
                 End If
             End If

@@ -301,10 +301,10 @@ Public Class MRP_WORE
                 ' For a non-superuser with right "F", SupportedModes is set to -1. Otherwise the
                 ' form opens in OK mode with SupportedModes 8 + 4 = 12.
                 If PublicClass.PublicFun.Get_FormRight("MRP_WORE", SboApplication.Company.UserName, Connection) = "F" Then
-                    oForm.SupportedModes = -1
+                    oForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_All
                 Else
                     oForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
-                    oForm.SupportedModes = 8
+                    oForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_View
                     oForm.SupportedModes += 4
 
                 End If
