@@ -765,7 +765,7 @@ Public Class CALRAVEX_REPY
                 Select Case PublicClass.PublicFun.Get_FormRight("CALRAVEX_REPY", GlobalObject.SboApplication.Company.UserName, GlobalObject.Connection)
                     Case "F"
                         ' 		F = 不允许 (完全受限制)
-                        objForm.SupportedModes = -1
+                        objForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_All
                     Case Else
                         ' 		O = 仅查看 只能 FIND CANCEL 2
                         objForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE

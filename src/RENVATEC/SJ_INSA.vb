@@ -403,12 +403,12 @@ Namespace RENVATEC
                 If PublicClass.PublicFun.Check_IsSuperUser(SboApplication.Company.UserName, Connection) = False Then
                     If PublicClass.PublicFun.Get_FormRight("SJ_INSA", SboApplication.Company.UserName, Connection) = "F" Then
                         '完全控制
-                        oForm.SupportedModes = -1
+                        oForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_All
                     Else
                         ' Other users start in OK mode. The supported modes add up to 12, the
                         ' values the existing comments label own and update.
                         oForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
-                        oForm.SupportedModes = 8      '自己
+                        oForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_View      '自己
                         oForm.SupportedModes += 4    '-更新
 
 

@@ -170,7 +170,7 @@ Public Class SJ_OPBA
                 ' Only users whose right is "F" can use every mode and get the default data. Any
                 ' other user gets view and find only, with no defaults filled in.
                 If PublicFun.Get_FormRight("SJ_OPBA", SboApplication.Company.UserName, Connection) = "F" Then  '完全控制----------------------------------------
-                    mForm.SupportedModes = -1
+                    mForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_All
                     Call Set_FormData(mForm)
                 Else
                     mForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE

@@ -810,10 +810,10 @@ Public Class SJ_REPL : Inherits BaseForm
             oForm = PublicClass.PublicFun.FormCreate_AddFields(SboApplication, System.Reflection.Assembly.GetExecutingAssembly().GetManifestResourceStream(docFormXml), FormCount, Connection, "", "")
             If PublicClass.PublicFun.Check_IsSuperUser(SboApplication.Company.UserName, Connection) = False Then  '检查是否为管理员用户
                 If PublicClass.PublicFun.Get_FormRight("SJ_REPL", SboApplication.Company.UserName, Connection) = "F" Then  '检查是否有查看和下载的权限
-                    oForm.SupportedModes = -1
+                    oForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_All
                 Else
                     oForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
-                    oForm.SupportedModes = 8
+                    oForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_View
                     oForm.SupportedModes += 4
                 End If
             Else  '管理员不加控制

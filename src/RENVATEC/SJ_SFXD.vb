@@ -231,12 +231,12 @@ Public Class SJ_SFXD
             If Not PublicClass.PublicFun.Check_IsSuperUser(SboApplication.Company.UserName, Connection) Then
                 If PublicClass.PublicFun.Get_FormRight("SJ_SFXD", SboApplication.Company.UserName, Connection) = "F" Then
                     ' -1 has every bit set, so all modes are allowed.
-                    oForm.SupportedModes = -1
+                    oForm.SupportedModes = BoAutoFormMode.afm_All
                     Set_FormData(oForm)
                 Else
                     oForm.Mode = BoFormMode.fm_OK_MODE
                     ' 8 plus 4 gives 12, which combines two separate mode flags.
-                    oForm.SupportedModes = 8
+                    oForm.SupportedModes = BoAutoFormMode.afm_View
                     oForm.SupportedModes += 4
                 End If
             Else

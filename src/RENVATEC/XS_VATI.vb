@@ -387,10 +387,10 @@ Public Class XS_VATI
                 ' A right of "F" lets the form support every mode. Any other right opens it in OK
                 ' mode with supported modes limited to 8.
                 If PublicClass.PublicFun.Get_FormRight("XS_VATI", SboApplication.Company.UserName, Connection) = "F" Then
-                    oForm.SupportedModes = -1
+                    oForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_All
                 Else
                     oForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
-                    oForm.SupportedModes = 8
+                    oForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_View
                 End If
             End If
             Call Set_FormData(oForm)
