@@ -417,12 +417,12 @@ Public Class RL_PCIR
             If Check_IsSuperUser(GlobalObject.SboApplication.Company.UserName, GlobalObject.Connection) = False Then
                 If Get_FormRight("RL_PCIR", GlobalObject.SboApplication.Company.UserName, GlobalObject.Connection) = "F" Then
                     ' A right of "F" allows every mode (-1).
-                    oform.SupportedModes = -1
+                    oform.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_All
                 Else
                     oform.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
                     ' Any other right opens in OK mode, with modes limited to 8 plus 4 for find,
                     ' 12 in total.
-                    oform.SupportedModes = 8
+                    oform.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_View
                     oform.SupportedModes += 4 '查找
                 End If
             End If

@@ -1468,10 +1468,10 @@ ELSE IF EXISTS(	SELECT TOP 1 1
             ' other right opens the form in OK mode with supported modes 12 (8 plus 4).
             If Not Check_IsSuperUser(SboApplication.Company.UserName, Connection) Then
                 If Get_FormRight("RL_PRORG", SboApplication.Company.UserName, Connection) = "F" Then
-                    oForm.SupportedModes = -1
+                    oForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_All
                 Else
                     oForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
-                    oForm.SupportedModes = 8
+                    oForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_View
                     oForm.SupportedModes += 4
                 End If
             End If

@@ -229,12 +229,12 @@ Public Class RL_QC0
             '权限控制
             If Not PublicClass.PublicFun.Check_IsSuperUser(SboApplication.Company.UserName, Connection) Then
                 If PublicClass.PublicFun.Get_FormRight("RL_QC0", SboApplication.Company.UserName, Connection) = "F" Then
-                    oForm.SupportedModes = -1
+                    oForm.SupportedModes = BoAutoFormMode.afm_All
                 Else
                     oForm.Mode = BoFormMode.fm_OK_MODE
                     ' Other users are put in OK mode and get mode flags 8 and 4 combined, 12 in
                     ' all; -1 above leaves every mode open.
-                    oForm.SupportedModes = 8
+                    oForm.SupportedModes = BoAutoFormMode.afm_View
                     oForm.SupportedModes += 4
                 End If
             End If

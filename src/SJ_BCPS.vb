@@ -659,7 +659,7 @@ Line_1:
             If PublicClass.PublicFun.Check_IsSuperUser(GlobalObject.SboApplication.Company.UserName, GlobalObject.Connection) = False Then
                 '获取用户权限
                 If PublicClass.PublicFun.Get_FormRight("SJ_BCPS", GlobalObject.SboApplication.Company.UserName, GlobalObject.Connection) = "F" Then
-                    oform.SupportedModes = -1
+                    oform.SupportedModes = BoAutoFormMode.afm_All
                 Else
                     oform.Mode = BoFormMode.fm_OK_MODE
                     oform.SupportedModes = BoAutoFormMode.afm_View

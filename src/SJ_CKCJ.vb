@@ -193,7 +193,7 @@ Public Class SJ_CKCJ
             ' else is kept in OK mode.
             If Check_IsSuperUser(SboApplication.Company.UserName, Connection) = False Then
                 If Get_FormRight("SJ_CKCJ", SboApplication.Company.UserName, Connection) = "F" Then
-                    oForm.SupportedModes = -1
+                    oForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_All
                     Set_FormData(oForm)
                 Else
                     oForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
