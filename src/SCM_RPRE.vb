@@ -936,7 +936,7 @@ Public Class SCM_RPRE
                             oDBSource_Line.SetValue("U_ODLNQty", pVal.Row - 1, oMatrix.Columns.Item("DocQty").Cells.Item(pVal.Row).Specific.string)
                             oDBSource_Line.SetValue("U_Qty", pVal.Row - 1, CDbl(oDBSource_Line.GetValue("U_ODLNQty", pVal.Row - 1)) + CDbl(oDBSource_Line.GetValue("U_ODLNYPQty", pVal.Row - 1)))
                             oMatrix.LoadFromDataSource()
-                            oMatrix.Columns.Item(pVal.ColUID).Cells.Item(pVal.Row).Click(0)
+                            oMatrix.Columns.Item(pVal.ColUID).Cells.Item(pVal.Row).Click(SAPbouiCOM.BoCellClickType.ct_Regular)
                             oForm.Freeze(False)
                             Exit Sub
                         End If
@@ -947,7 +947,7 @@ Public Class SCM_RPRE
                             oDBSource_Line.SetValue("U_ODLNYPQty", pVal.Row - 1, oMatrix.Columns.Item("DocYPQty").Cells.Item(pVal.Row).Specific.string)
                             oDBSource_Line.SetValue("U_Qty", pVal.Row - 1, CDbl(oDBSource_Line.GetValue("U_ODLNQty", pVal.Row - 1)) + CDbl(oDBSource_Line.GetValue("U_ODLNYPQty", pVal.Row - 1)))
                             oMatrix.LoadFromDataSource()
-                            oMatrix.Columns.Item(pVal.ColUID).Cells.Item(pVal.Row).Click(0)
+                            oMatrix.Columns.Item(pVal.ColUID).Cells.Item(pVal.Row).Click(SAPbouiCOM.BoCellClickType.ct_Regular)
                             oForm.Freeze(False)
                             Exit Sub
                         End If
@@ -956,7 +956,7 @@ Public Class SCM_RPRE
                         ' Example: 8 ordered and 2 spare give U_Qty 10.
                         oDBSource_Line.SetValue("U_Qty", pVal.Row - 1, CDbl(oDBSource_Line.GetValue("U_ODLNQty", pVal.Row - 1)) + CDbl(oDBSource_Line.GetValue("U_ODLNYPQty", pVal.Row - 1)))
                         oMatrix.LoadFromDataSource()
-                        oMatrix.Columns.Item(pVal.ColUID).Cells.Item(pVal.Row).Click(0)
+                        oMatrix.Columns.Item(pVal.ColUID).Cells.Item(pVal.Row).Click(SAPbouiCOM.BoCellClickType.ct_Regular)
                         oForm.Freeze(False)
                     End If
 
