@@ -44,7 +44,7 @@ Partial Public Class MRP_PURA
         oForm.PaneLevel = 1
 
         Call PublicClass.PublicFun.Set_ItemValue("User", oForm, SboApplication.Company.UserName, "WL_XL")
-        Call PublicClass.PublicFun.Set_ItemValue("Date", oForm, CInt(0), "WL_XL")
+        Call PublicClass.PublicFun.Set_ItemValue("Date", oForm, 0, "WL_XL")
         oForm.Items.Item("Date").Enabled = True
         Call PublicClass.PublicFun.Menu_Add_MatrixRest("@SJ_MMS800T", "Mat2", oForm)
         oForm.Freeze(False)
