@@ -204,9 +204,9 @@ Public Class MRP_WORE
             ' Clearing the grid keeps earlier rows from staying on screen and being written by
             ' Lock.
             SboApplication.SetStatusBarMessage("无查询数据!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
-            Dim omatrix As SAPbouiCOM.Grid = oForm.Items.Item("Grid").Specific
-            omatrix.DataTable = oForm.DataSources.DataTables.Item("DataTable")
-            omatrix.DataTable.Clear()
+            Dim oResultGrid As SAPbouiCOM.Grid = oForm.Items.Item("Grid").Specific
+            oResultGrid.DataTable = oForm.DataSources.DataTables.Item("DataTable")
+            oResultGrid.DataTable.Clear()
         End If
     End Sub
 
