@@ -496,11 +496,11 @@ ELSE IF EXISTS(	SELECT TOP 1 1
 
                 Case SAPbouiCOM.BoEventTypes.et_MATRIX_LINK_PRESSED
                     If pVal.BeforeAction = False Then
-                        Dim oMatrix As SAPbouiCOM.Grid
-                        oMatrix = oform.Items.Item("SGrid").Specific
+                        Dim oGrid As SAPbouiCOM.Grid
+                        oGrid = oform.Items.Item("SGrid").Specific
                         If pVal.ColUID = "检验记录单号" And pVal.ItemUID = "SGrid" Then
-                            If oMatrix.DataTable.GetValue("检验记录单号", oMatrix.GetDataTableRowIndex(pVal.Row)) <> 0 Then
-                                oform = FormCreate_Mgs(SboApplication, System.Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream("MMS.采购检验记录.xml"), oMatrix.DataTable.GetValue("检验记录单号", oMatrix.GetDataTableRowIndex(pVal.Row)), FormCount, "", "DocNum")
+                            If oGrid.DataTable.GetValue("检验记录单号", oGrid.GetDataTableRowIndex(pVal.Row)) <> 0 Then
+                                oform = FormCreate_Mgs(SboApplication, System.Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream("MMS.采购检验记录.xml"), oGrid.DataTable.GetValue("检验记录单号", oGrid.GetDataTableRowIndex(pVal.Row)), FormCount, "", "DocNum")
                                 Dim oMatrix1 As SAPbouiCOM.Matrix '声明矩阵
                                 oMatrix1 = oform.Items.Item("Mat1").Specific
                                 If oMatrix1.RowCount = 0 Then
