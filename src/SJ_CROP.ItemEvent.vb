@@ -26,14 +26,14 @@ Partial Public Class SJ_CROP
 
                     If pVal.BeforeAction = False Then
 
-                        Dim igrid As SAPbouiCOM.Grid
-                        igrid = oForm.Items.Item("Grid7").Specific
+                        Dim oGrid As SAPbouiCOM.Grid
+                        oGrid = oForm.Items.Item("Grid7").Specific
                         ' 点击 单据编号
                         If pVal.ColUID = "检验记录单号" And pVal.ItemUID = "Grid7" Then
-                            If igrid.DataTable.GetValue("检验记录单号", igrid.GetDataTableRowIndex(pVal.Row)) <> 0 Then
+                            If oGrid.DataTable.GetValue("检验记录单号", oGrid.GetDataTableRowIndex(pVal.Row)) <> 0 Then
                                 Dim NewForm As SAPbouiCOM.Form
                                 Dim NewFormCount As Integer = GlobalObject.FormCount
-                                NewForm = PublicFun.FormCreate_Mgs(GlobalObject.SboApplication, System.Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream("MMS.裁切检验记录.xml"), igrid.DataTable.GetValue("检验记录单号", igrid.GetDataTableRowIndex(pVal.Row)), NewFormCount, "", "DocNum")
+                                NewForm = PublicFun.FormCreate_Mgs(GlobalObject.SboApplication, System.Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream("MMS.裁切检验记录.xml"), oGrid.DataTable.GetValue("检验记录单号", oGrid.GetDataTableRowIndex(pVal.Row)), NewFormCount, "", "DocNum")
                                 GlobalObject.FormCount = NewFormCount
                                 oForm = NewForm
                                 Dim oMatrix1 As SAPbouiCOM.Matrix
