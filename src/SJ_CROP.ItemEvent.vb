@@ -1036,11 +1036,11 @@ ELSE IF EXISTS(	SELECT TOP 1 1
                                 GlobalObject.SboApplication.MessageBox("创建失败!  " & sErrMsg, 1, "Ok", "", "")
                                 Exit Sub
                             Else
-                                Dim sCardCode As String = ""
-                                GlobalObject.SboCompany.GetNewObjectCode(sCardCode)
+                                Dim sNewDocEntry As String = ""
+                                GlobalObject.SboCompany.GetNewObjectCode(sNewDocEntry)
                                 If GlobalObject.SboCompany.Connected = True Then
                                     GlobalObject.SboCompany.Disconnect()
-                                    sSQL = sSQL & " update [@SJ_CROP] set U_DocStatus='B',U_MSTDoc='" & sCardCode & "' where DocEntry= '" & Trim(oForm.Items.Item("DocNum").Specific.String) & "'"
+                                    sSQL = sSQL & " update [@SJ_CROP] set U_DocStatus='B',U_MSTDoc='" & sNewDocEntry & "' where DocEntry= '" & Trim(oForm.Items.Item("DocNum").Specific.String) & "'"
                                     PublicFun.Get_DataRow(sSQL, GlobalObject.Connection, "")
                                     GlobalObject.SboApplication.MessageBox("一键转储创建成功！", 1, "Ok")
                                     GlobalObject.SboApplication.ActivateMenuItem("1304")
@@ -1160,11 +1160,11 @@ ELSE IF EXISTS(	SELECT TOP 1 1
                             GlobalObject.SboApplication.MessageBox("创建失败!  " & sErrMsg, 1, "Ok", "", "")
                             Exit Sub
                         Else
-                            Dim sCardCode2 As String = ""
-                            GlobalObject.SboCompany.GetNewObjectCode(sCardCode2)
+                            Dim sNewDocEntry As String = ""
+                            GlobalObject.SboCompany.GetNewObjectCode(sNewDocEntry)
                             If GlobalObject.SboCompany.Connected = True Then
                                 GlobalObject.SboCompany.Disconnect()
-                                sSQL = "update[@SJ_CROP] set U_DocStatus='E',U_MOutDoc='" & sCardCode2 & "' where DocEntry= '" & Trim(oForm.Items.Item("DocNum").Specific.String) & "'"
+                                sSQL = "update[@SJ_CROP] set U_DocStatus='E',U_MOutDoc='" & sNewDocEntry & "' where DocEntry= '" & Trim(oForm.Items.Item("DocNum").Specific.String) & "'"
 
                                 RecordSet_Temp = PublicFun.Get_DataRow(sSQL, GlobalObject.Connection, "")
 
@@ -1254,11 +1254,11 @@ ELSE IF EXISTS(	SELECT TOP 1 1
                                 GlobalObject.SboApplication.MessageBox("创建失败!  " & sErrMsg, 1, "Ok", "", "")
                                 Exit Sub
                             Else
-                                Dim sCardCode As String = ""
-                                GlobalObject.SboCompany.GetNewObjectCode(sCardCode)
+                                Dim sNewDocEntry As String = ""
+                                GlobalObject.SboCompany.GetNewObjectCode(sNewDocEntry)
                                 If GlobalObject.SboCompany.Connected = True Then
                                     GlobalObject.SboCompany.Disconnect()
-                                    sSQL = sSQL & " update [@SJ_CROP] set U_IsTL='S',U_MTLDoc='" & sCardCode & "' where DocEntry= '" & Trim(oForm.Items.Item("DocNum").Specific.String) & "'"
+                                    sSQL = sSQL & " update [@SJ_CROP] set U_IsTL='S',U_MTLDoc='" & sNewDocEntry & "' where DocEntry= '" & Trim(oForm.Items.Item("DocNum").Specific.String) & "'"
                                     PublicFun.Get_DataRow(sSQL, GlobalObject.Connection, "")
                                     GlobalObject.SboApplication.MessageBox("一键母件退料创建成功！", 1, "Ok", "", "")
                                     GlobalObject.SboApplication.ActivateMenuItem("1304")
@@ -1394,11 +1394,11 @@ ELSE IF EXISTS(	SELECT TOP 1 1
                             GlobalObject.SboApplication.MessageBox("创建失败!  " & sErrMsg, 1, "Ok", "", "")
                             Exit Sub
                         Else
-                            Dim sCardCode2 As String = ""
-                            GlobalObject.SboCompany.GetNewObjectCode(sCardCode2)
+                            Dim sNewDocEntry As String = ""
+                            GlobalObject.SboCompany.GetNewObjectCode(sNewDocEntry)
                             If GlobalObject.SboCompany.Connected = True Then
                                 GlobalObject.SboCompany.Disconnect()
-                                sSQL = sSQL & "   update [@SJ_CROP] set U_DocStatus='F',U_ZInDoc='" & sCardCode2 & "' where DocEntry= '" & Trim(oForm.Items.Item("DocNum").Specific.String) & "'"
+                                sSQL = sSQL & "   update [@SJ_CROP] set U_DocStatus='F',U_ZInDoc='" & sNewDocEntry & "' where DocEntry= '" & Trim(oForm.Items.Item("DocNum").Specific.String) & "'"
                                 RecordSet_Temp = PublicFun.Get_DataRow(sSQL, GlobalObject.Connection, "")
                                 GlobalObject.SboApplication.MessageBox("一键收货创建成功！", 1, "Ok")
                                 GlobalObject.SboApplication.ActivateMenuItem("1304")
@@ -1473,11 +1473,11 @@ ELSE IF EXISTS(	SELECT TOP 1 1
                                 GlobalObject.SboApplication.MessageBox("创建失败!  " & sErrMsg, 1, "Ok", "", "")
                                 Exit Sub
                             Else
-                                Dim sCardCode As String = ""
-                                GlobalObject.SboCompany.GetNewObjectCode(sCardCode)
+                                Dim sNewDocEntry As String = ""
+                                GlobalObject.SboCompany.GetNewObjectCode(sNewDocEntry)
                                 If GlobalObject.SboCompany.Connected = True Then
                                     GlobalObject.SboCompany.Disconnect()
-                                    sSQL = "update [@SJ_CROP] set U_DocStatus='G',U_ZSTDoc='" & sCardCode & "' where DocEntry= '" & Trim(oForm.Items.Item("DocNum").Specific.String) & "'"
+                                    sSQL = "update [@SJ_CROP] set U_DocStatus='G',U_ZSTDoc='" & sNewDocEntry & "' where DocEntry= '" & Trim(oForm.Items.Item("DocNum").Specific.String) & "'"
                                     PublicFun.Get_DataRow(sSQL, GlobalObject.Connection, "")
                                     GlobalObject.SboApplication.MessageBox("一键转储创建成功！", 1, "Ok")
                                     GlobalObject.SboApplication.ActivateMenuItem("1304")
