@@ -360,7 +360,7 @@ ELSE IF EXISTS(	SELECT TOP 1 1
 
                             oMatrix_Temp = oForm.Items.Item("Mat1").Specific
                             Dim CropCode As String = oMatrix_Temp.Columns.Item("ProtCode").Cells.Item(pVal.Row).Specific.string
-                            Dim SeriesCode As String = oMatrix_Temp.Columns.Item("Quantity").Cells.Item(pVal.Row).Specific.string
+                            Dim sQuantity As String = oMatrix_Temp.Columns.Item("Quantity").Cells.Item(pVal.Row).Specific.string
                             Dim WareCode As String = oMatrix_Temp.Columns.Item("WareCode").Cells.Item(pVal.Row).Specific.string
 
                             Dim sDocNum As String = oForm.Items.Item("DocNum").Specific.string
@@ -377,7 +377,7 @@ ELSE IF EXISTS(	SELECT TOP 1 1
                             Dim oGrid_Sampe As SAPbouiCOM.Grid
                             oGrid_Sampe = oForm.Items.Item("Grid").Specific
                             oForm.Items.Item("ItemCode").Specific.string = CropCode
-                            oForm.Items.Item("Quantity").Specific.string = SeriesCode
+                            oForm.Items.Item("Quantity").Specific.string = sQuantity
                             oForm.Items.Item("DocEntry").Specific.string = sDocNum
                             oForm.Items.Item("LineId").Specific.string = sLineId
                             oForm.Items.Item("WhsCode").Specific.string = WareCode
@@ -458,7 +458,7 @@ ELSE IF EXISTS(	SELECT TOP 1 1
                             oMatrix_Temp = oForm.Items.Item("Mat1").Specific
 
                             Dim CropCode As String = oMatrix_Temp.Columns.Item("ProtCode").Cells.Item(pVal.Row).Specific.string
-                            Dim SeriesCode As String = oMatrix_Temp.Columns.Item("ActQty").Cells.Item(pVal.Row).Specific.string
+                            Dim sQuantity As String = oMatrix_Temp.Columns.Item("ActQty").Cells.Item(pVal.Row).Specific.string
                             Dim WareCode As String = oMatrix_Temp.Columns.Item("TWhsCode").Cells.Item(pVal.Row).Specific.string
 
                             Dim sDocNum As String = oForm.Items.Item("DocNum").Specific.string
@@ -475,7 +475,7 @@ ELSE IF EXISTS(	SELECT TOP 1 1
                             Dim oGrid_Sampe As SAPbouiCOM.Grid
                             oGrid_Sampe = oForm.Items.Item("Grid").Specific
                             oForm.Items.Item("ItemCode").Specific.string = CropCode
-                            oForm.Items.Item("Quantity").Specific.string = SeriesCode
+                            oForm.Items.Item("Quantity").Specific.string = sQuantity
                             oForm.Items.Item("DocEntry").Specific.string = sDocNum
                             oForm.Items.Item("LineId").Specific.string = sLineId
                             oForm.Items.Item("WhsCode").Specific.string = WareCode
