@@ -1502,7 +1502,7 @@ ELSE IF EXISTS(	SELECT TOP 1 1
                             Exit Sub
                         Else
                             oForm.Freeze(True)
-                            Dim MResultDays As String
+                            Dim sActQty As String
                             oMatrix = oForm.Items.Item("Mat1").Specific
                             oDBDataSource_Temp = oForm.DataSources.DBDataSources.Item("@SJ_CROP1")
                             Menu_Del_MatErrRow("Mat1", "@SJ_CROP1", oForm, "U_ProtCode", "", "", "")
@@ -1517,8 +1517,8 @@ ELSE IF EXISTS(	SELECT TOP 1 1
                                 where t0.DocEntry='" & Trim(oForm.Items.Item("DocNum").Specific.String) & "'
                                 and t0.LineId='" & oDBDataSource_Temp.GetValue("LineId", i - 1) & "'"
                                 Dim RecordSet_CHECK As System.Data.DataRow() = PublicFun.Get_DataRow(sSQL, GlobalObject.Connection, "")
-                                MResultDays = If(IsDBNull(RecordSet_CHECK(0).Item(0)), "0", CStr(RecordSet_CHECK(0).Item(0)))
-                                oDBDataSource_Temp.SetValue("U_ActQty", i - 1, MResultDays)
+                                sActQty = If(IsDBNull(RecordSet_CHECK(0).Item(0)), "0", CStr(RecordSet_CHECK(0).Item(0)))
+                                oDBDataSource_Temp.SetValue("U_ActQty", i - 1, sActQty)
                                 oDBDataSource_Temp.SetValue("U_TLQty", i - 1, CDbl(oDBDataSource_Temp.GetValue("U_FPQty", i - 1)) - CDbl(oDBDataSource_Temp.GetValue("U_ActFPQty", i - 1)))
                             Next
                             oMatrix.LoadFromDataSource()
