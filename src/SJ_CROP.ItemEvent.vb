@@ -1529,7 +1529,7 @@ ELSE IF EXISTS(	SELECT TOP 1 1
                             oForm.Freeze(False)
                         End If
                     ElseIf pVal.ItemUID = "Count" Then
-                        Dim sCount As Double = 0.0
+                        Dim dCount As Double = 0.0
 
                         oForm.Freeze(True)
                         oMatrix = oForm.Items.Item("Mat1").Specific
@@ -1539,7 +1539,7 @@ ELSE IF EXISTS(	SELECT TOP 1 1
 
                         Menu_Del_MatErrRow("Mat1", "@SJ_CROP1", oForm, "U_ProtCode", "", "", "")
                         For i As Integer = 1 To oMatrix.VisualRowCount
-                            sCount = sCount + CDbl(oDBDataSource_Temp.GetValue("U_Quantity", i - 1))
+                            dCount = dCount + CDbl(oDBDataSource_Temp.GetValue("U_Quantity", i - 1))
                         Next
 
                         Menu_Del_MatErrRow("Mat2", "@SJ_CROP2", oForm, "U_MatCode", "", "", "")
