@@ -9,7 +9,7 @@ Namespace RENVATEC
         Public Overrides Sub ItemEvent(ByVal FormUID As String, ByRef pVal As SAPbouiCOM.ItemEvent, ByRef BubbleEvent As Boolean)
             Dim oForm As SAPbouiCOM.Form = SboApplication.Forms.Item(FormUID)
             Dim oMatrix As SAPbouiCOM.Matrix = oForm.Items.Item("Mat1").Specific
-            Dim Boolean_1 As Boolean
+            Dim bHasLines As Boolean
             Dim sStockPriceSql, str2, str3, sNewDocEntry, str5, Code As String
             Dim str As String
             Dim rs As SAPbobsCOM.Recordset
@@ -81,7 +81,7 @@ Namespace RENVATEC
                     If pVal.BeforeAction = False Then
                         If pVal.ItemUID = "TrBatch" Then
                             Code = ""
-                            Boolean_1 = False
+                            bHasLines = False
                             sStockPriceSql = ""
                             str2 = ""
                             str3 = ""
@@ -150,11 +150,11 @@ Namespace RENVATEC
                                             Documents.Lines.BatchNumbers.Quantity = oDBSource.GetValue("U_NBatchQty", ji)
                                             Documents.Lines.BatchNumbers.Add()
                                             Documents.Lines.Add()
-                                            Boolean_1 = True
+                                            bHasLines = True
                                         End If
                                     Next
 
-                                    If Boolean_1 Then
+                                    If bHasLines Then
                                         ' If the issue fails, the error text from GetLastError is
                                         ' shown and the run stops before the receipt is built.
                                         If Documents.Add() <> 0 Then
@@ -231,12 +231,12 @@ Namespace RENVATEC
                                                 Documents.Lines.BatchNumbers.Quantity = oDBSource.GetValue("U_NBatchQty", ji)
                                                 Documents.Lines.BatchNumbers.Add()
                                                 Documents.Lines.Add()
-                                                Boolean_1 = True
+                                                bHasLines = True
                                             End If
 
                                         End If
                                     Next
-                                    If Boolean_1 Then
+                                    If bHasLines Then
                                         ' A failed receipt is reported the same way, and the
                                         ' commit at 208 is not reached.
                                         If Documents.Add() <> 0 Then
