@@ -420,7 +420,7 @@ Namespace RENVATEC
             End If
         End Sub
         Private Sub Set_FormData(ByVal oForm As SAPbouiCOM.Form)
-            Dim time As String = PublicClass.PublicFun.Get_NowDate(Connection)  '获取 系统日期
+            Dim sNowDate As String = PublicClass.PublicFun.Get_NowDate(Connection)  '获取 系统日期
             Dim user As String = SboApplication.Company.UserName
             Dim oMatrix As SAPbouiCOM.Matrix
 
@@ -434,7 +434,7 @@ Namespace RENVATEC
 
             ' The header date comes from Get_NowDate on the connection, not the local clock. The
             ' document user is the logged-in company user.
-            PublicClass.PublicFun.Set_ItemValue_DBS("U_DocDate", oForm, time, "@SJ_INTSA", "WL_XL")
+            PublicClass.PublicFun.Set_ItemValue_DBS("U_DocDate", oForm, sNowDate, "@SJ_INTSA", "WL_XL")
             PublicClass.PublicFun.Set_ItemValue_DBS("U_DocUser", oForm, user, "@SJ_INTSA", "WL_XL")
 
             oForm.Freeze(False)
