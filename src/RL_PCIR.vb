@@ -390,12 +390,12 @@ Public Class RL_PCIR
 
     Public Overrides Sub MenuEvent(ByRef pVal As SAPbouiCOM.MenuEvent, ByRef BubbleEvent As Boolean)
 
-        Dim sForm As SAPbouiCOM.Form
+        Dim oForm As SAPbouiCOM.Form
         ' 1292 is the standard Add Row menu. MenuEvent carries no form UID, so the active form is
         ' used.
         If pVal.MenuUID = "1292" And pVal.BeforeAction = False Then
-            sForm = GlobalObject.SboApplication.Forms.ActiveForm
-            Menu_Add_MatrixRow("@SJ_PCIR1", "Mat1", sForm, "DetePro")
+            oForm = GlobalObject.SboApplication.Forms.ActiveForm
+            Menu_Add_MatrixRow("@SJ_PCIR1", "Mat1", oForm, "DetePro")
         End If
 
     End Sub
