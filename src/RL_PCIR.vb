@@ -51,7 +51,7 @@ Public Class RL_PCIR
                     End If
 
                 Case SAPbouiCOM.BoEventTypes.et_COMBO_SELECT
-                    Dim oUForm As SAPbouiCOM.DBDataSource, sHour As String = "", sMinute As String = ""
+                    Dim oDBS_Head As SAPbouiCOM.DBDataSource, sHour As String = "", sMinute As String = ""
                     ' Hour and minute are zero-padded so U_ChkTime is always four digits. For
                     ' example, 9:05 becomes "0905".
                     If Len(CStr(Now.Hour)) = 1 Then
@@ -64,11 +64,11 @@ Public Class RL_PCIR
                     Else
                         sMinute = Now.Minute
                     End If
-                    oUForm = oForm.DataSources.DBDataSources.Item("@SJ_PCIR") '-----标题
+                    oDBS_Head = oForm.DataSources.DBDataSources.Item("@SJ_PCIR") '-----标题
                     If pVal.BeforeAction = False And pVal.ItemUID = "FResult" Then
                         ' Both results stamp the check date and time. Only "Y" also copies ChkQty
                         ' into GoodQty.
-                        If Trim(oUForm.GetValue("U_FResult", 0)) = "N" Then '-----不合格时手动输入合格数量  
+                        If Trim(oDBS_Head.GetValue("U_FResult", 0)) = "N" Then '-----不合格时手动输入合格数量  
                             Dim sdate As String, oDBSource As SAPbouiCOM.DBDataSource
                             sdate = Get_NowDate(GlobalObject.Connection) ''--获取系统日期
                             oForm.Freeze(True)
@@ -76,7 +76,7 @@ Public Class RL_PCIR
                             Set_ItemValue_DBS("U_ChkDate", oForm, sdate, "@SJ_PCIR")
                             oDBSource = oForm.DataSources.DBDataSources.Item("@SJ_PCIR")
                             oForm.Freeze(False)
-                        ElseIf Trim(oUForm.GetValue("U_FResult", 0)) = "Y" Then '-----合格时自动带出合格数+让步的数量
+                        ElseIf Trim(oDBS_Head.GetValue("U_FResult", 0)) = "Y" Then '-----合格时自动带出合格数+让步的数量
                             Dim sdate As String, oDBSource As SAPbouiCOM.DBDataSource
                             sdate = Get_NowDate(GlobalObject.Connection) ''--获取系统日期
                             oForm.Freeze(True)
