@@ -170,22 +170,22 @@ Public Class SJ_CRIR
                         ' Choosing N forces the quantity to receive to 0. Both choices stamp the
                         ' inspection date and time.
                         If Trim(oDBSource.GetValue("U_FResult", 0)) = "N" Then
-                            Dim dDate As String
-                            dDate = PublicClass.PublicFun.Get_NowDate(GlobalObject.Connection)
+                            Dim sDate As String
+                            sDate = PublicClass.PublicFun.Get_NowDate(GlobalObject.Connection)
                             ' Freeze holds the redraw until all the writes are done, and it is
                             ' released after them.
                             oForm.Freeze(True)
                             PublicClass.PublicFun.Set_ItemValue_DBS("U_ChkTime", oForm, sHour & sMinute, "@SJ_CRIR", "WL_XL")
-                            PublicClass.PublicFun.Set_ItemValue_DBS("U_ChkDate", oForm, dDate, "@SJ_CRIR", "WL_XL")
+                            PublicClass.PublicFun.Set_ItemValue_DBS("U_ChkDate", oForm, sDate, "@SJ_CRIR", "WL_XL")
                             oDBSource_Son = oForm.DataSources.DBDataSources.Item("@SJ_CRIR")
                             oDBSource_Son.SetValue("U_ComQty", 0, 0)
                             oForm.Freeze(False)
                         ElseIf Trim(oDBSource.GetValue("U_FResult", 0)) = "Y" Then
-                            Dim dDate As String
-                            dDate = PublicClass.PublicFun.Get_NowDate(GlobalObject.Connection)
+                            Dim sDate As String
+                            sDate = PublicClass.PublicFun.Get_NowDate(GlobalObject.Connection)
                             oForm.Freeze(True)
                             PublicClass.PublicFun.Set_ItemValue_DBS("U_ChkTime", oForm, sHour & sMinute, "@SJ_CRIR", "WL_XL")
-                            PublicClass.PublicFun.Set_ItemValue_DBS("U_ChkDate", oForm, dDate, "@SJ_CRIR", "WL_XL")
+                            PublicClass.PublicFun.Set_ItemValue_DBS("U_ChkDate", oForm, sDate, "@SJ_CRIR", "WL_XL")
                             oDBSource_Son = oForm.DataSources.DBDataSources.Item("@SJ_CRIR")
                             ' Choosing Y sets the quantity to receive back to ChkQty minus LQty,
                             ' floored at 0.
@@ -195,7 +195,7 @@ Public Class SJ_CRIR
                                 GlobalObject.SboApplication.SetStatusBarMessage("不合格超出了送检数量,已自动调整收货数量为0!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
                                 oDBSource_Son.SetValue("U_ComQty", 0, 0)
                             End If
-                            PublicClass.PublicFun.Set_ItemValue_DBS("U_ChkDate", oForm, dDate, "@SJ_CRIR", "WL_XL")
+                            PublicClass.PublicFun.Set_ItemValue_DBS("U_ChkDate", oForm, sDate, "@SJ_CRIR", "WL_XL")
                             oForm.Freeze(False)
                         End If
                     End If
@@ -383,13 +383,13 @@ Public Class SJ_CRIR
         End If
     End Sub
     Private Sub Set_FormData(ByVal oForm As SAPbouiCOM.Form)
-        Dim dNowDate As String
+        Dim sNowDate As String
         Dim sUserName As String
-        dNowDate = PublicClass.PublicFun.Get_NowDate(GlobalObject.Connection)
+        sNowDate = PublicClass.PublicFun.Get_NowDate(GlobalObject.Connection)
         sUserName = GlobalObject.SboApplication.Company.UserName
         oForm.Freeze(True)
         oForm.ReportType = "A002" '设置缺省的PRINT方式
-        PublicClass.PublicFun.Set_ItemValue_DBS("U_PrtDate", oForm, dNowDate, "@SJ_CRIR", "WL_XL")
+        PublicClass.PublicFun.Set_ItemValue_DBS("U_PrtDate", oForm, sNowDate, "@SJ_CRIR", "WL_XL")
         PublicClass.PublicFun.Set_ItemValue_DBS("U_DocUser", oForm, sUserName, "@SJ_CRIR", "WL_XL")
         '*********加载矩阵*******
         PublicClass.PublicFun.Menu_Add_MatrixRest("@SJ_CRIR1", "Mat1", oForm)
