@@ -166,7 +166,7 @@ Public Class SJ_CRIR
                     End If
                     oDBSource = oForm.DataSources.DBDataSources.Item("@SJ_CRIR")
                     If pVal.BeforeAction = False And pVal.ItemUID = "FResult" Then
-                        Dim oDBSource_Son As SAPbouiCOM.DBDataSource
+                        Dim oDBSource_Head As SAPbouiCOM.DBDataSource
                         ' Choosing N forces the quantity to receive to 0. Both choices stamp the
                         ' inspection date and time.
                         If Trim(oDBSource.GetValue("U_FResult", 0)) = "N" Then
@@ -177,8 +177,8 @@ Public Class SJ_CRIR
                             oForm.Freeze(True)
                             PublicClass.PublicFun.Set_ItemValue_DBS("U_ChkTime", oForm, sHour & sMinute, "@SJ_CRIR", "WL_XL")
                             PublicClass.PublicFun.Set_ItemValue_DBS("U_ChkDate", oForm, sDate, "@SJ_CRIR", "WL_XL")
-                            oDBSource_Son = oForm.DataSources.DBDataSources.Item("@SJ_CRIR")
-                            oDBSource_Son.SetValue("U_ComQty", 0, 0)
+                            oDBSource_Head = oForm.DataSources.DBDataSources.Item("@SJ_CRIR")
+                            oDBSource_Head.SetValue("U_ComQty", 0, 0)
                             oForm.Freeze(False)
                         ElseIf Trim(oDBSource.GetValue("U_FResult", 0)) = "Y" Then
                             Dim sDate As String
@@ -186,14 +186,14 @@ Public Class SJ_CRIR
                             oForm.Freeze(True)
                             PublicClass.PublicFun.Set_ItemValue_DBS("U_ChkTime", oForm, sHour & sMinute, "@SJ_CRIR", "WL_XL")
                             PublicClass.PublicFun.Set_ItemValue_DBS("U_ChkDate", oForm, sDate, "@SJ_CRIR", "WL_XL")
-                            oDBSource_Son = oForm.DataSources.DBDataSources.Item("@SJ_CRIR")
+                            oDBSource_Head = oForm.DataSources.DBDataSources.Item("@SJ_CRIR")
                             ' Choosing Y sets the quantity to receive back to ChkQty minus LQty,
                             ' floored at 0.
                             If CDbl(IIf(Trim(oForm.Items.Item("ChkQty").Specific.string) = "", 0, oForm.Items.Item("ChkQty").Specific.string)) - CDbl(IIf(Trim(oForm.Items.Item("LQty").Specific.string) = "", 0, oForm.Items.Item("LQty").Specific.string)) >= 0 Then
-                                oDBSource_Son.SetValue("U_ComQty", 0, CDbl(IIf(Trim(oForm.Items.Item("ChkQty").Specific.string) = "", 0, oForm.Items.Item("ChkQty").Specific.string)) - CDbl(IIf(Trim(oForm.Items.Item("LQty").Specific.string) = "", 0, oForm.Items.Item("LQty").Specific.string)))
+                                oDBSource_Head.SetValue("U_ComQty", 0, CDbl(IIf(Trim(oForm.Items.Item("ChkQty").Specific.string) = "", 0, oForm.Items.Item("ChkQty").Specific.string)) - CDbl(IIf(Trim(oForm.Items.Item("LQty").Specific.string) = "", 0, oForm.Items.Item("LQty").Specific.string)))
                             Else
                                 GlobalObject.SboApplication.SetStatusBarMessage("不合格超出了送检数量,已自动调整收货数量为0!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
-                                oDBSource_Son.SetValue("U_ComQty", 0, 0)
+                                oDBSource_Head.SetValue("U_ComQty", 0, 0)
                             End If
                             PublicClass.PublicFun.Set_ItemValue_DBS("U_ChkDate", oForm, sDate, "@SJ_CRIR", "WL_XL")
                             oForm.Freeze(False)
