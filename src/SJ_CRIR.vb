@@ -351,11 +351,9 @@ Public Class SJ_CRIR
     ''' key.
     ''' </summary>
     Public Sub LayoutKeyInfo(ByRef BOInfo As SAPbouiCOM.LayoutKeyInfo, ByRef BubbleEvent As Boolean)
-        Dim sFnumber As String
         Dim oForm As SAPbouiCOM.Form
         oForm = GlobalObject.SboApplication.Forms.ActiveForm
-        sFnumber = oForm.Items.Item("DocNum").Specific.string
-        BOInfo.LayoutKey = sFnumber
+        BOInfo.LayoutKey = oForm.Items.Item("DocNum").Specific.string
     End Sub
     ''' <summary>
     ''' The form is built in the before-action phase from the embedded resource named docFormXml. It
