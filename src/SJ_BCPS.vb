@@ -190,16 +190,16 @@ Public Class SJ_BCPS
 
                     odb = oForm.DataSources.DBDataSources.Item("@SJ_BCPS")
                     If Trim(odb.GetValue("U_DocType", 0)) = "D" Or Trim(odb.GetValue("U_DocType", 0)) = "B" Then
-                        Dim iForm As SAPbouiCOM.Form
+                        Dim oListForm As SAPbouiCOM.Form
                         GlobalObject.sDocType = oForm.Items.Item("DocType").Specific.selected.value
-                        iForm = PublicClass.PublicFun.FormCreate(GlobalObject.SboApplication, System.Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream("MMS.生产收货_申请_选择清单.xml"), GlobalObject.FormCount, "")
-                        GlobalObject.Form_ModuleHas.Add(pVal.FormUID, iForm.UniqueID)
-                        GlobalObject.Module_FormModuleHas.Add(iForm.UniqueID, pVal.FormUID)
+                        oListForm = PublicClass.PublicFun.FormCreate(GlobalObject.SboApplication, System.Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream("MMS.生产收货_申请_选择清单.xml"), GlobalObject.FormCount, "")
+                        GlobalObject.Form_ModuleHas.Add(pVal.FormUID, oListForm.UniqueID)
+                        GlobalObject.Module_FormModuleHas.Add(oListForm.UniqueID, pVal.FormUID)
                         GlobalObject.SboApplication.SetStatusBarMessage("正在加载数据，请稍后...！", SAPbouiCOM.BoMessageTime.bmt_Short, False)
                         ' The click loads the list data before the form is shown, so the user
                         ' never sees it empty.
-                        iForm.Items.Item("DataLoad").Click(SAPbouiCOM.BoCellClickType.ct_Regular)
-                        iForm.Visible = True
+                        oListForm.Items.Item("DataLoad").Click(SAPbouiCOM.BoCellClickType.ct_Regular)
+                        oListForm.Visible = True
                         GlobalObject.SboApplication.SetStatusBarMessage("数据加载完成！", SAPbouiCOM.BoMessageTime.bmt_Short, False)
                     Else
                         GlobalObject.SboApplication.SetStatusBarMessage("请选择对应类型，生产完工线边或者化学品收货，再执行此操作！", SAPbouiCOM.BoMessageTime.bmt_Short, True)
