@@ -221,10 +221,10 @@ Public Class MRP_REPO : Inherits BaseForm
                                 ' On failure, every order added so far in this transaction is
                                 ' rolled back and no SQL batch runs, so U_DocType stays as it was.
                                 If (oPODocument.Add <> 0) Then
-                                    Dim stringErr1 As Integer
-                                    Dim stringErr2 As String = ""
-                                    SboCompany.GetLastError(stringErr1, stringErr2)
-                                    SboApplication.SetStatusBarMessage("创建失败!  " + stringErr2, SAPbouiCOM.BoMessageTime.bmt_Short, True)
+                                    Dim iErrCode As Integer
+                                    Dim sErrMsg As String = ""
+                                    SboCompany.GetLastError(iErrCode, sErrMsg)
+                                    SboApplication.SetStatusBarMessage("创建失败!  " + sErrMsg, SAPbouiCOM.BoMessageTime.bmt_Short, True)
                                     If SboCompany.InTransaction Then SboCompany.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
                                     Exit Sub
                                 Else
