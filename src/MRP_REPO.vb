@@ -421,11 +421,11 @@ Public Class MRP_REPO : Inherits BaseForm
         Dim oForm As SAPbouiCOM.Form
         Dim sNewUid As String
         Dim oXmlDoc As New Xml.XmlDocument
-        Dim Const_formStr_ As String
+        Dim sFormXml As String
         Using oStreamReader As New System.IO.StreamReader(FileStream)
-            Const_formStr_ = oStreamReader.ReadToEnd
+            sFormXml = oStreamReader.ReadToEnd
         End Using
-        oXmlDoc.LoadXml(Const_formStr_)
+        oXmlDoc.LoadXml(sFormXml)
 
         sNewUid = oXmlDoc.SelectSingleNode("Application/forms/action/form/@uid").InnerText & "_" & FormCount
         oXmlDoc.SelectSingleNode("Application/forms/action/form/@uid").InnerText = sNewUid
