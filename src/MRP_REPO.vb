@@ -170,8 +170,7 @@ Public Class MRP_REPO : Inherits BaseForm
                                     End If
                                 End If
                             Next
-                            Dim bHeaderFlag As Boolean = True
-                            Call SetCompany(bHeaderFlag, SboApplication, SboCompany)
+                            Call SetCompany(True, SboApplication, SboCompany)
                             SboCompany.StartTransaction()
                             For Each de As DictionaryEntry In dResult
                                 Dim oDBSource1 As SAPbouiCOM.DBDataSource
