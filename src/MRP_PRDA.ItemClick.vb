@@ -978,16 +978,16 @@ Partial Public Class MRP_PRDA
                         mDBDa100H2 = mForm.DataSources.DBDataSources.Item("@SJ_MMS100H")
                         mDBDa100H2.SetValue("U_Status", 0, "Y")
 
-                        Dim oNum As String = mForm.Items.Item("DocNum").Specific.string
+                        Dim sDocNum As String = mForm.Items.Item("DocNum").Specific.string
                         mForm.Freeze(True)
                         mForm.Mode = SAPbouiCOM.BoFormMode.fm_UPDATE_MODE
                         mForm.Items.Item(1).Click(SAPbouiCOM.BoCellClickType.ct_Regular)
                         sQuery = "  Update [@SJ_MMS100T] set U_OWORNO = t2.DocNum from [@SJ_MMS100T] t1 left join OWOR t2 on t1.U_OWORNO = t2.DocEntry " & _
                                  " left join [@SJ_MMS100H] t3 on t1.DocEntry = t3.DocEntry " & _
-                                 " where  t3.DocNum = '" & SqlText(oNum) & "'  "
+                                 " where  t3.DocNum = '" & SqlText(sDocNum) & "'  "
                         PublicFun.RecordSet(sQuery, Connection, "")
                         mForm.Mode = SAPbouiCOM.BoFormMode.fm_FIND_MODE
-                        mForm.Items.Item("DocNum").Specific.string = oNum
+                        mForm.Items.Item("DocNum").Specific.string = sDocNum
                         mForm.Items.Item(1).Click(SAPbouiCOM.BoCellClickType.ct_Regular)
                         mForm.Freeze(False)
 
