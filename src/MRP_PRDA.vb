@@ -100,8 +100,8 @@ Partial Public Class MRP_PRDA
             Dim oDBR() As DataRow
             oDBR = PublicClass.PublicFun.Get_DataRow(sSQLStr, GlobalObject.Connection, "")
             If oDBR.Length > 0 Then
-                Dim iQty As Double
-                iQty = oMat.Columns.Item("QTY").Cells.Item(pVal.Row).Specific.string
+                Dim dQty As Double
+                dQty = oMat.Columns.Item("QTY").Cells.Item(pVal.Row).Specific.string
                 Dim oDBS As SAPbouiCOM.DBDataSource
                 oDBS = oForm.DataSources.DBDataSources.Item("@SJ_MMS100T")
                 ' Pushes pending matrix edits into @SJ_MMS100T first. Otherwise the
@@ -113,7 +113,7 @@ Partial Public Class MRP_PRDA
                         ' rows under the edited line. Each row matching a Father/ChildCode pair is
                         ' updated. Example: Quantity 2.5 with a new QTY of 4 sets U_Qty to 10.
                         If Trim(oDBS.GetValue("U_FItemCode", i)) = Trim(oDBR(j)("Father")) And Trim(oDBS.GetValue("U_ItemCode", i)) = Trim(oDBR(j)("ChildCode")) Then
-                            oDBS.SetValue("U_Qty", i, oDBR(j)("Quantity") * iQty)
+                            oDBS.SetValue("U_Qty", i, oDBR(j)("Quantity") * dQty)
                         Else
                         End If
                     Next
