@@ -22,7 +22,7 @@ Public Class RPRE_LBatch : Inherits BaseForm
                 Case SAPbouiCOM.BoEventTypes.et_CLICK
                     If pVal.ItemUID = "Select" And pVal.BeforeAction = False Then
                         Dim sSqlInsert As String = ""
-                        Dim oSumQty As Double = 0
+                        Dim dSumQty As Double = 0
                         oGrid = oForm.Items.Item("Grid").Specific
                         For i = 0 To oGrid.Rows.Count - 1
                             ' Rows with zero or negative allocation produce no insert, so saving
@@ -40,7 +40,7 @@ Public Class RPRE_LBatch : Inherits BaseForm
                                                   ,'" & SqlText(oGrid.DataTable.GetValue("批次号", oGrid.GetDataTableRowIndex(i))) & "'
                                                   ,'" & oGrid.DataTable.GetValue("分配数量", oGrid.GetDataTableRowIndex(i)) & "'
                                                   ,'SJ_RPRE','Y','" & SqlText(oForm.Items.Item("WhsCode").Specific.string) & "') " & vbLf
-                                    oSumQty = oSumQty + CDbl(oGrid.DataTable.GetValue("分配数量", oGrid.GetDataTableRowIndex(i)))
+                                    dSumQty = dSumQty + CDbl(oGrid.DataTable.GetValue("分配数量", oGrid.GetDataTableRowIndex(i)))
                                 Else
                                     GlobalObject.SboApplication.MessageBox("批次号【" & oGrid.DataTable.GetValue("批次号", oGrid.GetDataTableRowIndex(i)) & "】 - 超出可分配数量", 1, "Ok", "", "")
                                     ' Leaves before any write, so one over-allocated batch
@@ -55,7 +55,7 @@ Public Class RPRE_LBatch : Inherits BaseForm
                         Dim orForm As SAPbouiCOM.Form = GlobalObject.SboApplication.Forms.Item(GlobalObject.Module_FormModuleHas.Item(pVal.FormUID))
                         Dim orMatrix As SAPbouiCOM.Matrix = orForm.Items.Item("Mat").Specific
                         ' The total may not exceed the line quantity shown on this form.
-                        If oSumQty > oForm.Items.Item("Quantity").Specific.string Then
+                        If dSumQty > oForm.Items.Item("Quantity").Specific.string Then
                             GlobalObject.SboApplication.MessageBox("分配累计数量超出交货数量", 1, "Ok", "", "")
                             Exit Sub
                         End If
@@ -63,7 +63,7 @@ Public Class RPRE_LBatch : Inherits BaseForm
                         Try
                             ' Puts the total into the parent row picked at IsSelectRow. A failure
                             ' here is ignored and saving continues.
-                            orMatrix.Columns.Item("FPQty").Cells.Item(GlobalObject.IsSelectRow).Specific.string = oSumQty
+                            orMatrix.Columns.Item("FPQty").Cells.Item(GlobalObject.IsSelectRow).Specific.string = dSumQty
                         Catch ex As Exception
 
                         End Try
