@@ -277,7 +277,7 @@ Public Class SCM_RPRE
                                 End If
                                 Try
 
-                                Dim oOline As Integer
+                                Dim iLine As Integer
                                 Dim oPurchaseOrderQ As SAPbobsCOM.Documents
                                 oPurchaseOrderQ = oSboCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oDeliveryNotes)
                                 oMatrix = oForm.Items.Item("Mat").Specific
@@ -312,21 +312,21 @@ Public Class SCM_RPRE
                                 Dim HaveData As Boolean = False '是否有行可收货
                                 ' Only rows with an item code and a positive quantity become
                                 ' document lines.
-                                For oOline = 0 To oDBSource_Line.Size - 1
-                                    If Trim(oDBSource_Line.GetValue("U_ItemCode", oOline)) <> "" And oDBSource_Line.GetValue("U_Qty", oOline) > 0 Then
+                                For iLine = 0 To oDBSource_Line.Size - 1
+                                    If Trim(oDBSource_Line.GetValue("U_ItemCode", iLine)) <> "" And oDBSource_Line.GetValue("U_Qty", iLine) > 0 Then
                                         HaveData = True
                                         '交货单行
-                                        SboApplication.SetStatusBarMessage("正在交货第 " & oOline + 1 & " 行", BoMessageTime.bmt_Short, False)
-                                        oPurchaseOrderQ.Lines.ItemCode = Trim(oDBSource_Line.GetValue("U_ItemCode", oOline))
-                                        oPurchaseOrderQ.Lines.Quantity = IIf(IsDBNull(oDBSource_Line.GetValue("U_Qty", oOline)) = True, 0, oDBSource_Line.GetValue("U_Qty", oOline))
-                                        oPurchaseOrderQ.Lines.BaseEntry = Trim(oDBSource_Line.GetValue("U_SalDoc", oOline))
-                                        oPurchaseOrderQ.Lines.BaseLine = Trim(oDBSource_Line.GetValue("U_SalLine", oOline))
+                                        SboApplication.SetStatusBarMessage("正在交货第 " & iLine + 1 & " 行", BoMessageTime.bmt_Short, False)
+                                        oPurchaseOrderQ.Lines.ItemCode = Trim(oDBSource_Line.GetValue("U_ItemCode", iLine))
+                                        oPurchaseOrderQ.Lines.Quantity = IIf(IsDBNull(oDBSource_Line.GetValue("U_Qty", iLine)) = True, 0, oDBSource_Line.GetValue("U_Qty", iLine))
+                                        oPurchaseOrderQ.Lines.BaseEntry = Trim(oDBSource_Line.GetValue("U_SalDoc", iLine))
+                                        oPurchaseOrderQ.Lines.BaseLine = Trim(oDBSource_Line.GetValue("U_SalLine", iLine))
                                         ' Base type 17 is the sales order object. Each line is
                                         ' drawn from the partner's order line U_SalDoc/U_SalLine,
                                         ' which must still be open there.
                                         oPurchaseOrderQ.Lines.BaseType = 17
-                                        oPurchaseOrderQ.Lines.UserFields.Fields.Item("U_ROWDoc").Value = Trim(oDBSource_Line.GetValue("U_SalDoc", oOline))
-                                        oPurchaseOrderQ.Lines.UserFields.Fields.Item("U_ROWLine").Value = Trim(oDBSource_Line.GetValue("U_SalLine", oOline))
+                                        oPurchaseOrderQ.Lines.UserFields.Fields.Item("U_ROWDoc").Value = Trim(oDBSource_Line.GetValue("U_SalDoc", iLine))
+                                        oPurchaseOrderQ.Lines.UserFields.Fields.Item("U_ROWLine").Value = Trim(oDBSource_Line.GetValue("U_SalLine", iLine))
 
                                         ' Every line goes to the internal trading warehouse taken
                                         ' from OCRD.U_NBWhsCode of the document's U_SCardCode, not
@@ -335,12 +335,12 @@ Public Class SCM_RPRE
                                         oPurchaseOrderQ.Lines.WarehouseCode = oRecordSet2(0)("内部交易仓库")
 
                                         'Add Fields
-                                        oPurchaseOrderQ.Lines.UserFields.Fields.Item("U_ODLNQty").Value = CDbl(IIf(IsDBNull(oDBSource_Line.GetValue("U_ODLNQty", oOline)) = True, 0, oDBSource_Line.GetValue("U_ODLNQty", oOline)))
-                                        oPurchaseOrderQ.Lines.UserFields.Fields.Item("U_ODLNYPQty").Value = CDbl(IIf(IsDBNull(oDBSource_Line.GetValue("U_ODLNYPQty", oOline)) = True, 0, oDBSource_Line.GetValue("U_ODLNYPQty", oOline)))
-                                        oPurchaseOrderQ.Lines.UserFields.Fields.Item("U_Price").Value = CDbl(IIf(IsDBNull(oDBSource_Line.GetValue("U_Price", oOline)) = True, 0, oDBSource_Line.GetValue("U_Price", oOline)))
+                                        oPurchaseOrderQ.Lines.UserFields.Fields.Item("U_ODLNQty").Value = CDbl(IIf(IsDBNull(oDBSource_Line.GetValue("U_ODLNQty", iLine)) = True, 0, oDBSource_Line.GetValue("U_ODLNQty", iLine)))
+                                        oPurchaseOrderQ.Lines.UserFields.Fields.Item("U_ODLNYPQty").Value = CDbl(IIf(IsDBNull(oDBSource_Line.GetValue("U_ODLNYPQty", iLine)) = True, 0, oDBSource_Line.GetValue("U_ODLNYPQty", iLine)))
+                                        oPurchaseOrderQ.Lines.UserFields.Fields.Item("U_Price").Value = CDbl(IIf(IsDBNull(oDBSource_Line.GetValue("U_Price", iLine)) = True, 0, oDBSource_Line.GetValue("U_Price", iLine)))
                                         oPurchaseOrderQ.Lines.UserFields.Fields.Item("U_BaseEntry").Value = Trim(oForm.Items.Item("DocEntry").Specific.string)
                                         oPurchaseOrderQ.Lines.UserFields.Fields.Item("U_BaseNum").Value = Trim(oForm.Items.Item("DocEntry").Specific.string)
-                                        oPurchaseOrderQ.Lines.UserFields.Fields.Item("U_BaseLine").Value = Trim(oDBSource_Line.GetValue("LineId", oOline))
+                                        oPurchaseOrderQ.Lines.UserFields.Fields.Item("U_BaseLine").Value = Trim(oDBSource_Line.GetValue("LineId", iLine))
                                         oPurchaseOrderQ.Lines.UserFields.Fields.Item("U_BaseType").Value = "SJ_RPRE"
 
                                         Dim oSql_batchSelect As String = ""
@@ -349,10 +349,10 @@ Public Class SCM_RPRE
                                         ' Batch-managed items take their batches from the
                                         ' selections saved through the batch picker for this
                                         ' document line.
-                                        If PublicClass.PublicFun.Item_IsManBtchNum(Trim(IIf(IsDBNull(oDBSource_Line.GetValue("U_ItemCode", oOline)) = True, 0, oDBSource_Line.GetValue("U_ItemCode", oOline)))) Then
+                                        If PublicClass.PublicFun.Item_IsManBtchNum(Trim(IIf(IsDBNull(oDBSource_Line.GetValue("U_ItemCode", iLine)) = True, 0, oDBSource_Line.GetValue("U_ItemCode", iLine)))) Then
 
                                             oSql_batchSelect = "select DistNumber as 批次编号,Quantity as 批次数量 from  SJ_BatchSelect 
-                                                        where DocType='SJ_RPRE' and DocEntry='" & Replace(Trim(oForm.Items.Item("DocEntry").Specific.string), "'", "''") & "' and LineId='" & Replace(Trim(oDBSource_Line.GetValue("LineId", oOline)), "'", "''") & "' and ItemCode='" & Replace(Trim(oDBSource_Line.GetValue("U_ItemCode", oOline)), "'", "''") & "'  "
+                                                        where DocType='SJ_RPRE' and DocEntry='" & Replace(Trim(oForm.Items.Item("DocEntry").Specific.string), "'", "''") & "' and LineId='" & Replace(Trim(oDBSource_Line.GetValue("LineId", iLine)), "'", "''") & "' and ItemCode='" & Replace(Trim(oDBSource_Line.GetValue("U_ItemCode", iLine)), "'", "''") & "'  "
                                             oRecordSet_batchSelect = PublicFun.Get_DataRow(oSql_batchSelect, Connection, "")
 
                                             If oRecordSet_batchSelect.Length > 0 Then
@@ -372,7 +372,7 @@ Public Class SCM_RPRE
                                             End If
                                         End If
 
-                                        sSql2 = sSql2 & Trim(oDBSource_Line.GetValue("LineId", oOline)) & ","
+                                        sSql2 = sSql2 & Trim(oDBSource_Line.GetValue("LineId", iLine)) & ","
                                         oPurchaseOrderQ.Lines.Add()
                                     End If
                                 Next
@@ -493,7 +493,7 @@ Public Class SCM_RPRE
                                     Exit Sub
                                 End If
                                 Try
-                                Dim oOline As Integer
+                                Dim iLine As Integer
                                 Dim oPurchaseOrderQ As SAPbobsCOM.Documents
                                 ' Receipt side: a purchase delivery note in the partner company,
                                 ' with U_SCardCode as the vendor.
@@ -521,14 +521,14 @@ Public Class SCM_RPRE
                                 Dim otmplentry As String = "(''"
                                 Dim mbollnull As Boolean = False '行是否有效
                                 Dim HaveData As Boolean = False '是否有行可收货
-                                For oOline = 0 To oDBSource_Line.Size - 1
-                                    If Trim(oDBSource_Line.GetValue("U_ItemCode", oOline)) <> "" And oDBSource_Line.GetValue("U_Qty", oOline) > 0 Then
+                                For iLine = 0 To oDBSource_Line.Size - 1
+                                    If Trim(oDBSource_Line.GetValue("U_ItemCode", iLine)) <> "" And oDBSource_Line.GetValue("U_Qty", iLine) > 0 Then
                                         HaveData = True
-                                        SboApplication.SetStatusBarMessage("正在收货第 " & oOline + 1 & " 行", BoMessageTime.bmt_Short, False)
-                                        oPurchaseOrderQ.Lines.ItemCode = Trim(oDBSource_Line.GetValue("U_ItemCode", oOline))
-                                        oPurchaseOrderQ.Lines.Quantity = IIf(IsDBNull(oDBSource_Line.GetValue("U_Qty", oOline)) = True, 0, oDBSource_Line.GetValue("U_Qty", oOline))
-                                        oPurchaseOrderQ.Lines.BaseEntry = Trim(oDBSource_Line.GetValue("U_PODoc", oOline))
-                                        oPurchaseOrderQ.Lines.BaseLine = Trim(oDBSource_Line.GetValue("U_POLine", oOline))
+                                        SboApplication.SetStatusBarMessage("正在收货第 " & iLine + 1 & " 行", BoMessageTime.bmt_Short, False)
+                                        oPurchaseOrderQ.Lines.ItemCode = Trim(oDBSource_Line.GetValue("U_ItemCode", iLine))
+                                        oPurchaseOrderQ.Lines.Quantity = IIf(IsDBNull(oDBSource_Line.GetValue("U_Qty", iLine)) = True, 0, oDBSource_Line.GetValue("U_Qty", iLine))
+                                        oPurchaseOrderQ.Lines.BaseEntry = Trim(oDBSource_Line.GetValue("U_PODoc", iLine))
+                                        oPurchaseOrderQ.Lines.BaseLine = Trim(oDBSource_Line.GetValue("U_POLine", iLine))
                                         ' Base type 22 is the purchase order object. Each line
                                         ' receives against the partner's order line
                                         ' U_PODoc/U_POLine.
@@ -538,23 +538,23 @@ Public Class SCM_RPRE
                                         oPurchaseOrderQ.Lines.WarehouseCode = oRecordSet2(0)("内部交易仓库")
 
                                         'Add Fields
-                                        oPurchaseOrderQ.Lines.UserFields.Fields.Item("U_ODLNQty").Value = CDbl(IIf(IsDBNull(oDBSource_Line.GetValue("U_ODLNQty", oOline)) = True, 0, oDBSource_Line.GetValue("U_ODLNQty", oOline)))
-                                        oPurchaseOrderQ.Lines.UserFields.Fields.Item("U_ODLNYPQty").Value = CDbl(IIf(IsDBNull(oDBSource_Line.GetValue("U_ODLNYPQty", oOline)) = True, 0, oDBSource_Line.GetValue("U_ODLNYPQty", oOline)))
-                                        oPurchaseOrderQ.Lines.UserFields.Fields.Item("U_Price").Value = CDbl(IIf(IsDBNull(oDBSource_Line.GetValue("U_Price", oOline)) = True, 0, oDBSource_Line.GetValue("U_Price", oOline)))
+                                        oPurchaseOrderQ.Lines.UserFields.Fields.Item("U_ODLNQty").Value = CDbl(IIf(IsDBNull(oDBSource_Line.GetValue("U_ODLNQty", iLine)) = True, 0, oDBSource_Line.GetValue("U_ODLNQty", iLine)))
+                                        oPurchaseOrderQ.Lines.UserFields.Fields.Item("U_ODLNYPQty").Value = CDbl(IIf(IsDBNull(oDBSource_Line.GetValue("U_ODLNYPQty", iLine)) = True, 0, oDBSource_Line.GetValue("U_ODLNYPQty", iLine)))
+                                        oPurchaseOrderQ.Lines.UserFields.Fields.Item("U_Price").Value = CDbl(IIf(IsDBNull(oDBSource_Line.GetValue("U_Price", iLine)) = True, 0, oDBSource_Line.GetValue("U_Price", iLine)))
                                         oPurchaseOrderQ.Lines.UserFields.Fields.Item("U_BaseEntry").Value = Trim(oForm.Items.Item("DocEntry").Specific.string)
                                         oPurchaseOrderQ.Lines.UserFields.Fields.Item("U_BaseNum").Value = Trim(oForm.Items.Item("DocEntry").Specific.string)
-                                        oPurchaseOrderQ.Lines.UserFields.Fields.Item("U_BaseLine").Value = Trim(oDBSource_Line.GetValue("LineId", oOline))
+                                        oPurchaseOrderQ.Lines.UserFields.Fields.Item("U_BaseLine").Value = Trim(oDBSource_Line.GetValue("LineId", iLine))
                                         oPurchaseOrderQ.Lines.UserFields.Fields.Item("U_BaseType").Value = "SJ_RPRE"
-                                        oPurchaseOrderQ.Lines.UserFields.Fields.Item("U_ROWDoc").Value = Trim(oDBSource_Line.GetValue("U_PODoc", oOline))
-                                        oPurchaseOrderQ.Lines.UserFields.Fields.Item("U_ROWLine").Value = Trim(oDBSource_Line.GetValue("U_POLine", oOline))
+                                        oPurchaseOrderQ.Lines.UserFields.Fields.Item("U_ROWDoc").Value = Trim(oDBSource_Line.GetValue("U_PODoc", iLine))
+                                        oPurchaseOrderQ.Lines.UserFields.Fields.Item("U_ROWLine").Value = Trim(oDBSource_Line.GetValue("U_POLine", iLine))
 
                                         Dim oSql_batchSelect As String = ""
                                         Dim oRecordSet_batchSelect As DataRow()
 
-                                        If PublicClass.PublicFun.Item_IsManBtchNum(Trim(IIf(IsDBNull(oDBSource_Line.GetValue("U_ItemCode", oOline)) = True, 0, oDBSource_Line.GetValue("U_ItemCode", oOline)))) Then
+                                        If PublicClass.PublicFun.Item_IsManBtchNum(Trim(IIf(IsDBNull(oDBSource_Line.GetValue("U_ItemCode", iLine)) = True, 0, oDBSource_Line.GetValue("U_ItemCode", iLine)))) Then
 
                                             oSql_batchSelect = "select DistNumber as 批次编号,Quantity as 批次数量 from  SJ_BatchSelect 
-                                                        where DocType='SJ_RPRE' and DocEntry='" & Replace(Trim(oForm.Items.Item("DocEntry").Specific.string), "'", "''") & "' and LineId='" & Replace(Trim(oDBSource_Line.GetValue("LineId", oOline)), "'", "''") & "' and ItemCode='" & Replace(Trim(oDBSource_Line.GetValue("U_ItemCode", oOline)), "'", "''") & "'  "
+                                                        where DocType='SJ_RPRE' and DocEntry='" & Replace(Trim(oForm.Items.Item("DocEntry").Specific.string), "'", "''") & "' and LineId='" & Replace(Trim(oDBSource_Line.GetValue("LineId", iLine)), "'", "''") & "' and ItemCode='" & Replace(Trim(oDBSource_Line.GetValue("U_ItemCode", iLine)), "'", "''") & "'  "
                                             oRecordSet_batchSelect = PublicFun.Get_DataRow(oSql_batchSelect, Connection, "")
 
                                             If oRecordSet_batchSelect.Length > 0 Then
@@ -572,14 +572,14 @@ Public Class SCM_RPRE
                                             ' one bin allocation for the full line quantity. The
                                             ' bin is resolved from U_FLocation, and negative bin
                                             ' quantity is not allowed.
-                                            If PublicClass.PublicFun.If_WarehouseBinActivat(Trim(oDBSource_Line.GetValue("U_WhsCode", oOline)), "") = True Then
+                                            If PublicClass.PublicFun.If_WarehouseBinActivat(Trim(oDBSource_Line.GetValue("U_WhsCode", iLine)), "") = True Then
                                                 ' SetCurrentLine(0) fills the allocation row that
                                                 ' each new line starts with.
                                                 oPurchaseOrderQ.Lines.BinAllocations.SetCurrentLine(0)
                                                 oPurchaseOrderQ.Lines.BinAllocations.AllowNegativeQuantity = SAPbobsCOM.BoYesNoEnum.tNO
                                                 oPurchaseOrderQ.Lines.BinAllocations.SerialAndBatchNumbersBaseLine = 0
-                                                oPurchaseOrderQ.Lines.BinAllocations.BinAbsEntry = PublicClass.PublicFun.Get_BinAbsEntryByLocation(Trim(oDBSource_Line.GetValue("U_FLocation", oOline)), "")
-                                                oPurchaseOrderQ.Lines.BinAllocations.Quantity = IIf(IsDBNull(oDBSource_Line.GetValue("U_Qty", oOline)) = True, 0, oDBSource_Line.GetValue("U_Qty", oOline))
+                                                oPurchaseOrderQ.Lines.BinAllocations.BinAbsEntry = PublicClass.PublicFun.Get_BinAbsEntryByLocation(Trim(oDBSource_Line.GetValue("U_FLocation", iLine)), "")
+                                                oPurchaseOrderQ.Lines.BinAllocations.Quantity = IIf(IsDBNull(oDBSource_Line.GetValue("U_Qty", iLine)) = True, 0, oDBSource_Line.GetValue("U_Qty", iLine))
                                                 oPurchaseOrderQ.Lines.BinAllocations.Add()
 
                                             End If
@@ -587,7 +587,7 @@ Public Class SCM_RPRE
 
                                         End If
 
-                                        sSql2 = sSql2 & Trim(oDBSource_Line.GetValue("LineId", oOline)) & ","
+                                        sSql2 = sSql2 & Trim(oDBSource_Line.GetValue("LineId", iLine)) & ","
                                         oPurchaseOrderQ.Lines.Add()
                                     End If
                                 Next
@@ -703,42 +703,42 @@ Public Class SCM_RPRE
                                 Dim otmplentry As String = "(''"
                                 Dim mbollnull As Boolean = False '行是否有效
                                 Dim HaveData As Boolean = False '是否有行可收货
-                                Dim oOline As Integer
-                                For oOline = 0 To oDBSource_Line.Size - 1
+                                Dim iLine As Integer
+                                For iLine = 0 To oDBSource_Line.Size - 1
                                     ' Lines already marked U_IsCreate 'Y' are left out. So are
                                     ' rows without an item and rows with a quantity of zero or
                                     ' less.
-                                    If Trim(oDBSource_Line.GetValue("U_ItemCode", oOline)) <> "" And Trim(oDBSource_Line.GetValue("U_IsCreate", oOline)) <> "Y" And oDBSource_Line.GetValue("U_Qty", oOline) > 0 Then
+                                    If Trim(oDBSource_Line.GetValue("U_ItemCode", iLine)) <> "" And Trim(oDBSource_Line.GetValue("U_IsCreate", iLine)) <> "Y" And oDBSource_Line.GetValue("U_Qty", iLine) > 0 Then
                                         HaveData = True
-                                        SboApplication.SetStatusBarMessage("正在交货第 " & oOline + 1 & " 行", BoMessageTime.bmt_Short, False)
-                                        oDeliveryNotes.Lines.ItemCode = Trim(oDBSource_Line.GetValue("U_ItemCode", oOline))
-                                        oDeliveryNotes.Lines.Quantity = IIf(IsDBNull(oDBSource_Line.GetValue("U_Qty", oOline)) = True, 0, oDBSource_Line.GetValue("U_Qty", oOline))
+                                        SboApplication.SetStatusBarMessage("正在交货第 " & iLine + 1 & " 行", BoMessageTime.bmt_Short, False)
+                                        oDeliveryNotes.Lines.ItemCode = Trim(oDBSource_Line.GetValue("U_ItemCode", iLine))
+                                        oDeliveryNotes.Lines.Quantity = IIf(IsDBNull(oDBSource_Line.GetValue("U_Qty", iLine)) = True, 0, oDBSource_Line.GetValue("U_Qty", iLine))
 
                                         ' Each line is based on the sales order line in
                                         ' U_BaseEntry/U_BaseLine (object type 17) and ships from
                                         ' the line's own warehouse.
-                                        oDeliveryNotes.Lines.BaseEntry = Trim(oDBSource_Line.GetValue("U_BaseEntry", oOline))
-                                        oDeliveryNotes.Lines.BaseLine = Trim(oDBSource_Line.GetValue("U_BaseLine", oOline))
+                                        oDeliveryNotes.Lines.BaseEntry = Trim(oDBSource_Line.GetValue("U_BaseEntry", iLine))
+                                        oDeliveryNotes.Lines.BaseLine = Trim(oDBSource_Line.GetValue("U_BaseLine", iLine))
                                         oDeliveryNotes.Lines.BaseType = 17
-                                        oDeliveryNotes.Lines.UserFields.Fields.Item("U_ROWDoc").Value = Trim(oDBSource_Line.GetValue("U_BaseEntry", oOline))
-                                        oDeliveryNotes.Lines.UserFields.Fields.Item("U_ROWLine").Value = Trim(oDBSource_Line.GetValue("U_BaseLine", oOline))
-                                        oDeliveryNotes.Lines.WarehouseCode = Trim(oDBSource_Line.GetValue("U_WhsCode", oOline))
+                                        oDeliveryNotes.Lines.UserFields.Fields.Item("U_ROWDoc").Value = Trim(oDBSource_Line.GetValue("U_BaseEntry", iLine))
+                                        oDeliveryNotes.Lines.UserFields.Fields.Item("U_ROWLine").Value = Trim(oDBSource_Line.GetValue("U_BaseLine", iLine))
+                                        oDeliveryNotes.Lines.WarehouseCode = Trim(oDBSource_Line.GetValue("U_WhsCode", iLine))
                                         'Add Fields
-                                        oDeliveryNotes.Lines.UserFields.Fields.Item("U_ODLNQty").Value = CDbl(IIf(IsDBNull(oDBSource_Line.GetValue("U_ODLNQty", oOline)) = True, 0, oDBSource_Line.GetValue("U_ODLNQty", oOline)))
-                                        oDeliveryNotes.Lines.UserFields.Fields.Item("U_ODLNYPQty").Value = CDbl(IIf(IsDBNull(oDBSource_Line.GetValue("U_ODLNYPQty", oOline)) = True, 0, oDBSource_Line.GetValue("U_ODLNYPQty", oOline)))
-                                        oDeliveryNotes.Lines.UserFields.Fields.Item("U_Price").Value = CDbl(IIf(IsDBNull(oDBSource_Line.GetValue("U_Price", oOline)) = True, 0, oDBSource_Line.GetValue("U_Price", oOline)))
+                                        oDeliveryNotes.Lines.UserFields.Fields.Item("U_ODLNQty").Value = CDbl(IIf(IsDBNull(oDBSource_Line.GetValue("U_ODLNQty", iLine)) = True, 0, oDBSource_Line.GetValue("U_ODLNQty", iLine)))
+                                        oDeliveryNotes.Lines.UserFields.Fields.Item("U_ODLNYPQty").Value = CDbl(IIf(IsDBNull(oDBSource_Line.GetValue("U_ODLNYPQty", iLine)) = True, 0, oDBSource_Line.GetValue("U_ODLNYPQty", iLine)))
+                                        oDeliveryNotes.Lines.UserFields.Fields.Item("U_Price").Value = CDbl(IIf(IsDBNull(oDBSource_Line.GetValue("U_Price", iLine)) = True, 0, oDBSource_Line.GetValue("U_Price", iLine)))
                                         oDeliveryNotes.Lines.UserFields.Fields.Item("U_BaseEntry").Value = Trim(oForm.Items.Item("DocEntry").Specific.string)
                                         oDeliveryNotes.Lines.UserFields.Fields.Item("U_BaseNum").Value = Trim(oForm.Items.Item("DocEntry").Specific.string)
-                                        oDeliveryNotes.Lines.UserFields.Fields.Item("U_BaseLine").Value = Trim(oDBSource_Line.GetValue("LineId", oOline))
+                                        oDeliveryNotes.Lines.UserFields.Fields.Item("U_BaseLine").Value = Trim(oDBSource_Line.GetValue("LineId", iLine))
                                         oDeliveryNotes.Lines.UserFields.Fields.Item("U_BaseType").Value = "SJ_RPRE"
 
                                         Dim oSql_batchSelect As String = ""
                                         Dim oRecordSet_batchSelect As DataRow()
 
-                                        If PublicClass.PublicFun.Item_IsManBtchNum(Trim(IIf(IsDBNull(oDBSource_Line.GetValue("U_ItemCode", oOline)) = True, 0, oDBSource_Line.GetValue("U_ItemCode", oOline)))) Then
+                                        If PublicClass.PublicFun.Item_IsManBtchNum(Trim(IIf(IsDBNull(oDBSource_Line.GetValue("U_ItemCode", iLine)) = True, 0, oDBSource_Line.GetValue("U_ItemCode", iLine)))) Then
 
                                             oSql_batchSelect = "select DistNumber as 批次编号,Quantity as 批次数量 from  SJ_BatchSelect 
-                                                        where DocType='SJ_RPRE' and DocEntry='" & Replace(Trim(oForm.Items.Item("DocEntry").Specific.string), "'", "''") & "' and LineId='" & Replace(Trim(oDBSource_Line.GetValue("LineId", oOline)), "'", "''") & "' and ItemCode='" & Replace(Trim(oDBSource_Line.GetValue("U_ItemCode", oOline)), "'", "''") & "'  "
+                                                        where DocType='SJ_RPRE' and DocEntry='" & Replace(Trim(oForm.Items.Item("DocEntry").Specific.string), "'", "''") & "' and LineId='" & Replace(Trim(oDBSource_Line.GetValue("LineId", iLine)), "'", "''") & "' and ItemCode='" & Replace(Trim(oDBSource_Line.GetValue("U_ItemCode", iLine)), "'", "''") & "'  "
                                             oRecordSet_batchSelect = PublicFun.Get_DataRow(oSql_batchSelect, Connection, "")
 
                                             If oRecordSet_batchSelect.Length > 0 Then
@@ -750,20 +750,20 @@ Public Class SCM_RPRE
                                                 Next
                                             End If
                                         Else
-                                            If PublicClass.PublicFun.If_WarehouseBinActivat(Trim(oDBSource_Line.GetValue("U_WhsCode", oOline)), "") = True Then
+                                            If PublicClass.PublicFun.If_WarehouseBinActivat(Trim(oDBSource_Line.GetValue("U_WhsCode", iLine)), "") = True Then
                                                 oDeliveryNotes.Lines.BinAllocations.SetCurrentLine(0)
                                                 oDeliveryNotes.Lines.BinAllocations.AllowNegativeQuantity = SAPbobsCOM.BoYesNoEnum.tNO
                                                 oDeliveryNotes.Lines.BinAllocations.SerialAndBatchNumbersBaseLine = 0
-                                                oDeliveryNotes.Lines.BinAllocations.BinAbsEntry = PublicClass.PublicFun.Get_BinAbsEntryByLocation(Trim(oDBSource_Line.GetValue("U_FLocation", oOline)), "")
-                                                oDeliveryNotes.Lines.BinAllocations.Quantity = IIf(IsDBNull(oDBSource_Line.GetValue("U_Qty", oOline)) = True, 0, oDBSource_Line.GetValue("U_Qty", oOline))
+                                                oDeliveryNotes.Lines.BinAllocations.BinAbsEntry = PublicClass.PublicFun.Get_BinAbsEntryByLocation(Trim(oDBSource_Line.GetValue("U_FLocation", iLine)), "")
+                                                oDeliveryNotes.Lines.BinAllocations.Quantity = IIf(IsDBNull(oDBSource_Line.GetValue("U_Qty", iLine)) = True, 0, oDBSource_Line.GetValue("U_Qty", iLine))
                                                 oDeliveryNotes.Lines.BinAllocations.Add()
                                             End If
                                         End If
 
-                                        sSql2 = sSql2 & Trim(oDBSource_Line.GetValue("LineId", oOline)) & ","
+                                        sSql2 = sSql2 & Trim(oDBSource_Line.GetValue("LineId", iLine)) & ","
                                         oDeliveryNotes.Lines.Add()
-                                    ElseIf Trim(oDBSource_Line.GetValue("U_ItemCode", oOline)) <> "" And Trim(oDBSource_Line.GetValue("U_IsCreate", oOline)) <> "Y" And oDBSource_Line.GetValue("U_Qty", oOline) <= 0 Then
-                                        sSql2 = sSql2 & Trim(oDBSource_Line.GetValue("LineId", oOline)) & ","
+                                    ElseIf Trim(oDBSource_Line.GetValue("U_ItemCode", iLine)) <> "" And Trim(oDBSource_Line.GetValue("U_IsCreate", iLine)) <> "Y" And oDBSource_Line.GetValue("U_Qty", iLine) <= 0 Then
+                                        sSql2 = sSql2 & Trim(oDBSource_Line.GetValue("LineId", iLine)) & ","
                                     End If
                                 Next
 
