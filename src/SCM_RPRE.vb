@@ -343,7 +343,7 @@ Public Class SCM_RPRE
                                         oPurchaseOrderQ.Lines.UserFields.Fields.Item("U_BaseLine").Value = Trim(oDBSource_Line.GetValue("LineId", iLine))
                                         oPurchaseOrderQ.Lines.UserFields.Fields.Item("U_BaseType").Value = "SJ_RPRE"
 
-                                        Dim oSql_batchSelect As String = ""
+                                        Dim sSql_batchSelect As String = ""
                                         Dim oRecordSet_batchSelect As DataRow()
 
                                         ' Batch-managed items take their batches from the
@@ -351,9 +351,9 @@ Public Class SCM_RPRE
                                         ' document line.
                                         If PublicClass.PublicFun.Item_IsManBtchNum(Trim(IIf(IsDBNull(oDBSource_Line.GetValue("U_ItemCode", iLine)) = True, 0, oDBSource_Line.GetValue("U_ItemCode", iLine)))) Then
 
-                                            oSql_batchSelect = "select DistNumber as 批次编号,Quantity as 批次数量 from  SJ_BatchSelect 
+                                            sSql_batchSelect = "select DistNumber as 批次编号,Quantity as 批次数量 from  SJ_BatchSelect 
                                                         where DocType='SJ_RPRE' and DocEntry='" & Replace(Trim(oForm.Items.Item("DocEntry").Specific.string), "'", "''") & "' and LineId='" & Replace(Trim(oDBSource_Line.GetValue("LineId", iLine)), "'", "''") & "' and ItemCode='" & Replace(Trim(oDBSource_Line.GetValue("U_ItemCode", iLine)), "'", "''") & "'  "
-                                            oRecordSet_batchSelect = PublicFun.Get_DataRow(oSql_batchSelect, Connection, "")
+                                            oRecordSet_batchSelect = PublicFun.Get_DataRow(sSql_batchSelect, Connection, "")
 
                                             If oRecordSet_batchSelect.Length > 0 Then
                                                 ' The batch quantities are expected to add up to the
@@ -548,14 +548,14 @@ Public Class SCM_RPRE
                                         oPurchaseOrderQ.Lines.UserFields.Fields.Item("U_ROWDoc").Value = Trim(oDBSource_Line.GetValue("U_PODoc", iLine))
                                         oPurchaseOrderQ.Lines.UserFields.Fields.Item("U_ROWLine").Value = Trim(oDBSource_Line.GetValue("U_POLine", iLine))
 
-                                        Dim oSql_batchSelect As String = ""
+                                        Dim sSql_batchSelect As String = ""
                                         Dim oRecordSet_batchSelect As DataRow()
 
                                         If PublicClass.PublicFun.Item_IsManBtchNum(Trim(IIf(IsDBNull(oDBSource_Line.GetValue("U_ItemCode", iLine)) = True, 0, oDBSource_Line.GetValue("U_ItemCode", iLine)))) Then
 
-                                            oSql_batchSelect = "select DistNumber as 批次编号,Quantity as 批次数量 from  SJ_BatchSelect 
+                                            sSql_batchSelect = "select DistNumber as 批次编号,Quantity as 批次数量 from  SJ_BatchSelect 
                                                         where DocType='SJ_RPRE' and DocEntry='" & Replace(Trim(oForm.Items.Item("DocEntry").Specific.string), "'", "''") & "' and LineId='" & Replace(Trim(oDBSource_Line.GetValue("LineId", iLine)), "'", "''") & "' and ItemCode='" & Replace(Trim(oDBSource_Line.GetValue("U_ItemCode", iLine)), "'", "''") & "'  "
-                                            oRecordSet_batchSelect = PublicFun.Get_DataRow(oSql_batchSelect, Connection, "")
+                                            oRecordSet_batchSelect = PublicFun.Get_DataRow(sSql_batchSelect, Connection, "")
 
                                             If oRecordSet_batchSelect.Length > 0 Then
                                                 For i As Integer = 0 To oRecordSet_batchSelect.Length - 1
@@ -732,14 +732,14 @@ Public Class SCM_RPRE
                                         oDeliveryNotes.Lines.UserFields.Fields.Item("U_BaseLine").Value = Trim(oDBSource_Line.GetValue("LineId", iLine))
                                         oDeliveryNotes.Lines.UserFields.Fields.Item("U_BaseType").Value = "SJ_RPRE"
 
-                                        Dim oSql_batchSelect As String = ""
+                                        Dim sSql_batchSelect As String = ""
                                         Dim oRecordSet_batchSelect As DataRow()
 
                                         If PublicClass.PublicFun.Item_IsManBtchNum(Trim(IIf(IsDBNull(oDBSource_Line.GetValue("U_ItemCode", iLine)) = True, 0, oDBSource_Line.GetValue("U_ItemCode", iLine)))) Then
 
-                                            oSql_batchSelect = "select DistNumber as 批次编号,Quantity as 批次数量 from  SJ_BatchSelect 
+                                            sSql_batchSelect = "select DistNumber as 批次编号,Quantity as 批次数量 from  SJ_BatchSelect 
                                                         where DocType='SJ_RPRE' and DocEntry='" & Replace(Trim(oForm.Items.Item("DocEntry").Specific.string), "'", "''") & "' and LineId='" & Replace(Trim(oDBSource_Line.GetValue("LineId", iLine)), "'", "''") & "' and ItemCode='" & Replace(Trim(oDBSource_Line.GetValue("U_ItemCode", iLine)), "'", "''") & "'  "
-                                            oRecordSet_batchSelect = PublicFun.Get_DataRow(oSql_batchSelect, Connection, "")
+                                            oRecordSet_batchSelect = PublicFun.Get_DataRow(sSql_batchSelect, Connection, "")
 
                                             If oRecordSet_batchSelect.Length > 0 Then
                                                 For i As Integer = 0 To oRecordSet_batchSelect.Length - 1
