@@ -964,17 +964,17 @@ Public Class SCM_RPRE
                         oMatrix = oForm.Items.Item("Mat").Specific
                         oDBSource_Line = oForm.DataSources.DBDataSources.Add("@SJ_MMSRPRE1")
                         If Trim(oMatrix.Columns.Item("TreeType").Cells.Item(pVal.Row).Specific.String) = "S" Then
-                            Dim AY() As String
-                            AY = matKey.Split("*")
+                            Dim sKeyParts() As String
+                            sKeyParts = matKey.Split("*")
                             ' Scaling runs only when the edited row matches the one recorded at
                             ' GOT_FOCUS. The match uses base entry, base line, item code, tree
                             ' type and row number, so matKeybfQty is this row's quantity from
                             ' before the edit.
-                            If Trim(oMatrix.Columns.Item("BaseEntry").Cells.Item(pVal.Row).Specific.String) = Trim(AY(0)) _
-                                        AndAlso Trim(oMatrix.Columns.Item("BaseLine").Cells.Item(pVal.Row).Specific.String) = Trim(AY(1)) _
-                                        AndAlso Trim(oMatrix.Columns.Item("ItemCode").Cells.Item(pVal.Row).Specific.String) = Trim(AY(2)) _
-                                        AndAlso Trim(oMatrix.Columns.Item("TreeType").Cells.Item(pVal.Row).Specific.String) = Trim(AY(3)) _
-                                        AndAlso Trim(pVal.Row) = Trim(AY(4)) Then
+                            If Trim(oMatrix.Columns.Item("BaseEntry").Cells.Item(pVal.Row).Specific.String) = Trim(sKeyParts(0)) _
+                                        AndAlso Trim(oMatrix.Columns.Item("BaseLine").Cells.Item(pVal.Row).Specific.String) = Trim(sKeyParts(1)) _
+                                        AndAlso Trim(oMatrix.Columns.Item("ItemCode").Cells.Item(pVal.Row).Specific.String) = Trim(sKeyParts(2)) _
+                                        AndAlso Trim(oMatrix.Columns.Item("TreeType").Cells.Item(pVal.Row).Specific.String) = Trim(sKeyParts(3)) _
+                                        AndAlso Trim(pVal.Row) = Trim(sKeyParts(4)) Then
                                 dQuantity = oMatrix.Columns.Item("Qty").Cells.Item(pVal.Row).Specific.String
                                 If oMatrix.VisualRowCount > pVal.Row Then
                                     Try
