@@ -267,8 +267,7 @@ Public Class CALRAVEX_REPY
                             ' once and produces one goods-receipt document. Each pass has its own
                             ' transaction covering both the document Add and the SQL that marks
                             ' the lines, so the two commit or roll back together.
-                            For Each oneitem As DictionaryEntry In oCardCodeHash
-                                Dim item As DictionaryEntry = oneitem
+                            For Each item As DictionaryEntry In oCardCodeHash
                                 Try
                                     GlobalObject.SboCompany.StartTransaction()
                                     Dim oRset As SAPbobsCOM.Recordset = GlobalObject.SboCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
