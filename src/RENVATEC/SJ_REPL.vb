@@ -684,9 +684,7 @@ Public Class SJ_REPL : Inherits BaseForm
     Public Function encryptBASE64(username As String, password As String) As String
         ' The text is username and password joined by a colon, then Base64-encoded. Example: "u"
         ' and "p" give "dTpw".
-        Dim encode As String
-        encode = Convert.ToBase64String(Encoding.UTF8.GetBytes(username + ":" + password))
-        Return encode
+        Return Convert.ToBase64String(Encoding.UTF8.GetBytes(username + ":" + password))
     End Function
 
     ''' <summary>
@@ -697,8 +695,7 @@ Public Class SJ_REPL : Inherits BaseForm
     ''' <remarks></remarks>
     Public Function useUTF(value As String) As String
         Dim bytes As Byte() = System.Text.Encoding.GetEncoding("UTF-8").GetBytes(value)
-        Dim base64 As String = Convert.ToBase64String(bytes)
-        Return base64
+        Return Convert.ToBase64String(bytes)
     End Function
 
     ''' <summary>
