@@ -209,7 +209,6 @@ Public Class SYS_INV6
     Public Function Get_Forst(ByVal sStr As String, Connection As OleDbConnection, Optional ByVal sCon As String = "") As DataRow()
         Dim dt As New DataTable
         Dim Adp As OleDbDataAdapter
-        Dim dr() As DataRow
         Dim pricePoint = 5
 
 
@@ -238,8 +237,7 @@ Public Class SYS_INV6
 
         Adp.Fill(dt)
         ' sCon is a DataTable.Select filter expression. The empty default returns all rows.
-        dr = dt.Select(sCon)
-        Return dr
+        Return dt.Select(sCon)
     End Function
 
 End Class
