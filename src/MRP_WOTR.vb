@@ -14,7 +14,7 @@ Public Class MRP_WOTR : Inherits BaseForm
 
     Public Overrides Sub ItemEvent(ByVal FormUID As String, ByRef pVal As SAPbouiCOM.ItemEvent, ByRef BubbleEvent As Boolean)
         Dim oForm As SAPbouiCOM.Form = SboApplication.Forms.Item(FormUID)
-        ' While this form has an open production-order picker (registered below at 102–103), its
+        ' While this form has an open production-order picker (registered below), its
         ' events are cancelled and the picker is brought to the front.
         If Form_ModuleHas.ContainsKey(pVal.FormUID) Then
             BubbleEvent = False
