@@ -103,7 +103,7 @@ Namespace RENVATEC
 
                                     ' Both documents are created between StartTransaction and
                                     ' EndTransaction, so the goods issue and goods receipt are
-                                    ' committed together at 208.
+                                    ' committed together.
                                     PublicClass.PublicFun.SetCompany(True, SboApplication, SboCompany)
                                     '开始事物
                                     SboCompany.StartTransaction()
@@ -202,7 +202,7 @@ Namespace RENVATEC
                                                 rs = SboCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
                                                 ' The receipt line's value is read back from the
                                                 ' issue just posted, matched by item and by U_DNLine
-                                                ' (the matrix LineID stored at 117), so the new
+                                                ' (the matrix LineID stored with the issue line), so the new
                                                 ' batch takes over the old batch's stock value. For
                                                 ' example, 5 units issued at a stock price of 12
                                                 ' give a LineTotal of 60. This only works because
@@ -238,7 +238,7 @@ Namespace RENVATEC
                                     Next
                                     If bHasLines Then
                                         ' A failed receipt is reported the same way, and the
-                                        ' commit at 208 is not reached.
+                                        ' commit below is not reached.
                                         If Documents.Add() <> 0 Then
                                             Dim ErrCod1 As Integer
                                             Dim Descr1 As String = ""
