@@ -84,7 +84,7 @@ Partial Public Class MRP_PRDA
                 End If
             ElseIf pVal.ItemUID = "List" Then
                 Dim sStr As String
-                Dim mDBDa100H, mDBDa100T As SAPbouiCOM.DBDataSource
+                Dim mDBDa100H, mDBDa100K As SAPbouiCOM.DBDataSource
                 Dim mMat2, mMat4 As SAPbouiCOM.Matrix
 
                 sStr = ""
@@ -95,7 +95,7 @@ Partial Public Class MRP_PRDA
                 Else
 
                     mDBDa100H = mForm.DataSources.DBDataSources.Item("@SJ_MMS100T")
-                    mDBDa100T = mForm.DataSources.DBDataSources.Item("@SJ_MMS100K")
+                    mDBDa100K = mForm.DataSources.DBDataSources.Item("@SJ_MMS100K")
                     mMat2 = mForm.Items.Item("Mat2").Specific
                     mMat2.FlushToDataSource()
                     mMat4 = mForm.Items.Item("Mat4").Specific
@@ -556,9 +556,9 @@ Partial Public Class MRP_PRDA
                             Dim iRowm As Integer
 
                             iRowm = iLoop + j2
-                            mDBDa100T.InsertRecord(iRowm)
-                            mDBDa100T.SetValue("U_DocType", iRowm, "C")
-                            mDBDa100T.SetValue("U_OWORNO", iRowm, IIf(IsDBNull(Oitems(j2)("DocEntry")) = True, "", IIf(IsDBNull(Oitems(j2)("DocEntry")) = True, "", Oitems(j2)("DocEntry"))))
+                            mDBDa100K.InsertRecord(iRowm)
+                            mDBDa100K.SetValue("U_DocType", iRowm, "C")
+                            mDBDa100K.SetValue("U_OWORNO", iRowm, IIf(IsDBNull(Oitems(j2)("DocEntry")) = True, "", IIf(IsDBNull(Oitems(j2)("DocEntry")) = True, "", Oitems(j2)("DocEntry"))))
                         Next
                     End If
                     mMat4.Columns.Item("QTY").ColumnSetting.SumType = BoColumnSumType.bst_Auto
