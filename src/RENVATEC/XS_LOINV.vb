@@ -148,7 +148,7 @@ Public Class XS_LOINV
                         Dim DocCur As String = oform.Items.Item("DocCur").Specific.String
                         Dim FrDate As String = oform.Items.Item("FrDate").Specific.String
                         Dim ToDate As String = oform.Items.Item("ToDate").Specific.String
-                        Dim SalCode As String = oform.Items.Item("SlpName").Specific.String
+                        Dim SlpName As String = oform.Items.Item("SlpName").Specific.String
                         Dim cardcode As String = oform.Items.Item("CardCode").Specific.String
 
                         Dim where As String
@@ -168,8 +168,8 @@ Public Class XS_LOINV
                         End If
 
                         '业务员条件
-                        If SalCode <> "" Then
-                            where = where + " and t5.SlpName like '%" + Replace(SalCode, "'", "''") + "%'  "
+                        If SlpName <> "" Then
+                            where = where + " and t5.SlpName like '%" + Replace(SlpName, "'", "''") + "%'  "
                         End If
 
                         '交货/退货日期条件
