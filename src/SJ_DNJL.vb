@@ -454,10 +454,10 @@ Public Class SJ_DNJL
             ' flags 8 + 4 = 12.
             If PublicClass.PublicFun.Check_IsSuperUser(GlobalObject.SboApplication.Company.UserName, GlobalObject.Connection) = True Then
             ElseIf PublicClass.PublicFun.Get_FormRight("SJ_DNJL", GlobalObject.SboApplication.Company.UserName, GlobalObject.Connection) = "F" Then
-                oform.SupportedModes = -1
+                oform.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_All
             Else
                 oform.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
-                oform.SupportedModes = 8
+                oform.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_View
                 oform.SupportedModes += 4
             End If
 

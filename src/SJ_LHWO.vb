@@ -333,12 +333,12 @@ Public Class SJ_LHWO
             If PublicClass.PublicFun.Check_IsSuperUser(SboApplication.Company.UserName, GlobalObject.Connection) = False Then
                 If PublicClass.PublicFun.Get_FormRight("SJ_LHWO", SboApplication.Company.UserName, GlobalObject.Connection) = "F" Then
                     ' Full right ("F") allows all form modes.
-                    oForm.SupportedModes = -1
+                    oForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_All
                 Else
                     oForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
                     ' Otherwise only the view (8) and find (4) flags are set, so the user cannot
                     ' add or update.
-                    oForm.SupportedModes = 8
+                    oForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_View
                     oForm.SupportedModes += 4
                 End If
             End If

@@ -184,7 +184,7 @@ Public Class SJ_MAIN
             If Not Check_IsSuperUser(SboApplication.Company.UserName, Connection) Then
                 Dim FormAuth As String = PublicFun.Get_FormRight(CurrentSBOFormID, SboApplication.Company.UserName, Connection)
                 If FormAuth = "F" Then
-                    oForm.SupportedModes = -1
+                    oForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_All
                 Else
                     oForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
                     oForm.SupportedModes = (4 + 2 + 1)

@@ -651,10 +651,10 @@ Public Class SJ_OIGE : Inherits BaseForm
             '-----是否显示取消按钮
             If PublicFun.Check_IsSuperUser(SboApplication.Company.UserName, Connection) = False Then
                 If PublicFun.Get_FormRight("SJ_OIGE", SboApplication.Company.UserName, Connection) = "F" Then
-                    oForm.SupportedModes = -1
+                    oForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_All
                 Else
                     oForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
-                    oForm.SupportedModes = 8
+                    oForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_View
                     oForm.SupportedModes += 4
                 End If
             Else

@@ -747,7 +747,7 @@ Public Class SJ_OIGN
             ' 4).
             If Check_IsSuperUser(SboApplication.Company.UserName, Connection) = False Then
                 If Get_FormRight("SJ_OIGN", SboApplication.Company.UserName, Connection) = "F" Then
-                    oForm.SupportedModes = -1
+                    oForm.SupportedModes = BoAutoFormMode.afm_All
                 Else
                     oForm.Mode = BoFormMode.fm_OK_MODE
                     oForm.SupportedModes = 0 + 8
