@@ -96,11 +96,11 @@ Public Class SJ_ORDR
             ' non-super users open in OK mode, limited to mode flags 8 and 4.
             If PublicFun.Check_IsSuperUser(SboApplication.Company.UserName, Connection) = False Then
                 If PublicFun.Get_FormRight("SJ_ORDR", SboApplication.Company.UserName, Connection) = "F" Then
-                    oForm.SupportedModes = -1
+                    oForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_All
                     Call Set_FormData(oForm)
                 Else
                     oForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
-                    oForm.SupportedModes = 8
+                    oForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_View
                     oForm.SupportedModes += 4
                 End If
             Else

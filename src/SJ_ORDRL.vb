@@ -308,7 +308,7 @@ Public Class SJ_ORDRL : Inherits BaseForm
                 If PublicClass.PublicFun.Get_FormRight("SJ_ORDRL", GlobalObject.SboApplication.Company.UserName, GlobalObject.Connection) = "F" Then
                     ' Rights value "F" allows all form modes (-1). Any other value opens the form
                     ' in OK mode, limited to view and find.
-                    oForm.SupportedModes = -1
+                    oForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_All
                 Else
                     oForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
                     oForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_View

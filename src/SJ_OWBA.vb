@@ -182,7 +182,7 @@ Public Class SJ_OWBA
             If PublicFun.Check_IsSuperUser(SboApplication.Company.UserName, Connection) = False Then
                 '按照率的权限生成窗体 目前分为 添加/更新/只读 支持添加为只读
                 If PublicFun.Get_FormRight("SJ_OWBA", SboApplication.Company.UserName, Connection) = "F" Then
-                    oForm.SupportedModes = -1
+                    oForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_All
                     Set_FormData(oForm)
                 Else
                     oForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE

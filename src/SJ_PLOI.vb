@@ -260,10 +260,10 @@ Public Class SJ_PLOI
                 ' Right "F" allows every mode (-1). Any other right forces OK mode and allows only
                 ' flags 8 and 4, so SupportedModes becomes 12.
                 If Get_FormRight("SJ_PLOI", SboApplication.Company.UserName, Connection) = "F" Then
-                    oForm.SupportedModes = -1
+                    oForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_All
                 Else
                     oForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
-                    oForm.SupportedModes = 8
+                    oForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_View
                     oForm.SupportedModes += 4
                 End If
             Else

@@ -682,7 +682,7 @@ Public Class SJ_PRAT
             If PublicFun.Check_IsSuperUser(GlobalObject.SboApplication.Company.UserName, GlobalObject.Connection) = False Then
                 If PublicFun.Get_FormRight("SJ_PRAT", GlobalObject.SboApplication.Company.UserName, GlobalObject.Connection) = "F" Then
                     ' -1 enables all form modes.
-                    oForm.SupportedModes = -1
+                    oForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_All
                     Set_FormData(oForm)
                 Else
                     oForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
