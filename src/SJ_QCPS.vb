@@ -802,10 +802,10 @@ Public Class SJ_QCPS
 
             If Not Check_IsSuperUser(SboApplication.Company.UserName, Connection) Then
                 If Get_FormRight("CALRAVEX_PPDW", SboApplication.Company.UserName, Connection) = "F" Then
-                    oForm.SupportedModes = -1
+                    oForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_All
                 Else
                     oForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
-                    oForm.SupportedModes = 8
+                    oForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_View
                     oForm.SupportedModes += 4
                 End If
             End If

@@ -170,11 +170,11 @@ Public Class SJ_REBA : Inherits BaseForm
                 ' Only right "F" gets all modes and the defaults. Other users get OK mode with
                 ' modes 8 plus 4 (12) and no default values.
                 If PublicFun.Get_FormRight("SJ_REBA", GlobalObject.SboApplication.Company.UserName, GlobalObject.Connection) = "F" Then
-                    oForm.SupportedModes = -1
+                    oForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_All
                     Set_FormData(oForm)
                 Else
                     oForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
-                    oForm.SupportedModes = 8
+                    oForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_View
                     oForm.SupportedModes += 4
                 End If
             Else

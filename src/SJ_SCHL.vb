@@ -659,7 +659,7 @@ Public Class SJ_SCHL : Inherits BaseForm
             If PublicClass.PublicFun.Check_IsSuperUser(GlobalObject.SboApplication.Company.UserName, GlobalObject.Connection) = False Then
                 If PublicClass.PublicFun.Get_FormRight("SJ_SCHL", GlobalObject.SboApplication.Company.UserName, GlobalObject.Connection) = "F" Then
                     ' -1 turns on all supported modes.
-                    oForm.SupportedModes = -1
+                    oForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_All
                     Set_FormData(oForm)
                 Else
                     oForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE

@@ -162,11 +162,11 @@ Public Class SJ_TEMCR
                 If Get_FormRight(DocFormTypeID, SboApplication.Company.UserName, Connection) = "F" Then
                     ' -1 has every bit set, so every mode is allowed. "F" is the only right that
                     ' gets this.
-                    oForm.SupportedModes = -1
+                    oForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_All
                 Else
                     oForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
                     ' Two mode flags combined as a bit sum, 8 + 4 = 12.
-                    oForm.SupportedModes = 8
+                    oForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_View
                     oForm.SupportedModes += 4
                 End If
             Else

@@ -438,7 +438,7 @@ Public Class SJ_WHSC
             If Check_IsSuperUser(SboApplication.Company.UserName, Connection) = False Then
                 '增加的是否有权限
                 If Get_FormRight("SJ_WHSC", SboApplication.Company.UserName, Connection) = "F" Then
-                    oForm.SupportedModes = -1
+                    oForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_All
                 Else
                     oForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
                     oForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_View
