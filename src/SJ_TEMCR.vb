@@ -90,9 +90,9 @@ Public Class SJ_TEMCR
                     End If
                 Else
                     If pVal.BeforeAction = True Then
-                        ' Mode 3 is add and mode 2 is update. A customer code is required before
-                        ' the record is saved in either mode.
-                        If pVal.ItemUID = "1" And (oForm.Mode = 3 Or oForm.Mode = 2) Then
+                        ' A customer code is required before the record is saved in add or update
+                        ' mode.
+                        If pVal.ItemUID = "1" And (oForm.Mode = SAPbouiCOM.BoFormMode.fm_ADD_MODE Or oForm.Mode = SAPbouiCOM.BoFormMode.fm_UPDATE_MODE) Then
                             oForm.Freeze(True)
                             If Trim(CStr(oForm.Items.Item("CardCode").Specific.String)) = "" Then
                                 SboApplication.SetStatusBarMessage("请选择授信客户代码!", SAPbouiCOM.BoMessageTime.bmt_Short, True)
