@@ -86,9 +86,9 @@ Public Class SJ_WHSC
                             oForm = FormCreate(SboApplication, Assembly.GetExecutingAssembly.GetManifestResourceStream("MMS.选择仓库数量.xml"), FormCount)
                             Form_ModuleHas.Add(pVal.FormUID, oForm.UniqueID)
                             Module_FormModuleHas.Add(oForm.UniqueID, pVal.FormUID)
-                            SboApplication.SetStatusBarMessage("正在加载数据，请稍后...！", 0, False)
+                            SboApplication.SetStatusBarMessage("正在加载数据，请稍后...！", SAPbouiCOM.BoMessageTime.bmt_Short, False)
                             oForm.Visible = True
-                            SboApplication.SetStatusBarMessage("数据加载完成！", 0, False)
+                            SboApplication.SetStatusBarMessage("数据加载完成！", SAPbouiCOM.BoMessageTime.bmt_Short, False)
 
                         End If
                     ElseIf pVal.ItemUID = "CopyExcle" Then
