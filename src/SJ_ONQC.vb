@@ -622,7 +622,7 @@ Public Class SJ_ONQC
                 ' not changed here.
                 usql = usql & " UPDATE [@SJ_ONQC] SET U_Status = 'C' WHERE DocEntry = '" & Replace(Trim(oForm.Items.Item("DocEntry").Specific.String), "'", "''") & "'"
                 PublicClass.PublicFun.RecordSet(usql, Connection, "")
-                SboApplication.ActivateMenuItem(CInt(1304))
+                SboApplication.ActivateMenuItem(1304)
 
                 SboApplication.SetStatusBarMessage("单据取消成功!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
             Catch ex As Exception
