@@ -73,7 +73,7 @@ Public Class SYS_PURE
                                 If Set_MsgBox(SboApplication, SBOLanguage, "是否根据新交货日期更新现有表行?", "Do you want to update on the new delivery date?", "是", "否", "Yes", "No") = True Then
                                     objform.Freeze(True)
                                     For i = 1 To SboMatrix.RowCount - 1
-                                        SboMatrix.Columns.Item("25").Cells.Item(CInt(i)).Specific.string = objform.Items.Item("12").Specific.string
+                                        SboMatrix.Columns.Item("25").Cells.Item(i).Specific.string = objform.Items.Item("12").Specific.string
                                     Next
                                     objform.Freeze(False)
                                 Else
