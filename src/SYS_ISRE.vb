@@ -45,12 +45,10 @@ Public Class SYS_ISRE
                             GlobalObject.SboApplication.SetStatusBarMessage("请在添加模式下操作!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
                             Exit Sub
                         End If
-                        Dim oForm_return As SAPbouiCOM.Form
                         ' The name must match the embedded XML resource, including the namespace
                         ' prefix.
                         Dim oStream As Stream = Assembly.GetExecutingAssembly().GetManifestResourceStream("MMS.生产组件退料_选择.xml")
-                        oForm_return = PublicFun.FormCreate(GlobalObject.SboApplication, oStream, FormCount, MMS_INIT.sTitleKeyName)
-                        oForm = oForm_return
+                        oForm = PublicFun.FormCreate(GlobalObject.SboApplication, oStream, FormCount, MMS_INIT.sTitleKeyName)
                         ' These two maps form a pair. The picker's close handler removes both
                         ' entries.
                         Form_ModuleHas.Add(pVal.FormUID, oForm.UniqueID)

@@ -46,12 +46,10 @@ Public Class SYS_ISSS
                             GlobalObject.SboApplication.SetStatusBarMessage("请在添加模式下操作!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
                             Exit Sub
                         End If
-                        Dim oForm_return As SAPbouiCOM.Form
                         ' The name must match the embedded XML resource, including the root
                         ' namespace prefix.
                         Dim oStream As Stream = Assembly.GetExecutingAssembly().GetManifestResourceStream("MMS.生产发料_选择.xml")
-                        oForm_return = PublicFun.FormCreate(GlobalObject.SboApplication, oStream, FormCount, MMS_INIT.sTitleKeyName)
-                        oForm = oForm_return
+                        oForm = PublicFun.FormCreate(GlobalObject.SboApplication, oStream, FormCount, MMS_INIT.sTitleKeyName)
                         ' These two maps form a pair, one per direction. The picker's close
                         ' handler removes both entries.
                         Form_ModuleHas.Add(pVal.FormUID, oForm.UniqueID)

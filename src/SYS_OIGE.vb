@@ -47,8 +47,7 @@ Public Class SYS_OIGE
                             ' The picker clears and rewrites the lines, so it opens only in add
                             ' mode.
                             If oForm.Mode = BoFormMode.fm_ADD_MODE Then
-                                Dim oNewForm As SAPbouiCOM.Form = PublicFun.FormCreate(SboApplication, Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream("MMS.返修_选择.xml"), FormCount, "")
-                                oForm = oNewForm
+                                oForm = PublicFun.FormCreate(SboApplication, Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream("MMS.返修_选择.xml"), FormCount, "")
                                 ' Both directions are stored: this form finds its picker, and the
                                 ' picker finds this form.
                                 Form_ModuleHas.Add(pVal.FormUID, oForm.UniqueID)

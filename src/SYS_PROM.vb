@@ -46,8 +46,7 @@ Public Class SYS_PROM
                         Dim oForm_Current As SAPbouiCOM.Form = SboApplication.Forms.Item(pVal.FormUID)
                         ' The resource name must match the embedded file name under the MMS
                         ' namespace.
-                        Dim oForm_Add As SAPbouiCOM.Form = PublicFun.FormCreate(SboApplication, System.Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream("MMS.生产发料申请_清单.xml"), FormCount, "")
-                        oForm = oForm_Add
+                        oForm = PublicFun.FormCreate(SboApplication, System.Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream("MMS.生产发料申请_清单.xml"), FormCount, "")
                         ' Both directions are registered before DataLoad runs. Add throws if this
                         ' form already has a child, and the Catch below reports it.
                         Form_ModuleHas.Add(pVal.FormUID, oForm.UniqueID)
