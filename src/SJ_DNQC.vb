@@ -366,9 +366,7 @@ ELSE IF EXISTS(	SELECT TOP 1 1
                             ' A record number of 0 means the row has no inspection record, so no
                             ' form is opened.
                             If oGrid.DataTable.GetValue("检验记录单号", oGrid.GetDataTableRowIndex(pVal.Row)) <> 0 Then
-                                Dim frmFM As SAPbouiCOM.Form
-                                frmFM = PublicClass.PublicFun.FormCreate_Mgs(SboApplication, System.Reflection.Assembly.GetExecutingAssembly().GetManifestResourceStream("MMS.出库检验记录.xml"), oGrid.DataTable.GetValue("检验记录单号", oGrid.GetDataTableRowIndex(pVal.Row)), FormCount, "", "DocNum")
-                                oForm = frmFM
+                                oForm = PublicClass.PublicFun.FormCreate_Mgs(SboApplication, System.Reflection.Assembly.GetExecutingAssembly().GetManifestResourceStream("MMS.出库检验记录.xml"), oGrid.DataTable.GetValue("检验记录单号", oGrid.GetDataTableRowIndex(pVal.Row)), FormCount, "", "DocNum")
                                 oMatrix = oForm.Items.Item("Mat1").Specific
                                 ' An empty matrix gets a fresh row. Otherwise a row is added keyed
                                 ' on DetePro so entry can continue.

@@ -16,7 +16,7 @@ Public Class SJ_TOIGE
     ''' sbo_itemevent
     ''' </summary>
     Public Overrides Sub ItemEvent(FormUID As String, ByRef pVal As ItemEvent, ByRef BubbleEvent As Boolean)
-        Dim oForm, NewForm As Form
+        Dim oForm As Form
         oForm = SboApplication.Forms.Item(FormUID)
         ' While a picker is open for this form, every event is cancelled and the picker is brought
         ' forward.
@@ -56,8 +56,7 @@ Public Class SJ_TOIGE
                             End If
                             ' Layout comes from the embedded resource "MMS.发货申请清单.xml", so that
                             ' name must match the resource.
-                            NewForm = PublicClass.PublicFun.FormCreate(SboApplication, [Assembly].GetExecutingAssembly.GetManifestResourceStream("MMS.发货申请清单.xml"), FormCount, "")
-                            oForm = NewForm
+                            oForm = PublicClass.PublicFun.FormCreate(SboApplication, [Assembly].GetExecutingAssembly.GetManifestResourceStream("MMS.发货申请清单.xml"), FormCount, "")
                             ' Parent-to-picker feeds the block above, and picker-to-parent serves
                             ' the picker. A second picker for the same parent cannot be added
                             ' while the block cancels its events.

@@ -47,7 +47,6 @@ Public Class SYS_ORDR
                             BubbleEvent = False
                             Exit Sub
                         End If
-                        Dim m_SearchBPL As SAPbouiCOM.Form
                         If oForm.Items.Item("2001").Specific.selected.value = "" Then
                             SboApplication.SetStatusBarMessage("请选择分支!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
                             BubbleEvent = False
@@ -76,8 +75,7 @@ Public Class SYS_ORDR
                         m_strCardCode = oForm.Items.Item("4").Specific.string
                         ' The picker layout comes from an embedded XML resource. The customer code
                         ' is passed in as its initial filter.
-                        m_SearchBPL = PublicClass.PublicFun.FormCreate(SboApplication, System.Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream("MMS.销售订单_清单.xml"), FormCount, "")
-                        oForm = m_SearchBPL
+                        oForm = PublicClass.PublicFun.FormCreate(SboApplication, System.Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream("MMS.销售订单_清单.xml"), FormCount, "")
                         oForm.Items.Item("CardCode").Specific.string = m_strCardCode
                         Form_ModuleHas.Add(pVal.FormUID, oForm.UniqueID)
                         Module_FormModuleHas.Add(oForm.UniqueID, pVal.FormUID)
