@@ -341,15 +341,13 @@ Public Class SJ_WHSC
     Public Function encryptBASE64(ByVal username As String, ByVal password As String) As String
         ' This produces Base64 of "username:password", the form used in HTTP Basic authentication.
         ' The text can be decoded back, so it is not hidden.
-        Dim base64 As String = Convert.ToBase64String(Encoding.UTF8.GetBytes(username & ":" & password))
-        Return base64
+        Return Convert.ToBase64String(Encoding.UTF8.GetBytes(username & ":" & password))
     End Function
     '加密方式②:UTF-8编码
     Public Function useUTF(ByVal value As String) As String
         ' Same Base64 of the UTF-8 bytes as encryptBASE64, but for a single value.
         Dim utf8 As Byte() = Encoding.GetEncoding("UTF-8").GetBytes(value)
-        Dim result As String = Convert.ToBase64String(utf8)
-        Return result
+        Return Convert.ToBase64String(utf8)
     End Function
 
     '加密方式③:MD5加密--& 加密方式④:MD5加密再传到Utf-8编码
