@@ -484,7 +484,6 @@ Public Class SJ_OIGE : Inherits BaseForm
 
 #Region "登录用户密码加密"
     Friend Function creatMD5(ByRef strSource As String)
-        Dim result As Object
         Dim bytSource() As Byte
         bytSource = System.Text.Encoding.UTF8.GetBytes(strSource)
         Dim md5 As System.Security.Cryptography.HashAlgorithm = System.Security.Cryptography.CryptoConfig.CreateFromName("MD5")
@@ -493,8 +492,7 @@ Public Class SJ_OIGE : Inherits BaseForm
         For i As Integer = 0 To bytResult.Length - 1
             sBuilder.Append(bytResult(i).ToString("x2"))
         Next
-        result = sBuilder.ToString()
-        Return result
+        Return sBuilder.ToString()
     End Function
 
     Function encryptBASE64(ByVal username As String, ByVal password As String) As String
@@ -504,8 +502,7 @@ Public Class SJ_OIGE : Inherits BaseForm
 
     Function useUTF(ByVal value As String) As String
         Dim b As Byte() = System.Text.Encoding.GetEncoding("UTF-8").GetBytes(value)
-        Dim base64 As String = System.Convert.ToBase64String(b)
-        Return base64
+        Return System.Convert.ToBase64String(b)
     End Function
 
     Function USEPWD(ByVal value As String, ByVal charset As String) As Byte()
