@@ -30,8 +30,8 @@ Public Class SYS_OWTR1
                         Dim oRows As SelectedRows = Grid0.Rows.SelectedRows
                         ' The owning document form is found through Module_FormModuleHas, keyed by
                         ' this picker's UID.
-                        Dim UDFForm As Form = SboApplication.Forms.Item(Module_FormModuleHas(pVal.FormUID))
-                        Dim Matrix0 As Matrix = UDFForm.Items.Item("23").Specific
+                        Dim oParentForm As Form = SboApplication.Forms.Item(Module_FormModuleHas(pVal.FormUID))
+                        Dim Matrix0 As Matrix = oParentForm.Items.Item("23").Specific
                         Dim sReqDoc As String = ""
                         If oRows.Count = 0 Then
                             SboApplication.SetStatusBarMessage("请选择明细数据!")
@@ -39,7 +39,7 @@ Public Class SYS_OWTR1
                             Exit Sub
                         End If
                         Try
-                            UDFForm.Freeze(True)
+                            oParentForm.Freeze(True)
                             ' Only one row is added here. Rows 2..n must already exist when
                             ' written below, so filling each row's item code has to make the
                             ' matrix append the next blank row.
@@ -112,7 +112,7 @@ where t1.DocEntry = '" & Replace(sReqDoc, "'", "''") & "' and isnull(t1.U_Quanti
                             ' the message lists every column written above. The picker stays open.
                             SboApplication.SetStatusBarMessage("请确保行字段 订单编号、行号、数量、计划数量、仓库、生产订单、生产订单行号、U_基本类型、U_基本代码、U_基本参考、U_基本行 可见并可编辑状态!", SAPbouiCOM.BoMessageTime.bmt_Short, True)
                         Finally
-                            UDFForm.Freeze(False)
+                            oParentForm.Freeze(False)
                         End Try
                     ElseIf pVal.ItemUID = "DataLoad" And pVal.BeforeAction = False Then
                         Dim sSql As String = " "
