@@ -45,49 +45,49 @@ Public Class SYS_LORDR
                                       " and cast(t0.DocEntry as nvarchar(20)) + '*' + cast(t1.LineNum as nvarchar(20)) in " & m_strWhere
                             Dim m_drSelectRecord() As DataRow
                             m_drSelectRecord = PublicClass.PublicFun.Get_DataRow(m_strSQL, Connection, "")
-                            Dim oPrjForm As SAPbouiCOM.Form
+                            Dim oParentForm As SAPbouiCOM.Form
                             ' The target form must be looked up before oForm.Close. Closing runs
                             ' the et_FORM_CLOSE branch, which removes this mapping.
-                            oPrjForm = SboApplication.Forms.Item(Module_FormModuleHas(pVal.FormUID))
-                            Dim dtGrid As SAPbouiCOM.Matrix
-                            dtGrid = oPrjForm.Items.Item("38").Specific
+                            oParentForm = SboApplication.Forms.Item(Module_FormModuleHas(pVal.FormUID))
+                            Dim oMatrix As SAPbouiCOM.Matrix
+                            oMatrix = oParentForm.Items.Item("38").Specific
                             ' Existing item lines are replaced, not appended. Row i+1 assumes the
                             ' matrix is empty and its rows are numbered from 1.
-                            dtGrid.Clear()
+                            oMatrix.Clear()
 
                             oForm.Close()
                             ' Stops redraw while many cells are written. Finally always unfreezes,
                             ' even after an error.
-                            oPrjForm.Freeze(True)
+                            oParentForm.Freeze(True)
                             Try
                                 If m_drSelectRecord.Length > 0 Then
                                     For i As Integer = 0 To m_drSelectRecord.Length - 1
-                                        dtGrid.AddRow(1)
+                                        oMatrix.AddRow(1)
                                         Try
                                             ' A failure to set the item code is ignored, so the
                                             ' other columns of the row are still filled.
-                                            dtGrid.Columns.Item("1").Cells.Item(i + 1).Specific.string = IIf(IsDBNull(m_drSelectRecord(i).Item("物料编号")), "", m_drSelectRecord(i).Item("物料编号"))
+                                            oMatrix.Columns.Item("1").Cells.Item(i + 1).Specific.string = IIf(IsDBNull(m_drSelectRecord(i).Item("物料编号")), "", m_drSelectRecord(i).Item("物料编号"))
                                         Catch ex As Exception
                                         End Try
                                         
-                                        dtGrid.Columns.Item("3").Cells.Item(i + 1).Specific.string = IIf(IsDBNull(m_drSelectRecord(i).Item("物料描述")), "", m_drSelectRecord(i).Item("物料描述"))
-                                        dtGrid.Columns.Item("11").Cells.Item(i + 1).Specific.string = IIf(IsDBNull(m_drSelectRecord(i).Item("数量")), "", m_drSelectRecord(i).Item("数量"))
-                                        dtGrid.Columns.Item("14").Cells.Item(i + 1).Specific.string = IIf(IsDBNull(m_drSelectRecord(i).Item("单价")), "", m_drSelectRecord(i).Item("单价"))
+                                        oMatrix.Columns.Item("3").Cells.Item(i + 1).Specific.string = IIf(IsDBNull(m_drSelectRecord(i).Item("物料描述")), "", m_drSelectRecord(i).Item("物料描述"))
+                                        oMatrix.Columns.Item("11").Cells.Item(i + 1).Specific.string = IIf(IsDBNull(m_drSelectRecord(i).Item("数量")), "", m_drSelectRecord(i).Item("数量"))
+                                        oMatrix.Columns.Item("14").Cells.Item(i + 1).Specific.string = IIf(IsDBNull(m_drSelectRecord(i).Item("单价")), "", m_drSelectRecord(i).Item("单价"))
                                         ' A tax code is chosen only when the query found a
                                         ' matching output group. It is selected by value, and a
                                         ' failed select leaves that row's tax code as it was.
                                         If Not IsDBNull(m_drSelectRecord(i).Item("税码")) AndAlso Trim$(m_drSelectRecord(i).Item("税码")) <> "" Then
                                             Try
-                                                dtGrid.Columns.Item("18").Cells.Item(i + 1).Specific.Select(IIf(IsDBNull(m_drSelectRecord(i).Item("税码")), "", m_drSelectRecord(i).Item("税码")), SAPbouiCOM.BoSearchKey.psk_ByValue)
+                                                oMatrix.Columns.Item("18").Cells.Item(i + 1).Specific.Select(IIf(IsDBNull(m_drSelectRecord(i).Item("税码")), "", m_drSelectRecord(i).Item("税码")), SAPbouiCOM.BoSearchKey.psk_ByValue)
                                             Catch ex As Exception
                                             End Try
                                             
                                         End If
-                                        dtGrid.Columns.Item("20").Cells.Item(i + 1).Specific.string = IIf(IsDBNull(m_drSelectRecord(i).Item("含税单价")), "", m_drSelectRecord(i).Item("含税单价"))
-                                        dtGrid.Columns.Item("21").Cells.Item(i + 1).Specific.string = IIf(IsDBNull(m_drSelectRecord(i).Item("未税总计")), "", m_drSelectRecord(i).Item("未税总计"))
-                                        dtGrid.Columns.Item("25").Cells.Item(i + 1).Specific.string = IIf(IsDBNull(m_drSelectRecord(i).Item("交货日期")), "", m_drSelectRecord(i).Item("交货日期"))
-                                        dtGrid.Columns.Item("U_PuDoc").Cells.Item(i + 1).Specific.string = IIf(IsDBNull(m_drSelectRecord(i).Item("采购订单号")), "", m_drSelectRecord(i).Item("采购订单号"))
-                                        dtGrid.Columns.Item("U_PuLine").Cells.Item(i + 1).Specific.string = IIf(IsDBNull(m_drSelectRecord(i).Item("采购订单行号")), "", m_drSelectRecord(i).Item("采购订单行号"))
+                                        oMatrix.Columns.Item("20").Cells.Item(i + 1).Specific.string = IIf(IsDBNull(m_drSelectRecord(i).Item("含税单价")), "", m_drSelectRecord(i).Item("含税单价"))
+                                        oMatrix.Columns.Item("21").Cells.Item(i + 1).Specific.string = IIf(IsDBNull(m_drSelectRecord(i).Item("未税总计")), "", m_drSelectRecord(i).Item("未税总计"))
+                                        oMatrix.Columns.Item("25").Cells.Item(i + 1).Specific.string = IIf(IsDBNull(m_drSelectRecord(i).Item("交货日期")), "", m_drSelectRecord(i).Item("交货日期"))
+                                        oMatrix.Columns.Item("U_PuDoc").Cells.Item(i + 1).Specific.string = IIf(IsDBNull(m_drSelectRecord(i).Item("采购订单号")), "", m_drSelectRecord(i).Item("采购订单号"))
+                                        oMatrix.Columns.Item("U_PuLine").Cells.Item(i + 1).Specific.string = IIf(IsDBNull(m_drSelectRecord(i).Item("采购订单行号")), "", m_drSelectRecord(i).Item("采购订单行号"))
                                         
                                         
                                     Next
@@ -99,10 +99,10 @@ Public Class SYS_LORDR
                             Catch ex As Exception
                                 ' Any failure clears the half-filled matrix, so no partial copy
                                 ' remains.
-                                dtGrid.Clear()
+                                oMatrix.Clear()
                                 SboApplication.SetStatusBarMessage("请确保物料编号、物料描述、数量、单价、含税单价、未税总计、含税总计、交货日期、内部采购订单号、内部采购订单行号 等字段处于可显示并且可激活状态！", SAPbouiCOM.BoMessageTime.bmt_Short, True)
                             Finally
-                                oPrjForm.Freeze(False)
+                                oParentForm.Freeze(False)
 
                             End Try
 
