@@ -81,8 +81,8 @@ Public Class SJ_OINCL
 
                             odtSource = PublicClass.PublicFun.Get_DataRow(strSQL, GlobalObject.Connection, "")
 
-                            Dim MatchOITM As SAPbouiCOM.DBDataSource = oTarget.DataSources.DBDataSources.Item("@SJ_REPL1")
-                            MatchOITM.Clear()
+                            Dim oDBDataSource As SAPbouiCOM.DBDataSource = oTarget.DataSources.DBDataSources.Item("@SJ_REPL1")
+                            oDBDataSource.Clear()
 
                             Dim TotalVal As Double = 0
                             Dim TotalValDS As Double = 0
@@ -93,47 +93,47 @@ Public Class SJ_OINCL
 
                                     ' After Clear, rows are inserted at index i, so line order
                                     ' follows the query result.
-                                    MatchOITM.InsertRecord(i)
-                                    MatchOITM.SetValue("U_ItemCode", i, Trim(odtSource(i)("ItemCode")))
-                                    MatchOITM.SetValue("U_ItemName", i, Trim(odtSource(i)("Dscription")))
+                                    oDBDataSource.InsertRecord(i)
+                                    oDBDataSource.SetValue("U_ItemCode", i, Trim(odtSource(i)("ItemCode")))
+                                    oDBDataSource.SetValue("U_ItemName", i, Trim(odtSource(i)("Dscription")))
 
-                                    MatchOITM.SetValue("U_Qty", i, Trim(odtSource(i)("剩余数量")))
-                                    MatchOITM.SetValue("U_Price", i, Trim(odtSource(i)("Price")))
-                                    MatchOITM.SetValue("U_LineTotal", i, Trim(odtSource(i)("LineTotal")))
-                                    MatchOITM.SetValue("U_PriceAfVAT", i, Trim(odtSource(i)("PriceAfVAT")))
-                                    MatchOITM.SetValue("U_DocTotalAT", i, Trim(odtSource(i)("DocTotalAT")))
-                                    MatchOITM.SetValue("U_VatGroup", i, Trim(odtSource(i)("VatGroup")))
+                                    oDBDataSource.SetValue("U_Qty", i, Trim(odtSource(i)("剩余数量")))
+                                    oDBDataSource.SetValue("U_Price", i, Trim(odtSource(i)("Price")))
+                                    oDBDataSource.SetValue("U_LineTotal", i, Trim(odtSource(i)("LineTotal")))
+                                    oDBDataSource.SetValue("U_PriceAfVAT", i, Trim(odtSource(i)("PriceAfVAT")))
+                                    oDBDataSource.SetValue("U_DocTotalAT", i, Trim(odtSource(i)("DocTotalAT")))
+                                    oDBDataSource.SetValue("U_VatGroup", i, Trim(odtSource(i)("VatGroup")))
 
-                                    MatchOITM.SetValue("U_Rate", i, Trim(odtSource(i)("Rate")))
-                                    MatchOITM.SetValue("U_DocDate", i, Trim(odtSource(i)("ShipDate")))
-                                    MatchOITM.SetValue("U_CPX", i, Trim(odtSource(i)("U_CPX")))
-                                    MatchOITM.SetValue("U_ItemGG", i, Trim(odtSource(i)("U_ItemGG")))
-                                    MatchOITM.SetValue("U_ItemXH", i, Trim(odtSource(i)("U_ItemXH")))
-                                    MatchOITM.SetValue("U_PCS", i, Trim(odtSource(i)("U_PCS")))
+                                    oDBDataSource.SetValue("U_Rate", i, Trim(odtSource(i)("Rate")))
+                                    oDBDataSource.SetValue("U_DocDate", i, Trim(odtSource(i)("ShipDate")))
+                                    oDBDataSource.SetValue("U_CPX", i, Trim(odtSource(i)("U_CPX")))
+                                    oDBDataSource.SetValue("U_ItemGG", i, Trim(odtSource(i)("U_ItemGG")))
+                                    oDBDataSource.SetValue("U_ItemXH", i, Trim(odtSource(i)("U_ItemXH")))
+                                    oDBDataSource.SetValue("U_PCS", i, Trim(odtSource(i)("U_PCS")))
                                     ' The target's U_KHBH and U_KHMC take the purchase line's U_ZD
                                     ' and U_TP.
-                                    MatchOITM.SetValue("U_KHBH", i, Trim(odtSource(i)("U_ZD")))
-                                    MatchOITM.SetValue("U_KHMC", i, Trim(odtSource(i)("U_TP")))
-                                    MatchOITM.SetValue("U_ItemPP", i, Trim(odtSource(i)("U_ItmsGrpCod")))
-                                    MatchOITM.SetValue("U_ItemXH", i, Trim(odtSource(i)("U_ItemXH")))
-                                    MatchOITM.SetValue("U_ItemGG", i, Trim(odtSource(i)("U_ItemGG")))
+                                    oDBDataSource.SetValue("U_KHBH", i, Trim(odtSource(i)("U_ZD")))
+                                    oDBDataSource.SetValue("U_KHMC", i, Trim(odtSource(i)("U_TP")))
+                                    oDBDataSource.SetValue("U_ItemPP", i, Trim(odtSource(i)("U_ItmsGrpCod")))
+                                    oDBDataSource.SetValue("U_ItemXH", i, Trim(odtSource(i)("U_ItemXH")))
+                                    oDBDataSource.SetValue("U_ItemGG", i, Trim(odtSource(i)("U_ItemGG")))
 
-                                    MatchOITM.SetValue("U_WhsCode", i, Trim(odtSource(i)("WhsCode")))
-                                    MatchOITM.SetValue("U_WhsName", i, Trim(odtSource(i)("WhsName")))
+                                    oDBDataSource.SetValue("U_WhsCode", i, Trim(odtSource(i)("WhsCode")))
+                                    oDBDataSource.SetValue("U_WhsName", i, Trim(odtSource(i)("WhsName")))
 
                                     ' The unit is always PCS. BuyUnitMsr from the query is not
                                     ' used here.
-                                    MatchOITM.SetValue("U_UNIT", i, "PCS")
+                                    oDBDataSource.SetValue("U_UNIT", i, "PCS")
 
                                     ' These fields tie each copied line back to its purchase order
                                     ' line and to the delivery schedule row it came from.
-                                    MatchOITM.SetValue("U_BaseEntry", i, Trim(odtSource(i)("DocEntry")))
-                                    MatchOITM.SetValue("U_BaseNum", i, Trim(odtSource(i)("DocNum")))
-                                    MatchOITM.SetValue("U_BaseLine", i, Trim(odtSource(i)("LineNum")))
-                                    MatchOITM.SetValue("U_BaseType", i, Trim(odtSource(i)("ObjType")))
-                                    MatchOITM.SetValue("U_DHEntry", i, Trim(odtSource(i)("DHDocEntry")))
-                                    MatchOITM.SetValue("U_DHLine", i, Trim(odtSource(i)("DHLineId")))
-                                    MatchOITM.SetValue("U_ShipDate", i, Trim(odtSource(i)("到货日期").ToString()))
+                                    oDBDataSource.SetValue("U_BaseEntry", i, Trim(odtSource(i)("DocEntry")))
+                                    oDBDataSource.SetValue("U_BaseNum", i, Trim(odtSource(i)("DocNum")))
+                                    oDBDataSource.SetValue("U_BaseLine", i, Trim(odtSource(i)("LineNum")))
+                                    oDBDataSource.SetValue("U_BaseType", i, Trim(odtSource(i)("ObjType")))
+                                    oDBDataSource.SetValue("U_DHEntry", i, Trim(odtSource(i)("DHDocEntry")))
+                                    oDBDataSource.SetValue("U_DHLine", i, Trim(odtSource(i)("DHLineId")))
+                                    oDBDataSource.SetValue("U_ShipDate", i, Trim(odtSource(i)("到货日期").ToString()))
                                     ' The totals are sums over all copied rows. For example, lines
                                     ' of 150 and 80 give DocTotal 230.
                                     TotalVal += odtSource(i)("LineTotal")
