@@ -195,33 +195,33 @@ Public Class SJ_ONQC1
                         nArr = Get_DataRow(sqlstr, Connection, "")
                         If nArr.Length > 0 Then
                             oform.Freeze(True)
-                            Dim oMatrix As SAPbouiCOM.Grid
-                            Dim sqlstr2 As SAPbouiCOM.DataTable
-                            oMatrix = oform.Items.Item("Grid").Specific
-                            sqlstr2 = oform.DataSources.DataTables.Item("DataTable")
-                            sqlstr2 = oform.DataSources.DataTables.Item(0)
-                            sqlstr2.ExecuteQuery(sqlstr)
-                            oMatrix.DataTable = oform.DataSources.DataTables.Item("DataTable")
+                            Dim oGrid As SAPbouiCOM.Grid
+                            Dim oDataTable As SAPbouiCOM.DataTable
+                            oGrid = oform.Items.Item("Grid").Specific
+                            oDataTable = oform.DataSources.DataTables.Item("DataTable")
+                            oDataTable = oform.DataSources.DataTables.Item(0)
+                            oDataTable.ExecuteQuery(sqlstr)
+                            oGrid.DataTable = oform.DataSources.DataTables.Item("DataTable")
                             ' Columns are made read-only so the grid is only used for selection.
                             ' Sorting is allowed, which is why the Select handler maps rows
                             ' through GetDataTableRowIndex.
-                            For j As Integer = 0 To oMatrix.Columns.Count - 1
-                                oMatrix.Columns.Item(j).Editable = False
-                                oMatrix.Columns.Item(j).TitleObject.Sortable = True
+                            For j As Integer = 0 To oGrid.Columns.Count - 1
+                                oGrid.Columns.Item(j).Editable = False
+                                oGrid.Columns.Item(j).TitleObject.Sortable = True
                             Next
                             ' Link arrows open the item master (object type 4) and the warehouse
                             ' (object type 64).
-                            CObj(oMatrix.Columns.Item("物料代码")).LinkedObjectType = "4"
-                            CObj(oMatrix.Columns.Item("仓库代码")).LinkedObjectType = "64"
+                            CObj(oGrid.Columns.Item("物料代码")).LinkedObjectType = "4"
+                            CObj(oGrid.Columns.Item("仓库代码")).LinkedObjectType = "64"
                             oform.Freeze(False)
                         Else
                             SboApplication.SetStatusBarMessage("当前无满足条件数据!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
-                            Dim oMatrix As SAPbouiCOM.Grid
-                            oMatrix = oform.Items.Item("Grid").Specific
+                            Dim oGrid As SAPbouiCOM.Grid
+                            oGrid = oform.Items.Item("Grid").Specific
                             ' The table is cleared so rows from an earlier search cannot be
                             ' selected and copied.
-                            oMatrix.DataTable = oform.DataSources.DataTables.Item("DataTable")
-                            oMatrix.DataTable.Clear()
+                            oGrid.DataTable = oform.DataSources.DataTables.Item("DataTable")
+                            oGrid.DataTable.Clear()
                         End If
                     End If
                 Case SAPbouiCOM.BoEventTypes.et_FORM_CLOSE
