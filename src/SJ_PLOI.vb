@@ -76,18 +76,18 @@ Public Class SJ_PLOI
                                     End If
                                     Index = Index + 1
                                 Loop
-                                Dim aa = 1
-                                Do While (aa <= 1000)
+                                Dim iSuffix = 1
+                                Do While (iSuffix <= 1000)
                                     sSql = " SELECT  t0.[U_CardCode],t0.U_ItemCode, t2.U_Batch, t2.U_BoxNo FROM [LANNEZO_GZ].[dbo].[SJ_REBA2] AS t2
                                      LEFT JOIN [LANNEZO_GZ].[dbo].[@SJ_REBA1] AS t1 ON t2.DocEntry=t1.DocEntry  AND t2.LineId=t1.LineId
                                      LEFT JOIN  [LANNEZO_GZ].[dbo].[@SJ_REBA] AS t0 ON t1.DocEntry = t0.DocEntry
-                                     WHERE t0.[U_CardCode]='" & CardCode & "' and t0.U_ItemCode='" & ICODE & "' and t2.U_Batch='" & Batch & aa & "'"
+                                     WHERE t0.[U_CardCode]='" & CardCode & "' and t0.U_ItemCode='" & ICODE & "' and t2.U_Batch='" & Batch & iSuffix & "'"
                                     Dim dr As System.Data.DataRow() = Get_DataRow(sSql, Connection, "")
                                     If dr.Length = 0 Then
                                         Exit Do
                                     Else
-                                        aa = aa + 1
-                                        aa = aa + 1
+                                        iSuffix = iSuffix + 1
+                                        iSuffix = iSuffix + 1
                                     End If
 
 
