@@ -365,7 +365,7 @@ Public Class SJ_QCPS
                         oDBDataSource1 = oForm.DataSources.DBDataSources.Item("@SJ_QCPS1")
                         SetCompany(True, SboApplication, SBOCompany)
                         Dim StockTransfer As SAPbobsCOM.StockTransfer = SBOCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oStockTransfer)
-                        Dim oInvoice As SAPbobsCOM.Documents = SBOCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oPurchaseReturns)
+                        Dim oPurchaseReturn As SAPbobsCOM.Documents = SBOCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oPurchaseReturns)
                         Dim oRecordSet, oRecordSet1 As SAPbobsCOM.Recordset
                         oRecordSet = SBOCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
                         oRecordSet1 = SBOCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
@@ -383,10 +383,10 @@ Public Class SJ_QCPS
                                 StockTransfer.TaxDate = Now
                             End If
                             If IsTH Then
-                                oInvoice.CardCode = oForm.Items.Item("CardCode").Specific.String
-                                oInvoice.DocDate = Now
-                                oInvoice.TaxDate = Now
-                                oInvoice.DocDueDate = Now
+                                oPurchaseReturn.CardCode = oForm.Items.Item("CardCode").Specific.String
+                                oPurchaseReturn.DocDate = Now
+                                oPurchaseReturn.TaxDate = Now
+                                oPurchaseReturn.DocDueDate = Now
                             End If
                             oMatrix = CType(oForm.Items.Item("Mat1").Specific, SAPbouiCOM.Matrix)
                             Dim sTgdLineId As String = ""
@@ -469,31 +469,31 @@ Public Class SJ_QCPS
                                         If Trim(oDBDataSource1.GetValue("U_IsReturn", i)) <> "Y" Then
                                             If Trim(oDBDataSource1.GetValue("U_OResult", i)) = "B" AndAlso CDbl(oDBDataSource1.GetValue("U_OutQty", i)) > 0 Then
                                                 SboApplication.SetStatusBarMessage("正在退货第 " & i + 1 & " 行", SAPbouiCOM.BoMessageTime.bmt_Short, False)
-                                                oInvoice.Lines.ItemCode = Trim(oDBDataSource1.GetValue("U_ItemCode", i))
-                                                oInvoice.Lines.Quantity = CDbl(oDBDataSource1.GetValue("U_OutQty", i))
+                                                oPurchaseReturn.Lines.ItemCode = Trim(oDBDataSource1.GetValue("U_ItemCode", i))
+                                                oPurchaseReturn.Lines.Quantity = CDbl(oDBDataSource1.GetValue("U_OutQty", i))
                                                 ' Unless MMS_INIT.NoSourceForPR is set, each return
                                                 ' line is based on the goods receipt PO line given
                                                 ' by U_PurDoc and U_PurLine.
                                                 If Not MMS_INIT.NoSourceForPR Then
-                                                    oInvoice.Lines.BaseEntry = Trim(oDBDataSource1.GetValue("U_PurDoc", i))
-                                                    oInvoice.Lines.BaseLine = Trim(oDBDataSource1.GetValue("U_PurLine", i))
-                                                    oInvoice.Lines.BaseType = SAPbobsCOM.BoObjectTypes.oPurchaseDeliveryNotes
+                                                    oPurchaseReturn.Lines.BaseEntry = Trim(oDBDataSource1.GetValue("U_PurDoc", i))
+                                                    oPurchaseReturn.Lines.BaseLine = Trim(oDBDataSource1.GetValue("U_PurLine", i))
+                                                    oPurchaseReturn.Lines.BaseType = SAPbobsCOM.BoObjectTypes.oPurchaseDeliveryNotes
                                                 End If
                                                 ' Returns leave from U_MWhsCode, the same warehouse
                                                 ' the transfers take stock from.
-                                                oInvoice.Lines.WarehouseCode = Trim(oDBDataSource1.GetValue("U_MWhsCode", i))
+                                                oPurchaseReturn.Lines.WarehouseCode = Trim(oDBDataSource1.GetValue("U_MWhsCode", i))
                                                 If Item_IsManBtchNum(Trim(IIf(IsDBNull(oDBDataSource1.GetValue("U_ItemCode", i)), 0, oDBDataSource1.GetValue("U_ItemCode", i)))) Then
-                                                    oInvoice.Lines.BatchNumbers.BatchNumber = Trim(oDBDataSource1.GetValue("U_BatchNo", i))
-                                                    oInvoice.Lines.BatchNumbers.Quantity = CDbl(oDBDataSource1.GetValue("U_OutQty", i))
+                                                    oPurchaseReturn.Lines.BatchNumbers.BatchNumber = Trim(oDBDataSource1.GetValue("U_BatchNo", i))
+                                                    oPurchaseReturn.Lines.BatchNumbers.Quantity = CDbl(oDBDataSource1.GetValue("U_OutQty", i))
                                                 End If
                                                 ' These user fields point the return line back to
                                                 ' this review document and line.
-                                                oInvoice.Lines.UserFields.Fields.Item("U_BaseType").Value = "SJ_QCPS"
-                                                oInvoice.Lines.UserFields.Fields.Item("U_BaseEntry").Value = Trim(oDBDataSource.GetValue("DocEntry", 0))
-                                                oInvoice.Lines.UserFields.Fields.Item("U_BaseNum").Value = Trim(oDBDataSource.GetValue("DocNum", 0))
-                                                oInvoice.Lines.UserFields.Fields.Item("U_BaseLine").Value = Trim(oDBDataSource1.GetValue("LineId", i))
+                                                oPurchaseReturn.Lines.UserFields.Fields.Item("U_BaseType").Value = "SJ_QCPS"
+                                                oPurchaseReturn.Lines.UserFields.Fields.Item("U_BaseEntry").Value = Trim(oDBDataSource.GetValue("DocEntry", 0))
+                                                oPurchaseReturn.Lines.UserFields.Fields.Item("U_BaseNum").Value = Trim(oDBDataSource.GetValue("DocNum", 0))
+                                                oPurchaseReturn.Lines.UserFields.Fields.Item("U_BaseLine").Value = Trim(oDBDataSource1.GetValue("LineId", i))
                                                 RTLineId = RTLineId & Trim(oDBDataSource1.GetValue("LineId", i)) & ","
-                                                oInvoice.Lines.Add()
+                                                oPurchaseReturn.Lines.Add()
                                             End If
                                         End If
                                     End If
@@ -522,13 +522,13 @@ Public Class SJ_QCPS
                                     Dim sPatch As String = ""
                                     ' GetNewObjectCode returns the key of the most recently added
                                     ' object. The transfer's DocEntry must therefore go into
-                                    ' sPatch before oInvoice.Add runs. DocEntry is then
+                                    ' sPatch before oPurchaseReturn.Add runs. DocEntry is then
                                     ' overwritten with the return's key.
                                     SBOCompany.GetNewObjectCode(DocEntry)
                                     sPatch = " update [@SJ_QCPS1] set u_iscreate = N'Y',U_IMEntry = '" & DocEntry & "' where   docentry = '" & Sql_Text(Trim(oForm.Items.Item("DocEntry").Specific.String)) & "' and LineId in " & sTgdLineId & " "
                                     Dim errCode2 As Integer
                                     Dim errMsg2 As String = ""
-                                    If oInvoice.Add() Then
+                                    If oPurchaseReturn.Add() Then
                                         SBOCompany.GetLastError(errCode2, errMsg2)
                                         If SBOCompany.InTransaction Then SBOCompany.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
                                         Dim sMessage As String = ""
@@ -580,7 +580,7 @@ Public Class SJ_QCPS
                                     SboApplication.SetStatusBarMessage("添加库存转储单\采购退货单 成功！", SAPbouiCOM.BoMessageTime.bmt_Short, False)
                                 End If
                             ElseIf Not IsTgd And IsTH Then
-                                If oInvoice.Add() Then
+                                If oPurchaseReturn.Add() Then
                                     Dim errCode3 As Integer
                                     Dim errMsg3 As String = ""
                                     SBOCompany.GetLastError(errCode3, errMsg3)
