@@ -54,10 +54,10 @@ Public Class SJ_REBA : Inherits BaseForm
                     Else
                         If pVal.BeforeAction = False Then
                             If pVal.ItemUID = "CreBNum" Then
-                                Dim sNotMenu As String = ""
+                                Dim sMode As String = ""
 
                                 If oForm.Mode = SAPbouiCOM.BoFormMode.fm_ADD_MODE Then
-                                    sNotMenu = "Add"
+                                    sMode = "Add"
                                 End If
                                 oForm.Freeze(True)
                                 Try
@@ -105,7 +105,7 @@ Public Class SJ_REBA : Inherits BaseForm
                                     ' In update mode the form is saved at once by clicking "1", so
                                     ' the new batches are stored. In add mode this is skipped and
                                     ' the user saves.
-                                    If sNotMenu <> "Add" Then
+                                    If sMode <> "Add" Then
                                         If oForm.Mode = SAPbouiCOM.BoFormMode.fm_UPDATE_MODE Then
                                             oForm.Items.Item("1").Click(SAPbouiCOM.BoCellClickType.ct_Regular)
                                         End If
