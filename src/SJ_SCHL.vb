@@ -690,9 +690,9 @@ Public Class SJ_SCHL : Inherits BaseForm
     ''' document.
     ''' </summary>
     Private Sub SetItemStatus(ByVal bBoolean As Boolean, ByVal oForm As SAPbouiCOM.Form)
-        Dim bTrue As Boolean
-        bTrue = PublicClass.PublicFun.App_Approve_SetItemStatus(GlobalObject.sSysUserName, oForm, GlobalObject.Connection)
-        If bTrue = True Then
+        Dim bEditable As Boolean
+        bEditable = PublicClass.PublicFun.App_Approve_SetItemStatus(GlobalObject.sSysUserName, oForm, GlobalObject.Connection)
+        If bEditable = True Then
             App_ItemStatus(True, oForm)
         Else
             App_ItemStatus(False, oForm)
