@@ -18,7 +18,7 @@ Public Class SJ_SCHL_ADD : Inherits BaseForm
             Select Case pVal.EventType
                 Case SAPbouiCOM.BoEventTypes.et_CLICK
                     If pVal.ItemUID = "Select" And pVal.BeforeAction = False Then
-                        Dim ProdOrder As SAPbouiCOM.SelectedRows, Sql As String
+                        Dim oRows As SAPbouiCOM.SelectedRows, Sql As String
                         Dim oRow As DataRow()
                         ' Each picked row adds a key shaped like the SQL expression DocEntry + '*'
                         ' + LineNum. The closing '' follows the last comma, so two picked rows
@@ -26,13 +26,13 @@ Public Class SJ_SCHL_ADD : Inherits BaseForm
                         Dim str1 As String = "("
                         Dim oGrid As SAPbouiCOM.Grid
                         oGrid = oForm.Items.Item("Grid").Specific
-                        ProdOrder = oGrid.Rows.SelectedRows
-                        If ProdOrder.Count > 0 Then
-                            For i = 0 To ProdOrder.Count - 1
+                        oRows = oGrid.Rows.SelectedRows
+                        If oRows.Count > 0 Then
+                            For i = 0 To oRows.Count - 1
                                 ' Rows come in the order they were selected. The query below
                                 ' re-sorts by DocEntry and ItemCode, so pick order does not affect
                                 ' the matrix.
-                                str1 += "'" + CStr(oGrid.DataTable.GetValue("施工单号", oGrid.GetDataTableRowIndex(ProdOrder.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))) + "*" + CStr(oGrid.DataTable.GetValue("生产订单行", oGrid.GetDataTableRowIndex(ProdOrder.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))) + "',"
+                                str1 += "'" + CStr(oGrid.DataTable.GetValue("施工单号", oGrid.GetDataTableRowIndex(oRows.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))) + "*" + CStr(oGrid.DataTable.GetValue("生产订单行", oGrid.GetDataTableRowIndex(oRows.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))) + "',"
                             Next
                             str1 = str1 & "'')"
                             ' The outstanding check is applied again here. A picked line that was
@@ -99,7 +99,7 @@ Public Class SJ_SCHL_ADD : Inherits BaseForm
                             End Try
                             oFormD.Freeze(False)
                             SboApplication.SetStatusBarMessage("数据加载成功!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
-                        ElseIf ProdOrder.Count = 0 Then
+                        ElseIf oRows.Count = 0 Then
                             SboApplication.SetStatusBarMessage("请选择数据!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
                             Exit Sub
                         End If
