@@ -14,25 +14,25 @@ Public Class SJ_TOIGE1
             Select Case pVal.EventType
                 Case SAPbouiCOM.BoEventTypes.et_CLICK
                     If pVal.ItemUID = "Select" And pVal.BeforeAction = False Then
-                        Dim box_Data As SAPbouiCOM.SelectedRows
+                        Dim oRows As SAPbouiCOM.SelectedRows
                         Dim hshTab = New Hashtable
                         Dim sqlin As String = "("
                         Dim aSql As String
                         oGrid = oForm.Items.Item("Grid").Specific
-                        box_Data = oGrid.Rows.SelectedRows
-                        If box_Data.Count > 0 Then
-                            For i = 0 To box_Data.Count - 1
+                        oRows = oGrid.Rows.SelectedRows
+                        If oRows.Count > 0 Then
+                            For i = 0 To oRows.Count - 1
                                 ' Builds the SQL IN list from the chosen rows, with quotes
                                 ' doubled. For example, rows 12/1 and 12/3 give
                                 ' ('12*1','12*3',''). The format must match the
                                 ' cast(DocEntry)+'*'+cast(LineId) expression in the query.
-                                sqlin = sqlin & "'" & Replace(CType(oGrid.DataTable.GetValue("发货申请单号", oGrid.GetDataTableRowIndex(box_Data.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder))), String), "'", "''") & "*" & Replace(CType(oGrid.DataTable.GetValue("行", oGrid.GetDataTableRowIndex(box_Data.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder))), String), "'", "''") & "',"
+                                sqlin = sqlin & "'" & Replace(CType(oGrid.DataTable.GetValue("发货申请单号", oGrid.GetDataTableRowIndex(oRows.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder))), String), "'", "''") & "*" & Replace(CType(oGrid.DataTable.GetValue("行", oGrid.GetDataTableRowIndex(oRows.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder))), String), "'", "''") & "',"
                                 ' Keys use the same DocEntry*LineId format as the IN list. The
                                 ' value is the grid's remaining quantity, which the user may have
                                 ' edited (see DataLoad), so it can differ from the database value.
                                 ' Hashtable.Add throws on a duplicate key, which the outer catch
                                 ' reports.
-                                hshTab.Add(CType(oGrid.DataTable.GetValue("发货申请单号", oGrid.GetDataTableRowIndex(box_Data.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder))), String) & "*" & CType(oGrid.DataTable.GetValue("行", oGrid.GetDataTableRowIndex(box_Data.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder))), String), CType(oGrid.DataTable.GetValue("剩余发货申请数量", oGrid.GetDataTableRowIndex(box_Data.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder))), String))
+                                hshTab.Add(CType(oGrid.DataTable.GetValue("发货申请单号", oGrid.GetDataTableRowIndex(oRows.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder))), String) & "*" & CType(oGrid.DataTable.GetValue("行", oGrid.GetDataTableRowIndex(oRows.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder))), String), CType(oGrid.DataTable.GetValue("剩余发货申请数量", oGrid.GetDataTableRowIndex(oRows.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder))), String))
                             Next
                             ' The trailing empty literal closes the list after the last comma.
                             sqlin = sqlin & "'')"
@@ -102,7 +102,7 @@ Public Class SJ_TOIGE1
                             End Try
 
                             oSourceForm.Freeze(False)
-                        ElseIf box_Data.Count = 0 Then
+                        ElseIf oRows.Count = 0 Then
                             GlobalObject.SboApplication.SetStatusBarMessage("请选择数据!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
                             Exit Sub
                         End If
