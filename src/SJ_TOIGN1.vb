@@ -11,7 +11,7 @@ Namespace MMS
 Public Class SJ_TOIGN1
     Inherits BaseForm
     Public Overrides Sub ItemEvent(FormUID As String, ByRef pVal As ItemEvent, ByRef BubbleEvent As Boolean)
-        Dim oForm, ThisForm As Form
+        Dim oForm, oParentForm As Form
         Dim oMatrix As Matrix
         Dim oGrid As Grid
         Dim sqlstr As String = ""
@@ -24,7 +24,7 @@ Public Class SJ_TOIGN1
                         ' item code as edited in the grid, because the query below returns only
                         ' the stored values.
                         Dim dicQty As New Hashtable
-                        Dim dicWhsCode As New Hashtable
+                        Dim dicItemCode As New Hashtable
                         '筛选出勾选的数据
                         Dim sKeyList As String = "("
 
@@ -36,7 +36,7 @@ Public Class SJ_TOIGN1
                                 ' LineId, so both formats must stay in step.
                                 sKeyList = sKeyList & "'" & oGrid.DataTable.GetValue("收货申请单号", oGrid.GetDataTableRowIndex(oGrid.Rows.SelectedRows.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder))) & "*" & oGrid.DataTable.GetValue("行", oGrid.GetDataTableRowIndex(oGrid.Rows.SelectedRows.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder))) & "',"
                                 dicQty.Add(oGrid.DataTable.GetValue("收货申请单号", oGrid.GetDataTableRowIndex(oGrid.Rows.SelectedRows.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder))) & "*" & oGrid.DataTable.GetValue("行", oGrid.GetDataTableRowIndex(oGrid.Rows.SelectedRows.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder))), oGrid.DataTable.GetValue("剩余收货申请数量", oGrid.GetDataTableRowIndex(oGrid.Rows.SelectedRows.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder))))
-                                dicWhsCode.Add(oGrid.DataTable.GetValue("收货申请单号", oGrid.GetDataTableRowIndex(oGrid.Rows.SelectedRows.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder))) & "*" & oGrid.DataTable.GetValue("行", oGrid.GetDataTableRowIndex(oGrid.Rows.SelectedRows.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder))), oGrid.DataTable.GetValue("收货物料编号", oGrid.GetDataTableRowIndex(oGrid.Rows.SelectedRows.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder))))
+                                dicItemCode.Add(oGrid.DataTable.GetValue("收货申请单号", oGrid.GetDataTableRowIndex(oGrid.Rows.SelectedRows.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder))) & "*" & oGrid.DataTable.GetValue("行", oGrid.GetDataTableRowIndex(oGrid.Rows.SelectedRows.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder))), oGrid.DataTable.GetValue("收货物料编号", oGrid.GetDataTableRowIndex(oGrid.Rows.SelectedRows.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder))))
 
                             Next
                             ' Every key ends with a comma, so the closing '' keeps the list valid,
@@ -57,8 +57,8 @@ Public Class SJ_TOIGN1
                             Dim Row As DataRow() = PublicClass.PublicFun.Get_DataRow(sqlstr, Connection, "")
                             ' The parent must be looked up before oForm.Close, because closing
                             ' removes this form's entry from Module_FormModuleHas.
-                            ThisForm = SboApplication.Forms.Item(Module_FormModuleHas(pVal.FormUID))
-                            oMatrix = ThisForm.Items.Item("13").Specific
+                            oParentForm = SboApplication.Forms.Item(Module_FormModuleHas(pVal.FormUID))
+                            oMatrix = oParentForm.Items.Item("13").Specific
                             ' Existing matrix lines are replaced, not appended.
                             oMatrix.Clear()
                             ' The grid is gone after this, which is why quantities and item codes
@@ -66,7 +66,7 @@ Public Class SJ_TOIGN1
                             oForm.Close()
                             ' Freeze(False) comes after the Try, so a load error still unfreezes
                             ' the form.
-                            ThisForm.Freeze(True)
+                            oParentForm.Freeze(True)
                             Try
                                 If Row.Length > 0 Then
 
@@ -79,7 +79,7 @@ Public Class SJ_TOIGN1
                                         ' of the row is still filled.
                                         Try
                                             Dim str As String = Row(i)("收货申请单号") & "*" & Row(i)("行")
-                                            oMatrix.Columns.Item("1").Cells.Item(i + 1).Specific.string = dicWhsCode(str)
+                                            oMatrix.Columns.Item("1").Cells.Item(i + 1).Specific.string = dicItemCode(str)
                                         Catch ex As Exception
 
                                         End Try
@@ -107,7 +107,7 @@ Public Class SJ_TOIGN1
                                 oMatrix.Clear()
                                 SboApplication.SetStatusBarMessage("数据加载失败，请重新加载! 原因 - " & ex.Message & "", SAPbouiCOM.BoMessageTime.bmt_Short, True)
                             End Try
-                            ThisForm.Freeze(False)
+                            oParentForm.Freeze(False)
                         ElseIf oGrid.Rows.SelectedRows.Count = 0 Then
                             SboApplication.SetStatusBarMessage("请选择数据!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
                             Exit Sub
@@ -122,7 +122,7 @@ Public Class SJ_TOIGN1
                         Dim InType As String = Trim(oForm.Items.Item("InType").Specific.string)
                         Dim FrDate As String = Trim(oForm.Items.Item("FrDate").Specific.string)
                         Dim ToDate As String = Trim(oForm.Items.Item("ToDate").Specific.string)
-                        ThisForm = SboApplication.Forms.Item(Module_FormModuleHas(pVal.FormUID))
+                        oParentForm = SboApplication.Forms.Item(Module_FormModuleHas(pVal.FormUID))
                         '查询语句
                         If InType <> "" Then str = str & "  and Isnull(t0.U_InType,'') like '%" & Replace(InType, "'", "''") & "%'  "
                         ' Filters on DocEntry, the value the grid's 收货申请单号 column shows.
