@@ -17,7 +17,7 @@ Public Class SJ_WHSC
         Dim sboDataSource As SAPbouiCOM.DBDataSource
         Dim sql As String = ""
         Dim strDate As String = ""
-        Dim DocEntry As String = ""
+        Dim sUpdateSql As String = ""
         ' While a child form opened from this form is registered, every event here is blocked and
         ' the child is brought to the front. This makes the child behave like a modal dialog.
         If Form_ModuleHas.ContainsKey(pVal.FormUID) Then
@@ -198,8 +198,8 @@ Public Class SJ_WHSC
                         ElseIf FPRows.Length = 0 Then
                             sql = "update [@SJ_WHSC] set U_ISDY='Y' where isnull(U_ISDY,'')<>'W'"
                             FPRows = Get_DataRow(sql, Connection)
-                            DocEntry = "update [@SJ_WHSC] set  U_ISDY='N',U_DocType='A' where DocEntry= '" & Replace(Trim(oForm.Items.Item("DocEntry").Specific.String), "'", "''") & "'"
-                            FPRows = Get_DataRow(DocEntry, Connection)
+                            sUpdateSql = "update [@SJ_WHSC] set  U_ISDY='N',U_DocType='A' where DocEntry= '" & Replace(Trim(oForm.Items.Item("DocEntry").Specific.String), "'", "''") & "'"
+                            FPRows = Get_DataRow(sUpdateSql, Connection)
                             SboApplication.MessageBox("发送打印成功！", 1, "Ok")
                             SboApplication.ActivateMenuItem("1304")
                             BubbleEvent = False
@@ -277,8 +277,8 @@ Public Class SJ_WHSC
                             ' 'B' is written only after every item code has passed the '02' prefix check.
                             sql = "update [@SJ_WHSC] set U_ISDY='Y' where isnull(U_ISDY,'')<>'W'"
                             FPRows = Get_DataRow(sql, Connection)
-                            DocEntry = "update [@SJ_WHSC] set  U_ISDY='N',U_DocType='B' where DocEntry= '" & Replace(Trim(oForm.Items.Item("DocEntry").Specific.String), "'", "''") & "'"
-                            FPRows = Get_DataRow(DocEntry, Connection)
+                            sUpdateSql = "update [@SJ_WHSC] set  U_ISDY='N',U_DocType='B' where DocEntry= '" & Replace(Trim(oForm.Items.Item("DocEntry").Specific.String), "'", "''") & "'"
+                            FPRows = Get_DataRow(sUpdateSql, Connection)
                             SboApplication.MessageBox("发送打印成功！", 1, "Ok")
                             SboApplication.ActivateMenuItem("1304")
                             BubbleEvent = False
