@@ -1,4 +1,4 @@
-'议题 13：CALRAVEX_* 与 XS_* 窗体及其选择窗，经启动代码的路由，由桩客户端扮演用户操作
+'CALRAVEX_* 与 XS_* 窗体及其选择窗，经启动代码的路由，由桩客户端扮演用户操作
 Public Class CalravexTests
     Private ReadOnly a As SAPbouiCOM.Application = App()
 
