@@ -20,7 +20,7 @@ Public Class Form
     Public Property Visible As Boolean
     Public Property PaneLevel As Integer
     Public Property AutoManaged As Boolean
-    Public Property SupportedModes As Integer = -1
+    Public Property SupportedModes As Integer = BoAutoFormMode.afm_All
     Public Property DefButton As String = ""
     Public Property ReportType As String = ""
     Public ReadOnly Property Items As SAPbouiCOM.Items
