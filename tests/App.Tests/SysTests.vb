@@ -39,7 +39,7 @@ Public Class SysTests
         Return a.Forms.Item(CStr(GlobalObject.Form_ModuleHas(oParent.UniqueID)))
     End Function
 
-    '选择窗体的表格数据行（第一列取值 sPrefix & 行号）
+    '选择窗体的表格，添加 iCount 个空数据行
     Private Function GridRows(ByVal oForm As SAPbouiCOM.Form, ByVal iCount As Integer) As SAPbouiCOM.Grid
         Dim oGrid As SAPbouiCOM.Grid = oForm.Items.Item("Grid").Specific
         oGrid.DataTable.Rows.Add(iCount)

@@ -1,5 +1,5 @@
-'生产管理（二，续）：工单转产、生产反馈及其选择与录入窗体经启动代码的路由与桩客户端操作
-Public Class MpsPart2bTests
+'生产管理：工单转产、生产反馈及其选择与录入窗体经启动代码的路由与桩客户端操作
+Public Class MpsTransferAndFeedbackTests
     '转产明细：两行转出施工单（A 类转入已有工单）与一行空行
     Private Function OpenPRCVWithRows(ByVal oApp As SAPbouiCOM.Application) As SAPbouiCOM.Form
         Dim oForm As SAPbouiCOM.Form = OpenScreen("MPS_PRCV")

@@ -1,5 +1,5 @@
-'生产模块窗体（第一部分）：经启动的菜单与事件分派，以桩客户端操作
-Public Class MpsPart1Tests
+'生产模块窗体（MPS_DSPH 至 MPS_OURT_SJ）：经启动的菜单与事件分派，以桩客户端操作
+Public Class MpsScreensDToOTests
     <Fact>
     Public Sub INIS_SaveChecksRequiredFields()
         Dim f As SAPbouiCOM.Form = OpenScreen("MPS_INIS")

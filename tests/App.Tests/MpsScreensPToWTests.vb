@@ -1,5 +1,5 @@
-'生产管理（二）：MPS_PLJS 至 MPS_WQCF_ST 各窗体经启动代码的路由与桩客户端操作
-Public Class MpsPart2Tests
+'生产管理：MPS_PLJS 至 MPS_WQCF_ST 各窗体经启动代码的路由与桩客户端操作
+Public Class MpsScreensPToWTests
     <Fact>
     Public Sub PLJS_LoadNeedsACondition()
         Dim oForm As SAPbouiCOM.Form = OpenScreen("MPS_PLJS"), oApp = App()

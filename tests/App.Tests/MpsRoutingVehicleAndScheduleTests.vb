@@ -1,5 +1,5 @@
-'生产管理（二）续：工艺路线、用车申请、排程计划各窗体经启动代码的路由与桩客户端操作
-Public Class MpsPart2cTests
+'生产管理：工艺路线、用车申请、排程计划各窗体经启动代码的路由与桩客户端操作
+Public Class MpsRoutingVehicleAndScheduleTests
     <Fact>
     Public Sub ROUT_SaveChecksOperationRows()
         Dim oForm As SAPbouiCOM.Form = OpenScreen("MPS_ROUT_SELDAREX"), oApp = App()
