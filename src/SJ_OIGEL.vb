@@ -179,7 +179,7 @@ Public Class SJ_OIGEL
                                  and t2.Quantity > isnull(t2.U_DelReqQty,0)
 								 and isnull(t4.剩余数量,0)>0" & vbLf & sSql & ""
                         ' This first run only decides between loading the grid and showing the
-                        ' no-data message. The grid then runs the same SQL again at 165.
+                        ' no-data message. The grid then runs the same SQL again below.
                         Dim oPurchaseRows() As DataRow = PublicClass.PublicFun.Get_DataRow(sSql, GlobalObject.Connection, "")
 
 
