@@ -354,7 +354,7 @@ Public Class MPS_TFAI
         oDBDetail = oForm.DataSources.DBDataSources.Item(DBSName)
         oMatrix = oForm.Items.Item(sMatrixID).Specific
         oMatrix.FlushToDataSource()
-        ' Trailing records whose sKeyValue column equals sKeyValue (blank by default) are removed
+        ' Trailing records whose sKeyCode column equals sKeyValue (blank by default) are removed
         ' from the end until one differs, but at least one record is always kept, so the data
         ' source never ends up empty.
         If oDBDetail.Size > 1 Then
