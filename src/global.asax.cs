@@ -35,12 +35,12 @@ namespace MMS
             // Append mode creates the file if absent; FileShare.Read lets others read it while it
             // is open, but a second writer at the same moment gets an IOException.
             FileStream fileStream = fileInfo.Open(FileMode.Append, FileAccess.Write, FileShare.Read);
-            System.IO.StreamWriter reStreamWritewr = new StreamWriter(fileStream);
+            System.IO.StreamWriter streamWriter = new StreamWriter(fileStream);
             // Each entry starts with a millisecond timestamp, followed by the error text and the
             // event-args type name.
-            reStreamWritewr.WriteLine(string.Format("{0} | --> {1} ", DateTime.Now.ToString("yyyy/MM/dd HH:mm:ss:fff"), strerr + e.ToString()));
+            streamWriter.WriteLine(string.Format("{0} | --> {1} ", DateTime.Now.ToString("yyyy/MM/dd HH:mm:ss:fff"), strerr + e.ToString()));
             //close the files
-            reStreamWritewr.Close();
+            streamWriter.Close();
             // Closing the writer also closes the stream, so this second close has no further
             // effect.
             fileStream.Close();
