@@ -27,9 +27,9 @@ namespace MMS
         {
             try
             {
-                DataControlRowType row = e.Row.RowType;
+                DataControlRowType type = e.Row.RowType;
                 // Header, footer and pager rows get no hover effect.
-                if (row != DataControlRowType.DataRow)
+                if (type != DataControlRowType.DataRow)
                 {
                     return;
                 }
