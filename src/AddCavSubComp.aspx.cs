@@ -79,9 +79,9 @@ namespace MMS
         //模具状态
         private void BindCompStatus(string sValue)
         {
-            DataTable dtCoreStatus = CompBasisBLL.BindCompStatus();
+            DataTable dtCompStatus = CompBasisBLL.BindCompStatus();
             ddlStatus.Items.Clear();
-            ddlStatus.DataSource = dtCoreStatus;
+            ddlStatus.DataSource = dtCompStatus;
             ddlStatus.DataTextField = "CODENAME";
             ddlStatus.DataValueField = "CODE";
             ddlStatus.DataBind();
