@@ -108,8 +108,8 @@ namespace MMS
         {
             // The script is registered through ScriptManager so it also runs after a partial
             // UpdatePanel postback.
-            string url = "window.showModalDialog('AddCoreEquipMT.aspx',window,'dialogTop=100px;dialogLeft=300px;dialogWidth=800px;dialogHeight=580px;');";
-            ScriptManager.RegisterStartupScript(this, base.GetType(), "myscript", url, true);
+            string script = "window.showModalDialog('AddCoreEquipMT.aspx',window,'dialogTop=100px;dialogLeft=300px;dialogWidth=800px;dialogHeight=580px;');";
+            ScriptManager.RegisterStartupScript(this, base.GetType(), "myscript", script, true);
         }
 
 
@@ -227,8 +227,8 @@ namespace MMS
                 string mno = ((Button)(e.Row.FindControl("btnModify"))).CommandArgument;
                 // Double-click opens the mold detail page with the row's btnModify argument, not
                 // an equipment page.
-                string url = "window.showModalDialog('SingleMoldInfo.aspx?Mno=" + HttpUtility.UrlEncode(mno).Replace("'", "%27") + "',window,'dialogTop=100px;dialogLeft=300px;dialogWidth=950px;dialogHeight=800px;');";
-                e.Row.Attributes.Add("ondblclick", "javascript:" + url);
+                string script = "window.showModalDialog('SingleMoldInfo.aspx?Mno=" + HttpUtility.UrlEncode(mno).Replace("'", "%27") + "',window,'dialogTop=100px;dialogLeft=300px;dialogWidth=950px;dialogHeight=800px;');";
+                e.Row.Attributes.Add("ondblclick", "javascript:" + script);
             }
             catch
             {

@@ -368,8 +368,8 @@ namespace MMS
                 cb.Attributes.Add("onclick", "ChangeGet(" + cb.ClientID + ")");
                 string mno = ((Button)(e.Row.FindControl("btnModify"))).CommandArgument;
                 // The mold number from the Modify button is URL-encoded into the dialog URL.
-                string url = "window.showModalDialog('SingleMoldInfo.aspx?Mno=" + HttpUtility.UrlEncode(mno).Replace("'", "%27") + "',window,'dialogTop=100px;dialogLeft=300px;dialogWidth=950px;dialogHeight=800px;');";
-                e.Row.Attributes.Add("ondblclick", "javascript:" + url);
+                string script = "window.showModalDialog('SingleMoldInfo.aspx?Mno=" + HttpUtility.UrlEncode(mno).Replace("'", "%27") + "',window,'dialogTop=100px;dialogLeft=300px;dialogWidth=950px;dialogHeight=800px;');";
+                e.Row.Attributes.Add("ondblclick", "javascript:" + script);
             }
             catch
             {
