@@ -519,7 +519,7 @@ namespace MMS
 
             //Select==>得到CODENAME欄位
             //此行等同于 SELECT CODENAME FROM table
-            var linqStatusTable = table.AsEnumerable().Select(tbStatusTable => tbStatusTable.Field<string>("CODENAME"));
+            var linqStatusTable = table.AsEnumerable().Select(row => row.Field<string>("CODENAME"));
 
             //存取dictionary
             int i = 0;

@@ -258,8 +258,8 @@ namespace MMS
         public void GetStatusDic(DataTable table)
         {
             Dictionary<string, string> statusDic = new Dictionary<string, string>();
-            IEnumerable<string> q = from tbStatusTable in table.AsEnumerable()
-                                    select tbStatusTable.Field<string>("CODENAME");
+            IEnumerable<string> q = from row in table.AsEnumerable()
+                                    select row.Field<string>("CODENAME");
             int i = 0;
             foreach (string element in q)
             {

@@ -403,8 +403,8 @@ namespace MMS
             Dictionary<string, string> statusDic = new Dictionary<string, string>();
             // The query is lazy and runs in the foreach below; a non-string CODENAME column throws
             // there.
-            IEnumerable<string> q = from tbStatusTable in table.AsEnumerable()
-                                    select tbStatusTable.Field<string>("CODENAME");
+            IEnumerable<string> q = from row in table.AsEnumerable()
+                                    select row.Field<string>("CODENAME");
             int i = 0;
             foreach (string element in q)
             {

@@ -438,9 +438,9 @@ namespace MMS
         {
             // Keys are the trimmed CODE column values, which the status dropdown uses as its value.
             Dictionary<string, string> statusDic = new Dictionary<string, string>();
-            var tbStatusTable = from sName in table.AsEnumerable() select sName.Field<string>("CODENAME");
+            var statusNames = from row in table.AsEnumerable() select row.Field<string>("CODENAME");
             int i = 0;
-            foreach (string sStatusName in tbStatusTable)
+            foreach (string sStatusName in statusNames)
             {
                 string code = table.Rows[i]["CODE"].ToString().Trim();
                 if (!statusDic.ContainsKey(code))

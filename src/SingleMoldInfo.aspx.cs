@@ -248,8 +248,8 @@ namespace MMS
         {
             Dictionary<string, string> statusDic = new Dictionary<string, string>();
             System.Collections.Generic.IEnumerable<string> statusList =
-                from tbStatusTable in table.AsEnumerable()
-                select tbStatusTable.Field<string>("CODENAME");
+                from row in table.AsEnumerable()
+                select row.Field<string>("CODENAME");
             int k = 0;
             foreach (string sValue in statusList)
             {
