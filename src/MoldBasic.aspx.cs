@@ -351,7 +351,7 @@ namespace MMS
                     // with an empty product name are skipped.
                     foreach (KeyValuePair<string, string> kvp in s.ProdDic ?? new Dictionary<string, string>())
                     {
-                        if (kvp.Value.ToString().Length > 0)
+                        if (kvp.Value.Length > 0)
                         {
                             // Keys with a MoldCode prefix, as built by btnQuery_Click, are
                             // existing rows and get updated. Bare numeric keys are new lenses and
