@@ -433,10 +433,10 @@ namespace SelteRia.UserControl
 
             int selectedPageIndex = this.dpdnPagaIndex.SelectedIndex;
 
-            MethodInfo delUpdate = _objectList.GetType().GetMethod("MovePage");
+            MethodInfo movePageMethod = _objectList.GetType().GetMethod("MovePage");
             object[] nArgs1 = { selectedPageIndex };
 
-            delUpdate.Invoke(_objectList, nArgs1);
+            movePageMethod.Invoke(_objectList, nArgs1);
             BindingGridView();
 
             ResetComponents();
