@@ -216,13 +216,13 @@ namespace MMS
         protected void UpdatePanel1_AJAXRefresh(object sender, EventArgs e)
         {
             WebControl btnSender = null;
-            SelteRia.UserControl.GridPagingControl ucPaging = null;
+            SelteRia.UserControl.GridPagingControl pagingControl = null;
 
             // The paging control is recognised by its generated ASP type name, so renaming or
             // moving that .ascx breaks this test and paging stops rebinding.
             if (sender.GetType().ToString() == "ASP.usercontrol_gridpagingcontrol_ascx")
             {
-                ucPaging = (SelteRia.UserControl.GridPagingControl)sender;
+                pagingControl = (SelteRia.UserControl.GridPagingControl)sender;
                 onDataTableMovePaged();
             }
             else
