@@ -1,5 +1,5 @@
 // Stand-in for the sign-in and menu web service the site calls (the web reference MMS.GSEO.CommonMenuService,
-// a server that is not here; Default.aspx.cs, which named it MMS.DRAMERIA, is pointed at this one). It answers
+// a server that is not here). It answers
 // from CommonMenuService.xml, kept next to this assembly: the users with their passwords and names, and the
 // menu rows of each system.
 using System;
