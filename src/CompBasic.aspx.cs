@@ -96,16 +96,16 @@ namespace MMS
         public void DeleteButton_Click(object sender, EventArgs e)
         {
             // Keys are grid row indexes on the current page, so the status label is read from that
-            // same row.
+            // same row, for every checked row before any delete rebinds the grid.
             Dictionary<int, string> _Dic = GetCheckedDic();
+            Dictionary<int, string> _StatusDic = _Dic.ToDictionary(kvp => kvp.Key, kvp => ((Label)this.gvCompsList.Rows[kvp.Key].FindControl("lblStatusCode")).Text);
             if (_Dic.Count > 0)
             {
                 foreach (KeyValuePair<int, string> kvp in _Dic)
                 {
                     string _SysNo = kvp.Value   ;
 
-                    Label lbl = this.gvCompsList.Rows[kvp.Key].FindControl("lblStatusCode") as Label;
-                    string _statuscode = lbl.Text;
+                    string _statuscode = _StatusDic[kvp.Key];
                     // Rows with an empty status code are skipped entirely and never deleted.
                     if (_statuscode.Length > 0)
                     {

@@ -225,6 +225,24 @@ namespace Web.Tests
         }
 
         [Fact]
+        public void CompBasic_DeletesTheCheckedSpareComponent_ButNotTheCheckedOneInUse()
+        {
+            var b = SignedIn();
+            string model = NewId();
+            AddMould(b, model, "D1");
+            AddComponent(b, model, "D1", "C", "1");
+            string inUse = AddComponent(b, model, "D1", "F", "2");
+            string spare = AddComponent(b, model, "D1", "C", "1");
+            b.Get("/BasicInfo/CompBasic.aspx");
+            b.Post("ddlModelNo", model, "__EVENTTARGET", "ddlModelNo");
+            b.Post("ddlModelVer", "ALL", "btnQuery", "");
+            b.Post(RowOf(b, spare) + "ckSelect", "on", RowOf(b, inUse) + "ckSelect", "on", "btnDelete", "");
+            Assert.Contains("零配件状态使用中则不可删除", b.Html);
+            Assert.Equal(0, Rows(b, spare));
+            Assert.Equal(1, Rows(b, inUse));
+        }
+
+        [Fact]
         public void ScrapMoldInfoList_ScrapsAComponent_ButNotOneInUse()
         {
             var b = SignedIn();
