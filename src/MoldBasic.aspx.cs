@@ -53,11 +53,10 @@ namespace MMS
         protected System.Web.UI.WebControls.View View5;
 
         /// <summary>
-        /// The struct is static, so it is shared by every request and user of this page; per-user
-        /// state is copied to Session["pStruct"], and code that edits ss affects all concurrent
-        /// sessions.
+        /// The struct belongs to this request's page alone; per-user state is kept across requests
+        /// in Session["pStruct"].
         /// </summary>
-        public static Pat.MMSBLL.PageBase.ProdNameStruct ss = new Pat.MMSBLL.PageBase.ProdNameStruct();
+        public Pat.MMSBLL.PageBase.ProdNameStruct ss = new Pat.MMSBLL.PageBase.ProdNameStruct();
         public string Mode
         {
             get {
