@@ -219,7 +219,7 @@ Public Class MPS_OUDE2
                         ' Unless View All is Y, only receipts with an inspection line whose failed
                         ' quantity is above 0 are listed.
                         If ViewAll <> "Y" Then
-                            sql2 = sql2 & " and t0.docentry in (    select t0.docentry 
+                            sql2 = sql2 & " and t0.docentry in (    select t1.U_OutReDoc 
                                                                     from [@SJ_MMSOICK] t0 
                                                                     inner join [@SJ_MMSOICK1] t1 on t0.docentry = t1.docentry 
                                                                     where t1.U_FaiQty > 0) "
