@@ -417,15 +417,15 @@ Public Class MPS_OUDE
                                                     oHash.Add(Trim(Mat.Columns.Item("SGDoc").Cells.Item(ss).Specific.string), Trim(Mat.Columns.Item("VisOrder").Cells.Item(ss).Specific.string))
 
                                                     ' Queued, not run, here. It adds this row's quantity
-                                                    ' to the work order's U_PurQty, matched by DocNum.
+                                                    ' to the work order's U_PurQty, matched by DocEntry.
                                                     ' An empty NOutQty counts as 0.
-                                                    OnlyStr = OnlyStr & " UpDate [@SJ_MMSDSPH] SET U_PurQty = ISNULL(U_PurQty,0) + " & IIf(Trim(Mat.Columns.Item("NOutQty").Cells.Item(ss).Specific.string) = "", 0, CDbl(Mat.Columns.Item("NOutQty").Cells.Item(ss).Specific.string)) & " WHERE DocNum = '" & SqlStr(Trim(Mat.Columns.Item("SGDoc").Cells.Item(ss).Specific.string)) & "'"
+                                                    OnlyStr = OnlyStr & " UpDate [@SJ_MMSDSPH] SET U_PurQty = ISNULL(U_PurQty,0) + " & IIf(Trim(Mat.Columns.Item("NOutQty").Cells.Item(ss).Specific.string) = "", 0, CDbl(Mat.Columns.Item("NOutQty").Cells.Item(ss).Specific.string)) & " WHERE DocEntry = '" & SqlStr(Trim(Mat.Columns.Item("SGDoc").Cells.Item(ss).Specific.string)) & "'"
                                                     ' Remaining quantity that may still be outsourced is
                                                     ' U_SQty - U_PurQty from the database. For example,
                                                     ' 100 - 40 = 60 leaves 60; entering 70 is refused.
                                                     ' If no work order row is found, the check is
                                                     ' skipped.
-                                                    Dim sSQL_Temp As String = "SELECT ISNULL(U_SQty,0)-ISNULL(U_PurQty,0) FROM [@SJ_MMSDSPH] WHERE DocNum = '" & SqlStr(Trim(Mat.Columns.Item("SGDoc").Cells.Item(ss).Specific.string)) & "'"
+                                                    Dim sSQL_Temp As String = "SELECT ISNULL(U_SQty,0)-ISNULL(U_PurQty,0) FROM [@SJ_MMSDSPH] WHERE DocEntry = '" & SqlStr(Trim(Mat.Columns.Item("SGDoc").Cells.Item(ss).Specific.string)) & "'"
 
                                                     Dim arrCurrSGD() As DataRow = Get_DataRow(sSQL_Temp, Connection, "")
                                                     If arrCurrSGD.Length > 0 Then
@@ -451,7 +451,7 @@ Public Class MPS_OUDE
                                                     ' U_NBackQty, and add to the work order's U_RepaQty.
                                                     ' Both are queued and run only after a successful
                                                     ' add.
-                                                    OnlyStr = OnlyStr & " UpDate [@SJ_MMSOURE1] SET U_NBackQty = ISNULL(U_NBackQty,0) + " & IIf(Trim(Mat.Columns.Item("NOutQty").Cells.Item(ss).Specific.string) = "", 0, CDbl(Mat.Columns.Item("NOutQty").Cells.Item(ss).Specific.string)) & " WHERE  DocEntry = '" & SqlStr(Trim(Mat.Columns.Item("OutReDoc").Cells.Item(ss).Specific.string)) & "' And LineId = '" & SqlStr(Trim(Mat.Columns.Item("OutReLine").Cells.Item(ss).Specific.string)) & "'  UpDate [@SJ_MMSDSPH] SET U_RepaQty = ISNULL(U_RepaQty,0) + " & IIf(Trim(Mat.Columns.Item("NOutQty").Cells.Item(ss).Specific.string) = "", 0, CDbl(Mat.Columns.Item("NOutQty").Cells.Item(ss).Specific.string)) & " WHERE DocNum = '" & SqlStr(Trim(Mat.Columns.Item("SGDoc").Cells.Item(ss).Specific.string)) & "' "
+                                                    OnlyStr = OnlyStr & " UpDate [@SJ_MMSOURE1] SET U_NBackQty = ISNULL(U_NBackQty,0) + " & IIf(Trim(Mat.Columns.Item("NOutQty").Cells.Item(ss).Specific.string) = "", 0, CDbl(Mat.Columns.Item("NOutQty").Cells.Item(ss).Specific.string)) & " WHERE  DocEntry = '" & SqlStr(Trim(Mat.Columns.Item("OutReDoc").Cells.Item(ss).Specific.string)) & "' And LineId = '" & SqlStr(Trim(Mat.Columns.Item("OutReLine").Cells.Item(ss).Specific.string)) & "'  UpDate [@SJ_MMSDSPH] SET U_RepaQty = ISNULL(U_RepaQty,0) + " & IIf(Trim(Mat.Columns.Item("NOutQty").Cells.Item(ss).Specific.string) = "", 0, CDbl(Mat.Columns.Item("NOutQty").Cells.Item(ss).Specific.string)) & " WHERE DocEntry = '" & SqlStr(Trim(Mat.Columns.Item("SGDoc").Cells.Item(ss).Specific.string)) & "' "
 
                                                     ' Remaining reworkable quantity is U_NInQty -
                                                     ' U_NBackQty on that receipt line. For example, 50
@@ -677,10 +677,10 @@ Public Class MPS_OUDE
                     Mat = orform.Items.Item("Mat").Specific
                     If pVal.ItemUID = "Mat" Then
                         If pVal.ColUID = "SGDoc" And pVal.BeforeAction = False Then
-                            ' The work order form is opened by DocNum, since SGDoc holds the work
-                            ' order number shown in the picker.
+                            ' The work order form is opened by DocEntry, since SGDoc holds the work
+                            ' order key shown in the picker.
                             If Mat.Columns.Item("SGDoc").Cells.Item(pVal.Row).Specific.string <> "" Then
-                                Ofm_Call = FormCreate_Mgs(SboApplication, System.Reflection.Assembly.GetExecutingAssembly().GetManifestResourceStream("MMS.生产施工单.xml"), Mat.Columns.Item("SGDoc").Cells.Item(pVal.Row).Specific.string, FormCount, "", "DocNum")
+                                Ofm_Call = FormCreate_Mgs(SboApplication, System.Reflection.Assembly.GetExecutingAssembly().GetManifestResourceStream("MMS.生产施工单.xml"), Mat.Columns.Item("SGDoc").Cells.Item(pVal.Row).Specific.string, FormCount, "", "DocEntry")
                                 Ofm_Call.Items.Item("F1").Click(SAPbouiCOM.BoCellClickType.ct_Regular)
                                 Ofm_Call.Visible = True
                             End If

@@ -225,6 +225,18 @@ Public Class MpsScreensDToOTests
     End Sub
 
     <Fact>
+    Public Sub OUDE_WorkOrderLinkOpensTheOrderByItsKey()
+        Dim f As SAPbouiCOM.Form = OpenScreen("MPS_OUDE")
+        '施工单列存的是施工单的 DocEntry（选择窗体取 T0.DocEntry），按它查找施工单（查找需要公司数据库）
+        f.DataSources.DBDataSources.Item("@SJ_MMSOUDE1").SetValue("U_SGDoc", 0, "15")
+        CType(f.Items.Item("Mat").Specific, SAPbouiCOM.Matrix).LoadFromDataSource()
+        App().LinkPressed(f.UniqueID, "Mat", 1, "SGDoc")
+        Dim w As SAPbouiCOM.Form = App().Forms.ActiveForm
+        Assert.NotEqual(f.UniqueID, w.UniqueID)
+        Assert.Equal("15", w.Items.Item("DocEntry").Specific.String)
+    End Sub
+
+    <Fact>
     Public Sub OUDE1_OrderPickerGetsSupplier()
         Dim f As SAPbouiCOM.Form = OpenScreen("MPS_OUDE")
         App().TypeValue(f.UniqueID, "CardCode", "V003")
