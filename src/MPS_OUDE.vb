@@ -351,7 +351,7 @@ Public Class MPS_OUDE
                             oPurRequest.Lines.UserFields.Fields.Item("U_OPName").Value = Trim(Mat.Columns.Item("OPName").Cells.Item(i).Specific.string)
                             oPurRequest.Lines.UserFields.Fields.Item("U_SQty").Value = Trim(Mat.Columns.Item("SQty").Cells.Item(i).Specific.string)
                             oPurRequest.Lines.UserFields.Fields.Item("U_BaseType").Value = "SJ_OUDE"
-                            oPurRequest.Lines.UserFields.Fields.Item("U_BaseEntry").Value = orform.Items.Item("DocNum").Specific.string
+                            oPurRequest.Lines.UserFields.Fields.Item("U_BaseEntry").Value = orform.Items.Item("DocEntry").Specific.string
                             oPurRequest.Lines.UserFields.Fields.Item("U_BaseNum").Value = orform.Items.Item("DocNum").Specific.string
                             oPurRequest.Lines.UserFields.Fields.Item("U_BaseLine").Value = Trim(Mat.Columns.Item("LineId").Cells.Item(i).Specific.string)
                             oPurRequest.Lines.RequiredDate = CType(orform.Items.Item("DocDueDate").Specific, SAPbouiCOM.EditText).String '交货日期

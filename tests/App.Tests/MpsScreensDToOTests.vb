@@ -237,6 +237,24 @@ Public Class MpsScreensDToOTests
     End Sub
 
     <Fact>
+    Public Sub OUDE_PurchaseRequestLinesPointToTheOrdersKey()
+        Dim f As SAPbouiCOM.Form = OpenScreen("MPS_OUDE")
+        '委外收货按 U_BaseEntry = [@SJ_MMSOUDE1].DocEntry 找回委外单行，单号与内部编号不同时也须指向本单
+        f.Items.Item("DocEntry").Specific.String = "7"
+        f.Items.Item("DocNum").Specific.String = "3"
+        Dim oLines As SAPbouiCOM.DBDataSource = f.DataSources.DBDataSources.Item("@SJ_MMSOUDE1")
+        oLines.SetValue("U_ItemCode", 0, "A001") : oLines.SetValue("U_PriceBefDi", 0, "5") : oLines.SetValue("U_LineTotal", 0, "10") : oLines.SetValue("LineId", 0, "1")
+        CType(f.Items.Item("Mat").Specific, SAPbouiCOM.Matrix).LoadFromDataSource()
+        App().ClickItem(f.UniqueID, "FCreate")
+        Dim sKey As String = ""
+        MMS.SboCompany.GetNewObjectCode(sKey)
+        Dim oRequest As SAPbobsCOM.Documents = MMS.SboCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oPurchaseRequest)
+        Assert.True(oRequest.GetByKey(sKey))
+        oRequest.Lines.SetCurrentLine(0)
+        Assert.Equal("7", oRequest.Lines.UserFields.Fields.Item("U_BaseEntry").Value)
+    End Sub
+
+    <Fact>
     Public Sub OUDE1_OrderPickerGetsSupplier()
         Dim f As SAPbouiCOM.Form = OpenScreen("MPS_OUDE")
         App().TypeValue(f.UniqueID, "CardCode", "V003")
