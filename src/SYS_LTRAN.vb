@@ -51,12 +51,12 @@ Public Class SYS_LTRAN
                                     End If
                                     ' Rows are copied in the order the user selected them, with
                                     ' selection i going to matrix row i + 1.
-                                    oMat.Columns.Item("61").Cells.Item(i + 1).Specific.string = CStr(moGrid.DataTable.GetValue("生产订单号", smRow.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))
-                                    oMat.Columns.Item("9").Cells.Item(i + 1).Specific.string = CDbl(moGrid.DataTable.GetValue("待收货数", smRow.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))
+                                    oMat.Columns.Item("61").Cells.Item(i + 1).Specific.string = CStr(moGrid.DataTable.GetValue("生产订单号", moGrid.GetDataTableRowIndex(smRow.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder))))
+                                    oMat.Columns.Item("9").Cells.Item(i + 1).Specific.string = CDbl(moGrid.DataTable.GetValue("待收货数", moGrid.GetDataTableRowIndex(smRow.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder))))
                                     ' U_IssDoc and U_IssLine keep the inspection document and line
                                     ' that each receipt line came from.
-                                    oMat.Columns.Item("U_IssDoc").Cells.Item(i + 1).Specific.string = CStr(moGrid.DataTable.GetValue("送检单号", smRow.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))
-                                    oMat.Columns.Item("U_IssLine").Cells.Item(i + 1).Specific.string = CStr(moGrid.DataTable.GetValue("送检行号", smRow.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))
+                                    oMat.Columns.Item("U_IssDoc").Cells.Item(i + 1).Specific.string = CStr(moGrid.DataTable.GetValue("送检单号", moGrid.GetDataTableRowIndex(smRow.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder))))
+                                    oMat.Columns.Item("U_IssLine").Cells.Item(i + 1).Specific.string = CStr(moGrid.DataTable.GetValue("送检行号", moGrid.GetDataTableRowIndex(smRow.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder))))
                                 Next
                             End If
                         Catch ex As Exception
