@@ -237,9 +237,9 @@ Public Class MPS_OUCK
                         oInvGenEntry.DocDate = oForm.Items.Item("DueDate").Specific.String
                         oMatrix = oForm.Items.Item("Mat1").Specific
                         For n As Integer = 0 To odbds_Detail.Size - 1 Step 1
-                            ' U_OWORNO holds the production order's DocNum. BaseEntry needs the
-                            ' order's DocEntry, so it is looked up here for each row.
-                            Dim SQLStr1 As String = " select DocEntry from OWOR where DocNum = '" & EscSql(Trim(odbds_Detail.GetValue("U_OWORNO", n))) & "' "
+                            ' U_OWORNO holds the production order's DocEntry (the picker writes
+                            ' OWOR.DocEntry), so the order is looked up by it here for each row.
+                            Dim SQLStr1 As String = " select DocEntry from OWOR where DocEntry = '" & EscSql(Trim(odbds_Detail.GetValue("U_OWORNO", n))) & "' "
                             RecordSet = Get_DataRow(SQLStr1, Connection, "")
                             ' A line is posted only if all of these hold: its production order is
                             ' found, it is chosen, it is not yet created, it is checked, and its
