@@ -483,7 +483,7 @@ Public Class MPS_PRCV
                                         ' DocEntry plus one, or 2 when the table is empty
                                         ' (ISNULL(MAX, 1) + 1). For example, a largest DocEntry of
                                         ' 57 gives 58. DocNum is set to the same value.
-                                        Steps = "declare @DocEntry as int  " & vbLf _
+                                        Steps &= IIf(Steps = "", "declare @DocEntry as int  ", "") & vbLf _
                                               & "select @DocEntry = isnull(max(DocEntry),1) + 1 from  [@SJ_MMSDSPH] " & vbLf _
                                               & "INSERT INTO [@SJ_MMSDSPH] " & vbLf _
                                               & "           ([DocEntry],[DocNum],[Period],[Instance],[Series],[Handwrtten] " & vbLf _
