@@ -84,7 +84,7 @@ Public Class MPS_PRCV2
                                     ElseIf Trim(moForm.DataSources.UserDataSources.Item("TeamCode").Value) = "ZB01" Then
                                         ' ZB01 requires the fields SetItemStatus shows for it:
                                         ' McCode, PITTime and ToolNum.
-                                        If (Trim(moForm.DataSources.UserDataSources.Item("McCode").Value) = "" Or Trim(moForm.DataSources.UserDataSources.Item("PITTime").Value) = "") Or Trim(moForm.DataSources.UserDataSources.Item("ToolNum").Value) = "" Then
+                                        If (Trim(moForm.DataSources.UserDataSources.Item("McCode").Value) = "" Or moForm.DataSources.UserDataSources.Item("PITTime").Value = 0) Or Trim(moForm.DataSources.UserDataSources.Item("ToolNum").Value) = "" Then
                                             SboApplication.SetStatusBarMessage("字段 - 机台代码、理论运行时间、刀具数 不能为空!", SAPbouiCOM.BoMessageTime.bmt_Short, True)
                                             BubbleEvent = False
                                         Else

@@ -83,6 +83,24 @@ Public Class MpsTransferAndFeedbackTests
     End Sub
 
     <Fact>
+    Public Sub PRCV2_ZB01NeedsRunTimeAboveZero()
+        Dim oApp = App(), oForm As SAPbouiCOM.Form = OpenPRCVWithRows(oApp)
+        oForm.DataSources.DBDataSources.Item("@SJ_MMSPRCV1").SetValue("U_ToShift", 1, "ZB01")
+        oForm.Items.Item("Mat1").Specific.LoadFromDataSource()
+        oApp.ClickItem(oForm.UniqueID, "CEntry")
+        Dim oTime As SAPbouiCOM.Form = oApp.Forms.Item(Form_ModuleHas(oForm.UniqueID))
+        oApp.ClickItem(oTime.UniqueID, "Down")
+        Dim oUDS As SAPbouiCOM.UserDataSources = oTime.DataSources.UserDataSources
+        Assert.Equal({"ZB01", "Y"}, {oUDS.Item("TeamCode").Value, oUDS.Item("IsOpen").Value})
+        Assert.True(oTime.Items.Item("PITTime").Visible)
+        '填机台与刀具数，理论运行时间留空即为 0：仍要求填写
+        oUDS.Item("McCode").Value = "M01" : oUDS.Item("ToolNum").Value = "4"
+        Assert.False(oApp.ClickItem(oTime.UniqueID, "ComPut"))
+        Assert.Equal("字段 - 机台代码、理论运行时间、刀具数 不能为空!", oApp.StatusBarText)
+        oApp.CloseForm(oTime.UniqueID)
+    End Sub
+
+    <Fact>
     Public Sub PRFB_ReportNeedsLoadedCardShiftAndOperator()
         Dim oForm As SAPbouiCOM.Form = OpenScreen("MPS_PRFB_SELDAREX"), oApp = App()
         Assert.IsType(Of MPS_PRFB_SELDAREX)(ClassOf(oForm.UniqueID))
