@@ -150,17 +150,20 @@ Public Class MPS_QCLSL
                                 ' U_OPType defaults to 'E' in the query. For type "D", the check
                                 ' quantity is fixed at 1 and the result quantities are locked.
                                 ' Otherwise, the check quantity equals the quantity reported this
-                                ' time (for example, 10 reported gives ChkQty 10).
-                                If rowsArr(0)("检验类型") = "D" Then
-                                    oDBDS_H.SetValue("U_ChkQty", 0, 1)
-                                    oInspForm.Items.Item("QuaQty").Enabled = False
-                                    oInspForm.Items.Item("FaiQty").Enabled = False
-                                    oInspForm.Items.Item("ScrQty").Enabled = False
-                                Else
-                                    oDBDS_H.SetValue("U_ChkQty", 0, rowsArr(0)("本次报工数量"))
-                                    oInspForm.Items.Item("QuaQty").Enabled = True
-                                    oInspForm.Items.Item("FaiQty").Enabled = True
-                                    oInspForm.Items.Item("ScrQty").Enabled = True
+                                ' time (for example, 10 reported gives ChkQty 10). A line with no
+                                ' open quantity left returns no row and sets neither.
+                                If rowsArr.Length > 0 Then
+                                    If rowsArr(0)("检验类型") = "D" Then
+                                        oDBDS_H.SetValue("U_ChkQty", 0, 1)
+                                        oInspForm.Items.Item("QuaQty").Enabled = False
+                                        oInspForm.Items.Item("FaiQty").Enabled = False
+                                        oInspForm.Items.Item("ScrQty").Enabled = False
+                                    Else
+                                        oDBDS_H.SetValue("U_ChkQty", 0, rowsArr(0)("本次报工数量"))
+                                        oInspForm.Items.Item("QuaQty").Enabled = True
+                                        oInspForm.Items.Item("FaiQty").Enabled = True
+                                        oInspForm.Items.Item("ScrQty").Enabled = True
+                                    End If
                                 End If
                                 ' The picker closes and the target form is unfrozen. Without
                                 ' Freeze(False), the target form would stay frozen.
