@@ -529,9 +529,7 @@ Partial Public Class MPS_WOPA
                                                         ' so iRow is stepped back to read the same index
                                                         ' again.
                                                         oDBDataSource.RemoveRecord(iRow)
-                                                        If iRow > 0 Then
-                                                            iRow = iRow - 1
-                                                        End If
+                                                        iRow = iRow - 1
                                                     End If
                                                 End If
                                                 iRow = iRow + 1
@@ -547,9 +545,7 @@ Partial Public Class MPS_WOPA
                                                         oDBDataSource.SetValue("U_IsCancel", iRow, "Y")
                                                     Else
                                                         oDBDataSource.RemoveRecord(iRow)
-                                                        If iRow > 0 Then
-                                                            iRow = iRow - 1
-                                                        End If
+                                                        iRow = iRow - 1
                                                     End If
                                                 End If
                                                 iRow = iRow + 1
