@@ -112,7 +112,7 @@ Public Class MRP_APPL
             If PublicClass.PublicFun.Check_IsSuperUser(GlobalObject.SboApplication.Company.UserName, GlobalObject.Connection) = False Then
                 '根据UserID读取权限
                 If PublicClass.PublicFun.Get_FormRight("MRP_APPL", GlobalObject.SboApplication.Company.UserName, GlobalObject.Connection) = "F" Then
-                    '无权限
+                    '完全权限
                     oForm.SupportedModes = BoAutoFormMode.afm_All
                 Else
                     oForm.Mode = BoFormMode.fm_OK_MODE
