@@ -61,7 +61,7 @@ Public Class MRP_TWOR
                                 oNewDoc.UserFields.Fields.Item("U_DocType").Value = "B"
                                 oNewDoc.UserFields.Fields.Item("U_DTL010").Value = Trim(oGrid.DataTable.GetValue("规格型号", I))
                                 oNewDoc.UserFields.Fields.Item("U_BOMLevel").Value = "1"
-                                oNewDoc.ProductionOrderOriginEntry = Trim(oGrid.DataTable.GetValue("销售订单", I))
+                                oNewDoc.ProductionOrderOriginEntry = Get_DocEntryByDocNum("ORDR", Trim(oGrid.DataTable.GetValue("销售订单", I)), Connection)
                                 oNewDoc.UserFields.Fields.Item("U_WOType").Value = "Z" '普通生产
                                 oNewDoc.UserFields.Fields.Item("U_Approve").Value = "Y" '已批准
                                 oNewDoc.UserFields.Fields.Item("U_OMType").Value = "C" '标示创建时间
@@ -111,7 +111,7 @@ Public Class MRP_TWOR
                                     ' filter keeps lines where Quantity minus U_SJ_Lot is above
                                     ' zero, so fully scheduled lines drop out on the next query.
                                     sCheck01 = "update RDR1 set U_SJ_Lot = isnull(U_SJ_Lot,0)+'" & CDbl(oGrid.DataTable.GetValue("生产数量", I)) & "' 
-                                            where DocEntry = '" & Replace(Trim(oGrid.DataTable.GetValue("销售订单", I)), "'", "''") & "' 
+                                            where DocEntry = '" & Get_DocEntryByDocNum("ORDR", Trim(oGrid.DataTable.GetValue("销售订单", I)), Connection) & "' 
                                             and LineNum='" & Replace(Trim(oGrid.DataTable.GetValue("销售行", I)), "'", "''") & "'" & vbLf
                                     Call Get_DataRow(sCheck01, Connection)
                                 End If
