@@ -457,8 +457,8 @@ from [SJ_Cost_OJDT] "
                     oRec = SboCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
 
                     ' The revaluation, the reversal entry, the status update through oRec, and the
-                    ' receipt and issue documents are committed only at EndTransaction below. Each
-                    ' Exit Sub on a failed Add returns before that commit.
+                    ' receipt and issue documents are committed only at EndTransaction below. A
+                    ' failed Add rolls them all back before its Exit Sub.
                     SboCompany.StartTransaction()
                     ' Picks items whose closing stock is zero, whose code starts with '0', and
                     ' whose U_CostItem still equals U_CostOneB. CostItem returns U_CostOneB +
@@ -509,6 +509,7 @@ from [SJ_Cost_OJDT] "
                                 Dim nErr As Integer
                                 Dim errMsg As String = ""
                                 SboCompany.GetLastError(nErr, errMsg)
+                                SboCompany.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
                                 SboApplication.MessageBox("创建重估分录失败!  " + errMsg, 1, "Ok", "", "")
                                 Exit Sub
                             End If
@@ -553,6 +554,7 @@ having Sum(Isnull([JZFee],0)) > 0  "
                                 Dim nErr As Integer
                                 Dim errMsg As String = ""
                                 SboCompany.GetLastError(nErr, errMsg)
+                                SboCompany.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
                                 SboApplication.MessageBox("创建日记账分录失败!  " + errMsg, 1, "Ok", "", "")
                                 Exit Sub
                             Else
@@ -588,6 +590,7 @@ having Sum(Isnull([JZFee],0)) > 0  "
                                         Dim nErr As Integer
                                         Dim errMsg As String = ""
                                         SboCompany.GetLastError(nErr, errMsg)
+                                        SboCompany.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
                                         SboApplication.MessageBox(errMsg, 1, "Ok", "", "")
                                         Exit Sub
                                     End If
@@ -611,6 +614,7 @@ having Sum(Isnull([JZFee],0)) > 0  "
                                         Dim nErr As Integer
                                         Dim errMsg As String = ""
                                         SboCompany.GetLastError(nErr, errMsg)
+                                        SboCompany.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
                                         SboApplication.MessageBox(errMsg, 1, "Ok", "", "")
                                         Exit Sub
                                     End If
@@ -639,7 +643,7 @@ having Sum(Isnull([JZFee],0)) > 0  "
                             SboApplication.MessageBox("库存成本重估完毕！", 1, "Ok", "", "")
                         End If
                     Catch ex As Exception
-
+                        If SboCompany.InTransaction Then SboCompany.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
                     End Try
 
                 End If
