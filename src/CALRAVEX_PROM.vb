@@ -1290,14 +1290,14 @@ Public Class CALRAVEX_PROM
                 oDBDataSource = oform.DataSources.DBDataSources.Item("@SJ_PROM1")
                 Dim i As Integer = 0
 
-                ' After deleting a row, every record except the last whose U_SGDoc is empty is
+                ' After deleting a row, every record except the last whose U_ItemCode is empty is
                 ' removed. The survivors are renumbered from 1, because i only advances on a kept
-                ' record. Example: 4 records with U_SGDoc set on the second only give VisOrder 1
+                ' record. Example: 4 records with U_ItemCode set on the second only give VisOrder 1
                 ' and 2 for that record and the last one.
                 If oDBDataSource.Size > 1 Then
                     While (i < oDBDataSource.Size)
                         ' The last record is always kept, so the matrix keeps a row to type into.
-                        If i <> (oDBDataSource.Size - 1) AndAlso Trim(oDBDataSource.GetValue("U_SGDoc", i)) = "" Then
+                        If i <> (oDBDataSource.Size - 1) AndAlso Trim(oDBDataSource.GetValue("U_ItemCode", i)) = "" Then
                             oDBDataSource.RemoveRecord(i)
                         Else
                             oDBDataSource.SetValue("VisOrder", i, CStr(i + 1))

@@ -927,9 +927,9 @@ Public Class CALRAVEX_PROR
                     ' RemoveRecord shifts later records down, so i advances only when a record is
                     ' kept. The last record is never removed.
                     While i < oDBLDetail.Size
-                        ' Every record except the last that has an empty U_SGDoc is removed. The
+                        ' Every record except the last that has an empty U_ItemCode is removed. The
                         ' kept records are renumbered with VisOrder starting at 1.
-                        If Not i = oDBLDetail.Size - 1 AndAlso Trim(oDBLDetail.GetValue("U_SGDoc", i)) = "" Then
+                        If Not i = oDBLDetail.Size - 1 AndAlso Trim(oDBLDetail.GetValue("U_ItemCode", i)) = "" Then
                             oDBLDetail.RemoveRecord(i)
                         Else
                             oDBLDetail.SetValue("VisOrder", i, i + 1)

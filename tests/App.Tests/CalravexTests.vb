@@ -195,6 +195,21 @@ Public Class CalravexTests
     End Sub
 
     <Fact>
+    Public Sub PROM_PROR_DeleteRowKeepsItemLines()
+        For Each sScreen As String In {"CALRAVEX_PROM", "CALRAVEX_PROR"}
+            Dim f = OpenScreen(sScreen)
+            a.SelectCombo(f.UniqueID, "DocType", "C")
+            a.ChooseFromList(f.UniqueID, "Mat", Chosen("ItemCode", "A001", "ItemName", "螺丝"), 1, "ItemCode")
+            a.ClickMenu("1292")
+            a.ChooseFromList(f.UniqueID, "Mat", Chosen("ItemCode", "B002", "ItemName", "垫片"), 2, "ItemCode")
+            a.ClickMenu("1292")
+            a.ClickMenu("1293") '删行后只清掉没有物料的空行
+            Assert.Equal("A001", Cell(f, "Mat", "ItemCode", 1))
+            Assert.Equal("B002", Cell(f, "Mat", "ItemCode", 2))
+        Next
+    End Sub
+
+    <Fact>
     Public Sub PROM1_OpensFromOrderSelection()
         Dim f = OpenScreen("CALRAVEX_PROM")
         a.SelectCombo(f.UniqueID, "DocType", "A")
