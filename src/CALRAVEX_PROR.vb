@@ -120,7 +120,7 @@ Public Class CALRAVEX_PROR
                         ' read. Issued quantities are stored negative, so they are negated, and
                         ' only rows that go out of stock are kept.
                         ssql = "select t3.MnfDate 制造日期,t3.SysNumber 内部批次,t3.DistNumber 批次号
-		                                    , t1.ItemCode 物料代码,t4.U_ItemXH 物料型号 --,t3.U_TCardCode 锁定客户代码
+		                                    , t1.ItemCode 物料代码,t4.U_ItemGG 物料规格 --,t3.U_TCardCode 锁定客户代码
 		                                    --,t3.U_TCardName 锁定客户,t7.WhsName 仓库名称,t3.U_SlpName 业务员
                                             ,-t2.Quantity 数量
 		                                    ,t40.Quantity  [已分配数量(所有)] , Isnull(t50.Quantity,0) [已分配数量(本单)],  -t2.Quantity 可分配数量
