@@ -71,9 +71,9 @@ Public Class SJ_CRBA
                                         ' out documents with the current ChkPDoc. If today's
                                         ' highest batch ends in 005, Num is 1005. With no batch
                                         ' today, Num is 1000.
-                                        sSQL = "select  convert(nvarchar(10),getdate() ,112) Batch, Isnull(Right(max(U_Batch),3),0)+1000 Num 
-                                from [@SJ_CRBA] t0 left join [@SJ_CRBA] t1 on t0.DocEntry=t1.DocEntry 
-                                where left(U_Batch,8) =  convert(nvarchar(10),getdate() ,112)
+                                        sSQL = "select  convert(nvarchar(10),getdate() ,112) Batch, Isnull(Right(max(t1.U_Batch),3),0)+1000 Num 
+                                from [@SJ_CRBA] t0 left join [@SJ_CRBA1] t1 on t0.DocEntry=t1.DocEntry 
+                                where left(t1.U_Batch,8) =  convert(nvarchar(10),getdate() ,112)
                                 and U_ChkPDoc <> '" & SqlText(oForm.Items.Item("ChkPDoc").Specific.string) & "'"
                                         GlobalObject.RecordSet = Get_DataRow(sSQL, Connection, "")
                                         oMat = oForm.Items.Item("Mat1").Specific
