@@ -194,7 +194,7 @@ Public Class SJ_REPL : Inherits BaseForm
                                 from SJ_BatchSelect t1 left join [@SJ_REPL1] t2 on t1.DocEntry =t2.DocEntry and t1.LineId = t2.LineId 
                                 left join OWHS t3 on t3.WhsCode =t2.U_WhsCode 
 								    left join OITM t4 on t1.ItemCode=t4.ItemCode 
-                                where t1.DocType='SJ_REPL' and t2.DocEntry='" & SqlText(oForm.Items.Item("DocNum").Specific.string) & "'
+                                where t1.DocType='SJ_REPL' and t2.DocEntry='" & SqlText(oForm.Items.Item("DocEntry").Specific.string) & "'
                                 order by t2.LineId,t2.U_ItemCode,t1.DistNumber " & vbLf
                         Dim GridRows() As DataRow
                         GridRows = PublicClass.PublicFun.Get_DataRow(SelectSql, Connection, "")
@@ -290,7 +290,7 @@ Public Class SJ_REPL : Inherits BaseForm
                             Exit Sub
                         End If
 
-                        DocEntry = oForm.Items.Item("DocNum").Specific.string
+                        DocEntry = oForm.Items.Item("DocEntry").Specific.string
                         ' Label printing is only requested by resetting U_ISDY to 'N' and storing
                         ' the printer on the header. This handler prints nothing itself. Reloading
                         ' the record then shows the new values.
