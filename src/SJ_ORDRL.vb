@@ -136,7 +136,7 @@ Public Class SJ_ORDRL : Inherits BaseForm
                 bCheck = False
                 GlobalObject.SboApplication.SetStatusBarMessage("第" & i + 1 & "行的采购订单【" & Trim(oGrid.DataTable.GetValue("采购单号", i)) & "】-行【" & Trim(oGrid.DataTable.GetValue("行", i)) & "】请填写本次要求交期!", SAPbouiCOM.BoMessageTime.bmt_Medium, True)
                 ' Exit Sub returns without refreshing the grid. Rows already written earlier in
-                ' this loop stay saved.
+                ' this loop stay saved and are no longer selected, so the next click skips them.
                 Exit Sub
             End If
             ' A selected row needs a quantity that is neither blank nor zero.
@@ -257,8 +257,10 @@ Public Class SJ_ORDRL : Inherits BaseForm
                 ' Removes schedule lines under docnum that carry no quantity.
                 strsql = strsql & " delete [@SJ_ORDR1] where DocEntry=" & docnum & " and Isnull(U_Qty,0) = 0 "
                 ' The inserts, the POR1 update and the delete go to the server as one batch per
-                ' selected row. Each row is written before the next row is checked.
+                ' selected row. Each row is written before the next row is checked, and is then
+                ' deselected so a later click does not write it again.
                 PublicClass.PublicFun.Get_DataRow(strsql, GlobalObject.Connection, "")
+                oGrid.DataTable.SetValue("选择", i, "N")
             End If
         Next
         If bCheck Then
