@@ -144,6 +144,11 @@ Public Class SJ_PLOT
                                 Else
                                     sqlstr = " Select T0.DocEntry 施工单号, " & vbLf &
                                         "        ISNULL(T0.U_DocType,'A') 单据类型, " & vbLf &
+                                        "        ISNULL(T0.U_OPName,'') 工序描述, " & vbLf &
+                                        "        ISNULL(T0.U_OPDesc,'') 工序内容, " & vbLf &
+                                        "        ISNULL(T0.U_Subcont,'N') 需委外, " & vbLf &
+                                        "        ISNULL(T0.U_CardCode,'') 委外商代码, " & vbLf &
+                                        "        ISNULL(T0.U_CardName,'') 委外商名称, " & vbLf &
                                         "        ISNULL(T0.U_ItemArea,0) 工件面积, " & vbLf &
                                         "        ISNULL(CONVERT(varchar(12),T0.U_ToDate,112),'') 计划完工日期, " & vbLf &
                                         "        ISNULL(T0.U_ToTime,0) 计划完工时间, " & vbLf &
@@ -153,12 +158,12 @@ Public Class SJ_PLOT
                                     If DTR.Length > 0 Then
                                         Try
                                             P_Form.Freeze(True)
-                                            DBD.SetValue("U_DocType", 0, DTR(0).Item("销售订单"))
-                                            DBD.SetValue("U_OPName", 0, DTR(0).Item("客户编号"))
-                                            DBD.SetValue("U_OPDesc", 0, DTR(0).Item("物料编号"))
-                                            DBD.SetValue("U_Subcont", 0, DTR(0).Item("订单数量"))
-                                            DBD.SetValue("U_CardCode", 0, DTR(0).Item("生产日期"))
-                                            DBD.SetValue("U_CardName", 0, DTR(0).Item("标签日期"))
+                                            DBD.SetValue("U_DocType", 0, DTR(0).Item("单据类型"))
+                                            DBD.SetValue("U_OPName", 0, DTR(0).Item("工序描述"))
+                                            DBD.SetValue("U_OPDesc", 0, DTR(0).Item("工序内容"))
+                                            DBD.SetValue("U_Subcont", 0, DTR(0).Item("需委外"))
+                                            DBD.SetValue("U_CardCode", 0, DTR(0).Item("委外商代码"))
+                                            DBD.SetValue("U_CardName", 0, DTR(0).Item("委外商名称"))
                                         Catch ex As Exception
                                             SboApplication.SetStatusBarMessage(ex.Message, SAPbouiCOM.BoMessageTime.bmt_Short, True)
                                         Finally
