@@ -123,10 +123,10 @@ Public Class SJ_TOIGE1
                             sql1 = sql1 + "  and t0.DocEntry = N'" + Replace(DocEntry, "'", "''") + "'  "
                         End If
                         If FrDate <> "" Then
-                            sql1 = sql1 + " and t0.DocDate >= N'" + Replace(FrDate, "'", "''") + "'  "
+                            sql1 = sql1 + " and t0.U_DocDate >= N'" + Replace(FrDate, "'", "''") + "'  "
                         End If
                         If ToDate <> "" Then
-                            sql1 = sql1 + " and t0.DocDate <= N'" + Replace(ToDate, "'", "''") + "'  "
+                            sql1 = sql1 + " and t0.U_DocDate <= N'" + Replace(ToDate, "'", "''") + "'  "
                         End If
                         Dim sql = "select isnull(t0.U_OutType,'')发货类型,t0.U_DocDate 单据日期,t0.DocEntry 发货申请单号,t1.LineId 行,isnull(t0.U_CardCode,'') '供应商/客户代码',isnull(t0.U_CardName,'') '供应商/客户名称',
                                     t1.U_ItemCode 物料编号,t1.U_ItemName 物料描述,t1.U_ItemCode 发货物料编号,t2.U_ItemGG 规格,t2.U_ItemXH 型号,t2.U_PP 品牌,
