@@ -117,7 +117,7 @@ Public Class SJ_TOIGE1
                         oSourceForm = GlobalObject.SboApplication.Forms.Item(GlobalObject.Module_FormModuleHas(pVal.FormUID))
 
                         If InType <> "" Then
-                            sql1 = sql1 + "  and Isnull(t0.U_InType,'') = '" + Replace(InType, "'", "''") + "'  "
+                            sql1 = sql1 + "  and Isnull(t0.U_OutType,'') = '" + Replace(InType, "'", "''") + "'  "
                         End If
                         If DocEntry <> "" Then
                             sql1 = sql1 + "  and t0.DocEntry = N'" + Replace(DocEntry, "'", "''") + "'  "
