@@ -65,14 +65,14 @@ Public Class SJ_TEMCR
                                 Exit Sub
                             Else
                                 SqlStr = "update [@SJ_TEMCR]  set U_Status = '2' where DocEntry = '" & SqlText(Trim(CStr(oForm.Items.Item("DocEntry").Specific.string))) & "' "
-                                RecordSet = Get_DataRow(SqlStr, Connection, "")
 
                                 ' CDbl throws on a limit that isn't numeric. This method has no
-                                ' handler, so the exception leaves the method after the status
-                                ' update above has already run.
+                                ' handler, so the exception leaves the method before anything is
+                                ' written; the status is set only after the customer update.
                                 sqlstr1 = "update ocrd set CreditLine=" & CDbl(oForm.Items.Item("Temcrel").Specific.String) & ",U_BDate='" & _
                                           SqlText(Trim(CStr(oForm.Items.Item("BDate").Specific.String))) & "',U_EDate='" & SqlText(Trim(CStr(oForm.Items.Item("EDate").Specific.String))) & "' where CardCode='" & SqlText(Trim(CStr(oForm.Items.Item("CardCode").Specific.string))) & "'"
                                 RecordSet = PublicClass.PublicFun.RecordSet(sqlstr1, Connection, "")
+                                RecordSet = Get_DataRow(SqlStr, Connection, "")
                                 ' After approval, the buttons and fields are locked so the shown
                                 ' values stay the ones written to the customer.
                                 oForm.Items.Item("Approval").Enabled = False
