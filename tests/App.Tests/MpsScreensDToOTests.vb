@@ -517,6 +517,19 @@ Public Class MpsScreensDToOTests
     End Sub
 
     <Fact>
+    Public Sub DSPH1_ManualTimeIsWrittenWithoutTheProcedure()
+        Dim f As SAPbouiCOM.Form = OpenScreen("MPS_DSPH")
+        Dim p As SAPbouiCOM.Form = OpenPickerFrom(f, "NormTime")
+        For Each s As String In {"TeamCode=ZL01", "ProCode=P01", "AssTime=5", "APlanTime=6"}
+            App().TypeValue(p.UniqueID, s.Split("="c)(0), s.Split("="c)(1))
+        Next
+        App().ClickItem(p.UniqueID, "ComPut")
+        Assert.Equal("5", p.DataSources.UserDataSources.Item("NormTime").Value)
+        Assert.Equal("6", p.DataSources.UserDataSources.Item("PlanTime").Value)
+        Assert.Equal(5.0, CDbl(f.DataSources.DBDataSources.Item("@SJ_MMSDSPH").GetValue("U_BaseTime", 0)))
+    End Sub
+
+    <Fact>
     Public Sub LWOPA_SchedulePickerNeedsRows()
         Dim f As SAPbouiCOM.Form = OpenScreen("MPS_WOPA")
         App().SelectCombo(f.UniqueID, "DocType", "A")
