@@ -344,10 +344,12 @@ Public Class MPS_OUCK
                                           "SELECT 'TRUE'  " & vbLf & _
                                            "ELSE  " & vbLf & _
                                           "SELECT 'FALSE' "
+                                ' The header becomes Y only when no line is left with U_IsCreate N, so a
+                                ' partly received document stays open for its other lines.
                                 SqlStr = "IF not EXISTS(SELECT TOP 1 1 " & _
                                             " FROM [@SJ_MMSOUCK1] " & _
                                             "WHERE DocEntry = '" & EscSql(Trim(oForm.Items.Item("DocEntry").Specific.string)) & "' " & _
-                                            "AND ISNULL(U_IsCreate,'N')<>N'N') " & vbLf & _
+                                            "AND ISNULL(U_IsCreate,'N') = N'N') " & vbLf & _
                                     "UPDATE [@SJ_MMSOUCK] SET U_Status = 'Y' WHERE DocEntry = '" & EscSql(Trim(oForm.Items.Item("DocEntry").Specific.string)) & "' "
                                 PublicClass.PublicFun.RecordSet(SqlStr, Connection, "")
                                 SboApplication.MessageBox("生产收货完成！")
@@ -362,10 +364,10 @@ Public Class MPS_OUCK
                                           "SELECT 'TRUE'  " & vbLf & _
                                            "ELSE  " & vbLf & _
                                           "SELECT 'FALSE' "
-                            SqlStr = "IF EXISTS(SELECT TOP 1 1 " & _
+                            SqlStr = "IF not EXISTS(SELECT TOP 1 1 " & _
                                             " FROM [@SJ_MMSOUCK1] " & _
                                             "WHERE DocEntry = '" & EscSql(Trim(oForm.Items.Item("DocEntry").Specific.string)) & "' " & _
-                                            "AND ISNULL(U_IsCreate,'N')<>N'N') " & vbLf & _
+                                            "AND ISNULL(U_IsCreate,'N') = N'N') " & vbLf & _
                                     "UPDATE [@SJ_MMSOUCK] SET U_Status = 'Y' WHERE DocEntry = '" & EscSql(Trim(oForm.Items.Item("DocEntry").Specific.string)) & "' "
                             PublicClass.PublicFun.RecordSet(SqlStr, Connection, "")
                             SboApplication.MessageBox("生产收货完成！")
