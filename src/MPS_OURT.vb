@@ -284,7 +284,7 @@ from (	select	t1.DocEntry,
 						t1.LineNum, 
 						SUM(t1.Quantity) Quantity 
 				from POR1 t1 
-				where t1.DocEntry = '" & Trim(oForm.Items.Item("DocEntry").Specific.String).Replace("'", "''") & "' 
+				where t1.DocEntry in (select U_PurDoc from [@SJ_OURT1] where DocEntry = '" & Trim(oForm.Items.Item("DocEntry").Specific.String).Replace("'", "''") & "') 
 				group by  t1.DocEntry,t1.LineNum 
 				) t1 on t0.U_PurDoc = t1.DocEntry and t0.U_PurLine = t1.LineNum 
 where t1.Quantity < t0.ChkQty "
