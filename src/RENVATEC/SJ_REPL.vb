@@ -346,9 +346,8 @@ Public Class SJ_REPL : Inherits BaseForm
 				                                    on cast(t1.DocEntry  as nvarchar(30)) + '*' + cast(t1.LineNum  as nvarchar(30)) = t2.Doc "
                         RowVal = PublicClass.PublicFun.Get_DataRow(StrSql, Connection, "")
                         ' Sets U_OKQty on @SJ_ORDR1 lines keyed by U_DHEntry*U_DHLine against
-                        ' DocEntry*LineId. The commented-out filter turns the following conditions
-                        ' into part of the join. So the sum counts U_PlQty from every plan,
-                        ' whatever its U_PostType.
+                        ' DocEntry*LineId. As for U_DelReqQty above, the sum counts U_PlQty from
+                        ' plans with U_PostType 'A' only, this plan included.
                         StrSql = "update t1 set t1.U_OKQty = isnull(t2.U_Qty,0)  
 			                            from [@SJ_ORDR1] t1  
 					                                                               Right join 
@@ -362,7 +361,7 @@ Public Class SJ_REPL : Inherits BaseForm
 								                        (select cast(t1.U_DHEntry as nvarchar(30)) + '*' + cast(t1.U_DHLine as nvarchar(30))  Doc
 								                          ,sum(isnull(t1.U_PlQty,0)) U_Qty 
 								                          from [@SJ_REPL1] t1 left  join [@SJ_REPL] t2  on t1.DocEntry = t2.DocEntry   
-								                          --where t2.U_PostType = 'A'
+								                          where t2.U_PostType = 'A'
 								                          and t1.U_DHEntry is not null   
 								                          and t1.U_DHLine is not null
 								                          group by cast(t1.U_DHEntry as nvarchar(30)) + '*' + cast(t1.U_DHLine as nvarchar(30)))  t3
@@ -515,8 +514,8 @@ Public Class SJ_REPL : Inherits BaseForm
 							                                    on  t2.Doc = t3.Doc) t2
 				                                    on cast(t1.DocEntry  as nvarchar(30)) + '*' + cast(t1.LineNum  as nvarchar(30)) = t2.Doc "
                                 RowVal = PublicClass.PublicFun.Get_DataRow(StrSql, Connection, "")
-                                ' Same rebuild for @SJ_ORDR1.U_OKQty. Unlike the confirm path,
-                                ' this one keeps the U_PostType 'A' and non-'C' filters.
+                                ' Same rebuild for @SJ_ORDR1.U_OKQty, with the U_PostType 'A' and
+                                ' non-'C' filters.
                                 StrSql = "update t1 set t1.U_OKQty = isnull(t2.U_Qty,0)  
 			                            from [@SJ_ORDR1] t1  
 					                                                               Right join 
