@@ -128,9 +128,9 @@ Public Class SJ_ORDRL : Inherits BaseForm
         oGrid = oForm.Items.Item("Grid").Specific
         For i As Integer = 0 To oGrid.Rows.Count - 1 Step +1
 
-            ' These two columns are converted to Integer for the over-allocation check.
-            Dim UnRequestQty As Integer = Trim(oGrid.DataTable.GetValue("未分配数量", i))
-            Dim RequestQty As Integer = Trim(oGrid.DataTable.GetValue("本次分配数量", i))
+            ' These two columns are read as Double, fractions kept, for the over-allocation check.
+            Dim UnRequestQty As Double = Trim(oGrid.DataTable.GetValue("未分配数量", i))
+            Dim RequestQty As Double = Trim(oGrid.DataTable.GetValue("本次分配数量", i))
 
             If Trim(oGrid.DataTable.GetValue("选择", i)) = "Y" And Trim(oGrid.DataTable.GetValue("本次要求交期", i)) = "" Then
                 bCheck = False
