@@ -31,6 +31,7 @@ Public Class SJ_OIGEL
                             ' must have been registered there before it opened.
                             Dim oParentForm As SAPbouiCOM.Form = SboApplication.Forms.Item(Module_FormModuleHas(pVal.FormUID))
                             oParentForm.Freeze(True)
+                            Try
                             Dim oMat As SAPbouiCOM.Matrix = oParentForm.Items.Item("Mat1").Specific
                             oMat.Clear()
                             Dim sSql As String
@@ -120,7 +121,9 @@ Public Class SJ_OIGEL
 
                             oMat.LoadFromDataSource()
 
-                            oParentForm.Freeze(False)
+                            Finally
+                                oParentForm.Freeze(False)
+                            End Try
                             ' Closing here raises this form's FORM_CLOSE event, which unregisters
                             ' it.
                             oForm.Close()
