@@ -107,12 +107,9 @@ Public Class SJ_PLOI
                                 If drNO.Length > 0 Then
                                     Try
                                         oForm.Freeze(True)
-                                        oDBSource.SetValue("U_DocType", 0, drNO(0).Item("销售订单"))
-                                        oDBSource.SetValue("U_OPName", 0, drNO(0).Item("客户编号"))
-                                        oDBSource.SetValue("U_OPDesc", 0, drNO(0).Item("物料编号"))
-                                        oDBSource.SetValue("U_Subcont", 0, drNO(0).Item("订单数量"))
-                                        oDBSource.SetValue("U_CardCode", 0, drNO(0).Item("生产日期"))
-                                        oDBSource.SetValue("U_CardName", 0, drNO(0).Item("标签日期"))
+                                        oDBSource.SetValue("U_CardCode", 0, drNO(0).Item("U_CardCode"))
+                                        oDBSource.SetValue("U_ItemCode", 0, drNO(0).Item("U_ItemCode"))
+                                        oDBSource.SetValue("U_Batch", 0, drNO(0).Item("U_Batch"))
 
                                     Catch ex As Exception
                                         SboApplication.SetStatusBarMessage(ex.Message, SAPbouiCOM.BoMessageTime.bmt_Short, True)
