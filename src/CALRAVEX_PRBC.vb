@@ -201,8 +201,8 @@ order by t0.DocEntry,t1.LineId"
                                                     ' The date is stamped from the database server clock
                                                     ' as yyyyMMdd and the time as HHMM, so 14:05 becomes
                                                     ' '1405', the form the query shows as HH:MM. A
-                                                    ' failing update is ignored and the loop goes on to
-                                                    ' the next row.
+                                                    ' failing update is reported; Yes goes on to the next
+                                                    ' row, No stops with the grid not reloaded.
                                                     If Trim(grid.DataTable.GetValue("是否检验", i)) = "N" Then
                                                         Try
                                                             stringSql = "update [@SJ_INVC1] 
@@ -221,7 +221,10 @@ where DocEntry = '" & Replace(Trim(grid.DataTable.GetValue("送检单号", i)), 
                                                             PublicClass.PublicFun.RecordSet(stringSql, GlobalObject.Connection, "")
 
                                                         Catch ex As Exception
-
+                                                            If PublicClass.PublicFun.Set_MsgBox(GlobalObject.SboApplication, GlobalObject.SBOLanguage, "送检单 - [" & Trim(grid.DataTable.GetValue("送检单号", i)) & "]对应 物料 - [" & Trim(grid.DataTable.GetValue("物料描述", i)) & "]，检验结果确认失败！" & vbLf & "，原因：" & ex.Message & vbLf & "是否继续确认其他选择行", "Do you want to Create delivery?", "是", "否", "Yes", "No") = False Then
+                                                                BubbleEvent = False
+                                                                Exit Sub
+                                                            End If
                                                         End Try
                                                     End If
 
