@@ -457,7 +457,7 @@ Public Class CALRAVEX_PROM
 			                                declare @BatchQty as numeric(19,6)
 			                                declare @SelectQty as numeric(19,6)
 			                                declare cursor2 cursor for      
-			                                select SysNumber,DistNumber,Quantity from @BatchRecord where ItemCode =  @ItemCode and Quantity > 0 order by DocDate
+			                                select SysNumber,DistNumber,Quantity from @BatchRecord where ItemCode =  @ItemCode and WhsCode = @WhsCode and Quantity > 0 order by DocDate
 			                                open cursor2                       
 			                                fetch next from cursor2 into @SysNumber,@DistNumber,@BatchQty
 			                                while @@fetch_status=0           
@@ -465,7 +465,7 @@ Public Class CALRAVEX_PROM
 				
 					                                if @Quantity > @BatchQty 
 						                                begin
-							                                update @BatchRecord set Quantity = 0 where ItemCode = @ItemCode and SysNumber = @SysNumber
+							                                update @BatchRecord set Quantity = 0 where ItemCode = @ItemCode and SysNumber = @SysNumber and WhsCode = @WhsCode
 							                                Insert Into [SJ_BatchSelect]([DocEntry],[LineId],[ItemCode],[SysNumber],[DistNumber],[Quantity],[DocType],[DocStatus],[WhsCode])
 								                                values(@DocEntry,@LineId,@ItemCode ,@SysNumber ,@DistNumber ,@BatchQty,'SJ_PROM','Y',@WhsCode) 
 							                                set @Quantity = @Quantity - @BatchQty
@@ -473,7 +473,7 @@ Public Class CALRAVEX_PROM
 					                                else if @Quantity <= @BatchQty 
 						                                begin
 							
-							                                update @BatchRecord set Quantity = Quantity - @Quantity where ItemCode = @ItemCode and SysNumber = @SysNumber
+							                                update @BatchRecord set Quantity = Quantity - @Quantity where ItemCode = @ItemCode and SysNumber = @SysNumber and WhsCode = @WhsCode
 							                                Insert Into [SJ_BatchSelect]([DocEntry],[LineId],[ItemCode],[SysNumber],[DistNumber],[Quantity],[DocType],[DocStatus],[WhsCode])
 								                                values(@DocEntry,@LineId,@ItemCode ,@SysNumber ,@DistNumber ,@Quantity,'SJ_PROM','Y',@WhsCode) 
 
@@ -489,13 +489,14 @@ Public Class CALRAVEX_PROM
                                 deallocate cursor1	"
 
                     ' This is the allocation pass, and it is first-in first-out per line. Batches
-                    ' are taken in DocDate order from the shared @BatchRecord table, and each take
-                    ' is subtracted there. Two lines for the same item therefore draw down the
-                    ' same remaining stock instead of each seeing it in full. Example: a line of
-                    ' 50 against batches of 30 and 40 writes rows of 30 and 20, and leaves 20 in
-                    ' the second batch for the next line. When stock runs out the line gets less
-                    ' than it asked for, and nothing here reports the shortfall. A line quantity
-                    ' of 0 still writes one row of 0 against its first batch.
+                    ' of the line's warehouse are taken in DocDate order from the shared
+                    ' @BatchRecord table, and each take is subtracted there. Two lines for the same
+                    ' item and warehouse therefore draw down the same remaining stock instead of
+                    ' each seeing it in full. Example: a line of 50 against batches of 30 and 40
+                    ' writes rows of 30 and 20, and leaves 20 in the second batch for the next
+                    ' line. When stock runs out the line gets less than it asked for, and nothing
+                    ' here reports the shortfall. A line quantity of 0 still writes one row of 0
+                    ' against its first batch.
                     Get_DataRow(sql, Connection, "")
 
                     ' Once allocation is done, each line's allocated total is written back to
