@@ -414,11 +414,12 @@ Public Class CALRAVEX_PROM
                     Dim DocNum As String = SqlText(oform.Items.Item("DocNum").Specific.string)
 
                     ' The whole string runs as one server batch that rebuilds every allocation row
-                    ' for this request. A batch's available quantity is its on-hand quantity minus
-                    ' rows still 'Y' on other SJ_PROM requests. This request's own rows are left
-                    ' out because they are deleted and rewritten below, so running it twice
-                    ' replaces rather than adds. cursor2 is declared inside the outer loop, so it
-                    ' must be closed and deallocated on every pass or the next DECLARE fails.
+                    ' for this request. A batch's available quantity in a warehouse is its on-hand
+                    ' quantity there minus rows still 'Y' there on other SJ_PROM requests. This
+                    ' request's own rows are left out because they are deleted and rewritten below,
+                    ' so running it twice replaces rather than adds. cursor2 is declared inside the
+                    ' outer loop, so it must be closed and deallocated on every pass or the next
+                    ' DECLARE fails.
                     sql = "Declare @BatchRecord table 
                                 (ItemCode nvarchar(30), SysNumber nvarchar(30), DistNumber nvarchar(30), WhsCode nvarchar(30),Quantity numeric(19,6),DocDate datetime)
 
@@ -426,11 +427,11 @@ Public Class CALRAVEX_PROM
                                 select t1.U_DocDate, t1.ItemCode, t1.SysNumber 内部批次,t1.DistNumber 批次号 ,Isnull(t2.Quantity,0) - Isnull(t4.Quantity,0) 可分配数量,t2.WhsCode 仓库代码
                                     from OBTN t1 left join OBTQ t2 on t1.SysNumber = t2.SysNumber and t1.ItemCode = t2.ItemCode
                                     left join OITM t3 on t1.ItemCode = t3.ItemCode  
-	                                left join  (select ItemCode,SysNumber , Sum(Quantity)  Quantity
+	                                left join  (select ItemCode,SysNumber,WhsCode , Sum(Quantity)  Quantity
 				                                from SJ_BatchSelect t1 
                                                 where   Isnull(DocStatus,'N') = 'Y' and DocEntry <> '" & DocNum & "' and DocType = 'SJ_PROM'
-				                                group by ItemCode,SysNumber  ) t4 
-		                                on t1.ItemCode = t4.ItemCode and t1.SysNumber = t4.SysNumber                                  
+				                                group by ItemCode,SysNumber,WhsCode  ) t4 
+		                                on t1.ItemCode = t4.ItemCode and t1.SysNumber = t4.SysNumber and t2.WhsCode = t4.WhsCode                                
                                 where cast(t1.ItemCode as nvarchar(30)) +'*'+ cast(t2.WhsCode as nvarchar(30)) in (select cast(U_ItemCode as nvarchar(30)) +'*'+ cast(U_WhsCode as nvarchar(30))   from [@SJ_PROM1] where DocEntry = '" & DocNum & "'  ) and t2.Quantity > 0  
                                         --and (t1.U_TCardCode = '' or Isnull(t1.U_TCardCode,'') = '')
                                 order by t1.U_DocDate,ItemCode,t1.SysNumber 
