@@ -119,6 +119,7 @@ order by t0.DocEntry,t1.VisOrder "
                                         Next
                                         oMatrix.LoadFromDataSource()
                                     Catch ex As Exception
+                                        Throw
                                     Finally
                                         ' Finally unfreezes the target form even when filling a
                                         ' line throws.
@@ -182,6 +183,7 @@ order by t0.DocEntry,t1.VisOrder "
                                         Next
                                         oMatrix.LoadFromDataSource()
                                     Catch ex As Exception
+                                        Throw
                                     Finally
                                         oForm1.Freeze(False) '添加行重画
                                     End Try
@@ -190,7 +192,8 @@ order by t0.DocEntry,t1.VisOrder "
 
 
                             ' The picker closes after the copy, even if the query returned no
-                            ' rows.
+                            ' rows. An error in the copy is passed on to the outer handler, which
+                            ' reports it and leaves the picker open.
                             oForm.Close() '关闭窗口
 
                         ElseIf oSelects.Count = 0 Then
