@@ -64,7 +64,7 @@ Public Class XS_LOINV
                                           "                                          on t3.BaseEntry = t2.DocEntry and t3.BaseLine = t2.LineNum" & vbCrLf &
                                 "                                where  case when t1.DocCur = (select MainCurncy  from OADM) then t2.[GTotal] -Isnull(t2.[U_PayTotal],0) else t2.[GTotalFC] -Isnull(t2.[U_PayTotal],0) end   > 0 And " & vbCrLf &
                                 "                                cast(t1.DocEntry as nvarchar(20))+'*'+cast(t2.LineNum as nvarchar(20)) in" & conStr1 & "   union all" & vbCrLf &
-                                "                                select  t1.NumAtCard 通知单号, convert(nvarchar(10),t1.DocDate ,112)  退货日期, t2.ItemCode 物料代码, t2.Dscription 物料描述,t2.Quantity 数量,t2.Currency 币种,t2.PriceAfVat 含税单价," & vbLf &
+                                "                                select  Isnull(t1.NumAtCard,'') 通知单号, convert(nvarchar(10),t1.DocDate ,112)  退货日期, t2.ItemCode 物料代码, t2.Dscription 物料描述,t2.Quantity 数量,t2.Currency 币种,t2.PriceAfVat 含税单价," & vbLf &
                                 "-case when t1.DocCur = (select MainCurncy  from OADM) then t2.[GTotal] else t2.[GTotalFC] end 行总计,t1.DocNum '交货/退货单号', '' 交货内部单号,t1.DocEntry 退货内部单号,t2.LineNum '交货/退货行号',t5.SlpName 业务员, " & vbLf &
                                 "-case when t1.DocCur = (select MainCurncy  from OADM) then t2.[GTotal] + Isnull(t2.[U_PayTotal],0) else t2.[GTotalFC] + Isnull(t2.[U_PayTotal],0) end 对账金额, Isnull(t3.DocNum,'') '发票/贷项单号','' 发票内部单号,Isnull(t3.DocEntry,'')  贷项内部单号,Isnull(t3.LineNum,'') '发票/贷项行号' " & vbLf & " " &
                                 "from ORDN t1 left join RDN1 t2 on t1.DocEntry = t2.DocEntry left join oslp t5 on t1.SlpCode=t5.SlpCode " & vbLf &
