@@ -401,6 +401,7 @@ Public Class MPS_PRCV
                                         ' only after every row has passed its checks.
                                         sUpdateSQL &= "UpDate [@SJ_MMSDSPH] set U_SQty = ISNULL(U_SQty,0) - " & CDbl(oMatrix.Columns.Item("NCVQty").Cells.Item(lLoopA).Specific.String) & ",U_WIPQty = ISNULL(U_SQty,0) -  isnull(U_FeeQty,0) WHERE DocEntry = '" & SqlValue(Trim(oMatrix.Columns.Item("FrSGDoc").Cells.Item(lLoopA).Specific.String)) & "' "
                                         sUpdateSQL &= "UpDate [@SJ_MMSDSPH] set U_SQty = ISNULL(U_SQty,0) + " & CDbl(oMatrix.Columns.Item("NCVQty").Cells.Item(lLoopA).Specific.String) & ",U_WIPQty = ISNULL(U_SQty,0) -  isnull(U_FeeQty,0) WHERE DocEntry = '" & SqlValue(Trim(oMatrix.Columns.Item("ToSGDoc").Cells.Item(lLoopA).Specific.String)) & "'"
+                                        sUpdateSQL &= " update [@SJ_MMSPRCV] set u_status = 'Y' where DocEntry = '" & SqlValue(Trim(oForm.Items.Item("DocNum").Specific.String)) & "' "
                                     ElseIf Trim(oMatrix.Columns.Item("CVType").Cells.Item(lLoopA).Specific.Selected.value) = "B" Then
                                         If Trim(oMatrix.Columns.Item("NCVQty").Cells.Item(lLoopA).Specific.String) = "" Then
                                             SboApplication.SetStatusBarMessage("请选择施工单 " & Trim(oMatrix.Columns.Item("FrSGDoc").Cells.Item(lLoopA).Specific.String) & " 转产数量！", SAPbouiCOM.BoMessageTime.bmt_Short, True)
