@@ -30,6 +30,7 @@ Public Class MPS_PRCV2
             ' with the picker first.
             BubbleEvent = False
             SboApplication.Forms.Item(Form_ModuleHas(pVal.FormUID).ToString).Select()
+            Exit Sub
         End If
 
         Select Case pVal.EventType

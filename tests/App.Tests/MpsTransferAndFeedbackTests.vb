@@ -101,6 +101,27 @@ Public Class MpsTransferAndFeedbackTests
     End Sub
 
     <Fact>
+    Public Sub PRCV2_CloseWhileMachinePickerIsOpenKeepsTheScreen()
+        Dim oApp = App(), oForm As SAPbouiCOM.Form = OpenPRCVWithRows(oApp)
+        oApp.ClickItem(oForm.UniqueID, "CEntry")
+        Dim oTime As SAPbouiCOM.Form = oApp.Forms.Item(Form_ModuleHas(oForm.UniqueID))
+        oApp.ClickItem(oTime.UniqueID, "Down")
+        '机台代码有焦点时按空格打开机群选择清单（清单的查询需要公司数据库）
+        oTime.DataSources.UserDataSources.Item("IsFocus").Value = "Y"
+        oApp.PressKey(oTime.UniqueID, "McCode", 32)
+        Dim oPick As SAPbouiCOM.Form = oApp.Forms.Item(Form_ModuleHas(oTime.UniqueID))
+        '清单打开时关闭录入窗体：不关闭，清单提到前面
+        Assert.False(oApp.CloseForm(oTime.UniqueID))
+        Assert.Equal(oPick.UniqueID, oApp.Forms.ActiveForm.UniqueID)
+        oApp.CloseForm(oPick.UniqueID)
+        '录入窗体仍挂在转产单上：点转产单只把它提到前面
+        Assert.False(oApp.ClickItem(oForm.UniqueID, "CEntry"))
+        Assert.Equal(oTime.UniqueID, oApp.Forms.ActiveForm.UniqueID)
+        oApp.CloseForm(oTime.UniqueID)
+        Assert.False(Form_ModuleHas.ContainsKey(oForm.UniqueID))
+    End Sub
+
+    <Fact>
     Public Sub PRFB_ReportNeedsLoadedCardShiftAndOperator()
         Dim oForm As SAPbouiCOM.Form = OpenScreen("MPS_PRFB_SELDAREX"), oApp = App()
         Assert.IsType(Of MPS_PRFB_SELDAREX)(ClassOf(oForm.UniqueID))
