@@ -1741,7 +1741,7 @@ Partial Public Class MPS_WOPA
                             ' The target table is @SJ_MMSOWOR when U_ConUserAd is "Y" on entry 1
                             ' of @SJ_MMSNSET. Otherwise it is OWOR.
                             sUpdateStr = " DECLARE @U_ AS Nvarchar(10)  " & Chr(10) & "" & _
-                                         " DECLARE @TableName AS Nvarchar(10) " & Chr(10) & "" & _
+                                         " DECLARE @TableName AS Nvarchar(20) " & Chr(10) & "" & _
                                          " DECLARE @sStr AS Nvarchar(4000) " & Chr(10) & "" & _
                                          " SELECT @TableName = CASE ISNULL(U_ConUserAd,'N') WHEN 'Y' THEN '@SJ_MMSOWOR' WHEN 'N' THEN 'OWOR'  ELSE 'OWOR' END from [@SJ_MMSNSET] Where DocEntry = 1 " & Chr(10) & "" & _
                                          " SET @sStr = N'" & sQuery & "'" & Chr(10) & "" & _
