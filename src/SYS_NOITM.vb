@@ -174,6 +174,7 @@ Public Class SYS_NOITM : Inherits BaseForm
                                         oItemMaster.ForeignName = So(0).Item("英文名称18")
                                         oItemMaster.CostAccountingMethod = SAPbobsCOM.BoInventorySystem.bis_MovingAverage
                                         oItemMaster.UserFields.Fields.Item("U_ItemGG").Value = So(0).Item("规格19")
+                                        oItemMaster.UserFields.Fields.Item("U_ItemXH").Value = So(0).Item("型号20")
 
                                         ' If Add fails, the run stops at this target. Targets
                                         ' handled earlier keep their new item, and U_ISTB stays
