@@ -273,7 +273,8 @@ namespace MMS
 
         /// <summary>
         /// Validates the form, then saves. A numeric lens count saves each named lens through
-        /// Session["pStruct"]; otherwise a single row with category 0 is saved.
+        /// Session["pStruct"], or with ProductNameSetting "True" lenses 1..N without names;
+        /// otherwise a single row with category 0 is saved.
         /// </summary>
         protected void SaveButton_Click(Object sender, System.EventArgs e)
         {
@@ -342,6 +343,16 @@ namespace MMS
                 string productNameSetting = System.Configuration.ConfigurationManager.AppSettings["ProductNameSetting"].ToString();
                 if (productNameSetting.Equals("True"))
                 {
+                    // Product names are not set on this page: lenses 1..N are saved without one,
+                    // and a stored lens is updated and keeps its name.
+                    bool bSaved = true;
+                    for (int i = 1; i <= int.Parse(txtPNum.Text.Trim()); i++)
+                    {
+                        mo.Moldcategory = i.ToString();
+                        DataTable dtQuery = MoldBasisBLL.QueryMoldInfo(mo);
+                        bSaved = (dtQuery != null && dtQuery.Rows.Count > 0 ? MoldBasisBLL.UpdateSingleMoldInfo(mo) : MoldBasisBLL.InsertOneMoldBasis(mo, i, "")) && bSaved;
+                    }
+                    lblMsg.Text = bSaved ? "机种模具资料保存成功！" : "机种模具资料保存失败！";
                 }
                 else
                 {
