@@ -107,7 +107,7 @@ order by t0.DocEntry,t1.VisOrder "
                                             oDBDetail.SetValue("U_ItemName", i, Trim(drs(i).Item("物料描述")))
                                             oDBDetail.SetValue("U_ChkQty", i, Trim(drs(i).Item("送检数量")))
                                             oDBDetail.SetValue("U_LQty", i, Trim(drs(i).Item("不合格数量")))
-                                            oDBDetail.SetValue("U_ChkQty", i, Trim(drs(i).Item("不合格数量")))
+                                            oDBDetail.SetValue("U_ChkQty", i, Trim(drs(i).Item("送检数量")))
                                             oDBDetail.SetValue("U_BatchNo", i, Trim(drs(i).Item("批次编号")))
                                             oDBDetail.SetValue("U_Warehouse", i, Trim(drs(i).Item("仓库")))
                                             ' Lines of type C get the configured MRB and scrap
@@ -178,7 +178,7 @@ order by t0.DocEntry,t1.VisOrder "
                                             oDBDetail.SetValue("U_ItemName", i, Trim(drs(i).Item("物料描述")))
                                             oDBDetail.SetValue("U_ChkQty", i, Trim(drs(i).Item("送检数量")))
                                             oDBDetail.SetValue("U_LQty", i, Trim(drs(i).Item("不合格数量")))
-                                            oDBDetail.SetValue("U_ChkQty", i, Trim(drs(i).Item("不合格数量")))
+                                            oDBDetail.SetValue("U_ChkQty", i, Trim(drs(i).Item("送检数量")))
                                             oDBDetail.SetValue("U_Warehouse", i, Trim(drs(i).Item("仓库")))
                                         Next
                                         oMatrix.LoadFromDataSource()
