@@ -360,7 +360,7 @@ Public Class CALRAVEX_PROM
                                         from SJ_BatchSelect t1 left join [@SJ_PROM1] t2 on t1.DocEntry =t2.DocEntry and t1.LineId = t2.LineId 
                                         left join OWHS t3 on t3.WhsCode =t2.U_WhsCode
 								        left join OITM t4 on t1.ItemCode=t4.ItemCode 
-	                                    where t1.DocType='SJ_PROM' and t1.DocEntry =  '" & SqlText(oform.Items.Item("DocNum").Specific.string) & "' "
+	                                    where t1.DocType='SJ_PROM' and t1.DocEntry =  '" & SqlText(oform.Items.Item("DocEntry").Specific.string) & "' "
 
                         Dim DataObject As DataRow()
                         DataObject = Get_DataRow(sql, Connection, "")
@@ -411,7 +411,7 @@ Public Class CALRAVEX_PROM
 
                     ' Escaped once here. Every concatenation below uses it as is and must not
                     ' escape it again.
-                    Dim DocNum As String = SqlText(oform.Items.Item("DocNum").Specific.string)
+                    Dim DocNum As String = SqlText(oform.Items.Item("DocEntry").Specific.string)
 
                     ' The whole string runs as one server batch that rebuilds every allocation row
                     ' for this request. A batch's available quantity in a warehouse is its on-hand
@@ -553,7 +553,7 @@ Public Class CALRAVEX_PROM
                     End If
 
 
-                    Dim DocNum As String = oform.Items.Item("DocNum").Specific.string
+                    Dim DocNum As String = oform.Items.Item("DocEntry").Specific.string
                     Dim oStockTransfer As SAPbobsCOM.StockTransfer
                     Dim LineRows As DataRow()
                     Dim BatchRows As DataRow()
@@ -578,10 +578,10 @@ Public Class CALRAVEX_PROM
                             oStockTransfer.Lines.FromWarehouseCode = LineRows(i)("U_WhsCode")
                             oStockTransfer.Lines.WarehouseCode = LineRows(i)("U_TWhsCode")
                             oStockTransfer.Lines.Quantity = LineRows(i)("U_Quantity")
-                            ' The request number is written to both U_BaseEntry and U_BaseNum.
+                            ' The request's key is written to U_BaseEntry and its number to U_BaseNum.
                             ' These user fields must exist on the transfer lines or Item() throws.
                             oStockTransfer.Lines.UserFields.Fields.Item("U_BaseEntry").Value = DocNum
-                            oStockTransfer.Lines.UserFields.Fields.Item("U_BaseNum").Value = DocNum
+                            oStockTransfer.Lines.UserFields.Fields.Item("U_BaseNum").Value = oform.Items.Item("DocNum").Specific.string
                             oStockTransfer.Lines.UserFields.Fields.Item("U_BaseLine").Value = CStr(LineRows(i)("LineId"))
                             oStockTransfer.Lines.UserFields.Fields.Item("U_BaseType").Value = "SJ_PROM"
                             oStockTransfer.Lines.UserFields.Fields.Item("U_ROWDoc").Value = CStr(LineRows(i)("U_ProDocNo"))
@@ -1029,7 +1029,7 @@ Public Class CALRAVEX_PROM
                     ' Returns the request to 'R' only. Allocations, U_AppQty and any transfer are
                     ' left untouched, which is why the button is shown only while U_STDoc is
                     ' empty.
-                    sql = " update [@SJ_PROM] set U_WddStatus = 'R' where DocEntry = '" & SqlText(oform.Items.Item("DocNum").Specific.string) & "'" & vbLf
+                    sql = " update [@SJ_PROM] set U_WddStatus = 'R' where DocEntry = '" & SqlText(oform.Items.Item("DocEntry").Specific.string) & "'" & vbLf
                     Get_DataRow(sql, Connection, "")
                     oform.Items.Item("DocType").Enabled = False
                     oform.Items.Item("Mat").Enabled = False

@@ -246,7 +246,7 @@ Public Class CALRAVEX_PROR
                             from SJ_BatchSelect t1 left join [@SJ_PROR1] t2 on t1.DocEntry =t2.DocEntry and t1.LineId = t2.LineId 
                             left join OWHS t3 on t3.WhsCode =t2.U_WhsCode 
 							left join OITM t4 on t1.ItemCode=t4.ItemCode 
-                            where t1.DocType='SJ_PROR' and t1.DocEntry =  '" & SqlStr(oForm.Items.Item("DocNum").Specific.string) & "' "
+                            where t1.DocType='SJ_PROR' and t1.DocEntry =  '" & SqlStr(oForm.Items.Item("DocEntry").Specific.string) & "' "
                     oDT = Get_DataRow(ssql, Connection, "")
 
                     If oDT.Length > 0 Then
@@ -303,7 +303,7 @@ Public Class CALRAVEX_PROR
                         Exit Sub
                     End If
                     Dim sDocEntry As String
-                    sDocEntry = oForm.Items.Item("DocNum").Specific.string
+                    sDocEntry = oForm.Items.Item("DocEntry").Specific.string
                     '2、如果是投料，需要创建库存转储单，从线上转入默认成品仓库，  创建转储单，仓库为车间仓库，工序为生产订单下所有工序-通过  在制品转入下工序生成，分配批次
                     '3、如果是投料，需要创建待完工入库单，仓库为生产订单主仓库，工序为生产订单下所有工序-通过生产订单退料创立，一揽子操作，不分配批次，
                     SetCompany(True, SboApplication, SboCompany)
@@ -332,7 +332,7 @@ Public Class CALRAVEX_PROR
                                 oStockTransfer.Lines.WarehouseCode = oGLineDT(i).Item("U_TWhsCode")
                                 oStockTransfer.Lines.Quantity = oGLineDT(i).Item("U_Quantity")
                                 oStockTransfer.Lines.UserFields.Fields.Item("U_BaseEntry").Value = sDocEntry
-                                oStockTransfer.Lines.UserFields.Fields.Item("U_BaseNum").Value = sDocEntry
+                                oStockTransfer.Lines.UserFields.Fields.Item("U_BaseNum").Value = oForm.Items.Item("DocNum").Specific.string
                                 oStockTransfer.Lines.UserFields.Fields.Item("U_BaseLine").Value = CStr(oGLineDT(i).Item("LineId"))
                                 oStockTransfer.Lines.UserFields.Fields.Item("U_BaseType").Value = "SJ_PROR"
                                 oStockTransfer.Lines.UserFields.Fields.Item("U_ROWDoc").Value = CStr(oGLineDT(i).Item("U_ProDocNo"))
@@ -514,7 +514,7 @@ Public Class CALRAVEX_PROR
                                 oDIDoc.Lines.WarehouseCode = oGLineDT(i).Item("U_TWhsCode")
                                 oDIDoc.Lines.Quantity = oGLineDT(i).Item("U_Quantity")
                                 oDIDoc.Lines.UserFields.Fields.Item("U_BaseEntry").Value = sDocEntry
-                                oDIDoc.Lines.UserFields.Fields.Item("U_BaseNum").Value = sDocEntry
+                                oDIDoc.Lines.UserFields.Fields.Item("U_BaseNum").Value = oForm.Items.Item("DocNum").Specific.string
                                 oDIDoc.Lines.UserFields.Fields.Item("U_BaseLine").Value = CStr(oGLineDT(i).Item("LineId"))
                                 oDIDoc.Lines.UserFields.Fields.Item("U_BaseType").Value = "SJ_PROR"
                                 oDIDoc.Lines.UserFields.Fields.Item("U_ROWDoc").Value = CStr(oGLineDT(i).Item("U_ProDocNo"))
@@ -673,7 +673,7 @@ Public Class CALRAVEX_PROR
                     End If
                     ' Revoking sets status 'R', which reopens the lines and allocations for
                     ' editing.
-                    Dim sUpdateSql As String = " update [@SJ_PROR] set U_WddStatus = 'R' where DocEntry = '" & SqlStr(oForm.Items.Item("DocNum").Specific.string) & "'" & vbLf
+                    Dim sUpdateSql As String = " update [@SJ_PROR] set U_WddStatus = 'R' where DocEntry = '" & SqlStr(oForm.Items.Item("DocEntry").Specific.string) & "'" & vbLf
                     PublicFun.Get_DataRow(sUpdateSql, GlobalObject.Connection, "")
                     oForm.Items.Item("DocType").Enabled = False
                     oForm.Items.Item("Mat").Enabled = False
