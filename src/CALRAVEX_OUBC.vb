@@ -186,8 +186,8 @@ order by t0.DocEntry,t1.LineId"
                                                         ' completion date and time come from the database
                                                         ' server clock, as yyyyMMdd text and zero-padded
                                                         ' HHmm, so 9:05 is stored as "0905". If one row
-                                                        ' fails, the error is swallowed and the remaining
-                                                        ' rows still run.
+                                                        ' fails, it is reported; Yes goes on to the next
+                                                        ' row, No stops with the grid not reloaded.
                                                         PublicClass.PublicFun.RecordSet("update [@SJ_MMSOUCK1]  " & vbLf &
                                                                                         "set U_IsCheck = 'Y'  " & vbLf &
                                                                                         vbTab & ",U_IsDefault ='Y'  " & vbLf &
@@ -202,7 +202,10 @@ order by t0.DocEntry,t1.LineId"
                                                                                         vbTab & ",U_DueTime = right(('00'+convert(nvarchar(2),DATEPART(HH,GETDATE()))),2)+right(('00'+convert(nvarchar(2),DATEPART(MI,GETDATE()))),2) " & vbLf &
                                                                                         "where DocEntry = '" & Trim(oGrid.DataTable.GetValue("送检单号", o)).Replace("'", "''") & "' and LineId = '" & Trim(oGrid.DataTable.GetValue("送检单行", o)).Replace("'", "''") & "'", GlobalObject.Connection, "")
                                                     Catch ex As Exception
-
+                                                        If PublicClass.PublicFun.Set_MsgBox(GlobalObject.SboApplication, GlobalObject.SBOLanguage, "送检单 - [" & Trim(oGrid.DataTable.GetValue("送检单号", o)) & "]对应 物料 - [" & Trim(oGrid.DataTable.GetValue("物料描述", o)) & "]，检验结果确认失败！" & vbLf & "，原因：" & ex.Message & vbLf & "是否继续确认其他选择行", "Do you want to Create delivery?", "是", "否", "Yes", "No") = False Then
+                                                            BubbleEvent = False
+                                                            Exit Sub
+                                                        End If
                                                     End Try
                                                 End If
                                                 iProgress = iProgress + 1
