@@ -512,7 +512,7 @@ Public Class CALRAVEX_PROM
                         Dim sDocEntry As String
                         Dim sLineId As String
                         Dim Selects As DataRow()
-                        Dim Qty As Integer
+                        Dim Qty As Double
                         For i As Integer = 0 To LineKeys.Length - 1
                             sDocEntry = LineKeys(i)("DocEntry")
                             sLineId = LineKeys(i)("LineId")
