@@ -316,9 +316,9 @@ from [SJ_Cost_OJDT] "
                         Exit Sub
                     End If
 
-                    ' A document already at G has its journal entry. Stopping here keeps a second
-                    ' entry from being posted for it.
-                    strSQL = "select DocNum from  [@SJ_COST] where   DocNum = '" + SqlText(Trim(oForm.Items.Item("DocNum").Specific.string)) + "' AND  U_Status = N'G' "
+                    ' A document already at G or F has its journal entry. Stopping here keeps a
+                    ' second entry from being posted for it.
+                    strSQL = "select DocNum from  [@SJ_COST] where   DocNum = '" + SqlText(Trim(oForm.Items.Item("DocNum").Specific.string)) + "' AND  U_Status IN (N'G', N'F') "
                     Dim oRows As DataRow() = PublicFun.Get_DataRow(strSQL, Connection, "")
                     If oRows.Length > 0 Then
                         SboApplication.SetStatusBarMessage("此单据已过账,操作终止!", SAPbouiCOM.BoMessageTime.bmt_Short, True)
