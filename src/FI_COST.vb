@@ -624,7 +624,7 @@ having Sum(Isnull([JZFee],0)) > 0  "
                                     ' Sets U_CostItem to U_CostOneB + U_CostOneP. The rows then no
                                     ' longer satisfy U_CostItem = U_CostOneB, and a later run of
                                     ' the two selects above does not pick them again.
-                                    strSQL = "update [@SJ_COST2] set U_CostItem = Isnull(U_CostOneB,0) + Isnull(U_CostOneP,0)   " & Chr(10) & " where DocEntry = '" & SqlText(oForm.Items.Item("DocNum").Specific.String) & "' and U_EOnhand = 0 and Left(U_ItemCode,1) = '0'  and U_CostItem = U_CostOneB  "
+                                    strSQL = "update [@SJ_COST2] set U_CostItem = Isnull(U_CostOneB,0) + Isnull(U_CostOneP,0)   " & Chr(10) & " where DocEntry = '" & SqlText(Trim(oForm.DataSources.DBDataSources.Item("@SJ_COST").GetValue("DocEntry", 0))) & "' and U_EOnhand = 0 and Left(U_ItemCode,1) = '0'  and U_CostItem = U_CostOneB  "
                                     PublicFun.Get_DataRow(strSQL, Connection, "")
                                 End If
 
