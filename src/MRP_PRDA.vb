@@ -102,6 +102,8 @@ Partial Public Class MRP_PRDA
             If oDBR.Length > 0 Then
                 Dim dQty As Double
                 dQty = oMat.Columns.Item("QTY").Cells.Item(pVal.Row).Specific.string
+                Dim sMPSNO As String = Trim(oMat.Columns.Item("MPSNO").Cells.Item(pVal.Row).Specific.string)
+                Dim sMPSLN As String = Trim(oMat.Columns.Item("MPSLN").Cells.Item(pVal.Row).Specific.string)
                 Dim oDBS As SAPbouiCOM.DBDataSource
                 oDBS = oForm.DataSources.DBDataSources.Item("@SJ_MMS100T")
                 ' Pushes pending matrix edits into @SJ_MMS100T first. Otherwise the
@@ -109,10 +111,11 @@ Partial Public Class MRP_PRDA
                 oMat.FlushToDataSource()
                 For i = 0 To oDBS.Size - 1
                     For j = 0 To oDBR.Count - 1
-                        ' Every datasource row is checked against every returned row, not only the
-                        ' rows under the edited line. Each row matching a Father/ChildCode pair is
-                        ' updated. Example: Quantity 2.5 with a new QTY of 4 sets U_Qty to 10.
-                        If Trim(oDBS.GetValue("U_FItemCode", i)) = Trim(oDBR(j)("Father")) And Trim(oDBS.GetValue("U_ItemCode", i)) = Trim(oDBR(j)("ChildCode")) Then
+                        ' Only rows of the edited line's plan line (MPSNO/MPSLN) are checked, so
+                        ' another plan line with the same parent keeps its quantities. Each row
+                        ' matching a Father/ChildCode pair is updated. Example: Quantity 2.5 with
+                        ' a new QTY of 4 sets U_Qty to 10.
+                        If Trim(oDBS.GetValue("U_FItemCode", i)) = Trim(oDBR(j)("Father")) And Trim(oDBS.GetValue("U_ItemCode", i)) = Trim(oDBR(j)("ChildCode")) And Trim(oDBS.GetValue("U_MPSNO", i)) = sMPSNO And Trim(oDBS.GetValue("U_MPSLN", i)) = sMPSLN Then
                             oDBS.SetValue("U_Qty", i, oDBR(j)("Quantity") * dQty)
                         Else
                         End If
