@@ -644,6 +644,7 @@ having Sum(Isnull([JZFee],0)) > 0  "
                         End If
                     Catch ex As Exception
                         If SboCompany.InTransaction Then SboCompany.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
+                        SboApplication.MessageBox(ex.Message, 1, "Ok", "", "")
                     End Try
 
                 End If
