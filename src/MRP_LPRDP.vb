@@ -93,10 +93,12 @@ Public Class MRP_LPRDP
                                 End If
                             Catch ex As Exception
                                 FrmCalc.Freeze(False)
+                                Throw
                             End Try
                             FrmCalc.Freeze(False)
                             ' Closing raises et_FORM_CLOSE, which removes this form's entries from
-                            ' the module mappings.
+                            ' the module mappings. An error in the copy is passed on to the outer
+                            ' handler, which reports it and leaves this form open.
                             fMain.Close()
                         ElseIf oRows.Count = 0 Then
                             GlobalObject.SboApplication.SetStatusBarMessage("请选择数据!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
