@@ -61,11 +61,12 @@ Public Class SYS_LTRAN
                             End If
                         Catch ex As Exception
                             SboApplication.SetStatusBarMessage(ex.ToString, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
+                            Exit Sub
                         Finally
                             oForm.Freeze(False)
                         End Try
-                        ' The picker closes once the chosen rows are copied. Its close handler
-                        ' drops the form mapping.
+                        ' The picker closes once the chosen rows are copied; a failed copy leaves it
+                        ' open. Its close handler drops the form mapping.
                         moForm.Close()
 
                     ElseIf pVal.ItemUID = "DataLoad" And pVal.BeforeAction = False Then

@@ -109,6 +109,20 @@ Public Class SysTests
     End Sub
 
     <Fact>
+    Public Sub InspectionPickerStaysOpenWhenACellCannotBeWritten()
+        Dim f = Sys("65214", Mtx("13", "61", "9"))
+        a.ClickItem(f.UniqueID, "Select")
+        Dim p = Picker(f)
+        Dim g = GridRows(p, 1)
+        g.DataTable.SetValue("生产订单号", 0, "WO0") : g.DataTable.SetValue("待收货数", 0, 5)
+        a.ClickItem(p.UniqueID, "Grid", 0)
+        a.ClickItem(p.UniqueID, "Select")   '收货单没有 U_IssDoc 列：写不进去
+        Assert.Contains("Column - Not found: U_IssDoc", a.StatusBarText)
+        Assert.True(GlobalObject.Form_ModuleHas.ContainsKey(f.UniqueID))
+        a.CloseForm(p.UniqueID)
+    End Sub
+
+    <Fact>
     Public Sub QuotationResultUpdatesPurchaseStrategyOnlyWhenConfirmed()
         Dim f = Sys("540000988", Its(16, "4", "54", "8"), 1)
         Assert.Equal("提交采购策略", f.Items.Item("Update").Specific.Caption)
