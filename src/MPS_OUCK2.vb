@@ -159,12 +159,12 @@ Public Class MPS_OUCK2
                                 _ViewOrder += 1
                             End If
                         Catch ex As Exception
-                            ' An error here is not rethrown, so the outer status-bar message is
-                            ' not shown. The form is put in OK mode, so the Finally block then
-                            ' moves it to Update mode.
-                            If oParentForm.Mode <> SAPbouiCOM.BoFormMode.fm_OK_MODE Then
-                                oParentForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
-                            End If
+                            ' A split that fails partway is undone: the new record, if already
+                            ' inserted, is removed and the original line gets its quantity back,
+                            ' so the matrix reloads as it was. The error is shown on the status bar.
+                            If oFormDBDS.Size > oFormMatrix.RowCount Then oFormDBDS.RemoveRecord(_pvalRow + _RowStep)
+                            oFormDBDS.SetValue("U_CheckQty", _pvalRow - 1, _Qty)
+                            GlobalObject.SboApplication.SetStatusBarMessage(ex.ToString, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
                         Finally
                             ' Runs on success and on failure alike, so the matrix shows whatever
                             ' the data source holds at this point.

@@ -498,6 +498,24 @@ Public Class MpsScreensDToOTests
     End Sub
 
     <Fact>
+    Public Sub OUCK2_FailedSplitIsShownAndKeepsTheForm()
+        Dim f As SAPbouiCOM.Form = OpenScreen("MPS_OUCK")
+        Dim m As SAPbouiCOM.Matrix = f.Items.Item("Mat1").Specific
+        m.AddRow(1)
+        App().TypeValue(f.UniqueID, "Mat1", "10", 1, "CheckQty")
+        App().SelectCombo(f.UniqueID, "Mat1", "N", 1, "IsCheck")
+        App().ClickItem(f.UniqueID, "Mat1", 1)
+        Dim p As SAPbouiCOM.Form = OpenPickerFrom(f, "SplitLine")
+        App().TypeValue(p.UniqueID, "PvalRow", "2") '改成不存在的行：拆分失败
+        App().TypeValue(p.UniqueID, "PackQty", "4")
+        App().ClickItem(p.UniqueID, "Split")
+        Assert.StartsWith("System.ArgumentOutOfRangeException", StatusBarText())
+        Assert.Equal(1, m.RowCount)
+        Assert.Equal("10", m.Columns.Item("CheckQty").Cells.Item(1).Specific.String)
+        Assert.Equal(SAPbouiCOM.BoFormMode.fm_ADD_MODE, f.Mode)
+    End Sub
+
+    <Fact>
     Public Sub DSPH1_NormTimeChecksTeamAndProcess()
         Dim f As SAPbouiCOM.Form = OpenScreen("MPS_DSPH")
         Dim p As SAPbouiCOM.Form = OpenPickerFrom(f, "NormTime")
