@@ -399,8 +399,8 @@ Public Class MPS_PRCV
                                         ' of the source FrSGDoc and added to U_SQty of the target
                                         ' ToSGDoc. The statements pile up in sUpdateSQL and run
                                         ' only after every row has passed its checks.
-                                        sUpdateSQL &= "UpDate [@SJ_MMSDSPH] set U_SQty = ISNULL(U_SQty,0) - " & CDbl(oMatrix.Columns.Item("NCVQty").Cells.Item(lLoopA).Specific.String) & ",U_WIPQty = ISNULL(U_SQty,0) -  isnull(U_FeeQty,0) WHERE DocEntry = '" & SqlValue(Trim(oMatrix.Columns.Item("FrSGDoc").Cells.Item(lLoopA).Specific.String)) & "' "
-                                        sUpdateSQL &= "UpDate [@SJ_MMSDSPH] set U_SQty = ISNULL(U_SQty,0) + " & CDbl(oMatrix.Columns.Item("NCVQty").Cells.Item(lLoopA).Specific.String) & ",U_WIPQty = ISNULL(U_SQty,0) -  isnull(U_FeeQty,0) WHERE DocEntry = '" & SqlValue(Trim(oMatrix.Columns.Item("ToSGDoc").Cells.Item(lLoopA).Specific.String)) & "'"
+                                        sUpdateSQL &= "UpDate [@SJ_MMSDSPH] set U_SQty = ISNULL(U_SQty,0) - " & CDbl(oMatrix.Columns.Item("NCVQty").Cells.Item(lLoopA).Specific.String) & ",U_WIPQty = ISNULL(U_SQty,0) - " & CDbl(oMatrix.Columns.Item("NCVQty").Cells.Item(lLoopA).Specific.String) & " -  isnull(U_FeeQty,0) WHERE DocEntry = '" & SqlValue(Trim(oMatrix.Columns.Item("FrSGDoc").Cells.Item(lLoopA).Specific.String)) & "' "
+                                        sUpdateSQL &= "UpDate [@SJ_MMSDSPH] set U_SQty = ISNULL(U_SQty,0) + " & CDbl(oMatrix.Columns.Item("NCVQty").Cells.Item(lLoopA).Specific.String) & ",U_WIPQty = ISNULL(U_SQty,0) + " & CDbl(oMatrix.Columns.Item("NCVQty").Cells.Item(lLoopA).Specific.String) & " -  isnull(U_FeeQty,0) WHERE DocEntry = '" & SqlValue(Trim(oMatrix.Columns.Item("ToSGDoc").Cells.Item(lLoopA).Specific.String)) & "'"
                                         sUpdateSQL &= " update [@SJ_MMSPRCV] set u_status = 'Y' where DocEntry = '" & SqlValue(Trim(oForm.Items.Item("DocNum").Specific.String)) & "' "
                                     ElseIf Trim(oMatrix.Columns.Item("CVType").Cells.Item(lLoopA).Specific.Selected.value) = "B" Then
                                         If Trim(oMatrix.Columns.Item("NCVQty").Cells.Item(lLoopA).Specific.String) = "" Then
@@ -443,7 +443,7 @@ Public Class MPS_PRCV
                                         ' Type B only takes the quantity off the source work order
                                         ' here. The new inspection work order inserted below
                                         ' receives the same quantity as its U_SQty.
-                                        sUpdateSQL &= "UpDate [@SJ_MMSDSPH] set U_SQty = ISNULL(U_SQty,0) - " & CDbl(oMatrix.Columns.Item("NCVQty").Cells.Item(lLoopA).Specific.String) & ",U_WIPQty = ISNULL(U_SQty,0) -  isnull(U_FeeQty,0) WHERE DocEntry = '" & SqlValue(Trim(oMatrix.Columns.Item("FrSGDoc").Cells.Item(lLoopA).Specific.String)) & "'"
+                                        sUpdateSQL &= "UpDate [@SJ_MMSDSPH] set U_SQty = ISNULL(U_SQty,0) - " & CDbl(oMatrix.Columns.Item("NCVQty").Cells.Item(lLoopA).Specific.String) & ",U_WIPQty = ISNULL(U_SQty,0) - " & CDbl(oMatrix.Columns.Item("NCVQty").Cells.Item(lLoopA).Specific.String) & " -  isnull(U_FeeQty,0) WHERE DocEntry = '" & SqlValue(Trim(oMatrix.Columns.Item("FrSGDoc").Cells.Item(lLoopA).Specific.String)) & "'"
 
                                         ' Reads the source work order. Its order, route, BOM
                                         ' version, defect handling and sales references are copied
