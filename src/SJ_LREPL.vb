@@ -32,6 +32,7 @@ Public Class SJ_LREPL
                             ' document form. The et_FORM_CLOSE branch removes that entry.
                             oParentForm = GlobalObject.SboApplication.Forms.Item(GlobalObject.Module_FormModuleHas(pVal.FormUID))
                             oParentForm.Freeze(True)
+                            Try
 
                             Dim oMatrix As SAPbouiCOM.Matrix
                             oMatrix = oParentForm.Items.Item("Mat1").Specific
@@ -118,7 +119,9 @@ Public Class SJ_LREPL
                             ' The matrix only shows the new records after it reloads from the data
                             ' source.
                             oMatrix.LoadFromDataSource()
-                            oParentForm.Freeze(False)
+                            Finally
+                                oParentForm.Freeze(False)
+                            End Try
                             ' Closing raises et_FORM_CLOSE, which drops this form's entries from
                             ' the link maps.
                             oForm.Close()
