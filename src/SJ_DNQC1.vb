@@ -121,7 +121,7 @@ Public Class SJ_DNQC1
 '" & Replace(MMS_INIT.whsCodeForTest, "'", "''") & "' '待检仓',
 '" & Replace(MMS_INIT.whsCodeForMRB, "'", "''") & "' 'MRB仓库',		
                                  isnull(t1.U_Qty, 0)  '数量',  
-                                 isnull(t1.U_Qty,0)- isnull(t1.U_CheckQty,0)  '待送检数量',
+                                 case when t5.Quantity < isnull(t1.U_Qty,0)- isnull(t1.U_CheckQty,0) then t5.Quantity else isnull(t1.U_Qty,0)- isnull(t1.U_CheckQty,0) end  '待送检数量',
 								 isnull(t1.U_CheckQty,0)  '已检数量',
 								isnull(t4.SalUnitMsr,'') 单位,
 								isnull(t5.DistNumber,'')  批次号
@@ -194,8 +194,10 @@ Public Class SJ_DNQC1
                                         ' delivery notice.
                                         oDBDataSource.SetValue("U_BaseType", i, "SJ_SDLR")
                                         ' Quantity still to inspect is U_Qty minus U_CheckQty, for
-                                        ' example 10 - 4 = 6. Rows where this is 0 or less are
-                                        ' already excluded by the query.
+                                        ' example 10 - 4 = 6, or the row's batch quantity when that
+                                        ' is less, so a line of 10 in batches of 6 and 4 gives 6 and
+                                        ' 4. Rows where the line's rest is 0 or less are already
+                                        ' excluded by the query.
                                         oDBDataSource.SetValue("U_ChkQty", i, Trim(oRecords(i)("待送检数量")))
                                         oDBDataSource.SetValue("U_Unit", i, Trim(oRecords(i)("单位")))
                                         oDBDataSource.SetValue("U_CardCode", i, Trim(oRecords(i)("客户编号")))
@@ -258,7 +260,7 @@ Public Class SJ_DNQC1
 '" & Replace(MMS_INIT.whsCodeForTest, "'", "''") & "' '待检仓',
 '" & Replace(MMS_INIT.whsCodeForMRB, "'", "''") & "' 'MRB仓库',		
                                  isnull(t1.U_Qty, 0)  '数量',  
-                                 isnull(t1.U_Qty,0)- isnull(t1.U_CheckQty,0)  '待送检数量',
+                                 case when t5.Quantity < isnull(t1.U_Qty,0)- isnull(t1.U_CheckQty,0) then t5.Quantity else isnull(t1.U_Qty,0)- isnull(t1.U_CheckQty,0) end  '待送检数量',
 								 isnull(t1.U_CheckQty,0)  '已检数量',
 								isnull(t4.SalUnitMsr,'') 单位,
 								isnull(t5.DistNumber,'')  批次号
