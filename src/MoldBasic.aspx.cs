@@ -399,7 +399,7 @@ namespace MMS
                                     string MoldCat = base.CutstringEnd(kvp.Key).Trim();
                                     bool bInserted = MoldBasisBLL.InsertOneMoldBasis(mo, int.Parse(MoldCat), kvp.Value);
                                     bSaved = bInserted;
-                                    lblMsg.Text = "机种模具资料新增成功！";
+                                    lblMsg.Text = bInserted ? "机种模具资料新增成功！" : "机种模具资料新增失败！";
                                     // CleanAll clears the session struct, but this loop keeps
                                     // working on its local reference s.
                                     CleanAll();
