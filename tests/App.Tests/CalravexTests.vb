@@ -80,17 +80,6 @@ Public Class CalravexTests
     End Sub
 
     <Fact>
-    Public Sub OUBC_ConfirmReportsAFailedRow()
-        Dim f = OpenScreen("CALRAVEX_OUBC")
-        Dim dt = Grid(f)
-        dt.Rows.Add(1)
-        dt.SetValue("选择", 0, "Y") : dt.SetValue("是否检验", 0, "N") : dt.SetValue("送检单号", 0, "P0") : dt.SetValue("物料描述", 0, "螺丝")
-        a.ClickItem(f.UniqueID, "Confirm")
-        Assert.Equal(2, a.MessageBoxes.Count) '确认一次，写库失败问一次是否继续
-        Assert.StartsWith("送检单 - [P0]对应 物料 - [螺丝]，检验结果确认失败！", a.MessageBoxes(1))
-    End Sub
-
-    <Fact>
     Public Sub PIBC_ConfirmReportsEachFailedRowAndReloads()
         Dim f = OpenScreen("CALRAVEX_PIBC")
         Dim dt = Grid(f)
@@ -128,9 +117,11 @@ Public Class CalravexTests
         Assert.Equal("查询数据失败，请联系管理员！", a.StatusBarText)
     End Sub
 
-    <Fact>
-    Public Sub PRBC_ConfirmReportsAFailedRow()
-        Dim f = OpenScreen("CALRAVEX_PRBC")
+    <Theory>
+    <InlineData("CALRAVEX_PRBC")>
+    <InlineData("CALRAVEX_OUBC")>
+    Public Sub PRBC_OUBC_ConfirmReportsAFailedRow(screen As String)
+        Dim f = OpenScreen(screen)
         Dim dt = Grid(f)
         dt.Rows.Add(1)
         dt.SetValue("选择", 0, "Y") : dt.SetValue("是否检验", 0, "N") : dt.SetValue("送检单号", 0, "P0") : dt.SetValue("物料描述", 0, "螺丝")
