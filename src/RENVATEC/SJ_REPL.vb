@@ -141,7 +141,7 @@ Public Class SJ_REPL : Inherits BaseForm
                             Dim DocTotal As Double = 0
                             Dim TotalAT As Double = 0
                             oMatrix = oForm.Items.Item("Mat1").Specific
-                            oDataSrc_Line = oForm.DataSources.DBDataSources.Add("@SJ_REPL1")
+                            oDataSrc_Line = oForm.DataSources.DBDataSources.Item("@SJ_REPL1")
 
                             ' Line totals are quantity times price, before and after VAT. Example:
                             ' Qty 3 at Price 12.5 gives 37.5. Both header totals are then summed
