@@ -629,10 +629,13 @@ Public Class SJ_REPL : Inherits BaseForm
                                 Catch ex As Exception
                                 End Try
                                 ' Warehouse name is looked up from whatever code ends up in the
-                                ' cell. The lookup expects the code to exist in OWHS.
+                                ' cell. If the code is not in OWHS (e.g. a cancelled choice left
+                                ' the cell empty), the name stays unchanged.
                                 Dim WhsSql As String = " select WhsName from OWHS where WhsCode = '" & SqlText(oMatrix.Columns.Item("WhsCode").Cells.Item(pVal.Row).Specific.string) & "' "
                                 RecordSet = PublicClass.PublicFun.Get_DataRow(WhsSql, Connection, "")
-                                oMatrix.Columns.Item("WhsName").Cells.Item(pVal.Row).Specific.string = RecordSet(0).Item("WhsName")
+                                If RecordSet.Length > 0 Then
+                                    oMatrix.Columns.Item("WhsName").Cells.Item(pVal.Row).Specific.string = RecordSet(0).Item("WhsName")
+                                End If
                                 BubbleEvent = False
                             End If
                         End If
