@@ -761,16 +761,16 @@ ELSE IF EXISTS(	SELECT TOP 1 1
                                                         If PublicClass.PublicFun.If_WarehouseBinActivat(Trim(oDBDS_QPR.GetValue("U_TWarehouse", lRow)), "") = True Then
                                                             Dim Index As Integer
                                                             For Index = 0 To RecordSet.Length - 1
-                                                                oStockInHead.Lines.BatchNumbers.SetCurrentLine(0)
+                                                                oStockInHead.Lines.BatchNumbers.SetCurrentLine(Index)
                                                                 oStockInHead.Lines.BatchNumbers.AddmisionDate = Now
                                                                 oStockInHead.Lines.BatchNumbers.BatchNumber = RecordSet(Index)("DistNumber")
                                                                 oStockInHead.Lines.BatchNumbers.Quantity = RecordSet(Index)("ChkQty")
                                                                 oStockInHead.Lines.BatchNumbers.Add()
 
-                                                                oStockInHead.Lines.BinAllocations.SetCurrentLine(0)
+                                                                oStockInHead.Lines.BinAllocations.SetCurrentLine(Index)
                                                                 oStockInHead.Lines.BinAllocations.BinActionType = SAPbobsCOM.BinActionTypeEnum.batToWarehouse
                                                                 oStockInHead.Lines.BinAllocations.AllowNegativeQuantity = SAPbobsCOM.BoYesNoEnum.tNO
-                                                                oStockInHead.Lines.BinAllocations.SerialAndBatchNumbersBaseLine = 0
+                                                                oStockInHead.Lines.BinAllocations.SerialAndBatchNumbersBaseLine = Index
                                                                 oStockInHead.Lines.BinAllocations.BinAbsEntry = PublicClass.PublicFun.Get_BinAbsEntryByLocation(Trim(oDBDS_QPR.GetValue("U_TLocation", lRow)), "")
                                                                 oStockInHead.Lines.BinAllocations.Quantity = RecordSet(Index)("ChkQty")
                                                                 oStockInHead.Lines.BinAllocations.Add()
@@ -816,16 +816,16 @@ ELSE IF EXISTS(	SELECT TOP 1 1
                                                         If PublicClass.PublicFun.If_WarehouseBinActivat(Trim(oDBDS_QPR.GetValue("U_TWarehouse", lRow)), "") = True Then
                                                             Dim Index As Integer
                                                             For Index = 0 To RecordSet.Length - 1
-                                                                oStockInHead.Lines.BatchNumbers.SetCurrentLine(0)
+                                                                oStockInHead.Lines.BatchNumbers.SetCurrentLine(Index)
                                                                 oStockInHead.Lines.BatchNumbers.AddmisionDate = Now
                                                                 oStockInHead.Lines.BatchNumbers.BatchNumber = RecordSet(Index)("DistNumber")
                                                                 oStockInHead.Lines.BatchNumbers.Quantity = RecordSet(Index)("ChkQty")
                                                                 oStockInHead.Lines.BatchNumbers.Add()
 
-                                                                oStockInHead.Lines.BinAllocations.SetCurrentLine(0)
+                                                                oStockInHead.Lines.BinAllocations.SetCurrentLine(Index)
                                                                 oStockInHead.Lines.BinAllocations.BinActionType = SAPbobsCOM.BinActionTypeEnum.batToWarehouse
                                                                 oStockInHead.Lines.BinAllocations.AllowNegativeQuantity = SAPbobsCOM.BoYesNoEnum.tNO
-                                                                oStockInHead.Lines.BinAllocations.SerialAndBatchNumbersBaseLine = 0
+                                                                oStockInHead.Lines.BinAllocations.SerialAndBatchNumbersBaseLine = Index
                                                                 oStockInHead.Lines.BinAllocations.BinAbsEntry = PublicClass.PublicFun.Get_BinAbsEntryByLocation(Trim(oDBDS_QPR.GetValue("U_TLocation", lRow)), "")
                                                                 oStockInHead.Lines.BinAllocations.Quantity = RecordSet(Index)("ChkQty")
                                                                 oStockInHead.Lines.BinAllocations.Add()
