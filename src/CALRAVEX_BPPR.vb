@@ -61,9 +61,9 @@ Public Class CALRAVEX_BPPR
                     oForm.Items.Item("DocType").Enabled = False
                     oForm.Items.Item("DocDate").Enabled = False
                 End If
-                ' Runs in every mode after the branch above, so the matrix ends up disabled after
-                ' any data event, whatever the status check set.
-                oForm.Items.Item("Mat1").Enabled = False
+                ' Runs in every mode after the branch above: the matrix stays editable in add mode
+                ' and for a pending document, and is disabled otherwise.
+                oForm.Items.Item("Mat1").Enabled = oForm.Mode = SAPbouiCOM.BoFormMode.fm_ADD_MODE OrElse Trim(oDBDataSource.GetValue("U_Status", 0)) = "P"
             Catch ex As Exception
             Finally
                 oForm.Freeze(False)
