@@ -314,9 +314,10 @@ Public Class CALRAVEX_BPPR
                         BubbleEvent = False
                     End If
                     '更新单据
-                ElseIf pVal.BeforeAction = True And pVal.ItemUID = "1" Then
+                ElseIf pVal.BeforeAction = True And pVal.ItemUID = "1" And oForm.Mode <> BoFormMode.fm_FIND_MODE Then
                     ' Before-action check on the form's Status combo. Setting BubbleEvent to False
-                    ' cancels the save of any document not in status 'P'.
+                    ' cancels the save of any document not in status 'P'. In find mode the combo
+                    ' is a search value, so Find is not checked.
                     If Trim(oForm.Items.Item("Status").Specific.Selected.Value) <> "P" Then
                         SboApplication.SetStatusBarMessage("已请单据不允许更新!", SAPbouiCOM.BoMessageTime.bmt_Short, True)
                         BubbleEvent = False

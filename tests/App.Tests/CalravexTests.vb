@@ -54,13 +54,16 @@ Public Class CalravexTests
     End Sub
 
     <Fact>
-    Public Sub BPPR_NextNewDocumentTakesLines()
+    Public Sub BPPR_NextNewDocumentTakesLinesAndFindTakesAnyStatus()
         Dim f = OpenScreen("CALRAVEX_BPPR")
         a.ClickMenu("1282")
         a.RaiseFormData(f.UniqueID, SAPbouiCOM.BoEventTypes.et_FORM_DATA_ADD) '添加成功后窗体仍在添加模式
         Assert.True(f.Items.Item("Mat1").Enabled)
         a.ChooseFromList(f.UniqueID, "Mat1", Chosen("ItemCode", "A001", "ItemName", "螺丝"), 1, "ItemCode")
         Assert.Equal("A001", Cell(f, "Mat1", "ItemCode", 1))
+        a.ClickMenu("1281")
+        a.SelectCombo(f.UniqueID, "Status", "Y") '按已批准查找: 查找要公司数据库
+        Assert.Contains("finding a record", Assert.Throws(Of InvalidOperationException)(Function() a.ClickItem(f.UniqueID, "1")).Message)
     End Sub
 
     <Fact>
