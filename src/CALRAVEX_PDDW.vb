@@ -652,7 +652,7 @@ Public Class CALRAVEX_PDDW
                                         strSqlUpd = ""
                                         strSql1_1 = ""
                                         GlobalObject.SboCompany.GetNewObjectCode(sDoc)
-                                        strSqlUpd = " update [@SJ_PDDW1] set u_iscreate = N'Y',U_STDoc = '" & sDoc & "' where   docentry = '" & SqlText(Trim(oForm.Items.Item("DocEntry").Specific.string)) & "' and LineId in " & DocTgd & " "
+                                        strSqlUpd = " update [@SJ_PDDW1] set u_iscreate = N'Y',U_IMEntry = '" & sDoc & "' where   docentry = '" & SqlText(Trim(oForm.Items.Item("DocEntry").Specific.string)) & "' and LineId in " & DocTgd & " "
 
                                         strSql1_1 = strSql1_1 & "   IF EXISTS(SELECT TOP 1 1  FROM [@SJ_PDDW1] WHERE DocEntry = '" & SqlText(Trim(oForm.Items.Item("DocEntry").Specific.string)) & "' AND ISNULL(U_IsCreate,'N') <> N'N' AND ISNULL(U_IsReturn,'N') <> N'N')  " & vbLf &
                                                         "SELECT 'TRUE'  " & vbLf &
@@ -683,7 +683,7 @@ Public Class CALRAVEX_PDDW
                                         strSqlUpd = ""
                                         GlobalObject.SboCompany.GetNewObjectCode(sDoc)
 
-                                        strSqlUpd = " update [@SJ_PDDW1] set U_IsReturn = N'Y',U_RetDoc = '" & sDoc & "' where   docentry = '" & SqlText(Trim(oForm.Items.Item("DocEntry").Specific.string)) & "' and LineId in " & DocThd & " "
+                                        strSqlUpd = " update [@SJ_PDDW1] set U_IsReturn = N'Y',U_PREntry = '" & sDoc & "' where   docentry = '" & SqlText(Trim(oForm.Items.Item("DocEntry").Specific.string)) & "' and LineId in " & DocThd & " "
 
                                         strSqlUpd = strSqlUpd & " IF EXISTS(SELECT TOP 1 1  FROM [@SJ_PDDW1] WHERE DocEntry = '" & SqlText(Trim(oForm.Items.Item("DocEntry").Specific.string)) & "' AND ISNULL(U_IsCreate,'N') <> N'N' AND ISNULL(U_IsReturn,'N') <> N'N')  " & vbLf &
                                                         "SELECT 'TRUE'  " & vbLf &
