@@ -729,7 +729,7 @@ having Sum(Isnull([JZFee],0)) > 0  "
             oForm.Items.Item("AcctCode").Specific.String = "500110"
             oForm.Items.Item("AcctName").Specific.String = "生产成本汇总"
             oMatrix = oForm.Items.Item("Mat1").Specific
-            odMatrix = oForm.Items.Item("Mat1").Specific
+            odMatrix = oForm.Items.Item("Mat2").Specific
             oDbDatasource1 = oForm.DataSources.DBDataSources.Item("@SJ_COST1")
             oDbDatasource2 = oForm.DataSources.DBDataSources.Item("@SJ_COST2")
             oDbDatasource1.Clear()

@@ -431,6 +431,18 @@ Public Class MmsTests
         oForm.Close()
     End Sub
 
+    <Fact>
+    Public Sub FiCostAddModeEmptiesBothGrids()
+        Dim oApp = App(), oForm = OpenScreen("FI_COST")
+        Dim oMat2 As SAPbouiCOM.Matrix = oForm.Items.Item("Mat2").Specific
+        oForm.DataSources.DBDataSources.Item("@SJ_COST2").SetValue("U_ItemCode", 0, "A100")
+        oMat2.LoadFromDataSource()
+        Assert.Equal(1, oMat2.RowCount)
+        oApp.ClickMenu("1282") '添加模式清空两张表
+        Assert.Equal(0, oMat2.RowCount)
+        oForm.Close()
+    End Sub
+
     '检验记录: 合格/不合格数量互相调整; 复制从打开订单列表, 列表关闭时解除父子关系
     Private Function InspectionRecord(ByVal sClass As String, ByVal sListClass As String) As SAPbouiCOM.Form
         Dim oApp = App(), oForm = OpenScreen(sClass)
