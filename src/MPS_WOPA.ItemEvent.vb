@@ -1460,6 +1460,7 @@ Partial Public Class MPS_WOPA
                                         GlobalObject.SboApplication.SetStatusBarMessage("创建完毕!", SAPbouiCOM.BoMessageTime.bmt_Short, False)
                                     End If
                                 Catch ex As Exception
+                                    GlobalObject.SboApplication.SetStatusBarMessage(ex.ToString, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
                                 Finally
                                     oForm.Freeze(False)
                                 End Try

@@ -212,4 +212,16 @@ Public Class MpsRoutingVehicleAndScheduleTests
         oApp.ClickItem(oForm.UniqueID, "AppDate")
         Assert.Equal("排程开始日期不能晚于结束日期！", oApp.StatusBarText)
     End Sub
+
+    <Fact>
+    Public Sub WOPA_ApproveReportsAFailure()
+        Dim oForm As SAPbouiCOM.Form = OpenScreen("MPS_WOPA"), oApp = App()
+        oForm.DataSources.DBDataSources.Item("@SJ_MMSWOPAT").SetValue("U_OWORNO", 0, "1001")
+        oForm.Items.Item("Mat2").Specific.LoadFromDataSource()
+        oApp.ClickItem(oForm.UniqueID, "F2")
+        oForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
+        oApp.SetStatusBarMessage("")
+        oApp.ClickItem(oForm.UniqueID, "Approve") '创建施工单的查询失败显示在状态栏
+        Assert.Contains("OleDb is not implemented.", oApp.StatusBarText)
+    End Sub
 End Class
