@@ -419,7 +419,7 @@ Public Class MPS_OUDE
                                                     ' Queued, not run, here. It adds this row's quantity
                                                     ' to the work order's U_PurQty, matched by DocEntry.
                                                     ' An empty NOutQty counts as 0.
-                                                    OnlyStr = OnlyStr & " UpDate [@SJ_MMSDSPH] SET U_PurQty = ISNULL(U_PurQty,0) + " & IIf(Trim(Mat.Columns.Item("NOutQty").Cells.Item(ss).Specific.string) = "", 0, CDbl(Mat.Columns.Item("NOutQty").Cells.Item(ss).Specific.string)) & " WHERE DocEntry = '" & SqlStr(Trim(Mat.Columns.Item("SGDoc").Cells.Item(ss).Specific.string)) & "'"
+                                                    OnlyStr = OnlyStr & " UpDate [@SJ_MMSDSPH] SET U_PurQty = ISNULL(U_PurQty,0) + " & If(Trim(Mat.Columns.Item("NOutQty").Cells.Item(ss).Specific.string) = "", 0, CDbl(Mat.Columns.Item("NOutQty").Cells.Item(ss).Specific.string)) & " WHERE DocEntry = '" & SqlStr(Trim(Mat.Columns.Item("SGDoc").Cells.Item(ss).Specific.string)) & "'"
                                                     ' Remaining quantity that may still be outsourced is
                                                     ' U_SQty - U_PurQty from the database. For example,
                                                     ' 100 - 40 = 60 leaves 60; entering 70 is refused.
@@ -429,7 +429,7 @@ Public Class MPS_OUDE
 
                                                     Dim arrCurrSGD() As DataRow = Get_DataRow(sSQL_Temp, Connection, "")
                                                     If arrCurrSGD.Length > 0 Then
-                                                        If CDbl(arrCurrSGD(0)(0)) < IIf(Trim(Mat.Columns.Item("NOutQty").Cells.Item(ss).Specific.string) = "", 0, CDbl(Mat.Columns.Item("NOutQty").Cells.Item(ss).Specific.string)) Then
+                                                        If CDbl(arrCurrSGD(0)(0)) < If(Trim(Mat.Columns.Item("NOutQty").Cells.Item(ss).Specific.string) = "", 0, CDbl(Mat.Columns.Item("NOutQty").Cells.Item(ss).Specific.string)) Then
                                                             SboApplication.SetStatusBarMessage("行号-【" & Trim(Mat.Columns.Item("VisOrder").Cells.Item(ss).Specific.string) & "】所录入的委外数量超出剩余委外数量【" & CDbl(arrCurrSGD(0)(0)) & "】，请检查!", SAPbouiCOM.BoMessageTime.bmt_Short, True)
                                                             BubbleEvent = False
                                                             Exit Sub
@@ -451,7 +451,7 @@ Public Class MPS_OUDE
                                                     ' U_NBackQty, and add to the work order's U_RepaQty.
                                                     ' Both are queued and run only after a successful
                                                     ' add.
-                                                    OnlyStr = OnlyStr & " UpDate [@SJ_MMSOURE1] SET U_NBackQty = ISNULL(U_NBackQty,0) + " & IIf(Trim(Mat.Columns.Item("NOutQty").Cells.Item(ss).Specific.string) = "", 0, CDbl(Mat.Columns.Item("NOutQty").Cells.Item(ss).Specific.string)) & " WHERE  DocEntry = '" & SqlStr(Trim(Mat.Columns.Item("OutReDoc").Cells.Item(ss).Specific.string)) & "' And LineId = '" & SqlStr(Trim(Mat.Columns.Item("OutReLine").Cells.Item(ss).Specific.string)) & "'  UpDate [@SJ_MMSDSPH] SET U_RepaQty = ISNULL(U_RepaQty,0) + " & IIf(Trim(Mat.Columns.Item("NOutQty").Cells.Item(ss).Specific.string) = "", 0, CDbl(Mat.Columns.Item("NOutQty").Cells.Item(ss).Specific.string)) & " WHERE DocEntry = '" & SqlStr(Trim(Mat.Columns.Item("SGDoc").Cells.Item(ss).Specific.string)) & "' "
+                                                    OnlyStr = OnlyStr & " UpDate [@SJ_MMSOURE1] SET U_NBackQty = ISNULL(U_NBackQty,0) + " & If(Trim(Mat.Columns.Item("NOutQty").Cells.Item(ss).Specific.string) = "", 0, CDbl(Mat.Columns.Item("NOutQty").Cells.Item(ss).Specific.string)) & " WHERE  DocEntry = '" & SqlStr(Trim(Mat.Columns.Item("OutReDoc").Cells.Item(ss).Specific.string)) & "' And LineId = '" & SqlStr(Trim(Mat.Columns.Item("OutReLine").Cells.Item(ss).Specific.string)) & "'  UpDate [@SJ_MMSDSPH] SET U_RepaQty = ISNULL(U_RepaQty,0) + " & If(Trim(Mat.Columns.Item("NOutQty").Cells.Item(ss).Specific.string) = "", 0, CDbl(Mat.Columns.Item("NOutQty").Cells.Item(ss).Specific.string)) & " WHERE DocEntry = '" & SqlStr(Trim(Mat.Columns.Item("SGDoc").Cells.Item(ss).Specific.string)) & "' "
 
                                                     ' Remaining reworkable quantity is U_NInQty -
                                                     ' U_NBackQty on that receipt line. For example, 50
@@ -459,7 +459,7 @@ Public Class MPS_OUDE
                                                     Dim sSQL_Temp As String = "SELECT ISNULL(U_NInQty,0)-ISNULL(U_NBackQty,0) FROM [@SJ_MMSOURE1] WHERE DocEntry = '" & SqlStr(Trim(Mat.Columns.Item("OutReDoc").Cells.Item(ss).Specific.string)) & "' AND LineId = '" & SqlStr(Trim(Mat.Columns.Item("OutReLine").Cells.Item(ss).Specific.string)) & "'"
                                                     Dim arrCurrSGD() As DataRow = Get_DataRow(sSQL_Temp, Connection, "")
                                                     If arrCurrSGD.Length > 0 Then
-                                                        If CDbl(arrCurrSGD(0)(0)) < IIf(Trim(Mat.Columns.Item("NOutQty").Cells.Item(ss).Specific.string) = "", 0, CDbl(Mat.Columns.Item("NOutQty").Cells.Item(ss).Specific.string)) Then
+                                                        If CDbl(arrCurrSGD(0)(0)) < If(Trim(Mat.Columns.Item("NOutQty").Cells.Item(ss).Specific.string) = "", 0, CDbl(Mat.Columns.Item("NOutQty").Cells.Item(ss).Specific.string)) Then
                                                             SboApplication.SetStatusBarMessage("行号-【" & Trim(Mat.Columns.Item("VisOrder").Cells.Item(ss).Specific.string) & "】的收货单委外数量超出剩余可返工数量【" & CDbl(arrCurrSGD(0)(0)) & "】，请检查!", SAPbouiCOM.BoMessageTime.bmt_Short, True)
                                                             BubbleEvent = False
                                                             Exit Sub
@@ -472,7 +472,7 @@ Public Class MPS_OUDE
                                                 End If
                                                 ' Applies to type B rows only. A zero quantity or
                                                 ' zero price blocks the add.
-                                                If CDbl(IIf(Trim(Mat.Columns.Item("NOutQty").Cells.Item(ss).Specific.string) = "", 0, CDbl(Mat.Columns.Item("NOutQty").Cells.Item(ss).Specific.string))) = 0 OrElse CDbl(IIf(Trim(Mat.Columns.Item("PriceBefDi").Cells.Item(ss).Specific.string) = "", 0, CDbl(Mat.Columns.Item("PriceBefDi").Cells.Item(ss).Specific.string))) = 0 Then
+                                                If CDbl(If(Trim(Mat.Columns.Item("NOutQty").Cells.Item(ss).Specific.string) = "", 0, CDbl(Mat.Columns.Item("NOutQty").Cells.Item(ss).Specific.string))) = 0 OrElse CDbl(If(Trim(Mat.Columns.Item("PriceBefDi").Cells.Item(ss).Specific.string) = "", 0, CDbl(Mat.Columns.Item("PriceBefDi").Cells.Item(ss).Specific.string))) = 0 Then
                                                     SboApplication.SetStatusBarMessage("施工单-【" & Trim(Mat.Columns.Item("SGDoc").Cells.Item(ss).Specific.string) & "】，委外数量和单价不能为0!", SAPbouiCOM.BoMessageTime.bmt_Short, True)
                                                     BubbleEvent = False
                                                     Exit Sub
@@ -747,6 +747,10 @@ Public Class MPS_OUDE
             End Select
         Catch ex As Exception
             SboApplication.SetStatusBarMessage(ex.ToString, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
+            ' An error in the checks before an add stops the add, as a failed check does.
+            If pVal.EventType = SAPbouiCOM.BoEventTypes.et_CLICK And pVal.ItemUID = "1" And pVal.BeforeAction = True Then
+                BubbleEvent = False
+            End If
         End Try
     End Sub
 

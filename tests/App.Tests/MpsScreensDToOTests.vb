@@ -255,6 +255,19 @@ Public Class MpsScreensDToOTests
     End Sub
 
     <Fact>
+    Public Sub OUDE_AddStopsWhenARowCannotBeChecked()
+        Dim f As SAPbouiCOM.Form = OpenScreen("MPS_OUDE")
+        App().SelectCombo(f.UniqueID, "OutType", "A")
+        App().TypeValue(f.UniqueID, "DocDueDate", "20240131")
+        '委外数量留空即为 0；剩余委外数量的检查需要公司数据库，查不到时不添加
+        Dim oLines As SAPbouiCOM.DBDataSource = f.DataSources.DBDataSources.Item("@SJ_MMSOUDE1")
+        oLines.InsertRecord(0) : oLines.SetValue("U_SGDoc", 0, "15")
+        CType(f.Items.Item("Mat").Specific, SAPbouiCOM.Matrix).LoadFromDataSource()
+        Assert.False(App().ClickItem(f.UniqueID, "1"))
+        Assert.StartsWith("System.NotImplementedException: OleDb is not implemented.", StatusBarText())
+    End Sub
+
+    <Fact>
     Public Sub OUDE1_OrderPickerGetsSupplier()
         Dim f As SAPbouiCOM.Form = OpenScreen("MPS_OUDE")
         App().TypeValue(f.UniqueID, "CardCode", "V003")
