@@ -699,6 +699,10 @@ Public Class MPS_PRCV
         Catch ex As Exception
             ' Any error not caught above is shown in the status bar with the full exception text.
             SboApplication.SetStatusBarMessage(ex.ToString, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
+            ' An error in the row checks before a save also stops the save, as a failed check does.
+            If pVal.EventType = SAPbouiCOM.BoEventTypes.et_CLICK And pVal.ItemUID = "1" And pVal.BeforeAction = True Then
+                BubbleEvent = False
+            End If
         End Try
     End Sub
     ''' <summary>

@@ -31,6 +31,11 @@ Public Class MpsTransferAndFeedbackTests
         oApp.TypeValue(oForm.UniqueID, "Mat1", "88", 1, "ToSGDoc")
         Assert.False(oApp.ClickItem(oForm.UniqueID, "1"))
         Assert.Equal("施工单 102 对应转产数量超出可转量!", oApp.StatusBarText)
+        '未选转产类型的行：检查出错，不保存
+        oForm.DataSources.DBDataSources.Item("@SJ_MMSPRCV1").SetValue("U_CVType", 0, "")
+        oMat.LoadFromDataSource()
+        Assert.False(oApp.ClickItem(oForm.UniqueID, "1"))
+        Assert.StartsWith("System.NullReferenceException", oApp.StatusBarText)
         Assert.False(oApp.ClickItem(oForm.UniqueID, "ToChange"))
         Assert.Equal("请在确认状态下操作!", oApp.StatusBarText)
     End Sub
