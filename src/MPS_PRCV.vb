@@ -876,7 +876,7 @@ Public Class MPS_PRCV
             App_ItemStatus(False, oForm)
 
         End If
-
+        oForm.Freeze(False)
     End Sub
 
     Private Sub App_ItemStatus(ByVal bBoolean As Boolean, ByVal oForm As SAPbouiCOM.Form)
