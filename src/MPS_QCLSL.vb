@@ -15,7 +15,7 @@ Public Class MPS_QCLSL
             Select Case pVal.EventType
                 Case SAPbouiCOM.BoEventTypes.et_CLICK
                     If pVal.ItemUID = "Select" And pVal.BeforeAction = False Then
-                        Dim sSql As String, sChkSql As String = "", sDocEntry As String = "", sSGDoc As String = ""
+                        Dim sSql As String, sChkSql As String = "", sDocEntry As String = "", sLineId As String = ""
                         Dim rowsArr() As DataRow, rowsArr1() As DataRow
                         Dim oGrid As SAPbouiCOM.Grid = oForm.Items.Item("Grid").Specific
                         Dim oRows As SAPbouiCOM.SelectedRows = oGrid.Rows.SelectedRows()
@@ -29,7 +29,7 @@ Public Class MPS_QCLSL
                             ' Only the first row in selection order is used, even if several rows
                             ' are selected.
                             sDocEntry = Trim(oGrid.DataTable.GetValue("报工单号", oGrid.GetDataTableRowIndex(oRows.Item(0, SAPbouiCOM.BoOrderType.ot_SelectionOrder))))
-                            sSGDoc = Trim(oGrid.DataTable.GetValue("施工单号", oGrid.GetDataTableRowIndex(oRows.Item(0, SAPbouiCOM.BoOrderType.ot_SelectionOrder))))
+                            sLineId = Trim(oGrid.DataTable.GetValue("报工行号", oGrid.GetDataTableRowIndex(oRows.Item(0, SAPbouiCOM.BoOrderType.ot_SelectionOrder))))
                             ' Only lines with quantity left to inspect are returned; NULL counts
                             ' as 0. For example, NFeeQty 10 and CheckQty 4 leaves 6, so the line
                             ' is listed, while 10 and 10 leaves 0, so it is dropped. Quotes are
@@ -58,7 +58,7 @@ Public Class MPS_QCLSL
        ISNULL(T0.U_DODCode,'') 难度等级, 
        ISNULL(T0.U_ItemArea,0) 工件面积, 
        ISNULL(T0.U_FrPRFB,'') 来源报工单,ISNULL(T0.U_STime,0)  单件标准工时, ISNULL(T0.U_PTime,0)  准备时间 
- FROM [@SJ_MMSFBAK1] T0 JOIN [@SJ_MMSFBAK] T1 ON T0.DocEntry = T1.DocEntry WHERE ISNULL(T0.U_NFeeQty,0) - ISNULL(T0.U_CheckQty,0) > 0 And T0.DocEntry = '" & Replace(sDocEntry, "'", "''") & "' And T0.U_SGDoc = '" & Replace(sSGDoc, "'", "''") & "' "
+ FROM [@SJ_MMSFBAK1] T0 JOIN [@SJ_MMSFBAK] T1 ON T0.DocEntry = T1.DocEntry WHERE ISNULL(T0.U_NFeeQty,0) - ISNULL(T0.U_CheckQty,0) > 0 And T0.DocEntry = '" & Replace(sDocEntry, "'", "''") & "' And T0.LineId = '" & Replace(sLineId, "'", "''") & "' "
 
                             rowsArr = Get_DataRow(sSql, Connection, "")
                             Try
