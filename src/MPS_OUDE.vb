@@ -710,7 +710,7 @@ Public Class MPS_OUDE
                 Case SAPbouiCOM.BoEventTypes.et_ITEM_PRESSED
 
                     ' After a successful add, run the queued updates and prepare the form for the
-                    ' next document. Errors here are swallowed.
+                    ' next document. An error here is shown in the status bar.
                     If pVal.ItemUID = "1" And pVal.BeforeAction = False And pVal.ActionSuccess = True And orform.Mode = SAPbouiCOM.BoFormMode.fm_ADD_MODE Then
                         Try
                             ' The queued quantity updates from validation run here, only after a
@@ -722,7 +722,7 @@ Public Class MPS_OUDE
 
                             Call Set_FormData(orform) '创建表单和数据
                         Catch ex As Exception
-
+                            SboApplication.SetStatusBarMessage(ex.ToString, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
                         End Try
                     End If
 
