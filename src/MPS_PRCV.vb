@@ -401,7 +401,7 @@ Public Class MPS_PRCV
                                         ' only after every row has passed its checks.
                                         sUpdateSQL &= "UpDate [@SJ_MMSDSPH] set U_SQty = ISNULL(U_SQty,0) - " & CDbl(oMatrix.Columns.Item("NCVQty").Cells.Item(lLoopA).Specific.String) & ",U_WIPQty = ISNULL(U_SQty,0) - " & CDbl(oMatrix.Columns.Item("NCVQty").Cells.Item(lLoopA).Specific.String) & " -  isnull(U_FeeQty,0) WHERE DocEntry = '" & SqlValue(Trim(oMatrix.Columns.Item("FrSGDoc").Cells.Item(lLoopA).Specific.String)) & "' "
                                         sUpdateSQL &= "UpDate [@SJ_MMSDSPH] set U_SQty = ISNULL(U_SQty,0) + " & CDbl(oMatrix.Columns.Item("NCVQty").Cells.Item(lLoopA).Specific.String) & ",U_WIPQty = ISNULL(U_SQty,0) + " & CDbl(oMatrix.Columns.Item("NCVQty").Cells.Item(lLoopA).Specific.String) & " -  isnull(U_FeeQty,0) WHERE DocEntry = '" & SqlValue(Trim(oMatrix.Columns.Item("ToSGDoc").Cells.Item(lLoopA).Specific.String)) & "'"
-                                        sUpdateSQL &= " update [@SJ_MMSPRCV] set u_status = 'Y' where DocEntry = '" & SqlValue(Trim(oForm.Items.Item("DocNum").Specific.String)) & "' "
+                                        sUpdateSQL &= " update [@SJ_MMSPRCV] set u_status = 'Y' where DocEntry = '" & SqlValue(Trim(odbdsHeader.GetValue("DocEntry", 0))) & "' "
                                     ElseIf Trim(oMatrix.Columns.Item("CVType").Cells.Item(lLoopA).Specific.Selected.value) = "B" Then
                                         If Trim(oMatrix.Columns.Item("NCVQty").Cells.Item(lLoopA).Specific.String) = "" Then
                                             SboApplication.SetStatusBarMessage("请选择施工单 " & Trim(oMatrix.Columns.Item("FrSGDoc").Cells.Item(lLoopA).Specific.String) & " 转产数量！", SAPbouiCOM.BoMessageTime.bmt_Short, True)
@@ -532,9 +532,9 @@ Public Class MPS_PRCV
                                         Steps &= " update nnm1 set nextnumber =  @DocEntry + 1 where objectcode = 'SJ_DSPH' " _
                                             & " update onnm set autokey = @DocEntry + 1 where objectcode = 'SJ_DSPH'  " _
                                             & " update [@SJ_MMSPRCV] set u_status = 'Y' " _
-                                            & " where DocEntry = '" & SqlValue(Trim(oForm.Items.Item("DocNum").Specific.String)) & "' " _
+                                            & " where DocEntry = '" & SqlValue(Trim(odbdsHeader.GetValue("DocEntry", 0))) & "' " _
                                             & "  update [@SJ_MMSPRCV1] set U_ToSGDoc = @DocEntry " _
-                                            & " where DocEntry = '" & SqlValue(Trim(oForm.Items.Item("DocNum").Specific.String)) & "' and LineId = '" & SqlValue(Trim(odbdsDetail.GetValue("LineId", lLoopA - 1))) & "' "
+                                            & " where DocEntry = '" & SqlValue(Trim(odbdsHeader.GetValue("DocEntry", 0))) & "' and LineId = '" & SqlValue(Trim(odbdsDetail.GetValue("LineId", lLoopA - 1))) & "' "
 
                                     Else
 
