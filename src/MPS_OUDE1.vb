@@ -306,7 +306,7 @@ Public Class MPS_OUDE1
                         sValue = oGrid.DataTable.GetValue(pVal.ColUID, oGrid.GetDataTableRowIndex(pVal.Row))
                         If pVal.ColUID = "施工单号" And pVal.BeforeAction = False Then
                             If sValue <> "" Then
-                                oForm = PublicClass.PublicFun.FormCreate_Mgs(SboApplication, System.Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream("MMS.生产施工单.xml"), sValue, FormCount, "", "DocNum")
+                                oForm = PublicClass.PublicFun.FormCreate_Mgs(SboApplication, System.Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream("MMS.生产施工单.xml"), sValue, FormCount, "", "DocEntry")
                                 oForm.Items.Item("F1").Click(SAPbouiCOM.BoCellClickType.ct_Regular)
                                 oForm.Visible = True
                             End If

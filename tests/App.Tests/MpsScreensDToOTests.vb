@@ -277,6 +277,12 @@ Public Class MpsScreensDToOTests
         Assert.Equal("V003", p.DataSources.UserDataSources.Item("CardCode").Value)
         App().ClickItem(p.UniqueID, "Select")
         Assert.Equal("请选择数据!", StatusBarText())
+        '施工单号列是施工单的 DocEntry（查询取 T0.DocEntry）：链接按它打开施工单
+        Dim oTable As SAPbouiCOM.DataTable = p.DataSources.DataTables.Item("DataTable")
+        oTable.Columns.Add("施工单号", SAPbouiCOM.BoFieldsType.ft_AlphaNumeric) : oTable.Rows.Add(1) : oTable.SetValue("施工单号", 0, "15")
+        App().LinkPressed(p.UniqueID, "Grid", 0, "施工单号")
+        Assert.Equal("15", App().Forms.ActiveForm.Items.Item("DocEntry").Specific.String)
+        App().CloseForm(App().Forms.ActiveForm.UniqueID)
         App().CloseForm(p.UniqueID)
         Assert.False(GlobalObject.Form_ModuleHas.ContainsKey(f.UniqueID))
     End Sub
