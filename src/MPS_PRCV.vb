@@ -174,8 +174,8 @@ Public Class MPS_PRCV
 
 
                                         Else
-                                            ' A conversion type other than A or B, including no
-                                            ' selection, stops the save.
+                                            ' A conversion type other than A or B stops the save. No
+                                            ' selection throws above, and the handler's Catch stops it.
                                             SboApplication.SetStatusBarMessage("请选择施工单 " & Trim(oMatrix.Columns.Item("FrSGDoc").Cells.Item(lLoopA).Specific.String) & " 转产类型！", SAPbouiCOM.BoMessageTime.bmt_Short, True)
                                             BubbleEvent = False
                                             Exit Sub
